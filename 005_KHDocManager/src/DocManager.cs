@@ -1,0 +1,2876 @@
+using Microsoft.VisualBasic;
+using Microsoft.VisualBasic.CompilerServices;
+using System;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Runtime.InteropServices;
+using System.Xml;
+using Word = Microsoft.Office.Interop.Word;
+using Excel = Microsoft.Office.Interop.Excel;
+using Ionic.Zip;
+using KHNetworkSecurity;
+using LanneVan;
+
+namespace KHDocManager
+{
+    public class DocManager
+    {
+        private static string _BespokeStartToken;
+
+        private static string _BespokeEndToken;
+
+        public static string BespokeStartToken
+        {
+            get
+            {
+                return _BespokeStartToken;
+            }
+            set
+            {
+                _BespokeStartToken = value;
+            }
+        }
+
+        public static string BespokeEndToken
+        {
+            get
+            {
+                return _BespokeEndToken;
+            }
+            set
+            {
+                _BespokeEndToken = value;
+            }
+        }
+
+        /// <summary>
+        /// Chooses the converter from the text after the last dot in the whole path, uppercased. A
+        /// path without a dot gets an empty type and the no-converter result.
+        /// </summary>
+        public static DocManagerResult ConvertDocument(string sOriginal, string sPath)
+        {
+            string text = ((sOriginal.LastIndexOf(".") >= 0) ? sOriginal.Substring(sOriginal.LastIndexOf(".") + 1).ToUpper() : string.Empty);
+            switch (text)
+            {
+                case "HTM":
+                case "HTML":
+                case "DOCX":
+                case "DOC":
+                case "RTF":
+                case "TXT":
+                case "WPS":
+                case "ODT":
+                    return ConvertToDOCX(sOriginal, sPath);
+                case "XLS":
+                case "XLSX":
+                case "CSV":
+                case "ODS":
+                    return ConvertToXLSX(sOriginal, sPath);
+            }
+            DocManagerResult obj = new DocManagerResult();
+            obj.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType;
+            obj.DocManagerException = new Exception("There is no converter for this type of document");
+            obj.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo;
+            obj.DocManagerAdditionalOutput = ((Operators.CompareString(text, string.Empty, TextCompare: false) != 0) ? ("Cannot convert document " + sOriginal + " of type \"" + text + "\"") : ("Cannot convert document " + sOriginal + ". It contains no extension so we cannot establish its type"));
+            return obj;
+        }
+
+        /// <summary>
+        /// Converts a Word-readable file into a DOCX in sPath, or in the original's folder when
+        /// sPath is empty, and returns the target path in Output. Work is done on a copy in a fresh
+        /// temp folder, which the finally block deletes on every path.
+        /// </summary>
+        public static DocManagerResult ConvertToDOCX(string sOriginal, string sPath)
+        {
+            bool flag = false;
+            bool flag2 = false;
+            DocManagerResult docManagerResult = new DocManagerResult();
+            Word.Application application = null;
+            Word.Document document = null;
+            // The temp folder is created first so that each early failure below can delete it.
+            DocManagerResult docManagerResult2 = CreateTempPath();
+            if (docManagerResult2.DocManagerException != null)
+            {
+                return docManagerResult2;
+            }
+            string text = docManagerResult2.Output;
+            docManagerResult2 = null;
+            docManagerResult.CurrentAction = "Extract File Name";
+            string sTemp = string.Empty;
+            string sFilePath = string.Empty;
+            if (!ExtractFilePath(sOriginal, text, docManagerResult, ref sTemp, ref sFilePath))
+            {
+                return docManagerResult;
+            }
+            docManagerResult.CurrentAction = "Check target path";
+            if (!CheckTargetPath(docManagerResult, text, sFilePath, ref sPath))
+            {
+                return docManagerResult;
+            }
+            docManagerResult.CurrentAction = "Check original file";
+            if (!CheckOriginalFile(sOriginal, docManagerResult, text))
+            {
+                return docManagerResult;
+            }
+            docManagerResult.CurrentAction = "Extract File Extension";
+            string sFileExtension = string.Empty;
+            if (!ExtractFileExtension(sOriginal, text, sTemp, docManagerResult, ref sFileExtension))
+            {
+                return docManagerResult;
+            }
+            string text2 = sFileExtension.ToUpper();
+            docManagerResult.CurrentAction = "Check file type";
+            switch (text2)
+            {
+                case "HTM":
+                case "HTML":
+                case "DOCX":
+                case "DOC":
+                case "RTF":
+                case "TXT":
+                case "WPS":
+                case "ODT":
+                    break;
+                default:
+                    Exception converted = new Exception("Cannot convert a document of type " + text2 + " to DOCX");
+                    docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType;
+                    docManagerResult.DocManagerException = converted;
+                    try
+                    {
+                        if (NetworkSecurity.DirectoryExists(text))
+                        {
+                            NetworkSecurity.DirectoryDelete(text, true);
+                        }
+                    }
+                    catch (Exception)
+                    {
+                    }
+                    return docManagerResult;
+            }
+            string text3 = string.Empty;
+            docManagerResult.CurrentAction = "Check if already DOCX";
+            try
+            {
+                // A DOCX that is not a valid archive is first opened in Word and saved over itself
+                // in the default format, so the stamp check below can read it.
+                if (Operators.CompareString(text2, "DOCX", TextCompare: false) == 0)
+                {
+                    text3 = Path.Combine(sPath, sTemp);
+                    if (!Conversions.ToBoolean(IsValidZip(sOriginal)))
+                    {
+                        Exception ex = null;
+                        try
+                        {
+                            // Word is found by trying a running instance, then GetObject, then a
+                            // new instance. flag2 is set only for a new instance, so Quit is
+                            // called only on an instance this code started. A shared instance is
+                            // only released.
+                            application = Marshal.GetActiveObject("Word.Application") as Word.Application;
+                            if (application != null)
+                            {
+                                ex = null;
+                            }
+                        }
+                        catch (Exception ex2)
+                        {
+                            application = null;
+                            ex = ex2;
+                        }
+                        if (application == null)
+                        {
+                            try
+                            {
+                                // GetObject runs only if GetActiveObject failed. The first error
+                                // is kept when both fail.
+                                application = Interaction.GetObject("", "Word.Application") as Word.Application;
+                                if (application != null)
+                                {
+                                    ex = null;
+                                }
+                            }
+                            catch (Exception ex3)
+                            {
+                                if (ex == null)
+                                {
+                                    ex = ex3;
+                                }
+                                application = null;
+                            }
+                        }
+                        if (application == null)
+                        {
+                            try
+                            {
+                                application = (Word.Application)Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("000209FF-0000-0000-C000-000000000046")));
+                                if (application != null)
+                                {
+                                    ex = null;
+                                    flag2 = true;
+                                }
+                            }
+                            catch (Exception ex4)
+                            {
+                                ex = ex4;
+                            }
+                        }
+                        if (ex != null)
+                        {
+                            if (application != null)
+                            {
+                                if (flag2)
+                                {
+                                    try
+                                    {
+                                        object SaveChanges = Word.WdSaveOptions.wdDoNotSaveChanges;
+                                        object OriginalFormat = Missing.Value;
+                                        object RouteDocument = Missing.Value;
+                                        ((Word._Application)application).Quit(ref SaveChanges, ref OriginalFormat, ref RouteDocument);
+                                    }
+                                    catch (Exception)
+                                    {
+                                    }
+                                }
+                                try
+                                {
+                                    Marshal.ReleaseComObject(application);
+                                }
+                                catch (Exception)
+                                {
+                                }
+                                application = null;
+                            }
+                            docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
+                            docManagerResult.DocManagerException = ex;
+                            return docManagerResult;
+                        }
+                        docManagerResult.CurrentAction = "Open temporary copy";
+                        try
+                        {
+                            object FileName = sOriginal;
+                            object ConfirmConversions = false;
+                            object ReadOnly = false;
+                            object AddToRecentFiles = Missing.Value;
+                            object PasswordDocument = "***nope***";
+                            object PasswordTemplate = Missing.Value;
+                            object Revert = Missing.Value;
+                            object WritePasswordDocument = Missing.Value;
+                            object WritePasswordTemplate = Missing.Value;
+                            object Format = Missing.Value;
+                            object Encoding = Missing.Value;
+                            object Visible = Missing.Value;
+                            object OpenAndRepair = Missing.Value;
+                            object DocumentDirection = Missing.Value;
+                            object NoEncodingDialog = Missing.Value;
+                            object XMLTransform = Missing.Value;
+                            document = application.Documents.Open(ref FileName, ref ConfirmConversions, ref ReadOnly, ref AddToRecentFiles, ref PasswordDocument, ref PasswordTemplate, ref Revert, ref WritePasswordDocument, ref WritePasswordTemplate, ref Format, ref Encoding, ref Visible, ref OpenAndRepair, ref DocumentDirection, ref NoEncodingDialog, ref XMLTransform);
+                            // Open and SaveAs2 take their arguments by reference, so the file name
+                            // is read back in case Word changed it.
+                            sOriginal = Conversions.ToString(FileName);
+                        }
+                        catch (Exception ex5)
+                        {
+                            // Only errors whose message mentions corruption are retried, with
+                            // OpenAndRepair set.
+                            if (ex5.Message.IndexOf("corrupted", 0, StringComparison.CurrentCultureIgnoreCase) > -1)
+                            {
+                                try
+                                {
+                                    object FileName = sOriginal;
+                                    object ConfirmConversions = false;
+                                    object ReadOnly = false;
+                                    object AddToRecentFiles = Missing.Value;
+                                    object PasswordDocument = "***nope***";
+                                    object PasswordTemplate = Missing.Value;
+                                    object Revert = Missing.Value;
+                                    object WritePasswordDocument = Missing.Value;
+                                    object WritePasswordTemplate = Missing.Value;
+                                    object Format = Missing.Value;
+                                    object Encoding = Missing.Value;
+                                    object Visible = Missing.Value;
+                                    object OpenAndRepair = true;
+                                    object DocumentDirection = Missing.Value;
+                                    object NoEncodingDialog = Missing.Value;
+                                    object XMLTransform = Missing.Value;
+                                    document = application.Documents.Open(ref FileName, ref ConfirmConversions, ref ReadOnly, ref AddToRecentFiles, ref PasswordDocument, ref PasswordTemplate, ref Revert, ref WritePasswordDocument, ref WritePasswordTemplate, ref Format, ref Encoding, ref Visible, ref OpenAndRepair, ref DocumentDirection, ref NoEncodingDialog, ref XMLTransform);
+                                    sOriginal = Conversions.ToString(FileName);
+                                }
+                                catch (Exception)
+                                {
+                                    docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
+                                    docManagerResult.DocManagerException = ex5;
+                                    return docManagerResult;
+                                }
+                            }
+                            else
+                            {
+                                docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
+                                docManagerResult.DocManagerException = ex5;
+                                return docManagerResult;
+                            }
+                        }
+                        try
+                        {
+                            object FileName = sOriginal;
+                            object FileFormat = Word.WdSaveFormat.wdFormatDocumentDefault;
+                            object LockComments = Missing.Value;
+                            object Password = Missing.Value;
+                            object AddToRecentFiles = Missing.Value;
+                            object WritePassword = Missing.Value;
+                            object ReadOnlyRecommended = Missing.Value;
+                            object EmbedTrueTypeFonts = Missing.Value;
+                            object SaveNativePictureFormat = Missing.Value;
+                            object SaveFormsData = Missing.Value;
+                            object SaveAsAOCELetter = Missing.Value;
+                            object Encoding = Missing.Value;
+                            object InsertLineBreaks = Missing.Value;
+                            object AllowSubstitutions = Missing.Value;
+                            object LineEnding = Missing.Value;
+                            object AddBiDiMarks = Missing.Value;
+                            object CompatibilityMode = Missing.Value;
+                            document.SaveAs2(ref FileName, ref FileFormat, ref LockComments, ref Password, ref AddToRecentFiles, ref WritePassword, ref ReadOnlyRecommended, ref EmbedTrueTypeFonts, ref SaveNativePictureFormat, ref SaveFormsData, ref SaveAsAOCELetter, ref Encoding, ref InsertLineBreaks, ref AllowSubstitutions, ref LineEnding, ref AddBiDiMarks, ref CompatibilityMode);
+                            sOriginal = Conversions.ToString(FileName);
+                        }
+                        catch (Exception)
+                        {
+                        }
+                        try
+                        {
+                            object SaveChanges = Word.WdSaveOptions.wdDoNotSaveChanges;
+                            object OriginalFormat = Missing.Value;
+                            object RouteDocument = Missing.Value;
+                            ((Word._Document)document).Close(ref SaveChanges, ref OriginalFormat, ref RouteDocument);
+                        }
+                        catch (Exception)
+                        {
+                        }
+                        try
+                        {
+                            Marshal.ReleaseComObject(document);
+                        }
+                        catch (Exception)
+                        {
+                        }
+                        document = null;
+                        if (flag2)
+                        {
+                            try
+                            {
+                                object SaveChanges = Word.WdSaveOptions.wdDoNotSaveChanges;
+                                object OriginalFormat = Missing.Value;
+                                object RouteDocument = Missing.Value;
+                                ((Word._Application)application).Quit(ref SaveChanges, ref OriginalFormat, ref RouteDocument);
+                            }
+                            catch (Exception)
+                            {
+                            }
+                            try
+                            {
+                                if (application != null)
+                                {
+                                    Marshal.FinalReleaseComObject(application);
+                                }
+                            }
+                            catch (Exception)
+                            {
+                            }
+                        }
+                        else
+                        {
+                            try
+                            {
+                                if (application != null)
+                                {
+                                    Marshal.ReleaseComObject(application);
+                                }
+                            }
+                            catch (Exception)
+                            {
+                            }
+                        }
+                        application = null;
+                    }
+                    XmlDocument xmlDocument = null;
+                    // A DOCX with a matching stamp is not converted again. It is only copied to
+                    // the target when the target is a different folder.
+                    if (Conversions.ToBoolean(IsValidZip(sOriginal)))
+                    {
+                        xmlDocument = GetEvlavelXML(sOriginal, text);
+                        DateTime lastWriteTime = NetworkSecurity.FileGetLastWriteTime(sOriginal);
+                        if (xmlDocument != null)
+                        {
+                            XmlAttribute xmlAttribute = (XmlAttribute)((XmlElement)xmlDocument.SelectSingleNode("evlavel")).Attributes.GetNamedItem("lastevlavelsave");
+                            // Both sides are yyyyMMddHHmmssfff timestamps read as plain numbers,
+                            // so the 5000 limit is in digit units, not milliseconds. Only within
+                            // one minute does it equal five seconds: ...120000000 against
+                            // ...120004999 differs by 4999 and counts as a match. Across a minute
+                            // boundary, ...120059999 against ...120100000 differs by 40001, so the
+                            // file is treated as not stamped.
+                            long num = Convert.ToInt64(lastWriteTime.ToString("yyyyMMddHHmmssfff"));
+                            long num2 = Convert.ToInt64(xmlAttribute.Value);
+                            // Any larger gap means the file was written after the last stamp, so
+                            // the stamp is dropped and the file is converted again.
+                            if (Math.Abs(checked(num - num2)) > 5000L)
+                            {
+                                xmlDocument = null;
+                            }
+                        }
+                        if (xmlDocument != null)
+                        {
+                            try
+                            {
+                                docManagerResult.CurrentAction = "Check if already DOCX - check whether target = original";
+                                // Folders are compared as strings with exact case. The same folder
+                                // written differently is treated as a different folder, and the
+                                // file is copied over itself.
+                                if (Operators.CompareString(Path.GetDirectoryName(sOriginal), Path.GetDirectoryName(text3), TextCompare: false) == 0)
+                                {
+                                    docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.FileAlreadyConvertedSuccessfully;
+                                    docManagerResult.DocManagerAdditionalOutput = "File has already been converted successfully";
+                                }
+                                else
+                                {
+                                    NetworkSecurity.FileCopy(sOriginal, text3, true);
+                                    docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.SuccessfullyConvertedOriginalCopiedToNewLocation;
+                                    docManagerResult.DocManagerAdditionalOutput = "Original file was converted successfully. Copied to new location.";
+                                    docManagerResult.Output = text3;
+                                }
+                                // The target gets normal attributes and keeps the original write
+                                // time, so its stamp still matches.
+                                NetworkSecurity.FileSetAttributes(text3, FileAttributes.Normal);
+                                NetworkSecurity.FileSetLastWriteTime(text3, lastWriteTime);
+                            }
+                            catch (Exception ex6)
+                            {
+                                docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
+                                docManagerResult.DocManagerException = ex6;
+                            }
+                            return docManagerResult;
+                        }
+                    }
+                }
+                docManagerResult.CurrentAction = "Copy Original file to Temporary location";
+                string text4 = string.Empty;
+                string path2 = string.Empty;
+                try
+                {
+                    text4 = Path.Combine(text, sTemp);
+                    NetworkSecurity.FileCopy(sOriginal, text4, true);
+                    // The target name replaces the last extension with .docx. A name without an
+                    // extension gets .docx appended.
+                    int num3 = sTemp.LastIndexOf(".");
+                    if (num3 < 0)
+                    {
+                        path2 = Path.Combine(text, sTemp + ".docx");
+                        text3 = Path.Combine(sPath, sTemp + ".docx");
+                    }
+                    else
+                    {
+                        path2 = Path.Combine(text, sTemp.Substring(0, num3) + ".docx");
+                        text3 = Path.Combine(sPath, sTemp.Substring(0, num3) + ".docx");
+                    }
+                }
+                catch (Exception ex7)
+                {
+                    docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
+                    docManagerResult.DocManagerException = ex7;
+                    return docManagerResult;
+                }
+                docManagerResult.CurrentAction = "Make sure temporary copy is not read only";
+                try
+                {
+                    NetworkSecurity.FileSetAttributes(text4, FileAttributes.Normal);
+                }
+                catch (Exception ex8)
+                {
+                    docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
+                    docManagerResult.DocManagerException = ex8;
+                    return docManagerResult;
+                }
+                // flag is true only when Word is started below. It decides whether the finally
+                // block quits Word.
+                flag = false;
+                docManagerResult.CurrentAction = "Create Word Application Object";
+                Exception ex9 = null;
+                try
+                {
+                    application = Marshal.GetActiveObject("Word.Application") as Word.Application;
+                    if (application != null)
+                    {
+                        ex9 = null;
+                    }
+                }
+                catch (Exception ex10)
+                {
+                    application = null;
+                    ex9 = ex10;
+                }
+                if (application == null)
+                {
+                    try
+                    {
+                        application = Interaction.GetObject("", "Word.Application") as Word.Application;
+                        if (application != null)
+                        {
+                            ex9 = null;
+                        }
+                    }
+                    catch (Exception ex11)
+                    {
+                        if (ex9 == null)
+                        {
+                            ex9 = ex11;
+                        }
+                        application = null;
+                    }
+                }
+                if (application == null)
+                {
+                    try
+                    {
+                        application = (Word.Application)Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("000209FF-0000-0000-C000-000000000046")));
+                        if (application != null)
+                        {
+                            ex9 = null;
+                            flag = true;
+                        }
+                    }
+                    catch (Exception ex12)
+                    {
+                        ex9 = ex12;
+                    }
+                }
+                if (ex9 != null)
+                {
+                    if (application != null)
+                    {
+                        if (flag)
+                        {
+                            try
+                            {
+                                object SaveChanges = Word.WdSaveOptions.wdDoNotSaveChanges;
+                                object OriginalFormat = Missing.Value;
+                                object RouteDocument = Missing.Value;
+                                ((Word._Application)application).Quit(ref SaveChanges, ref OriginalFormat, ref RouteDocument);
+                            }
+                            catch (Exception)
+                            {
+                            }
+                        }
+                        try
+                        {
+                            Marshal.ReleaseComObject(application);
+                        }
+                        catch (Exception)
+                        {
+                        }
+                        application = null;
+                    }
+                    docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
+                    docManagerResult.DocManagerException = ex9;
+                    return docManagerResult;
+                }
+                docManagerResult.CurrentAction = "Open temporary copy";
+                try
+                {
+                    object FileName = text4;
+                    object ConfirmConversions = false;
+                    object ReadOnly = false;
+                    object AddToRecentFiles = Missing.Value;
+                    object PasswordDocument = "***nope***";
+                    object PasswordTemplate = Missing.Value;
+                    object Revert = Missing.Value;
+                    object WritePasswordDocument = Missing.Value;
+                    object WritePasswordTemplate = Missing.Value;
+                    object Format = Missing.Value;
+                    object Encoding = Missing.Value;
+                    object Visible = Missing.Value;
+                    object OpenAndRepair = Missing.Value;
+                    object DocumentDirection = Missing.Value;
+                    object NoEncodingDialog = Missing.Value;
+                    object XMLTransform = Missing.Value;
+                    document = application.Documents.Open(ref FileName, ref ConfirmConversions, ref ReadOnly, ref AddToRecentFiles, ref PasswordDocument, ref PasswordTemplate, ref Revert, ref WritePasswordDocument, ref WritePasswordTemplate, ref Format, ref Encoding, ref Visible, ref OpenAndRepair, ref DocumentDirection, ref NoEncodingDialog, ref XMLTransform);
+                    text4 = Conversions.ToString(FileName);
+                }
+                catch (Exception ex13)
+                {
+                    if (ex13.Message.IndexOf("corrupted", 0, StringComparison.CurrentCultureIgnoreCase) > -1)
+                    {
+                        try
+                        {
+                            object FileName = text4;
+                            object ConfirmConversions = false;
+                            object ReadOnly = false;
+                            object AddToRecentFiles = Missing.Value;
+                            object PasswordDocument = "***nope***";
+                            object PasswordTemplate = Missing.Value;
+                            object Revert = Missing.Value;
+                            object WritePasswordDocument = Missing.Value;
+                            object WritePasswordTemplate = Missing.Value;
+                            object Format = Missing.Value;
+                            object Encoding = Missing.Value;
+                            object Visible = Missing.Value;
+                            object OpenAndRepair = true;
+                            object DocumentDirection = Missing.Value;
+                            object NoEncodingDialog = Missing.Value;
+                            object XMLTransform = Missing.Value;
+                            document = application.Documents.Open(ref FileName, ref ConfirmConversions, ref ReadOnly, ref AddToRecentFiles, ref PasswordDocument, ref PasswordTemplate, ref Revert, ref WritePasswordDocument, ref WritePasswordTemplate, ref Format, ref Encoding, ref Visible, ref OpenAndRepair, ref DocumentDirection, ref NoEncodingDialog, ref XMLTransform);
+                            text4 = Conversions.ToString(FileName);
+                        }
+                        catch (Exception)
+                        {
+                            docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
+                            docManagerResult.DocManagerException = ex13;
+                            return docManagerResult;
+                        }
+                    }
+                    else if (ex13.Message.IndexOf("Trust Center", 0, StringComparison.CurrentCultureIgnoreCase) > -1)
+                    {
+                        try
+                        {
+                            Pose.ConvertToDocX(text4, Path.GetDirectoryName(text4), Path.GetFileNameWithoutExtension(text4), true);
+                            text4 = Path.Combine(Path.GetDirectoryName(text4), Path.GetFileNameWithoutExtension(text4) + ".docx");
+                            object FileName = text4;
+                            object ConfirmConversions = false;
+                            object ReadOnly = false;
+                            object AddToRecentFiles = Missing.Value;
+                            object PasswordDocument = "***nope***";
+                            object PasswordTemplate = Missing.Value;
+                            object Revert = Missing.Value;
+                            object WritePasswordDocument = Missing.Value;
+                            object WritePasswordTemplate = Missing.Value;
+                            object Format = Missing.Value;
+                            object Encoding = Missing.Value;
+                            object Visible = Missing.Value;
+                            object OpenAndRepair = Missing.Value;
+                            object DocumentDirection = Missing.Value;
+                            object NoEncodingDialog = Missing.Value;
+                            object XMLTransform = Missing.Value;
+                            document = application.Documents.Open(ref FileName, ref ConfirmConversions, ref ReadOnly, ref AddToRecentFiles, ref PasswordDocument, ref PasswordTemplate, ref Revert, ref WritePasswordDocument, ref WritePasswordTemplate, ref Format, ref Encoding, ref Visible, ref OpenAndRepair, ref DocumentDirection, ref NoEncodingDialog, ref XMLTransform);
+                            text4 = Conversions.ToString(FileName);
+                        }
+                        catch (Exception)
+                        {
+                            docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
+                            docManagerResult.DocManagerException = ex13;
+                            return docManagerResult;
+                        }
+                    }
+                    else
+                    {
+                        docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
+                        docManagerResult.DocManagerException = ex13;
+                        return docManagerResult;
+                    }
+                }
+                // Proofing is turned off while saving, then turned back on paragraph by paragraph.
+                // The original document and application settings are saved here and restored after
+                // the conversion.
+                docManagerResult.CurrentAction = "Unset problematic application settings";
+                bool flag4 = false;
+                bool showGrammaticalErrors = false;
+                bool showSpellingErrors = false;
+                bool checkGrammarAsYouType = false;
+                bool checkGrammarWithSpelling = false;
+                bool contextualSpeller = false;
+                bool checkSpellingAsYouType = false;
+                try
+                {
+                    application.ResetIgnoreAll();
+                    object start = Missing.Value;
+                    object end = Missing.Value;
+                    // Word reports a range with mixed NoProofing as 9999999. That case is stored
+                    // as false.
+                    if (document.Range(ref start, ref end).NoProofing == 9999999)
+                    {
+                        flag4 = false;
+                    }
+                    else
+                    {
+                        object start2 = Missing.Value;
+                        object end2 = Missing.Value;
+                        flag4 = document.Range(ref start2, ref end2).NoProofing != 0;
+                    }
+                    showGrammaticalErrors = document.ShowGrammaticalErrors;
+                    showSpellingErrors = document.ShowSpellingErrors;
+                    object start3 = Missing.Value;
+                    object end3 = Missing.Value;
+                    document.Range(ref start3, ref end3).NoProofing = -1;
+                    document.ShowGrammaticalErrors = false;
+                    document.ShowSpellingErrors = false;
+                    document.SpellingChecked = true;
+                    document.GrammarChecked = true;
+                    checkGrammarAsYouType = application.Options.CheckGrammarAsYouType;
+                    application.Options.CheckGrammarAsYouType = false;
+                    checkGrammarWithSpelling = application.Options.CheckGrammarWithSpelling;
+                    application.Options.CheckGrammarWithSpelling = false;
+                    contextualSpeller = application.Options.ContextualSpeller;
+                    application.Options.ContextualSpeller = false;
+                    checkSpellingAsYouType = application.Options.CheckSpellingAsYouType;
+                    application.Options.CheckSpellingAsYouType = false;
+                }
+                catch (Exception ex14)
+                {
+                    docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
+                    docManagerResult.DocManagerException = ex14;
+                    return docManagerResult;
+                }
+                docManagerResult.CurrentAction = "Save Temporary Docx";
+                try
+                {
+                    object FileName = path2;
+                    object FileFormat = Word.WdSaveFormat.wdFormatDocumentDefault;
+                    object LockComments = Missing.Value;
+                    object Password = Missing.Value;
+                    object AddToRecentFiles = Missing.Value;
+                    object WritePassword = Missing.Value;
+                    object ReadOnlyRecommended = Missing.Value;
+                    object EmbedTrueTypeFonts = Missing.Value;
+                    object SaveNativePictureFormat = Missing.Value;
+                    object SaveFormsData = Missing.Value;
+                    object SaveAsAOCELetter = Missing.Value;
+                    object Encoding = Missing.Value;
+                    object InsertLineBreaks = Missing.Value;
+                    object AllowSubstitutions = Missing.Value;
+                    object LineEnding = Missing.Value;
+                    object AddBiDiMarks = Missing.Value;
+                    object CompatibilityMode = Missing.Value;
+                    document.SaveAs2(ref FileName, ref FileFormat, ref LockComments, ref Password, ref AddToRecentFiles, ref WritePassword, ref ReadOnlyRecommended, ref EmbedTrueTypeFonts, ref SaveNativePictureFormat, ref SaveFormsData, ref SaveAsAOCELetter, ref Encoding, ref InsertLineBreaks, ref AllowSubstitutions, ref LineEnding, ref AddBiDiMarks, ref CompatibilityMode);
+                    path2 = Conversions.ToString(FileName);
+                    // After the first save the document is switched to the current compatibility
+                    // mode and saved again, so the DOCX is written in that mode.
+                    document.SetCompatibilityMode((int)Word.WdCompatibilityMode.wdCurrent);
+                    document.Save();
+                    Word.Paragraph paragraph = null;
+                    Word.Range range = null;
+                    int count = document.Paragraphs.Count;
+                    // Paragraphs are indexed from 1. Each Paragraph and Range is released on every
+                    // pass, because one COM reference per paragraph would otherwise stay alive
+                    // until the end.
+                    for (int i = 1; i <= count; i++)
+                    {
+                        try
+                        {
+                            paragraph = document.Paragraphs[i];
+                            range = paragraph.Range;
+                            try
+                            {
+                                if (range.NoProofing != 0)
+                                {
+                                    range.NoProofing = 0;
+                                    if (range.SpellingChecked)
+                                    {
+                                        range.SpellingChecked = false;
+                                    }
+                                }
+                            }
+                            catch (Exception)
+                            {
+                            }
+                        }
+                        catch (Exception)
+                        {
+                        }
+                        finally
+                        {
+                            if (range != null)
+                            {
+                                try
+                                {
+                                    Marshal.ReleaseComObject(range);
+                                }
+                                catch (Exception)
+                                {
+                                }
+                                range = null;
+                            }
+                            if (paragraph != null)
+                            {
+                                try
+                                {
+                                    Marshal.ReleaseComObject(paragraph);
+                                }
+                                catch (Exception)
+                                {
+                                }
+                                paragraph = null;
+                            }
+                        }
+                    }
+                    document.SpellingChecked = false;
+                    document.Save();
+                    // The application options are restored before the final SaveAs2, so a shared
+                    // Word instance gets its own settings back.
+                    application.Options.CheckSpellingAsYouType = checkSpellingAsYouType;
+                    application.Options.ContextualSpeller = contextualSpeller;
+                    application.Options.CheckGrammarWithSpelling = checkGrammarWithSpelling;
+                    application.Options.CheckGrammarAsYouType = checkGrammarAsYouType;
+                    object start4 = Missing.Value;
+                    object end4 = Missing.Value;
+                    // Word booleans are -1 for true and 0 for false, so this writes -1 or 0.
+                    document.Range(ref start4, ref end4).NoProofing = -(flag4 ? 1 : 0);
+                    document.ShowSpellingErrors = showSpellingErrors;
+                    document.ShowGrammaticalErrors = showGrammaticalErrors;
+                    object FileName2 = path2;
+                    object FileFormat2 = Word.WdSaveFormat.wdFormatDocumentDefault;
+                    object LockComments2 = Missing.Value;
+                    object Password2 = Missing.Value;
+                    object AddToRecentFiles2 = Missing.Value;
+                    object WritePassword2 = Missing.Value;
+                    object ReadOnlyRecommended2 = Missing.Value;
+                    object EmbedTrueTypeFonts2 = Missing.Value;
+                    object SaveNativePictureFormat2 = Missing.Value;
+                    object SaveFormsData2 = Missing.Value;
+                    object SaveAsAOCELetter2 = Missing.Value;
+                    object Encoding2 = Missing.Value;
+                    object InsertLineBreaks2 = Missing.Value;
+                    object AllowSubstitutions2 = Missing.Value;
+                    object LineEnding2 = Missing.Value;
+                    object AddBiDiMarks2 = Missing.Value;
+                    object CompatibilityMode2 = Missing.Value;
+                    document.SaveAs2(ref FileName2, ref FileFormat2, ref LockComments2, ref Password2, ref AddToRecentFiles2, ref WritePassword2, ref ReadOnlyRecommended2, ref EmbedTrueTypeFonts2, ref SaveNativePictureFormat2, ref SaveFormsData2, ref SaveAsAOCELetter2, ref Encoding2, ref InsertLineBreaks2, ref AllowSubstitutions2, ref LineEnding2, ref AddBiDiMarks2, ref CompatibilityMode2);
+                    path2 = Conversions.ToString(FileName2);
+                }
+                catch (Exception ex15)
+                {
+                    docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
+                    docManagerResult.DocManagerException = ex15;
+                    return docManagerResult;
+                }
+                docManagerResult.CurrentAction = "Close Temporary Docx";
+                try
+                {
+                    object SaveChanges = Word.WdSaveOptions.wdDoNotSaveChanges;
+                    object OriginalFormat = Missing.Value;
+                    object RouteDocument = Missing.Value;
+                    ((Word._Document)document).Close(ref SaveChanges, ref OriginalFormat, ref RouteDocument);
+                }
+                catch (Exception ex16)
+                {
+                    docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
+                    docManagerResult.DocManagerException = ex16;
+                    return docManagerResult;
+                }
+                try
+                {
+                    if (document != null)
+                    {
+                        // FinalReleaseComObject drops all references this process holds to the
+                        // document. The finally block then finds document null and does nothing.
+                        Marshal.FinalReleaseComObject(document);
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                document = null;
+                if (flag)
+                {
+                    try
+                    {
+                        object SaveChanges = Word.WdSaveOptions.wdDoNotSaveChanges;
+                        object OriginalFormat = Missing.Value;
+                        object RouteDocument = Missing.Value;
+                        ((Word._Application)application).Quit(ref SaveChanges, ref OriginalFormat, ref RouteDocument);
+                    }
+                    catch (Exception)
+                    {
+                    }
+                    try
+                    {
+                        if (application != null)
+                        {
+                            Marshal.FinalReleaseComObject(application);
+                        }
+                    }
+                    catch (Exception)
+                    {
+                    }
+                }
+                else
+                {
+                    try
+                    {
+                        if (application != null)
+                        {
+                            Marshal.ReleaseComObject(application);
+                        }
+                    }
+                    catch (Exception)
+                    {
+                    }
+                }
+                application = null;
+                try
+                {
+                    // Exceptions thrown from here are swallowed, and only a returned exception
+                    // stops the conversion.
+                    Exception ex17 = MergeDocXRuns(path2, text);
+                    if (ex17 != null)
+                    {
+                        docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.ParseError;
+                        docManagerResult.DocManagerException = ex17;
+                        return docManagerResult;
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                try
+                {
+                    // Stamping comes after MergeDocXRuns because MergeDocXRuns saves the archive
+                    // again. If the order were reversed, the stamp would no longer match the
+                    // file's write time.
+                    Exception ex18 = SetEvlavelXML(path2, text);
+                    if (ex18 != null)
+                    {
+                        docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.ArchiveHandlerError;
+                        docManagerResult.DocManagerException = ex18;
+                        return docManagerResult;
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                try
+                {
+                    NetworkSecurity.FileCopyWithError(path2, text3, true);
+                }
+                catch (Exception ex19)
+                {
+                    docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
+                    docManagerResult.DocManagerException = ex19;
+                    return docManagerResult;
+                }
+                docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.Info;
+                docManagerResult.DocManagerAdditionalOutput = "File saved as: " + text3;
+                docManagerResult.Output = text3;
+            }
+            finally
+            {
+                // Runs on every exit, including the early returns inside the try. Anything still
+                // open is closed without saving, and the temp folder is deleted.
+                try
+                {
+                    if (document != null)
+                    {
+                        object SaveChanges = Word.WdSaveOptions.wdDoNotSaveChanges;
+                        object OriginalFormat = Missing.Value;
+                        object RouteDocument = Missing.Value;
+                        ((Word._Document)document).Close(ref SaveChanges, ref OriginalFormat, ref RouteDocument);
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                try
+                {
+                    if (document != null)
+                    {
+                        Marshal.FinalReleaseComObject(document);
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                document = null;
+                if (flag)
+                {
+                    try
+                    {
+                        if (application != null)
+                        {
+                            object SaveChanges = Word.WdSaveOptions.wdDoNotSaveChanges;
+                            object OriginalFormat = Missing.Value;
+                            object RouteDocument = Missing.Value;
+                            ((Word._Application)application).Quit(ref SaveChanges, ref OriginalFormat, ref RouteDocument);
+                        }
+                    }
+                    catch (Exception)
+                    {
+                    }
+                    try
+                    {
+                        if (application != null)
+                        {
+                            Marshal.FinalReleaseComObject(application);
+                        }
+                    }
+                    catch (Exception)
+                    {
+                    }
+                }
+                else
+                {
+                    try
+                    {
+                        if (application != null)
+                        {
+                            Marshal.ReleaseComObject(application);
+                        }
+                    }
+                    catch (Exception)
+                    {
+                    }
+                }
+                application = null;
+                try
+                {
+                    if (NetworkSecurity.DirectoryExists(text))
+                    {
+                        NetworkSecurity.DirectoryDelete(text, true);
+                    }
+                }
+                catch (Exception)
+                {
+                }
+            }
+            return docManagerResult;
+        }
+
+        /// <summary>
+        /// Converts a spreadsheet into an XLSX through a new Excel instance. Unlike Word, Excel is
+        /// always started here, so it is always quit. Early failures delete the temp folder
+        /// themselves, because the try/finally begins only after Excel starts.
+        /// </summary>
+        public static DocManagerResult ConvertToXLSX(string sOriginal, string sPath)
+        {
+            DocManagerResult docManagerResult = new DocManagerResult();
+            Excel.Application application = null;
+            Excel.Workbook workbook = null;
+            DocManagerResult docManagerResult2 = CreateTempPath();
+            if (docManagerResult2.DocManagerException != null)
+            {
+                return docManagerResult2;
+            }
+            string text = docManagerResult2.Output;
+            docManagerResult2 = null;
+            docManagerResult.CurrentAction = "Extract File Name";
+            string sTemp = string.Empty;
+            string sFilePath = string.Empty;
+            if (!ExtractFilePath(sOriginal, text, docManagerResult, ref sTemp, ref sFilePath))
+            {
+                return docManagerResult;
+            }
+            docManagerResult.CurrentAction = "Check target path";
+            if (!CheckTargetPath(docManagerResult, text, sFilePath, ref sPath))
+            {
+                return docManagerResult;
+            }
+            docManagerResult.CurrentAction = "Check original file";
+            if (!CheckOriginalFile(sOriginal, docManagerResult, text))
+            {
+                return docManagerResult;
+            }
+            docManagerResult.CurrentAction = "Extract File Extension";
+            string sFileExtension = string.Empty;
+            if (!ExtractFileExtension(sOriginal, text, sTemp, docManagerResult, ref sFileExtension))
+            {
+                return docManagerResult;
+            }
+            string text2 = sFileExtension.ToUpper();
+            docManagerResult.CurrentAction = "Check file type";
+            if (Operators.CompareString(text2, "CSV", TextCompare: false) != 0 && Operators.CompareString(text2, "XLS", TextCompare: false) != 0 && Operators.CompareString(text2, "XLSX", TextCompare: false) != 0 && Operators.CompareString(text2, "ODS", TextCompare: false) != 0)
+            {
+                Exception converted = new Exception("Cannot convert a document of type " + text2 + " to XLSX");
+                docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType;
+                docManagerResult.DocManagerException = converted;
+                try
+                {
+                    if (NetworkSecurity.DirectoryExists(text))
+                    {
+                        NetworkSecurity.DirectoryDelete(text, true);
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                return docManagerResult;
+            }
+            string text3 = string.Empty;
+            docManagerResult.CurrentAction = "Check if already XLSX";
+            if (Operators.CompareString(text2, "XLSX", TextCompare: false) == 0)
+            {
+                text3 = Path.Combine(sPath, sTemp);
+                XmlDocument xmlDocument = null;
+                if (Conversions.ToBoolean(IsValidZip(sOriginal)))
+                {
+                    xmlDocument = GetEvlavelXML(sOriginal, text);
+                    DateTime lastWriteTime = NetworkSecurity.FileGetLastWriteTime(sOriginal);
+                    if (xmlDocument != null)
+                    {
+                        XmlAttribute xmlAttribute = (XmlAttribute)((XmlElement)xmlDocument.SelectSingleNode("evlavel")).Attributes.GetNamedItem("lastevlavelsave");
+                        long num = Convert.ToInt64(lastWriteTime.ToString("yyyyMMddHHmmssfff"));
+                        long num2 = Convert.ToInt64(xmlAttribute.Value);
+                        // The same digit-based five-second stamp check as in ConvertToDOCX.
+                        if (Math.Abs(checked(num - num2)) > 5000L)
+                        {
+                            xmlDocument = null;
+                        }
+                    }
+                    if (xmlDocument != null)
+                    {
+                        try
+                        {
+                            docManagerResult.CurrentAction = "Check if already XLSX - check whether target = original";
+                            if (Operators.CompareString(Path.GetDirectoryName(sOriginal), Path.GetDirectoryName(text3), TextCompare: false) == 0)
+                            {
+                                docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.FileAlreadyConvertedSuccessfully;
+                                docManagerResult.DocManagerAdditionalOutput = "File has already been converted successfully";
+                            }
+                            else
+                            {
+                                NetworkSecurity.FileCopy(sOriginal, text3, true);
+                                docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.Info;
+                                docManagerResult.DocManagerAdditionalOutput = "Original file was converted successfully. Copied to new location.";
+                            }
+                            NetworkSecurity.FileSetAttributes(text3, FileAttributes.Normal);
+                            NetworkSecurity.FileSetLastWriteTime(text3, lastWriteTime);
+                            // This early return is outside the finally block, so the temp folder
+                            // is deleted here.
+                            try
+                            {
+                                if (NetworkSecurity.DirectoryExists(text))
+                                {
+                                    NetworkSecurity.DirectoryDelete(text, true);
+                                }
+                            }
+                            catch (Exception)
+                            {
+                            }
+                        }
+                        catch (Exception ex)
+                        {
+                            docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
+                            docManagerResult.DocManagerException = ex;
+                            try
+                            {
+                                if (NetworkSecurity.DirectoryExists(text))
+                                {
+                                    NetworkSecurity.DirectoryDelete(text, true);
+                                }
+                            }
+                            catch (Exception)
+                            {
+                            }
+                        }
+                        return docManagerResult;
+                    }
+                }
+            }
+            docManagerResult.CurrentAction = "Copy Original file to Temporary location";
+            string text11 = string.Empty;
+            string path2 = string.Empty;
+            try
+            {
+                text11 = Path.Combine(text, sTemp);
+                NetworkSecurity.FileCopy(sOriginal, text11, true);
+                int num10 = sTemp.LastIndexOf(".");
+                if (num10 < 0)
+                {
+                    path2 = Path.Combine(text, sTemp + ".xlsx");
+                    text3 = Path.Combine(sPath, sTemp + ".xlsx");
+                }
+                else
+                {
+                    path2 = Path.Combine(text, sTemp.Substring(0, num10) + ".xlsx");
+                    text3 = Path.Combine(sPath, sTemp.Substring(0, num10) + ".xlsx");
+                }
+            }
+            catch (Exception ex41)
+            {
+                docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
+                docManagerResult.DocManagerException = ex41;
+                try
+                {
+                    if (NetworkSecurity.DirectoryExists(text))
+                    {
+                        NetworkSecurity.DirectoryDelete(text, true);
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                return docManagerResult;
+            }
+            docManagerResult.CurrentAction = "Make sure temporary copy is not read only";
+            try
+            {
+                NetworkSecurity.FileSetAttributes(text11, FileAttributes.Normal);
+            }
+            catch (Exception ex46)
+            {
+                docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
+                docManagerResult.DocManagerException = ex46;
+                try
+                {
+                    if (NetworkSecurity.DirectoryExists(text))
+                    {
+                        NetworkSecurity.DirectoryDelete(text, true);
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                return docManagerResult;
+            }
+            docManagerResult.CurrentAction = "Create Excel Application Object";
+            try
+            {
+                application = (Excel.Application)Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("00024500-0000-0000-C000-000000000046")));
+            }
+            catch (Exception ex51)
+            {
+                docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
+                docManagerResult.DocManagerException = ex51;
+                try
+                {
+                    if (NetworkSecurity.DirectoryExists(text))
+                    {
+                        NetworkSecurity.DirectoryDelete(text, true);
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                return docManagerResult;
+            }
+            docManagerResult.CurrentAction = "Open temporary copy";
+            bool flag = false;
+            try
+            {
+                try
+                {
+                    workbook = application.Workbooks.Open(text11, Missing.Value, false, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value);
+                }
+                catch (Exception ex56)
+                {
+                    try
+                    {
+                        // The repair open runs with alerts off so Excel shows no repair prompt.
+                        // Alerts are turned back on only if they were on before.
+                        if (application.DisplayAlerts)
+                        {
+                            application.DisplayAlerts = false;
+                            flag = true;
+                        }
+                        workbook = application.Workbooks.Open(text11, Missing.Value, false, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Excel.XlCorruptLoad.xlRepairFile);
+                        if (flag)
+                        {
+                            application.DisplayAlerts = true;
+                        }
+                        flag = false;
+                    }
+                    catch (Exception)
+                    {
+                        docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
+                        docManagerResult.DocManagerException = ex56;
+                        return docManagerResult;
+                    }
+                }
+                docManagerResult.CurrentAction = "Save Temporary Xlsx";
+                try
+                {
+                    // Alerts are off during SaveAs so that overwriting an existing temp file does
+                    // not prompt.
+                    if (application.DisplayAlerts)
+                    {
+                        application.DisplayAlerts = false;
+                        flag = true;
+                    }
+                    workbook.SaveAs(path2, Excel.XlFileFormat.xlOpenXMLWorkbook, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Excel.XlSaveAsAccessMode.xlNoChange, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value);
+                    if (flag)
+                    {
+                        application.DisplayAlerts = true;
+                    }
+                }
+                catch (Exception ex62)
+                {
+                    docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
+                    docManagerResult.DocManagerException = ex62;
+                    return docManagerResult;
+                }
+                docManagerResult.CurrentAction = "Close Temporary Xlsx";
+                try
+                {
+                    ((Excel._Workbook)workbook).Close(Excel.XlSaveAction.xlDoNotSaveChanges, Missing.Value, Missing.Value);
+                }
+                catch (Exception ex65)
+                {
+                    docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
+                    docManagerResult.DocManagerException = ex65;
+                    return docManagerResult;
+                }
+                try
+                {
+                    if (workbook != null)
+                    {
+                        Marshal.FinalReleaseComObject(workbook);
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                workbook = null;
+                try
+                {
+                    if (application != null)
+                    {
+                        application.Quit();
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                try
+                {
+                    if (application != null)
+                    {
+                        Marshal.FinalReleaseComObject(application);
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                application = null;
+                try
+                {
+                    // Here the stamp comes before MergeXlsXRuns, and MergeXlsXRuns saves the
+                    // archive again afterwards.
+                    Exception ex80 = SetEvlavelXML(path2, text);
+                    if (ex80 != null)
+                    {
+                        docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.ArchiveHandlerError;
+                        docManagerResult.DocManagerException = ex80;
+                        return docManagerResult;
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                try
+                {
+                    Exception ex83 = MergeXlsXRuns(path2, text);
+                    if (ex83 != null)
+                    {
+                        docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.ParseError;
+                        docManagerResult.DocManagerException = ex83;
+                        return docManagerResult;
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                try
+                {
+                    NetworkSecurity.FileCopy(path2, text3, true);
+                }
+                catch (Exception ex86)
+                {
+                    docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
+                    docManagerResult.DocManagerException = ex86;
+                    return docManagerResult;
+                }
+                docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.Info;
+                docManagerResult.DocManagerAdditionalOutput = "File saved as: " + text3;
+                docManagerResult.Output = text3;
+            }
+            finally
+            {
+                try
+                {
+                    if (workbook != null)
+                    {
+                        ((Excel._Workbook)workbook).Close(Excel.XlSaveAction.xlDoNotSaveChanges, Missing.Value, Missing.Value);
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                try
+                {
+                    if (workbook != null)
+                    {
+                        Marshal.FinalReleaseComObject(workbook);
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                workbook = null;
+                try
+                {
+                    if (application != null)
+                    {
+                        application.Quit();
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                try
+                {
+                    if (application != null)
+                    {
+                        Marshal.FinalReleaseComObject(application);
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                application = null;
+                try
+                {
+                    if (NetworkSecurity.DirectoryExists(text))
+                    {
+                        NetworkSecurity.DirectoryDelete(text, true);
+                    }
+                }
+                catch (Exception)
+                {
+                }
+            }
+            return docManagerResult;
+        }
+
+        /// <summary>
+        /// Merges split runs in the main body, the numbered headers and footers, footnotes,
+        /// endnotes, comments and commentsExtended of a DOCX, then saves the archive once. The
+        /// return value is the first error, or null.
+        /// </summary>
+        private static Exception MergeDocXRuns(string sPath, string sTempFolder)
+        {
+            ZipFile zipFile = null;
+            Exception result = null;
+            try
+            {
+                zipFile = new ZipFile(sPath);
+            }
+            catch (Exception ex)
+            {
+                result = ex;
+            }
+            if (result == null)
+            {
+                try
+                {
+                    // Each part is extracted to the temp folder, merged on disk and written back
+                    // into the archive under the same folder name.
+                    zipFile.ExtractSelectedEntries("document.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
+                    string text = Path.Combine(sTempFolder, "word\\document.xml");
+                    if (NetworkSecurity.FileExists(text))
+                    {
+                        result = MergeXMLRuns(text, sTempFolder, "", "", "docx");
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word\\document.xml"), "word");
+                    }
+                }
+                catch (Exception ex3)
+                {
+                    result = ex3;
+                }
+            }
+            if (result == null)
+            {
+                try
+                {
+                    // Headers are numbered from 1. The loop stops at the first missing number, so
+                    // header1, header2 and header4 would leave header4 unmerged.
+                    int num = 1;
+                    while (true)
+                    {
+                        string text2 = "header" + num.ToString() + ".xml";
+                        zipFile.ExtractSelectedEntries(text2, "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
+                        string text3 = Path.Combine(sTempFolder, "word\\" + text2);
+                        if (!NetworkSecurity.FileExists(text3))
+                        {
+                            break;
+                        }
+                        // A null result keeps the loop going. Any exception stops it and skips all
+                        // later parts.
+                        result = MergeXMLRuns(text3, sTempFolder, "", "", "docx");
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word\\" + text2), "word");
+                        num++;
+                    }
+                }
+                catch (Exception ex5)
+                {
+                    result = ex5;
+                }
+            }
+            if (result == null)
+            {
+                try
+                {
+                    int num2 = 1;
+                    while (true)
+                    {
+                        string text4 = "footer" + num2.ToString() + ".xml";
+                        zipFile.ExtractSelectedEntries(text4, "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
+                        string text5 = Path.Combine(sTempFolder, "word\\" + text4);
+                        if (!NetworkSecurity.FileExists(text5))
+                        {
+                            break;
+                        }
+                        result = MergeXMLRuns(text5, sTempFolder, "", "", "docx");
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word\\" + text4), "word");
+                        num2++;
+                    }
+                }
+                catch (Exception ex7)
+                {
+                    result = ex7;
+                }
+            }
+            if (result == null)
+            {
+                try
+                {
+                    zipFile.ExtractSelectedEntries("footnotes.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
+                    string text6 = Path.Combine(sTempFolder, "word\\footnotes.xml");
+                    if (NetworkSecurity.FileExists(text6))
+                    {
+                        result = MergeXMLRuns(text6, sTempFolder, "", "", "docx");
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word\\footnotes.xml"), "word");
+                    }
+                }
+                catch (Exception ex9)
+                {
+                    result = ex9;
+                }
+            }
+            if (result == null)
+            {
+                try
+                {
+                    zipFile.ExtractSelectedEntries("endnotes.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
+                    string text7 = Path.Combine(sTempFolder, "word\\endnotes.xml");
+                    if (NetworkSecurity.FileExists(text7))
+                    {
+                        result = MergeXMLRuns(text7, sTempFolder, "", "", "docx");
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word\\endnotes.xml"), "word");
+                    }
+                }
+                catch (Exception ex11)
+                {
+                    result = ex11;
+                }
+            }
+            if (result == null)
+            {
+                try
+                {
+                    zipFile.ExtractSelectedEntries("comments.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
+                    string text8 = Path.Combine(sTempFolder, "word\\comments.xml");
+                    if (NetworkSecurity.FileExists(text8))
+                    {
+                        result = MergeXMLRuns(text8, sTempFolder, "", "", "docx");
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word\\comments.xml"), "word");
+                    }
+                }
+                catch (Exception ex13)
+                {
+                    result = ex13;
+                }
+            }
+            if (result == null)
+            {
+                try
+                {
+                    zipFile.ExtractSelectedEntries("commentsExtended.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
+                    string text9 = Path.Combine(sTempFolder, "word\\commentsExtended.xml");
+                    if (NetworkSecurity.FileExists(text9))
+                    {
+                        result = MergeXMLRuns(text9, sTempFolder, "", "", "docx");
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word\\commentsExtended.xml"), "word");
+                    }
+                }
+                catch (Exception ex15)
+                {
+                    result = ex15;
+                }
+            }
+            if (result == null)
+            {
+                try
+                {
+                    zipFile.Save();
+                }
+                catch (Exception ex17)
+                {
+                    result = ex17;
+                }
+            }
+            // The archive is disposed only on success here. On failure it is disposed below and
+            // the exception from disposing is ignored, so the first error is the one reported.
+            if (result == null)
+            {
+                try
+                {
+                    if (zipFile != null)
+                    {
+                        zipFile.Dispose();
+                        zipFile = null;
+                    }
+                }
+                catch (Exception ex19)
+                {
+                    result = ex19;
+                }
+            }
+            try
+            {
+                if (zipFile != null)
+                {
+                    zipFile.Dispose();
+                    zipFile = null;
+                }
+            }
+            catch (Exception)
+            {
+            }
+            return result;
+        }
+
+        /// <summary>
+        /// Merges split runs in xl/sharedStrings.xml only. A workbook without shared strings is
+        /// saved unchanged.
+        /// </summary>
+        private static Exception MergeXlsXRuns(string sPath, string sTempFolder)
+        {
+            ZipFile zipFile = null;
+            Exception result = null;
+            try
+            {
+                zipFile = new ZipFile(sPath);
+            }
+            catch (Exception ex)
+            {
+                result = ex;
+            }
+            if (result == null)
+            {
+                try
+                {
+                    zipFile.ExtractSelectedEntries("sharedStrings.xml", "xl", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
+                    string text = Path.Combine(sTempFolder, "xl\\sharedStrings.xml");
+                    if (NetworkSecurity.FileExists(text))
+                    {
+                        result = MergeXMLRuns(text, sTempFolder, "", "", "xlsx");
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "xl\\sharedStrings.xml"), "xl");
+                    }
+                }
+                catch (Exception ex3)
+                {
+                    result = ex3;
+                }
+            }
+            if (result == null)
+            {
+                try
+                {
+                    zipFile.Save();
+                }
+                catch (Exception ex5)
+                {
+                    result = ex5;
+                }
+            }
+            if (result == null)
+            {
+                try
+                {
+                    if (zipFile != null)
+                    {
+                        zipFile.Dispose();
+                        zipFile = null;
+                    }
+                }
+                catch (Exception ex9)
+                {
+                    result = ex9;
+                }
+            }
+            try
+            {
+                if (zipFile != null)
+                {
+                    zipFile.Dispose();
+                    zipFile = null;
+                }
+            }
+            catch (Exception)
+            {
+            }
+            return result;
+        }
+
+        private static Exception MergeXMLRuns(string sPath, string sTempFolder, string sStartToken, string sEndToken, string sTypeOfDoc)
+        {
+            if (!NetworkSecurity.FileExists(sPath))
+            {
+                return null;
+            }
+            XmlDocument xmlDocument = new XmlDocument();
+            xmlDocument.Load(sPath);
+            XmlNamespaceManager xmlNamespaceManager = new XmlNamespaceManager(xmlDocument.NameTable);
+            if (Operators.CompareString(sTypeOfDoc, "docx", TextCompare: false) == 0)
+            {
+                xmlNamespaceManager.AddNamespace("w", "http://schemas.openxmlformats.org/wordprocessingml/2006/main");
+            }
+            else if (Operators.CompareString(sTypeOfDoc, "xlsx", TextCompare: false) == 0)
+            {
+                xmlNamespaceManager.AddNamespace("s", "http://schemas.openxmlformats.org/spreadsheetml/2006/main");
+            }
+            string[] array;
+            string[] array2;
+            // Without a start token only the [ ] and { } pairs are searched. Every call in this
+            // class passes an empty token.
+            if (string.IsNullOrEmpty(sStartToken))
+            {
+                array = new string[2] { "[", "{" };
+                array2 = new string[2] { "]", "}" };
+            }
+            else
+            {
+                array = new string[3] { "[", "{", sStartToken };
+                array2 = new string[3] { "]", "}", sEndToken };
+            }
+            // One pass is made per token pair. A paragraph can therefore be merged several times,
+            // and later passes see the runs merged by earlier ones.
+            int num = Enumerable.Count(array);
+            for (int i = 0; i < num; i++)
+            {
+                if (Operators.CompareString(sTypeOfDoc, "docx", TextCompare: false) == 0)
+                {
+                    string text = array[i];
+                    string text2 = array2[i];
+                    List<XmlElement> list = new List<XmlElement>();
+                    // Collects only paragraphs with a w:t that contains an opening or closing
+                    // token. Each paragraph is collected once, and w:t elements that are not
+                    // directly inside w:r inside w:p are skipped.
+                    foreach (XmlElement xmlElement in xmlDocument.SelectNodes(".//w:t[contains(text(), \"" + Strings.Replace(text, "\"", "\"\"") + "\") or contains(text(), \"" + Strings.Replace(text2, "\"", "\"\"") + "\")]", xmlNamespaceManager))
+                    {
+                        XmlElement xmlElement3 = null;
+                        if (xmlElement.ParentNode != null)
+                        {
+                            xmlElement3 = xmlElement.ParentNode as XmlElement;
+                        }
+                        if (xmlElement3 != null && Operators.CompareString(xmlElement3.Name, "w:r", TextCompare: false) == 0)
+                        {
+                            xmlElement3 = ((xmlElement3.ParentNode == null) ? null : (xmlElement3.ParentNode as XmlElement));
+                        }
+                        if (xmlElement3 != null && Operators.CompareString(xmlElement3.Name, "w:p", TextCompare: false) != 0)
+                        {
+                            xmlElement3 = null;
+                        }
+                        if (xmlElement3 != null && !list.Contains(xmlElement3))
+                        {
+                            list.Add(xmlElement3);
+                        }
+                    }
+                    for (int num2 = 0; num2 < list.Count; num2++)
+                    {
+                        XmlElement xmlElement4 = list[num2];
+                        string text3 = string.Empty;
+                        int num5 = xmlElement4.SelectNodes("w:r", xmlNamespaceManager).Count;
+                        int num6 = 0;
+                        XmlText xmlText = null;
+                        // Walks the runs of one paragraph and merges each run into the run before
+                        // it when the two have the same properties. Properties are compared as the
+                        // run's XML with w:t removed and lastRenderedPageBreak ignored. Runs are
+                        // looked up again by index on every pass because removing a run shifts the
+                        // positions of the runs after it.
+                        while (num6 < num5)
+                        {
+                            XmlElement xmlElement6 = (XmlElement)xmlElement4.SelectNodes("w:r", xmlNamespaceManager).Item(num6);
+                            // The comparison works on a clone so that removing w:t does not change
+                            // the real document.
+                            XmlElement xmlElement7 = (XmlElement)xmlElement6.Clone();
+                            XmlElement xmlElement8 = null;
+                            try
+                            {
+                                xmlElement8 = (XmlElement)xmlElement7.SelectSingleNode("w:t", xmlNamespaceManager);
+                            }
+                            catch (Exception)
+                            {
+                            }
+                            if (xmlElement8 == null)
+                            {
+                                // A run without w:t, such as a tab or a field character, ends the
+                                // current group, so text is never merged across it.
+                                text3 = string.Empty;
+                                num6++;
+                                continue;
+                            }
+                            xmlElement7.RemoveChild(xmlElement7.SelectSingleNode("w:t", xmlNamespaceManager));
+                            string text4 = xmlElement7.OuterXml;
+                            text4 = text4.Replace("<w:lastRenderedPageBreak />", "");
+                            // A change in properties starts a new group. The first run of that
+                            // group keeps the text node that later runs are appended to.
+                            if (Operators.CompareString(text4, text3, TextCompare: false) != 0)
+                            {
+                                text3 = text4;
+                                XmlElement xmlElement5 = xmlElement6;
+                                XmlElement xmlElement9 = null;
+                                try
+                                {
+                                    xmlElement9 = (XmlElement)xmlElement5.SelectSingleNode("w:t", xmlNamespaceManager);
+                                }
+                                catch (Exception)
+                                {
+                                }
+                                xmlText = null;
+                                if (xmlElement9 != null)
+                                {
+                                    xmlText = xmlElement9.ChildNodes.Item(0) as XmlText;
+                                }
+                                num6++;
+                                continue;
+                            }
+                            if (xmlText != null)
+                            {
+                                XmlElement xmlElement10 = null;
+                                try
+                                {
+                                    xmlElement10 = (XmlElement)xmlElement6.SelectSingleNode("w:t", xmlNamespaceManager);
+                                }
+                                catch (Exception)
+                                {
+                                }
+                                XmlText xmlText2 = null;
+                                if (xmlElement10 != null)
+                                {
+                                    try
+                                    {
+                                        xmlText2 = xmlElement10.ChildNodes.Item(0) as XmlText;
+                                    }
+                                    catch (Exception)
+                                    {
+                                    }
+                                }
+                                if (xmlText2 != null)
+                                {
+                                    // The following text is appended to the first run of the
+                                    // group, and the absorbed run is removed. num6 is left as it
+                                    // is because the next run has moved into this index. num5 is
+                                    // reduced to keep the loop bound correct.
+                                    xmlText.InnerText += xmlText2.InnerText;
+                                    xmlElement4.RemoveChild(xmlElement6);
+                                    num5--;
+                                }
+                                else
+                                {
+                                    num6++;
+                                }
+                            }
+                            else
+                            {
+                                num6++;
+                            }
+                        }
+                    }
+                }
+                if (Operators.CompareString(sTypeOfDoc, "xlsx", TextCompare: false) == 0)
+                {
+                    // For XLSX, each shared string item with rich-text runs is merged from the run
+                    // holding the start token up to the run holding the end token.
+                    foreach (XmlElement xmlElement13 in xmlDocument.SelectNodes("*/s:si", xmlNamespaceManager))
+                    {
+                        bool flag = false;
+                        string text6 = array[i];
+                        string text7 = array2[i];
+                        if (xmlElement13.SelectNodes("*/s:t[contains(text(), \"" + Strings.Replace(text6, "\"", "\"\"") + "\")]", xmlNamespaceManager).Count > 0)
+                        {
+                            int num7 = xmlElement13.SelectNodes("s:r", xmlNamespaceManager).Count;
+                            XmlElement xmlElement11 = null;
+                            XmlText xmlText5 = null;
+                            int num8;
+                            // If no run contains the start token, num8 ends equal to num7, and the
+                            // Item lookup below returns null.
+                            for (num8 = 0; num8 < num7; num8++)
+                            {
+                                xmlElement11 = (XmlElement)xmlElement13.SelectNodes("s:r", xmlNamespaceManager).Item(num8);
+                                xmlText5 = xmlElement11.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
+                                if (xmlText5 != null && xmlText5.InnerText.IndexOf(text6) > -1)
+                                {
+                                    break;
+                                }
+                            }
+                            if (num7 > 0)
+                            {
+                                xmlElement11 = (XmlElement)xmlElement13.SelectNodes("s:r", xmlNamespaceManager).Item(num8);
+                                xmlText5 = xmlElement11.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
+                                int num10 = xmlText5.InnerText.IndexOf(text6);
+                                // A second start token in the same run sets flag. From then on
+                                // every following run up to the last one is merged into the
+                                // starting run.
+                                if (xmlText5.InnerText.IndexOf(text6, num10 + 1) > -1)
+                                {
+                                    flag = true;
+                                }
+                            }
+                            while (num8 < num7)
+                            {
+                                xmlElement11 = (XmlElement)xmlElement13.SelectNodes("s:r", xmlNamespaceManager).Item(num8);
+                                xmlText5 = xmlElement11.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
+                                if (xmlText5 != null && xmlText5.InnerText.IndexOf(text7) < 0)
+                                {
+                                    string text8 = string.Empty;
+                                    int num9 = num8;
+                                    while (num9 < num7)
+                                    {
+                                        XmlElement xmlElement12 = (XmlElement)xmlElement13.SelectNodes("s:r", xmlNamespaceManager).Item(num9);
+                                        xmlText5 = xmlElement12.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
+                                        text8 += xmlText5.InnerText;
+                                        if (flag)
+                                        {
+                                            if (num9 == num7 - 1)
+                                            {
+                                                xmlText5 = xmlElement11.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
+                                                xmlText5.InnerText = text8;
+                                                // The runs after the starting run are removed from
+                                                // the end backwards, so the indices still to be
+                                                // removed do not shift.
+                                                while (num9 > num8)
+                                                {
+                                                    xmlElement12 = (XmlElement)xmlElement13.SelectNodes("s:r", xmlNamespaceManager).Item(num9);
+                                                    xmlElement12.ParentNode.RemoveChild(xmlElement12);
+                                                    num9--;
+                                                    num7--;
+                                                }
+                                                break;
+                                            }
+                                            num9++;
+                                        }
+                                        else if (text8.IndexOf(text7) < 0)
+                                        {
+                                            num9++;
+                                        }
+                                        else if (xmlText5.InnerText.IndexOf(text6) > -1)
+                                        {
+                                            flag = true;
+                                            num9++;
+                                        }
+                                        else
+                                        {
+                                            xmlText5 = xmlElement11.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
+                                            xmlText5.InnerText = text8;
+                                            while (num9 > num8)
+                                            {
+                                                xmlElement12 = (XmlElement)xmlElement13.SelectNodes("s:r", xmlNamespaceManager).Item(num9);
+                                                xmlElement12.ParentNode.RemoveChild(xmlElement12);
+                                                num9--;
+                                                num7--;
+                                            }
+                                            break;
+                                        }
+                                    }
+                                }
+                                num8++;
+                            }
+                        }
+                    }
+                }
+            }
+            // The file is saved even when nothing changed, and the method always returns null.
+            // Failures reach the caller as exceptions.
+            xmlDocument.Save(sPath);
+            return null;
+        }
+
+        /// <summary>
+        /// Builds LocalApplicationData\KHDocManager\Temp\yyyyMMdd\HHmmss and returns it in Output.
+        /// Every day folder except today's is deleted on the way.
+        /// </summary>
+        private static DocManagerResult CreateTempPath()
+        {
+            DocManagerResult docManagerResult = new DocManagerResult();
+            string path = string.Empty;
+            docManagerResult.CurrentAction = "Check Temporary Path Location";
+            try
+            {
+                path = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData);
+            }
+            catch (Exception ex)
+            {
+                docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
+                docManagerResult.DocManagerException = ex;
+                return docManagerResult;
+            }
+            docManagerResult.CurrentAction = "Check Temporary Path Location - Create app data path if it doesn't exist";
+            try
+            {
+                path = Path.Combine(path, "KHDocManager");
+                if (!NetworkSecurity.DirectoryExists(path))
+                {
+                    NetworkSecurity.DirectoryCreate(path);
+                }
+            }
+            catch (Exception ex4)
+            {
+                docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
+                docManagerResult.DocManagerException = ex4;
+                return docManagerResult;
+            }
+            docManagerResult.CurrentAction = "Check Temporary Path Location - Create temp path if it doesn't exist";
+            try
+            {
+                path = Path.Combine(path, "Temp");
+                if (!NetworkSecurity.DirectoryExists(path))
+                {
+                    NetworkSecurity.DirectoryCreate(path);
+                }
+            }
+            catch (Exception ex7)
+            {
+                docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
+                docManagerResult.DocManagerException = ex7;
+                return docManagerResult;
+            }
+            try
+            {
+                string path2 = string.Empty;
+                path2 = DateTime.Now.ToString("yyyyMMdd");
+                IEnumerable<string> source = NetworkSecurity.DirectoryEnumerateDirectories(path);
+                List<string> list = new List<string>();
+                int num2 = Enumerable.Count(source) - 1;
+                for (int i = 0; i <= num2; i++)
+                {
+                    list.Add(source.ElementAtOrDefault(i));
+                }
+                int num4 = list.Count - 1;
+                for (int j = 0; j <= num4; j++)
+                {
+                    try
+                    {
+                        // Folders are compared by exact full path, and any day folder that fails
+                        // to delete is left for a later call.
+                        if (Operators.CompareString(list[j], Path.Combine(path, path2), TextCompare: false) != 0)
+                        {
+                            NetworkSecurity.DirectoryDelete(list[j], true);
+                        }
+                    }
+                    catch (Exception)
+                    {
+                    }
+                }
+                path = Path.Combine(path, path2);
+                if (!NetworkSecurity.DirectoryExists(path))
+                {
+                    NetworkSecurity.DirectoryCreate(path);
+                }
+            }
+            catch (Exception ex13)
+            {
+                docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
+                docManagerResult.DocManagerException = ex13;
+                return docManagerResult;
+            }
+            try
+            {
+                string path3 = string.Empty;
+                // Two calls within the same second share this folder. The folder is deleted in
+                // full at the end of each conversion.
+                path3 = DateTime.Now.ToString("HHmmss");
+                path = Path.Combine(path, path3);
+                if (!NetworkSecurity.DirectoryExists(path))
+                {
+                    NetworkSecurity.DirectoryCreate(path);
+                }
+            }
+            catch (Exception ex16)
+            {
+                docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
+                docManagerResult.DocManagerException = ex16;
+                return docManagerResult;
+            }
+            docManagerResult.Output = path;
+            return docManagerResult;
+        }
+
+        /// <summary>
+        /// Returns a boxed bool, and callers unwrap it with Conversions.ToBoolean. A file counts as
+        /// valid when DotNetZip can open it as an archive.
+        /// </summary>
+        [DebuggerHidden]
+        private static object IsValidZip(string sPath)
+        {
+            ZipFile zipFile = null;
+            try
+            {
+                zipFile = new ZipFile(sPath);
+                return true;
+            }
+            catch (Exception)
+            {
+                return false;
+            }
+            finally
+            {
+                if (zipFile != null)
+                {
+                    try
+                    {
+                        zipFile.Dispose();
+                    }
+                    catch (Exception)
+                    {
+                    }
+                    zipFile = null;
+                }
+            }
+        }
+
+        /// <summary>
+        /// Returns null when the archive has no evlavel.xml or cannot be read. All exceptions are
+        /// swallowed.
+        /// </summary>
+        private static XmlDocument GetEvlavelXML(string sPath, string sTempFolder)
+        {
+            ZipFile zipFile = null;
+            XmlDocument result = null;
+            try
+            {
+                zipFile = new ZipFile(sPath);
+                zipFile.ExtractSelectedEntries("evlavel.xml", "", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
+                string text = Path.Combine(sTempFolder, "evlavel.xml");
+                if (NetworkSecurity.FileExists(text))
+                {
+                    result = new XmlDocument();
+                    result.Load(text);
+                }
+            }
+            catch (Exception)
+            {
+            }
+            try
+            {
+                if (zipFile != null)
+                {
+                    zipFile.Dispose();
+                    zipFile = null;
+                }
+            }
+            catch (Exception)
+            {
+            }
+            return result;
+        }
+
+        /// <summary>
+        /// Writes evlavel.xml at the package root with the current save time, and links it from
+        /// _rels/.rels when the entry is new.
+        /// </summary>
+        private static Exception SetEvlavelXML(string sPath, string sTempFolder)
+        {
+            ZipFile zipFile = null;
+            Exception result = null;
+            try
+            {
+                zipFile = new ZipFile(sPath);
+                zipFile.ExtractSelectedEntries("evlavel.xml", "", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
+                string text = Path.Combine(sTempFolder, "evlavel.xml");
+                bool flag = false;
+                if (NetworkSecurity.FileExists(text))
+                {
+                    flag = true;
+                }
+                XmlDocument xmlDocument = null;
+                XmlNamespaceManager xmlNamespaceManager;
+                XmlAttribute xmlAttribute;
+                if (!flag)
+                {
+                    // The relationship is added only when evlavel.xml is new to the package and
+                    // .rels has no entry targeting it.
+                    zipFile.ExtractSelectedEntries(".rels", "_rels", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
+                    xmlDocument = new XmlDocument();
+                    xmlDocument.Load(Path.Combine(sTempFolder, "_rels\\.rels"));
+                    xmlNamespaceManager = new XmlNamespaceManager(xmlDocument.NameTable);
+                    xmlNamespaceManager.AddNamespace("w", "http://schemas.openxmlformats.org/package/2006/relationships");
+                    XmlElement xmlElement2 = (XmlElement)xmlDocument.SelectSingleNode("w:Relationships/w:Relationship[@Target=\"evlavel.xml\"]", xmlNamespaceManager);
+                    if (xmlElement2 == null)
+                    {
+                        int num = 0;
+                        foreach (XmlElement xmlElement in xmlDocument.SelectNodes("w:Relationships/w:Relationship", xmlNamespaceManager))
+                        {
+                            xmlAttribute = (XmlAttribute)xmlElement.Attributes.GetNamedItem("Id");
+                            // The new Id is one more than the highest numeric rId. With rId1, rId3
+                            // and rIdX present, rIdX is ignored and the new Id is rId4. With no
+                            // numeric ids, it is rId1.
+                            if (!string.IsNullOrEmpty(xmlAttribute.Value) && xmlAttribute.Value.IndexOf("rId") == 0)
+                            {
+                                string text2 = xmlAttribute.Value.Substring(3);
+                                int num2 = 0;
+                                try
+                                {
+                                    num2 = Conversions.ToInteger(text2);
+                                }
+                                catch (Exception)
+                                {
+                                }
+                                if (num2 != 0 && num2 > num)
+                                {
+                                    num = num2;
+                                }
+                            }
+                        }
+                        xmlElement2 = xmlDocument.CreateElement("Relationship", "http://schemas.openxmlformats.org/package/2006/relationships");
+                        xmlDocument.SelectSingleNode("w:Relationships", xmlNamespaceManager).AppendChild(xmlElement2);
+                        xmlAttribute = xmlDocument.CreateAttribute("Id");
+                        xmlAttribute.Value = "rId" + (num + 1).ToString();
+                        xmlElement2.Attributes.SetNamedItem(xmlAttribute);
+                        xmlAttribute = xmlDocument.CreateAttribute("Type");
+                        xmlAttribute.Value = "http://schemas.openxmlformats.org/officeDocument/2006/relationships/xml";
+                        xmlElement2.Attributes.SetNamedItem(xmlAttribute);
+                        xmlAttribute = xmlDocument.CreateAttribute("Target");
+                        xmlAttribute.Value = "evlavel.xml";
+                        xmlElement2.Attributes.SetNamedItem(xmlAttribute);
+                        xmlDocument.Save(Path.Combine(sTempFolder, "_rels\\.rels"));
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "_rels\\.rels"), "_rels");
+                    }
+                }
+                xmlDocument = new XmlDocument();
+                XmlElement xmlElement3 = xmlDocument.CreateElement("evlavel");
+                xmlDocument.AppendChild(xmlElement3);
+                // The same instant goes into the lastevlavelsave attribute and, after
+                // zipFile.Save, into the file's last write time. The five-second check in the
+                // converters depends on these two values matching.
+                DateTime saveTime = DateTime.Now;
+                xmlAttribute = xmlDocument.CreateAttribute("lastevlavelsave");
+                xmlAttribute.Value = saveTime.ToString("yyyyMMddHHmmssfff");
+                xmlElement3.Attributes.SetNamedItem(xmlAttribute);
+                xmlDocument.Save(text);
+                if (flag)
+                {
+                    // An existing evlavel.xml entry is replaced and a missing one is added.
+                    // AddFile would fail on an entry that already exists.
+                    zipFile.UpdateFile(text, "");
+                }
+                else
+                {
+                    zipFile.AddFile(text, "");
+                }
+                zipFile.Save();
+                // This must come after zipFile.Save, because saving the archive rewrites the file
+                // and moves its last write time.
+                NetworkSecurity.FileSetLastWriteTime(sPath, saveTime);
+            }
+            catch (Exception ex3)
+            {
+                result = ex3;
+            }
+            if (result == null)
+            {
+                try
+                {
+                    if (zipFile != null)
+                    {
+                        zipFile.Dispose();
+                        zipFile = null;
+                    }
+                }
+                catch (Exception ex5)
+                {
+                    result = ex5;
+                }
+            }
+            try
+            {
+                if (zipFile != null)
+                {
+                    zipFile.Dispose();
+                    zipFile = null;
+                }
+            }
+            catch (Exception)
+            {
+            }
+            return result;
+        }
+
+        /// <summary>
+        /// Writes four string custom properties into docProps/custom.xml. In a DOCX it also
+        /// rewrites the DOCPROPERTY fields in word/document.xml that show three of them. Only .docx
+        /// and .xlsx are accepted.
+        /// </summary>
+        public static DocManagerResult SetEvlavelDocumentProperties(string sPath, string sEvlavelSiteID, string sEvlavelTrackReference, string sEvlavelMatterReference, string sEvlavelVersionNumber)
+        {
+            ZipFile zipFile = null;
+            Exception docManagerException = null;
+            bool flag = false;
+            string text = Path.GetExtension(sPath);
+            if (string.IsNullOrEmpty(text))
+            {
+                DocManagerResult result = new DocManagerResult();
+                result.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType;
+                result.DocManagerException = new Exception("We cannot add evlavel properties to this type of document");
+                result.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo;
+                result.DocManagerAdditionalOutput = "Cannot convert document " + sPath + ". It contains no extension so we cannot establish its type";
+                return result;
+            }
+            // Path.GetExtension keeps the leading dot, so the dot is stripped before comparing.
+            if (Operators.CompareString(text.Substring(0, 1), ".", TextCompare: false) == 0)
+            {
+                text = text.Substring(1);
+            }
+            text = text.ToUpper();
+            if (Operators.CompareString(text, "DOCX", TextCompare: false) != 0 && Operators.CompareString(text, "XLSX", TextCompare: false) != 0)
+            {
+                DocManagerResult docManagerResult = new DocManagerResult();
+                docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType;
+                docManagerResult.DocManagerException = new Exception("We cannot add evlavel properties to this type of document");
+                docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo;
+                docManagerResult.DocManagerAdditionalOutput = "Cannot add evlavel properties to document " + sPath + " of type \"" + text + "\"";
+                return docManagerResult;
+            }
+            // The extension is taken again from the last dot of the path. The earlier checks
+            // guarantee a dot is present here.
+            if (sPath.LastIndexOf(".") < 0)
+            {
+                text = string.Empty;
+            }
+            else
+            {
+                text = sPath.Substring(sPath.LastIndexOf(".") + 1).ToUpper();
+            }
+            DocManagerResult docManagerResult2 = CreateTempPath();
+            if (docManagerResult2.DocManagerException != null)
+            {
+                return docManagerResult2;
+            }
+            string sTempFolder = docManagerResult2.Output;
+            docManagerResult2 = null;
+            DocManagerResult docManagerResult3 = new DocManagerResult();
+            try
+            {
+                zipFile = new ZipFile(sPath);
+                zipFile.ExtractSelectedEntries("custom.xml", "docProps", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
+                string text2 = Path.Combine(sTempFolder, "docProps", "custom.xml");
+                if (NetworkSecurity.FileExists(text2))
+                {
+                    flag = true;
+                }
+                XmlDocument xmlDocument = null;
+                XmlNamespaceManager xmlNamespaceManager;
+                XmlAttribute xmlAttribute;
+                if (!flag)
+                {
+                    zipFile.ExtractSelectedEntries(".rels", "_rels", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
+                    xmlDocument = new XmlDocument();
+                    xmlDocument.Load(Path.Combine(sTempFolder, "_rels\\.rels"));
+                    xmlNamespaceManager = new XmlNamespaceManager(xmlDocument.NameTable);
+                    xmlNamespaceManager.AddNamespace("w", "http://schemas.openxmlformats.org/package/2006/relationships");
+                    XmlElement xmlElement = (XmlElement)xmlDocument.SelectSingleNode("w:Relationships/w:Relationship[@Target=\"custom.xml\"]", xmlNamespaceManager);
+                    if (xmlElement == null)
+                    {
+                        int num = 0;
+                        foreach (XmlElement xmlElement1 in xmlDocument.SelectNodes("w:Relationships/w:Relationship", xmlNamespaceManager))
+                        {
+                            xmlAttribute = (XmlAttribute)xmlElement1.Attributes.GetNamedItem("Id");
+                            if (!string.IsNullOrEmpty(xmlAttribute.Value) && xmlAttribute.Value.IndexOf("rId") == 0)
+                            {
+                                string text3 = xmlAttribute.Value.Substring(3);
+                                int num2 = 0;
+                                try
+                                {
+                                    num2 = Conversions.ToInteger(text3);
+                                }
+                                catch (Exception)
+                                {
+                                }
+                                if (num2 != 0 && num2 > num)
+                                {
+                                    num = num2;
+                                }
+                            }
+                        }
+                        xmlElement = xmlDocument.CreateElement("Relationship", "http://schemas.openxmlformats.org/package/2006/relationships");
+                        xmlDocument.SelectSingleNode("w:Relationships", xmlNamespaceManager).AppendChild(xmlElement);
+                        xmlAttribute = xmlDocument.CreateAttribute("Id");
+                        xmlAttribute.Value = "rId" + (num + 1).ToString();
+                        xmlElement.Attributes.SetNamedItem(xmlAttribute);
+                        xmlAttribute = xmlDocument.CreateAttribute("Type");
+                        xmlAttribute.Value = "http://schemas.openxmlformats.org/officeDocument/2006/relationships/xml";
+                        xmlElement.Attributes.SetNamedItem(xmlAttribute);
+                        xmlAttribute = xmlDocument.CreateAttribute("Target");
+                        xmlAttribute.Value = "custom.xml";
+                        xmlElement.Attributes.SetNamedItem(xmlAttribute);
+                        xmlDocument.Save(Path.Combine(sTempFolder, "_rels\\.rels"));
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "_rels\\.rels"), "_rels");
+                    }
+                }
+                xmlDocument = new XmlDocument();
+                if (!flag)
+                {
+                    if (!NetworkSecurity.DirectoryExists(Path.Combine(sTempFolder, "docProps")))
+                    {
+                        NetworkSecurity.DirectoryCreate(Path.Combine(sTempFolder, "docProps"));
+                    }
+                    // A missing custom.xml is created as an empty Properties element with the two
+                    // namespaces used by the lookups below.
+                    NetworkSecurity.FileWriteAllText(text2, "<?xml version=\"1.0\" encoding=\"UTF-8\" standalone=\"yes\"?>\r\n<Properties xmlns=\"http://schemas.openxmlformats.org/officeDocument/2006/custom-properties\" xmlns:vt=\"http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes\"></Properties>");
+                }
+                xmlDocument.Load(text2);
+                xmlNamespaceManager = new XmlNamespaceManager(xmlDocument.NameTable);
+                xmlNamespaceManager.AddNamespace("x", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
+                xmlNamespaceManager.AddNamespace("vt", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
+                XmlElement xmlElement2 = (XmlElement)xmlDocument.SelectSingleNode("x:Properties", xmlNamespaceManager);
+                // pid numbering starts above the highest existing pid and never below 3. With no
+                // properties the first new pid is 3. With pids 2 and 5 present, new pids are 6, 7
+                // and so on.
+                int num3 = 2;
+                XmlElement xmlElement4;
+                foreach (XmlElement xmlElement3 in xmlElement2.SelectNodes("x:property", xmlNamespaceManager))
+                {
+                    xmlAttribute = (XmlAttribute)xmlElement3.Attributes.GetNamedItem("pid");
+                    if (xmlAttribute != null)
+                    {
+                        int num4 = 0;
+                        try
+                        {
+                            num4 = Conversions.ToInteger(xmlAttribute.Value);
+                        }
+                        catch (Exception)
+                        {
+                        }
+                        if (num4 > 0 && num3 < num4)
+                        {
+                            num3 = num4;
+                        }
+                    }
+                }
+                num3++;
+                // Existing properties keep their pid and only their lpwstr value is replaced. A
+                // property written twice therefore stays a single entry.
+                xmlElement4 = (XmlElement)xmlElement2.SelectSingleNode("x:property[@name=\"EvlavelSiteID\"]", xmlNamespaceManager);
+                if (xmlElement4 == null)
+                {
+                    xmlElement4 = xmlDocument.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
+                    xmlElement2.AppendChild(xmlElement4);
+                    xmlAttribute = xmlDocument.CreateAttribute("fmtid");
+                    xmlAttribute.Value = "{D5CDD505-2E9C-101B-9397-08002B2CF9AE}";
+                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    xmlAttribute = xmlDocument.CreateAttribute("pid");
+                    xmlAttribute.Value = num3.ToString();
+                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    num3++;
+                    xmlAttribute = xmlDocument.CreateAttribute("name");
+                    xmlAttribute.Value = "EvlavelSiteID";
+                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                }
+                XmlElement xmlElement5 = (XmlElement)xmlElement4.SelectSingleNode("vt:lpwstr", xmlNamespaceManager);
+                if (xmlElement5 == null)
+                {
+                    xmlElement5 = xmlDocument.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
+                    xmlElement4.AppendChild(xmlElement5);
+                }
+                xmlElement5.InnerText = sEvlavelSiteID;
+                xmlElement4 = (XmlElement)xmlElement2.SelectSingleNode("x:property[@name=\"EvlavelTrackReference\"]", xmlNamespaceManager);
+                if (xmlElement4 == null)
+                {
+                    xmlElement4 = xmlDocument.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
+                    xmlElement2.AppendChild(xmlElement4);
+                    xmlAttribute = xmlDocument.CreateAttribute("fmtid");
+                    xmlAttribute.Value = "{D5CDD505-2E9C-101B-9397-08002B2CF9AE}";
+                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    xmlAttribute = xmlDocument.CreateAttribute("pid");
+                    xmlAttribute.Value = num3.ToString();
+                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    num3++;
+                    xmlAttribute = xmlDocument.CreateAttribute("name");
+                    xmlAttribute.Value = "EvlavelTrackReference";
+                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                }
+                xmlElement5 = (XmlElement)xmlElement4.SelectSingleNode("vt:lpwstr", xmlNamespaceManager);
+                if (xmlElement5 == null)
+                {
+                    xmlElement5 = xmlDocument.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
+                    xmlElement4.AppendChild(xmlElement5);
+                }
+                xmlElement5.InnerText = sEvlavelTrackReference;
+                xmlElement4 = (XmlElement)xmlElement2.SelectSingleNode("x:property[@name=\"EvlavelMatterReference\"]", xmlNamespaceManager);
+                if (xmlElement4 == null)
+                {
+                    xmlElement4 = xmlDocument.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
+                    xmlElement2.AppendChild(xmlElement4);
+                    xmlAttribute = xmlDocument.CreateAttribute("fmtid");
+                    xmlAttribute.Value = "{D5CDD505-2E9C-101B-9397-08002B2CF9AE}";
+                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    xmlAttribute = xmlDocument.CreateAttribute("pid");
+                    xmlAttribute.Value = num3.ToString();
+                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    num3++;
+                    xmlAttribute = xmlDocument.CreateAttribute("name");
+                    xmlAttribute.Value = "EvlavelMatterReference";
+                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                }
+                xmlElement5 = (XmlElement)xmlElement4.SelectSingleNode("vt:lpwstr", xmlNamespaceManager);
+                if (xmlElement5 == null)
+                {
+                    xmlElement5 = xmlDocument.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
+                    xmlElement4.AppendChild(xmlElement5);
+                }
+                xmlElement5.InnerText = sEvlavelMatterReference;
+                xmlElement4 = (XmlElement)xmlElement2.SelectSingleNode("x:property[@name=\"EvlavelVersionNumber\"]", xmlNamespaceManager);
+                if (xmlElement4 == null)
+                {
+                    xmlElement4 = xmlDocument.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
+                    xmlElement2.AppendChild(xmlElement4);
+                    xmlAttribute = xmlDocument.CreateAttribute("fmtid");
+                    xmlAttribute.Value = "{D5CDD505-2E9C-101B-9397-08002B2CF9AE}";
+                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    xmlAttribute = xmlDocument.CreateAttribute("pid");
+                    xmlAttribute.Value = num3.ToString();
+                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    num3++;
+                    xmlAttribute = xmlDocument.CreateAttribute("name");
+                    xmlAttribute.Value = "EvlavelVersionNumber";
+                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                }
+                xmlElement5 = (XmlElement)xmlElement4.SelectSingleNode("vt:lpwstr", xmlNamespaceManager);
+                if (xmlElement5 == null)
+                {
+                    xmlElement5 = xmlDocument.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
+                    xmlElement4.AppendChild(xmlElement5);
+                }
+                xmlElement5.InnerText = sEvlavelVersionNumber;
+                xmlDocument.Save(text2);
+                if (flag)
+                {
+                    zipFile.UpdateFile(text2, "docProps");
+                }
+                else
+                {
+                    zipFile.AddFile(text2, "docProps");
+                }
+            }
+            catch (Exception ex5)
+            {
+                docManagerException = ex5;
+            }
+            if (docManagerException == null)
+            {
+                try
+                {
+                    // For XLSX there is no word/document.xml, so the FileExists check skips field
+                    // updating.
+                    zipFile.ExtractSelectedEntries("document.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
+                    string text4 = Path.Combine(sTempFolder, "word\\document.xml");
+                    if (NetworkSecurity.FileExists(text4))
+                    {
+                        XmlDocument xmlDocument2 = new XmlDocument();
+                        xmlDocument2.Load(text4);
+                        XmlNamespaceManager xmlNamespaceManager2 = new XmlNamespaceManager(xmlDocument2.NameTable);
+                        if (Operators.CompareString(text, "DOCX", TextCompare: false) == 0)
+                        {
+                            xmlNamespaceManager2.AddNamespace("w", "http://schemas.openxmlformats.org/wordprocessingml/2006/main");
+                        }
+                        else if (Operators.CompareString(text, "XLSX", TextCompare: false) == 0)
+                        {
+                            xmlNamespaceManager2.AddNamespace("s", "http://schemas.openxmlformats.org/spreadsheetml/2006/main");
+                        }
+                        string text5;
+                        // A DOCPROPERTY field is stored as a run holding instrText. The next run
+                        // holds a fldChar of type separate, and the run after that holds the
+                        // displayed text in w:t. Both the instruction and the displayed text get
+                        // the new value.
+                        foreach (XmlElement xmlElement6 in xmlDocument2.SelectNodes("*//w:instrText[contains(., \" DOCPROPERTY EvlavelSiteID \")]", xmlNamespaceManager2))
+                        {
+                            text5 = " DOCPROPERTY EvlavelSiteID " + sEvlavelSiteID + " \\* MERGEFORMAT ";
+                            xmlElement6.InnerText = text5;
+                            XmlElement xmlElement7 = (XmlElement)xmlElement6.ParentNode;
+                            bool flag2 = false;
+                            if (xmlElement7 != null)
+                            {
+                                xmlElement7 = (XmlElement)xmlElement7.NextSibling;
+                                if (xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2) != null && xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2).Attributes.GetNamedItem("w:fldCharType") != null && Operators.CompareString(xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2).Attributes.GetNamedItem("w:fldCharType").Value, "separate", TextCompare: false) == 0)
+                                {
+                                    flag2 = true;
+                                }
+                            }
+                            // When the next run is not a separate marker, only the instruction
+                            // text is changed.
+                            if (!flag2)
+                            {
+                                xmlElement7 = null;
+                            }
+                            if (xmlElement7 != null)
+                            {
+                                xmlElement7 = (XmlElement)xmlElement7.NextSibling;
+                                if (xmlElement7 != null)
+                                {
+                                    xmlElement7 = (XmlElement)xmlElement7.SelectSingleNode("w:t", xmlNamespaceManager2);
+                                    xmlElement7.InnerText = sEvlavelSiteID;
+                                }
+                            }
+                        }
+                        foreach (XmlElement xmlElement8 in xmlDocument2.SelectNodes("*//w:instrText[contains(., \" DOCPROPERTY EvlavelTrackReference \")]", xmlNamespaceManager2))
+                        {
+                            text5 = " DOCPROPERTY EvlavelTrackReference " + sEvlavelTrackReference + " \\* MERGEFORMAT ";
+                            xmlElement8.InnerText = text5;
+                            XmlElement xmlElement7 = (XmlElement)xmlElement8.ParentNode;
+                            bool flag2 = false;
+                            if (xmlElement7 != null)
+                            {
+                                xmlElement7 = (XmlElement)xmlElement7.NextSibling;
+                                if (xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2) != null && xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2).Attributes.GetNamedItem("w:fldCharType") != null && Operators.CompareString(xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2).Attributes.GetNamedItem("w:fldCharType").Value, "separate", TextCompare: false) == 0)
+                                {
+                                    flag2 = true;
+                                }
+                            }
+                            if (!flag2)
+                            {
+                                xmlElement7 = null;
+                            }
+                            if (xmlElement7 != null)
+                            {
+                                xmlElement7 = (XmlElement)xmlElement7.NextSibling;
+                                if (xmlElement7 != null)
+                                {
+                                    xmlElement7 = (XmlElement)xmlElement7.SelectSingleNode("w:t", xmlNamespaceManager2);
+                                    xmlElement7.InnerText = sEvlavelTrackReference;
+                                }
+                            }
+                        }
+                        foreach (XmlElement xmlElement9 in xmlDocument2.SelectNodes("*//w:instrText[contains(., \" DOCPROPERTY EvlavelVersionNumber \")]", xmlNamespaceManager2))
+                        {
+                            text5 = " DOCPROPERTY EvlavelVersionNumber " + sEvlavelVersionNumber + " \\* MERGEFORMAT ";
+                            xmlElement9.InnerText = text5;
+                            XmlElement xmlElement7 = (XmlElement)xmlElement9.ParentNode;
+                            bool flag2 = false;
+                            if (xmlElement7 != null)
+                            {
+                                xmlElement7 = (XmlElement)xmlElement7.NextSibling;
+                                if (xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2) != null && xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2).Attributes.GetNamedItem("w:fldCharType") != null && Operators.CompareString(xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2).Attributes.GetNamedItem("w:fldCharType").Value, "separate", TextCompare: false) == 0)
+                                {
+                                    flag2 = true;
+                                }
+                            }
+                            if (!flag2)
+                            {
+                                xmlElement7 = null;
+                            }
+                            if (xmlElement7 != null)
+                            {
+                                xmlElement7 = (XmlElement)xmlElement7.NextSibling;
+                                if (xmlElement7 != null)
+                                {
+                                    xmlElement7 = (XmlElement)xmlElement7.SelectSingleNode("w:t", xmlNamespaceManager2);
+                                    xmlElement7.InnerText = sEvlavelVersionNumber;
+                                }
+                            }
+                        }
+                        xmlDocument2.Save(Path.Combine(sTempFolder, "word\\document.xml"));
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word\\document.xml"), "word");
+                    }
+                }
+                catch (Exception ex8)
+                {
+                    docManagerException = ex8;
+                }
+            }
+            if (docManagerException == null)
+            {
+                try
+                {
+                    // On a save failure the archive is disposed at once, and the save exception is
+                    // the one reported.
+                    zipFile.Save();
+                }
+                catch (Exception ex11)
+                {
+                    try
+                    {
+                        if (zipFile != null)
+                        {
+                            zipFile.Dispose();
+                            zipFile = null;
+                        }
+                    }
+                    catch (Exception)
+                    {
+                    }
+                    docManagerException = ex11;
+                }
+            }
+            if (docManagerException == null)
+            {
+                try
+                {
+                    if (zipFile != null)
+                    {
+                        zipFile.Dispose();
+                        zipFile = null;
+                    }
+                }
+                catch (Exception ex17)
+                {
+                    docManagerException = ex17;
+                }
+            }
+            try
+            {
+                if (zipFile != null)
+                {
+                    zipFile.Dispose();
+                    zipFile = null;
+                }
+            }
+            catch (Exception)
+            {
+            }
+            // On success the result carries no output code or message. Only the exception field is
+            // set.
+            docManagerResult3.DocManagerException = docManagerException;
+            return docManagerResult3;
+        }
+
+        /// <summary>
+        /// Splits sOriginal at the last backslash only. A name without a backslash is resolved
+        /// against the current directory. The reassignment of sOriginal does not reach the caller.
+        /// </summary>
+        private static bool ExtractFilePath(string sOriginal, string sTemp, DocManagerResult oRes, ref string sFileName, ref string sFilePath)
+        {
+            try
+            {
+                int num = sOriginal.LastIndexOf("\\");
+                if (num < 0)
+                {
+                    sFileName = sOriginal;
+                    sFilePath = Directory.GetCurrentDirectory();
+                    if (NetworkSecurity.FileExists(Path.Combine(sFilePath, sFileName)))
+                    {
+                        sOriginal = Path.Combine(sFilePath, sFileName);
+                    }
+                }
+                else
+                {
+                    sFileName = sOriginal.Substring(num + 1);
+                    sFilePath = sOriginal.Substring(0, num);
+                }
+                return true;
+            }
+            catch (Exception ex)
+            {
+                oRes.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileNameError;
+                oRes.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo;
+                oRes.DocManagerAdditionalOutput = sOriginal;
+                oRes.DocManagerException = ex;
+                try
+                {
+                    if (NetworkSecurity.DirectoryExists(sTemp))
+                    {
+                        NetworkSecurity.DirectoryDelete(sTemp, true);
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                return false;
+            }
+        }
+
+        /// <summary>
+        /// The extension comes from the last dot anywhere in sOriginal, so a dot in a folder name
+        /// with none in the file name returns the folder-name remainder.
+        /// </summary>
+        private static bool ExtractFileExtension(string sOriginal, string sTemp, string sFileName, DocManagerResult oRes, ref string sFileExtension)
+        {
+            try
+            {
+                int num = sOriginal.LastIndexOf(".");
+                sFileExtension = ((num >= 0) ? sOriginal.Substring(num + 1) : string.Empty);
+                return true;
+            }
+            catch (Exception ex)
+            {
+                oRes.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo;
+                oRes.DocManagerAdditionalOutput = sFileName;
+                oRes.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileNameError;
+                oRes.DocManagerException = ex;
+                try
+                {
+                    if (NetworkSecurity.DirectoryExists(sTemp))
+                    {
+                        NetworkSecurity.DirectoryDelete(sTemp, true);
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                return false;
+            }
+        }
+
+        /// <summary>
+        /// An empty target path falls back to the original file's folder, and that folder is
+        /// written back through sPath.
+        /// </summary>
+        private static bool CheckTargetPath(DocManagerResult oRes, string sTemp, string sFilePath, ref string sPath)
+        {
+            if (string.IsNullOrEmpty(sPath))
+            {
+                sPath = sFilePath;
+            }
+            try
+            {
+                if (!NetworkSecurity.DirectoryExists(sPath))
+                {
+                    oRes.DocManagerExceptionCode = DocManagerResult.ExceptionCode.PathDoesNotExist;
+                    throw new Exception("Directory " + sPath + " does not exist");
+                }
+                return true;
+            }
+            catch (Exception ex)
+            {
+                oRes.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo;
+                oRes.DocManagerAdditionalOutput = sPath;
+                oRes.DocManagerException = ex;
+                try
+                {
+                    if (NetworkSecurity.DirectoryExists(sTemp))
+                    {
+                        NetworkSecurity.DirectoryDelete(sTemp, true);
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                return false;
+            }
+        }
+
+        /// <summary>
+        /// Reading the file's attributes is used only as an existence and access check. Any failure
+        /// is reported as a file access error.
+        /// </summary>
+        private static bool CheckOriginalFile(string sOriginal, DocManagerResult oRes, string sTemp)
+        {
+            try
+            {
+                NetworkSecurity.FileGetAttributes(sOriginal);
+                return true;
+            }
+            catch (Exception ex)
+            {
+                oRes.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo;
+                oRes.DocManagerAdditionalOutput = sOriginal;
+                oRes.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
+                oRes.DocManagerException = ex;
+                try
+                {
+                    if (NetworkSecurity.DirectoryExists(sTemp))
+                    {
+                        NetworkSecurity.DirectoryDelete(sTemp, true);
+                    }
+                }
+                catch (Exception)
+                {
+                }
+                return false;
+            }
+        }
+    }
+}

@@ -1,0 +1,4 @@
+Partial Public Class CaseActionWindow
+    Inherits System.Windows.Window
+
+End Class

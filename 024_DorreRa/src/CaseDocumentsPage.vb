@@ -1,0 +1,214 @@
+Imports System.Windows.Forms
+Imports System.Windows.Threading
+Imports EvlavelData
+
+Imports DorreRa.MatSearchSelector
+
+Imports DevExpress.Data.Filtering
+Imports DevExpress.Xpf.Grid
+Imports Microsoft.Win32
+
+Imports BelnoRen
+Imports KHIManageIntegration
+Imports EvlavelHead
+Imports KHDocManager
+
+Imports DevExpress.Xpf.Printing
+
+''' <summary>
+''' User Control that contains DevExpress grid control, used for Document tab.
+''' </summary>
+<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
+Partial Public Class CaseDocumentsPage
+    Inherits System.Windows.Controls.UserControl
+    Implements ICenterForm
+    Implements IDisposable
+
+#Region " Declarations "
+
+    ''' <summary>
+    ''' Shared fields belong to the class, not the instance. Their values outlive any one page and
+    ''' are seen by every CaseDocumentsPage.
+    ''' </summary>
+    Private Shared msLastCaseViewed As String = String.Empty
+    Private Shared mnLastTrackReferenceSelected As Integer = 0
+    Private Shared mnLastDocFolderViewed As Integer = 0
+    ''' <summary>
+    ''' MinValue stands for no refresh yet, so any real timestamp compares as later than it.
+    ''' </summary>
+    Private Shared mdLastTimeRefreshed As DateTime = DateTime.MinValue
+    ''' <summary>
+    ''' This is public and shared, so any code can set it before a load. Every page instance reads
+    ''' the same value.
+    ''' </summary>
+    Public Shared SelectTrackReferenceAfterLoad As Integer = 0
+
+    Private VisibilityChangedDescriptor As System.ComponentModel.DependencyPropertyDescriptor
+
+    Private WithEvents HostWindow As System.Windows.Window 'Main Window
+
+    Private m_oMatterSelector As MatterSelector
+
+    ''' <summary>
+    ''' With System.Windows.Forms imported, Timer here resolves to the Windows Forms timer. Its Tick
+    ''' is raised through the message loop of the creating thread, not a pool thread.
+    ''' </summary>
+    Private WithEvents dtInitialLoad As Timer
+    Private WithEvents dtSelectDocument As Timer
+    Private WithEvents dtUnpinnedPreview As Timer
+    Private AdvancedSearcher As AdvancedDocumentSearchPanel
+    Private WithEvents dtGoToCase As Timer
+    Private WithEvents mdtRefocusTimer As Timer
+    Private mnRefocusCounter As Integer
+
+    Private mbLoading As Boolean
+    Private mbPreviewHidden As Boolean
+    Private mdLastTimeDragged As DateTime
+
+    ''' <summary>
+    ''' As a WithEvents field, replacing the dialog moves its event handlers to the new instance.
+    ''' </summary>
+    Private WithEvents moPreviewDialog As PreviewDialog
+    Private msTempFolder As String
+
+    Private mbDocFoldersLoading As Boolean
+    Private mbDocFoldersPinned As Boolean
+    Private WithEvents oDFM As DocFolderMaintenanceWindow
+
+    Private miMouseDownTime As Long
+
+#End Region
+
+#Region "Initialization Code"
+
+    Private disposedValue As Boolean    ' To detect redundant calls
+
+    Private moDocumentProcessor As DocumentProcessor
+    Private BrowseFiles As Microsoft.Win32.OpenFileDialog
+    ''' <summary>
+    ''' All four strings start as Nothing, not String.Empty, until assigned.
+    ''' </summary>
+    Private docNamingMethod, clientCode, caseCode, privateSelectedActionCode As String
+    Private selectedFileName, selectedFolder As String
+    Private dtImportAttachments As DataTable
+    ''' <summary>
+    ''' DispatcherTimer ticks on the dispatcher it was created on, unlike the Windows Forms timers
+    ''' above.
+    ''' </summary>
+    Friend WithEvents dtSetColumnChooserHeaders As DispatcherTimer
+
+#End Region
+
+#Region "Controls"
+
+    Friend WithEvents gPage As System.Windows.Controls.Grid
+    Friend WithEvents gPageColumnPreview As System.Windows.Controls.ColumnDefinition
+    Friend WithEvents gcIssue As System.Windows.Controls.GridViewColumn
+    Friend WithEvents gcData As System.Windows.Controls.GridViewColumn
+    Friend WithEvents grdDocuments58_Search As GridSearchBar
+    Friend WithEvents gDocListHolder As System.Windows.Controls.Grid
+    Friend WithEvents gCurrentFolder As System.Windows.Controls.Grid
+    Friend WithEvents tbCurrentFolder As System.Windows.Controls.TextBox
+    Friend WithEvents gDocFolders As System.Windows.Controls.Grid
+    Friend WithEvents gDocFoldersToggle As System.Windows.Controls.Grid
+    Friend WithEvents tbDocFoldersToggle As System.Windows.Controls.TextBlock
+    Friend WithEvents tbDocFoldersToggleAngle As System.Windows.Media.RotateTransform
+    Friend WithEvents gDocFolderTreePin As System.Windows.Controls.Grid
+    Friend WithEvents iDocFolderTreePinSet As System.Windows.Controls.Image
+    Friend WithEvents iDocFolderTreeUnPin As System.Windows.Controls.Image
+    Friend WithEvents btnDocFolderMaintenance As System.Windows.Controls.Button
+    Friend WithEvents gDocFolderTree As System.Windows.Controls.Grid
+    Friend WithEvents dfControl As KHDocFolderTree.DocFolderControl
+    Friend WithEvents gSplitterDocFolders As System.Windows.Controls.GridSplitter
+    Friend WithEvents grdDocuments58 As DevExpress.Xpf.Grid.GridControl
+    Friend WithEvents grdDocuments58TableView As DevExpress.Xpf.Grid.TableView
+    Friend WithEvents colDocumentType As DevExpress.Xpf.Grid.GridColumn
+    Friend WithEvents colDocumentAtt As DevExpress.Xpf.Grid.GridColumn
+    Friend WithEvents colDocumentInDocFolder As DevExpress.Xpf.Grid.GridColumn
+    Friend WithEvents colDocumentName As DevExpress.Xpf.Grid.GridColumn
+    Friend WithEvents colVersion As DevExpress.Xpf.Grid.GridColumn
+    Friend WithEvents colDiaryDate As DevExpress.Xpf.Grid.GridColumn
+    Friend WithEvents colDocumentDate As DevExpress.Xpf.Grid.GridColumn
+    Friend WithEvents colDocumentClass As DevExpress.Xpf.Grid.GridColumn
+    Friend WithEvents colDocumentSource As DevExpress.Xpf.Grid.GridColumn
+    Friend WithEvents colDocumentEmailFrom As DevExpress.Xpf.Grid.GridColumn
+    Friend WithEvents colDocumentEmailTo As DevExpress.Xpf.Grid.GridColumn
+    Friend WithEvents colDocumentEmailSubject As DevExpress.Xpf.Grid.GridColumn
+    Friend WithEvents colDocumentFilePath As DevExpress.Xpf.Grid.GridColumn
+    Friend WithEvents colDocumentTrackReference As DevExpress.Xpf.Grid.GridColumn
+    Friend WithEvents colDiaryTime As DevExpress.Xpf.Grid.GridColumn
+    Friend WithEvents colDocumentTime As DevExpress.Xpf.Grid.GridColumn
+    Friend WithEvents colDocumentActionID As DevExpress.Xpf.Grid.GridColumn
+    Friend WithEvents colPrecedentName As DevExpress.Xpf.Grid.GridColumn
+    Friend WithEvents cmProperties As System.Windows.Controls.MenuItem
+    Friend WithEvents cmDocumentText As System.Windows.Controls.MenuItem
+    Friend WithEvents cmHistory As System.Windows.Controls.MenuItem
+    Friend WithEvents cmClassify As System.Windows.Controls.MenuItem
+    Friend WithEvents cmPrint As System.Windows.Controls.MenuItem
+    Friend WithEvents cmPrintAsPDF As System.Windows.Controls.MenuItem
+    Friend WithEvents cmConvertToPDF As System.Windows.Controls.MenuItem
+    Friend WithEvents cmEmail As System.Windows.Controls.MenuItem
+    Friend WithEvents cmEmailAsPDF As System.Windows.Controls.MenuItem
+    Friend WithEvents cmEmailOriginalAndAsPDF As System.Windows.Controls.MenuItem
+    Friend WithEvents cmEmailAsEncryptedPDF As System.Windows.Controls.MenuItem
+    Friend WithEvents cmOpenCase As System.Windows.Controls.MenuItem
+    Friend WithEvents cmCompareWithWord As System.Windows.Controls.MenuItem
+    Friend WithEvents cmCompareWithWorkshare As System.Windows.Controls.MenuItem
+    Friend WithEvents cmCompareWithLitera As System.Windows.Controls.MenuItem
+    Friend WithEvents cmRemoveFromDocFolder As System.Windows.Controls.MenuItem
+    Friend WithEvents cmCopyDocs As System.Windows.Controls.MenuItem
+    Friend WithEvents cmCopyDocsToCase As System.Windows.Controls.MenuItem
+    Friend WithEvents cmCopyDocPath As System.Windows.Controls.MenuItem
+    Friend WithEvents cmPasteDocs As System.Windows.Controls.MenuItem
+    Friend WithEvents cmPasteDocsToAction As System.Windows.Controls.MenuItem
+    Friend WithEvents cmPasteDocsToCase As System.Windows.Controls.MenuItem
+    Friend WithEvents cmImport As System.Windows.Controls.MenuItem
+    Friend WithEvents cmCaseCapture As System.Windows.Controls.MenuItem
+    Friend WithEvents cmImportCSV As System.Windows.Controls.MenuItem
+    Friend WithEvents cmNuix As System.Windows.Controls.MenuItem
+    Friend WithEvents cmExportTo As System.Windows.Controls.MenuItem
+    Friend WithEvents cmWindowsFolder As System.Windows.Controls.MenuItem
+    Friend WithEvents cmZipFileMnu As System.Windows.Controls.MenuItem
+    Friend WithEvents cmMailZip As System.Windows.Controls.MenuItem
+    Friend WithEvents cmMyBriefCase As System.Windows.Controls.MenuItem
+    Friend WithEvents cmMyDropbox As System.Windows.Controls.MenuItem
+    Friend WithEvents cmPDFExport As System.Windows.Controls.MenuItem
+    Friend WithEvents gWait As System.Windows.Controls.Grid
+    Friend WithEvents gSplitterPreview As System.Windows.Controls.GridSplitter
+    Friend WithEvents gPreviewer As System.Windows.Controls.Grid
+    Friend WithEvents pvPreview As KHPreviewControl.PreviewControl
+    Friend WithEvents gPreviewToggle As System.Windows.Controls.Grid
+    Friend WithEvents poDocInfo As System.Windows.Controls.Primitives.Popup
+
+#End Region
+
+#Region "Methods"
+
+    ''' <summary>
+    ''' Refires the load function.
+    ''' </summary>
+    Private Sub CurrentMatterChanged()
+        ' This runs before the search reset and the reload, so the processor is checked on every
+        ' matter change, even when the page is hidden.
+        CheckDocumentProcessor()
+        'Reset search when matter changes
+        Me.grdDocuments58_Search.txtSearch.Text = ""
+        Me.grdDocuments58.View.SearchString = ""
+        ' This runs only after both the text box and the view search string are cleared, so it
+        ' sees an empty search in both places.
+        Me.grdDocuments58_Search.StoreCurrentView()
+
+
+        ' When the page is hidden or the selector does not exist yet, the search is still cleared
+        ' but no reload happens here. Loading is left for a later path.
+        If Me.Visibility = Windows.Visibility.Visible AndAlso Not m_oMatterSelector Is Nothing Then
+            ' This dereferences Globals.oMainWindow.moCurrentMatter without a Nothing check, so a
+            ' current matter must already be set whenever the page is visible. Otherwise this
+            ' throws NullReferenceException.
+            m_oMatterSelector_NewMatterSelected(Globals.oMainWindow.moCurrentMatter.MatterCode)
+        End If
+
+    End Sub
+#End Region
+
+End Class

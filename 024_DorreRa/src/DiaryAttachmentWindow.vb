@@ -1,0 +1,222 @@
+Imports System.Data.SqlClient
+Imports DevExpress.Xpf.Grid
+Imports DevExpress.Xpf.Editors.Settings
+Imports DevExpress.Xpf.Docking
+Imports DevExpress.Xpf.Core
+Imports System.Linq
+Imports EvlavelData
+Imports DevExpress.Xpf.Editors
+Imports EvlavelCOM
+Imports Microsoft.Win32
+Imports obdanor.ReportRecordData
+
+Partial Public Class DiaryAttachmentWindow
+    Inherits System.Windows.Window
+    Implements IDialog
+
+    Private WithEvents m_oME As System.Windows.Window
+    Public Property Cancelled As Boolean Implements IDialog.Cancelled
+
+    Private _number As Integer
+    Private _itemCode As String
+    Private _IsEdit As Boolean = False
+    Private _Date As String
+    Private _Complete As String
+    Private _Details As String
+    Private _RecordId As String
+    Private _IsHistory As String
+    Private _matterCode As String
+    Private _clientCode As String
+    Private _AccessType As String
+    Private _ViewMode As String
+    ''' <summary>
+    ''' This is Shared, so every open instance of this window reads and writes the same diary
+    ''' table.
+    ''' </summary>
+    Public Shared dtDiary As New DataTable
+    Private mbLoading As Boolean = False
+
+    Friend WithEvents MaintainStrongRoomManageFile As DiaryAttachmentWindow
+    Friend WithEvents gMain As System.Windows.Controls.Grid
+    Friend WithEvents DialogHost As DialogControl
+    Friend WithEvents gBody As System.Windows.Controls.Grid
+    Friend WithEvents tbManageFiles As DevExpress.Xpf.Core.DXTabControl
+    Friend WithEvents spManageFilesGeneral As System.Windows.Controls.Grid
+    Friend WithEvents chkNeedsAttention As System.Windows.Controls.CheckBox
+    Friend WithEvents tgFileStatus As System.Windows.Controls.Primitives.ToggleButton
+    Friend WithEvents txtClientCode As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents btnClearCode As System.Windows.Controls.Image
+    Friend WithEvents btnSelectContact As System.Windows.Controls.Button
+    Friend WithEvents txtMatterCode As DevExpress.Xpf.Grid.LookUp.LookUpEdit
+    Friend WithEvents btnMatterCodeClear As System.Windows.Controls.Button
+    Friend WithEvents txtClientName As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtMatterDescription As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents lkLocation As DevExpress.Xpf.Grid.LookUp.LookUpEdit
+    Friend WithEvents lblBoxNo As System.Windows.Controls.Label
+    Friend WithEvents txtBoxNo As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtSearchCode As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents lblFeeEarner As System.Windows.Controls.Label
+    Friend WithEvents txtEntryDate As DatePicker
+    Friend WithEvents txtDestroyDate As DatePicker
+    Friend WithEvents rbIsFileOpen As System.Windows.Controls.RadioButton
+    Friend WithEvents spCloseFileDetails As System.Windows.Controls.Grid
+    Friend WithEvents txtDeedsAddress As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents tbDate As System.Windows.Controls.TextBlock
+    Friend WithEvents tbDueDate As System.Windows.Controls.TextBlock
+    Friend WithEvents txtDueDate As DatePicker
+    Friend WithEvents tbComment As System.Windows.Controls.TextBlock
+    Friend WithEvents txtDeedsComment As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents tbPropertyOwner As System.Windows.Controls.TextBlock
+    Friend WithEvents txtDeedsPropertyOwner As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents tbFromWhom As System.Windows.Controls.TextBlock
+    Friend WithEvents cmbFromWhomCode As DevExpress.Xpf.Grid.LookUp.LookUpEdit
+    Friend WithEvents txtDeedsFromWhomName As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents tbToWhom As System.Windows.Controls.TextBlock
+    Friend WithEvents cmbToWhomCode As DevExpress.Xpf.Grid.LookUp.LookUpEdit
+    Friend WithEvents txtDeedsToWhomName As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents tbManageFilewills As DevExpress.Xpf.Core.DXTabItem
+    Friend WithEvents txtWillTestator As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtWillTestatorAddress As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtWillDate As DatePicker
+    Friend WithEvents txtWillEstate As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtDeceasedDate As DatePicker
+    Friend WithEvents txtWillExecutor1 As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtWillExecutorAddress1 As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtWillExecutor2 As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtWillExecutorAddress2 As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtWillExecutor3 As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtWillExecutorAddress3 As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtWillExecutor4 As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtWillExecutorAddress4 As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents tbManageFilesItemHistroy As DevExpress.Xpf.Core.DXTabItem
+    Friend WithEvents dxgItemHistory As DevExpress.Xpf.Grid.GridControl
+    Friend WithEvents tbManageFilesItemDiary As DevExpress.Xpf.Core.DXTabItem
+    Friend WithEvents dxgDiary As DevExpress.Xpf.Grid.GridControl
+    Friend WithEvents dxgTVDiary As DevExpress.Xpf.Grid.TableView
+    Friend WithEvents gStrongRoomDiaryMaintenance As System.Windows.Controls.Grid
+    Friend WithEvents btnDiaryInsert As System.Windows.Controls.Button
+    Friend WithEvents btnDiaryChange As System.Windows.Controls.Button
+    Friend WithEvents btnDiaryDelete As System.Windows.Controls.Button
+    Friend WithEvents tbManageFilesClientInfo As DevExpress.Xpf.Core.DXTabItem
+    Friend WithEvents lblClientName As System.Windows.Controls.Label
+    Friend WithEvents lblMatterCode As System.Windows.Controls.Label
+    Friend WithEvents lblMatterDescription As System.Windows.Controls.Label
+    Friend WithEvents txtClientAddress As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtTelephone As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtFaxNo As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtEmail As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtPrincipal As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtFeeEarner As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtPPSNo As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtOtherRef As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtOccupation As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtIntroducer As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtIntroFE As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents txtNationality As DevExpress.Xpf.Editors.TextEdit
+    Friend WithEvents chkIsCorporate As DevExpress.Xpf.Editors.CheckEdit
+    Friend WithEvents chkInActive As DevExpress.Xpf.Editors.CheckEdit
+    Friend WithEvents tabAttachment As DevExpress.Xpf.Core.DXTabItem
+    Friend WithEvents AttachmentView As DevExpress.Xpf.Grid.TableView
+    Friend WithEvents cmMenu As System.Windows.Controls.ContextMenu
+    Friend WithEvents bAddFolder As System.Windows.Controls.MenuItem
+    Friend WithEvents bAddDocument As System.Windows.Controls.MenuItem
+    Friend WithEvents bAddLinkDocument As System.Windows.Controls.MenuItem
+    Friend WithEvents btnInsertFileItem As System.Windows.Controls.Button
+    Friend WithEvents btnManageFileItemCancel As System.Windows.Controls.Button
+    Friend WithEvents PopupIn As System.Windows.Controls.Primitives.Popup
+    Friend WithEvents lblItemCode As System.Windows.Controls.Label
+    Friend WithEvents lblByWho As System.Windows.Controls.Label
+    Friend WithEvents lblForWho As System.Windows.Controls.Label
+    Friend WithEvents lblOutDate As System.Windows.Controls.Label
+    Friend WithEvents lblOutTime As System.Windows.Controls.Label
+    Friend WithEvents lblInDate As System.Windows.Controls.Label
+    Friend WithEvents lblInTime As System.Windows.Controls.Label
+    Friend WithEvents lblComment As System.Windows.Controls.TextBlock
+    Friend WithEvents btnCancle As System.Windows.Controls.Button
+
+    ''' <summary>
+    ''' Opens an existing item by its number. bReadOnly picks "ViewMode" or "EditMode". An
+    ''' AccessType of "FileManager" also locks the matter and contact fields.
+    ''' </summary>
+    Public Sub New(ByVal fmiNumber As Integer, ByVal bReadOnly As Boolean, ByVal AccessType As String)
+
+        ' This call is required by the designer.
+        InitializeComponent()
+
+        ' Add any initialization after the InitializeComponent() call.
+        _number = fmiNumber
+        ' Only this constructor sets _IsEdit. The view-mode constructor leaves it False.
+        _IsEdit = True
+        ' mbLoading is True only while the record is fetched and the attachments are bound. It
+        ' is cleared before the mode and access settings below are applied.
+        mbLoading = True
+        FetchFileItemByNumber()
+        ' For an Integer, Nothing means 0, so the attachment grid is bound only when _ActionID
+        ' is non-zero after the fetch. Otherwise the grid is left unbound.
+        If _ActionID <> Nothing Then
+            DiaryAttachmentgridbind(_ActionID)
+        End If
+        mbLoading = False
+
+        txtItemCode.IsEnabled = False
+        ' Caps a typed matter code at MatterCodeSize characters.
+        txtMatterCode.MaxLength = MatterCodeSize
+
+        If (bReadOnly) Then
+            ' _ViewMode always matches the string passed to SetVisibilityTabs.
+            _ViewMode = "ViewMode"
+            Call SetVisibilityTabs("ViewMode")
+        Else
+            _ViewMode = "EditMode"
+            Call SetVisibilityTabs("EditMode")
+        End If
+
+        ' This needs an exact string match on "FileManager". Any other AccessType leaves the
+        ' matter and contact controls enabled. It runs after SetVisibilityTabs, so these three
+        ' controls end up disabled whatever that call set.
+        If (AccessType = "FileManager") Then
+            txtMatterCode.IsEnabled = False
+            btnMatterCodeClear.IsEnabled = False
+            btnSelectContact.IsEnabled = False
+        End If
+
+        ' The document processor is created only after the fetch and the attachment bind, so
+        ' it is still Nothing while those two run in this constructor.
+        moDocumentProcessor = New DocumentProcessor
+        moDocumentProcessor.OwnerWindow = Me
+        moDocumentProcessor.msTempFolder = CreateATempFolder(False)
+
+        ' This is set after SetVisibilityTabs, so the attachments tab shows in every mode,
+        ' read-only included.
+        tabAttachment.Visibility = System.Windows.Visibility.Visible
+    End Sub
+
+    ''' <summary>
+    ''' Opens the item in whatever view-mode string the caller gives and passes it straight to
+    ''' SetVisibilityTabs. Unlike the other constructor, it binds no attachments, leaves the
+    ''' item code enabled and applies no FileManager lock.
+    ''' </summary>
+    Public Sub New(ByVal fmiNumber As Integer, ByVal ViewMode As String)
+        ' This call is required by the designer.
+        InitializeComponent()
+
+        ' Add any initialization after the InitializeComponent() call.
+        _number = fmiNumber
+        ' This holds the raw view-mode string given to this constructor. The other constructor
+        ' never sets it, so there it stays Nothing.
+        _IsHistory = ViewMode
+        mbLoading = True
+        FetchFileItemByNumber()
+        mbLoading = False
+        ' This uses the same matter code cap as the other constructor. Here it is applied
+        ' after the fetch has already filled the field.
+        txtMatterCode.MaxLength = MatterCodeSize
+        _ViewMode = ViewMode
+        Call SetVisibilityTabs(ViewMode)
+
+        moDocumentProcessor = New DocumentProcessor
+        moDocumentProcessor.OwnerWindow = Me
+        moDocumentProcessor.msTempFolder = CreateATempFolder(False)
+        tabAttachment.Visibility = System.Windows.Visibility.Visible
+    End Sub
+End Class

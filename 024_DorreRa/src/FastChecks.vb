@@ -1,0 +1,112 @@
+Imports System.Windows.Threading
+Imports System.Threading
+''' <summary>
+''' Runs existence checks on a separate thread, so a slow network path cannot hold the caller longer
+''' than Timeout.
+''' </summary>
+Friend Class FastChecks
+    Public Shared mbExists As Boolean
+    ''' <summary>
+    ''' Milliseconds. 10000 means Join waits 10 seconds.
+    ''' </summary>
+    Public Shared Timeout As Integer = 10000
+
+    Public Shared Function FastFileExists(ByVal path As String) As Boolean
+
+        ' Reset before each check, so a True left by an earlier call is not returned.
+        mbExists = False
+        Dim t As Thread = Nothing
+        Try
+            t = New Thread(Sub() CheckFileFunction(path))
+        Catch ex As Exception
+        End Try
+        If t Is Nothing Then
+            Return False
+        End If
+        Try
+            ' Must come before Start, because the apartment state cannot change once the thread
+            ' runs.
+            t.SetApartmentState(ApartmentState.STA)
+        Catch ex As Exception
+            Return False
+        End Try
+        Try
+            t.Start()
+        Catch ex As Exception
+        End Try
+        Dim bStarted As Boolean = True
+        Try
+            ' Join returns False if the check is still running after Timeout. If Join throws,
+            ' bStarted stays True and the current mbExists is returned.
+            bStarted = t.Join(Timeout)
+        Catch ex As Exception
+        End Try
+        If bStarted = False Then
+            Try
+                ' A timed-out check always reports False, whether or not Abort succeeds.
+                t.Abort()
+            Catch ex As Exception
+                Return False
+            End Try
+        Else
+            Return mbExists
+        End If
+        Return False
+
+    End Function
+    Private Shared Function CheckFileFunction(ByVal path As String) As Boolean
+        mbExists = False
+        Try
+            ' Any exception from the check counts as the file not existing.
+            mbExists = KHNetworkSecurity.NetworkSecurity.FileExists(path)
+        Catch ex As Exception
+        End Try
+        Return mbExists
+    End Function
+    Public Shared Function FastDirectoryExists(ByVal path As String) As Boolean
+        mbExists = False
+        Dim t As Thread = Nothing
+        Try
+            t = New Thread(Sub() CheckDirectoryFunction(path))
+        Catch ex As Exception
+        End Try
+        If t Is Nothing Then
+            Return False
+        End If
+        Try
+            t.SetApartmentState(ApartmentState.STA)
+        Catch ex As Exception
+            Return False
+        End Try
+        Try
+            t.Start()
+        Catch ex As Exception
+        End Try
+        Dim bStarted As Boolean = True
+        Try
+            bStarted = t.Join(Timeout)
+        Catch ex As Exception
+        End Try
+        If bStarted = False Then
+            Try
+                t.Abort()
+            Catch ex As Exception
+                Return False
+            End Try
+        Else
+            Return mbExists
+        End If
+        Return False
+    End Function
+    Private Shared Function CheckDirectoryFunction(ByVal path As String) As Boolean
+        mbExists = False
+        Try
+            ' Any exception from the check counts as the folder not existing.
+            mbExists = KHNetworkSecurity.NetworkSecurity.DirectoryExists(path)
+        Catch ex As Exception
+        End Try
+        Return mbExists
+    End Function
+
+
+End Class

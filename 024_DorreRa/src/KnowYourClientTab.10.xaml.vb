@@ -1,0 +1,4 @@
+Partial Public Class KnowYourClientTab
+    Inherits System.Windows.Controls.UserControl
+
+End Class

@@ -1,0 +1,5 @@
+Partial Public Class MatterDetailsWindow
+    Inherits System.Windows.Window
+    Implements ICenterForm, IDialog
+
+End Class

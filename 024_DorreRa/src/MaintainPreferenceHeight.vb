@@ -1,0 +1,8 @@
+Public Class MaintainPreferenceHeight
+
+    ''' <summary>
+    ''' Holds a reference to a parent window and nothing else.
+    ''' </summary>
+    Public Property oWindow As ParentWindow
+
+End Class

@@ -1,0 +1,918 @@
+Option Explicit On
+'''<summary>
+'''MyOverviewLink
+'''</summary>
+<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
+Partial Public Class MyOverviewLink
+    Inherits System.Windows.Controls.UserControl
+    Implements ICenterForm, IDisposable
+
+    ''' <summary>
+    ''' Dim at class level makes this field Private to the class. As an Integer it starts at 0 until
+    ''' something assigns it. It holds whole numbers only, within the Int32 range.
+    ''' </summary>
+    Dim timeBudgetYTD As Integer
+    ''' <summary>
+    ''' Boolean fields start as False, so a newly built control counts as not yet disposed. Once
+    ''' set, it should stay True for the life of the instance. The IDisposable contract lets callers
+    ''' invoke Dispose more than once, and later calls must neither throw nor release anything a
+    ''' second time.
+    ''' </summary>
+    Private disposedValue As Boolean ' To detect redundant calls
+
+    '''<summary>
+    '''grdMainGrid Name Field
+    '''</summary>
+    Friend WithEvents grdMainGrid As System.Windows.Controls.Grid
+    
+    '''<summary>
+    '''RootGroup Name Field
+    '''</summary>
+    Friend WithEvents RootGroup As DevExpress.Xpf.Docking.LayoutGroup
+    
+    '''<summary>
+    '''chartGroup Name Field
+    '''</summary>
+    Friend WithEvents chartGroup As DevExpress.Xpf.Docking.LayoutGroup
+    
+    '''<summary>
+    '''tabbedGroupGraphs Name Field
+    '''</summary>
+    Friend WithEvents tabbedGroupGraphs As DevExpress.Xpf.Docking.TabbedGroup
+    
+    '''<summary>
+    '''panelTimeMonthDE Name Field
+    '''</summary>
+    Friend WithEvents panelTimeMonthDE As DevExpress.Xpf.Docking.LayoutPanel
+    
+    '''<summary>
+    '''chartTimeMonthDE Name Field
+    '''</summary>
+    Friend WithEvents chartTimeMonthDE As DevExpress.Xpf.Charts.ChartControl
+    
+    '''<summary>
+    '''xydTimeMonthDE Name Field
+    '''</summary>
+    Friend WithEvents xydTimeMonthDE As DevExpress.Xpf.Charts.XYDiagram2D
+    
+    '''<summary>
+    '''sbs2dTimeMonthDE Name Field
+    '''</summary>
+    Friend WithEvents sbs2dTimeMonthDE As DevExpress.Xpf.Charts.BarSideBySideSeries2D
+    
+    '''<summary>
+    '''seriesLabelTimeMonthDE Name Field
+    '''</summary>
+    Friend WithEvents seriesLabelTimeMonthDE As DevExpress.Xpf.Charts.SeriesLabel
+    
+    '''<summary>
+    '''q3dModelTimeMonthDE Name Field
+    '''</summary>
+    Friend WithEvents q3dModelTimeMonthDE As DevExpress.Xpf.Charts.Quasi3DBar2DModel
+    
+    '''<summary>
+    '''spTimeMonthDETarget Name Field
+    '''</summary>
+    Friend WithEvents spTimeMonthDETarget As DevExpress.Xpf.Charts.SeriesPoint
+    
+    '''<summary>
+    '''spTimeMonthDEValue Name Field
+    '''</summary>
+    Friend WithEvents spTimeMonthDEValue As DevExpress.Xpf.Charts.SeriesPoint
+    
+    '''<summary>
+    '''spTimeMonthDEAvg Name Field
+    '''</summary>
+    Friend WithEvents spTimeMonthDEAvg As DevExpress.Xpf.Charts.SeriesPoint
+    
+    '''<summary>
+    '''panelTimeYearDE Name Field
+    '''</summary>
+    Friend WithEvents panelTimeYearDE As DevExpress.Xpf.Docking.LayoutPanel
+    
+    '''<summary>
+    '''chartTimeYearDE Name Field
+    '''</summary>
+    Friend WithEvents chartTimeYearDE As DevExpress.Xpf.Charts.ChartControl
+    
+    '''<summary>
+    '''xydTimeYearDE Name Field
+    '''</summary>
+    Friend WithEvents xydTimeYearDE As DevExpress.Xpf.Charts.XYDiagram2D
+    
+    '''<summary>
+    '''sbs2dTimeYearDE Name Field
+    '''</summary>
+    Friend WithEvents sbs2dTimeYearDE As DevExpress.Xpf.Charts.BarSideBySideSeries2D
+    
+    '''<summary>
+    '''seriesLabelTimeYearDE Name Field
+    '''</summary>
+    Friend WithEvents seriesLabelTimeYearDE As DevExpress.Xpf.Charts.SeriesLabel
+    
+    '''<summary>
+    '''q3dModelTimeYearDE Name Field
+    '''</summary>
+    Friend WithEvents q3dModelTimeYearDE As DevExpress.Xpf.Charts.Quasi3DBar2DModel
+    
+    '''<summary>
+    '''spTimeYearDETarget Name Field
+    '''</summary>
+    Friend WithEvents spTimeYearDETarget As DevExpress.Xpf.Charts.SeriesPoint
+    
+    '''<summary>
+    '''spTimeYearDEValue Name Field
+    '''</summary>
+    Friend WithEvents spTimeYearDEValue As DevExpress.Xpf.Charts.SeriesPoint
+    
+    '''<summary>
+    '''spTimeYearDEAvg Name Field
+    '''</summary>
+    Friend WithEvents spTimeYearDEAvg As DevExpress.Xpf.Charts.SeriesPoint
+    
+    '''<summary>
+    '''panelFeesMonthDE Name Field
+    '''</summary>
+    Friend WithEvents panelFeesMonthDE As DevExpress.Xpf.Docking.LayoutPanel
+    
+    '''<summary>
+    '''chartFeesMonthDE Name Field
+    '''</summary>
+    Friend WithEvents chartFeesMonthDE As DevExpress.Xpf.Charts.ChartControl
+    
+    '''<summary>
+    '''xydFeesMonthDE Name Field
+    '''</summary>
+    Friend WithEvents xydFeesMonthDE As DevExpress.Xpf.Charts.XYDiagram2D
+    
+    '''<summary>
+    '''sbs2dFeesMonthDE Name Field
+    '''</summary>
+    Friend WithEvents sbs2dFeesMonthDE As DevExpress.Xpf.Charts.BarSideBySideSeries2D
+    
+    '''<summary>
+    '''seriesLabelFeesMonthDE Name Field
+    '''</summary>
+    Friend WithEvents seriesLabelFeesMonthDE As DevExpress.Xpf.Charts.SeriesLabel
+    
+    '''<summary>
+    '''q3dModelFeesMonthDE Name Field
+    '''</summary>
+    Friend WithEvents q3dModelFeesMonthDE As DevExpress.Xpf.Charts.Quasi3DBar2DModel
+    
+    '''<summary>
+    '''spFeesMonthDETarget Name Field
+    '''</summary>
+    Friend WithEvents spFeesMonthDETarget As DevExpress.Xpf.Charts.SeriesPoint
+    
+    '''<summary>
+    '''spFeesMonthDEIssued Name Field
+    '''</summary>
+    Friend WithEvents spFeesMonthDEIssued As DevExpress.Xpf.Charts.SeriesPoint
+    
+    '''<summary>
+    '''panelFeesYearDE Name Field
+    '''</summary>
+    Friend WithEvents panelFeesYearDE As DevExpress.Xpf.Docking.LayoutPanel
+    
+    '''<summary>
+    '''chartFeesYearDE Name Field
+    '''</summary>
+    Friend WithEvents chartFeesYearDE As DevExpress.Xpf.Charts.ChartControl
+    
+    '''<summary>
+    '''xydFeesYearDE Name Field
+    '''</summary>
+    Friend WithEvents xydFeesYearDE As DevExpress.Xpf.Charts.XYDiagram2D
+    
+    '''<summary>
+    '''sbs2dFeesYearDE Name Field
+    '''</summary>
+    Friend WithEvents sbs2dFeesYearDE As DevExpress.Xpf.Charts.BarSideBySideSeries2D
+    
+    '''<summary>
+    '''seriesLabelYearDE Name Field
+    '''</summary>
+    Friend WithEvents seriesLabelYearDE As DevExpress.Xpf.Charts.SeriesLabel
+    
+    '''<summary>
+    '''q3dModelFeesYearDE Name Field
+    '''</summary>
+    Friend WithEvents q3dModelFeesYearDE As DevExpress.Xpf.Charts.Quasi3DBar2DModel
+    
+    '''<summary>
+    '''spFeesYearDETarget Name Field
+    '''</summary>
+    Friend WithEvents spFeesYearDETarget As DevExpress.Xpf.Charts.SeriesPoint
+    
+    '''<summary>
+    '''spFeesYearDEYTD Name Field
+    '''</summary>
+    Friend WithEvents spFeesYearDEYTD As DevExpress.Xpf.Charts.SeriesPoint
+    
+    '''<summary>
+    '''spFeesYearDEPrior Name Field
+    '''</summary>
+    Friend WithEvents spFeesYearDEPrior As DevExpress.Xpf.Charts.SeriesPoint
+    
+    '''<summary>
+    '''TaskGroup Name Field
+    '''</summary>
+    Friend WithEvents TaskGroup As DevExpress.Xpf.Docking.LayoutGroup
+    
+    '''<summary>
+    '''panePerformance Name Field
+    '''</summary>
+    Friend WithEvents panePerformance As DevExpress.Xpf.Docking.LayoutPanel
+    
+    '''<summary>
+    '''scrollPerformance Name Field
+    '''</summary>
+    Friend WithEvents scrollPerformance As System.Windows.Controls.ScrollViewer
+    
+    '''<summary>
+    '''gridPerformance Name Field
+    '''</summary>
+    Friend WithEvents gridPerformance As System.Windows.Controls.Grid
+    
+    '''<summary>
+    '''gridPerformanceRow1 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow1 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceRow2 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow2 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceRow3 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow3 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceRow4 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow4 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceRow5 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow5 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceRow6 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow6 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceRow7 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow7 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceRow8 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow8 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceRow9 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow9 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceRow10 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow10 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceRow11 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow11 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceRow12 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow12 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceRow13 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow13 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceRow14 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow14 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceRow15 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow15 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceRow16 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow16 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceRow17 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow17 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceRow18 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow18 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceRow19 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow19 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceRow20 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow20 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceRow21 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow21 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceRow22 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceRow22 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridPerformanceCol1 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceCol1 As System.Windows.Controls.ColumnDefinition
+    
+    '''<summary>
+    '''gridPerformanceCol2 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceCol2 As System.Windows.Controls.ColumnDefinition
+    
+    '''<summary>
+    '''gridPerformanceCol3 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceCol3 As System.Windows.Controls.ColumnDefinition
+    
+    '''<summary>
+    '''gridPerformanceCol4 Name Field
+    '''</summary>
+    Friend WithEvents gridPerformanceCol4 As System.Windows.Controls.ColumnDefinition
+    
+    '''<summary>
+    '''tbCurrentHeader Name Field
+    '''</summary>
+    Friend WithEvents tbCurrentHeader As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbTargetHeader Name Field
+    '''</summary>
+    Friend WithEvents tbTargetHeader As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbtimedaybook Name Field
+    '''</summary>
+    Friend WithEvents tbtimedaybook As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbtimedaybookvalue Name Field
+    '''</summary>
+    Friend WithEvents tbtimedaybookvalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''pbTimeDayBook Name Field
+    '''</summary>
+    Friend WithEvents pbTimeDayBook As DevExpress.Xpf.Editors.ProgressBarEdit
+    
+    '''<summary>
+    '''tbTimeDayBookTarget Name Field
+    '''</summary>
+    Friend WithEvents tbTimeDayBookTarget As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbtimedaybookweek Name Field
+    '''</summary>
+    Friend WithEvents tbtimedaybookweek As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbtimedaybookweekvalue Name Field
+    '''</summary>
+    Friend WithEvents tbtimedaybookweekvalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''pbTimethisWeek Name Field
+    '''</summary>
+    Friend WithEvents pbTimethisWeek As DevExpress.Xpf.Editors.ProgressBarEdit
+    
+    '''<summary>
+    '''tbTimeWeekTarget Name Field
+    '''</summary>
+    Friend WithEvents tbTimeWeekTarget As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbtimedaybookmonth Name Field
+    '''</summary>
+    Friend WithEvents tbtimedaybookmonth As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbtimedaybookmonthvalue Name Field
+    '''</summary>
+    Friend WithEvents tbtimedaybookmonthvalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''pbTimethisMonth Name Field
+    '''</summary>
+    Friend WithEvents pbTimethisMonth As DevExpress.Xpf.Editors.ProgressBarEdit
+    
+    '''<summary>
+    '''tbTimeMonthTarget Name Field
+    '''</summary>
+    Friend WithEvents tbTimeMonthTarget As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbtimedaybookyear Name Field
+    '''</summary>
+    Friend WithEvents tbtimedaybookyear As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbtimedaybookyearvalue Name Field
+    '''</summary>
+    Friend WithEvents tbtimedaybookyearvalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''pbTimethisYear Name Field
+    '''</summary>
+    Friend WithEvents pbTimethisYear As DevExpress.Xpf.Editors.ProgressBarEdit
+    
+    '''<summary>
+    '''tbTimeYearTarget Name Field
+    '''</summary>
+    Friend WithEvents tbTimeYearTarget As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbAdminTimeMonth Name Field
+    '''</summary>
+    Friend WithEvents tbAdminTimeMonth As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbAdminTimeMonthValue Name Field
+    '''</summary>
+    Friend WithEvents tbAdminTimeMonthValue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbAdminTimeYear Name Field
+    '''</summary>
+    Friend WithEvents tbAdminTimeYear As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbAdminTimeYearValue Name Field
+    '''</summary>
+    Friend WithEvents tbAdminTimeYearValue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''borderPerformance1 Name Field
+    '''</summary>
+    Friend WithEvents borderPerformance1 As System.Windows.Controls.Border
+    
+    '''<summary>
+    '''tbfeesissuedcurmonth Name Field
+    '''</summary>
+    Friend WithEvents tbfeesissuedcurmonth As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbfeesissuedcurmonthvalue Name Field
+    '''</summary>
+    Friend WithEvents tbfeesissuedcurmonthvalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''pbFeeIssuedCurrentMonth Name Field
+    '''</summary>
+    Friend WithEvents pbFeeIssuedCurrentMonth As DevExpress.Xpf.Editors.ProgressBarEdit
+    
+    '''<summary>
+    '''tbFeesMonthTarget Name Field
+    '''</summary>
+    Friend WithEvents tbFeesMonthTarget As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbfeesissuedlastmonth Name Field
+    '''</summary>
+    Friend WithEvents tbfeesissuedlastmonth As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbfeesissuedlastmonthvalue Name Field
+    '''</summary>
+    Friend WithEvents tbfeesissuedlastmonthvalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''pbFeesIssuedLastMonth Name Field
+    '''</summary>
+    Friend WithEvents pbFeesIssuedLastMonth As DevExpress.Xpf.Editors.ProgressBarEdit
+    
+    '''<summary>
+    '''tbFeesLastMonthTarget Name Field
+    '''</summary>
+    Friend WithEvents tbFeesLastMonthTarget As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbfeesissuedyeartodate Name Field
+    '''</summary>
+    Friend WithEvents tbfeesissuedyeartodate As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbfeesissuedyeartodatevalue Name Field
+    '''</summary>
+    Friend WithEvents tbfeesissuedyeartodatevalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''pbFeesIssuedYTD Name Field
+    '''</summary>
+    Friend WithEvents pbFeesIssuedYTD As DevExpress.Xpf.Editors.ProgressBarEdit
+    
+    '''<summary>
+    '''tbFeesYTDTarget Name Field
+    '''</summary>
+    Friend WithEvents tbFeesYTDTarget As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbFeesIssuedLastYTD Name Field
+    '''</summary>
+    Friend WithEvents tbFeesIssuedLastYTD As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbFeesIssuedLastYTDValue Name Field
+    '''</summary>
+    Friend WithEvents tbFeesIssuedLastYTDValue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''pbFeesIssuedLastYTD Name Field
+    '''</summary>
+    Friend WithEvents pbFeesIssuedLastYTD As DevExpress.Xpf.Editors.ProgressBarEdit
+    
+    '''<summary>
+    '''tbFeesLastYTDTarget Name Field
+    '''</summary>
+    Friend WithEvents tbFeesLastYTDTarget As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbFeesIssuedLastYear Name Field
+    '''</summary>
+    Friend WithEvents tbFeesIssuedLastYear As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbFeesIssuedLastYearValue Name Field
+    '''</summary>
+    Friend WithEvents tbFeesIssuedLastYearValue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''pbFeesIssuedLastYear Name Field
+    '''</summary>
+    Friend WithEvents pbFeesIssuedLastYear As DevExpress.Xpf.Editors.ProgressBarEdit
+    
+    '''<summary>
+    '''tbFeesLastYearTarget Name Field
+    '''</summary>
+    Friend WithEvents tbFeesLastYearTarget As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''borderPerformance2 Name Field
+    '''</summary>
+    Friend WithEvents borderPerformance2 As System.Windows.Controls.Border
+    
+    '''<summary>
+    '''tbOsinvoice Name Field
+    '''</summary>
+    Friend WithEvents tbOsinvoice As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbOsinvoicevalue Name Field
+    '''</summary>
+    Friend WithEvents tbOsinvoicevalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''pbOInvoice Name Field
+    '''</summary>
+    Friend WithEvents pbOInvoice As DevExpress.Xpf.Editors.ProgressBarEdit
+    
+    '''<summary>
+    '''tbOSInvoiceTarget Name Field
+    '''</summary>
+    Friend WithEvents tbOSInvoiceTarget As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbWIP Name Field
+    '''</summary>
+    Friend WithEvents tbWIP As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbWIPvalue Name Field
+    '''</summary>
+    Friend WithEvents tbWIPvalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''pbCurrentWIP Name Field
+    '''</summary>
+    Friend WithEvents pbCurrentWIP As DevExpress.Xpf.Editors.ProgressBarEdit
+    
+    '''<summary>
+    '''tbCurrentWIPTarget Name Field
+    '''</summary>
+    Friend WithEvents tbCurrentWIPTarget As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbDraftInvoice Name Field
+    '''</summary>
+    Friend WithEvents tbDraftInvoice As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbDraftInvoicevalue Name Field
+    '''</summary>
+    Friend WithEvents tbDraftInvoicevalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''pbDraftInvoice Name Field
+    '''</summary>
+    Friend WithEvents pbDraftInvoice As DevExpress.Xpf.Editors.ProgressBarEdit
+    
+    '''<summary>
+    '''tbDraftInvoiceTarget Name Field
+    '''</summary>
+    Friend WithEvents tbDraftInvoiceTarget As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbOsfees Name Field
+    '''</summary>
+    Friend WithEvents tbOsfees As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbOsfeesvalue Name Field
+    '''</summary>
+    Friend WithEvents tbOsfeesvalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbdebtordays Name Field
+    '''</summary>
+    Friend WithEvents tbdebtordays As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbdebtordaysvalue Name Field
+    '''</summary>
+    Friend WithEvents tbdebtordaysvalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''borderPerformance3 Name Field
+    '''</summary>
+    Friend WithEvents borderPerformance3 As System.Windows.Controls.Border
+    
+    '''<summary>
+    '''tboutlaybalance Name Field
+    '''</summary>
+    Friend WithEvents tboutlaybalance As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tboutlaybalancevalue Name Field
+    '''</summary>
+    Friend WithEvents tboutlaybalancevalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tblockup Name Field
+    '''</summary>
+    Friend WithEvents tblockup As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tblockupvalue Name Field
+    '''</summary>
+    Friend WithEvents tblockupvalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''paneCaseAlert Name Field
+    '''</summary>
+    Friend WithEvents paneCaseAlert As DevExpress.Xpf.Docking.LayoutPanel
+    
+    '''<summary>
+    '''scrollCaseInfo Name Field
+    '''</summary>
+    Friend WithEvents scrollCaseInfo As System.Windows.Controls.ScrollViewer
+    
+    '''<summary>
+    '''gridCaseInfo Name Field
+    '''</summary>
+    Friend WithEvents gridCaseInfo As System.Windows.Controls.Grid
+    
+    '''<summary>
+    '''rowOpenMatters Name Field
+    '''</summary>
+    Friend WithEvents rowOpenMatters As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''rowDormantMatters Name Field
+    '''</summary>
+    Friend WithEvents rowDormantMatters As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''rowEffectivelyComplete Name Field
+    '''</summary>
+    Friend WithEvents rowEffectivelyComplete As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''rowCasesExpInvPassed Name Field
+    '''</summary>
+    Friend WithEvents rowCasesExpInvPassed As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''rowNoEstFee Name Field
+    '''</summary>
+    Friend WithEvents rowNoEstFee As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''rowApproachEstFee Name Field
+    '''</summary>
+    Friend WithEvents rowApproachEstFee As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''rowApproachLockup Name Field
+    '''</summary>
+    Friend WithEvents rowApproachLockup As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''rowRequireAML Name Field
+    '''</summary>
+    Friend WithEvents rowRequireAML As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''rowNoEstGiven Name Field
+    '''</summary>
+    Friend WithEvents rowNoEstGiven As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''gridCaseInfoCol1 Name Field
+    '''</summary>
+    Friend WithEvents gridCaseInfoCol1 As System.Windows.Controls.ColumnDefinition
+    
+    '''<summary>
+    '''gridCaseInfoCol2 Name Field
+    '''</summary>
+    Friend WithEvents gridCaseInfoCol2 As System.Windows.Controls.ColumnDefinition
+    
+    '''<summary>
+    '''borderCaseInfo1 Name Field
+    '''</summary>
+    Friend WithEvents borderCaseInfo1 As System.Windows.Controls.Border
+    
+    '''<summary>
+    '''tbopenmatter Name Field
+    '''</summary>
+    Friend WithEvents tbopenmatter As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbopenmattervalue Name Field
+    '''</summary>
+    Friend WithEvents tbopenmattervalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''borderCaseInfo2 Name Field
+    '''</summary>
+    Friend WithEvents borderCaseInfo2 As System.Windows.Controls.Border
+    
+    '''<summary>
+    '''tbdormatmatter Name Field
+    '''</summary>
+    Friend WithEvents tbdormatmatter As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''tbdormatmattervalue Name Field
+    '''</summary>
+    Friend WithEvents tbdormatmattervalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''borderCaseInfo3 Name Field
+    '''</summary>
+    Friend WithEvents borderCaseInfo3 As System.Windows.Controls.Border
+    
+    '''<summary>
+    '''tbEffectivelyCompletedvalue Name Field
+    '''</summary>
+    Friend WithEvents tbEffectivelyCompletedvalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''borderCaseInfo4 Name Field
+    '''</summary>
+    Friend WithEvents borderCaseInfo4 As System.Windows.Controls.Border
+    
+    '''<summary>
+    '''tbexpeddatevalue Name Field
+    '''</summary>
+    Friend WithEvents tbexpeddatevalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''borderCaseInfo5 Name Field
+    '''</summary>
+    Friend WithEvents borderCaseInfo5 As System.Windows.Controls.Border
+    
+    '''<summary>
+    '''tbnoestgivenvalue Name Field
+    '''</summary>
+    Friend WithEvents tbnoestgivenvalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''borderCaseInfo6 Name Field
+    '''</summary>
+    Friend WithEvents borderCaseInfo6 As System.Windows.Controls.Border
+    
+    '''<summary>
+    '''tbappestfeevalue Name Field
+    '''</summary>
+    Friend WithEvents tbappestfeevalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''borderCaseInfo7 Name Field
+    '''</summary>
+    Friend WithEvents borderCaseInfo7 As System.Windows.Controls.Border
+    
+    '''<summary>
+    '''tbcaselockupvalue Name Field
+    '''</summary>
+    Friend WithEvents tbcaselockupvalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''borderCaseInf8 Name Field
+    '''</summary>
+    Friend WithEvents borderCaseInf8 As System.Windows.Controls.Border
+    
+    '''<summary>
+    '''tbMoneyLaunderingchecksvalue Name Field
+    '''</summary>
+    Friend WithEvents tbMoneyLaunderingchecksvalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''borderCaseInfo9 Name Field
+    '''</summary>
+    Friend WithEvents borderCaseInfo9 As System.Windows.Controls.Border
+    
+    '''<summary>
+    '''tbnoestimategivenvalue Name Field
+    '''</summary>
+    Friend WithEvents tbnoestimategivenvalue As System.Windows.Controls.TextBlock
+    
+    '''<summary>
+    '''paneTaskAlert Name Field
+    '''</summary>
+    Friend WithEvents paneTaskAlert As DevExpress.Xpf.Docking.LayoutPanel
+    
+    '''<summary>
+    '''scrollTaskAlert Name Field
+    '''</summary>
+    Friend WithEvents scrollTaskAlert As System.Windows.Controls.ScrollViewer
+    
+    '''<summary>
+    '''gridTaskAlert Name Field
+    '''</summary>
+    Friend WithEvents gridTaskAlert As System.Windows.Controls.Grid
+    
+    '''<summary>
+    '''rowOverdueTasks Name Field
+    '''</summary>
+    Friend WithEvents rowOverdueTasks As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''rowOutstandTasks Name Field
+    '''</summary>
+    Friend WithEvents rowOutstandTasks As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''rowCriticalTasks Name Field
+    '''</summary>
+    Friend WithEvents rowCriticalTasks As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''rowCourtDates Name Field
+    '''</summary>
+    Friend WithEvents rowCourtDates As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''rowHighPriorityTasks Name Field
+    '''</summary>
+    Friend WithEvents rowHighPriorityTasks As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''rowPhoneMessage Name Field
+    '''</summary>
+    Friend WithEvents rowPhoneMessage As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''rowLineBreak1 Name Field
+    '''</summary>
+    Friend WithEvents rowLineBreak1 As System.Windows.Controls.RowDefinition
+    
+    '''<summary>
+    '''rowUndertakings Name Field
+    '''</summary>
+    Friend WithEvents rowUndertakings As System.Windows.Controls.RowDefinition
+    
+End Class

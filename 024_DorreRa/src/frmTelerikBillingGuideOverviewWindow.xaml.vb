@@ -1,0 +1,4 @@
+Partial Public Class BillingGuideWindow
+    Inherits System.Windows.Window
+
+End Class

@@ -1,0 +1,8 @@
+Partial Public Class BillingGuideWindow
+    Inherits System.Windows.Window
+
+#Region "Controls"
+
+#End Region
+
+End Class
