@@ -18,9 +18,22 @@ Public Class AzureFunctions
     ''' </summary>
     Public Shared Property AccountName As String
     Public Shared Property AccountKey As String
+
+    ''' <summary>
+    ''' When set (a local storage emulator, e.g. http://127.0.0.1:10000/devstoreaccount1), the
+    ''' connection string names this blob endpoint; when empty it names the public Azure cloud.
+    ''' </summary>
+    Public Shared Property BlobEndpoint As String
 #End Region
 
 #Region "Helper Routines"
+
+    Private Shared Function BuildConnectionString() As String
+        If String.IsNullOrEmpty(BlobEndpoint) Then
+            Return String.Format("DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net", AccountName, AccountKey)
+        End If
+        Return String.Format("DefaultEndpointsProtocol=http;AccountName={0};AccountKey={1};BlobEndpoint={2}", AccountName, AccountKey, BlobEndpoint)
+    End Function
 
     ''' <summary>
     ''' Any exception, such as a network or authorization failure, is reported as False. Callers
@@ -67,7 +80,7 @@ Public Class AzureFunctions
             ' Each call builds the account, client and container reference afresh from the shared
             ' properties; nothing is kept between calls. The fixed EndpointSuffix targets the
             ' public Azure cloud over HTTPS.
-            connectionString = String.Format("DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net", AccountName, AccountKey)
+            connectionString = BuildConnectionString()
             Dim oQ As CloudStorageAccount = Nothing
             Dim nTries As Integer = 3
             While (nTries > 0)
@@ -243,7 +256,7 @@ Public Class AzureFunctions
 
             Dim connectionString As String
 
-            connectionString = String.Format("DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net", AccountName, AccountKey)
+            connectionString = BuildConnectionString()
             Dim oQ As CloudStorageAccount = Nothing
             Dim nTries As Integer = 3
             While (nTries > 0)
@@ -426,7 +439,7 @@ Public Class AzureFunctions
 
             Dim connectionString As String
 
-            connectionString = String.Format("DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net", AccountName, AccountKey)
+            connectionString = BuildConnectionString()
             Dim oQ As CloudStorageAccount = Nothing
             Dim nTries As Integer = 3
             While (nTries > 0)
@@ -768,7 +781,7 @@ Public Class AzureFunctions
 
             Dim connectionString As String
 
-            connectionString = String.Format("DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net", AccountName, AccountKey)
+            connectionString = BuildConnectionString()
             Dim oQ As CloudStorageAccount = Nothing
             Dim nTries As Integer = 3
             While (nTries > 0)
@@ -1100,7 +1113,7 @@ Public Class AzureFunctions
 
             Dim connectionString As String
 
-            connectionString = String.Format("DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net", AccountName, AccountKey)
+            connectionString = BuildConnectionString()
             Dim oQ As CloudStorageAccount = Nothing
             Dim nTries As Integer = 3
             While (nTries > 0)
@@ -1372,7 +1385,7 @@ Public Class AzureFunctions
 
             Dim connectionString As String
 
-            connectionString = String.Format("DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net", AccountName, AccountKey)
+            connectionString = BuildConnectionString()
 
             Try
                 ' FileShare.ReadWrite lets the file be read while another program still has it
@@ -1682,7 +1695,7 @@ Public Class AzureFunctions
 
             Dim connectionString As String
 
-            connectionString = String.Format("DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net", AccountName, AccountKey)
+            connectionString = BuildConnectionString()
             Dim oQ As CloudStorageAccount = Nothing
             Dim nTries As Integer = 3
             While (nTries > 0)
@@ -1903,6 +1916,7 @@ Public Class AzureFunctions
     Public Enum FileTimeValue
         CreationTime = 0
         LastWriteTime = 1
+        LastWriteTimeUtc = 2
     End Enum
 
     ''' <summary>
@@ -1923,7 +1937,7 @@ Public Class AzureFunctions
 
             Dim connectionString As String
 
-            connectionString = String.Format("DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net", AccountName, AccountKey)
+            connectionString = BuildConnectionString()
 
             Dim oQ As CloudStorageAccount = Nothing
             Dim nTries As Integer = 3
@@ -2096,7 +2110,7 @@ Public Class AzureFunctions
                     ' time. The entry holds the source file's write time at upload; the server
                     ' time reflects when the upload happened. The server time is used when the
                     ' entry is missing, cannot be parsed, or parses to DateTime.MinValue.
-                    Case FileTimeValue.LastWriteTime
+                    Case FileTimeValue.LastWriteTime, FileTimeValue.LastWriteTimeUtc
                         Try
                             Dim sLastModified As String = String.Empty
 
@@ -2133,6 +2147,7 @@ Public Class AzureFunctions
                             dResult = oBlockBlob.Properties.LastModified.Value.DateTime
                         End Try
                 End Select
+                If nValue = FileTimeValue.LastWriteTimeUtc Then dResult = dResult.ToUniversalTime()
 
             Catch ex As Exception
                 oResult.ErrorCode = AzureResult.AzureResultCode.BlockBlobFailure
@@ -2175,7 +2190,7 @@ Public Class AzureFunctions
 
             Dim connectionString As String
 
-            connectionString = String.Format("DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net", AccountName, AccountKey)
+            connectionString = BuildConnectionString()
             Dim oQ As CloudStorageAccount = Nothing
             Dim nTries As Integer = 3
             While (nTries > 0)
@@ -2263,7 +2278,7 @@ Public Class AzureFunctions
 
             Dim connectionString As String
 
-            connectionString = String.Format("DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net", AccountName, AccountKey)
+            connectionString = BuildConnectionString()
             Dim oQ As CloudStorageAccount = Nothing
             Dim nTries As Integer = 3
             While (nTries > 0)
