@@ -3,7 +3,7 @@
 ''' through System.IO. A copy runs in blocks and asks its listeners, through the stopwatch events, how
 ''' long it has taken; a listener that answers StopCopyAfterMilliseconds or more ends it.
 ''' </summary>
-Public Class NetworkSecurity
+Partial Public Class NetworkSecurity
 
     Private Const CopyBlockSize As Integer = 1048576
     Private Const StopCopyAfterMilliseconds As Integer = 5000
