@@ -211,9 +211,9 @@ Public Class KHData
     ''' as the Windows user.
     ''' </summary>
     Private Function BuildConnectionString() As String
-        Dim oBuilder As New OleDbConnectionStringBuilder
-        oBuilder.Provider = ProviderName()
-        oBuilder.DataSource = EvlavelServer
+        Dim oBuilder As New Common.DbConnectionStringBuilder
+        oBuilder("Provider") = ProviderName()
+        oBuilder("Data Source") = EvlavelServer
         oBuilder("Initial Catalog") = EvlavelDatabase
         If GetSAMValue("database", "WindowsLogon") = "1" Then
             oBuilder("Integrated Security") = "SSPI"
