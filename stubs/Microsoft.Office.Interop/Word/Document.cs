@@ -1,0 +1,173 @@
+// Stand-in for the Word interop assembly (Microsoft.Office.Interop.Word): one open document. It keeps
+// the file it was opened from (or the text typed into a new one), its custom properties and its window;
+// saving and exporting write that content to the path asked for as a plain file.
+using System;
+using System.Runtime.InteropServices;
+using Microsoft.Office.Core;
+using Microsoft.Office.Interop;
+
+namespace Microsoft.Office.Interop.Word
+{
+    public interface _Document
+    {
+        void Close([Optional] ref object SaveChanges, [Optional] ref object OriginalFormat, [Optional] ref object RouteDocument);
+
+        void SaveAs([Optional] ref object FileName, [Optional] ref object FileFormat, [Optional] ref object LockComments,
+            [Optional] ref object Password, [Optional] ref object AddToRecentFiles, [Optional] ref object WritePassword,
+            [Optional] ref object ReadOnlyRecommended, [Optional] ref object EmbedTrueTypeFonts, [Optional] ref object SaveNativePictureFormat,
+            [Optional] ref object SaveFormsData, [Optional] ref object SaveAsAOCELetter, [Optional] ref object Encoding,
+            [Optional] ref object InsertLineBreaks, [Optional] ref object AllowSubstitutions, [Optional] ref object LineEnding,
+            [Optional] ref object AddBiDiMarks);
+    }
+
+    public class Document : _Document
+    {
+        private readonly Application _application;
+        private readonly DocumentProperties _customProperties = new DocumentProperties();
+
+        internal Document(Application application, OfficeFile file, bool readOnly)
+        {
+            _application = application;
+            File = file;
+            ReadOnly = readOnly;
+            ActiveWindow = new Window(application, this);
+            Selection = new Selection(this);
+            Paragraphs = new Paragraphs(this);
+            StoryRanges = new StoryRanges(this);
+        }
+
+        internal OfficeFile File { get; private set; }
+
+        public Application Application
+        {
+            get { return _application; }
+        }
+
+        public string FullName
+        {
+            get { return File.FullName; }
+        }
+
+        public string Name
+        {
+            get { return File.Name; }
+        }
+
+        public string Path
+        {
+            get { return File.Path; }
+        }
+
+        public Window ActiveWindow { get; private set; }
+
+        internal Selection Selection { get; private set; }
+
+        public Paragraphs Paragraphs { get; private set; }
+
+        public StoryRanges StoryRanges { get; private set; }
+
+        public object CustomDocumentProperties
+        {
+            get { return _customProperties; }
+        }
+
+        public bool ReadOnly { get; private set; }
+
+        public bool ReadOnlyRecommended { get; set; }
+
+        public bool Final { get; set; }
+
+        public bool Saved { get; set; } = true;
+
+        public bool ShowGrammaticalErrors { get; set; } = true;
+
+        public bool ShowSpellingErrors { get; set; } = true;
+
+        public bool SpellingChecked { get; set; }
+
+        public bool GrammarChecked { get; set; }
+
+        public int CompatibilityMode { get; private set; } = (int)WdCompatibilityMode.wdCurrent;
+
+        public Range Range([Optional] ref object Start, [Optional] ref object End)
+        {
+            int start = OfficeFile.IsGiven(Start) ? Convert.ToInt32(Start) : 0;
+            int end = OfficeFile.IsGiven(End) ? Convert.ToInt32(End) : File.Length;
+            return new Range(this, start, end);
+        }
+
+        public void SetCompatibilityMode(int Mode)
+        {
+            CompatibilityMode = Mode;
+        }
+
+        public void Activate()
+        {
+            _application.Documents.Activate(this);
+        }
+
+        public void Save()
+        {
+            File.Save();
+            Saved = true;
+        }
+
+        public void SaveAs([Optional] ref object FileName, [Optional] ref object FileFormat, [Optional] ref object LockComments,
+            [Optional] ref object Password, [Optional] ref object AddToRecentFiles, [Optional] ref object WritePassword,
+            [Optional] ref object ReadOnlyRecommended, [Optional] ref object EmbedTrueTypeFonts, [Optional] ref object SaveNativePictureFormat,
+            [Optional] ref object SaveFormsData, [Optional] ref object SaveAsAOCELetter, [Optional] ref object Encoding,
+            [Optional] ref object InsertLineBreaks, [Optional] ref object AllowSubstitutions, [Optional] ref object LineEnding,
+            [Optional] ref object AddBiDiMarks)
+        {
+            if (!OfficeFile.IsGiven(FileName))
+            {
+                Save();
+                return;
+            }
+            File.SaveAs(FileName);
+            if (OfficeFile.IsGiven(ReadOnlyRecommended))
+                this.ReadOnlyRecommended = Convert.ToBoolean(ReadOnlyRecommended);
+            ReadOnly = false;
+            Saved = true;
+        }
+
+        public void SaveAs2([Optional] ref object FileName, [Optional] ref object FileFormat, [Optional] ref object LockComments,
+            [Optional] ref object Password, [Optional] ref object AddToRecentFiles, [Optional] ref object WritePassword,
+            [Optional] ref object ReadOnlyRecommended, [Optional] ref object EmbedTrueTypeFonts, [Optional] ref object SaveNativePictureFormat,
+            [Optional] ref object SaveFormsData, [Optional] ref object SaveAsAOCELetter, [Optional] ref object Encoding,
+            [Optional] ref object InsertLineBreaks, [Optional] ref object AllowSubstitutions, [Optional] ref object LineEnding,
+            [Optional] ref object AddBiDiMarks, [Optional] ref object CompatibilityMode)
+        {
+            SaveAs(ref FileName, ref FileFormat, ref LockComments, ref Password, ref AddToRecentFiles, ref WritePassword,
+                ref ReadOnlyRecommended, ref EmbedTrueTypeFonts, ref SaveNativePictureFormat, ref SaveFormsData, ref SaveAsAOCELetter,
+                ref Encoding, ref InsertLineBreaks, ref AllowSubstitutions, ref LineEnding, ref AddBiDiMarks);
+            if (OfficeFile.IsGiven(CompatibilityMode))
+                this.CompatibilityMode = Convert.ToInt32(CompatibilityMode);
+        }
+
+        /// <summary>Writes the document's content to OutputFileName (no engine renders it).</summary>
+        public void ExportAsFixedFormat(string OutputFileName, WdExportFormat ExportFormat, bool OpenAfterExport = false,
+            WdExportOptimizeFor OptimizeFor = WdExportOptimizeFor.wdExportOptimizeForPrint, WdExportRange Range = WdExportRange.wdExportAllDocument,
+            int From = 1, int To = 1, WdExportItem Item = WdExportItem.wdExportDocumentContent, bool IncludeDocProps = false,
+            bool KeepIRM = true, WdExportCreateBookmarks CreateBookmarks = WdExportCreateBookmarks.wdExportCreateNoBookmarks,
+            bool DocStructureTags = true, bool BitmapMissingFonts = true, bool UseISO19005_1 = false)
+        {
+            File.WriteTo(OutputFileName);
+        }
+
+        /// <summary>Closes the document, saving it first when SaveChanges asks for it (True or wdSaveChanges).</summary>
+        public void Close([Optional] ref object SaveChanges, [Optional] ref object OriginalFormat, [Optional] ref object RouteDocument)
+        {
+            if (OfficeFile.IsGiven(SaveChanges) && AsksToSave(SaveChanges))
+                Save();
+            _application.Documents.Remove(this);
+        }
+
+        internal static bool AsksToSave(object saveChanges)
+        {
+            if (saveChanges is bool)
+                return (bool)saveChanges;
+            return Convert.ToInt32(saveChanges) == -1;
+        }
+    }
+}
