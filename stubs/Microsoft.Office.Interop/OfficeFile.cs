@@ -19,16 +19,6 @@ namespace Microsoft.Office.Interop
         /// <summary>The path the file was last opened from or saved to; empty for a new, unsaved one.</summary>
         public string FullName { get; private set; } = string.Empty;
 
-        public string Name
-        {
-            get { return FullName.Length == 0 ? string.Empty : System.IO.Path.GetFileName(FullName); }
-        }
-
-        public string Path
-        {
-            get { return FullName.Length == 0 ? string.Empty : System.IO.Path.GetDirectoryName(FullName); }
-        }
-
         /// <summary>Text typed into a new document; an opened file keeps its bytes as they are.</summary>
         public string Text
         {

@@ -2,20 +2,14 @@
 // open document, workbook or presentation. The callers reach them by reflection (Item, Add, Value, Delete);
 // the properties live with the open document in memory.
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.Runtime.InteropServices;
 
 namespace Microsoft.Office.Core
 {
-    public class DocumentProperties : IEnumerable
+    public class DocumentProperties
     {
         private readonly List<DocumentProperty> _items = new List<DocumentProperty>();
-
-        public int Count
-        {
-            get { return _items.Count; }
-        }
 
         /// <summary>By name (case-insensitive) or by 1-based index; a property that is not there throws, as in the host.</summary>
         public DocumentProperty this[object Index]
@@ -44,7 +38,7 @@ namespace Microsoft.Office.Core
                 if (string.Equals(p.Name, Name, StringComparison.OrdinalIgnoreCase))
                     throw new COMException("A document property named " + Name + " already exists.");
             }
-            DocumentProperty property = new DocumentProperty(this, Name, Type is MsoDocProperties ? (MsoDocProperties)Type : (MsoDocProperties)Convert.ToInt32(Type), Value);
+            DocumentProperty property = new DocumentProperty(this, Name, Value);
             _items.Add(property);
             return property;
         }
@@ -53,28 +47,20 @@ namespace Microsoft.Office.Core
         {
             _items.Remove(property);
         }
-
-        public IEnumerator GetEnumerator()
-        {
-            return _items.ToArray().GetEnumerator();
-        }
     }
 
     public class DocumentProperty
     {
         private readonly DocumentProperties _owner;
 
-        internal DocumentProperty(DocumentProperties owner, string name, MsoDocProperties type, object value)
+        internal DocumentProperty(DocumentProperties owner, string name, object value)
         {
             _owner = owner;
             Name = name;
-            Type = type;
             Value = value;
         }
 
-        public string Name { get; private set; }
-
-        public MsoDocProperties Type { get; private set; }
+        internal string Name { get; private set; }
 
         public object Value { get; set; }
 

@@ -1,7 +1,6 @@
 // Stand-in for the Excel interop assembly (Microsoft.Office.Interop.Excel): the open workbooks, one
 // workbook (its file, custom properties and flags) and its window.
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.IO;
 using System.Runtime.InteropServices;
@@ -10,7 +9,7 @@ using Microsoft.Office.Interop;
 
 namespace Microsoft.Office.Interop.Excel
 {
-    public class Workbooks : IEnumerable
+    public class Workbooks
     {
         private readonly Application _application;
         private readonly List<Workbook> _items = new List<Workbook>();
@@ -58,11 +57,6 @@ namespace Microsoft.Office.Interop.Excel
             Workbook workbook = new Workbook(_application, file, readOnly);
             _items.Add(workbook);
             return workbook;
-        }
-
-        public IEnumerator GetEnumerator()
-        {
-            return _items.ToArray().GetEnumerator();
         }
     }
 
@@ -168,7 +162,8 @@ namespace Microsoft.Office.Interop.Excel
         }
     }
 
-    public class Windows : IEnumerable
+    /// <summary>The windows of the open workbooks (one each).</summary>
+    public class Windows
     {
         private readonly Application _application;
 
@@ -180,14 +175,6 @@ namespace Microsoft.Office.Interop.Excel
         public int Count
         {
             get { return _application.Workbooks.Count; }
-        }
-
-        public IEnumerator GetEnumerator()
-        {
-            List<Window> items = new List<Window>();
-            foreach (Workbook workbook in _application.Workbooks)
-                items.Add(workbook.Window);
-            return items.GetEnumerator();
         }
     }
 

@@ -8,7 +8,6 @@ namespace Microsoft.Office.Interop.PowerPoint
 
     public enum PpFixedFormatIntent
     {
-        ppFixedFormatIntentScreen = 1,
         ppFixedFormatIntentPrint = 2
     }
 

@@ -1,7 +1,6 @@
 // Stand-in for the PowerPoint interop assembly (Microsoft.Office.Interop.PowerPoint): the open
 // presentations, one presentation (its file, custom properties and flags), its window and print options.
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.IO;
 using System.Runtime.InteropServices;
@@ -10,7 +9,7 @@ using Microsoft.Office.Interop;
 
 namespace Microsoft.Office.Interop.PowerPoint
 {
-    public class Presentations : IEnumerable
+    public class Presentations
     {
         private readonly Application _application;
         private readonly List<Presentation> _items = new List<Presentation>();
@@ -18,11 +17,6 @@ namespace Microsoft.Office.Interop.PowerPoint
         internal Presentations(Application application)
         {
             _application = application;
-        }
-
-        public int Count
-        {
-            get { return _items.Count; }
         }
 
         internal Presentation Active
@@ -49,17 +43,12 @@ namespace Microsoft.Office.Interop.PowerPoint
             _items.Add(presentation);
             return presentation;
         }
-
-        public IEnumerator GetEnumerator()
-        {
-            return _items.ToArray().GetEnumerator();
-        }
     }
 
     public interface _Presentation
     {
         void ExportAsFixedFormat(string Path, PpFixedFormatType FixedFormatType,
-            PpFixedFormatIntent Intent = PpFixedFormatIntent.ppFixedFormatIntentScreen, MsoTriState FrameSlides = MsoTriState.msoFalse,
+            PpFixedFormatIntent Intent, MsoTriState FrameSlides = MsoTriState.msoFalse,
             PpPrintHandoutOrder HandoutOrder = PpPrintHandoutOrder.ppPrintHandoutVerticalFirst,
             PpPrintOutputType OutputType = PpPrintOutputType.ppPrintOutputSlides, MsoTriState PrintHiddenSlides = MsoTriState.msoFalse,
             object PrintRange = null, PpPrintRangeType RangeType = PpPrintRangeType.ppPrintAll, string SlideShowName = "",
@@ -118,7 +107,7 @@ namespace Microsoft.Office.Interop.PowerPoint
 
         /// <summary>Writes the presentation's content to Path (no engine renders the slides).</summary>
         public void ExportAsFixedFormat(string Path, PpFixedFormatType FixedFormatType,
-            PpFixedFormatIntent Intent = PpFixedFormatIntent.ppFixedFormatIntentScreen, MsoTriState FrameSlides = MsoTriState.msoFalse,
+            PpFixedFormatIntent Intent, MsoTriState FrameSlides = MsoTriState.msoFalse,
             PpPrintHandoutOrder HandoutOrder = PpPrintHandoutOrder.ppPrintHandoutVerticalFirst,
             PpPrintOutputType OutputType = PpPrintOutputType.ppPrintOutputSlides, MsoTriState PrintHiddenSlides = MsoTriState.msoFalse,
             object PrintRange = null, PpPrintRangeType RangeType = PpPrintRangeType.ppPrintAll, string SlideShowName = "",

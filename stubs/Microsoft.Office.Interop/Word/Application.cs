@@ -37,7 +37,7 @@ namespace Microsoft.Office.Interop.Word
 
         public bool Visible { get; set; }
 
-        public WdAlertLevel DisplayAlerts { get; set; } = WdAlertLevel.wdAlertsAll;
+        public WdAlertLevel DisplayAlerts { get; set; }
 
         public Documents Documents { get; private set; }
 

@@ -38,27 +38,7 @@ namespace Microsoft.Office.Interop.Word
 
         internal OfficeFile File { get; private set; }
 
-        public Application Application
-        {
-            get { return _application; }
-        }
-
-        public string FullName
-        {
-            get { return File.FullName; }
-        }
-
-        public string Name
-        {
-            get { return File.Name; }
-        }
-
-        public string Path
-        {
-            get { return File.Path; }
-        }
-
-        public Window ActiveWindow { get; private set; }
+        internal Window ActiveWindow { get; private set; }
 
         internal Selection Selection { get; private set; }
 
@@ -77,8 +57,6 @@ namespace Microsoft.Office.Interop.Word
 
         public bool Final { get; set; }
 
-        public bool Saved { get; set; } = true;
-
         public bool ShowGrammaticalErrors { get; set; } = true;
 
         public bool ShowSpellingErrors { get; set; } = true;
@@ -87,7 +65,7 @@ namespace Microsoft.Office.Interop.Word
 
         public bool GrammarChecked { get; set; }
 
-        public int CompatibilityMode { get; private set; } = (int)WdCompatibilityMode.wdCurrent;
+        internal int CompatibilityMode { get; private set; } = (int)WdCompatibilityMode.wdCurrent;
 
         public Range Range([Optional] ref object Start, [Optional] ref object End)
         {
@@ -109,7 +87,6 @@ namespace Microsoft.Office.Interop.Word
         public void Save()
         {
             File.Save();
-            Saved = true;
         }
 
         public void SaveAs([Optional] ref object FileName, [Optional] ref object FileFormat, [Optional] ref object LockComments,
@@ -128,7 +105,6 @@ namespace Microsoft.Office.Interop.Word
             if (OfficeFile.IsGiven(ReadOnlyRecommended))
                 this.ReadOnlyRecommended = Convert.ToBoolean(ReadOnlyRecommended);
             ReadOnly = false;
-            Saved = true;
         }
 
         public void SaveAs2([Optional] ref object FileName, [Optional] ref object FileFormat, [Optional] ref object LockComments,

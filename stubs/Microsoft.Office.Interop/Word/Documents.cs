@@ -2,14 +2,13 @@
 // processor. Open reads a file from its path; Add makes a new, empty document. The last one opened or
 // activated is the active document.
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.IO;
 using System.Runtime.InteropServices;
 
 namespace Microsoft.Office.Interop.Word
 {
-    public class Documents : IEnumerable
+    public class Documents
     {
         private readonly Application _application;
         private readonly List<Document> _items = new List<Document>();
@@ -78,11 +77,6 @@ namespace Microsoft.Office.Interop.Word
         public Document Add([Optional] ref object Template, [Optional] ref object NewTemplate, [Optional] ref object DocumentType, [Optional] ref object Visible)
         {
             return AddDocument(new Document(_application, OfficeFile.New(), false));
-        }
-
-        public IEnumerator GetEnumerator()
-        {
-            return _items.ToArray().GetEnumerator();
         }
     }
 }

@@ -60,14 +60,12 @@ namespace Microsoft.Office.Interop.Word
 
     public enum WdShowSourceDocuments
     {
-        wdShowSourceDocumentsNone = 0,
         wdShowSourceDocumentsBoth = 3
     }
 
     public enum WdAlertLevel
     {
-        wdAlertsNone = 0,
-        wdAlertsAll = -1
+        wdAlertsNone = 0
     }
 
     public enum WdSpecialPane

@@ -36,7 +36,6 @@ namespace Microsoft.Office.Interop.Word
             {
                 _document.File.Replace(Start, End, value);
                 End = Start + (value ?? string.Empty).Length;
-                _document.Saved = false;
             }
         }
 
@@ -58,7 +57,7 @@ namespace Microsoft.Office.Interop.Word
         }
     }
 
-    public class Paragraphs : IEnumerable
+    public class Paragraphs
     {
         private readonly Document _document;
 
@@ -98,11 +97,6 @@ namespace Microsoft.Office.Interop.Word
                 return items[Index - 1];
             }
         }
-
-        public IEnumerator GetEnumerator()
-        {
-            return Items().GetEnumerator();
-        }
     }
 
     public class Paragraph
@@ -136,11 +130,6 @@ namespace Microsoft.Office.Interop.Word
     /// <summary>The fields of a range. The stand-in has no field engine, so a range holds no fields to update.</summary>
     public class Fields
     {
-        public int Count
-        {
-            get { return 0; }
-        }
-
         /// <summary>Updates the fields; returns 0 when none failed.</summary>
         public int Update()
         {

@@ -1,11 +1,10 @@
 // Stand-in for the Word interop assembly (Microsoft.Office.Interop.Word): the window of each open
 // document, its pane and its view (no screen is drawn; the settings are kept).
-using System.Collections;
-using System.Collections.Generic;
 
 namespace Microsoft.Office.Interop.Word
 {
-    public class Windows : IEnumerable
+    /// <summary>The windows of the open documents (one each).</summary>
+    public class Windows
     {
         private readonly Application _application;
 
@@ -14,22 +13,9 @@ namespace Microsoft.Office.Interop.Word
             _application = application;
         }
 
-        private List<Window> Items()
-        {
-            List<Window> items = new List<Window>();
-            foreach (Document document in _application.Documents)
-                items.Add(document.ActiveWindow);
-            return items;
-        }
-
         public int Count
         {
-            get { return Items().Count; }
-        }
-
-        public IEnumerator GetEnumerator()
-        {
-            return Items().GetEnumerator();
+            get { return _application.Documents.Count; }
         }
     }
 
@@ -51,7 +37,7 @@ namespace Microsoft.Office.Interop.Word
 
         public Pane ActivePane { get; private set; }
 
-        public WdShowSourceDocuments ShowSourceDocuments { get; set; } = WdShowSourceDocuments.wdShowSourceDocumentsNone;
+        public WdShowSourceDocuments ShowSourceDocuments { get; set; }
     }
 
     public class Pane

@@ -128,6 +128,6 @@ namespace Microsoft.Office.Tools.Ribbon
             OfficeId = officeId;
         }
 
-        public string OfficeId { get; private set; }
+        internal string OfficeId { get; private set; }
     }
 }

@@ -10,7 +10,6 @@ namespace Microsoft.Office.Tools.Ribbon
 {
     public enum RibbonControlIdType
     {
-        Custom = 0,
         Office = 1
     }
 
@@ -90,12 +89,9 @@ namespace Microsoft.Office.Tools.Ribbon
 
     public class RibbonControlEventArgs : EventArgs
     {
-        internal RibbonControlEventArgs(RibbonControl control)
+        internal RibbonControlEventArgs()
         {
-            Control = control;
         }
-
-        public RibbonControl Control { get; private set; }
     }
 
     public class RibbonButton : RibbonControl
@@ -104,7 +100,7 @@ namespace Microsoft.Office.Tools.Ribbon
         {
         }
 
-        public RibbonControlSize ControlSize { get; set; } = RibbonControlSize.RibbonControlSizeRegular;
+        public RibbonControlSize ControlSize { get; set; }
 
         public Image Image { get; set; }
 
@@ -121,7 +117,7 @@ namespace Microsoft.Office.Tools.Ribbon
         {
             RibbonControlEventHandler handler = Click;
             if (handler != null)
-                handler(this, new RibbonControlEventArgs(this));
+                handler(this, new RibbonControlEventArgs());
         }
     }
 }
