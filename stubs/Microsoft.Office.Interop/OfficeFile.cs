@@ -16,6 +16,9 @@ namespace Microsoft.Office.Interop
         {
         }
 
+        /// <summary>True when the file was opened from a path whose file is marked read-only.</summary>
+        public bool ReadOnlyOnDisk { get; private set; }
+
         /// <summary>The path the file was last opened from or saved to; empty for a new, unsaved one.</summary>
         public string FullName { get; private set; } = string.Empty;
 
@@ -30,7 +33,8 @@ namespace Microsoft.Office.Interop
             string path = Convert.ToString(fileName);
             if (string.IsNullOrEmpty(path) || !File.Exists(path))
                 throw new COMException("Sorry, we couldn't find your file. Was it moved, renamed, or deleted? (" + path + ")");
-            return new OfficeFile { _content = File.ReadAllBytes(path), FullName = path };
+            bool readOnly = (File.GetAttributes(path) & FileAttributes.ReadOnly) != 0;
+            return new OfficeFile { _content = File.ReadAllBytes(path), FullName = path, ReadOnlyOnDisk = readOnly };
         }
 
         public static OfficeFile New()

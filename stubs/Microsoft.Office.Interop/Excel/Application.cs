@@ -24,7 +24,7 @@ namespace Microsoft.Office.Interop.Excel
 
         public Workbook ActiveWorkbook
         {
-            get { return Workbooks.Active; }
+            get { return Workbooks.Items.Active; }
         }
 
         public Window ActiveWindow
@@ -44,7 +44,7 @@ namespace Microsoft.Office.Interop.Excel
 
         public void Quit()
         {
-            foreach (Workbook workbook in Workbooks.ToArray())
+            foreach (Workbook workbook in Workbooks.Items.ToArray())
                 workbook.Close(false);
             Visible = false;
         }

@@ -1,8 +1,6 @@
 // Stand-in for the Excel interop assembly (Microsoft.Office.Interop.Excel): the open workbooks, one
 // workbook (its file, custom properties and flags) and its window.
 using System;
-using System.Collections.Generic;
-using System.IO;
 using System.Runtime.InteropServices;
 using Microsoft.Office.Core;
 using Microsoft.Office.Interop;
@@ -12,7 +10,7 @@ namespace Microsoft.Office.Interop.Excel
     public class Workbooks
     {
         private readonly Application _application;
-        private readonly List<Workbook> _items = new List<Workbook>();
+        internal readonly OpenItems<Workbook> Items = new OpenItems<Workbook>();
 
         internal Workbooks(Application application)
         {
@@ -21,28 +19,7 @@ namespace Microsoft.Office.Interop.Excel
 
         public int Count
         {
-            get { return _items.Count; }
-        }
-
-        internal Workbook Active
-        {
-            get { return _items.Count == 0 ? null : _items[_items.Count - 1]; }
-        }
-
-        internal Workbook[] ToArray()
-        {
-            return _items.ToArray();
-        }
-
-        internal void Remove(Workbook workbook)
-        {
-            _items.Remove(workbook);
-        }
-
-        internal void Activate(Workbook workbook)
-        {
-            if (_items.Remove(workbook))
-                _items.Add(workbook);
+            get { return Items.Count; }
         }
 
         public Workbook Open(string Filename, [Optional] object UpdateLinks, [Optional] object ReadOnly, [Optional] object Format,
@@ -51,12 +28,8 @@ namespace Microsoft.Office.Interop.Excel
             [Optional] object Converter, [Optional] object AddToMru, [Optional] object Local, [Optional] object CorruptLoad)
         {
             OfficeFile file = OfficeFile.Open(Filename);
-            bool readOnly = OfficeFile.IsGiven(ReadOnly) && Convert.ToBoolean(ReadOnly);
-            if ((File.GetAttributes(file.FullName) & FileAttributes.ReadOnly) != 0)
-                readOnly = true;
-            Workbook workbook = new Workbook(_application, file, readOnly);
-            _items.Add(workbook);
-            return workbook;
+            bool readOnly = file.ReadOnlyOnDisk || (OfficeFile.IsGiven(ReadOnly) && Convert.ToBoolean(ReadOnly));
+            return Items.Add(new Workbook(_application, file, readOnly));
         }
     }
 
@@ -105,7 +78,7 @@ namespace Microsoft.Office.Interop.Excel
 
         public void Activate()
         {
-            _application.Workbooks.Activate(this);
+            _application.Workbooks.Items.Activate(this);
         }
 
         public void Save()
@@ -158,7 +131,7 @@ namespace Microsoft.Office.Interop.Excel
                 else
                     _file.Save();
             }
-            _application.Workbooks.Remove(this);
+            _application.Workbooks.Items.Remove(this);
         }
     }
 

@@ -37,7 +37,7 @@ namespace Microsoft.Office.Interop.PowerPoint
         {
             get
             {
-                Presentation active = Presentations.Active;
+                Presentation active = Presentations.Items.Active;
                 if (active == null || active.Window == null)
                     throw new COMException("Application.ActiveWindow : Invalid request. There is no currently active document window.");
                 return active.Window;
@@ -51,7 +51,7 @@ namespace Microsoft.Office.Interop.PowerPoint
 
         public void Quit()
         {
-            foreach (Presentation presentation in Presentations.ToArray())
+            foreach (Presentation presentation in Presentations.Items.ToArray())
                 presentation.Close();
             Visible = MsoTriState.msoFalse;
         }

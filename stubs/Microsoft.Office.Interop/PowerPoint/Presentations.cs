@@ -1,8 +1,6 @@
 // Stand-in for the PowerPoint interop assembly (Microsoft.Office.Interop.PowerPoint): the open
 // presentations, one presentation (its file, custom properties and flags), its window and print options.
 using System;
-using System.Collections.Generic;
-using System.IO;
 using System.Runtime.InteropServices;
 using Microsoft.Office.Core;
 using Microsoft.Office.Interop;
@@ -12,36 +10,19 @@ namespace Microsoft.Office.Interop.PowerPoint
     public class Presentations
     {
         private readonly Application _application;
-        private readonly List<Presentation> _items = new List<Presentation>();
+        internal readonly OpenItems<Presentation> Items = new OpenItems<Presentation>();
 
         internal Presentations(Application application)
         {
             _application = application;
         }
 
-        internal Presentation Active
-        {
-            get { return _items.Count == 0 ? null : _items[_items.Count - 1]; }
-        }
-
-        internal Presentation[] ToArray()
-        {
-            return _items.ToArray();
-        }
-
-        internal void Remove(Presentation presentation)
-        {
-            _items.Remove(presentation);
-        }
-
         public Presentation Open(string FileName, MsoTriState ReadOnly = MsoTriState.msoFalse, MsoTriState Untitled = MsoTriState.msoFalse,
             MsoTriState WithWindow = MsoTriState.msoTrue)
         {
             OfficeFile file = OfficeFile.Open(FileName);
-            bool readOnly = ReadOnly == MsoTriState.msoTrue || (File.GetAttributes(file.FullName) & FileAttributes.ReadOnly) != 0;
-            Presentation presentation = new Presentation(_application, file, readOnly, WithWindow == MsoTriState.msoTrue);
-            _items.Add(presentation);
-            return presentation;
+            bool readOnly = file.ReadOnlyOnDisk || ReadOnly == MsoTriState.msoTrue;
+            return Items.Add(new Presentation(_application, file, readOnly, WithWindow == MsoTriState.msoTrue));
         }
     }
 
@@ -125,7 +106,7 @@ namespace Microsoft.Office.Interop.PowerPoint
 
         public void Close()
         {
-            _application.Presentations.Remove(this);
+            _application.Presentations.Items.Remove(this);
         }
     }
 

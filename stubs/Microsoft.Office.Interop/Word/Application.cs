@@ -49,7 +49,7 @@ namespace Microsoft.Office.Interop.Word
         {
             get
             {
-                Document active = Documents.Active;
+                Document active = Documents.Items.Active;
                 if (active == null)
                     throw new COMException("This command is not available because no document is open.");
                 return active;
@@ -82,7 +82,7 @@ namespace Microsoft.Office.Interop.Word
 
         public void Quit([Optional] ref object SaveChanges, [Optional] ref object OriginalFormat, [Optional] ref object RouteDocument)
         {
-            foreach (Document document in Documents.ToArray())
+            foreach (Document document in Documents.Items.ToArray())
             {
                 object save = SaveChanges;
                 document.Close(ref save, ref OriginalFormat, ref RouteDocument);
@@ -101,7 +101,7 @@ namespace Microsoft.Office.Interop.Word
         {
             if (OriginalDocument == null || RevisedDocument == null)
                 throw new COMException("Both documents must be open to compare them.");
-            return Documents.AddDocument(new Document(this, RevisedDocument.File.Copy(), false));
+            return Documents.Items.Add(new Document(this, RevisedDocument.File.Copy(), false));
         }
     }
 }

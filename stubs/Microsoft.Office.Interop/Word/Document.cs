@@ -81,7 +81,7 @@ namespace Microsoft.Office.Interop.Word
 
         public void Activate()
         {
-            _application.Documents.Activate(this);
+            _application.Documents.Items.Activate(this);
         }
 
         public void Save()
@@ -136,7 +136,7 @@ namespace Microsoft.Office.Interop.Word
         {
             if (OfficeFile.IsGiven(SaveChanges) && AsksToSave(SaveChanges))
                 Save();
-            _application.Documents.Remove(this);
+            _application.Documents.Items.Remove(this);
         }
 
         internal static bool AsksToSave(object saveChanges)

@@ -2,8 +2,6 @@
 // processor. Open reads a file from its path; Add makes a new, empty document. The last one opened or
 // activated is the active document.
 using System;
-using System.Collections.Generic;
-using System.IO;
 using System.Runtime.InteropServices;
 
 namespace Microsoft.Office.Interop.Word
@@ -11,7 +9,7 @@ namespace Microsoft.Office.Interop.Word
     public class Documents
     {
         private readonly Application _application;
-        private readonly List<Document> _items = new List<Document>();
+        internal readonly OpenItems<Document> Items = new OpenItems<Document>();
 
         internal Documents(Application application)
         {
@@ -20,34 +18,7 @@ namespace Microsoft.Office.Interop.Word
 
         public int Count
         {
-            get { return _items.Count; }
-        }
-
-        internal Document Active
-        {
-            get { return _items.Count == 0 ? null : _items[_items.Count - 1]; }
-        }
-
-        internal Document[] ToArray()
-        {
-            return _items.ToArray();
-        }
-
-        internal Document AddDocument(Document document)
-        {
-            _items.Add(document);
-            return document;
-        }
-
-        internal void Activate(Document document)
-        {
-            if (_items.Remove(document))
-                _items.Add(document);
-        }
-
-        internal void Remove(Document document)
-        {
-            _items.Remove(document);
+            get { return Items.Count; }
         }
 
         public Document Open([Optional] ref object FileName, [Optional] ref object ConfirmConversions, [Optional] ref object ReadOnly,
@@ -57,10 +28,8 @@ namespace Microsoft.Office.Interop.Word
             [Optional] ref object DocumentDirection, [Optional] ref object NoEncodingDialog, [Optional] ref object XMLTransform)
         {
             OfficeFile file = OfficeFile.Open(FileName);
-            bool readOnly = OfficeFile.IsGiven(ReadOnly) && Convert.ToBoolean(ReadOnly);
-            if ((File.GetAttributes(file.FullName) & FileAttributes.ReadOnly) != 0)
-                readOnly = true;
-            return AddDocument(new Document(_application, file, readOnly));
+            bool readOnly = file.ReadOnlyOnDisk || (OfficeFile.IsGiven(ReadOnly) && Convert.ToBoolean(ReadOnly));
+            return Items.Add(new Document(_application, file, readOnly));
         }
 
         public Document OpenNoRepairDialog([Optional] ref object FileName, [Optional] ref object ConfirmConversions, [Optional] ref object ReadOnly,
@@ -76,7 +45,7 @@ namespace Microsoft.Office.Interop.Word
 
         public Document Add([Optional] ref object Template, [Optional] ref object NewTemplate, [Optional] ref object DocumentType, [Optional] ref object Visible)
         {
-            return AddDocument(new Document(_application, OfficeFile.New(), false));
+            return Items.Add(new Document(_application, OfficeFile.New(), false));
         }
     }
 }
