@@ -148,65 +148,6 @@ Partial Public Class BillingGuideWindow
     Friend WithEvents btnOkCompOverview As System.Windows.Controls.Button
     Friend WithEvents btnAddToInvoiceCompOverview As System.Windows.Controls.Button
     Friend WithEvents gPageDetails As System.Windows.Controls.Grid
-    ''' <summary>
-    ''' The drill-down grid has a matter code column, so entries from different matters can be
-    ''' told apart.
-    ''' </summary>
-    Friend WithEvents gBillingGuideDrillDown As DevExpress.Xpf.Grid.GridControl
-    Friend WithEvents colBGDRecordID As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colBGDTag As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colBGDBilled As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colMatterCode As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colBGDDate As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colBGDFeCode As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colBGDOutlayCode As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colBGDVatCode As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colBGDDescription As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colBGDChargeValue As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colBGDBillnow As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colBGDOriginalValue As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colBGDOutlayBilled As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents gBillingGuideDrillDownView As DevExpress.Xpf.Grid.TableView
-    ''' <summary>
-    ''' These three buttons match the three choices in mnuActions below.
-    ''' </summary>
-    Friend WithEvents btnIncludeInBillDrilldown As System.Windows.Controls.Button
-    Friend WithEvents btnExcludeFromBillDrilldown As System.Windows.Controls.Button
-    Friend WithEvents btnExcludeFromAllBillsDrilldown As System.Windows.Controls.Button
-    Friend WithEvents teSelected As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents btnOkDrilldown As System.Windows.Controls.Button
-    ''' <summary>
-    ''' These popups serve as menus. Each choice is a Grid rather than a MenuItem, so it has no
-    ''' click event or command of its own.
-    ''' </summary>
-    Friend WithEvents mnuActions As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents gActionsIncludeInBill As System.Windows.Controls.Grid
-    Friend WithEvents gActionsExcludeFromBill As System.Windows.Controls.Grid
-    Friend WithEvents gActionsExcludeFromAllBills As System.Windows.Controls.Grid
-    ''' <summary>
-    ''' The combined-matters menu offers include and exclude only, with no exclude-from-all
-    ''' choice.
-    ''' </summary>
-    Friend WithEvents mnuCompMatterActions As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents gCompMatterActionsIncludeInBill As System.Windows.Controls.Grid
-    Friend WithEvents gCompMatterActionsExcludeFromBill As System.Windows.Controls.Grid
-    Friend WithEvents mnuItemGroup As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents gItemGroupBillInFull As System.Windows.Controls.Grid
-    Friend WithEvents gItemGroupDoNotBill As System.Windows.Controls.Grid
-    Friend WithEvents gItemGroupExcludeFromAllBills As System.Windows.Controls.Grid
-    Friend WithEvents gItemGroupUngroupItem As System.Windows.Controls.Grid
-    Friend WithEvents gItemGroupUngroupAllItems As System.Windows.Controls.Grid
-    Friend WithEvents gItemGroupGroupAllFeesFor As System.Windows.Controls.Grid
-    Friend WithEvents gItemGroupGroupFeesByFeeEarner As System.Windows.Controls.Grid
-    Friend WithEvents gItemGroupGroupAllFees As System.Windows.Controls.Grid
-    Friend WithEvents gItemGroupGroupAllOutlayOfType As System.Windows.Controls.Grid
-    Friend WithEvents gItemGroupGroupOutlayByOutlayType As System.Windows.Controls.Grid
-    Friend WithEvents gItemGroupGroupAllOutlay As System.Windows.Controls.Grid
-    ''' <summary>
-    ''' Only the group-all-documents choice has its own Border field, so code can reach that
-    ''' wrapper apart from its inner Grid.
-    ''' </summary>
-    Friend WithEvents bdrGroupAllDocuments As System.Windows.Controls.Border
     Friend WithEvents gItemGroupGroupAllDocuments As System.Windows.Controls.Grid
     Friend WithEvents gItemGroupGroupAllFeesAndOutlays As System.Windows.Controls.Grid
     Friend WithEvents gItemGroupDrillThrough As System.Windows.Controls.Grid

@@ -10,7 +10,6 @@ Imports System.Windows.Controls
 Imports System.Windows.Documents
 Imports DevExpress.Utils
 
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class BillingGuideWindow
     Inherits System.Windows.Window
     Implements IDialog, INotifyPropertyChanged

@@ -165,35 +165,4 @@ Partial Public Class CaseAssociateWindow
     Friend WithEvents oDlg As DialogControl
     Friend WithEvents gBody As System.Windows.Controls.Grid
     Friend WithEvents cmbType As DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents txtEFTEmailAddress As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents rbBOI As System.Windows.Controls.RadioButton
-    Friend WithEvents rbAIB As System.Windows.Controls.RadioButton
-    Friend WithEvents rbEBS As System.Windows.Controls.RadioButton
-    Friend WithEvents rbKBC As System.Windows.Controls.RadioButton
-    Friend WithEvents rbPTSB As System.Windows.Controls.RadioButton
-    Friend WithEvents rbULS As System.Windows.Controls.RadioButton
-    Friend WithEvents rbother As System.Windows.Controls.RadioButton
-    Friend WithEvents tbOtherDetails As DevExpress.Xpf.Core.DXTabItem
-    Friend WithEvents dpAddUDF As System.Windows.Controls.Grid
-    Friend WithEvents dpEditUDF As System.Windows.Controls.Grid
-    Friend WithEvents dpDeleteUDF As System.Windows.Controls.Grid
-    Friend WithEvents gcOtherDetails As DevExpress.Xpf.Grid.GridControl
-    Friend WithEvents tvOtherDetails As DevExpress.Xpf.Grid.TableView
-    Friend WithEvents bInsertUDF As System.Windows.Controls.MenuItem
-    Friend WithEvents bChangeUDF As System.Windows.Controls.MenuItem
-    Friend WithEvents bDeleteUDF As System.Windows.Controls.MenuItem
-    Friend WithEvents bExportMenu As System.Windows.Controls.MenuItem
-    Friend WithEvents bExportPDFMenu As System.Windows.Controls.MenuItem
-    Friend WithEvents bExportExcelMenu As System.Windows.Controls.MenuItem
-    Friend WithEvents bExportTxtMenu As System.Windows.Controls.MenuItem
-    Friend WithEvents bExportRTFMenu As System.Windows.Controls.MenuItem
-    Friend WithEvents lblErrMessage As System.Windows.Controls.TextBlock
-    Friend WithEvents btn_Insert As System.Windows.Controls.Button
-    Friend WithEvents btn_Close As System.Windows.Controls.Button
-    Friend WithEvents gdBackground As System.Windows.Controls.Grid
-    Friend WithEvents lbOtherTypeHeader As System.Windows.Controls.Grid
-    Friend WithEvents lbOtherTypeHeaderLabel As System.Windows.Controls.TextBlock
-    Friend WithEvents cmbOtherType As DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents btn_InsertType As System.Windows.Controls.Button
-    Friend WithEvents btn_CloseType As System.Windows.Controls.Button
 End Class

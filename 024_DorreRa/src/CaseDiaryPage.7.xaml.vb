@@ -41,7 +41,6 @@ Partial Public Class CaseDiaryPage
     Friend WithEvents grdDiary58 As GridControl
     Friend WithEvents gWait As System.Windows.Controls.Grid
     Friend WithEvents AttachmentSplitter As System.Windows.Controls.GridSplitter
-    Friend WithEvents dxgAttachments As GridControl
     Friend WithEvents PushToDate As DatePicker
     Friend WithEvents lblActionCount As System.Windows.Controls.Label
 

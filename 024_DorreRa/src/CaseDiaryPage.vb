@@ -177,47 +177,6 @@ Partial Public Class CaseDiaryPage
     Friend WithEvents btnLockupValueOk As System.Windows.Controls.Button
     Friend WithEvents spIsAlarmCommentNotificationMessage As System.Windows.Controls.Grid
     Friend WithEvents lblIsAlarmCommentNotification As System.Windows.Controls.TextBlock
-    Friend WithEvents gAttachToggle As System.Windows.Controls.Grid
-    Friend WithEvents tbAttachToggle As System.Windows.Controls.TextBlock
-    Friend WithEvents bdrAttach As System.Windows.Controls.Border
-    Friend WithEvents gAttach As System.Windows.Controls.Grid
-    Friend WithEvents dxgAttachments_Search As GridSearchBar
-    Friend WithEvents gAttachPin As System.Windows.Controls.Grid
-    Friend WithEvents iAttachPinSet As System.Windows.Controls.Image
-    Friend WithEvents iAttachUnPin As System.Windows.Controls.Image
-    Friend WithEvents dxgAttachments As DevExpress.Xpf.Grid.GridControl
-    Friend WithEvents gcAttFilePath As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents cmAttachmentMenu As System.Windows.Controls.ContextMenu
-    Friend WithEvents bProperties As System.Windows.Controls.MenuItem
-    Friend WithEvents bHistory As System.Windows.Controls.MenuItem
-    Friend WithEvents bEmail As System.Windows.Controls.MenuItem
-    Friend WithEvents bEmailPDF As System.Windows.Controls.MenuItem
-    Friend WithEvents bEmailBoth As System.Windows.Controls.MenuItem
-    Friend WithEvents bEmailEncryptedPDF As System.Windows.Controls.MenuItem
-    Friend WithEvents bPrint As System.Windows.Controls.MenuItem
-    Friend WithEvents bPrintAsPDF As System.Windows.Controls.MenuItem
-    Friend WithEvents bConvertToPDF As System.Windows.Controls.MenuItem
-    Friend WithEvents bOpenAttachment As System.Windows.Controls.MenuItem
-    Friend WithEvents bDocumentText As System.Windows.Controls.MenuItem
-    Friend WithEvents bAdd As System.Windows.Controls.MenuItem
-    Friend WithEvents bAttachment As System.Windows.Controls.MenuItem
-    Friend WithEvents bAddLinktoFolder As System.Windows.Controls.MenuItem
-    Friend WithEvents bAttachmentCut As System.Windows.Controls.MenuItem
-    Friend WithEvents ImgCut As System.Windows.Controls.Image
-    Friend WithEvents bAttachmentCopy As System.Windows.Controls.MenuItem
-    Friend WithEvents ImgCopy As System.Windows.Controls.Image
-    Friend WithEvents bAttachmentPaste As System.Windows.Controls.MenuItem
-    Friend WithEvents bAttachmentDelete As System.Windows.Controls.MenuItem
-    Friend WithEvents bAttachmentCWL As System.Windows.Controls.MenuItem
-    Friend WithEvents bAttachmentCWS As System.Windows.Controls.MenuItem
-    Friend WithEvents bAttachmentCWW As System.Windows.Controls.MenuItem
-    Friend WithEvents bSendto As System.Windows.Controls.MenuItem
-    Friend WithEvents bNewAction As System.Windows.Controls.MenuItem
-    Friend WithEvents bPhotoIDAction As System.Windows.Controls.MenuItem
-    Friend WithEvents bNonPhotoIDAction As System.Windows.Controls.MenuItem
-    Friend WithEvents bAttachmentLogRegisteredPost As System.Windows.Controls.MenuItem
-    Friend WithEvents dxgAttachmentsView As DevExpress.Xpf.Grid.TableView
-    Friend WithEvents gsActionSplitter As System.Windows.Controls.GridSplitter
     Friend WithEvents gsPreviewSplitter As System.Windows.Controls.GridSplitter
     Friend WithEvents gPreviewWPF As System.Windows.Controls.Grid
     Friend WithEvents bdrPreview As System.Windows.Controls.Border

@@ -29,10 +29,6 @@ Partial Public Class CaseDocumentsBriefPage
     Private moDocsNotInBriefList As List(Of BriefDocInfo)
     Private Shared bLoadedBefore As Boolean
 
-    Friend WithEvents lvBriefMaintenance As System.Windows.Controls.ListView
-    Friend WithEvents gSectionDocuments_Search As GridSearchBar
-    Friend WithEvents gSectionDocuments As DevExpress.Xpf.Grid.GridControl
-    Friend WithEvents gSectionDocumentsTableView As DevExpress.Xpf.Grid.TableView
 #End Region
 
 

@@ -29,54 +29,6 @@ Partial Public Class CaseDocumentsBriefPage
     Private moCopyList As List(Of BriefDocInfo)
     Private moDocsNotInBriefList As List(Of BriefDocInfo)
 
-    Friend WithEvents gPage As Global.System.Windows.Controls.Grid
-    Friend WithEvents gBriefMaintenance As Global.System.Windows.Controls.Grid
-    Friend WithEvents gBriefOverview As Global.System.Windows.Controls.Grid
-    Friend WithEvents gBriefProperties As Global.System.Windows.Controls.Grid
-    Friend WithEvents tbBriefTitle As Global.System.Windows.Controls.TextBlock
-    Friend WithEvents gBriefMaintenanceExpander As Global.System.Windows.Controls.Grid
-    Friend WithEvents gBriefMaintenanceExpanderLabel As Global.System.Windows.Controls.Label
-    Friend WithEvents gBriefMaintenanceList As Global.System.Windows.Controls.Grid
-    Friend WithEvents lvBriefMaintenance As Global.System.Windows.Controls.ListView
-    Friend WithEvents lvBM_Section As Global.System.Windows.Controls.GridViewColumn
-    Friend WithEvents cmTOCS As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents cmSProperties As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents cmSToggle As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents cmSAdd As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents cmSName As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents cmSDelete As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents cmMoveSTop As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents cmMoveSUp As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents cmMoveSDown As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents cmMoveSBottom As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents cmSPaste As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents gBriefMaintenanceListPin As Global.System.Windows.Controls.Grid
-    Friend WithEvents gBriefMaintenanceListPinImage As Global.System.Windows.Controls.Image
-    Friend WithEvents gSectionDocumentsGrid As Global.System.Windows.Controls.Grid
-    Friend WithEvents gSectionDocuments_Search As Global.DorreRa.GridSearchBar
-    Friend WithEvents gSectionDocuments As Global.DevExpress.Xpf.Grid.GridControl
-    Friend WithEvents colDocumentSection As Global.DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colDocumentType As Global.DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colDocumentName As Global.DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colDocumentClass As Global.DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colDocumentDate As Global.DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colPriority As Global.DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colActionType As Global.DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents gSectionDocumentsTableView As Global.DevExpress.Xpf.Grid.TableView
-    Friend WithEvents cmTOC As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents cmProperties As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents cmClassify As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents cmEmail As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents cmMoveDocTop As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents cmMoveDocUp As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents cmMoveDocDown As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents cmMoveDocBottom As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents cmMoveDocs As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents cmCopyDocs As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents cmCopyMoreDocs As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents cmCopyNoDocs As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents gSplitterPreview As Global.System.Windows.Controls.GridSplitter
-    Friend WithEvents pvPreview As Global.KHPreviewControl.PreviewControl
 
 #Region " IDisposable Support "
     Private disposedValue As Boolean ' To detect redundant calls

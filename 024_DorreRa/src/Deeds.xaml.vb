@@ -19,12 +19,6 @@ Partial Public Class MaintainStrongRoomManageFileWindow
     Private _matterCode As String
     Private _ActionID As Integer
 
-    Friend WithEvents txtMatterCode As DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents cmbFromWhomCode As DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents txtDeedsFromWhomName As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents cmbToWhomCode As DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents txtDeedsToWhomName As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents gvDiaryAttachment As DevExpress.Xpf.Grid.GridControl
 
 #Region " Private Methods "
 

@@ -89,50 +89,6 @@ Partial Public Class DiaryAttachmentWindow
     Friend WithEvents txtWillExecutor4 As DevExpress.Xpf.Editors.TextEdit
     Friend WithEvents txtWillExecutorAddress4 As DevExpress.Xpf.Editors.TextEdit
     Friend WithEvents tbManageFilesItemHistroy As DevExpress.Xpf.Core.DXTabItem
-    Friend WithEvents dxgItemHistory As DevExpress.Xpf.Grid.GridControl
-    Friend WithEvents tbManageFilesItemDiary As DevExpress.Xpf.Core.DXTabItem
-    Friend WithEvents dxgDiary As DevExpress.Xpf.Grid.GridControl
-    Friend WithEvents dxgTVDiary As DevExpress.Xpf.Grid.TableView
-    Friend WithEvents gStrongRoomDiaryMaintenance As System.Windows.Controls.Grid
-    Friend WithEvents btnDiaryInsert As System.Windows.Controls.Button
-    Friend WithEvents btnDiaryChange As System.Windows.Controls.Button
-    Friend WithEvents btnDiaryDelete As System.Windows.Controls.Button
-    Friend WithEvents tbManageFilesClientInfo As DevExpress.Xpf.Core.DXTabItem
-    Friend WithEvents lblClientName As System.Windows.Controls.Label
-    Friend WithEvents lblMatterCode As System.Windows.Controls.Label
-    Friend WithEvents lblMatterDescription As System.Windows.Controls.Label
-    Friend WithEvents txtClientAddress As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtTelephone As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtFaxNo As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtEmail As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtPrincipal As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtFeeEarner As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtPPSNo As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtOtherRef As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtOccupation As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtIntroducer As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtIntroFE As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtNationality As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents chkIsCorporate As DevExpress.Xpf.Editors.CheckEdit
-    Friend WithEvents chkInActive As DevExpress.Xpf.Editors.CheckEdit
-    Friend WithEvents tabAttachment As DevExpress.Xpf.Core.DXTabItem
-    Friend WithEvents AttachmentView As DevExpress.Xpf.Grid.TableView
-    Friend WithEvents cmMenu As System.Windows.Controls.ContextMenu
-    Friend WithEvents bAddFolder As System.Windows.Controls.MenuItem
-    Friend WithEvents bAddDocument As System.Windows.Controls.MenuItem
-    Friend WithEvents bAddLinkDocument As System.Windows.Controls.MenuItem
-    Friend WithEvents btnInsertFileItem As System.Windows.Controls.Button
-    Friend WithEvents btnManageFileItemCancel As System.Windows.Controls.Button
-    Friend WithEvents PopupIn As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents lblItemCode As System.Windows.Controls.Label
-    Friend WithEvents lblByWho As System.Windows.Controls.Label
-    Friend WithEvents lblForWho As System.Windows.Controls.Label
-    Friend WithEvents lblOutDate As System.Windows.Controls.Label
-    Friend WithEvents lblOutTime As System.Windows.Controls.Label
-    Friend WithEvents lblInDate As System.Windows.Controls.Label
-    Friend WithEvents lblInTime As System.Windows.Controls.Label
-    Friend WithEvents lblComment As System.Windows.Controls.TextBlock
-    Friend WithEvents btnCancle As System.Windows.Controls.Button
 
     ''' <summary>
     ''' Opens an existing item by its number. bReadOnly picks "ViewMode" or "EditMode". An

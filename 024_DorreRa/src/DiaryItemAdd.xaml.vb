@@ -22,16 +22,6 @@ Partial Public Class DiaryAttachmentWindow
     Friend WithEvents tbManageFiledeeds As DevExpress.Xpf.Core.DXTabItem
     Friend WithEvents chkAccountable As DevExpress.Xpf.Editors.CheckEdit
     Friend WithEvents txtDeedsDate As DatePicker
-    Friend WithEvents gvDiaryAttachment As DevExpress.Xpf.Grid.GridControl
-    Friend WithEvents bModifyDocument As System.Windows.Controls.MenuItem
-    Friend WithEvents bDeleteDocument As System.Windows.Controls.MenuItem
-    Friend WithEvents bCut As System.Windows.Controls.MenuItem
-    Friend WithEvents bCutImage As System.Windows.Controls.Image
-    Friend WithEvents bcopy As System.Windows.Controls.MenuItem
-    Friend WithEvents bCopyImage As System.Windows.Controls.Image
-    Friend WithEvents bpaste As System.Windows.Controls.MenuItem
-    Friend WithEvents bHistory As System.Windows.Controls.MenuItem
-    Friend WithEvents lblError As System.Windows.Controls.TextBlock
 
     Private Sub bDeleteDocument_ItemClick(sender As Object, e As RoutedEventArgs) Handles bDeleteDocument.Click
 

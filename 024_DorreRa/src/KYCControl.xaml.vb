@@ -11,7 +11,6 @@ Partial Public Class KnowYourClientTab
     Friend WithEvents tbClientRecord As DevExpress.Xpf.Core.DXTabItem
     Friend WithEvents gcActivityGrid As DevExpress.Xpf.Grid.GridControl
     Friend WithEvents pvPreview As KHPreviewControl.PreviewControl
-    Friend WithEvents gvOtherCaseDetails As DevExpress.Xpf.Grid.GridControl
     Friend WithEvents binsert As System.Windows.Controls.MenuItem
     Friend WithEvents bChange As System.Windows.Controls.MenuItem
     Friend WithEvents bDelete As System.Windows.Controls.MenuItem

@@ -22,7 +22,6 @@ Partial Public Class KnowYourClientTab
     Friend WithEvents dpApprovedDate As DatePicker
     Friend WithEvents lblApprovedDateBY As System.Windows.Controls.TextBlock
     Friend WithEvents bActivityGoTo As System.Windows.Controls.MenuItem
-    Friend WithEvents CmbUDFForm As DevExpress.Xpf.Grid.LookUp.LookUpEdit
     Friend WithEvents DynamicLayout As DevExpress.Xpf.LayoutControl.LayoutControl
     Friend WithEvents dxgTaskView As DevExpress.Xpf.Grid.TableView
 

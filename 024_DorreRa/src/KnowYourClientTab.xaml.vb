@@ -183,12 +183,6 @@ Partial Public Class KnowYourClientTab
     Friend WithEvents btnInsertClientContact As Global.System.Windows.Controls.Button
     Friend WithEvents btnChangeClientContact As Global.System.Windows.Controls.Button
     Friend WithEvents btnDeleteClientContact As Global.System.Windows.Controls.Button
-    ''' <summary>
-    ''' The popup with its lookup and OK/Cancel buttons forms one ID code picker. The three fields
-    ''' are used together.
-    ''' </summary>
-    Friend WithEvents PopupIDCode As Global.System.Windows.Controls.Primitives.Popup
-    Friend WithEvents lkIDCode As Global.DevExpress.Xpf.Grid.LookUp.LookUpEdit
     Friend WithEvents btnIDCode As Global.System.Windows.Controls.Button
     Friend WithEvents btnIDCodeCancel As Global.System.Windows.Controls.Button
 

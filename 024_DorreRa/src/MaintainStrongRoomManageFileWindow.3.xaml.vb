@@ -4,7 +4,7 @@ Imports System.Windows.Input
 
 Partial Public Class MaintainStrongRoomManageFileWindow
     Inherits System.Windows.Window
-    Implements IDialog, System.Windows.Markup.IComponentConnector, System.Windows.Markup.IStyleConnector
+    Implements IDialog
 
 
     ''' <summary>

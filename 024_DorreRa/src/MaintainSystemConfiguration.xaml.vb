@@ -4,7 +4,6 @@ Imports System.Windows.Controls
 Imports DevExpress.Xpf.Editors.Settings
 Imports DevExpress.Xpf.Editors
 
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class SystemConfigurationDialog
     Inherits System.Windows.Window
     Implements IDialog
@@ -84,42 +83,4 @@ Partial Public Class SystemConfigurationDialog
     Friend WithEvents chkAutoNumberIfBlank As DevExpress.Xpf.Editors.CheckEdit
     Friend WithEvents chkUniqueMatterNumbering As DevExpress.Xpf.Editors.CheckEdit
     Friend WithEvents tbClientLabel As System.Windows.Controls.TextBox
-    Friend WithEvents tbContactLabel As System.Windows.Controls.TextBox
-    Friend WithEvents tbMatterLabel As System.Windows.Controls.TextBox
-    Friend WithEvents tbCaseLabel As System.Windows.Controls.TextBox
-    Friend WithEvents tbCaseMatterLabel As System.Windows.Controls.TextBox
-    Friend WithEvents tbFeeEarnerLabel As System.Windows.Controls.TextBox
-    Friend WithEvents tbPartnerLabel As System.Windows.Controls.TextBox
-    Friend WithEvents tbAssociateLabel As System.Windows.Controls.TextBox
-    Friend WithEvents tbBranchLabel As System.Windows.Controls.TextBox
-    Friend WithEvents chkDisplayMatterDetails As DevExpress.Xpf.Editors.CheckEdit
-    Friend WithEvents gTopBarMatterDetails As DevExpress.Xpf.LayoutControl.GroupBox
-    Friend WithEvents chkRef1 As DevExpress.Xpf.Editors.CheckEdit
-    Friend WithEvents chkRef2 As DevExpress.Xpf.Editors.CheckEdit
-    Friend WithEvents chkRef3 As DevExpress.Xpf.Editors.CheckEdit
-    Friend WithEvents chkYourRef As DevExpress.Xpf.Editors.CheckEdit
-    Friend WithEvents chkOldRef As DevExpress.Xpf.Editors.CheckEdit
-    Friend WithEvents chkRecordNo As DevExpress.Xpf.Editors.CheckEdit
-    Friend WithEvents chkOriginalDebt As DevExpress.Xpf.Editors.CheckEdit
-    Friend WithEvents chkDebtBalance As DevExpress.Xpf.Editors.CheckEdit
-    Friend WithEvents chkEFTInstalled As DevExpress.Xpf.Editors.CheckEdit
-    Friend WithEvents txtBankFileName As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtfileLocation As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents btnLocation As System.Windows.Controls.Button
-    Friend WithEvents txtFileNum As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtEFTLimit As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtNoOfTransaction As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtEFTGeneratorLocation As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents btnEFTGeneratorLocation As System.Windows.Controls.Button
-    Friend WithEvents gSheriffBankDetails As System.Windows.Controls.Grid
-    Friend WithEvents cbImanageActive As System.Windows.Controls.CheckBox
-    Friend WithEvents tbImanageServer As System.Windows.Controls.TextBox
-    Friend WithEvents tbImanageDatabase As System.Windows.Controls.TextBox
-    Friend WithEvents tbImanageMatterField As System.Windows.Controls.TextBox
-    Friend WithEvents tbImanageDocumentClass As System.Windows.Controls.TextBox
-    Friend WithEvents tbImanageDocumentFolder As System.Windows.Controls.TextBox
-    Friend WithEvents btnIManageClassMappings As System.Windows.Controls.Button
-    Friend WithEvents lblError As System.Windows.Controls.Label
-    Friend WithEvents btnUpdateConfiguration As System.Windows.Controls.Button
-    Friend WithEvents btnCancelConfiguration As System.Windows.Controls.Button
 End Class

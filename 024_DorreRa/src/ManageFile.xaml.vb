@@ -30,31 +30,6 @@ Partial Public Class MaintainStrongRoomManageFileWindow
 
 #Region "Controls"
 
-    Friend WithEvents tgFileStatus As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents lkItemType As DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents txtItemCode As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtClientCode As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtClientName As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtMatterDescription As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents lkLocation As DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents lblFeeEarner As System.Windows.Controls.Label
-    Friend WithEvents lkFeeEarner As DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents spCloseFileDetails As System.Windows.Controls.Grid
-    Friend WithEvents tbManageFiledeeds As DevExpress.Xpf.Core.DXTabItem
-    Friend WithEvents tbManageFilewills As DevExpress.Xpf.Core.DXTabItem
-    Friend WithEvents dxgDiary As DevExpress.Xpf.Grid.GridControl
-    Friend WithEvents tbManageFilesClientInfo As DevExpress.Xpf.Core.DXTabItem
-    Friend WithEvents lblMatterCode As System.Windows.Controls.Label
-    Friend WithEvents lblMatterDescription As System.Windows.Controls.Label
-    Friend WithEvents bModifyDocument As System.Windows.Controls.MenuItem
-    Friend WithEvents bDeleteDocument As System.Windows.Controls.MenuItem
-    Friend WithEvents bCut As System.Windows.Controls.MenuItem
-    Friend WithEvents bCutImage As System.Windows.Controls.Image
-    Friend WithEvents bcopy As System.Windows.Controls.MenuItem
-    Friend WithEvents bCopyImage As System.Windows.Controls.Image
-    Friend WithEvents bpaste As System.Windows.Controls.MenuItem
-    Friend WithEvents bHistory As System.Windows.Controls.MenuItem
-    Friend WithEvents btnInsertFileItem As System.Windows.Controls.Button
 
 #End Region
 

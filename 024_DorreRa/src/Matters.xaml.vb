@@ -19,49 +19,27 @@ Partial Public Class MatterDetailsWindow
     ''' </summary>
     Private isRevenueClient As Boolean
 
-    Friend WithEvents lkCasePlan As DevExpress.Xpf.Grid.LookUp.LookUpEdit
 
-    Friend WithEvents tbRecordNoLabel As System.Windows.Controls.TextBlock
 
-    Friend WithEvents txtRecordNo As DevExpress.Xpf.Editors.TextEdit
 
-    Friend WithEvents tbOtherDetails As DevExpress.Xpf.Core.DXTabItem
 
-    Friend WithEvents ODConveyancing As System.Windows.Controls.Grid
 
-    Friend WithEvents ODProbate As System.Windows.Controls.Grid
 
-    Friend WithEvents ODDebt As System.Windows.Controls.Grid
 
-    Friend WithEvents btnDebtDetails As System.Windows.Controls.Button
 
-    Friend WithEvents spRevenueCheckCharacter As System.Windows.Controls.StackPanel
 
-    Friend WithEvents gcCaseAsociates As DevExpress.Xpf.Grid.GridControl
 
-    Friend WithEvents txtOverrideClientName As DevExpress.Xpf.Editors.TextEdit
 
-    Friend WithEvents txtOverrideSalutation As DevExpress.Xpf.Editors.TextEdit
 
-    Friend WithEvents txtOverrideClientAddress As DevExpress.Xpf.Editors.TextEdit
 
-    Friend WithEvents tbUserVariables As DevExpress.Xpf.Core.DXTabItem
 
-    Friend WithEvents gcUserVariables As DevExpress.Xpf.Grid.GridControl
 
-    Friend WithEvents chkIncludeRetired As DevExpress.Xpf.Editors.CheckEdit
 
-    Friend WithEvents gcMatterChargeOutRateIndicator As DevExpress.Xpf.Grid.GridControl
 
-    Friend WithEvents tbTransaction As DevExpress.Xpf.Core.DXTabItem
 
-    Friend WithEvents gcDefendants As DevExpress.Xpf.Grid.GridControl
 
-    Friend WithEvents gcClient As DevExpress.Xpf.Grid.GridControl
 
-    Friend WithEvents txtCurrentBalance As DevExpress.Xpf.Editors.TextEdit
 
-    Friend WithEvents txtClientBalance As DevExpress.Xpf.Editors.TextEdit
 
     Private Sub FetchMatterChargeOutRates()
         Dim dtCaseAsociates As New DataTable

@@ -2,7 +2,6 @@ Option Explicit On
 '''<summary>
 '''MyOverviewLink
 '''</summary>
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class MyOverviewLink
     Inherits System.Windows.Controls.UserControl
     Implements ICenterForm, IDisposable
@@ -35,345 +34,73 @@ Partial Public Class MyOverviewLink
     '''</summary>
     Friend WithEvents chartGroup As DevExpress.Xpf.Docking.LayoutGroup
     
-    '''<summary>
-    '''tabbedGroupGraphs Name Field
-    '''</summary>
-    Friend WithEvents tabbedGroupGraphs As DevExpress.Xpf.Docking.TabbedGroup
-    
-    '''<summary>
-    '''panelTimeMonthDE Name Field
-    '''</summary>
-    Friend WithEvents panelTimeMonthDE As DevExpress.Xpf.Docking.LayoutPanel
-    
-    '''<summary>
-    '''chartTimeMonthDE Name Field
-    '''</summary>
-    Friend WithEvents chartTimeMonthDE As DevExpress.Xpf.Charts.ChartControl
-    
-    '''<summary>
-    '''xydTimeMonthDE Name Field
-    '''</summary>
-    Friend WithEvents xydTimeMonthDE As DevExpress.Xpf.Charts.XYDiagram2D
-    
-    '''<summary>
-    '''sbs2dTimeMonthDE Name Field
-    '''</summary>
-    Friend WithEvents sbs2dTimeMonthDE As DevExpress.Xpf.Charts.BarSideBySideSeries2D
-    
-    '''<summary>
-    '''seriesLabelTimeMonthDE Name Field
-    '''</summary>
-    Friend WithEvents seriesLabelTimeMonthDE As DevExpress.Xpf.Charts.SeriesLabel
-    
-    '''<summary>
-    '''q3dModelTimeMonthDE Name Field
-    '''</summary>
-    Friend WithEvents q3dModelTimeMonthDE As DevExpress.Xpf.Charts.Quasi3DBar2DModel
-    
-    '''<summary>
-    '''spTimeMonthDETarget Name Field
-    '''</summary>
-    Friend WithEvents spTimeMonthDETarget As DevExpress.Xpf.Charts.SeriesPoint
-    
-    '''<summary>
-    '''spTimeMonthDEValue Name Field
-    '''</summary>
-    Friend WithEvents spTimeMonthDEValue As DevExpress.Xpf.Charts.SeriesPoint
-    
-    '''<summary>
-    '''spTimeMonthDEAvg Name Field
-    '''</summary>
-    Friend WithEvents spTimeMonthDEAvg As DevExpress.Xpf.Charts.SeriesPoint
-    
-    '''<summary>
-    '''panelTimeYearDE Name Field
-    '''</summary>
-    Friend WithEvents panelTimeYearDE As DevExpress.Xpf.Docking.LayoutPanel
-    
-    '''<summary>
-    '''chartTimeYearDE Name Field
-    '''</summary>
-    Friend WithEvents chartTimeYearDE As DevExpress.Xpf.Charts.ChartControl
-    
-    '''<summary>
-    '''xydTimeYearDE Name Field
-    '''</summary>
-    Friend WithEvents xydTimeYearDE As DevExpress.Xpf.Charts.XYDiagram2D
-    
-    '''<summary>
-    '''sbs2dTimeYearDE Name Field
-    '''</summary>
-    Friend WithEvents sbs2dTimeYearDE As DevExpress.Xpf.Charts.BarSideBySideSeries2D
-    
-    '''<summary>
-    '''seriesLabelTimeYearDE Name Field
-    '''</summary>
-    Friend WithEvents seriesLabelTimeYearDE As DevExpress.Xpf.Charts.SeriesLabel
-    
-    '''<summary>
-    '''q3dModelTimeYearDE Name Field
-    '''</summary>
-    Friend WithEvents q3dModelTimeYearDE As DevExpress.Xpf.Charts.Quasi3DBar2DModel
-    
-    '''<summary>
-    '''spTimeYearDETarget Name Field
-    '''</summary>
-    Friend WithEvents spTimeYearDETarget As DevExpress.Xpf.Charts.SeriesPoint
-    
-    '''<summary>
-    '''spTimeYearDEValue Name Field
-    '''</summary>
-    Friend WithEvents spTimeYearDEValue As DevExpress.Xpf.Charts.SeriesPoint
-    
-    '''<summary>
-    '''spTimeYearDEAvg Name Field
-    '''</summary>
-    Friend WithEvents spTimeYearDEAvg As DevExpress.Xpf.Charts.SeriesPoint
-    
-    '''<summary>
-    '''panelFeesMonthDE Name Field
-    '''</summary>
-    Friend WithEvents panelFeesMonthDE As DevExpress.Xpf.Docking.LayoutPanel
-    
-    '''<summary>
-    '''chartFeesMonthDE Name Field
-    '''</summary>
-    Friend WithEvents chartFeesMonthDE As DevExpress.Xpf.Charts.ChartControl
-    
-    '''<summary>
-    '''xydFeesMonthDE Name Field
-    '''</summary>
-    Friend WithEvents xydFeesMonthDE As DevExpress.Xpf.Charts.XYDiagram2D
-    
-    '''<summary>
-    '''sbs2dFeesMonthDE Name Field
-    '''</summary>
-    Friend WithEvents sbs2dFeesMonthDE As DevExpress.Xpf.Charts.BarSideBySideSeries2D
-    
-    '''<summary>
-    '''seriesLabelFeesMonthDE Name Field
-    '''</summary>
-    Friend WithEvents seriesLabelFeesMonthDE As DevExpress.Xpf.Charts.SeriesLabel
-    
-    '''<summary>
-    '''q3dModelFeesMonthDE Name Field
-    '''</summary>
-    Friend WithEvents q3dModelFeesMonthDE As DevExpress.Xpf.Charts.Quasi3DBar2DModel
-    
-    '''<summary>
-    '''spFeesMonthDETarget Name Field
-    '''</summary>
-    Friend WithEvents spFeesMonthDETarget As DevExpress.Xpf.Charts.SeriesPoint
-    
-    '''<summary>
-    '''spFeesMonthDEIssued Name Field
-    '''</summary>
-    Friend WithEvents spFeesMonthDEIssued As DevExpress.Xpf.Charts.SeriesPoint
-    
-    '''<summary>
-    '''panelFeesYearDE Name Field
-    '''</summary>
-    Friend WithEvents panelFeesYearDE As DevExpress.Xpf.Docking.LayoutPanel
-    
-    '''<summary>
-    '''chartFeesYearDE Name Field
-    '''</summary>
-    Friend WithEvents chartFeesYearDE As DevExpress.Xpf.Charts.ChartControl
-    
-    '''<summary>
-    '''xydFeesYearDE Name Field
-    '''</summary>
-    Friend WithEvents xydFeesYearDE As DevExpress.Xpf.Charts.XYDiagram2D
-    
-    '''<summary>
-    '''sbs2dFeesYearDE Name Field
-    '''</summary>
-    Friend WithEvents sbs2dFeesYearDE As DevExpress.Xpf.Charts.BarSideBySideSeries2D
-    
-    '''<summary>
-    '''seriesLabelYearDE Name Field
-    '''</summary>
-    Friend WithEvents seriesLabelYearDE As DevExpress.Xpf.Charts.SeriesLabel
-    
-    '''<summary>
-    '''q3dModelFeesYearDE Name Field
-    '''</summary>
-    Friend WithEvents q3dModelFeesYearDE As DevExpress.Xpf.Charts.Quasi3DBar2DModel
-    
-    '''<summary>
-    '''spFeesYearDETarget Name Field
-    '''</summary>
-    Friend WithEvents spFeesYearDETarget As DevExpress.Xpf.Charts.SeriesPoint
-    
-    '''<summary>
-    '''spFeesYearDEYTD Name Field
-    '''</summary>
-    Friend WithEvents spFeesYearDEYTD As DevExpress.Xpf.Charts.SeriesPoint
-    
-    '''<summary>
-    '''spFeesYearDEPrior Name Field
-    '''</summary>
-    Friend WithEvents spFeesYearDEPrior As DevExpress.Xpf.Charts.SeriesPoint
-    
-    '''<summary>
-    '''TaskGroup Name Field
-    '''</summary>
-    Friend WithEvents TaskGroup As DevExpress.Xpf.Docking.LayoutGroup
-    
-    '''<summary>
-    '''panePerformance Name Field
-    '''</summary>
-    Friend WithEvents panePerformance As DevExpress.Xpf.Docking.LayoutPanel
-    
-    '''<summary>
-    '''scrollPerformance Name Field
-    '''</summary>
-    Friend WithEvents scrollPerformance As System.Windows.Controls.ScrollViewer
-    
-    '''<summary>
-    '''gridPerformance Name Field
-    '''</summary>
-    Friend WithEvents gridPerformance As System.Windows.Controls.Grid
-    
-    '''<summary>
-    '''gridPerformanceRow1 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow1 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceRow2 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow2 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceRow3 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow3 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceRow4 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow4 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceRow5 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow5 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceRow6 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow6 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceRow7 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow7 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceRow8 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow8 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceRow9 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow9 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceRow10 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow10 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceRow11 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow11 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceRow12 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow12 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceRow13 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow13 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceRow14 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow14 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceRow15 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow15 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceRow16 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow16 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceRow17 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow17 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceRow18 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow18 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceRow19 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow19 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceRow20 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow20 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceRow21 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow21 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceRow22 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceRow22 As System.Windows.Controls.RowDefinition
-    
-    '''<summary>
-    '''gridPerformanceCol1 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceCol1 As System.Windows.Controls.ColumnDefinition
-    
-    '''<summary>
-    '''gridPerformanceCol2 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceCol2 As System.Windows.Controls.ColumnDefinition
-    
-    '''<summary>
-    '''gridPerformanceCol3 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceCol3 As System.Windows.Controls.ColumnDefinition
-    
-    '''<summary>
-    '''gridPerformanceCol4 Name Field
-    '''</summary>
-    Friend WithEvents gridPerformanceCol4 As System.Windows.Controls.ColumnDefinition
-    
-    '''<summary>
-    '''tbCurrentHeader Name Field
-    '''</summary>
-    Friend WithEvents tbCurrentHeader As System.Windows.Controls.TextBlock
-    
-    '''<summary>
-    '''tbTargetHeader Name Field
-    '''</summary>
-    Friend WithEvents tbTargetHeader As System.Windows.Controls.TextBlock
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
+    
     
     '''<summary>
     '''tbtimedaybook Name Field

@@ -5,7 +5,7 @@ Imports System.Windows.Markup
 
 Partial Public Class SystemConfigurationDialog
     Inherits Window
-    Implements IDialog, IComponentConnector
+    Implements IDialog
 
     ''' <summary>
     ''' Each field stays Nothing until the markup is connected through IComponentConnector, so code

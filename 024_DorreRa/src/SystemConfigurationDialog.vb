@@ -46,17 +46,6 @@ Partial Public Class SystemConfigurationDialog
     Friend WithEvents txtSolicitorNo As Global.DevExpress.Xpf.Editors.TextEdit
     Friend WithEvents lueBankAcc As Global.DevExpress.Xpf.Grid.LookUp.LookUpEdit
     Friend WithEvents chkEnableClaimSystem As Global.DevExpress.Xpf.Editors.CheckEdit
-    Friend WithEvents txtEFTSheriffBankName As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtEFTSheriffSortCode As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtEFTSheriffAccountNumber As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtEFTSheriffIBAN As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtEFTSheriffBIC As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtEFTSheriffOriginalIDNumber As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtEFTPayeeBankName As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtEFTPayeeSortCode As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtEFTPayeeAccountNumber As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtEFTPayeeIBAN As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtEFTPayeeBIC As Global.DevExpress.Xpf.Editors.TextEdit
 
 #End Region
 

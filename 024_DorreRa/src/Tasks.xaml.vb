@@ -26,9 +26,6 @@ Partial Public Class TasksCalenderView
     Private WithEvents MainWindow As System.Windows.Window
     Private actionid As Int32
 
-    Friend WithEvents dxlookupHandler As DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents dxlookupTeam As DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents scTasks As DevExpress.Xpf.Scheduler.SchedulerControl
 
 #End Region
 

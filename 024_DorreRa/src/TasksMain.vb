@@ -50,7 +50,6 @@ Partial Public Class TasksMain : Inherits UserControl : Implements ICenterForm, 
 #End Region
 
 #Region "Controls"
-    Friend WithEvents gMainContainer As System.Windows.Controls.Grid
 #End Region
 
 #Region "Preview"

@@ -5,10 +5,9 @@ Imports DevExpress.Xpf.Grid
 Imports EvlavelData
 Imports obdanor
 
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class TasksMain
     Inherits System.Windows.Controls.UserControl
-    Implements ICenterForm, IDisposable, System.Windows.Markup.IComponentConnector, System.Windows.Markup.IStyleConnector
+    Implements ICenterForm, IDisposable
 
     Private _mbLoading As Boolean
     Private Property mbLoading() As Boolean
@@ -109,34 +108,5 @@ Partial Public Class TasksMain
 
 #End Region
 
-    Friend WithEvents gCenterPanelWPF As System.Windows.Controls.Grid
-    Friend WithEvents gDiaryWPF As System.Windows.Controls.Grid
-    Friend WithEvents bdrDiary As System.Windows.Controls.Border
-    Friend WithEvents barManager As DevExpress.Xpf.Bars.BarManager
-    Friend WithEvents bAddTask As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bModifyTask As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bDeleteTask As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bOpenDocument As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bGenerateDocs As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bPrintDoc As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bPlayDictation As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bMarkAsComplete As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bHoldCompleteActionDate As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bToDate As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bPlus7Days As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bPlus14Days As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bPlus31Days As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bPushAction As DevExpress.Xpf.Bars.BarSubItem
-    Friend WithEvents bViewDocs As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bCreateOutlookTask As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bShowAssignments As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bAssignAction As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bTakeAction As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bMileStoneAction As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bAlarmAction As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bAlarmCase As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bTagAll As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bUntagAll As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bExportPDF As DevExpress.Xpf.Bars.BarButtonItem
 
 End Class
