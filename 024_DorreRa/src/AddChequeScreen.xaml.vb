@@ -24,8 +24,6 @@ Partial Public Class ChequeRequestDialog
     Private WithEvents mchkShowRetiredFeeEarners As CheckBox
     Private WithEvents mchkShowThirdPartySuppliersOnly As CheckBox
 
-    Private Property mtxtNarr As TextBox
-    Private Property mtxtLedgerNarr As TextBox
 
     Friend WithEvents lePayee As MyLookupControl
 

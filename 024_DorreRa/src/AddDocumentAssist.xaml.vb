@@ -96,14 +96,14 @@ Public Class AddDocumentAssistDialog
     End Sub
 
 
-    Public Sub KillMyTimers(ByVal bClearPreview As Boolean)
+    Public Sub KillMyTimers(ByVal bClearPreview As Boolean) Implements IDialog.KillMyTimers
 
     End Sub
     Private Sub Window_Closing(ByVal sender As Object, ByVal e As CancelEventArgs) Handles Me.Closing
         KillMyTimers(True)
     End Sub
 
-    Public Sub SaveWindowState()
+    Public Sub SaveWindowState() Implements IDialog.SaveWindowState
 
 
     End Sub

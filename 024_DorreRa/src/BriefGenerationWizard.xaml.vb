@@ -38,11 +38,6 @@ Partial Public Class BriefGenerationWizard
     ''' <remarks></remarks>
     Private msBriefTempFolder As String
 
-    ''' <summary>
-    ''' Flag to prevent Close events being triggered after formclose()
-    ''' </summary>
-    ''' <remarks></remarks>
-    Private mbFormClosed As Boolean
 
     Private mbClassicBriefGenerator As Boolean
 
@@ -57,8 +52,6 @@ Partial Public Class BriefGenerationWizard
     ''' Tick body runs once.
     ''' </summary>
     Private WithEvents tmrGenProgress As System.Windows.Forms.Timer
-    Friend WithEvents BGenAddDocsProgress As System.Windows.Controls.TextBlock
-    Friend WithEvents BGenBusy As System.Windows.Controls.Grid
 
     'Brief Progress Rename
     Private Sub CheckBrief64Progress()

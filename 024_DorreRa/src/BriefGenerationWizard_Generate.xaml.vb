@@ -12,7 +12,6 @@ Partial Public Class BriefGenerationWizard
 
 #Region " Variables "
     'allows for me to put the classic of brief into the previous version of brief gen
-    Private mbClassicBriefGenerator As Boolean
 
 #End Region
 

@@ -26,12 +26,7 @@ Partial Public Class CaseDiaryPage
 #End Region
 
 #Region "Template Action Variables"
-    Public Property TemplateWorkCodeDescription As String
-    Public Property TemplateActionCategory As String
-    Private Property oTemplateRow As DataRow
     Private Property mnPasteActionid As Integer
-    Private Property msAddIdActionType As String
-    Private Property mnIdActionID As Integer
 
     Private Sub CurrentMatterChanged()
         DiaryItem.LogDiary(System.Reflection.MethodBase.GetCurrentMethod().Name, Nothing)

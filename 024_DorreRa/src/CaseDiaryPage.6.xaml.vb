@@ -9,8 +9,6 @@ Partial Public Class CaseDiaryPage
     Inherits System.Windows.Controls.UserControl
 
 
-    Public Property TemplateActionCode As String
-    Public Property TemplateWorkCode As String
     Public Property TemplateWorkCodeDescription As String
     Public Property TemplateActionCategory As String
 

@@ -31,8 +31,6 @@ Partial Public Class CaseDiaryPage
     Implements IDisposable
     Implements ICanGoBack
 
-    Public moDiaryItemsSource As CaseDiaryItemSource
-    Private mbScrollToTop As Boolean
 
     Friend WithEvents lkActionTypes As DevExpress.Xpf.Grid.LookUp.LookUpEdit
     Friend WithEvents gCenterPanelWPF As System.Windows.Controls.Grid
@@ -41,13 +39,7 @@ Partial Public Class CaseDiaryPage
     Friend WithEvents grdDiary58 As GridControl
     Friend WithEvents gWait As System.Windows.Controls.Grid
     Friend WithEvents AttachmentSplitter As System.Windows.Controls.GridSplitter
-    Friend WithEvents PushToDate As DatePicker
-    Friend WithEvents lblActionCount As System.Windows.Controls.Label
 
-    Private WithEvents dtFetchAction As System.Windows.Forms.Timer
-    Private WithEvents mdtDoApptOut As System.Windows.Forms.Timer
-    Private WithEvents mdtDoAttDoubleClick As System.Windows.Forms.Timer
-    Private WithEvents mdtDoDocumentTextClick As System.Windows.Forms.Timer
 
 
 #Region "Attachments Tab"
@@ -288,7 +280,6 @@ Partial Public Class CaseDiaryPage
 
     End Sub
 
-    Private WithEvents mdtRefocusTimer As System.Windows.Forms.Timer
 
     ''' <summary>
     ''' This keeps trying on every tick until the grid view has focus, then stops itself. It only
@@ -355,10 +346,6 @@ Partial Public Class CaseDiaryPage
 
 #End Region
 
-    Public mnAfterFetchAction As AfterFetchAction
-    Public mnAfterFetchActionID As Integer
-    Public mnAfterFetchTrackReference As Integer
-    Private moDiaryItems As List(Of CaseDiaryItem)
 
     ''' <summary>
     ''' The fetch runs on the timer tick, 50 ms after this call returns, after the other page timers
@@ -717,8 +704,5 @@ Partial Public Class CaseDiaryPage
 
     End Sub
 
-    Private WithEvents dtPlayDication As System.Windows.Forms.Timer
-    Private Property TaskAddActionOriginalActionID As Integer
-    Private Property TaskAddActionFromAction As String
 
 End Class

@@ -8,7 +8,6 @@ Partial Public Class CaseDocumentsBriefPage
     Inherits UserControl
 
 #Region "FormProperties"
-    Public Property oBrief As BriefInfo
 
 #End Region
 

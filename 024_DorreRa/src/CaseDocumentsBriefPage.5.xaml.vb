@@ -20,14 +20,11 @@ Partial Public Class CaseDocumentsBriefPage
 
 #Region "Declarations"
 
-    Public Property oBrief() As BriefInfo
-    Dim mbFixSectionDocumentsGrouping As Boolean
 
     ''' <summary>
     ''' This stays Nothing until the first OpenBrief, which forces the not-in-brief query.
     ''' </summary>
     Private moDocsNotInBriefList As List(Of BriefDocInfo)
-    Private Shared bLoadedBefore As Boolean
 
 #End Region
 

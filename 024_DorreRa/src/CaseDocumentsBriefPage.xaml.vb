@@ -27,7 +27,6 @@ Partial Public Class CaseDocumentsBriefPage
     Private mbFixSectionDocumentsGrouping As Boolean
     Private mbSectionListPinned As Boolean
     Private moCopyList As List(Of BriefDocInfo)
-    Private moDocsNotInBriefList As List(Of BriefDocInfo)
 
 
 #Region " IDisposable Support "

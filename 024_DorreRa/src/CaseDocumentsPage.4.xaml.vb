@@ -10,7 +10,6 @@ Partial Public Class CaseDocumentsPage
 
 #Region " Variables and Properties "
 
-    Private Property HostWindow As Window
 
 #End Region
 

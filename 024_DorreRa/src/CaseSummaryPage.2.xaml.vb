@@ -81,7 +81,4 @@ Partial Public Class CaseSummaryPage
 
 #End Region
 
-    Private Property m_oME As System.Windows.Window
-    Private Property dtInitialLoad As System.Windows.Forms.Timer
-    Private Property dtFocusComment As System.Windows.Forms.Timer
 End Class

@@ -22,7 +22,7 @@ Public Class ClientDetailsPage
     Dim msCurrentMatterCode As String
     Private WithEvents m_oME As Window
 
-    Public Sub KillMyTimers() Implements ICenterForm.KillMyTimers
+    Public Sub KillMyTimers(ByVal bClearPreview As Boolean) Implements ICenterForm.KillMyTimers
 
     End Sub
 

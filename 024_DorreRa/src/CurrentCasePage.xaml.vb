@@ -24,7 +24,7 @@ Public Class CurrentCasePage
     Public Sub ReloadPage() Implements ICenterForm.ReloadPage
     End Sub
 
-    Public Sub KillMyTimers() Implements ICenterForm.KillMyTimers
+    Public Sub KillMyTimers(ByVal bClearPreview As Boolean) Implements ICenterForm.KillMyTimers
 
     End Sub
 

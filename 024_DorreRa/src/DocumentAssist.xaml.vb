@@ -11,15 +11,15 @@ Imports System.Windows.Media.Imaging
 ''' </summary>
 Public Class DocumentAssistWindow
     Implements IDialog
-    Public Property Cancelled() As Boolean = False
+    Public Property Cancelled() As Boolean = False Implements IDialog.Cancelled
     Dim dtDocument As DataTable
     Private WithEvents m_oME As Window
     Dim dtIEDocument As New DataTable
 
-    Public Sub HandleCancel()
+    Public Sub HandleCancel() Implements IDialog.HandleCancel
     End Sub
 
-    Public Sub HandleAccepted()
+    Public Sub HandleAccepted() Implements IDialog.HandleAccepted
 
     End Sub
     'Handle this during the windows Load Event
@@ -46,7 +46,7 @@ Public Class DocumentAssistWindow
 
     End Sub
 
-    Public Sub KillMyTimers(ByVal bClearPreview As Boolean)
+    Public Sub KillMyTimers(ByVal bClearPreview As Boolean) Implements IDialog.KillMyTimers
 
     End Sub
 
@@ -55,7 +55,7 @@ Public Class DocumentAssistWindow
         KillMyTimers(True)
     End Sub
     'Save Window State
-    Public Sub SaveWindowState()
+    Public Sub SaveWindowState() Implements IDialog.SaveWindowState
 
 
     End Sub

@@ -306,7 +306,6 @@ Partial Public Class Globals
         End Set
     End Property
 
-    Public Shared Property PromptForFolderWhileGenerating As Boolean
 
     Private Shared mnCanMaintainStrongRoom As Integer
     Public Shared ReadOnly Property CanMaintainStrongRoom() As Boolean
@@ -1061,8 +1060,6 @@ Partial Public Class Globals
 
     Public Shared Property msDocumentNamingMethod As String
 
-    Public Shared Property msEvlavelDTSearchIndex As String
-    Public Shared Property EvlavelDTSearchIndices As List(Of DTSearchIndex)
 
     Public Shared Property PerformMoneyLaunderingCheck() As Short
 

@@ -600,7 +600,6 @@ Partial Public Class Globals
     End Function
 
     Private Shared mtKeepNetworkAlive As Threading.Thread
-    Public Shared Property UseAzureBlobStorage As Boolean
     Public Shared Sub KeepNetworkAlive()
         ' With blob storage there is no network folder to keep alive, so no timer starts. Only one
         ' timer is ever created.

@@ -43,7 +43,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
 #End Region
 
 #Region "Properties"
-    Public Property Cancelled() As Boolean
+    Public Property Cancelled() As Boolean Implements IDialog.Cancelled
         Get
             Return _Cancelled
         End Get
@@ -192,14 +192,14 @@ Partial Public Class MaintainStrongRoomManageFileWindow
 
     End Sub
 
-    Public Sub KillMyTimers(bClearPreview As Boolean)
+    Public Sub KillMyTimers(bClearPreview As Boolean) Implements IDialog.KillMyTimers
     End Sub
 
     Private Sub Window_Closing(ByVal sender As Object, ByVal e As CancelEventArgs) Handles Me.Closing
         KillMyTimers(True)
     End Sub
 
-    Public Sub SaveWindowState()
+    Public Sub SaveWindowState() Implements IDialog.SaveWindowState
 
     End Sub
 

@@ -28,7 +28,7 @@ Partial Public Class MaintainSystemFileDocumentsDialog
     Implements IDialog
 
     Private _Cancelled As Boolean
-    Public Property Cancelled() As Boolean
+    Public Property Cancelled() As Boolean Implements IDialog.Cancelled
         Get
             Return _Cancelled
         End Get
@@ -39,11 +39,11 @@ Partial Public Class MaintainSystemFileDocumentsDialog
 
     Private WithEvents m_oME As Window
 
-    Public Sub HandleCancel()
+    Public Sub HandleCancel() Implements IDialog.HandleCancel
 
     End Sub
 
-    Public Sub HandleAccepted()
+    Public Sub HandleAccepted() Implements IDialog.HandleAccepted
 
     End Sub
 
@@ -96,7 +96,7 @@ Partial Public Class MaintainSystemFileDocumentsDialog
         KillMyTimers()
     End Sub
 
-    Public Sub SaveWindowState()
+    Public Sub SaveWindowState() Implements IDialog.SaveWindowState
 
     End Sub
 

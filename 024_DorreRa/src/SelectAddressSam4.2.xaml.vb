@@ -63,7 +63,7 @@ Public Class AddressSelectDialog
         Me.Cancelled = False
     End Sub
 
-    Public Sub KillMyTimers(ByVal bClearPreview As Boolean)
+    Public Sub KillMyTimers(ByVal bClearPreview As Boolean) Implements IDialog.KillMyTimers
 
     End Sub
 
@@ -91,7 +91,7 @@ Public Class AddressSelectDialog
     End Sub
 
 
-    Public Sub SaveWindowState()
+    Public Sub SaveWindowState() Implements IDialog.SaveWindowState
     End Sub
 
 

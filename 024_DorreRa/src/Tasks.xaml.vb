@@ -21,7 +21,6 @@ Partial Public Class TasksCalenderView
 #Region "Variables"
     Public WithEvents oTasksAddActionResult As TaskAddActionResult
     Private WithEvents dtNewAction As System.Windows.Forms.Timer
-    Public Shared WithEvents status As String
     Private moDocumentProcessor As DocumentProcessor
     Private WithEvents MainWindow As System.Windows.Window
     Private actionid As Int32

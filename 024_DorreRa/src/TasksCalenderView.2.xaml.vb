@@ -13,7 +13,6 @@ Partial Public Class TasksCalenderView
 #Region "Properties"
 
     'Global status for add/modify/delete appointment
-    Public Shared Property status As String
     '#FIX-JIRA-146
 #End Region
 

@@ -16,9 +16,6 @@ Partial Public Class TasksMain
 
 #Region "Variables"
 
-    Private Property mbLoading As Boolean
-    Private Property mfirstLoad As Boolean
-    Public Shared Property status As String
 
 #End Region
 
@@ -462,6 +459,5 @@ Partial Public Class TasksMain
         Return System.Windows.Media.Imaging.BitmapFrame.Create(resourcesURI)
     End Function
 
-    Public Property IsTeamView As Boolean
 
 End Class

@@ -7,7 +7,6 @@ Imports EvlavelData
 Partial Public Class TasksMain
 	Inherits System.Windows.Controls.UserControl
 
-	Private mbLoading As Boolean
 	''' <summary>
 	''' Shared, so every instance of this screen sees one value. It is rebuilt on each selection
 	''' change as "**" plus each selected ACTIONID, e.g. actions 12 and 40 give "**12**40".

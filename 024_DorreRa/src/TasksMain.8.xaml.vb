@@ -10,17 +10,8 @@ Imports KHNetworkSecurity
 Partial Public Class TasksMain
     Inherits System.Windows.Controls.UserControl
 
-    ''' <summary>
-    ''' Shared, so every TasksMain instance sees the same value; each handler sets it just before
-    ''' constructing the window that receives it.
-    ''' </summary>
-    Public Shared status As String
 
     Dim _PrintFilePath As String
-    ''' <summary>
-    ''' Decides whether document generation filters by handler or by team.
-    ''' </summary>
-    Public IsTeamView As Boolean
 
 #Region "Contextual Menu Handlers"
 

@@ -33,7 +33,6 @@ Partial Public Class TasksMain
     ''' Shared, so every instance of this screen reads and writes the same value.
     ''' </summary>
     Public Shared Property status As String
-    Public Shared Property resvalue As String
     ''' <summary>
     ''' These flags are Shared, so a view change on any instance resets them for every open instance
     ''' of this screen.
@@ -53,7 +52,6 @@ Partial Public Class TasksMain
     Const mnPreviewColumn As Integer = 1
 
     ' for printing Engine
-    Private Property _PrintFilePath As String
 
     ''' <summary>
     ''' Reading this property is not side-effect free: while the mode is still undecided (0), the

@@ -13,7 +13,6 @@ Partial Public Class TasksCalenderView
 
     Private WithEvents m_oME As Window
 
-    Public Shared Property status As String
 #End Region
 
     Private mfirstLoad As Boolean = False
@@ -138,7 +137,7 @@ Partial Public Class TasksCalenderView
     ''' This stops and releases every action timer, plus the document processor's timers, so no
     ''' earlier deferred action can fire after a new one is scheduled.
     ''' </summary>
-    Public Sub KillMyTimers(ByVal bClearPreview As Boolean)
+    Public Sub KillMyTimers(ByVal bClearPreview As Boolean) Implements ICenterForm.KillMyTimers
         '====================Timer Code to kill Timers=============================
         'Purpose of Timer Code is that when timer is initialy enable and second time user changes index the TimerCollection grpCntrl_SelectedTabChanged
         'using pvPreview.cleardocument and pvPreview.addpdfdocument becomes critical and throws pdf not valid error.
