@@ -13,7 +13,6 @@ Partial Public Class TasksCalenderView
     Inherits UserControl
     Implements ICenterForm
 
-    Private Property MainWindow As Window
 
     Private Sub dtAlarmAction_Tick(sender As Object, e As EventArgs) Handles dtAlarmAction.Tick
         Try

@@ -41,9 +41,7 @@ Partial Public Class TasksMain
     Private Shared Property bTeamLoadedBefore As Boolean = False
 
     Private Property mnTotalRecords As Integer
-    Private Property dtPreviewAttachment As System.Data.DataTable
     Private Property nPreviewRow As Integer
-    Private Property moDocumentProcessor As DocumentProcessor
     Private WithEvents oTasksAddActionResult As TaskAddActionResult
     ''' <summary>
     ''' Fixed index of the preview column. Every use of it depends on the grid column order not
