@@ -20,19 +20,12 @@ Partial Public Class CaseDocumentsBriefPage
 
 #Region "Declarations"
 
-    Public Property oBrief() As BriefInfo
-    Dim mbFixSectionDocumentsGrouping As Boolean
 
     ''' <summary>
     ''' This stays Nothing until the first OpenBrief, which forces the not-in-brief query.
     ''' </summary>
     Private moDocsNotInBriefList As List(Of BriefDocInfo)
-    Private Shared bLoadedBefore As Boolean
 
-    Friend WithEvents lvBriefMaintenance As System.Windows.Controls.ListView
-    Friend WithEvents gSectionDocuments_Search As GridSearchBar
-    Friend WithEvents gSectionDocuments As DevExpress.Xpf.Grid.GridControl
-    Friend WithEvents gSectionDocumentsTableView As DevExpress.Xpf.Grid.TableView
 #End Region
 
 

@@ -21,14 +21,10 @@ Partial Public Class TasksCalenderView
 #Region "Variables"
     Public WithEvents oTasksAddActionResult As TaskAddActionResult
     Private WithEvents dtNewAction As System.Windows.Forms.Timer
-    Public Shared WithEvents status As String
     Private moDocumentProcessor As DocumentProcessor
     Private WithEvents MainWindow As System.Windows.Window
     Private actionid As Int32
 
-    Friend WithEvents dxlookupHandler As DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents dxlookupTeam As DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents scTasks As DevExpress.Xpf.Scheduler.SchedulerControl
 
 #End Region
 

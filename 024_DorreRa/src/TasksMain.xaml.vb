@@ -5,10 +5,9 @@ Imports DevExpress.Xpf.Grid
 Imports EvlavelData
 Imports obdanor
 
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class TasksMain
     Inherits System.Windows.Controls.UserControl
-    Implements ICenterForm, IDisposable, System.Windows.Markup.IComponentConnector, System.Windows.Markup.IStyleConnector
+    Implements ICenterForm, IDisposable
 
     Private _mbLoading As Boolean
     Private Property mbLoading() As Boolean
@@ -34,7 +33,6 @@ Partial Public Class TasksMain
     ''' Shared, so every instance of this screen reads and writes the same value.
     ''' </summary>
     Public Shared Property status As String
-    Public Shared Property resvalue As String
     ''' <summary>
     ''' These flags are Shared, so a view change on any instance resets them for every open instance
     ''' of this screen.
@@ -43,9 +41,7 @@ Partial Public Class TasksMain
     Private Shared Property bTeamLoadedBefore As Boolean = False
 
     Private Property mnTotalRecords As Integer
-    Private Property dtPreviewAttachment As System.Data.DataTable
     Private Property nPreviewRow As Integer
-    Private Property moDocumentProcessor As DocumentProcessor
     Private WithEvents oTasksAddActionResult As TaskAddActionResult
     ''' <summary>
     ''' Fixed index of the preview column. Every use of it depends on the grid column order not
@@ -54,7 +50,6 @@ Partial Public Class TasksMain
     Const mnPreviewColumn As Integer = 1
 
     ' for printing Engine
-    Private Property _PrintFilePath As String
 
     ''' <summary>
     ''' Reading this property is not side-effect free: while the mode is still undecided (0), the
@@ -109,34 +104,5 @@ Partial Public Class TasksMain
 
 #End Region
 
-    Friend WithEvents gCenterPanelWPF As System.Windows.Controls.Grid
-    Friend WithEvents gDiaryWPF As System.Windows.Controls.Grid
-    Friend WithEvents bdrDiary As System.Windows.Controls.Border
-    Friend WithEvents barManager As DevExpress.Xpf.Bars.BarManager
-    Friend WithEvents bAddTask As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bModifyTask As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bDeleteTask As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bOpenDocument As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bGenerateDocs As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bPrintDoc As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bPlayDictation As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bMarkAsComplete As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bHoldCompleteActionDate As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bToDate As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bPlus7Days As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bPlus14Days As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bPlus31Days As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bPushAction As DevExpress.Xpf.Bars.BarSubItem
-    Friend WithEvents bViewDocs As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bCreateOutlookTask As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bShowAssignments As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bAssignAction As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bTakeAction As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bMileStoneAction As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bAlarmAction As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bAlarmCase As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bTagAll As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bUntagAll As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents bExportPDF As DevExpress.Xpf.Bars.BarButtonItem
 
 End Class
