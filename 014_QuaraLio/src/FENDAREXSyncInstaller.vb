@@ -1,6 +1,6 @@
 Imports System.Configuration.Install
 
-Public Class FENDAREXSyncInstaller
+Partial Public Class FENDAREXSyncInstaller
 
     Public Sub New()
         InitializeComponent()
@@ -10,7 +10,7 @@ Public Class FENDAREXSyncInstaller
         ' exist to be searched.
         ElInstaller = FindInstaller(MyBase.Installers)
         If Not ElInstaller Is Nothing Then
-            ElInstaller.Log = "QuaraLioLog"
+            ElInstaller.Log = "FENDAREXSyncEventsLog"
         End If
 
     End Sub

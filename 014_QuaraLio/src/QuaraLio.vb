@@ -91,6 +91,7 @@ Public Class QuaraLio
         '
         Me.ServiceName = "QuaraLio"
         CType(FENDAREXSyncEventLog, System.ComponentModel.ISupportInitialize).EndInit()
+        Monitor.ServiceEventLog = FENDAREXSyncEventLog
 
     End Sub
 
@@ -104,6 +105,9 @@ Public Class QuaraLio
         Dim sSqlVar As String
         Dim oDS As DataSet
         Dim bValid As Boolean
+
+        AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf CurrentDomain_UnhandledException
+        AddHandler System.Windows.Forms.Application.ThreadException, AddressOf Application_ThreadException
 
         Try
             ' Logging the start is allowed to fail, and the Try keeps a log problem from stopping
@@ -128,6 +132,8 @@ Public Class QuaraLio
         oKHData = Nothing
         Try
             oKHData = New KHData()
+            ' KHData connects on first use: the connection is made here, so that KHErrorCode tells of it.
+            Dim oConnection As OleDb.OleDbConnection = oKHData.EvlavelConnection
 
         Catch ex As Exception
             'write the exception to the Event Log
