@@ -45,13 +45,13 @@ Public Class QuaraLio
     ''' </summary>
     <StructLayout(LayoutKind.Sequential)>
     Public Structure ServiceStatus
-        Public dwServiceType As Long
+        Public dwServiceType As Integer
         Public dwCurrentState As ServiceState
-        Public dwControlsAccepted As Long
-        Public dwWin32ExitCode As Long
-        Public dwServiceSpecificExitCode As Long
-        Public dwCheckPoint As Long
-        Public dwWaitHint As Long
+        Public dwControlsAccepted As Integer
+        Public dwWin32ExitCode As Integer
+        Public dwServiceSpecificExitCode As Integer
+        Public dwCheckPoint As Integer
+        Public dwWaitHint As Integer
     End Structure
 
     'UserService overrides dispose to clean up the component list.
@@ -126,7 +126,11 @@ Public Class QuaraLio
         oServiceStatus.dwCurrentState = ServiceState.SERVICE_START_PENDING
         oServiceStatus.dwWaitHint = 100000
 
-        SetServiceStatus(Me.ServiceHandle, oServiceStatus)
+        Try
+            SetServiceStatus(Me.ServiceHandle, oServiceStatus)
+        Catch ex As DllNotFoundException
+            'advapi32 is Windows' own: where it is missing (Mono), the start goes on without telling the Service Control Manager
+        End Try
 
         'get the Evlavel Data object
         oKHData = Nothing
@@ -669,7 +673,7 @@ Public Class QuaraLio
             sPath = oGuideUri.LocalPath
 
             'chop off the filename and assume that the Sync program is a called FENDAREXSync.exe
-            nIndexPosn = sPath.LastIndexOf("\")
+            nIndexPosn = sPath.LastIndexOf(System.IO.Path.DirectorySeparatorChar)
             If nIndexPosn >= 0 Then
                 sPath = sPath.Substring(0, nIndexPosn + 1) & "FENDAREXSync.exe"
             End If
