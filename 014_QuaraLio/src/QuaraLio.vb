@@ -45,13 +45,13 @@ Public Class QuaraLio
     ''' </summary>
     <StructLayout(LayoutKind.Sequential)>
     Public Structure ServiceStatus
-        Public dwServiceType As Long
+        Public dwServiceType As Integer
         Public dwCurrentState As ServiceState
-        Public dwControlsAccepted As Long
-        Public dwWin32ExitCode As Long
-        Public dwServiceSpecificExitCode As Long
-        Public dwCheckPoint As Long
-        Public dwWaitHint As Long
+        Public dwControlsAccepted As Integer
+        Public dwWin32ExitCode As Integer
+        Public dwServiceSpecificExitCode As Integer
+        Public dwCheckPoint As Integer
+        Public dwWaitHint As Integer
     End Structure
 
     'UserService overrides dispose to clean up the component list.
@@ -91,6 +91,7 @@ Public Class QuaraLio
         '
         Me.ServiceName = "QuaraLio"
         CType(FENDAREXSyncEventLog, System.ComponentModel.ISupportInitialize).EndInit()
+        Monitor.ServiceEventLog = FENDAREXSyncEventLog
 
     End Sub
 
@@ -104,6 +105,9 @@ Public Class QuaraLio
         Dim sSqlVar As String
         Dim oDS As DataSet
         Dim bValid As Boolean
+
+        AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf CurrentDomain_UnhandledException
+        AddHandler System.Windows.Forms.Application.ThreadException, AddressOf Application_ThreadException
 
         Try
             ' Logging the start is allowed to fail, and the Try keeps a log problem from stopping
@@ -122,12 +126,18 @@ Public Class QuaraLio
         oServiceStatus.dwCurrentState = ServiceState.SERVICE_START_PENDING
         oServiceStatus.dwWaitHint = 100000
 
-        SetServiceStatus(Me.ServiceHandle, oServiceStatus)
+        Try
+            SetServiceStatus(Me.ServiceHandle, oServiceStatus)
+        Catch ex As DllNotFoundException
+            'advapi32 is Windows' own: where it is missing (Mono), the start goes on without telling the Service Control Manager
+        End Try
 
         'get the Evlavel Data object
         oKHData = Nothing
         Try
             oKHData = New KHData()
+            ' KHData connects on first use: the connection is made here, so that KHErrorCode tells of it.
+            Dim oConnection As OleDb.OleDbConnection = oKHData.EvlavelConnection
 
         Catch ex As Exception
             'write the exception to the Event Log
@@ -663,7 +673,7 @@ Public Class QuaraLio
             sPath = oGuideUri.LocalPath
 
             'chop off the filename and assume that the Sync program is a called FENDAREXSync.exe
-            nIndexPosn = sPath.LastIndexOf("\")
+            nIndexPosn = sPath.LastIndexOf(System.IO.Path.DirectorySeparatorChar)
             If nIndexPosn >= 0 Then
                 sPath = sPath.Substring(0, nIndexPosn + 1) & "FENDAREXSync.exe"
             End If
