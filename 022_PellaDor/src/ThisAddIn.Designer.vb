@@ -4,7 +4,11 @@ Imports Microsoft.Office.Tools
  Global.System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Tools.Office.ProgrammingModel.dll", "11.0.0.0")> _
 Partial Friend NotInheritable Class Globals
 
+    Private Shared _ThisAddIn As Global.PellaDor.ThisAddIn
+
     Private Shared _factory As Global.Microsoft.Office.Tools.Factory
+
+    Private Shared _ThisRibbonCollection As ThisRibbonCollection
 
     Private Sub New()
         MyBase.New()

@@ -15,6 +15,11 @@ Partial Public NotInheritable Class ThisAddIn
     Friend WithEvents Application As Global.Microsoft.Office.Interop.Word.Application
 
     ''' <summary>
+    ''' Object holding document to connect to Case
+    ''' </summary>
+    Private moCaseDoc As KHCaseDocs.CaseDoc
+
+    ''' <summary>
     ''' Factory is stored here, before Initialize runs, because InitializeControls reads
     ''' Globals.Factory to build the task pane and smart tag collections.
     ''' </summary>

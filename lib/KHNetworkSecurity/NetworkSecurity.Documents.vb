@@ -60,8 +60,8 @@ Partial Public Class NetworkSecurity
         Return String.Empty
     End Function
 
-    ''' <summary>The path of a document's version on the file share; version 0 is the document itself.</summary>
-    Private Shared Function DocumentPath(ByVal nTrackReference As Integer, ByVal nVersion As Integer) As String
+    ''' <summary>The path of a document's version on the file share; version 0 is the document itself. FileNotFoundException when no document has the track reference.</summary>
+    Public Shared Function DocumentPath(ByVal nTrackReference As Integer, ByVal nVersion As Integer) As String
         Dim sPath As String
         Using oData As New KHData
             Dim oTable As DataTable = oData.FillDataTableWithoutTransaction("SELECT [FILEPATH] FROM [dbo].[DiaryAttachments] WHERE [TRACKREFERENCE] = ?",

@@ -44,6 +44,17 @@ namespace Microsoft.Office.Interop.PowerPoint
             }
         }
 
+        public Presentation ActivePresentation
+        {
+            get
+            {
+                Presentation active = Presentations.Items.Active;
+                if (active == null)
+                    throw new COMException("Application.ActivePresentation : Invalid request. There is no active presentation.");
+                return active;
+            }
+        }
+
         public void Activate()
         {
             Visible = MsoTriState.msoTrue;

@@ -2,6 +2,7 @@
 // the file it was opened from (or the text typed into a new one), its custom properties and its window;
 // saving and exporting write that content to the path asked for as a plain file.
 using System;
+using System.Collections.Generic;
 using System.Runtime.InteropServices;
 using Microsoft.Office.Core;
 using Microsoft.Office.Interop;
@@ -38,6 +39,15 @@ namespace Microsoft.Office.Interop.Word
 
         internal OfficeFile File { get; private set; }
 
+        /// <summary>The fields in the text, in the order they were added.</summary>
+        internal readonly List<Field> FieldList = new List<Field>();
+
+        /// <summary>The path the document was opened from or last saved to; empty for a new one.</summary>
+        public string FullName
+        {
+            get { return File.FullName; }
+        }
+
         internal Window ActiveWindow { get; private set; }
 
         internal Selection Selection { get; private set; }
@@ -72,6 +82,49 @@ namespace Microsoft.Office.Interop.Word
             int start = OfficeFile.IsGiven(Start) ? Convert.ToInt32(Start) : 0;
             int end = OfficeFile.IsGiven(End) ? Convert.ToInt32(End) : File.Length;
             return new Range(this, start, end);
+        }
+
+        /// <summary>Puts text in place of start..end; the fields after it (but owner) move with the text.</summary>
+        internal void ReplaceText(int start, int end, string text, Field owner = null)
+        {
+            int before = File.Length;
+            File.Replace(start, end, text);
+            int shift = File.Length - before;
+            foreach (Field field in FieldList)
+            {
+                if (field != owner && field.Start >= end && shift != 0)
+                {
+                    field.Start += shift;
+                    field.End += shift;
+                }
+            }
+        }
+
+        /// <summary>
+        /// Shows a field's result in place of the one it shows: for DOCPROPERTY, the custom property's
+        /// value. False, with an error text shown, when the code or the property is unknown.
+        /// </summary>
+        internal bool ShowResult(Field field)
+        {
+            string[] parts = field.Code.Trim().Split(new[] { ' ' }, 2, StringSplitOptions.RemoveEmptyEntries);
+            string result = "Error! Unknown field code.";
+            bool known = false;
+            if (parts.Length == 2 && string.Equals(parts[0], "DOCPROPERTY", StringComparison.OrdinalIgnoreCase))
+            {
+                try
+                {
+                    result = Convert.ToString(_customProperties[parts[1].Trim().Trim('"')].Value);
+                    known = true;
+                }
+                catch (ArgumentException)
+                {
+                    result = "Error! Unknown document property name.";
+                }
+            }
+            int before = File.Length;
+            ReplaceText(field.Start, field.End, result, field);
+            field.End += File.Length - before;
+            return known;
         }
 
         public void SetCompatibilityMode(int Mode)

@@ -78,4 +78,9 @@ namespace Microsoft.Office.Interop.Word
         wdPrintView = 3,
         wdWebView = 6
     }
+
+    public enum WdFieldType
+    {
+        wdFieldDocProperty = 85
+    }
 }

@@ -30,6 +30,11 @@ namespace Microsoft.Office.Interop.Word
             get { return _range; }
         }
 
+        public Fields Fields
+        {
+            get { return _range.Fields; }
+        }
+
         public void TypeText(string Text)
         {
             _range.Text = Text;

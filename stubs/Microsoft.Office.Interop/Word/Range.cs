@@ -1,9 +1,11 @@
 // Stand-in for the Word interop assembly (Microsoft.Office.Interop.Word): ranges of a document's text,
 // its paragraphs, its stories and their fields. Only the text typed into a new document is modelled;
-// an opened file's content is kept as it is (no document engine), so its text reads as empty.
+// an opened file's content is kept as it is (no document engine), so its text reads as empty. The
+// only field code worked out is DOCPROPERTY (a custom document property's value).
 using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.Runtime.InteropServices;
 
 namespace Microsoft.Office.Interop.Word
 {
@@ -16,7 +18,7 @@ namespace Microsoft.Office.Interop.Word
             _document = document;
             Start = start;
             End = end;
-            Fields = new Fields();
+            Fields = new Fields(document, this);
         }
 
         public int Start { get; set; }
@@ -34,7 +36,7 @@ namespace Microsoft.Office.Interop.Word
             }
             set
             {
-                _document.File.Replace(Start, End, value);
+                _document.ReplaceText(Start, End, value);
                 End = Start + (value ?? string.Empty).Length;
             }
         }
@@ -127,13 +129,65 @@ namespace Microsoft.Office.Interop.Word
         }
     }
 
-    /// <summary>The fields of a range. The stand-in has no field engine, so a range holds no fields to update.</summary>
+    /// <summary>A field of a document: its code and where its result stands in the text.</summary>
+    public class Field
+    {
+        internal Field(string code, int start)
+        {
+            Code = code;
+            Start = start;
+            End = start;
+        }
+
+        internal string Code { get; private set; }
+
+        internal int Start { get; set; }
+
+        internal int End { get; set; }
+    }
+
+    /// <summary>The fields of a range.</summary>
     public class Fields
     {
-        /// <summary>Updates the fields; returns 0 when none failed.</summary>
+        private readonly Document _document;
+        private readonly Range _range;
+
+        internal Fields(Document document, Range range)
+        {
+            _document = document;
+            _range = range;
+        }
+
+        /// <summary>
+        /// Puts a field in place of Range's text and shows its result there; Range then stands just
+        /// after the field. Type wdFieldDocProperty makes the code "DOCPROPERTY " + Text; without a
+        /// type, Text is the whole code.
+        /// </summary>
+        public Field Add(Range Range, [Optional] ref object Type, [Optional] ref object Text, [Optional] ref object PreserveFormatting)
+        {
+            string code = Convert.ToString(OfficeFile.IsGiven(Text) ? Text : string.Empty);
+            if (OfficeFile.IsGiven(Type) && Convert.ToInt32(Type) == (int)WdFieldType.wdFieldDocProperty)
+                code = "DOCPROPERTY " + code;
+            Field field = new Field(code, Range.Start);
+            _document.ReplaceText(Range.Start, Range.End, string.Empty);
+            _document.FieldList.Add(field);
+            _document.ShowResult(field);
+            Range.Start = field.End;
+            Range.End = field.End;
+            return field;
+        }
+
+        /// <summary>Updates the results of the fields in the range; returns 0 when none failed, else the 1-based number of the first that failed.</summary>
         public int Update()
         {
-            return 0;
+            List<Field> inRange = _document.FieldList.FindAll(f => f.Start >= _range.Start && f.End <= _range.End);
+            int failed = 0;
+            for (int i = 0; i < inRange.Count; i++)
+            {
+                if (!_document.ShowResult(inRange[i]) && failed == 0)
+                    failed = i + 1;
+            }
+            return failed;
         }
     }
 }
