@@ -1,0 +1,29 @@
+Imports System.IO
+Imports Microsoft.Office.Tools.Ribbon
+Imports Microsoft.Office.Tools.Word
+Imports Xunit
+
+''' <summary>The Word add-in's start-up, as the example host does the host's part.</summary>
+Public Class StartupTests
+
+    <Fact>
+    Public Sub StartingClearsTheLogPutsTheAddinFolderOnThePathAndLoadsTheCaseRibbon()
+        Dim sLog As String = Path.GetTempPath & "KHCaseWordLog.txt"
+        File.WriteAllText(sLog, "from an earlier session")
+        Dim sPath As String = Environment.GetEnvironmentVariable("PATH")
+        Try
+            Dim aRibbons() As IRibbonExtension = OfficeAddinHost.Host.Start(New KHCaseWord2007.ThisAddIn(New ApplicationFactory, Nothing))
+
+            Assert.False(File.Exists(sLog))
+            Dim sFolder As String = Path.GetDirectoryName(New Uri(GetType(KHCaseWord2007.ThisAddIn).Assembly.CodeBase).LocalPath)
+            Assert.Contains(sFolder, Environment.GetEnvironmentVariable("PATH"))
+            Dim oRibbon As RibbonBase = Assert.Single(aRibbons)
+            Dim oGroup As RibbonGroup = Assert.Single(Assert.Single(oRibbon.Tabs).Groups)
+            Assert.Equal({"Save to Case", "Find in Case", "About this Addin", "Insert", "Update Fields", "Document Information"},
+                         oGroup.Items.Select(Function(o) o.Label).ToArray)
+        Finally
+            Environment.SetEnvironmentVariable("PATH", sPath)
+        End Try
+    End Sub
+
+End Class
