@@ -144,20 +144,20 @@ Module MainModule
 			' the same second share one folder.
 			If NetworkSecurity.DirectoryGetDirectories(IO.Path.GetTempPath & "IMHandlerWrk").Length > 0 Then
 				For Each sString In NetworkSecurity.DirectoryGetDirectories(IO.Path.GetTempPath & "IMHandlerWrk")
-					If sString.Substring(sString.LastIndexOf("\") + 1) <> gsToday Then
+					If sString.Substring(sString.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1) <> gsToday Then
 						If NetworkSecurity.DirectoryExists(sString) Then
 							NetworkSecurity.DirectoryDelete(sString, True)
 						End If
 					End If
 				Next
 			End If
-			If Not NetworkSecurity.DirectoryExists(IO.Path.GetTempPath & "IMHandlerWrk\" & gsToday) Then
-				NetworkSecurity.DirectoryCreate(IO.Path.GetTempPath & "IMHandlerWrk\" & gsToday)
+			If Not NetworkSecurity.DirectoryExists(IO.Path.Combine(IO.Path.GetTempPath, "IMHandlerWrk", gsToday)) Then
+				NetworkSecurity.DirectoryCreate(IO.Path.Combine(IO.Path.GetTempPath, "IMHandlerWrk", gsToday))
 			End If
-			If Not NetworkSecurity.DirectoryExists(IO.Path.GetTempPath & "IMHandlerWrk\" & gsToday & "\" & gsNow) Then
-				NetworkSecurity.DirectoryCreate(IO.Path.GetTempPath & "IMHandlerWrk\" & gsToday & "\" & gsNow)
+			If Not NetworkSecurity.DirectoryExists(IO.Path.Combine(IO.Path.GetTempPath, "IMHandlerWrk", gsToday, gsNow)) Then
+				NetworkSecurity.DirectoryCreate(IO.Path.Combine(IO.Path.GetTempPath, "IMHandlerWrk", gsToday, gsNow))
 			End If
-			gsSaveTo = IO.Path.GetTempPath & "IMHandlerWrk\" & gsToday & "\" & gsNow
+			gsSaveTo = IO.Path.Combine(IO.Path.GetTempPath, "IMHandlerWrk", gsToday, gsNow)
 
 		Catch ex As Exception
 
@@ -330,7 +330,7 @@ Module MainModule
 		End If
 
 		' set logpath and file
-		gsLog = gsSaveTo & "\IMHandler.log"
+		gsLog = IO.Path.Combine(gsSaveTo, "IMHandler.log")
 		If NetworkSecurity.FileExists(gsLog) Then
 			Try
 				' The attributes are reset to Normal first so that a read-only log still in the
@@ -354,6 +354,7 @@ Module MainModule
 
 		' store document
 		If gsStore = "yes" Then
+			DBConnection()
 			StoreFile()
 			Exit Sub
 		End If
@@ -374,6 +375,7 @@ Module MainModule
 
 		' list documents
 		If gsList = "yes" Then
+			DBConnection()
 			ListFiles()
 		End If
 
@@ -508,7 +510,7 @@ Module MainModule
 					P1.Value = CInt(sTrackReference)
 					aParams = New OleDb.OleDbParameter() {P1}
 
-					oDS = moConn.FillDataSetWithoutTransaction("[dbo].[ky_NETSPIMGetDocInfo]", CBool(sTrackReference))
+					oDS = moConn.FillDataSetWithoutTransaction("[dbo].[ky_NETSPIMGetDocInfo]", aParams, True)
 					oRow = oDS.Tables(0).Rows(0)
 				Catch ex As Exception
 				End Try
@@ -662,7 +664,7 @@ Module MainModule
 		' check class references
 		If Not bClassOkay Then
 			For Each oIMReference In cIManageClassReference.ListIManageClassReferences
-				If oIMReference.KeyhouseClass = String.Empty Then
+				If oIMReference.EvlavelClass = String.Empty Then
 					gsIManClass = oIMReference.IManageClass
 					bClassOkay = True
 				End If
@@ -2198,7 +2200,7 @@ Module MainModule
 		Try
 			If NetworkSecurity.DirectoryGetDirectories(sStartPath).Length > 0 Then
 				For Each sDirectory As String In NetworkSecurity.DirectoryGetDirectories(sStartPath)
-					sEntry = sDirectory.Substring(sDirectory.LastIndexOf("\") + 1)
+					sEntry = sDirectory.Substring(sDirectory.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
 					If sEntry <> sDay Then
 						Try
 							If NetworkSecurity.DirectoryExists(sDirectory) Then
@@ -2210,13 +2212,13 @@ Module MainModule
 					End If
 				Next
 			End If
-			If Not NetworkSecurity.DirectoryExists(sStartPath & "\" & sDay) Then
-				NetworkSecurity.DirectoryCreate(sStartPath & "\" & sDay)
+			If Not NetworkSecurity.DirectoryExists(IO.Path.Combine(sStartPath, sDay)) Then
+				NetworkSecurity.DirectoryCreate(IO.Path.Combine(sStartPath, sDay))
 			End If
-			If Not NetworkSecurity.DirectoryExists(sStartPath & "\" & sDay & "\" & sTime) Then
-				NetworkSecurity.DirectoryCreate(sStartPath & "\" & sDay & "\" & sTime)
+			If Not NetworkSecurity.DirectoryExists(IO.Path.Combine(sStartPath, sDay, sTime)) Then
+				NetworkSecurity.DirectoryCreate(IO.Path.Combine(sStartPath, sDay, sTime))
 			End If
-			sFullPath = IO.Path.GetTempPath() & "IMHandlerWrk\" & sDay & "\" & sTime
+			sFullPath = IO.Path.Combine(IO.Path.GetTempPath(), "IMHandlerWrk", sDay, sTime)
 		Catch ex As Exception
 
 		End Try
