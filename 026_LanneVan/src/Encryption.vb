@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Text
 Imports System.Security.Cryptography
 
-Friend NotInheritable Class Encryption
+Public NotInheritable Class Encryption
 
 	'The assumption is that only two parameters may change with each installation: 
 	'  the pass phrase and initial vector (below)
