@@ -30,6 +30,26 @@ Public Class Pose
 		End Get
     End Property
 
+	''' <summary>
+	''' Deletes the files in the temp folder that are more than a day old
+	''' </summary>
+	Private Shared Sub ClearAsposeTemp()
+		Dim sFiles() As String
+		Try
+			sFiles = System.IO.Directory.GetFiles(AsposeTemp)
+		Catch
+			sFiles = {}
+		End Try
+		For Each sFile As String In sFiles
+			Try
+				If System.IO.File.Exists(sFile) Then
+					If System.IO.File.GetLastWriteTime(sFile) < Date.Now.AddDays(-1) Then System.IO.File.Delete(sFile)
+				End If
+			Catch
+			End Try
+		Next
+	End Sub
+
 #End Region
 
 #Region "Methods - Shared - Public - OCR"
@@ -532,6 +552,43 @@ Public Class Pose
             End If
         End Try
     End Sub
+
+#End Region
+
+#Region "Methods - Shared - Public - Checks a PDF can be Opened"
+
+    ''' <summary>
+    ''' Checks that a PDF file can be opened (with its password, if it has one) and has pages
+    ''' </summary>
+    Public Shared Function IsValidPDF(ByVal sFile As String, ByVal sPassword As String) As Boolean
+
+        Try
+            If Not System.IO.File.Exists(sFile) Then Return False
+        Catch
+            Return False
+        End Try
+
+        GetPDFLicence()
+        Dim oDocument As Aspose.Pdf.Document = Nothing
+        Try
+            If String.IsNullOrEmpty(sPassword) Then
+                oDocument = New Aspose.Pdf.Document(sFile)
+            Else
+                oDocument = New Aspose.Pdf.Document(sFile, sPassword)
+            End If
+            Return oDocument.Pages.Count > 0
+        Catch
+            Return False
+        Finally
+            If oDocument IsNot Nothing Then
+                Try
+                    oDocument.Dispose()
+                Catch
+                End Try
+            End If
+        End Try
+
+    End Function
 
 #End Region
 
@@ -1357,6 +1414,12 @@ Public Class Pose
 
 		End Select
 
+		Return CheckConvertedFile(oResult, sToFileName)
+
+	End Function
+
+	Private Shared Function CheckConvertedFile(ByVal oResult As ConverterResult, ByVal sToFileName As String) As ConverterResult
+
 		oResult.Action = "Check that target file exists after conversion"
 		Dim bExists As Boolean = False
 		Try
@@ -1531,6 +1594,194 @@ Public Class Pose
 		Return oResult
 
 	End Function
+
+#End Region
+
+#Region "Methods - Shared - Public - Convert Office, PDF and Email Files to HTML or DOCX"
+
+    ''' <summary>
+    ''' Converts a Word Processing, Text, Spreadsheet, Presentation, PDF or Email File to HTML (for previewing)
+    ''' </summary>
+    ''' <returns>The result, with the HTML file in ConvertedFile</returns>
+    Public Shared Function ConvertToHTML(ByVal sFile As String, ByVal sToFolder As String, ByVal sToFileName As String, ByVal bOverWriteIfExists As Boolean) As ConverterResult
+
+        'Check target
+        Dim oResult As ConverterResult = PrepareConverter(sFile, sToFolder, sToFileName, bOverWriteIfExists, "html")
+        If oResult.Response <> Pose.ConverterResponse.ok Then Return oResult
+
+        Dim sExtension As String = System.IO.Path.GetExtension(sFile)
+        If Not String.IsNullOrEmpty(sExtension) Then sExtension = sExtension.Substring(1).ToLower
+
+        Select Case sExtension
+
+            Case "doc", "docx", "rtf", "odt", "txt", "ini", "log"
+                oResult.Action = "Load Word Processing Document"
+                GetWordsLicence()
+                Try
+                    Dim oWord As New Aspose.Words.Document(sFile)
+                    oResult.Action = "Save Word Processing Document as HTML"
+                    oWord.Save(sToFileName, Aspose.Words.SaveFormat.Html)
+                Catch ex As Exception
+                    oResult.Data = ex.Message
+                    oResult.Response = ConverterResponse.unknownerror
+                    Return oResult
+                End Try
+
+            Case "xls", "xlsx", "xlsb", "xlt", "xltx", "xltm", "xlsm", "ods", "csv", "tsv"
+                oResult.Action = "Load Spreadsheet Document"
+                GetCellsLicence()
+                Dim oBook As Aspose.Cells.Workbook = Nothing
+                Try
+                    oBook = New Aspose.Cells.Workbook(sFile)
+                    oResult.Action = "Save Spreadsheet Document as HTML"
+                    oBook.Save(sToFileName, Aspose.Cells.SaveFormat.Html)
+                Catch ex As Exception
+                    oResult.Data = ex.Message
+                    oResult.Response = ConverterResponse.unknownerror
+                    Return oResult
+                Finally
+                    If oBook IsNot Nothing Then
+                        Try
+                            oBook.Dispose()
+                        Catch
+                        End Try
+                    End If
+                End Try
+
+            Case "ppt", "pptx", "pps", "ppsx", "odp"
+                oResult.Action = "Load Presentation"
+                GetSlidesLicence()
+                Dim oPresentation As Aspose.Slides.Presentation = Nothing
+                Try
+                    oPresentation = New Aspose.Slides.Presentation(sFile)
+                    oResult.Action = "Save Presentation as HTML"
+                    oPresentation.Save(sToFileName, Aspose.Slides.Export.SaveFormat.Html)
+                Catch ex As Exception
+                    oResult.Data = ex.Message
+                    oResult.Response = ConverterResponse.unknownerror
+                    Return oResult
+                Finally
+                    If oPresentation IsNot Nothing Then
+                        Try
+                            oPresentation.Dispose()
+                        Catch
+                        End Try
+                    End If
+                End Try
+
+            Case "pdf"
+                oResult.Action = "Load PDF"
+                GetPDFLicence()
+                Dim oPDF As Aspose.Pdf.Document = Nothing
+                Try
+                    oPDF = New Aspose.Pdf.Document(sFile)
+                    oResult.Action = "Save PDF as HTML"
+                    oPDF.Save(sToFileName, Aspose.Pdf.SaveFormat.Html)
+                Catch ex As Exception
+                    oResult.Data = ex.Message
+                    oResult.Response = ConverterResponse.unknownerror
+                    Return oResult
+                Finally
+                    If oPDF IsNot Nothing Then
+                        Try
+                            oPDF.Dispose()
+                        Catch
+                        End Try
+                    End If
+                End Try
+
+            Case "msg", "eml"
+                oResult.Action = "Instantiate Mail Reader"
+                GetEmailLicence()
+                Dim oMail As Aspose.Email.MailMessage = Nothing
+                Dim oStream As FileStream = Nothing
+                Try
+                    oMail = Aspose.Email.MailMessage.Load(sFile)
+                    Dim oOptions As New Aspose.Email.HtmlSaveOptions
+                    oOptions.HtmlFormatOptions = Aspose.Email.HtmlFormatOptions.None + Aspose.Email.HtmlFormatOptions.WriteHeader + Aspose.Email.HtmlFormatOptions.WriteCompleteEmailAddress + Aspose.Email.HtmlFormatOptions.RenderCalendarEvent
+                    oOptions.MailMessageSaveType = Aspose.Email.MailMessageSaveType.HtmlFormat
+                    oResult.Action = "Save Email as HTML"
+                    oStream = New FileStream(sToFileName, FileMode.Create, FileAccess.Write)
+                    oMail.Save(oStream, oOptions)
+                Catch ex As Exception
+                    oResult.Data = ex.Message
+                    oResult.Response = ConverterResponse.unknownerror
+                    Return oResult
+                Finally
+                    If oStream IsNot Nothing Then
+                        Try
+                            oStream.Close()
+                        Catch
+                        End Try
+                    End If
+                    If oMail IsNot Nothing Then
+                        Try
+                            oMail.Dispose()
+                        Catch
+                        End Try
+                    End If
+                End Try
+
+        End Select
+
+        Return CheckConvertedFile(oResult, sToFileName)
+
+    End Function
+
+    ''' <summary>
+    ''' Converts a Word Processing, HTML or PDF File to DOCX
+    ''' </summary>
+    ''' <returns>The result, with the DOCX file in ConvertedFile</returns>
+    Public Shared Function ConvertToDocX(ByVal sFile As String, ByVal sToFolder As String, ByVal sToFileName As String, ByVal bOverWriteIfExists As Boolean) As ConverterResult
+
+        'Check target
+        Dim oResult As ConverterResult = PrepareConverter(sFile, sToFolder, sToFileName, bOverWriteIfExists, "docx")
+        If oResult.Response <> Pose.ConverterResponse.ok Then Return oResult
+
+        Dim sExtension As String = System.IO.Path.GetExtension(sFile)
+        If Not String.IsNullOrEmpty(sExtension) Then sExtension = sExtension.Substring(1).ToLower
+
+        Select Case sExtension
+
+            Case "doc", "docx", "rtf", "odt", "txt", "htm", "html", "xhtml", "mhtml"
+                oResult.Action = "Load Word Processing Document"
+                GetWordsLicence()
+                Try
+                    Dim oWord As New Aspose.Words.Document(sFile)
+                    oResult.Action = "Save Word Processing Document as DOCX"
+                    oWord.Save(sToFileName, Aspose.Words.SaveFormat.Docx)
+                Catch ex As Exception
+                    oResult.Data = ex.Message
+                    oResult.Response = ConverterResponse.unknownerror
+                    Return oResult
+                End Try
+
+            Case "pdf"
+                oResult.Action = "Load PDF"
+                GetPDFLicence()
+                Dim oPDF As Aspose.Pdf.Document = Nothing
+                Try
+                    oPDF = New Aspose.Pdf.Document(sFile)
+                    oResult.Action = "Save PDF as DOCX"
+                    oPDF.Save(sToFileName, Aspose.Pdf.SaveFormat.DocX)
+                Catch ex As Exception
+                    oResult.Data = ex.Message
+                    oResult.Response = ConverterResponse.unknownerror
+                    Return oResult
+                Finally
+                    If oPDF IsNot Nothing Then
+                        Try
+                            oPDF.Dispose()
+                        Catch
+                        End Try
+                    End If
+                End Try
+
+        End Select
+
+        Return CheckConvertedFile(oResult, sToFileName)
+
+    End Function
 
 #End Region
 
@@ -1816,20 +2067,7 @@ Public Class Pose
 		If String.IsNullOrEmpty(sTOCSectionHeader) Then sTOCSectionHeader = "SECTION %SectionLetter% - %SectionName%"
 
 		'Check Temp Folder to ensure Not above size
-		Dim sFiles() As String
-		Try
-			sFiles = System.IO.Directory.GetFiles(AsposeTemp)
-		Catch
-			sFiles = {}
-		End Try
-		For Each sFile As String In sFiles
-			Try
-				If System.IO.File.Exists(sFile) Then
-					If System.IO.File.GetLastWriteTime(sFile) < Date.Now.AddDays(-1) Then System.IO.File.Delete(sFile)
-				End If
-			Catch
-			End Try
-		Next
+		ClearAsposeTemp()
 
         Dim sTempFile As String = System.IO.Path.Combine(AsposeTemp, "TOC" & Date.Now.ToString("yyyyMMddHHmmss") & ".pdf")
 		Dim sHeader As String
@@ -2106,21 +2344,8 @@ Public Class Pose
             End While
 
             'Delete any older temporary files
-            Dim sFiles() As String
             Dim sFile As String
-            Try
-                sFiles = System.IO.Directory.GetFiles(AsposeTemp)
-            Catch
-                sFiles = {}
-            End Try
-            For Each sFile In sFiles
-                Try
-                    If System.IO.File.Exists(sFile) Then
-                        If System.IO.File.GetLastWriteTime(sFile) < Date.Now.AddDays(-1) Then System.IO.File.Delete(sFile)
-                    End If
-                Catch
-                End Try
-            Next
+            ClearAsposeTemp()
 
             'Save in reqd format(s)
             sFile = System.IO.Path.Combine(AsposeTemp, sTempFile)
@@ -2165,6 +2390,165 @@ Public Class Pose
         End If
 
     End Function
+
+    ''' <summary>
+    ''' Produces a brief out of process (KHBrief64): reads BriefRequest.xml from the temp folder, counts the pages
+    ''' of each document, adds the footers to copies of them, creates the TOC and produces the brief with ProduceBrief,
+    ''' reporting each stage in BriefProgress.xml in the temp folder
+    ''' </summary>
+    ''' <remarks>
+    ''' Request: &lt;BriefRequest folder word pdf toc name author description tocfont tocfontsize toctitlebold toctablebold
+    ''' tocleftalign tocpagebysection toclastpage tocsectionheader tocpagination footer footerfont footerfontsize footerbold
+    ''' footerhighcontrast leftfooter rightfooter&gt; with one &lt;Document section sectionname name date path/&gt; per entry
+    ''' </remarks>
+    Public Shared Sub ProduceBrief64()
+
+        'Start afresh: no progress from an earlier brief, no old temporary files
+        Dim sProgress As String = System.IO.Path.Combine(AsposeTemp, "BriefProgress.xml")
+        Try
+            If System.IO.File.Exists(sProgress) Then System.IO.File.Delete(sProgress)
+        Catch
+            Exit Sub
+        End Try
+        ClearAsposeTemp()
+
+        'Read the request
+        Dim oRequest As System.Xml.XmlElement = Nothing
+        Try
+            Dim sRequest As String = System.IO.Path.Combine(AsposeTemp, "BriefRequest.xml")
+            If Not System.IO.File.Exists(sRequest) Then Exit Sub
+            Dim oDoc As New System.Xml.XmlDocument
+            oDoc.XmlResolver = Nothing
+            oDoc.Load(sRequest)
+            oRequest = CType(oDoc.SelectSingleNode("BriefRequest"), System.Xml.XmlElement)
+        Catch
+            Exit Sub
+        End Try
+        If oRequest Is Nothing Then Exit Sub
+
+        Dim oBriefDocuments As New List(Of BriefDocument)
+        Try
+            For Each oEntry As System.Xml.XmlElement In oRequest.SelectNodes("Document")
+                Dim oBriefDocument As New BriefDocument
+                oBriefDocument.nSection = CInt(BriefRequestNumber(oEntry, "section", 0))
+                oBriefDocument.sSection = oEntry.GetAttribute("sectionname")
+                oBriefDocument.sDocument = oEntry.GetAttribute("name")
+                If Not String.IsNullOrEmpty(oEntry.GetAttribute("date")) Then oBriefDocument.dDocumentDate = System.Xml.XmlConvert.ToDateTime(oEntry.GetAttribute("date"), System.Xml.XmlDateTimeSerializationMode.Local)
+                oBriefDocument.sPath = oEntry.GetAttribute("path")
+                oBriefDocuments.Add(oBriefDocument)
+            Next
+        Catch
+            Exit Sub
+        End Try
+
+        'Count the pages: each document follows on from the one before
+        SetBriefProgress(sProgress, "Counting Pages", 0, 0)
+        GetPDFLicence()
+        Dim nTotalPages As Integer = 0
+        For Each oBriefDocument As BriefDocument In oBriefDocuments
+            Dim nPages As Integer = 0
+            Dim oPDF As Aspose.Pdf.Document = Nothing
+            Try
+                If System.IO.File.Exists(oBriefDocument.sPath) Then
+                    oPDF = New Aspose.Pdf.Document(oBriefDocument.sPath)
+                    nPages = oPDF.Pages.Count
+                End If
+            Catch
+            Finally
+                If oPDF IsNot Nothing Then
+                    Try
+                        oPDF.Dispose()
+                    Catch
+                    End Try
+                End If
+            End Try
+            oBriefDocument.nFirstPage = nTotalPages + 1
+            nTotalPages += nPages
+            oBriefDocument.nLastPage = nTotalPages
+        Next
+
+        'Add the footers to copies, so the documents themselves stay as they are
+        Dim sTempFile As String = "BriefDocument" & Date.Now.ToString("yyyyMMddHHmmss")
+        Dim oCopies As New List(Of String)
+        If BriefRequestFlag(oRequest, "footer", True) Then
+            Dim nDoc As Integer = 0
+            For Each oBriefDocument As BriefDocument In oBriefDocuments
+                nDoc += 1
+                SetBriefProgress(sProgress, "Adding Footer", nDoc, oBriefDocuments.Count)
+                If Not System.IO.File.Exists(oBriefDocument.sPath) Then Continue For
+                Dim nSectionStartPage As Integer = oBriefDocument.nFirstPage
+                Dim nSectionEndPage As Integer = oBriefDocument.nLastPage
+                For Each oOther As BriefDocument In oBriefDocuments
+                    If oOther.nSection = oBriefDocument.nSection Then
+                        nSectionStartPage = Math.Min(nSectionStartPage, oOther.nFirstPage)
+                        nSectionEndPage = Math.Max(nSectionEndPage, oOther.nLastPage)
+                    End If
+                Next
+                Dim sCopy As String = System.IO.Path.Combine(AsposeTemp, sTempFile & "_" & nDoc.ToString & ".pdf")
+                Try
+                    System.IO.File.Copy(oBriefDocument.sPath, sCopy, True)
+                    oCopies.Add(sCopy)
+                    AddFooter(sCopy, oBriefDocument.sDocument, String.Empty, oRequest.GetAttribute("footerfont"), BriefRequestNumber(oRequest, "footerfontsize", 0), BriefRequestFlag(oRequest, "footerbold", False), BriefRequestFlag(oRequest, "footerhighcontrast", False), oRequest.GetAttribute("leftfooter"), oRequest.GetAttribute("rightfooter"), oBriefDocument.nSection, oBriefDocument.sSection, oBriefDocument.nFirstPage, nSectionStartPage, nTotalPages, nSectionEndPage - nSectionStartPage + 1, oBriefDocument.nLastPage, oBriefDocument.nLastPage - nSectionStartPage + 1)
+                    oBriefDocument.sPath = sCopy
+                Catch
+                End Try
+            Next
+        End If
+
+        'Table of Contents
+        Dim sTOC As String = String.Empty
+        If BriefRequestFlag(oRequest, "toc", True) Then
+            SetBriefProgress(sProgress, "Creating Table of Contents", 0, 0)
+            sTOC = CreateTOC(oBriefDocuments, oRequest.GetAttribute("tocfont"), BriefRequestNumber(oRequest, "tocfontsize", 0), BriefRequestFlag(oRequest, "toctitlebold", True), BriefRequestFlag(oRequest, "toctablebold", False), BriefRequestFlag(oRequest, "tocleftalign", False), BriefRequestFlag(oRequest, "tocpagebysection", False), BriefRequestFlag(oRequest, "toclastpage", False), oRequest.GetAttribute("name"), oRequest.GetAttribute("author"), oRequest.GetAttribute("description"), oRequest.GetAttribute("tocsectionheader"), oRequest.GetAttribute("tocpagination"))
+            If Not String.IsNullOrEmpty(sTOC) Then oCopies.Add(sTOC)
+        End If
+
+        'The Brief
+        SetBriefProgress(sProgress, "Producing Brief", 0, 0)
+        ProduceBrief(oBriefDocuments, sTOC, oRequest.GetAttribute("folder"), BriefRequestFlag(oRequest, "word", False), BriefRequestFlag(oRequest, "pdf", True))
+
+        For Each sCopy As String In oCopies
+            Try
+                System.IO.File.Delete(sCopy)
+            Catch
+            End Try
+        Next
+        SetBriefProgress(sProgress, "Complete", 0, 0)
+
+    End Sub
+
+    Private Shared Function BriefRequestFlag(ByVal oElement As System.Xml.XmlElement, ByVal sName As String, ByVal bDefault As Boolean) As Boolean
+        If Not oElement.HasAttribute(sName) Then Return bDefault
+        Try
+            Return System.Xml.XmlConvert.ToBoolean(oElement.GetAttribute(sName))
+        Catch
+            Return bDefault
+        End Try
+    End Function
+
+    Private Shared Function BriefRequestNumber(ByVal oElement As System.Xml.XmlElement, ByVal sName As String, ByVal dDefault As Double) As Double
+        Dim dValue As Double
+        If Double.TryParse(oElement.GetAttribute(sName), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, dValue) Then Return dValue
+        Return dDefault
+    End Function
+
+    ''' <summary>
+    ''' Writes &lt;Progress stage doc docs/&gt; (doc and docs only while documents are counted through)
+    ''' </summary>
+    Private Shared Sub SetBriefProgress(ByVal sProgress As String, ByVal sStage As String, ByVal nDoc As Integer, ByVal nDocs As Integer)
+        Try
+            Dim oDoc As New System.Xml.XmlDocument
+            Dim oElement As System.Xml.XmlElement = oDoc.CreateElement("Progress")
+            oDoc.AppendChild(oElement)
+            oElement.SetAttribute("stage", sStage)
+            If nDocs > 0 Then
+                oElement.SetAttribute("doc", nDoc.ToString)
+                oElement.SetAttribute("docs", nDocs.ToString)
+            End If
+            oDoc.Save(sProgress)
+        Catch
+        End Try
+    End Sub
 
 #End Region
 

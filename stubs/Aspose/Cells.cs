@@ -8,7 +8,7 @@ namespace Aspose.Cells {
 		public void SetLicense(Stream stream) { LicenceRefusal.Refuse("Aspose.Cells", stream); }
 	}
 
-	public enum SaveFormat { Pdf }
+	public enum SaveFormat { Pdf, Html }
 
 	public class Workbook : IDisposable {
 		private readonly byte[] mData;

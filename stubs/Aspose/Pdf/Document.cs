@@ -11,7 +11,7 @@ namespace Aspose.Pdf {
 		public void SetLicense(Stream stream) { LicenceRefusal.Refuse("Aspose.Pdf", stream); }
 	}
 
-	public enum SaveFormat { Pdf, DocX }
+	public enum SaveFormat { Pdf, DocX, Html }
 
 	public enum Permissions { }
 

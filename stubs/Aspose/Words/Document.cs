@@ -11,7 +11,7 @@ namespace Aspose.Words {
 		public void SetLicense(Stream stream) { LicenceRefusal.Refuse("Aspose.Words", stream); }
 	}
 
-	public enum SaveFormat { Pdf }
+	public enum SaveFormat { Pdf, Html, Docx }
 
 	public enum LoadFormat { Auto, Html }
 
