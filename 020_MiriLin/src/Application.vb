@@ -168,11 +168,11 @@ Friend Class Application
 					msAsposeTemp = System.IO.Path.GetTempPath
 				Catch
 				End Try
-				If System.IO.Directory.Exists(System.IO.Path.Combine(msAsposeTemp, "IxvoZo")) = False Then
-					System.IO.Directory.CreateDirectory(System.IO.Path.Combine(msAsposeTemp, "IxvoZo"))
+				If System.IO.Directory.Exists(System.IO.Path.Combine(msAsposeTemp, "LanneVanTemp")) = False Then
+					System.IO.Directory.CreateDirectory(System.IO.Path.Combine(msAsposeTemp, "LanneVanTemp"))
 				End If
-				If System.IO.Directory.Exists(System.IO.Path.Combine(msAsposeTemp, "IxvoZo")) Then
-					msAsposeTemp = System.IO.Path.Combine(msAsposeTemp, "IxvoZo")
+				If System.IO.Directory.Exists(System.IO.Path.Combine(msAsposeTemp, "LanneVanTemp")) Then
+					msAsposeTemp = System.IO.Path.Combine(msAsposeTemp, "LanneVanTemp")
 				End If
 			End If
 			Return msAsposeTemp
