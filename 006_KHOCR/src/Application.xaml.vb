@@ -333,6 +333,7 @@ Class Application
         End Try
         Try
             Result.Action = "Load File for Imaging"
+            oImage = Aspose.Imaging.Image.Load(sImageFile)
         Catch ex As Exception
             Result.Data = ex.Message
             Return String.Empty
