@@ -1459,11 +1459,11 @@ namespace KHDocManager
                     // Each part is extracted to the temp folder, merged on disk and written back
                     // into the archive under the same folder name.
                     zipFile.ExtractSelectedEntries("document.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                    string text = Path.Combine(sTempFolder, "word\\document.xml");
+                    string text = Path.Combine(sTempFolder, "word", "document.xml");
                     if (NetworkSecurity.FileExists(text))
                     {
                         result = MergeXMLRuns(text, sTempFolder, "", "", "docx");
-                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word\\document.xml"), "word");
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word", "document.xml"), "word");
                     }
                 }
                 catch (Exception ex3)
@@ -1482,7 +1482,7 @@ namespace KHDocManager
                     {
                         string text2 = "header" + num.ToString() + ".xml";
                         zipFile.ExtractSelectedEntries(text2, "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                        string text3 = Path.Combine(sTempFolder, "word\\" + text2);
+                        string text3 = Path.Combine(sTempFolder, "word", text2);
                         if (!NetworkSecurity.FileExists(text3))
                         {
                             break;
@@ -1490,7 +1490,7 @@ namespace KHDocManager
                         // A null result keeps the loop going. Any exception stops it and skips all
                         // later parts.
                         result = MergeXMLRuns(text3, sTempFolder, "", "", "docx");
-                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word\\" + text2), "word");
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word", text2), "word");
                         num++;
                     }
                 }
@@ -1508,13 +1508,13 @@ namespace KHDocManager
                     {
                         string text4 = "footer" + num2.ToString() + ".xml";
                         zipFile.ExtractSelectedEntries(text4, "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                        string text5 = Path.Combine(sTempFolder, "word\\" + text4);
+                        string text5 = Path.Combine(sTempFolder, "word", text4);
                         if (!NetworkSecurity.FileExists(text5))
                         {
                             break;
                         }
                         result = MergeXMLRuns(text5, sTempFolder, "", "", "docx");
-                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word\\" + text4), "word");
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word", text4), "word");
                         num2++;
                     }
                 }
@@ -1528,11 +1528,11 @@ namespace KHDocManager
                 try
                 {
                     zipFile.ExtractSelectedEntries("footnotes.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                    string text6 = Path.Combine(sTempFolder, "word\\footnotes.xml");
+                    string text6 = Path.Combine(sTempFolder, "word", "footnotes.xml");
                     if (NetworkSecurity.FileExists(text6))
                     {
                         result = MergeXMLRuns(text6, sTempFolder, "", "", "docx");
-                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word\\footnotes.xml"), "word");
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word", "footnotes.xml"), "word");
                     }
                 }
                 catch (Exception ex9)
@@ -1545,11 +1545,11 @@ namespace KHDocManager
                 try
                 {
                     zipFile.ExtractSelectedEntries("endnotes.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                    string text7 = Path.Combine(sTempFolder, "word\\endnotes.xml");
+                    string text7 = Path.Combine(sTempFolder, "word", "endnotes.xml");
                     if (NetworkSecurity.FileExists(text7))
                     {
                         result = MergeXMLRuns(text7, sTempFolder, "", "", "docx");
-                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word\\endnotes.xml"), "word");
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word", "endnotes.xml"), "word");
                     }
                 }
                 catch (Exception ex11)
@@ -1562,11 +1562,11 @@ namespace KHDocManager
                 try
                 {
                     zipFile.ExtractSelectedEntries("comments.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                    string text8 = Path.Combine(sTempFolder, "word\\comments.xml");
+                    string text8 = Path.Combine(sTempFolder, "word", "comments.xml");
                     if (NetworkSecurity.FileExists(text8))
                     {
                         result = MergeXMLRuns(text8, sTempFolder, "", "", "docx");
-                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word\\comments.xml"), "word");
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word", "comments.xml"), "word");
                     }
                 }
                 catch (Exception ex13)
@@ -1579,11 +1579,11 @@ namespace KHDocManager
                 try
                 {
                     zipFile.ExtractSelectedEntries("commentsExtended.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                    string text9 = Path.Combine(sTempFolder, "word\\commentsExtended.xml");
+                    string text9 = Path.Combine(sTempFolder, "word", "commentsExtended.xml");
                     if (NetworkSecurity.FileExists(text9))
                     {
                         result = MergeXMLRuns(text9, sTempFolder, "", "", "docx");
-                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word\\commentsExtended.xml"), "word");
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word", "commentsExtended.xml"), "word");
                     }
                 }
                 catch (Exception ex15)
@@ -1654,11 +1654,11 @@ namespace KHDocManager
                 try
                 {
                     zipFile.ExtractSelectedEntries("sharedStrings.xml", "xl", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                    string text = Path.Combine(sTempFolder, "xl\\sharedStrings.xml");
+                    string text = Path.Combine(sTempFolder, "xl", "sharedStrings.xml");
                     if (NetworkSecurity.FileExists(text))
                     {
                         result = MergeXMLRuns(text, sTempFolder, "", "", "xlsx");
-                        zipFile.UpdateFile(Path.Combine(sTempFolder, "xl\\sharedStrings.xml"), "xl");
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "xl", "sharedStrings.xml"), "xl");
                     }
                 }
                 catch (Exception ex3)
@@ -2186,7 +2186,7 @@ namespace KHDocManager
                     // .rels has no entry targeting it.
                     zipFile.ExtractSelectedEntries(".rels", "_rels", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
                     xmlDocument = new XmlDocument();
-                    xmlDocument.Load(Path.Combine(sTempFolder, "_rels\\.rels"));
+                    xmlDocument.Load(Path.Combine(sTempFolder, "_rels", ".rels"));
                     xmlNamespaceManager = new XmlNamespaceManager(xmlDocument.NameTable);
                     xmlNamespaceManager.AddNamespace("w", "http://schemas.openxmlformats.org/package/2006/relationships");
                     XmlElement xmlElement2 = (XmlElement)xmlDocument.SelectSingleNode("w:Relationships/w:Relationship[@Target=\"evlavel.xml\"]", xmlNamespaceManager);
@@ -2227,8 +2227,8 @@ namespace KHDocManager
                         xmlAttribute = xmlDocument.CreateAttribute("Target");
                         xmlAttribute.Value = "evlavel.xml";
                         xmlElement2.Attributes.SetNamedItem(xmlAttribute);
-                        xmlDocument.Save(Path.Combine(sTempFolder, "_rels\\.rels"));
-                        zipFile.UpdateFile(Path.Combine(sTempFolder, "_rels\\.rels"), "_rels");
+                        xmlDocument.Save(Path.Combine(sTempFolder, "_rels", ".rels"));
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "_rels", ".rels"), "_rels");
                     }
                 }
                 xmlDocument = new XmlDocument();
@@ -2359,7 +2359,7 @@ namespace KHDocManager
                 {
                     zipFile.ExtractSelectedEntries(".rels", "_rels", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
                     xmlDocument = new XmlDocument();
-                    xmlDocument.Load(Path.Combine(sTempFolder, "_rels\\.rels"));
+                    xmlDocument.Load(Path.Combine(sTempFolder, "_rels", ".rels"));
                     xmlNamespaceManager = new XmlNamespaceManager(xmlDocument.NameTable);
                     xmlNamespaceManager.AddNamespace("w", "http://schemas.openxmlformats.org/package/2006/relationships");
                     XmlElement xmlElement = (XmlElement)xmlDocument.SelectSingleNode("w:Relationships/w:Relationship[@Target=\"custom.xml\"]", xmlNamespaceManager);
@@ -2397,8 +2397,8 @@ namespace KHDocManager
                         xmlAttribute = xmlDocument.CreateAttribute("Target");
                         xmlAttribute.Value = "custom.xml";
                         xmlElement.Attributes.SetNamedItem(xmlAttribute);
-                        xmlDocument.Save(Path.Combine(sTempFolder, "_rels\\.rels"));
-                        zipFile.UpdateFile(Path.Combine(sTempFolder, "_rels\\.rels"), "_rels");
+                        xmlDocument.Save(Path.Combine(sTempFolder, "_rels", ".rels"));
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "_rels", ".rels"), "_rels");
                     }
                 }
                 xmlDocument = new XmlDocument();
@@ -2557,7 +2557,7 @@ namespace KHDocManager
                     // For XLSX there is no word/document.xml, so the FileExists check skips field
                     // updating.
                     zipFile.ExtractSelectedEntries("document.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                    string text4 = Path.Combine(sTempFolder, "word\\document.xml");
+                    string text4 = Path.Combine(sTempFolder, "word", "document.xml");
                     if (NetworkSecurity.FileExists(text4))
                     {
                         XmlDocument xmlDocument2 = new XmlDocument();
@@ -2662,8 +2662,8 @@ namespace KHDocManager
                                 }
                             }
                         }
-                        xmlDocument2.Save(Path.Combine(sTempFolder, "word\\document.xml"));
-                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word\\document.xml"), "word");
+                        xmlDocument2.Save(Path.Combine(sTempFolder, "word", "document.xml"));
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word", "document.xml"), "word");
                     }
                 }
                 catch (Exception ex8)
@@ -2728,14 +2728,15 @@ namespace KHDocManager
         }
 
         /// <summary>
-        /// Splits sOriginal at the last backslash only. A name without a backslash is resolved
-        /// against the current directory. The reassignment of sOriginal does not reach the caller.
+        /// Splits sOriginal at the last directory separator only (a backslash on Windows). A name
+        /// without one is resolved against the current directory. The reassignment of sOriginal
+        /// does not reach the caller.
         /// </summary>
         private static bool ExtractFilePath(string sOriginal, string sTemp, DocManagerResult oRes, ref string sFileName, ref string sFilePath)
         {
             try
             {
-                int num = sOriginal.LastIndexOf("\\");
+                int num = sOriginal.LastIndexOf(Path.DirectorySeparatorChar);
                 if (num < 0)
                 {
                     sFileName = sOriginal;

@@ -211,7 +211,7 @@ Partial Public Class Globals
                         Dim sUNCPath As String = CStr(oRow("UNCPath"))
                         ' Properties are stamped onto the temp file before it is copied, so the
                         ' stored copy carries the track reference and case code.
-                        DocManager.SetEvlavelDocumentProperties(SiteGuid, oCollectionOfDocsToGenerate(iCurrentIndex).TempGenFile, iTrackReference.ToString, sCaseCode, "1")
+                        DocManager.SetEvlavelDocumentProperties(oCollectionOfDocsToGenerate(iCurrentIndex).TempGenFile, SiteGuid, iTrackReference.ToString, sCaseCode, "1")
                         Dim sTargetFolder As String = Path.GetDirectoryName(sUNCPath)
                         Try
                             ' With blob storage there is no folder to create. A failed create is
