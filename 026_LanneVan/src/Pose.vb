@@ -1604,36 +1604,72 @@ Public Class Pose
     ''' </summary>
     ''' <returns>The result, with the HTML file in ConvertedFile</returns>
     Public Shared Function ConvertToHTML(ByVal sFile As String, ByVal sToFolder As String, ByVal sToFileName As String, ByVal bOverWriteIfExists As Boolean) As ConverterResult
+        Return ConvertToHTMLOrDocX(sFile, sToFolder, sToFileName, bOverWriteIfExists, True)
+    End Function
+
+    ''' <summary>
+    ''' Converts a Word Processing, HTML or PDF File to DOCX
+    ''' </summary>
+    ''' <returns>The result, with the DOCX file in ConvertedFile</returns>
+    Public Shared Function ConvertToDocX(ByVal sFile As String, ByVal sToFolder As String, ByVal sToFileName As String, ByVal bOverWriteIfExists As Boolean) As ConverterResult
+        Return ConvertToHTMLOrDocX(sFile, sToFolder, sToFileName, bOverWriteIfExists, False)
+    End Function
+
+    Private Shared Function ConvertToHTMLOrDocX(ByVal sFile As String, ByVal sToFolder As String, ByVal sToFileName As String, ByVal bOverWriteIfExists As Boolean, ByVal bHTML As Boolean) As ConverterResult
 
         'Check target
-        Dim oResult As ConverterResult = PrepareConverter(sFile, sToFolder, sToFileName, bOverWriteIfExists, "html")
+        Dim sTarget As String = If(bHTML, "html", "docx")
+        Dim oResult As ConverterResult = PrepareConverter(sFile, sToFolder, sToFileName, bOverWriteIfExists, sTarget)
         If oResult.Response <> Pose.ConverterResponse.ok Then Return oResult
 
         Dim sExtension As String = System.IO.Path.GetExtension(sFile)
         If Not String.IsNullOrEmpty(sExtension) Then sExtension = sExtension.Substring(1).ToLower
 
+        'Spreadsheets, presentations and emails are only converted to HTML
         Select Case sExtension
 
-            Case "doc", "docx", "rtf", "odt", "txt", "ini", "log"
+            Case "doc", "docx", "rtf", "odt", "txt", "ini", "log", "htm", "html", "xhtml", "mhtml"
                 oResult.Action = "Load Word Processing Document"
                 GetWordsLicence()
                 Try
                     Dim oWord As New Aspose.Words.Document(sFile)
-                    oResult.Action = "Save Word Processing Document as HTML"
-                    oWord.Save(sToFileName, Aspose.Words.SaveFormat.Html)
+                    oResult.Action = "Save Word Processing Document as " & sTarget
+                    oWord.Save(sToFileName, If(bHTML, Aspose.Words.SaveFormat.Html, Aspose.Words.SaveFormat.Docx))
                 Catch ex As Exception
                     oResult.Data = ex.Message
                     oResult.Response = ConverterResponse.unknownerror
                     Return oResult
                 End Try
 
+            Case "pdf"
+                oResult.Action = "Load PDF"
+                GetPDFLicence()
+                Dim oPDF As Aspose.Pdf.Document = Nothing
+                Try
+                    oPDF = New Aspose.Pdf.Document(sFile)
+                    oResult.Action = "Save PDF as " & sTarget
+                    oPDF.Save(sToFileName, If(bHTML, Aspose.Pdf.SaveFormat.Html, Aspose.Pdf.SaveFormat.DocX))
+                Catch ex As Exception
+                    oResult.Data = ex.Message
+                    oResult.Response = ConverterResponse.unknownerror
+                    Return oResult
+                Finally
+                    If oPDF IsNot Nothing Then
+                        Try
+                            oPDF.Dispose()
+                        Catch
+                        End Try
+                    End If
+                End Try
+
             Case "xls", "xlsx", "xlsb", "xlt", "xltx", "xltm", "xlsm", "ods", "csv", "tsv"
+                If Not bHTML Then Exit Select
                 oResult.Action = "Load Spreadsheet Document"
                 GetCellsLicence()
                 Dim oBook As Aspose.Cells.Workbook = Nothing
                 Try
                     oBook = New Aspose.Cells.Workbook(sFile)
-                    oResult.Action = "Save Spreadsheet Document as HTML"
+                    oResult.Action = "Save Spreadsheet Document as html"
                     oBook.Save(sToFileName, Aspose.Cells.SaveFormat.Html)
                 Catch ex As Exception
                     oResult.Data = ex.Message
@@ -1649,12 +1685,13 @@ Public Class Pose
                 End Try
 
             Case "ppt", "pptx", "pps", "ppsx", "odp"
+                If Not bHTML Then Exit Select
                 oResult.Action = "Load Presentation"
                 GetSlidesLicence()
                 Dim oPresentation As Aspose.Slides.Presentation = Nothing
                 Try
                     oPresentation = New Aspose.Slides.Presentation(sFile)
-                    oResult.Action = "Save Presentation as HTML"
+                    oResult.Action = "Save Presentation as html"
                     oPresentation.Save(sToFileName, Aspose.Slides.Export.SaveFormat.Html)
                 Catch ex As Exception
                     oResult.Data = ex.Message
@@ -1669,28 +1706,8 @@ Public Class Pose
                     End If
                 End Try
 
-            Case "pdf"
-                oResult.Action = "Load PDF"
-                GetPDFLicence()
-                Dim oPDF As Aspose.Pdf.Document = Nothing
-                Try
-                    oPDF = New Aspose.Pdf.Document(sFile)
-                    oResult.Action = "Save PDF as HTML"
-                    oPDF.Save(sToFileName, Aspose.Pdf.SaveFormat.Html)
-                Catch ex As Exception
-                    oResult.Data = ex.Message
-                    oResult.Response = ConverterResponse.unknownerror
-                    Return oResult
-                Finally
-                    If oPDF IsNot Nothing Then
-                        Try
-                            oPDF.Dispose()
-                        Catch
-                        End Try
-                    End If
-                End Try
-
             Case "msg", "eml"
+                If Not bHTML Then Exit Select
                 oResult.Action = "Instantiate Mail Reader"
                 GetEmailLicence()
                 Dim oMail As Aspose.Email.MailMessage = Nothing
@@ -1700,7 +1717,7 @@ Public Class Pose
                     Dim oOptions As New Aspose.Email.HtmlSaveOptions
                     oOptions.HtmlFormatOptions = Aspose.Email.HtmlFormatOptions.None + Aspose.Email.HtmlFormatOptions.WriteHeader + Aspose.Email.HtmlFormatOptions.WriteCompleteEmailAddress + Aspose.Email.HtmlFormatOptions.RenderCalendarEvent
                     oOptions.MailMessageSaveType = Aspose.Email.MailMessageSaveType.HtmlFormat
-                    oResult.Action = "Save Email as HTML"
+                    oResult.Action = "Save Email as html"
                     oStream = New FileStream(sToFileName, FileMode.Create, FileAccess.Write)
                     oMail.Save(oStream, oOptions)
                 Catch ex As Exception
@@ -1717,61 +1734,6 @@ Public Class Pose
                     If oMail IsNot Nothing Then
                         Try
                             oMail.Dispose()
-                        Catch
-                        End Try
-                    End If
-                End Try
-
-        End Select
-
-        Return CheckConvertedFile(oResult, sToFileName)
-
-    End Function
-
-    ''' <summary>
-    ''' Converts a Word Processing, HTML or PDF File to DOCX
-    ''' </summary>
-    ''' <returns>The result, with the DOCX file in ConvertedFile</returns>
-    Public Shared Function ConvertToDocX(ByVal sFile As String, ByVal sToFolder As String, ByVal sToFileName As String, ByVal bOverWriteIfExists As Boolean) As ConverterResult
-
-        'Check target
-        Dim oResult As ConverterResult = PrepareConverter(sFile, sToFolder, sToFileName, bOverWriteIfExists, "docx")
-        If oResult.Response <> Pose.ConverterResponse.ok Then Return oResult
-
-        Dim sExtension As String = System.IO.Path.GetExtension(sFile)
-        If Not String.IsNullOrEmpty(sExtension) Then sExtension = sExtension.Substring(1).ToLower
-
-        Select Case sExtension
-
-            Case "doc", "docx", "rtf", "odt", "txt", "htm", "html", "xhtml", "mhtml"
-                oResult.Action = "Load Word Processing Document"
-                GetWordsLicence()
-                Try
-                    Dim oWord As New Aspose.Words.Document(sFile)
-                    oResult.Action = "Save Word Processing Document as DOCX"
-                    oWord.Save(sToFileName, Aspose.Words.SaveFormat.Docx)
-                Catch ex As Exception
-                    oResult.Data = ex.Message
-                    oResult.Response = ConverterResponse.unknownerror
-                    Return oResult
-                End Try
-
-            Case "pdf"
-                oResult.Action = "Load PDF"
-                GetPDFLicence()
-                Dim oPDF As Aspose.Pdf.Document = Nothing
-                Try
-                    oPDF = New Aspose.Pdf.Document(sFile)
-                    oResult.Action = "Save PDF as DOCX"
-                    oPDF.Save(sToFileName, Aspose.Pdf.SaveFormat.DocX)
-                Catch ex As Exception
-                    oResult.Data = ex.Message
-                    oResult.Response = ConverterResponse.unknownerror
-                    Return oResult
-                Finally
-                    If oPDF IsNot Nothing Then
-                        Try
-                            oPDF.Dispose()
                         Catch
                         End Try
                     End If
