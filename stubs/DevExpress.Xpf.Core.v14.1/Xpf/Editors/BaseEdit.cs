@@ -1,0 +1,27 @@
+// Stand-in for DevExpress (DevExpress.Xpf.Editors): the base of the editors; holds the edit value and reports its changes.
+using System.Windows;
+using System.Windows.Controls;
+
+namespace DevExpress.Xpf.Editors {
+	public class BaseEdit : Control {
+		public static readonly DependencyProperty EditValueProperty = DP.TwoWay<BaseEdit, object>("EditValue", null,
+			(d, e) => ((BaseEdit)d).OnEditValueChanged(e.OldValue, e.NewValue));
+		public static readonly DependencyProperty IsReadOnlyProperty = DP.Reg<BaseEdit, bool>("IsReadOnly");
+		public static readonly DependencyProperty ShowBorderProperty = DP.Reg<BaseEdit, bool>("ShowBorder", true);
+		public static readonly DependencyProperty DisplayFormatStringProperty = DP.Reg<BaseEdit, string>("DisplayFormatString");
+		public static readonly DependencyProperty StyleSettingsProperty = DP.Reg<BaseEdit, BaseEditStyleSettings>("StyleSettings");
+
+		public event EditValueChangedEventHandler EditValueChanged;
+
+		public object EditValue { get => GetValue(EditValueProperty); set => SetValue(EditValueProperty, value); }
+		public bool IsReadOnly { get => (bool)GetValue(IsReadOnlyProperty); set => SetValue(IsReadOnlyProperty, value); }
+		public bool ShowBorder { get => (bool)GetValue(ShowBorderProperty); set => SetValue(ShowBorderProperty, value); }
+		public string DisplayFormatString { get => (string)GetValue(DisplayFormatStringProperty); set => SetValue(DisplayFormatStringProperty, value); }
+		public BaseEditStyleSettings StyleSettings { get => (BaseEditStyleSettings)GetValue(StyleSettingsProperty); set => SetValue(StyleSettingsProperty, value); }
+		public string DisplayText => EditValue == null ? string.Empty : EditValue.ToString();
+
+		protected virtual void OnEditValueChanged(object oldValue, object newValue) {
+			EditValueChanged?.Invoke(this, new EditValueChangedEventArgs(oldValue, newValue));
+		}
+	}
+}
