@@ -179,7 +179,7 @@ Partial Public Class SideMenuClientCase
                     sTeam = lsChunks(1)
                 End If
                 If String.IsNullOrEmpty(sBarrister) Or String.IsNullOrEmpty(sTeam) Then
-                    Dim sUserPrompt As String = KHSkin.UserPrompt1()
+                    Dim sUserPrompt As String = Globals.UserPrompt1
                     ' The message names the user field by the skin's prompt text, falling back to
                     ' "User1".
                     If String.IsNullOrEmpty(sUserPrompt) Then sUserPrompt = "User1"

@@ -99,7 +99,7 @@ Partial Public Class TasksMain
         ' Created once, on the first refresh. Later refreshes reuse the processor and its temp
         ' folder.
         If moDocumentProcessor Is Nothing Then
-            moDocumentProcessor = New KHSkins.DocumentProcessor
+            moDocumentProcessor = New DocumentProcessor
             moDocumentProcessor.OwnerWindow = OwnerWindow
             moDocumentProcessor.msTempFolder = Globals.CreateATempFolder(True)
         End If
