@@ -7,7 +7,7 @@ Imports System.Windows.Media.Imaging
 ''' </summary>
 Public NotInheritable Class KHSkin
 
-    Private Shared moStrings As Resources.ResourceManager
+    Private Shared moStrings As Resources.ResourceSet
     Private Shared msCurrentView As String = "Logon"
     Private Shared msCurrentSkin As String = "KHSkin"
     ' Visibility.Collapsed: nobody is a supervisor until the logon says so.
@@ -22,13 +22,9 @@ Public NotInheritable Class KHSkin
     Public Shared Function GetResourceString(ByVal sKey As String, ByVal ParamArray sValues() As String) As String
         If String.IsNullOrEmpty(sKey) Then Return ""
         If moStrings Is Nothing Then
-            moStrings = New Resources.ResourceManager("KHSkins.Strings", GetType(KHSkin).Assembly)
+            moStrings = New Resources.ResourceSet(GetType(KHSkin).Assembly.GetManifestResourceStream("KHSkins.Strings.resources"))
         End If
-        Dim sText As String = Nothing
-        Try
-            sText = moStrings.GetString(sKey)
-        Catch ex As Resources.MissingManifestResourceException
-        End Try
+        Dim sText As String = moStrings.GetString(sKey)
         If sText Is Nothing Then Return sKey
         For nCount As Integer = sValues.Length To 1 Step -1
             sText = sText.Replace("%" & Right("00" & nCount.ToString, 2), If(sValues(nCount - 1), ""))
