@@ -1,0 +1,79 @@
+Imports System.Windows
+Imports System.Windows.Controls
+Imports System.Windows.Controls.Primitives
+
+''' <summary>
+''' A date field: the date typed into DateDisplay or picked from the calendar that its button opens.
+''' EditValue is the date, or Nothing while the field is empty; text that is not a date puts back the
+''' last date when the field is left.
+''' </summary>
+Public Class DatePicker
+    Inherits UserControl
+
+    Public Shared ReadOnly EditValueProperty As DependencyProperty = DependencyProperty.Register("EditValue", GetType(Date?), GetType(DatePicker),
+        New FrameworkPropertyMetadata(Nothing, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, AddressOf EditValueChanged))
+
+    Private Const DisplayFormat As String = "dd MMM yyyy"
+
+    Public ReadOnly DateDisplay As New TextBox With {.VerticalContentAlignment = VerticalAlignment.Center}
+    Private WithEvents btnCalendar As New Button With {.Content = "▾", .Width = 18, .Focusable = False}
+    Private WithEvents calDate As New Calendar
+    Private ReadOnly pCalendar As New Popup With {.StaysOpen = False, .Child = calDate}
+
+    Public Property EditValue As Date?
+        Get
+            Return CType(GetValue(EditValueProperty), Date?)
+        End Get
+        Set(ByVal value As Date?)
+            SetValue(EditValueProperty, value)
+        End Set
+    End Property
+
+    Public Sub New()
+        Dim oPanel As New DockPanel
+        DockPanel.SetDock(btnCalendar, Dock.Right)
+        oPanel.Children.Add(btnCalendar)
+        oPanel.Children.Add(DateDisplay)
+        oPanel.Children.Add(pCalendar)
+        pCalendar.PlacementTarget = DateDisplay
+        Content = oPanel
+        AddHandler DateDisplay.LostFocus, AddressOf DateDisplay_LostFocus
+    End Sub
+
+    Private Shared Sub EditValueChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
+        Dim oPicker As DatePicker = CType(d, DatePicker)
+        Dim oDate As Date? = CType(e.NewValue, Date?)
+        oPicker.DateDisplay.Text = If(oDate.HasValue, oDate.Value.ToString(DisplayFormat), String.Empty)
+    End Sub
+
+    ''' <summary>Moves the focus to the text of the date.</summary>
+    Public Shadows Function Focus() As Boolean
+        Return DateDisplay.Focus()
+    End Function
+
+    Private Sub DateDisplay_LostFocus(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        Dim dValue As Date
+        If String.IsNullOrWhiteSpace(DateDisplay.Text) Then
+            EditValue = Nothing
+        ElseIf Date.TryParse(DateDisplay.Text, dValue) Then
+            EditValue = dValue.Date
+            DateDisplay.Text = dValue.ToString(DisplayFormat)
+        Else
+            DateDisplay.Text = If(EditValue.HasValue, EditValue.Value.ToString(DisplayFormat), String.Empty)
+        End If
+    End Sub
+
+    Private Sub btnCalendar_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles btnCalendar.Click
+        calDate.SelectedDate = EditValue
+        calDate.DisplayDate = If(EditValue, Date.Today)
+        pCalendar.IsOpen = True
+    End Sub
+
+    Private Sub calDate_SelectedDatesChanged(ByVal sender As Object, ByVal e As SelectionChangedEventArgs) Handles calDate.SelectedDatesChanged
+        If pCalendar.IsOpen AndAlso calDate.SelectedDate.HasValue Then
+            EditValue = calDate.SelectedDate
+            pCalendar.IsOpen = False
+        End If
+    End Sub
+
+End Class
