@@ -320,10 +320,10 @@ Public Class DocItem
         Dim d As Boolean = False
 
         ' Ensure that evlavel path is a UNC path
-        sNewPath = KHCommonControls.Globals.GetUNCPath(sNewPath)
+        sNewPath = Globals.GetUNCPath(sNewPath)
 
         ' Ensure that path exists before copying the file
-        If Not KHCommonControls.Globals.CheckAndCreatePath(sNewPath) Then Return False
+        If Not Globals.CheckAndCreatePath(sNewPath) Then Return False
 
         ' A setting of "N" skips all Office processing: a plain copy, optionally made read-only.
         ' Any other value, including an empty one, takes the Office path below.
@@ -362,7 +362,7 @@ Public Class DocItem
 
                 ' The temp name comes from the current tick count plus the extension, so two calls
                 ' in the same tick would share one temp file.
-                Dim sTempFile As String = System.IO.Path.Combine(KHCommonControls.Globals.EvlavelTempFolderPath, Date.Now.Ticks.ToString & "." & sExtension)
+                Dim sTempFile As String = System.IO.Path.Combine(Globals.EvlavelTempFolderPath, Date.Now.Ticks.ToString & "." & sExtension)
                 Dim generate As Guid
                 Try
                     sActivity = "launch word"
@@ -503,7 +503,7 @@ Public Class DocItem
                 Dim objWorkBooks As Microsoft.Office.Interop.Excel.Workbooks = Nothing
                 Dim objWorkBook As Microsoft.Office.Interop.Excel.Workbook = Nothing
 
-                Dim sTempFile As String = System.IO.Path.Combine(KHCommonControls.Globals.EvlavelTempFolderPath, Date.Now.Ticks.ToString & "." & sExtension)
+                Dim sTempFile As String = System.IO.Path.Combine(Globals.EvlavelTempFolderPath, Date.Now.Ticks.ToString & "." & sExtension)
                 Dim generate As Guid
 
                 Try
@@ -611,7 +611,7 @@ Public Class DocItem
                 Dim objPresentations As Microsoft.Office.Interop.PowerPoint.Presentations = Nothing
                 Dim objPresentation As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
 
-                Dim sTempFile As String = System.IO.Path.Combine(KHCommonControls.Globals.EvlavelTempFolderPath, Date.Now.Ticks.ToString & "." & sExtension)
+                Dim sTempFile As String = System.IO.Path.Combine(Globals.EvlavelTempFolderPath, Date.Now.Ticks.ToString & "." & sExtension)
                 Dim generate As Guid
 
                 Try
