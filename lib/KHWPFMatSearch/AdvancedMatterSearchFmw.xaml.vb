@@ -23,6 +23,13 @@ Partial Public Class AdvancedMatterSearchFmw
         InitializeComponent()
     End Sub
 
+    ''' <summary>The panel that holds the search, from which a new host takes it (Nothing in any other parent).</summary>
+    Public Shadows ReadOnly Property Parent As Controls.Panel
+        Get
+            Return TryCast(MyBase.Parent, Controls.Panel)
+        End Get
+    End Property
+
     ''' <summary>Without the options only open matters are found.</summary>
     Public Property ShowOpenClosedOptions As Boolean
         Get
