@@ -33,8 +33,8 @@ Public Class DatePicker
         Dim oPanel As New DockPanel
         DockPanel.SetDock(btnCalendar, Dock.Right)
         oPanel.Children.Add(btnCalendar)
-        oPanel.Children.Add(DateDisplay)
         oPanel.Children.Add(pCalendar)
+        oPanel.Children.Add(DateDisplay)
         pCalendar.PlacementTarget = DateDisplay
         Content = oPanel
         AddHandler DateDisplay.LostFocus, AddressOf DateDisplay_LostFocus
