@@ -176,7 +176,11 @@ Public Class DocFolderControl
         If Not moIcons.ContainsKey(nID) Then
             Dim oBytes() As Byte = Nothing
             RaiseEvent GetFolderIcon(nID, oBytes)
-            moIcons(nID) = If(oBytes Is Nothing, Nothing, ImageFromBytes(oBytes, 0))
+            Try
+                moIcons(nID) = If(oBytes Is Nothing, Nothing, ImageFromBytes(oBytes, 0))
+            Catch
+                moIcons(nID) = Nothing
+            End Try
         End If
         Return moIcons(nID)
     End Function
