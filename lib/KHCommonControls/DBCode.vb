@@ -33,6 +33,23 @@ Public Class DBCode
         End Try
     End Function
 
+    Public Shared Function FillDataSetWithoutTransaction(ByVal sSQLID As String, ByVal ParamArray sValues() As String) As DataSet
+        Try
+            Return moKHD.FillDataSetWithoutTransaction(GetSQLStatement(sSQLID), Parameters(sValues))
+        Catch
+            Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>The first column of the first row; Nothing when the statement fails.</summary>
+    Public Shared Function ExecuteScalar(ByVal sSQLID As String, ByVal ParamArray sValues() As String) As Object
+        Try
+            Return moKHD.ExecuteScalar(GetSQLStatement(sSQLID), Parameters(sValues))
+        Catch
+            Return Nothing
+        End Try
+    End Function
+
     Public Shared Function FillDataSetWithoutTransactionStayConnected(ByVal sSQLID As String, ByVal ParamArray sValues() As String) As DataSet
         Try
             Return moKHD.FillDataSetWithoutTransaction(GetSQLStatement(sSQLID), Parameters(sValues), True)
