@@ -195,21 +195,3 @@ Partial Public Class MaintainSystemFileDocumentsDialog
     End Sub
 
 End Class
-
-Public Class UDFParseItem
-    Public Property sField() As String
-    Public Property sPrompt() As String
-    Public Property sValue() As String
-End Class
-
-Public Class UDFParseSettings
-    Public Property sCase() As String
-    Public Property nActionID() As Integer
-    Public Property nTrackReference() As Integer
-End Class
-
-Public Class UDFOyezParseItem
-    Public Property sOyezFieldName() As String
-    Public Property nOyezPageNumber() As Integer
-    Public Property oOyezParseItem() As UDFParseItem
-End Class

@@ -2,6 +2,7 @@ Imports System.Windows
 Imports System.Windows.Forms
 Imports KHCommonControls.CommonControls
 Imports KHPreviewControl.PreviewControl
+Imports KHCommonControls
 Friend Class DocumentNameDialog
     Implements IDialog
 

@@ -1,0 +1,42 @@
+''' <summary>
+''' The list the user ticks people in before documents are generated for them: OK keeps the ticks,
+''' Skip (where offered) generates without anyone, Cancel stops. The dialogs for case associates
+''' and client contacts are this window with their own list and their own maintenance button.
+''' </summary>
+Friend Class SelectionWindow
+
+    Public Property Cancelled As Boolean = True
+    Public Property Skip As Boolean
+
+    ''' <summary>Opens the host's maintenance of the list; the list is then read again.</summary>
+    Protected Overridable Sub Maintain()
+    End Sub
+
+    ''' <summary>Checks the ticks before OK closes the window.</summary>
+    Protected Overridable Function Accept() As Boolean
+        Return True
+    End Function
+
+    Private Sub btnMaintain_Click(sender As Object, e As RoutedEventArgs)
+        Maintain()
+    End Sub
+
+    Private Sub btnOk_Click(sender As Object, e As RoutedEventArgs)
+        If Not Accept() Then Exit Sub
+        Cancelled = False
+        Close()
+    End Sub
+
+    Private Sub btnSkip_Click(sender As Object, e As RoutedEventArgs)
+        Cancelled = True
+        Skip = True
+        Close()
+    End Sub
+
+    Private Sub btnCancel_Click(sender As Object, e As RoutedEventArgs)
+        Cancelled = True
+        Skip = False
+        Close()
+    End Sub
+
+End Class
