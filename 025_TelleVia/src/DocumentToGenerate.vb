@@ -5,13 +5,16 @@ Imports KHNetworkSecurity
 ''' <summary>
 ''' One document to generate from a precedent (Document is the precedent's code): where the
 ''' precedent is, its local copy (TempFile, in TempLocation), the generated file (TempGenFile, in
-''' TempGenLocation), its name, class and fields, and where it was filed. Every instance is kept in
-''' the generator's garbage list until Cleanup disposes of it with its temporary folders.
+''' TempGenLocation), its name, class and fields, and where it was filed. Once it has a temporary
+''' folder it is kept in the generator's garbage list, until Cleanup disposes of it with its folders.
 ''' </summary>
 Public Class DocumentToGenerate
     Implements IDisposable
 
     Private msFilePathUNC As String
+    Private msTempLocation As String = String.Empty
+    Private msTempGenLocation As String = String.Empty
+    Private mbInGarbage As Boolean
 
     Public Property Document As String = String.Empty
     Public Property Name As String = String.Empty
@@ -23,9 +26,7 @@ Public Class DocumentToGenerate
     Public Property IncludeDocument As Boolean = True
     Public Property AllowIncludeChange As Boolean
     Public Property ConvertToPDF As Boolean
-    Public Property TempLocation As String = String.Empty
     Public Property TempFile As String = String.Empty
-    Public Property TempGenLocation As String = String.Empty
     Public Property TempGenFile As String = String.Empty
     ''' <summary>&lt;Fields&gt; with a &lt;Field id="code"/&gt; for each code the document holds.</summary>
     Public Property Fields As New XmlDocument
@@ -34,6 +35,31 @@ Public Class DocumentToGenerate
 
     Public Sub New()
         Fields.AppendChild(Fields.CreateElement("Fields"))
+    End Sub
+
+    Public Property TempLocation As String
+        Get
+            Return msTempLocation
+        End Get
+        Set(ByVal value As String)
+            msTempLocation = value
+            If Not String.IsNullOrEmpty(value) Then AddToGarbage()
+        End Set
+    End Property
+
+    Public Property TempGenLocation As String
+        Get
+            Return msTempGenLocation
+        End Get
+        Set(ByVal value As String)
+            msTempGenLocation = value
+            If Not String.IsNullOrEmpty(value) Then AddToGarbage()
+        End Set
+    End Property
+
+    Private Sub AddToGarbage()
+        If mbInGarbage Then Exit Sub
+        mbInGarbage = True
         KHNetDocumentGenerator.moGarbage.Add(Guid.NewGuid, Me)
     End Sub
 
@@ -59,7 +85,8 @@ Public Class DocumentToGenerate
     Public Function Clone() As DocumentToGenerate
         Dim oNew As DocumentToGenerate = CType(MemberwiseClone(), DocumentToGenerate)
         oNew.Fields = CType(Fields.CloneNode(True), XmlDocument)
-        KHNetDocumentGenerator.moGarbage.Add(Guid.NewGuid, oNew)
+        oNew.mbInGarbage = False
+        If Not String.IsNullOrEmpty(TempLocation) OrElse Not String.IsNullOrEmpty(TempGenLocation) Then oNew.AddToGarbage()
         Return oNew
     End Function
 
