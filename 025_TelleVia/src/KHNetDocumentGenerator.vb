@@ -1097,6 +1097,7 @@ Partial Public Class KHNetDocumentGenerator
                             End If
                         End If
                     End If
+                    If oResultList.Contains(oDTG) Then oPrepared.Add(oDTG.Document, oDTG)
                 Else
                     Dim oExisting As DocumentToGenerate = Nothing
                     Try
