@@ -45,13 +45,7 @@ Friend Class MultiSelectCaseAssociates
     Public Sub New(ByVal oParticipants As List(Of CaseAssociate), ByVal sSequencerType As String, ByVal sConCode As String, ByVal sRemainingText As String, ByVal sPrefix As String)
         Title = "Select " & KHNetDocumentGenerator.AssociateLabel & "s"
         tbPrompt.Text = "The " & KHNetDocumentGenerator.AssociateLabel & "s of type """ & sConCode & """ for " & sPrefix & sRemainingText & ":"
-        btnMaintain.Visibility = Visibility.Collapsed
-        btnSkip.Visibility = Visibility.Collapsed
-        If sSequencerType.ToLower = "r" Then
-            oParticipants.ForEach(Sub(o) o.Selected = True)
-            lbItems.IsEnabled = False
-        End If
-        lbItems.ItemsSource = oParticipants
+        ShowParticipants(oParticipants, sSequencerType)
     End Sub
 
 End Class

@@ -39,13 +39,7 @@ Friend Class MultiSelectClientContacts
     Public Sub New(ByVal oParticipants As List(Of ClientContact), ByVal sSequencerType As String, ByVal sCode As String, ByVal sPrefix As String)
         Title = "Select " & KHNetDocumentGenerator.ClientLabel & " contacts"
         tbPrompt.Text = "The " & KHNetDocumentGenerator.ClientLabel & " contacts for " & sPrefix & sCode & ":"
-        btnMaintain.Visibility = Visibility.Collapsed
-        btnSkip.Visibility = Visibility.Collapsed
-        If sSequencerType.ToLower = "r" Then
-            oParticipants.ForEach(Sub(o) o.Selected = True)
-            lbItems.IsEnabled = False
-        End If
-        lbItems.ItemsSource = oParticipants
+        ShowParticipants(oParticipants, sSequencerType)
     End Sub
 
 End Class

@@ -17,6 +17,19 @@ Friend Class SelectionWindow
         Return True
     End Function
 
+    ''' <summary>Shows the people a list field names, to keep or drop; a report (r) keeps them all.</summary>
+    Protected Sub ShowParticipants(ByVal oParticipants As IEnumerable, ByVal sSequencerType As String)
+        btnMaintain.Visibility = Visibility.Collapsed
+        btnSkip.Visibility = Visibility.Collapsed
+        If sSequencerType.ToLower = "r" Then
+            For Each oParticipant As Object In oParticipants
+                oParticipant.Selected = True
+            Next
+            lbItems.IsEnabled = False
+        End If
+        lbItems.ItemsSource = oParticipants
+    End Sub
+
     Private Sub btnMaintain_Click(sender As Object, e As RoutedEventArgs)
         Maintain()
     End Sub
