@@ -7,7 +7,7 @@ Partial Public Class AddDocumentAssistDialog
     Implements IDialog
 
     Dim _Cancelled As Boolean
-    Public Property Cancelled As Boolean
+    Public Property Cancelled As Boolean Implements IDialog.Cancelled
         Get
             Return _Cancelled
         End Get
@@ -72,14 +72,14 @@ Partial Public Class AddDocumentAssistDialog
         End If
     End Sub
 
-    Public Sub KillMyTimers(ByVal bClearPreview As Boolean)
+    Public Sub KillMyTimers(ByVal bClearPreview As Boolean) Implements IDialog.KillMyTimers
     End Sub
 
     Private Sub Window_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         KillMyTimers(True)
     End Sub
 
-    Public Sub SaveWindowState()
+    Public Sub SaveWindowState() Implements IDialog.SaveWindowState
 
     End Sub
 

@@ -103,7 +103,7 @@ Public Class DocumentAssistWindow : Implements IDialog
         InitializeComponent()
     End Sub
 
-    Public Sub KillMyTimers(ByVal bClearPreview As Boolean)
+    Public Sub KillMyTimers(ByVal bClearPreview As Boolean) Implements IDialog.KillMyTimers
     End Sub
 
 
@@ -112,7 +112,7 @@ Public Class DocumentAssistWindow : Implements IDialog
     End Sub
 
 
-    Public Sub SaveWindowState()
+    Public Sub SaveWindowState() Implements IDialog.SaveWindowState
     End Sub
 
 

@@ -6,7 +6,7 @@ Public Class DocumentAssistView
     Private _FieldName As String
     Private _FilePrefix As String
     Private _DataRow As Object
-    Public Property Cancelled As Boolean = False
+    Public Property Cancelled As Boolean = False Implements IDialog.Cancelled
     Public Sub HandleCancel() Implements IDialog.HandleCancel
         Cancelled = True
         Me.Close()
@@ -27,10 +27,10 @@ Public Class DocumentAssistView
         Me._DataRow = dtDatarow
         InitializeComponent()
     End Sub
-    Public Sub KillMyTimers(bClearPreview As Boolean)
+    Public Sub KillMyTimers(bClearPreview As Boolean) Implements IDialog.KillMyTimers
     End Sub
 
-    Public Sub SaveWindowState()
+    Public Sub SaveWindowState() Implements IDialog.SaveWindowState
     End Sub
     Private Sub btnCancel_Click(sender As Object, e As RoutedEventArgs) Handles btnCancel.Click
         Me.DialogResult = True

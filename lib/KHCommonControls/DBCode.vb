@@ -24,6 +24,24 @@ Public Class DBCode
         Return sValues.Select(Function(s) New OleDbParameter With {.ParameterName = "", .Value = s}).ToArray
     End Function
 
+    ''' <summary>True when the shared connection is open (it is opened on first use); False when it cannot be.</summary>
+    Public Shared Function OpenDBConnection() As Boolean
+        Try
+            Return moKHD.EvlavelConnection IsNot Nothing AndAlso moKHD.ConnectionIsOpen
+        Catch
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>Runs in a transaction and leaves the connection open.</summary>
+    Public Shared Function FillDataSetStayConnected(ByVal sSQLID As String, ByVal ParamArray sValues() As String) As DataSet
+        Try
+            Return moKHD.FillDataSet(GetSQLStatement(sSQLID), Parameters(sValues), True)
+        Catch
+            Return Nothing
+        End Try
+    End Function
+
     ''' <summary>Runs in a transaction and closes the connection afterwards.</summary>
     Public Shared Function FillDataSet(ByVal sSQLID As String, ByVal ParamArray sValues() As String) As DataSet
         Try

@@ -4,7 +4,7 @@ Imports DevExpress.Xpf.Editors
 Imports KHSkins
 Imports System.Data.OleDb
 
-Public Class AddUdfListWindow
+Public Class ValidationItemDialog
     Implements IDialog
 
     Public Property Cancelled As Boolean Implements IDialog.Cancelled
