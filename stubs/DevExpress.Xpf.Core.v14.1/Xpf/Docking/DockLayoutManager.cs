@@ -21,5 +21,24 @@ namespace DevExpress.Xpf.Docking {
 		public FloatingMode FloatingMode { get => (FloatingMode)GetValue(FloatingModeProperty); set => SetValue(FloatingModeProperty, value); }
 		public ObservableCollection<AutoHideGroup> AutoHideGroups { get; } = new ObservableCollection<AutoHideGroup>();
 		public ObservableCollection<LayoutGroup> FloatGroups { get; } = new ObservableCollection<LayoutGroup>();
+		public IDockController DockController => dockController ?? (dockController = new DockController(this));
+		IDockController dockController;
+	}
+
+	public interface IDockController {
+		bool Dock(BaseLayoutItem item);
+	}
+
+	/// <summary>Docks an item: takes it out of the auto-hide and floating groups and puts it in the root group.</summary>
+	class DockController : IDockController {
+		readonly DockLayoutManager manager;
+		public DockController(DockLayoutManager manager) { this.manager = manager; }
+		public bool Dock(BaseLayoutItem item) {
+			if (item == null || manager.LayoutRoot == null) return false;
+			foreach (LayoutGroup group in manager.AutoHideGroups) group.Items.Remove(item);
+			foreach (LayoutGroup group in manager.FloatGroups) group.Items.Remove(item);
+			if (!manager.LayoutRoot.Items.Contains(item)) manager.LayoutRoot.Items.Add(item);
+			return true;
+		}
 	}
 }

@@ -9,6 +9,7 @@ namespace DevExpress.Xpf.Editors {
 		public static readonly DependencyProperty IsReadOnlyProperty = DP.Reg<BaseEdit, bool>("IsReadOnly");
 		public static readonly DependencyProperty ShowBorderProperty = DP.Reg<BaseEdit, bool>("ShowBorder", true);
 		public static readonly DependencyProperty DisplayFormatStringProperty = DP.Reg<BaseEdit, string>("DisplayFormatString");
+		public static readonly DependencyProperty AllowNullInputProperty = DP.Reg<BaseEdit, bool>("AllowNullInput");
 		public static readonly DependencyProperty StyleSettingsProperty = DP.Reg<BaseEdit, BaseEditStyleSettings>("StyleSettings");
 
 		public event EditValueChangedEventHandler EditValueChanged;
@@ -17,6 +18,7 @@ namespace DevExpress.Xpf.Editors {
 		public bool IsReadOnly { get => (bool)GetValue(IsReadOnlyProperty); set => SetValue(IsReadOnlyProperty, value); }
 		public bool ShowBorder { get => (bool)GetValue(ShowBorderProperty); set => SetValue(ShowBorderProperty, value); }
 		public string DisplayFormatString { get => (string)GetValue(DisplayFormatStringProperty); set => SetValue(DisplayFormatStringProperty, value); }
+		public bool AllowNullInput { get => (bool)GetValue(AllowNullInputProperty); set => SetValue(AllowNullInputProperty, value); }
 		public BaseEditStyleSettings StyleSettings { get => (BaseEditStyleSettings)GetValue(StyleSettingsProperty); set => SetValue(StyleSettingsProperty, value); }
 		public string DisplayText => EditValue == null ? string.Empty : EditValue.ToString();
 

@@ -4,10 +4,8 @@ using System.Windows.Controls;
 
 namespace DevExpress.Xpf.Editors {
 	public class ButtonEdit : TextEdit {
-		public static readonly DependencyProperty AllowDefaultButtonProperty = DP.Reg<ButtonEdit, bool>("AllowDefaultButton", true);
 		public static readonly DependencyProperty IsTextEditableProperty = DP.Reg<ButtonEdit, bool>("IsTextEditable", true);
 
-		public bool AllowDefaultButton { get => (bool)GetValue(AllowDefaultButtonProperty); set => SetValue(AllowDefaultButtonProperty, value); }
 		public bool IsTextEditable { get => (bool)GetValue(IsTextEditableProperty); set => SetValue(IsTextEditableProperty, value); }
 	}
 

@@ -3,7 +3,7 @@ using System;
 using System.Windows;
 
 namespace DevExpress.Xpf.Editors {
-	public class SpinEdit : TextEdit {
+	public class SpinEdit : ButtonEdit {
 		public static readonly DependencyProperty ValueProperty = DP.TwoWay<SpinEdit, decimal>("Value", 0m,
 			(d, e) => { var edit = (SpinEdit)d; if (!Equals(edit.EditValue, e.NewValue)) edit.EditValue = e.NewValue; });
 		public static readonly DependencyProperty MinValueProperty = DP.Reg<SpinEdit, decimal?>("MinValue");

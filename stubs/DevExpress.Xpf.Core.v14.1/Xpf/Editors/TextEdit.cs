@@ -50,12 +50,14 @@ namespace DevExpress.Xpf.Editors {
 		public static readonly DependencyProperty MaskUseAsDisplayFormatProperty = DP.Reg<TextEdit, bool>("MaskUseAsDisplayFormat");
 		public static readonly DependencyProperty EditValueTypeProperty = DP.Reg<TextEdit, Type>("EditValueType");
 		public static readonly DependencyProperty AllowVisibilityAnimationProperty = DP.Reg<TextEdit, bool>("AllowVisibilityAnimation");
+		public static readonly DependencyProperty AllowDefaultButtonProperty = DP.Reg<TextEdit, bool>("AllowDefaultButton", true);
 
 		public string Mask { get => (string)GetValue(MaskProperty); set => SetValue(MaskProperty, value); }
 		public MaskType MaskType { get => (MaskType)GetValue(MaskTypeProperty); set => SetValue(MaskTypeProperty, value); }
 		public bool MaskUseAsDisplayFormat { get => (bool)GetValue(MaskUseAsDisplayFormatProperty); set => SetValue(MaskUseAsDisplayFormatProperty, value); }
 		public Type EditValueType { get => (Type)GetValue(EditValueTypeProperty); set => SetValue(EditValueTypeProperty, value); }
 		public bool AllowVisibilityAnimation { get => (bool)GetValue(AllowVisibilityAnimationProperty); set => SetValue(AllowVisibilityAnimationProperty, value); }
+		public bool AllowDefaultButton { get => (bool)GetValue(AllowDefaultButtonProperty); set => SetValue(AllowDefaultButtonProperty, value); }
 	}
 
 	public class PasswordBoxEdit : TextEditBase {

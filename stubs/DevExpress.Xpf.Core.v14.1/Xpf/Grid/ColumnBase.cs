@@ -4,6 +4,7 @@ using System.Linq;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Data;
+using System.Windows.Media;
 using DevExpress.Data;
 using DevExpress.Utils;
 using DevExpress.Xpf.Editors.Settings;
@@ -20,6 +21,10 @@ namespace DevExpress.Xpf.Grid {
 		public static readonly DependencyProperty VisibleIndexProperty = DP.Reg<ColumnBase, int>("VisibleIndex", -1);
 		public static readonly DependencyProperty WidthProperty = DP.Reg<ColumnBase, GridColumnWidth>("Width", new GridColumnWidth(1, GridColumnUnitType.Auto));
 		public static readonly DependencyProperty MinWidthProperty = DP.Reg<ColumnBase, double>("MinWidth");
+		public static readonly DependencyProperty MaxWidthProperty = DP.Reg<ColumnBase, double>("MaxWidth", double.PositiveInfinity);
+		public static readonly DependencyProperty MinHeightProperty = DP.Reg<ColumnBase, double>("MinHeight");
+		public static readonly DependencyProperty MaxHeightProperty = DP.Reg<ColumnBase, double>("MaxHeight", double.PositiveInfinity);
+		public static readonly DependencyProperty ForegroundProperty = DP.Reg<ColumnBase, Brush>("Foreground");
 		public static readonly DependencyProperty FixedWidthProperty = DP.Reg<ColumnBase, bool>("FixedWidth");
 		public static readonly DependencyProperty FixedProperty = DP.Reg<ColumnBase, FixedStyle>("Fixed");
 		public static readonly DependencyProperty AllowEditingProperty = DP.Reg<ColumnBase, DefaultBoolean>("AllowEditing", DefaultBoolean.Default);
@@ -55,6 +60,10 @@ namespace DevExpress.Xpf.Grid {
 		public int VisibleIndex { get => (int)GetValue(VisibleIndexProperty); set => SetValue(VisibleIndexProperty, value); }
 		public GridColumnWidth Width { get => (GridColumnWidth)GetValue(WidthProperty); set => SetValue(WidthProperty, value); }
 		public double MinWidth { get => (double)GetValue(MinWidthProperty); set => SetValue(MinWidthProperty, value); }
+		public double MaxWidth { get => (double)GetValue(MaxWidthProperty); set => SetValue(MaxWidthProperty, value); }
+		public double MinHeight { get => (double)GetValue(MinHeightProperty); set => SetValue(MinHeightProperty, value); }
+		public double MaxHeight { get => (double)GetValue(MaxHeightProperty); set => SetValue(MaxHeightProperty, value); }
+		public Brush Foreground { get => (Brush)GetValue(ForegroundProperty); set => SetValue(ForegroundProperty, value); }
 		public bool FixedWidth { get => (bool)GetValue(FixedWidthProperty); set => SetValue(FixedWidthProperty, value); }
 		public FixedStyle Fixed { get => (FixedStyle)GetValue(FixedProperty); set => SetValue(FixedProperty, value); }
 		public DefaultBoolean AllowEditing { get => (DefaultBoolean)GetValue(AllowEditingProperty); set => SetValue(AllowEditingProperty, value); }
@@ -80,6 +89,9 @@ namespace DevExpress.Xpf.Grid {
 		public bool ShowInColumnChooser { get => (bool)GetValue(ShowInColumnChooserProperty); set => SetValue(ShowInColumnChooserProperty, value); }
 		public bool ShowInCustomizationForm { get => (bool)GetValue(ShowInCustomizationFormProperty); set => SetValue(ShowInCustomizationFormProperty, value); }
 		public bool IsSmart { get => (bool)GetValue(IsSmartProperty); set => SetValue(IsSmartProperty, value); }
+
+		/// <summary>The caption shown in the column's header: the header, else the field name.</summary>
+		public object HeaderCaption => Header ?? FieldName;
 
 		/// <summary>The binding of the column's cells; a plain property, so that XAML hands the binding itself over.</summary>
 		public BindingBase Binding { get; set; }

@@ -7,6 +7,7 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Markup;
 using DevExpress.Data;
+using DevExpress.Xpf.Grid.TreeList;
 
 namespace DevExpress.Xpf.Grid {
 	public abstract class DataControlBase : Control {
@@ -34,11 +35,11 @@ namespace DevExpress.Xpf.Grid {
 		public static readonly DependencyProperty EnableSmartColumnsGenerationProperty = DP.Reg<DataControlBase, bool>("EnableSmartColumnsGeneration");
 		public static readonly DependencyProperty AllowLiveDataShapingProperty = DP.Reg<DataControlBase, bool>("AllowLiveDataShaping");
 		public static readonly DependencyProperty IsSynchronizedWithCurrentItemProperty = DP.Reg<DataControlBase, bool?>("IsSynchronizedWithCurrentItem");
+		public static readonly DependencyProperty AllowPerPixelScrollingProperty = DP.Reg<DataControlBase, bool>("AllowPerPixelScrolling");
 		public static readonly DependencyProperty RetrieveFieldsAutomaticallyProperty = DP.Reg<DataControlBase, bool>("RetrieveFieldsAutomatically", true);
 
 		public event SelectedItemChangedEventHandler SelectedItemChanged;
 		public event CurrentItemChangedEventHandler CurrentItemChanged;
-		public event GridSelectionChangedEventHandler SelectionChanged;
 		public event RoutedEventHandler FilterChanged;
 		public event GridColumnDataEventHandler CustomUnboundColumnData;
 
@@ -58,12 +59,13 @@ namespace DevExpress.Xpf.Grid {
 		public bool EnableSmartColumnsGeneration { get => (bool)GetValue(EnableSmartColumnsGenerationProperty); set => SetValue(EnableSmartColumnsGenerationProperty, value); }
 		public bool AllowLiveDataShaping { get => (bool)GetValue(AllowLiveDataShapingProperty); set => SetValue(AllowLiveDataShapingProperty, value); }
 		public bool? IsSynchronizedWithCurrentItem { get => (bool?)GetValue(IsSynchronizedWithCurrentItemProperty); set => SetValue(IsSynchronizedWithCurrentItemProperty, value); }
+		public bool AllowPerPixelScrolling { get => (bool)GetValue(AllowPerPixelScrollingProperty); set => SetValue(AllowPerPixelScrollingProperty, value); }
 		public bool RetrieveFieldsAutomatically { get => (bool)GetValue(RetrieveFieldsAutomaticallyProperty); set => SetValue(RetrieveFieldsAutomaticallyProperty, value); }
 
 		public ObservableCollection<object> SelectedItems { get; } = new ObservableCollection<object>();
 
 		/// <summary>The rows of the items source, in their order.</summary>
-		protected IList DataRows {
+		protected internal IList DataRows {
 			get {
 				object source = ItemsSource;
 				if (source is IListSource listSource) source = listSource.GetList();
@@ -118,16 +120,17 @@ namespace DevExpress.Xpf.Grid {
 			object row = GetRow(rowHandle);
 			if (row != null && !SelectedItems.Contains(row)) {
 				SelectedItems.Add(row);
-				SelectionChanged?.Invoke(this, new GridSelectionChangedEventArgs(View, CollectionChangeAction.Add, rowHandle));
+				OnSelectionChanged(CollectionChangeAction.Add, rowHandle);
 			}
 		}
 		public void UnselectItem(int rowHandle) {
 			object row = GetRow(rowHandle);
-			if (row != null && SelectedItems.Remove(row))
-				SelectionChanged?.Invoke(this, new GridSelectionChangedEventArgs(View, CollectionChangeAction.Remove, rowHandle));
+			if (row != null && SelectedItems.Remove(row)) OnSelectionChanged(CollectionChangeAction.Remove, rowHandle);
 		}
-		public void SelectAll() { foreach (object row in DataRows) if (!SelectedItems.Contains(row)) SelectedItems.Add(row); SelectionChanged?.Invoke(this, new GridSelectionChangedEventArgs(View, CollectionChangeAction.Refresh, InvalidRowHandle)); }
-		public void UnselectAll() { SelectedItems.Clear(); SelectionChanged?.Invoke(this, new GridSelectionChangedEventArgs(View, CollectionChangeAction.Refresh, InvalidRowHandle)); }
+		public void SelectAll() { foreach (object row in DataRows) if (!SelectedItems.Contains(row)) SelectedItems.Add(row); OnSelectionChanged(CollectionChangeAction.Refresh, InvalidRowHandle); }
+		public void UnselectAll() { SelectedItems.Clear(); OnSelectionChanged(CollectionChangeAction.Refresh, InvalidRowHandle); }
+
+		protected abstract void OnSelectionChanged(CollectionChangeAction action, int rowHandle);
 
 		public void RefreshData() { }
 		public void RefreshRow(int rowHandle) { }
@@ -138,6 +141,7 @@ namespace DevExpress.Xpf.Grid {
 		public void ClearSorting() { foreach (ColumnBase column in ColumnsCore) column.SortOrder = ColumnSortOrder.None; }
 
 		protected abstract IList ColumnsCore { get; }
+		internal IList AllColumns => ColumnsCore;
 
 		/// <summary>Asks the handlers of CustomUnboundColumnData for the value of an unbound cell.</summary>
 		protected internal object RaiseCustomUnboundColumnData(ColumnBase column, int listSourceRowIndex) {
@@ -152,11 +156,15 @@ namespace DevExpress.Xpf.Grid {
 		public static readonly DependencyProperty AutoExpandAllGroupsProperty = DP.Reg<GridControl, bool>("AutoExpandAllGroups");
 
 		public event CustomSummaryEventHandler CustomSummary;
+		public event GridSelectionChangedEventHandler SelectionChanged;
 
 		public GridColumnCollection Columns { get; } = new GridColumnCollection();
 		public ObservableCollection<GridSummaryItem> TotalSummary { get; } = new ObservableCollection<GridSummaryItem>();
 		public ObservableCollection<GridSummaryItem> GroupSummary { get; } = new ObservableCollection<GridSummaryItem>();
 		protected override IList ColumnsCore => Columns;
+		protected override void OnSelectionChanged(CollectionChangeAction action, int rowHandle) {
+			SelectionChanged?.Invoke(this, new GridSelectionChangedEventArgs(View, action, rowHandle));
+		}
 
 		public bool AutoExpandAllGroups { get => (bool)GetValue(AutoExpandAllGroupsProperty); set => SetValue(AutoExpandAllGroupsProperty, value); }
 
@@ -184,7 +192,13 @@ namespace DevExpress.Xpf.Grid {
 
 	[ContentProperty("Columns")]
 	public class TreeListControl : DataControlBase {
+		public event TreeListSelectionChangedEventHandler SelectionChanged;
+
 		public TreeListColumnCollection Columns { get; } = new TreeListColumnCollection();
+		public new TreeListView View { get => (TreeListView)base.View; set => base.View = value; }
 		protected override IList ColumnsCore => Columns;
+		protected override void OnSelectionChanged(CollectionChangeAction action, int rowHandle) {
+			SelectionChanged?.Invoke(this, new TreeListSelectionChangedEventArgs(View?.GetNodeByRowHandle(rowHandle), action));
+		}
 	}
 }

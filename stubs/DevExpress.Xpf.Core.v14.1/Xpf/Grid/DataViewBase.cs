@@ -4,9 +4,10 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;
 using DevExpress.Xpf.Editors;
+using DevExpress.Xpf.Printing;
 
 namespace DevExpress.Xpf.Grid {
-	public abstract class DataViewBase : Control {
+	public abstract class DataViewBase : Control, IPrintableControl {
 		public static readonly DependencyProperty FocusedRowHandleProperty = DP.TwoWay<DataViewBase, int>("FocusedRowHandle", DataControlBase.InvalidRowHandle,
 			(d, e) => ((DataViewBase)d).OnFocusedRowHandleChanged((int)e.NewValue));
 		public static readonly DependencyProperty FocusedRowProperty = DP.TwoWay<DataViewBase, object>("FocusedRow");
@@ -130,6 +131,22 @@ namespace DevExpress.Xpf.Grid {
 		public void ScrollIntoView(int rowHandle) { }
 		public void BestFitColumns() { }
 		public int GetRowHandleByMouseEventArgs(MouseEventArgs e) { return FocusedRowHandle; }
+
+		/// <summary>Writes the rows as text: a line of the visible columns' captions, then a line a row, tab-separated.</summary>
+		public void ExportToText(string filePath) {
+			if (DataControl == null) return;
+			var columns = new System.Collections.Generic.List<ColumnBase>();
+			foreach (ColumnBase column in DataControl.AllColumns) if (column.Visible) columns.Add(column);
+			columns.Sort((a, b) => a.VisibleIndex.CompareTo(b.VisibleIndex));
+			var text = new System.Text.StringBuilder();
+			text.AppendLine(string.Join("\t", columns.ConvertAll(c => System.Convert.ToString(c.HeaderCaption))));
+			for (int rowHandle = 0; rowHandle < DataControl.VisibleRowCount; rowHandle++)
+				text.AppendLine(string.Join("\t", columns.ConvertAll(c => System.Convert.ToString(DataControl.GetCellValue(rowHandle, c)))));
+			System.IO.File.WriteAllText(filePath, text.ToString());
+		}
+		public void ExportToXls(string filePath) { throw new System.NotSupportedException("The DevExpress stand-in cannot export to XLS."); }
+		public void ExportToXlsx(string filePath) { throw new System.NotSupportedException("The DevExpress stand-in cannot export to XLSX."); }
+		public void ExportToPdf(string filePath) { throw new System.NotSupportedException("The DevExpress stand-in cannot export to PDF."); }
 	}
 
 	public class GridViewBase : DataViewBase {
@@ -150,5 +167,18 @@ namespace DevExpress.Xpf.Grid {
 		public DataTemplate GroupValueTemplate { get => (DataTemplate)GetValue(GroupValueTemplateProperty); set => SetValue(GroupValueTemplateProperty, value); }
 
 		public GridControl Grid => DataControl as GridControl;
+
+		/// <summary>Adds a row to the items source (a binding list, such as a DataView) and focuses it.</summary>
+		public void AddNewRow() {
+			if (DataControl?.DataRows is System.ComponentModel.IBindingList list) {
+				object row = list.AddNew();
+				if (row is System.ComponentModel.IEditableObject editable) editable.EndEdit();
+				FocusedRowHandle = list.IndexOf(row);
+			}
+		}
+		/// <summary>Removes a row from the items source.</summary>
+		public void DeleteRow(int rowHandle) {
+			if (DataControl != null && DataControl.IsValidRowHandle(rowHandle)) DataControl.DataRows.RemoveAt(rowHandle);
+		}
 	}
 }

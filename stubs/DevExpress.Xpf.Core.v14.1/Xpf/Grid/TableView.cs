@@ -41,6 +41,7 @@ namespace DevExpress.Xpf.Grid {
 		public static readonly DependencyProperty MultipleSelectionTypeProperty = DP.Reg<TableView, TableViewMultipleSelectionType>("MultipleSelectionType");
 		public static readonly DependencyProperty TotalSummaryProperty = DP.Reg<TableView, bool>("TotalSummary");
 		public static readonly DependencyProperty GroupSummaryProperty = DP.Reg<TableView, bool>("GroupSummary");
+		public static readonly DependencyProperty AllowBestFitProperty = DP.Reg<TableView, bool>("AllowBestFit");
 		public static readonly DependencyProperty DataRowTemplateProperty = DP.Reg<TableView, DataTemplate>("DataRowTemplate");
 
 		public bool AutoWidth { get => (bool)GetValue(AutoWidthProperty); set => SetValue(AutoWidthProperty, value); }
@@ -79,6 +80,7 @@ namespace DevExpress.Xpf.Grid {
 		public TableViewMultipleSelectionType MultipleSelectionType { get => (TableViewMultipleSelectionType)GetValue(MultipleSelectionTypeProperty); set => SetValue(MultipleSelectionTypeProperty, value); }
 		public bool TotalSummary { get => (bool)GetValue(TotalSummaryProperty); set => SetValue(TotalSummaryProperty, value); }
 		public bool GroupSummary { get => (bool)GetValue(GroupSummaryProperty); set => SetValue(GroupSummaryProperty, value); }
+		public bool AllowBestFit { get => (bool)GetValue(AllowBestFitProperty); set => SetValue(AllowBestFitProperty, value); }
 		public DataTemplate DataRowTemplate { get => (DataTemplate)GetValue(DataRowTemplateProperty); set => SetValue(DataRowTemplateProperty, value); }
 
 		public ObservableCollection<FormatConditionBase> FormatConditions { get; } = new ObservableCollection<FormatConditionBase>();

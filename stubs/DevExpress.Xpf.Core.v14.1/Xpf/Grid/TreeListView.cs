@@ -1,9 +1,17 @@
-// Stand-in for DevExpress (DevExpress.Xpf.Grid): the tree list view. It holds its nodes and the focused node.
+// Stand-in for DevExpress (DevExpress.Xpf.Grid): the tree list view and its hit information. It holds its nodes and the focused node.
 using System.Collections.Generic;
 using System.Windows;
 using DevExpress.Xpf.Grid.TreeList;
 
 namespace DevExpress.Xpf.Grid {
+	public enum TreeListViewHitTest { None, Row, RowCell, ColumnHeader }
+
+	public class TreeListViewHitInfo : GridViewHitInfoBase {
+		public TreeListViewHitInfo(TreeListNode node, ColumnBase column) : base(node?.RowHandle ?? DataControlBase.InvalidRowHandle, column) { Node = node; }
+		public TreeListNode Node { get; }
+		public TreeListViewHitTest HitTest => Node == null ? TreeListViewHitTest.None : Column == null ? TreeListViewHitTest.Row : TreeListViewHitTest.RowCell;
+	}
+
 	public class TreeListView : DataViewBase {
 		public static readonly DependencyProperty AutoWidthProperty = DP.Reg<TreeListView, bool>("AutoWidth");
 		public static readonly DependencyProperty AutoExpandAllNodesProperty = DP.Reg<TreeListView, bool>("AutoExpandAllNodes");
@@ -55,6 +63,24 @@ namespace DevExpress.Xpf.Grid {
 		public void ExpandNode(int rowHandle) { TreeListNode node = GetNodeByRowHandle(rowHandle); if (node != null) node.IsExpanded = true; }
 		public void CollapseNode(int rowHandle) { TreeListNode node = GetNodeByRowHandle(rowHandle); if (node != null) node.IsExpanded = false; }
 		public TreeListNode GetNodeByRowHandle(int rowHandle) { foreach (TreeListNode node in AllNodes()) if (node.RowHandle == rowHandle) return node; return null; }
+		public void CheckAllNodes() { foreach (TreeListNode node in AllNodes()) node.IsChecked = true; }
+		public void UncheckAllNodes() { foreach (TreeListNode node in AllNodes()) node.IsChecked = false; }
+		/// <summary>The value of a field of a node's row.</summary>
+		public object GetNodeValue(TreeListNode node, string fieldName) {
+			object row = node?.Content;
+			if (row == null) return null;
+			System.ComponentModel.PropertyDescriptor property = System.ComponentModel.TypeDescriptor.GetProperties(row).Find(fieldName, true);
+			return property?.GetValue(row);
+		}
+		public object GetNodeValue(TreeListNode node, ColumnBase column) { return GetNodeValue(node, column.FieldName); }
+		/// <summary>Takes a node out of the tree; with deleteChildren false its children take its place.</summary>
+		public void DeleteNode(TreeListNode node, bool deleteChildren) {
+			TreeListNodeCollection siblings = node.ParentNode == null ? Nodes : node.ParentNode.Nodes;
+			int index = siblings.IndexOf(node);
+			if (index < 0) return;
+			siblings.RemoveAt(index);
+			if (!deleteChildren) foreach (TreeListNode child in new List<TreeListNode>(node.Nodes)) siblings.Insert(index++, child);
+		}
 		public TreeListNode GetNodeByContent(object content) { foreach (TreeListNode node in AllNodes()) if (Equals(node.Content, content)) return node; return null; }
 		public TreeListViewHitInfo CalcHitInfo(DependencyObject d) { return new TreeListViewHitInfo(FocusedNode, FocusedColumn); }
 		public TreeListViewHitInfo CalcHitInfo(Point hitTestPoint) { return new TreeListViewHitInfo(FocusedNode, FocusedColumn); }

@@ -50,8 +50,4 @@ namespace DevExpress.Xpf.Grid.TreeList {
 		public abstract ImageSource Select(TreeListRowData rowData);
 	}
 
-	public class TreeListViewHitInfo : GridViewHitInfoBase {
-		public TreeListViewHitInfo(TreeListNode node, ColumnBase column) : base(node?.RowHandle ?? DataControlBase.InvalidRowHandle, column) { Node = node; }
-		public TreeListNode Node { get; }
-	}
 }

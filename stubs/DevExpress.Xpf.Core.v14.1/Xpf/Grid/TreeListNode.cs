@@ -1,10 +1,10 @@
-// Stand-in for DevExpress (DevExpress.Xpf.Grid.TreeList): a node of the tree list, its child nodes and an iterator over them.
+// Stand-in for DevExpress (DevExpress.Xpf.Grid): a node of the tree list, its child nodes and an iterator over them.
 using System.Collections;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using DevExpress.Utils;
 
-namespace DevExpress.Xpf.Grid.TreeList {
+namespace DevExpress.Xpf.Grid {
 	public class TreeListNode {
 		public TreeListNode() { Nodes = new TreeListNodeCollection(this); }
 		public TreeListNode(object content) : this() { Content = content; }
