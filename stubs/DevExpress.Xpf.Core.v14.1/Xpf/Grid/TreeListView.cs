@@ -81,6 +81,8 @@ namespace DevExpress.Xpf.Grid {
 			siblings.RemoveAt(index);
 			if (!deleteChildren) foreach (TreeListNode child in new List<TreeListNode>(node.Nodes)) siblings.Insert(index++, child);
 		}
+		/// <summary>The node whose row holds the key value in the KeyFieldName field.</summary>
+		public TreeListNode GetNodeByKeyValue(object keyValue) { foreach (TreeListNode node in AllNodes()) if (Equals(GetNodeValue(node, KeyFieldName), keyValue)) return node; return null; }
 		public TreeListNode GetNodeByContent(object content) { foreach (TreeListNode node in AllNodes()) if (Equals(node.Content, content)) return node; return null; }
 		public TreeListViewHitInfo CalcHitInfo(DependencyObject d) { return new TreeListViewHitInfo(FocusedNode, FocusedColumn); }
 		public TreeListViewHitInfo CalcHitInfo(Point hitTestPoint) { return new TreeListViewHitInfo(FocusedNode, FocusedColumn); }
