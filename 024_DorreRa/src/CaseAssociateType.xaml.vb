@@ -275,7 +275,7 @@ Public Class CaseAssociateTypeWindow
             End If
             Dim sPrefix As String = gvUserDefineFields.GetFocusedRowCellValue("FILEPREFIX").ToString.Trim
             Dim sFieldName As String = gvUserDefineFields.GetFocusedRowCellValue("FIELDNAME").ToString.Trim
-            Dim oChangeSystemField As Window = New BelnoRen.AddDocumentAssist(False, "SystemFields", sPrefix, sFieldName)
+            Dim oChangeSystemField As Window = New BelnoRen.AddDocumentAssistDialog(False, "SystemFields", sPrefix, sFieldName)
             oChangeSystemField.Owner = Window.GetWindow(Me)
             oChangeSystemField.Title = "Change User Defined Field"
             ' ShowDialog returns Nullable(Of Boolean); a Nothing result counts as False, so the
