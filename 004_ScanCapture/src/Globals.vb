@@ -208,44 +208,6 @@ Public Class Globals
         If sAnswer = "True" Then sAnswer = "Adobe"
         Return sAnswer
     End Function
-    Private Shared mbGhostScriptChecked As Boolean = False
-    Private Shared mbGhostScriptActive As Boolean = False
-    Public Shared Function IsGhostscriptActive() As Boolean
-        ' The check runs once per process, and a False result is cached too. Ghostscript installed
-        ' while the app is running is not seen until restart.
-        If Globals.mbGhostScriptChecked = False Then
-            Globals.mbGhostScriptChecked = True
-            Dim rkMe As Microsoft.Win32.RegistryKey = Nothing
-            Try
-                ' The presence of the uninstall key is the only test. The native view, the
-                ' Wow6432Node view and the explicit 64-bit view are tried in turn, so the key is
-                ' found whichever bitness the app and Ghostscript use.
-                rkMe = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Uninstall\GPL Ghostscript Lite_is1", False)
-            Catch ex As Exception
-                rkMe = Nothing
-            End Try
-            If rkMe Is Nothing Then
-                Try
-                    rkMe = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Wow6432node\Microsoft\Windows\CurrentVersion\Uninstall\GPL Ghostscript Lite_is1", Microsoft.Win32.RegistryKeyPermissionCheck.ReadSubTree)
-                Catch ex As Exception
-                    rkMe = Nothing
-                End Try
-            End If
-            If rkMe Is Nothing Then
-                Try
-                    rkMe = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, Microsoft.Win32.RegistryView.Registry64)
-                    rkMe = rkMe.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Uninstall\GPL Ghostscript Lite_is1", False)
-                Catch ex As Exception
-                End Try
-            End If
-            If rkMe IsNot Nothing Then
-                Globals.mbGhostScriptActive = True
-                rkMe.Dispose()
-                rkMe = Nothing
-            End If
-        End If
-        Return Globals.mbGhostScriptActive
-    End Function
 #End Region
 
 #Region "Registry space"

@@ -13,7 +13,6 @@ Imports System.Windows.Controls
 Public Class Globals
 
 #Region "Paths"
-    Private Shared msEvlavelTempFolderPath As String
     Private Shared msEvlavelAppPath As String
     Private Shared msEvlavelProgramLocation As String
 #End Region
@@ -344,73 +343,6 @@ Public Class Globals
         Return sRes
     End Function
 
-    Public Shared ReadOnly Property EvlavelTempFolderPath() As String
-        Get
-            ' Builds LocalApplicationData\Evlavel\<run name>\Temp, falling back to the temp path.
-            ' A failure returns "" and is not cached, so the next read tries again.
-            If Not String.IsNullOrEmpty(msEvlavelTempFolderPath) Then Return msEvlavelTempFolderPath
-            Dim sDir As String = ""
-            Try
-                sDir = System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData)
-            Catch ex As Exception
-
-            End Try
-            If sDir = "" Then
-                Try
-                    sDir = System.IO.Path.GetTempPath()
-                Catch ex As Exception
-
-                End Try
-            End If
-            Dim bExists As Boolean = False
-            If sDir = "" Then Return "" ' we've had it (very unlikely)
-            Try
-                ' The trailing backslash is removed so that the "\" added at each step below does
-                ' not double up.
-                If Right(sDir, 1) = "\" Then
-                    sDir = sDir.Substring(0, sDir.Length - 1)
-                End If
-            Catch ex As Exception
-
-            End Try
-            Try : bExists = System.IO.Directory.Exists(sDir) : Catch ex As Exception : End Try
-            If bExists = False Then Return "" ' we've had it (very unlikely)
-
-            ' So, we have a temp directory.  Carry on
-
-            sDir &= "\Evlavel"
-            Try
-                If System.IO.Directory.Exists(sDir) = False Then
-                    System.IO.Directory.CreateDirectory(sDir)
-                End If
-            Catch ex As Exception
-                Return "" ' prob out of memory
-            End Try
-
-            sDir &= "\" & GetMyRunName()
-            Try
-                If System.IO.Directory.Exists(sDir) = False Then
-                    System.IO.Directory.CreateDirectory(sDir)
-                End If
-            Catch ex As Exception
-                Return ""
-            End Try
-
-            sDir &= "\" & "Temp"
-            Try
-                If System.IO.Directory.Exists(sDir) = False Then
-                    System.IO.Directory.CreateDirectory(sDir)
-                End If
-            Catch ex As Exception
-                Return ""
-            End Try
-            msEvlavelTempFolderPath = sDir
-
-            Return sDir
-
-        End Get
-    End Property
-
     Public Shared ReadOnly Property EvlavelProgramLocation() As String
         Get
             If Not String.IsNullOrEmpty(msEvlavelProgramLocation) Then Return msEvlavelProgramLocation
@@ -477,56 +409,6 @@ Public Class Globals
         End Get
     End Property
 
-    Public Shared Function CreateATempFolder(ByVal bClear As Boolean) As String
-
-        Dim sBase As String = EvlavelTempFolderPath
-        Dim sFolder As String
-        Dim sTest As String
-        sTest = sBase
-        ' The same folder tree under the roaming profile is found by swapping "\Local\" for
-        ' "\Roaming\". Every subfolder there is deleted on every call, whatever bClear is.
-        If sTest.IndexOf("\Local\", 0, StringComparison.CurrentCultureIgnoreCase) > -1 Then
-            Dim sReplace As String = sTest.Substring(sTest.IndexOf("\Local\", 0, StringComparison.CurrentCultureIgnoreCase), 7)
-            sTest = sTest.Replace(sReplace, "\Roaming\")
-            Try
-                For Each sFolder In System.IO.Directory.GetDirectories(sTest)
-                    Try
-                        System.IO.Directory.Delete(sFolder.ToString, True) ' recursively
-                    Catch ex As Exception
-
-                    End Try
-                Next
-            Catch ex As Exception
-
-            End Try
-        End If
-
-        If bClear Then
-            Try
-                For Each sFolder In System.IO.Directory.GetDirectories(sBase)
-                    Try
-                        System.IO.Directory.Delete(sFolder.ToString, True) ' recursively
-                    Catch ex As Exception
-
-                    End Try
-                Next
-            Catch ex As Exception
-
-            End Try
-        End If
-
-        ' The new folder name is a GUID without hyphens, which is 32 hex characters. Callers must
-        ' treat "" as "no folder was created".
-        sFolder = sBase & "\" & System.Guid.NewGuid.ToString.Replace("-", "")
-        Try
-            System.IO.Directory.CreateDirectory(sFolder)
-        Catch ex As Exception
-            Return ""
-        End Try
-
-        Return sFolder
-    End Function
-
     Friend Shared Sub AddPathToEnvPath(ByVal sPath As String)
         Dim sWKPath As String
         Dim nWKStart As Integer
@@ -587,43 +469,6 @@ Public Class Globals
                     MakeFilePathSafe &= "_"
                 Case Else
                     MakeFilePathSafe &= sBit
-            End Select
-
-        Next i
-
-    End Function
-
-    Public Shared Function MakeFilePathEvenSafer(ByVal sOrg As String) As String
-        Dim nLen As Integer = sOrg.Length
-        Dim i As Integer
-
-        Dim sBit As String
-
-        MakeFilePathEvenSafer = ""
-        ' Whitelist: anything not listed becomes "_", and the length is kept. Worked example:
-        ' "Smith & Co/2" gives "Smith _ Co_2".
-        For i = 1 To nLen
-
-            sBit = sOrg.Substring(i - 1, 1)
-            Select Case True
-                Case (sBit >= "a" And sBit <= "z")
-                    MakeFilePathEvenSafer &= sBit
-                Case (sBit >= "A" And sBit <= "Z")
-                    MakeFilePathEvenSafer &= sBit
-                Case (sBit >= "0" And sBit <= "9")
-                    MakeFilePathEvenSafer &= sBit
-                Case (sBit = "#")
-                    MakeFilePathEvenSafer &= sBit
-                Case (sBit = "$")
-                    MakeFilePathEvenSafer &= sBit
-                Case (sBit = "@")
-                    MakeFilePathEvenSafer &= sBit
-                Case (sBit = " ")
-                    MakeFilePathEvenSafer &= sBit
-                Case (sBit = ".")
-                    MakeFilePathEvenSafer &= sBit
-                Case Else
-                    MakeFilePathEvenSafer &= "_"
             End Select
 
         Next i
@@ -929,120 +774,9 @@ Public Class Globals
     End Sub
 
 
-    Public Shared Function SplitSearchStrings(ByVal sSearchText As String) As List(Of String)
-        ' take out the quoted strings that have a space inside and mark them temporarily
-        Dim colRes As New List(Of String)
-
-        ' Null or blank input returns Nothing, not an empty list, so callers must check for
-        ' Nothing.
-        If String.IsNullOrEmpty(sSearchText) Then Return Nothing
-
-        If sSearchText.Trim = "" Then Return Nothing
-
-        Dim nStart As Integer
-        Dim nEnd As Integer
-        Dim sNewBit As String
-        Dim sTailBit As String
-
-        nStart = sSearchText.IndexOf("""")
-        Do While nStart > -1
-            nEnd = sSearchText.IndexOf("""", nStart + 1)
-            ' if we don't find the closing quotes, there's no hope
-            If nEnd = -1 Then Exit Do
-            ' Spaces inside a quoted phrase are swapped for ***SP*** so the later split on spaces
-            ' keeps the phrase together. Worked example: smith "road traffic" 2019 gives smith,
-            ' road traffic and 2019.
-            sNewBit = sSearchText.Substring(0, nStart + 1) & sSearchText.Substring(nStart + 1, nEnd - nStart - 1).Replace(" ", "***SP***")
-            sTailBit = sSearchText.Substring(nEnd)
-            nEnd = sNewBit.Length
-            sSearchText = sNewBit & sTailBit
-            nStart = sSearchText.IndexOf("""", nEnd + 1)
-        Loop
-
-        sSearchText = sSearchText.Replace("""", " ")
-
-        Dim sPieces() As String = sSearchText.Split(" ")
-        Dim i As Integer
-        For i = 0 To sPieces.Length - 1
-            sSearchText = sPieces(i)
-            If Not String.IsNullOrEmpty(sSearchText) Then
-                If sSearchText.Trim <> "" Then
-                    ' Any literal ***SP*** in the user's own text is also turned into a space
-                    ' here.
-                    colRes.Add(sSearchText.Replace("***SP***", " "))
-                End If
-            End If
-        Next i
-
-        Return colRes
-
-
-    End Function
-
 #End Region
 
 #Region "Checking and Formatting to HTML"
-
-    Public Shared Function HTMLEncode(ByVal sOriginal As String) As String
-        Dim sEncoded As String = ""
-        Dim sBit As String = ""
-        If String.IsNullOrEmpty(sOriginal) Then Return ""
-        Dim i As Integer
-        For i = 0 To sOriginal.Length - 1
-            sBit = sOriginal.Substring(i, 1)
-            Select Case True
-                Case (sBit >= "a" And sBit <= "z")
-                    sEncoded &= sBit
-                Case (sBit >= "A" And sBit <= "Z")
-                    sEncoded &= sBit
-                Case (sBit >= "0" And sBit <= "9")
-                    sEncoded &= sBit
-                Case (sBit = " ")
-                    sEncoded &= sBit
-                Case (sBit = ".")
-                    sEncoded &= sBit
-                Case (sBit = ",")
-                    sEncoded &= sBit
-                Case (sBit = "(")
-                    sEncoded &= sBit
-                Case (sBit = ")")
-                    sEncoded &= sBit
-                Case (sBit = "+")
-                    sEncoded &= sBit
-                Case (sBit = "-")
-                    sEncoded &= sBit
-                Case (sBit = "=")
-                    sEncoded &= sBit
-                Case (sBit = "#")
-                    sEncoded &= sBit
-                Case (sBit = "$")
-                    sEncoded &= sBit
-                ' "£" is passed through as-is, so the page that receives this text needs an
-                ' encoding that can carry it.
-                Case (sBit = "£")
-                    sEncoded &= sBit
-                Case (sBit = "!")
-                    sEncoded &= sBit
-                Case (sBit = "?")
-                    sEncoded &= sBit
-                Case Else
-                    ' Each UTF-16 code unit outside the kept set becomes a decimal entity. Worked
-                    ' example: "&" becomes "&#38;". A character outside the basic plane comes out
-                    ' as two entities.
-                    sEncoded &= "&#" & AscW(sBit).ToString & ";"
-
-            End Select
-        Next i
-        ' special processing
-        sEncoded = sEncoded.Replace("&#13;&#10;", "<br>")
-        sEncoded = sEncoded.Replace("&#13;", "<br>")
-        sEncoded = sEncoded.Replace("&#10;", "<br>")
-        ' The Unicode replacement character (65533) is shown as a space.
-        sEncoded = sEncoded.Replace("&#65533;", " ")
-
-        Return sEncoded
-
-    End Function
 
 #End Region
 

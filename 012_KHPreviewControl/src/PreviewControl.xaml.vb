@@ -50,7 +50,7 @@ Public Class PreviewControl
     ''' Shared by all instances and keyed by worker thread. Entries are added and pruned through
     ''' DoStartStopwatch on the UI thread, and read by GetStopwatchMilliseconds.
     ''' </summary>
-    Private Shared oSWs As New Dictionary(Of Threading.Thread, Stopwatch)
+    Private Shared oSWs As New Dictionary(Of System.Threading.Thread, Stopwatch)
     Private msLastPreviewDoc As String = String.Empty
     Private mdLastPreviewTime As Date = Date.MinValue
 
@@ -424,7 +424,7 @@ Public Class PreviewControl
             Me.mtEnoughAlready.Start()
             ' The worker finds its input by looking itself up in ThreadPreviewDataSet, so the
             ' entry must be added before Start. If the Add fails, the thread is never started.
-            Me.moCopyDocThread = New Threading.Thread(AddressOf CopyDocToTemp)
+            Me.moCopyDocThread = New System.Threading.Thread(AddressOf CopyDocToTemp)
             Try
                 PreviewValues.ThreadPreviewDataSet.Add(Me.moCopyDocThread, oPV)
             Catch ex As Exception
@@ -434,7 +434,7 @@ Public Class PreviewControl
             ' check compares against it.
             PreviewValues.oCurrentThread = Me.moCopyDocThread
             ' The apartment state can only be set before Start.
-            Me.moCopyDocThread.SetApartmentState(Threading.ApartmentState.STA)
+            Me.moCopyDocThread.SetApartmentState(System.Threading.ApartmentState.STA)
             Me.moCopyDocThread.Start()
         End If
     End Sub
@@ -456,7 +456,7 @@ Public Class PreviewControl
     End Sub
     Public Property PreviewTempSubfolder As String = "KHPTSF"
     Private mbAlreadyForced As Boolean = False
-    Private moCopyDocThread As Threading.Thread = Nothing
+    Private moCopyDocThread As System.Threading.Thread = Nothing
     ''' <summary>
     ''' The temp folder is created before InitializeComponent, so PreviewFile can use it as soon as
     ''' the control exists.
@@ -1492,7 +1492,7 @@ Public Class PreviewControl
                                         ' check. If ConvertToHTML throws, oResult stays Nothing,
                                         ' and reading Response leads to the outer Catch, which
                                         ' returns about:blank.
-                                        If oResult.Response = Pose.ConverterResponse.ErrConversionSuccessful Then
+                                        If oResult.Response = Pose.ConverterResponse.ok Then
                                             GetFileHits(oResult.ConvertedFile)
                                             Return New System.Uri(oResult.ConvertedFile)
                                         End If
@@ -2110,14 +2110,14 @@ Public Class PreviewControl
     ''' are no longer alive. It then restarts this thread's stopwatch or adds a new one. Any failure
     ''' on the shared dictionary replaces it with an empty one.
     ''' </summary>
-    Private Sub DoStartStopwatch(ByVal oCurrentThread As Threading.Thread)
+    Private Sub DoStartStopwatch(ByVal oCurrentThread As System.Threading.Thread)
         Dim oSW As Stopwatch
-        Dim oList As List(Of Threading.Thread)
+        Dim oList As List(Of System.Threading.Thread)
         oList = Nothing
         Try
             oList = PreviewControl.oSWs.Keys.ToList
         Catch
-            PreviewControl.oSWs = New Dictionary(Of Threading.Thread, Stopwatch)
+            PreviewControl.oSWs = New Dictionary(Of System.Threading.Thread, Stopwatch)
             Exit Sub
         End Try
         Dim i As Integer = 0
@@ -2128,16 +2128,16 @@ Public Class PreviewControl
         Try
             nCount = oList.Count
         Catch
-            PreviewControl.oSWs = New Dictionary(Of Threading.Thread, Stopwatch)
+            PreviewControl.oSWs = New Dictionary(Of System.Threading.Thread, Stopwatch)
             Exit Sub
         End Try
         While i < nCount
 
-            Dim o As Threading.Thread = Nothing
+            Dim o As System.Threading.Thread = Nothing
             Try
                 o = oList(i)
             Catch
-                PreviewControl.oSWs = New Dictionary(Of Threading.Thread, Stopwatch)
+                PreviewControl.oSWs = New Dictionary(Of System.Threading.Thread, Stopwatch)
                 Exit Sub
             End Try
             If Not o Is Nothing Then
@@ -2146,14 +2146,14 @@ Public Class PreviewControl
                         Try
                             PreviewControl.oSWs.Remove(o)
                         Catch
-                            PreviewControl.oSWs = New Dictionary(Of Threading.Thread, Stopwatch)
+                            PreviewControl.oSWs = New Dictionary(Of System.Threading.Thread, Stopwatch)
                             Exit Sub
                         End Try
                     End If
                 Catch
                 End Try
             Else
-                PreviewControl.oSWs = New Dictionary(Of Threading.Thread, Stopwatch)
+                PreviewControl.oSWs = New Dictionary(Of System.Threading.Thread, Stopwatch)
             End If
             i += 1
         End While
@@ -2172,7 +2172,7 @@ Public Class PreviewControl
                 PreviewControl.oSWs.Add(oCurrentThread, Stopwatch.StartNew)
             Catch
                 Try
-                    PreviewControl.oSWs = New Dictionary(Of Threading.Thread, Stopwatch)
+                    PreviewControl.oSWs = New Dictionary(Of System.Threading.Thread, Stopwatch)
                 Catch
                 End Try
                 Try
@@ -2186,7 +2186,7 @@ Public Class PreviewControl
     Private Sub StartStopwatch()
         If Not Me.moDispatcher Is Nothing Then
             Me.moDispatcher.Invoke(Sub()
-                                       DoStartStopwatch(Threading.Thread.CurrentThread)
+                                       DoStartStopwatch(System.Threading.Thread.CurrentThread)
                                    End Sub, DispatcherPriority.Normal)
 
         End If
@@ -2196,9 +2196,9 @@ Public Class PreviewControl
     ''' thread always gets 5000, the same value as the FastChecks.Timeout set before each copy.
     ''' </summary>
     Private Sub GetStopwatchMilliseconds(ByRef nMilliseconds As Integer)
-        If Threading.Thread.CurrentThread Is PreviewValues.oCurrentThread Then
-            If PreviewControl.oSWs.ContainsKey(Threading.Thread.CurrentThread) Then
-                Dim oSW As Stopwatch = PreviewControl.oSWs(Threading.Thread.CurrentThread)
+        If System.Threading.Thread.CurrentThread Is PreviewValues.oCurrentThread Then
+            If PreviewControl.oSWs.ContainsKey(System.Threading.Thread.CurrentThread) Then
+                Dim oSW As Stopwatch = PreviewControl.oSWs(System.Threading.Thread.CurrentThread)
                 Dim lMS As Long = oSW.ElapsedMilliseconds
                 nMilliseconds = lMS
             Else
@@ -2217,7 +2217,7 @@ Public Class PreviewControl
     ''' the retrieval panel and resets the pane through PreviewEmptyDoc.
     ''' </summary>
     Private Sub CopyDocToTemp()
-        Dim cThread As Threading.Thread = Threading.Thread.CurrentThread
+        Dim cThread As System.Threading.Thread = System.Threading.Thread.CurrentThread
         Dim oStruct As PreviewValues = Nothing
         Try
             ' A missing entry means nothing is done.
@@ -2339,7 +2339,7 @@ Public Class PreviewControl
                             While bCopyDone = False And TimeSpan.FromTicks((DateTime.Now.Ticks - lTicks)).TotalMilliseconds < 1000
                                 bCopyDone = NetworkSecurity.TryFileAccess(.msPreviewDoc)
                                 If bCopyDone = False Then
-                                    Threading.Thread.Sleep(50)
+                                    System.Threading.Thread.Sleep(50)
                                 End If
                             End While
                             If bCopyDone = False Then
@@ -2478,7 +2478,7 @@ Public Class PreviewControl
                                         While bCopyDone = False And TimeSpan.FromTicks((DateTime.Now.Ticks - lTicks)).TotalMilliseconds < 1000
                                             bCopyDone = NetworkSecurity.TryFileAccess(.msPreviewDoc)
                                             If bCopyDone = False Then
-                                                Threading.Thread.Sleep(50)
+                                                System.Threading.Thread.Sleep(50)
                                             End If
                                         End While
                                         If bCopyDone = False Then
@@ -2525,7 +2525,7 @@ Public Class PreviewControl
                 Catch ex As Exception
                     ' On a thread abort, only this worker's entry is removed and no UI call is
                     ' made.
-                    If TypeOf (ex) Is Threading.ThreadAbortException Then
+                    If TypeOf (ex) Is System.Threading.ThreadAbortException Then
                         Try
                             If Not oStruct Is Nothing Then
                                 PreviewValues.ThreadPreviewDataSet.Remove(cThread)
@@ -2602,7 +2602,7 @@ Public Class PreviewControl
     ''' Compares thread references. The result comes back ByRef because the call runs inside a
     ''' dispatcher lambda.
     ''' </summary>
-    Private Sub IsThreadCurrent(ByVal oActiveThread As Threading.Thread, ByVal oCurrentThread As Threading.Thread, ByRef bIsCurrent As Boolean)
+    Private Sub IsThreadCurrent(ByVal oActiveThread As System.Threading.Thread, ByVal oCurrentThread As System.Threading.Thread, ByRef bIsCurrent As Boolean)
         bIsCurrent = False
         Try
             If oActiveThread Is oCurrentThread Then

@@ -34,25 +34,6 @@ Public Class Globals
 #End Region
 
     ''' <summary>
-    ''' An error from Exists counts as the file being missing. Attributes are reset first so that
-    ''' read-only files can be deleted, and errors from Delete reach the caller.
-    ''' </summary>
-    Public Shared Sub DeleteFileHard(ByVal sFile As String)
-        Dim bExists As Boolean = False
-        Try
-            bExists = IO.File.Exists(sFile)
-        Catch
-        End Try
-        If bExists Then
-            Try
-                IO.File.SetAttributes(sFile, IO.FileAttributes.Normal)
-            Catch
-            End Try
-            IO.File.Delete(sFile)
-        End If
-    End Sub
-
-    ''' <summary>
     ''' This is a shared event, so handlers stay attached for the life of the process unless they
     ''' are removed.
     ''' </summary>

@@ -4,7 +4,7 @@ Imports System.Threading
 ''' Runs existence checks on a separate thread, so a slow network path cannot hold the caller longer
 ''' than Timeout.
 ''' </summary>
-Friend Class FastChecks
+Public Class FastChecks
     Public Shared mbExists As Boolean
     ''' <summary>
     ''' Milliseconds. 10000 means Join waits 10 seconds.
@@ -108,5 +108,31 @@ Friend Class FastChecks
         Return mbExists
     End Function
 
+
+    ''' <summary>
+    ''' Copies a file, or downloads a web address (http:// or https://), to sDestination over a
+    ''' file that is there. The copy runs on the calling thread, which is kept in
+    ''' NetworkSecurity.FastCopyThread: the copy's listeners (NetworkSecurity.StartStopwatch and
+    ''' GetStopwatchMilliseconds) end it once it has taken too long. Errors reach the caller.
+    ''' </summary>
+    Public Shared Sub FastFileCopy(ByVal sSource As String, ByVal sDestination As String)
+        KHNetworkSecurity.NetworkSecurity.FastCopyThread = Thread.CurrentThread
+        If sSource.StartsWith("http://", StringComparison.CurrentCultureIgnoreCase) OrElse sSource.StartsWith("https://", StringComparison.CurrentCultureIgnoreCase) Then
+            Using oClient As New System.Net.WebClient
+                oClient.UseDefaultCredentials = True
+                oClient.DownloadFile(sSource, sDestination)
+            End Using
+        Else
+            KHNetworkSecurity.NetworkSecurity.FileCopy(sSource, sDestination, True, False)
+        End If
+    End Sub
+    ''' <summary>
+    ''' Copies version nVersion of the stored document nTrackReference to sDestination, as the other
+    ''' FastFileCopy does.
+    ''' </summary>
+    Public Shared Sub FastFileCopy(ByVal nTrackReference As Integer, ByVal nVersion As Integer, ByVal sDestination As String)
+        KHNetworkSecurity.NetworkSecurity.FastCopyThread = Thread.CurrentThread
+        KHNetworkSecurity.NetworkSecurity.FileCopy(nTrackReference, nVersion, sDestination)
+    End Sub
 
 End Class

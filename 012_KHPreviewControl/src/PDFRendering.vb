@@ -353,7 +353,7 @@ Public Class PDFRendering
                         ' still returned.
                         Try
                             If rdProcess.Start Then
-                                WaitForProcessToExit.DoWaitForProcessToExit(rdProcess, oMainWindow)
+                                rdProcess.WaitForExit()
                             End If
                         Catch
 
@@ -374,7 +374,6 @@ Public Class PDFRendering
                         rdProcess = Nothing
                         oStartPropsLocal = Nothing
                     Catch ex As Exception
-                        Application.LogHandledError(ex)
                     End Try
 
                     ' This path matches the first %04d file. It is returned whether or not
