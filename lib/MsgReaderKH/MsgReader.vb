@@ -51,7 +51,8 @@ Namespace MsgReader
                 sFile = sCopy
             End If
             Dim aFiles() As String = oReader.ExtractToFolder(sFile, sFolder, Global.MsgReader.ReaderHyperLinks.None)
-            If aFiles Is Nothing OrElse aFiles.Length = 0 Then
+            ' The package reports a file it cannot read through its error message, not an exception.
+            If aFiles Is Nothing OrElse aFiles.Length = 0 OrElse Not String.IsNullOrEmpty(oReader.GetErrorMessage()) Then
                 Throw New InvalidDataException(oReader.GetErrorMessage())
             End If
             ' The first file is the body; a text body is shown as preformatted text.
