@@ -2185,8 +2185,11 @@ Public Class PreviewControl
     End Sub
     Private Sub StartStopwatch()
         If Not Me.moDispatcher Is Nothing Then
+            ' The copying worker is taken before the call moves to the UI thread, so the stopwatch is
+            ' kept under the worker that GetStopwatchMilliseconds looks up.
+            Dim oWorker As System.Threading.Thread = System.Threading.Thread.CurrentThread
             Me.moDispatcher.Invoke(Sub()
-                                       DoStartStopwatch(System.Threading.Thread.CurrentThread)
+                                       DoStartStopwatch(oWorker)
                                    End Sub, DispatcherPriority.Normal)
 
         End If
