@@ -73,7 +73,7 @@ Friend Class DBCode
 
 		If moKHD Is Nothing Then
 			moKHD = New KHData
-			moKHD.ApplicationName = Globals.GetMyAppName
+			moKHD.ApplicationName(Globals.GetMyAppName)
 		End If
 
 		Try

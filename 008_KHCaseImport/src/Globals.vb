@@ -20,8 +20,8 @@ Public Class Globals
 
 #Region "Flags to stop things continuing when closing down"
     Private Shared mbClosingDown As Boolean = False
-    Private Shared mtKeepNetworkAlive As Threading.Thread
-    Private Shared mtListAllMatters As Threading.Thread
+    Private Shared mtKeepNetworkAlive As System.Threading.Thread
+    Private Shared mtListAllMatters As System.Threading.Thread
 #End Region
 
 #Region "Configuration Settings"
@@ -29,9 +29,9 @@ Public Class Globals
 #End Region
 
 #Region "List of all matters"
-    Public Shared moAllMatters As Data.DataTable
-    Public Shared moOpenMatters As Data.DataTable
-    Public Shared moClosedMatters As Data.DataTable
+    Public Shared moAllMatters As System.Data.DataTable
+    Public Shared moOpenMatters As System.Data.DataTable
+    Public Shared moClosedMatters As System.Data.DataTable
 #End Region
 
 #Region "Special registry"
@@ -1434,7 +1434,7 @@ Public Class Globals
 
         ' Each tick aborts any probe still running and starts a fresh one. The Exists result is
         ' thrown away; the thread only makes the Directory.Exists call on the SCWP folder.
-        mtKeepNetworkAlive = New Threading.Thread(Sub()
+        mtKeepNetworkAlive = New System.Threading.Thread(Sub()
                                                       Dim bRes As Boolean = CheckDirectoryFunction(Globals.SCWPFolder)
                                                   End Sub)
         mtKeepNetworkAlive.Start()

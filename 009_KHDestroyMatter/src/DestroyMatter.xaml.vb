@@ -39,7 +39,7 @@ Partial Public Class DestroyMatterWindow
 
 
 #Region "Properties"
-    Public Property Cancelled() As Boolean
+    Public Property Cancelled() As Boolean Implements KHBase.IDialog.Cancelled
         Get
             Return _Cancelled
         End Get
@@ -211,7 +211,7 @@ Partial Public Class DestroyMatterWindow
         Me.New(String.Empty)
     End Sub
 
-    Public Sub KillMyTimers(bClearPreview As Boolean)
+    Public Sub KillMyTimers(bClearPreview As Boolean) Implements KHBase.IDialog.KillMyTimers
     End Sub
 
 #Region "Window and Control Events"
@@ -221,7 +221,7 @@ Partial Public Class DestroyMatterWindow
         Me.KillMyTimers(True)
     End Sub
 
-    Public Sub SaveWindowState()
+    Public Sub SaveWindowState() Implements KHBase.IDialog.SaveWindowState
     End Sub
 
     ''' <summary>
@@ -352,6 +352,7 @@ Partial Public Class DestroyMatterWindow
             SimpleXMLAttribute(SbXmlDoc, SbXmlEle, "department", d_teDeptFilter)
             SimpleXMLAttribute(SbXmlDoc, SbXmlEle, "worktype", d_teWTypeFilter)
             SbXmlDoc.AppendChild(SbXmlEle)
+            sCriteria = SbXmlDoc.OuterXml
 
             dsMatters = DBCode.FillDataSet("FetchMattersToPurge", SbXmlDoc.OuterXml)
             If DataSetSafeToUse(dsMatters, 0) = 0 Then

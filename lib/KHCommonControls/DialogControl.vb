@@ -134,11 +134,6 @@ Public Class DialogControl
         mbLoaded = False
     End Sub
 
-    Private Shared Function AppRegistryKey() As RegistryKey
-        Dim oEntry As Reflection.Assembly = Reflection.Assembly.GetEntryAssembly
-        Return Registry.CurrentUser.CreateSubKey("Software\Evlavel\" & If(oEntry Is Nothing, "Unknown", oEntry.GetName.Name))
-    End Function
-
     Private Shared Function SavedValue(ByVal oKey As RegistryKey, ByVal sName As String) As Double
         Dim dValue As Double
         If Double.TryParse(CStr(oKey.GetValue(sName, "")), NumberStyles.Float, CultureInfo.InvariantCulture, dValue) Then Return dValue
@@ -161,7 +156,7 @@ Public Class DialogControl
     ''' saved maximised state maximises the window.
     ''' </summary>
     Private Sub RestoreWindowState()
-        Using oKey As RegistryKey = AppRegistryKey()
+        Using oKey As RegistryKey = RegCode.GetAppRegistryKey()
             Dim sName As String = m_oME.Name
             Dim dLeft As Double = SavedValue(oKey, sName & "Left")
             Dim dTop As Double = SavedValue(oKey, sName & "Top")
@@ -183,7 +178,7 @@ Public Class DialogControl
     Public Sub SaveWindowState()
         If m_oME Is Nothing Then Exit Sub
         Dim oBounds As Rect = If(mbMaximized, moNormal, CurrentBounds())
-        Using oKey As RegistryKey = AppRegistryKey()
+        Using oKey As RegistryKey = RegCode.GetAppRegistryKey()
             oKey.SetValue(m_oME.Name & "Maximized", If(mbMaximized, "yes", "no"))
             oKey.SetValue(m_oME.Name & "Left", oBounds.Left.ToString(CultureInfo.InvariantCulture))
             oKey.SetValue(m_oME.Name & "Top", oBounds.Top.ToString(CultureInfo.InvariantCulture))

@@ -28,6 +28,7 @@ namespace DevExpress.Xpf.Grid {
 		public static readonly DependencyProperty FixedWidthProperty = DP.Reg<ColumnBase, bool>("FixedWidth");
 		public static readonly DependencyProperty FixedProperty = DP.Reg<ColumnBase, FixedStyle>("Fixed");
 		public static readonly DependencyProperty AllowEditingProperty = DP.Reg<ColumnBase, DefaultBoolean>("AllowEditing", DefaultBoolean.Default);
+		public static readonly DependencyProperty AllowBestFitProperty = DP.Reg<ColumnBase, DefaultBoolean>("AllowBestFit", DefaultBoolean.Default);
 		public static readonly DependencyProperty AllowFocusProperty = DP.Reg<ColumnBase, bool>("AllowFocus", true);
 		public static readonly DependencyProperty ReadOnlyProperty = DP.Reg<ColumnBase, bool>("ReadOnly");
 		public static readonly DependencyProperty AllowResizingProperty = DP.Reg<ColumnBase, DefaultBoolean>("AllowResizing", DefaultBoolean.Default);
@@ -67,6 +68,7 @@ namespace DevExpress.Xpf.Grid {
 		public bool FixedWidth { get => (bool)GetValue(FixedWidthProperty); set => SetValue(FixedWidthProperty, value); }
 		public FixedStyle Fixed { get => (FixedStyle)GetValue(FixedProperty); set => SetValue(FixedProperty, value); }
 		public DefaultBoolean AllowEditing { get => (DefaultBoolean)GetValue(AllowEditingProperty); set => SetValue(AllowEditingProperty, value); }
+		public DefaultBoolean AllowBestFit { get => (DefaultBoolean)GetValue(AllowBestFitProperty); set => SetValue(AllowBestFitProperty, value); }
 		public bool AllowFocus { get => (bool)GetValue(AllowFocusProperty); set => SetValue(AllowFocusProperty, value); }
 		public bool ReadOnly { get => (bool)GetValue(ReadOnlyProperty); set => SetValue(ReadOnlyProperty, value); }
 		public DefaultBoolean AllowResizing { get => (DefaultBoolean)GetValue(AllowResizingProperty); set => SetValue(AllowResizingProperty, value); }

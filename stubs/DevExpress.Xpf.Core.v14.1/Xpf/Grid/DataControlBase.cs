@@ -93,6 +93,12 @@ namespace DevExpress.Xpf.Grid {
 		}
 		public object GetCellValue(int rowHandle, ColumnBase column) { return GetCellValue(rowHandle, column.FieldName); }
 		public object GetListSourceFieldValue(int listSourceRowIndex, string fieldName) { return GetCellValue(listSourceRowIndex, fieldName); }
+		public string GetCellDisplayText(int rowHandle, ColumnBase column) { return System.Convert.ToString(GetCellValue(rowHandle, column)); }
+		/// <summary>The handle of the first row whose cell in the column holds the value; InvalidRowHandle when none does.</summary>
+		public int FindRowByValue(ColumnBase column, object value) {
+			for (int rowHandle = 0; rowHandle < VisibleRowCount; rowHandle++) if (Equals(GetCellValue(rowHandle, column), value)) return rowHandle;
+			return InvalidRowHandle;
+		}
 
 		public void SetCellValue(int rowHandle, string fieldName, object value) {
 			object row = GetRow(rowHandle);

@@ -5,7 +5,7 @@ Imports System.Windows.Threading
 ''' Shows the wait cursor briefly. It is cleared by a one-shot timer tick at least 100 ms after
 ''' SetBusy.
 ''' </summary>
-Friend Class BusyOrNot
+Public Class BusyOrNot
     Private Shared bBusy As Boolean
     Public Shared StayBusy As Boolean = False
 
