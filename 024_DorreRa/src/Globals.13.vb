@@ -225,7 +225,7 @@ Partial Public Class Globals
         Try
             If Not CanDestroyMatter Then Exit Sub
 
-            Dim loDtMatter As New DestroyMatter
+            Dim loDtMatter As New DestroyMatterWindow
             loDtMatter.User = CurrentUser.msCurrentHandler
             loDtMatter.ShowDialog()
 

@@ -408,17 +408,17 @@ Partial Public Class DiaryActionWindow
                 If mbFormIsModal Then
                     Me.DialogResult = True
                 End If
-                Dim oCDP As KHCaseImport.CaseDiaryPage = Nothing
+                Dim oCDP As CaseDiaryPage = Nothing
                 Dim oControl As Object = Nothing
                 For Each oControl In Globals.oMainWindow.MainCenterForm.gCenterPage.Children
                     ' Only the first CaseDiaryPage among the children is used.
-                    If oCDP Is Nothing Then oCDP = TryCast(oControl, KHCaseImport.CaseDiaryPage)
+                    If oCDP Is Nothing Then oCDP = TryCast(oControl, CaseDiaryPage)
                 Next
                 If Not oCDP Is Nothing Then
                     If oCDP.Visibility = Visibility.Visible Then
                         ' The diary is refetched before selecting, because the moved action's id
                         ' only exists in the new list.
-                        oCDP.FetchDiaryAction(KHCaseImport.CaseDiaryPage.CaseDiaryRetrievalMode.Interactive)
+                        oCDP.FetchDiaryAction(CaseDiaryPage.CaseDiaryRetrievalMode.Interactive)
                         oCDP.SelectDiaryItem(Convert.ToInt64(o))
                         oCDP.ModifySelectedAction()
                     End If
