@@ -1,4 +1,5 @@
 Imports System.Data
+Imports System.Xml
 Imports KHCommonControls
 Imports Xunit
 
@@ -23,6 +24,19 @@ Public Class CommonMethodsTests
         Assert.Equal(9, CInt(CommonMethods.ColumnSafeToUse(oDS, "")))
         oTable.Rows(0)("Matter") = "M001/1"
         Assert.Equal(0, CInt(CommonMethods.ColumnSafeToUse(oDS, "Matter")))
+    End Sub
+
+    <Fact>
+    Public Sub XmlForAStatementHasOneAttributePerNameAndItsTextsAsPlainText()
+        Dim oXML As New XmlDocument
+        Dim oJob As XmlElement = oXML.CreateElement("job")
+        CommonMethods.SimpleXMLAttribute(oXML, oJob, "retainmatter", "N")
+        CommonMethods.SimpleXMLAttribute(oXML, oJob, "retainmatter", "Y")
+        CommonMethods.SimpleXMLElement(oXML, oJob, "matter", "SMITH/1")
+        CommonMethods.SimpleXMLElement(oXML, oJob, "matter", "O'NEILL & CO/<2>")
+        oXML.AppendChild(oJob)
+
+        Assert.Equal("<job retainmatter=""Y""><matter>SMITH/1</matter><matter>O'NEILL &amp; CO/&lt;2&gt;</matter></job>", oXML.OuterXml)
     End Sub
 
 End Class
