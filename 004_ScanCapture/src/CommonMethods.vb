@@ -4,7 +4,7 @@ Imports EvlavelData
 ''' Shared helpers for database settings and user-facing labels; the label properties return the
 ''' current global values on every read and cache nothing.
 ''' </summary>
-Public Class CommonMethods
+Friend Class CommonMethods
 
 
     ''' <summary>

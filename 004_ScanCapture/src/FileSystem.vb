@@ -130,3 +130,52 @@ Public Class FileSystemItemModel
         End Get
     End Property
 End Class
+
+''' <summary>
+''' The data the tree binds (its Items): the chosen folder as one root node holding its subfolders
+''' and files, or the chosen files side by side.
+''' </summary>
+Public Class FileSystem
+    Public Property selectedPath As String
+    Public Property selectedFiles As String()
+    Public Property Items As List(Of FileSystemItemModelBase)
+
+    ''' <summary>
+    ''' Walks selectedPath. A walk stopped by FolderSystemItemModel's time limit leaves the folders
+    ''' built so far.
+    ''' </summary>
+    Public Sub LoadFolders()
+        Dim oRoot As New FolderSystemItemModel(selectedPath)
+        oRoot.FullName = selectedPath
+        Items = New List(Of FileSystemItemModelBase) From {oRoot}
+    End Sub
+
+    Public Sub LoadFiles()
+        Dim n As New List(Of FileSystemItemModelBase)()
+        For Each sFile As String In selectedFiles
+            Dim oFile As New FileSystemItemModel(sFile)
+            oFile.FullName = sFile
+            n.Add(oFile)
+        Next
+        Items = n
+    End Sub
+
+    ''' <summary>
+    ''' The icon at the size asked for, as a frozen WPF image.
+    ''' </summary>
+    Public Shared Function LoadFromIcon(ByVal oIcon As System.Drawing.Icon, ByVal oSize As System.Windows.Size) As BitmapImage
+        Using oBitmap As System.Drawing.Bitmap = New System.Drawing.Icon(oIcon, CInt(oSize.Width), CInt(oSize.Height)).ToBitmap()
+            Using oStream As New MemoryStream()
+                oBitmap.Save(oStream, System.Drawing.Imaging.ImageFormat.Png)
+                oStream.Position = 0
+                Dim oImage As New BitmapImage()
+                oImage.BeginInit()
+                oImage.CacheOption = BitmapCacheOption.OnLoad
+                oImage.StreamSource = oStream
+                oImage.EndInit()
+                oImage.Freeze()
+                Return oImage
+            End Using
+        End Using
+    End Function
+End Class

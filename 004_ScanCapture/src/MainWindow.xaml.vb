@@ -766,8 +766,8 @@ Public Class MainWindow
                                 Exit Sub
                             End If
                             ' Holds the document class CODE, the lookup's ValueMember. An
-                            ' unset class throws on ToString, which ends in the generic error
-                            ' message below.
+                            ' unset class is empty, and the capture dialog's class stands in
+                            ' for it.
                             sDescription = treeList.View.GetNodeValue(nodeIterator.Current, "Description").ToString
                             ' The dates go into String columns, so they are stored as text.
                             Me.objSelectedFiles.Rows.Add(nodevalOne.Name, nodevalOne.FullName, sFileName, nodevalOne.FileType, sDescription, nodevalOne.CreatedOn, nodevalOne.ModifyDate, nodevalOne.LastAccessedOn)

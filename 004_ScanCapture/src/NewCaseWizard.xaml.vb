@@ -18,7 +18,7 @@ Public Class NewCaseWizard
 #Region "Global Variables"
 
     Dim dtdiary As Object
-    Private WithEvents m_oMaintainOtherCaseDetail As MaintainOtherCaseDetail
+    Private WithEvents m_oMaintainOtherCaseDetail As NewWizardOtherCaseUpdate
     Dim IsAutoNumberClient As Char = "N"
     Dim AutoNumberIfBlank As Boolean = False
     Public Property Cancelled As Boolean
@@ -364,19 +364,19 @@ Public Class NewCaseWizard
             fieldname = CStr(gvCasePlan.GetFocusedRowCellValue("FIELDNAME"))
 
             If rbExistingClient.IsChecked = True Then
-                m_oMaintainOtherCaseDetail = New MaintainOtherCaseDetail(1, CStr(gvCasePlan.GetFocusedRowCellValue("FILEPREFIX")), CStr(gvCasePlan.GetFocusedRowCellValue("FIELDNAME")), CStr(gvClientList.GetFocusedRowCellValue("Name")), txtDescription.Text, CStr(IIf(IsDBNull(gvCasePlan.GetFocusedRowCellValue("Value")), "", gvCasePlan.GetFocusedRowCellValue("Value"))))
+                m_oMaintainOtherCaseDetail = New NewWizardOtherCaseUpdate(1, CStr(gvCasePlan.GetFocusedRowCellValue("FILEPREFIX")), CStr(gvCasePlan.GetFocusedRowCellValue("FIELDNAME")), CStr(gvClientList.GetFocusedRowCellValue("Name")), txtDescription.Text, CStr(IIf(IsDBNull(gvCasePlan.GetFocusedRowCellValue("Value")), "", gvCasePlan.GetFocusedRowCellValue("Value"))))
             Else
-                m_oMaintainOtherCaseDetail = New MaintainOtherCaseDetail(1, CStr(gvCasePlan.GetFocusedRowCellValue("FILEPREFIX")), CStr(gvCasePlan.GetFocusedRowCellValue("FIELDNAME")), txtClientName.Text, txtDescription.Text, CStr(IIf(IsDBNull(gvCasePlan.GetFocusedRowCellValue("Value")), "", gvCasePlan.GetFocusedRowCellValue("Value"))))
+                m_oMaintainOtherCaseDetail = New NewWizardOtherCaseUpdate(1, CStr(gvCasePlan.GetFocusedRowCellValue("FILEPREFIX")), CStr(gvCasePlan.GetFocusedRowCellValue("FIELDNAME")), txtClientName.Text, txtDescription.Text, CStr(IIf(IsDBNull(gvCasePlan.GetFocusedRowCellValue("Value")), "", gvCasePlan.GetFocusedRowCellValue("Value"))))
             End If
             m_oMaintainOtherCaseDetail.Owner = Window.GetWindow(Me)
             If m_oMaintainOtherCaseDetail.ShowDialog() = True Then
                 filePrefix = CStr(gvCasePlan.GetFocusedRowCellValue("FIELDNAME"))
-                gvCasePlan.SetCellValue(gvCasePlan.View.FocusedRowHandle, "Value", MaintainOtherCaseDetail._SetValue)
+                gvCasePlan.SetCellValue(gvCasePlan.View.FocusedRowHandle, "Value", NewWizardOtherCaseUpdate._SetValue)
                 gvCasePlan.RefreshRow(gvCasePlan.View.FocusedRowHandle)
                 ' Every confirmed edit appends a row, so editing one field twice queues two rows.
                 ' SaveMatter sends them in the order they were added. The values go in the column
                 ' order set in LoadOtherCase.
-                dtOtherCase.Rows.Add(MaintainOtherCaseDetail._FilePrefixValue, MaintainOtherCaseDetail._FiledNameValue, MaintainOtherCaseDetail._TextValue, MaintainOtherCaseDetail._NumericValue, MaintainOtherCaseDetail._DateValue)
+                dtOtherCase.Rows.Add(NewWizardOtherCaseUpdate._FilePrefixValue, NewWizardOtherCaseUpdate._FiledNameValue, NewWizardOtherCaseUpdate._TextValue, NewWizardOtherCaseUpdate._NumericValue, NewWizardOtherCaseUpdate._DateValue)
             End If
         End If
     End Sub

@@ -7,5 +7,6 @@ namespace DevExpress.Xpf.RichEdit {
 		public static readonly DependencyProperty DocumentSourceProperty = DP.Reg<RichEditControl, object>("DocumentSource");
 		public object DocumentSource { get => GetValue(DocumentSourceProperty); set => SetValue(DocumentSourceProperty, value); }
 		public void LoadDocument(string fileName) { DocumentSource = fileName; }
+		public event System.EventHandler ZoomChanged;
 	}
 }
