@@ -26,6 +26,34 @@ Public Class Messagebox
 	Public Property DoNotShowPicked As Boolean
 	Public Property DoNotShowAndRememberPicked As Boolean
 	Public Property MakeTopMost As Boolean
+	''' <summary>
+	''' Seconds after which the dialog closes by itself, reporting nDefaultButton; 0 waits for the
+	''' user.
+	''' </summary>
+	Public Property Timeout As Integer
+
+	''' <summary>Default-button numbers by name, as the program's callers pass them.</summary>
+	Public Enum DefaultKey
+		First = 1
+		Second = 2
+		Third = 3
+		Fourth = 4
+	End Enum
+
+	Public Enum defaultButton
+		Button1 = 1
+		Button2 = 2
+		Button3 = 3
+		Button4 = 4
+	End Enum
+
+	''' <summary>The button row's layout, which one caller passes in the default button's place.</summary>
+	Public Enum MessageFormButtons
+		Horz = 0
+		Vert = 1
+	End Enum
+
+	Private WithEvents mtTimeout As Windows.Threading.DispatcherTimer
 
 	Private oFormHandler As FormHandler
 
@@ -179,6 +207,7 @@ Public Class Messagebox
 		If ActionPicked = 0 Then
 			ActionPicked = nDefaultButton
 		End If
+		If mtTimeout IsNot Nothing Then mtTimeout.Stop()
 
 		KillMyTimers(True)
 	End Sub
@@ -213,6 +242,17 @@ Public Class Messagebox
 			Me.Topmost = True
 		End If
 
+		If Timeout > 0 Then
+			mtTimeout = New Windows.Threading.DispatcherTimer With {.Interval = TimeSpan.FromSeconds(Timeout)}
+			mtTimeout.Start()
+		End If
+
+	End Sub
+
+	Private Sub mtTimeout_Tick(sender As Object, e As EventArgs) Handles mtTimeout.Tick
+		mtTimeout.Stop()
+		mtTimeout = Nothing
+		Me.Close()
 	End Sub
 
 	Public Sub SaveWindowState()

@@ -479,7 +479,7 @@ Public Class FormHandler
 
                 ' The options are Yes, Restart and Cancel. A result of 1 exits, 2 exits and
                 ' restarts, and anything else keeps the window open.
-                nRes = ShowMessageWithOptions(oMainWindow, ResCode.GetResourceString("AreYouSureExit"), ResCode.GetResourceString("AreYouSureExitHeader"), MessageDialog.IconType.icExclamation, oOptions, Nothing, 1, True, False, bHideAndDontShowAgain, False, True)
+                nRes = ShowMessageWithOptions(oMainWindow, ResCode.GetResourceString("AreYouSureExit"), ResCode.GetResourceString("AreYouSureExitHeader"), MessageDialog.IconType.Exclamation, oOptions, Nothing, 1, True, False, bHideAndDontShowAgain, False, True)
 
                 If nRes = 1 Then
                 Else

@@ -299,7 +299,7 @@ Partial Public Class Globals
 
 #Region "Oyez Field Get Handler"
 
-    Private Shared Sub moOyez_GetField(ByVal sFieldName As String, ByVal nPageNumber As Integer, ByRef sValue As String) Handles moOyez.GetField
+    Private Shared Sub moOyez_GetField(ByVal sFieldName As String, ByVal nPageNumber As Integer, ByRef sValue As String) Handles OyezClient.GetField
         ' The loop does not stop at a match, so the last matching field wins. With no match,
         ' sValue keeps the value the caller passed in.
         For Each ofield In moOyezFields

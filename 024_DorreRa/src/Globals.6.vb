@@ -1049,8 +1049,8 @@ Partial Public Class Globals
     ''' Declared WithEvents so that handlers elsewhere in the class can attach to these timers with
     ''' Handles clauses.
     ''' </summary>
-    Private Shared WithEvents mdtShowPopup As Timer
-    Private Shared WithEvents mdtKeepNetworkAlive As Timer
+    Private Shared WithEvents mdtShowPopup As System.Windows.Forms.Timer
+    Private Shared WithEvents mdtKeepNetworkAlive As System.Windows.Forms.Timer
 
 #End Region
 

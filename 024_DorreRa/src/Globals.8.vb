@@ -599,7 +599,7 @@ Partial Public Class Globals
 
     End Function
 
-    Private Shared mtKeepNetworkAlive As Threading.Thread
+    Private Shared mtKeepNetworkAlive As System.Threading.Thread
     Public Shared Sub KeepNetworkAlive()
         ' With blob storage there is no network folder to keep alive, so no timer starts. Only one
         ' timer is ever created.

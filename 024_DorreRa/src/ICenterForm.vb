@@ -1,4 +1,5 @@
 Imports DevExpress.Xpf.Ribbon
+Namespace Pages
 ''' <summary>
 ''' KillMyTimers matches IDialog's signature, so one method can implement both.
 ''' </summary>
@@ -7,3 +8,4 @@ Public Interface ICenterForm
     Sub ReloadPage()
     Sub KillMyTimers(ByVal bClearPreview As Boolean)
 End Interface
+End Namespace

@@ -37,7 +37,7 @@ Partial Public Class RibbonBarHome
     End Sub
 
 #Region "Actions"
-    Public Sub AddNewAction() Implements IRibbonBar.AddNewAction
+    Public Sub AddNewAction()
         'TASK-0016 - Add new action
         'If tasks/case diary open
         Dim oTasksMain As TasksMain = Nothing
@@ -110,7 +110,7 @@ Partial Public Class RibbonBarHome
 
     End Sub
 
-    Public Sub CompleteAction() Implements IRibbonBar.CompleteAction
+    Public Sub CompleteAction()
 
         Dim oTasksMain As TasksMain = Nothing
         For Each obj As Object In Globals.oMainWindow.MainCenterForm.gCenterPage.Children
@@ -384,15 +384,15 @@ Partial Public Class RibbonBarHome
 
     End Sub
 
-    Public Sub AddNewNote() Implements IRibbonBar.AddNewNote
+    Public Sub AddNewNote()
         ActionAddSub(StatusUpdateType.Note)
     End Sub
 
-    Public Sub AddPhoneMessage() Implements IRibbonBar.AddPhoneMessage
+    Public Sub AddPhoneMessage()
         ActionAddSub(StatusUpdateType.PhoneMessage)
     End Sub
 
-    Public Sub AddAppointment() Implements IRibbonBar.AddAppointment
+    Public Sub AddAppointment()
         ActionAddSub(StatusUpdateType.Appointment)
     End Sub
 #End Region

@@ -126,12 +126,13 @@ Public NotInheritable Class KHSkin
     End Property
 
     ''' <summary>
-    ''' Any view that shows no section's pages (the logon, set-up, none chosen): the blank page and
-    ''' bars cover the centre.
+    ''' Any view that shows no section's pages (the logon, set-up): the blank page and bars cover the
+    ''' centre. The empty view, after logon and before a section is chosen, shows the centre's own
+    ''' page (the start screen).
     ''' </summary>
     Public Shared ReadOnly Property IsBlankView As Visibility
         Get
-            Return ShownWhen(Not (ViewStarts("ClientCase") OrElse ViewStarts("SearchOpen") OrElse ViewStarts("Tasks") OrElse ViewStarts("TimeCosting")))
+            Return ShownWhen(Not (String.IsNullOrEmpty(CurrentView) OrElse ViewStarts("ClientCase") OrElse ViewStarts("SearchOpen") OrElse ViewStarts("Tasks") OrElse ViewStarts("TimeCosting")))
         End Get
     End Property
 

@@ -21,6 +21,14 @@ Partial Public NotInheritable Class RedemptionLoader
         Sub LockServer(ByVal fLock As Boolean)
     End Interface
 
+    ''' <summary>
+    ''' The base COM interface, which every object the library creates supports.
+    ''' </summary>
+    <ComImport(), ComVisible(False), InterfaceType(ComInterfaceType.InterfaceIsIUnknown),
+     Guid("00000000-0000-0000-C000-000000000046")>
+    Private Interface IUnknown
+    End Interface
+
     Private Class Win32NativeMethods
         <DllImport("kernel32.dll")> _
         Public Shared Function FreeLibrary(ByVal hModule As IntPtr) As Boolean
