@@ -32,6 +32,7 @@ namespace DevExpress.Xpf.Bars {
 		public static readonly DependencyProperty CategoryNameProperty = DP.Reg<BarItem, string>("CategoryName");
 
 		public event ItemClickEventHandler ItemClick;
+		public event RoutedEventHandler Click;
 
 		public object Content { get => GetValue(ContentProperty); set => SetValue(ContentProperty, value); }
 		public ImageSource Glyph { get => (ImageSource)GetValue(GlyphProperty); set => SetValue(GlyphProperty, value); }
@@ -51,6 +52,7 @@ namespace DevExpress.Xpf.Bars {
 		public void PerformClick() { PerformClick(null); }
 		protected internal void PerformClick(BarItemLink link) {
 			ItemClick?.Invoke(this, new ItemClickEventArgs(this, link));
+			Click?.Invoke(this, new RoutedEventArgs());
 			if (Command != null && Command.CanExecute(CommandParameter)) Command.Execute(CommandParameter);
 		}
 	}

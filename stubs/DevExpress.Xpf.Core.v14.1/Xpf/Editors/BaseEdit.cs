@@ -1,6 +1,7 @@
 // Stand-in for DevExpress (DevExpress.Xpf.Editors): the base of the editors; holds the edit value and reports its changes.
 using System.Windows;
 using System.Windows.Controls;
+using DevExpress.Xpf.Editors.Validation;
 
 namespace DevExpress.Xpf.Editors {
 	public class BaseEdit : Control {
@@ -13,6 +14,7 @@ namespace DevExpress.Xpf.Editors {
 		public static readonly DependencyProperty StyleSettingsProperty = DP.Reg<BaseEdit, BaseEditStyleSettings>("StyleSettings");
 
 		public event EditValueChangedEventHandler EditValueChanged;
+		public event ValidationEventHandler Validate;
 
 		public object EditValue { get => GetValue(EditValueProperty); set => SetValue(EditValueProperty, value); }
 		public bool IsReadOnly { get => (bool)GetValue(IsReadOnlyProperty); set => SetValue(IsReadOnlyProperty, value); }
@@ -21,6 +23,13 @@ namespace DevExpress.Xpf.Editors {
 		public bool AllowNullInput { get => (bool)GetValue(AllowNullInputProperty); set => SetValue(AllowNullInputProperty, value); }
 		public BaseEditStyleSettings StyleSettings { get => (BaseEditStyleSettings)GetValue(StyleSettingsProperty); set => SetValue(StyleSettingsProperty, value); }
 		public string DisplayText => EditValue == null ? string.Empty : EditValue.ToString();
+
+		/// <summary>Asks the handlers of Validate whether the edit value is valid.</summary>
+		public bool DoValidate() {
+			var args = new ValidationEventArgs(EditValue);
+			Validate?.Invoke(this, args);
+			return args.IsValid;
+		}
 
 		protected virtual void OnEditValueChanged(object oldValue, object newValue) {
 			EditValueChanged?.Invoke(this, new EditValueChangedEventArgs(oldValue, newValue));

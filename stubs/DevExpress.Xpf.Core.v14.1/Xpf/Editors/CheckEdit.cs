@@ -14,6 +14,7 @@ namespace DevExpress.Xpf.Editors {
 		public event RoutedEventHandler Checked;
 		public event RoutedEventHandler Unchecked;
 		public event RoutedEventHandler Indeterminate;
+		public event RoutedEventHandler Click;
 
 		public bool? IsChecked { get => (bool?)GetValue(IsCheckedProperty); set => SetValue(IsCheckedProperty, value); }
 		public object Content { get => GetValue(ContentProperty); set => SetValue(ContentProperty, value); }

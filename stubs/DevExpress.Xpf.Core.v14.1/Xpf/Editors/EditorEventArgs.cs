@@ -26,6 +26,13 @@ namespace DevExpress.Xpf.Editors {
 		public object EditValue { get; set; }
 	}
 
+	public delegate void ClosingPopupEventHandler(object sender, ClosingPopupEventArgs e);
+
+	public class ClosingPopupEventArgs : ClosePopupEventArgs {
+		public ClosingPopupEventArgs(PopupCloseMode closeMode, object editValue) : base(closeMode, editValue) { }
+		public bool Cancel { get; set; }
+	}
+
 	public enum MaskType { None, DateTime, DateTimeAdvancingCaret, Numeric, RegEx, Regular, Simple }
 	public enum SelectionOnFocus { Default, SelectAll, CaretToBeginning, CaretToEnd }
 	public enum EditorShowMode { Default, MouseDown, MouseDownFocused, MouseUp, MouseUpFocused }

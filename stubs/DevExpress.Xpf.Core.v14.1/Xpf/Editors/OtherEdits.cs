@@ -15,6 +15,8 @@ namespace DevExpress.Xpf.Editors {
 		public static readonly DependencyProperty ShowMenuProperty = DP.Reg<ImageEdit, bool>("ShowMenu", true);
 		public static readonly DependencyProperty StretchProperty = DP.Reg<ImageEdit, Stretch>("Stretch", Stretch.Uniform);
 
+		public event RoutedEventHandler Click;
+
 		public ImageSource Source { get => (ImageSource)GetValue(SourceProperty); set => SetValue(SourceProperty, value); }
 		public bool ShowMenu { get => (bool)GetValue(ShowMenuProperty); set => SetValue(ShowMenuProperty, value); }
 		public Stretch Stretch { get => (Stretch)GetValue(StretchProperty); set => SetValue(StretchProperty, value); }
@@ -25,10 +27,13 @@ namespace DevExpress.Xpf.Editors {
 		public static readonly DependencyProperty DisplayMemberProperty = DP.Reg<ListBoxEdit, string>("DisplayMember");
 		public static readonly DependencyProperty ValueMemberProperty = DP.Reg<ListBoxEdit, string>("ValueMember");
 		public static readonly DependencyProperty SelectedItemProperty = DP.TwoWay<ListBoxEdit, object>("SelectedItem");
-		public static readonly DependencyProperty SelectedIndexProperty = DP.TwoWay<ListBoxEdit, int>("SelectedIndex", -1);
+		public static readonly DependencyProperty SelectedIndexProperty = DP.TwoWay<ListBoxEdit, int>("SelectedIndex", -1,
+			(d, e) => ((ListBoxEdit)d).SelectedIndexChanged?.Invoke(d, new RoutedEventArgs()));
 		public static readonly DependencyProperty ItemTemplateProperty = DP.Reg<ListBoxEdit, DataTemplate>("ItemTemplate");
 		public static readonly DependencyProperty IsTextSearchEnabledProperty = DP.Reg<ListBoxEdit, bool>("IsTextSearchEnabled");
 		public static readonly DependencyProperty SelectionModeProperty = DP.Reg<ListBoxEdit, SelectionMode>("SelectionMode");
+
+		public event RoutedEventHandler SelectedIndexChanged;
 
 		readonly ArrayList items = new ArrayList();
 		readonly ArrayList selectedItems = new ArrayList();

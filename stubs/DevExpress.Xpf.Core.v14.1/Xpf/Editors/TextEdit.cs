@@ -17,6 +17,8 @@ namespace DevExpress.Xpf.Editors {
 		public static readonly DependencyProperty VerticalScrollBarVisibilityProperty = DP.Reg<TextEditBase, ScrollBarVisibility>("VerticalScrollBarVisibility", ScrollBarVisibility.Hidden);
 		public static readonly DependencyProperty SelectionOnFocusProperty = DP.Reg<TextEditBase, SelectionOnFocus>("SelectionOnFocus");
 
+		public event TextChangedEventHandler TextChanged;
+
 		public string Text { get => (string)GetValue(TextProperty); set => SetValue(TextProperty, value); }
 		public string NullText { get => (string)GetValue(NullTextProperty); set => SetValue(NullTextProperty, value); }
 		public bool AcceptsReturn { get => (bool)GetValue(AcceptsReturnProperty); set => SetValue(AcceptsReturnProperty, value); }
@@ -41,6 +43,7 @@ namespace DevExpress.Xpf.Editors {
 		}
 		protected virtual void OnTextChanged(string text) {
 			if (!syncing) { syncing = true; EditValue = text; syncing = false; }
+			TextChanged?.Invoke(this, new TextChangedEventArgs(System.Windows.Controls.Primitives.TextBoxBase.TextChangedEvent, UndoAction.None));
 		}
 	}
 
