@@ -1,4 +1,4 @@
-// Stand-in for DevExpress (DevExpress.Xpf.Core): the tab control and its tab items.
+// Stand-in for DevExpress (DevExpress.Xpf.Core): the tab control and its tab items; a selected tab is reported as changed and shown.
 using System;
 using System.Windows;
 using System.Windows.Controls;
@@ -19,6 +19,14 @@ namespace DevExpress.Xpf.Core {
 		public object NewSelectedItem { get; }
 	}
 
+	public delegate void TabControlTabShownEventHandler(object sender, TabControlTabShownEventArgs e);
+
+	public class TabControlTabShownEventArgs : RoutedEventArgs {
+		public TabControlTabShownEventArgs(int tabIndex, object item) { TabIndex = tabIndex; Item = item; }
+		public int TabIndex { get; }
+		public object Item { get; }
+	}
+
 	public class DXTabControl : Selector {
 		public static readonly DependencyProperty SelectedTabIndexProperty = DP.TwoWay<DXTabControl, int>("SelectedTabIndex", -1,
 			(d, e) => ((DXTabControl)d).SelectedIndex = (int)e.NewValue);
@@ -27,6 +35,7 @@ namespace DevExpress.Xpf.Core {
 		public static readonly DependencyProperty ItemHeaderMarginProperty = DP.Reg<DXTabControl, Thickness>("ItemHeaderMargin");
 
 		public event TabControlSelectionChangedEventHandler SelectionChanged;
+		public event TabControlTabShownEventHandler TabShown;
 
 		public int SelectedTabIndex { get => (int)GetValue(SelectedTabIndexProperty); set => SetValue(SelectedTabIndexProperty, value); }
 		public ClosePageButtonShowMode ClosePageButtonShowMode { get => (ClosePageButtonShowMode)GetValue(ClosePageButtonShowModeProperty); set => SetValue(ClosePageButtonShowModeProperty, value); }
@@ -43,6 +52,7 @@ namespace DevExpress.Xpf.Core {
 			SelectedTabIndex = SelectedIndex;
 			SelectionChanged?.Invoke(this, new TabControlSelectionChangedEventArgs(oldIndex, SelectedIndex,
 				e.RemovedItems.Count > 0 ? e.RemovedItems[0] : null, SelectedItem));
+			if (SelectedIndex >= 0) TabShown?.Invoke(this, new TabControlTabShownEventArgs(SelectedIndex, SelectedItem));
 		}
 	}
 

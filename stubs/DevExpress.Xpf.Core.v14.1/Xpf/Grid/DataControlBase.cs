@@ -157,6 +157,7 @@ namespace DevExpress.Xpf.Grid {
 
 		public event CustomSummaryEventHandler CustomSummary;
 		public event GridSelectionChangedEventHandler SelectionChanged;
+		public event RoutedEventHandler EndGrouping;
 
 		public GridColumnCollection Columns { get; } = new GridColumnCollection();
 		public ObservableCollection<GridSummaryItem> TotalSummary { get; } = new ObservableCollection<GridSummaryItem>();
@@ -171,11 +172,11 @@ namespace DevExpress.Xpf.Grid {
 		public void ExpandAllGroups() { }
 		public void CollapseAllGroups() { }
 		public void GroupBy(string fieldName) { GroupBy(Columns[fieldName]); }
-		public void GroupBy(GridColumn column) { if (column != null) column.GroupIndex = 0; }
-		public void UngroupBy(string fieldName) { GridColumn column = Columns[fieldName]; if (column != null) column.GroupIndex = -1; }
+		public void GroupBy(GridColumn column) { if (column != null) { column.GroupIndex = 0; EndGrouping?.Invoke(this, new RoutedEventArgs()); } }
+		public void UngroupBy(string fieldName) { GridColumn column = Columns[fieldName]; if (column != null) { column.GroupIndex = -1; EndGrouping?.Invoke(this, new RoutedEventArgs()); } }
 		public void SortBy(GridColumn column, ColumnSortOrder sortOrder) { column.SortOrder = sortOrder; }
 		public void SortBy(GridColumn column) { column.SortOrder = ColumnSortOrder.Ascending; }
-		public void ClearGrouping() { foreach (GridColumn column in Columns) column.GroupIndex = -1; }
+		public void ClearGrouping() { foreach (GridColumn column in Columns) column.GroupIndex = -1; EndGrouping?.Invoke(this, new RoutedEventArgs()); }
 	}
 
 	public class GridSummaryItem : FrameworkContentElement {

@@ -58,6 +58,8 @@ namespace DevExpress.Xpf.Grid {
 		public event ColumnHeaderClickEventHandler ColumnHeaderClick;
 		public event RowDoubleClickEventHandler RowDoubleClick;
 		public event RowDoubleClickEventHandler DoubleClick;
+		public event GridMenuEventHandler ShowGridMenu;
+		public event FilterPopupEventHandler ShowFilterPopup;
 
 		public DataControlBase DataControl { get; internal set; }
 
@@ -146,6 +148,7 @@ namespace DevExpress.Xpf.Grid {
 		}
 		public void ExportToXls(string filePath) { throw new System.NotSupportedException("The DevExpress stand-in cannot export to XLS."); }
 		public void ExportToXlsx(string filePath) { throw new System.NotSupportedException("The DevExpress stand-in cannot export to XLSX."); }
+		public void ExportToXlsx(string filePath, DevExpress.XtraPrinting.XlsxExportOptions options) { ExportToXlsx(filePath); }
 		public void ExportToPdf(string filePath) { throw new System.NotSupportedException("The DevExpress stand-in cannot export to PDF."); }
 	}
 

@@ -13,6 +13,24 @@ namespace DevExpress.Xpf.Grid {
 	public delegate void FocusedRowHandleChangedEventHandler(object sender, FocusedRowHandleChangedEventArgs e);
 	public delegate void RowDoubleClickEventHandler(object sender, RowDoubleClickEventArgs e);
 	public delegate void ColumnHeaderClickEventHandler(object sender, ColumnHeaderClickEventArgs e);
+	public delegate void GridMenuEventHandler(object sender, GridMenuEventArgs e);
+	public delegate void FilterPopupEventHandler(object sender, FilterPopupEventArgs e);
+
+	public enum GridMenuType { Column, RowCell, GroupPanel, TotalSummary, FixedTotalSummary }
+
+	/// <summary>The event data of a grid menu about to show: its kind and the items it will show.</summary>
+	public class GridMenuEventArgs : RoutedEventArgs {
+		public GridMenuEventArgs(GridMenuType menuType, System.Collections.IList items) { MenuType = menuType; Items = items; }
+		public GridMenuType MenuType { get; }
+		public System.Collections.IList Items { get; }
+	}
+
+	/// <summary>The event data of a column's filter popup about to show: the column and the popup's combo box.</summary>
+	public class FilterPopupEventArgs : RoutedEventArgs {
+		public FilterPopupEventArgs(ColumnBase column, DevExpress.Xpf.Editors.ComboBoxEdit comboBoxEdit) { Column = column; ComboBoxEdit = comboBoxEdit; }
+		public ColumnBase Column { get; }
+		public DevExpress.Xpf.Editors.ComboBoxEdit ComboBoxEdit { get; }
+	}
 
 	public class CurrentItemChangedEventArgs : RoutedEventArgs {
 		public CurrentItemChangedEventArgs(object oldItem, object newItem) { OldItem = oldItem; NewItem = newItem; }

@@ -1,10 +1,28 @@
-// Stand-in for DevExpress (DevExpress.Xpf.Scheduler): the scheduler control and the storage whose events ask for appointments.
+// Stand-in for DevExpress (DevExpress.Xpf.Scheduler): the scheduler control, its menu and editor events, and the storage whose events ask for appointments.
 using System.Windows;
 using System.Windows.Controls;
+using DevExpress.Xpf.Bars;
 using DevExpress.XtraScheduler;
 
 namespace DevExpress.Xpf.Scheduler {
+	public delegate void InplaceEditorEventHandler(object sender, InplaceEditorEventArgs e);
+	public delegate void SchedulerMenuEventHandler(object sender, SchedulerMenuEventArgs e);
+
+	public class InplaceEditorEventArgs : RoutedEventArgs {
+		public bool Cancel { get; set; }
+	}
+
+	/// <summary>The event data of a scheduler menu about to show.</summary>
+	public class SchedulerMenuEventArgs : RoutedEventArgs {
+		public SchedulerMenuEventArgs(PopupMenu menu) { Menu = menu; }
+		public PopupMenu Menu { get; }
+	}
+
 	public class SchedulerControl : Control {
+		public event InplaceEditorEventHandler InplaceEditorShowing;
+		public event SchedulerMenuEventHandler PopupMenuShowing;
+		public event System.EventHandler SelectionChanged;
+
 		public static readonly DependencyProperty StorageProperty = DP.Reg<SchedulerControl, SchedulerStorage>("Storage");
 		public SchedulerStorage Storage { get => (SchedulerStorage)GetValue(StorageProperty); set => SetValue(StorageProperty, value); }
 	}
