@@ -9,6 +9,5 @@ namespace DevExpress.Xpf.RichEdit {
 
 		public object DocumentSource { get => GetValue(DocumentSourceProperty); set => SetValue(DocumentSourceProperty, value); }
 		public void LoadDocument(string fileName) { DocumentSource = fileName; }
-		public event System.EventHandler ZoomChanged;
 	}
 }
