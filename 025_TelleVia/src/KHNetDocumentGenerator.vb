@@ -35,6 +35,9 @@ Imports EvlavelData
 Imports KHDocManager
 Imports KHSkins
 Imports KHCommonControls
+' KHPreviewControl holds a Globals and a RegCode of its own; the generator's are KHCommonControls'.
+Imports Globals = KHCommonControls.Globals
+Imports RegCode = KHCommonControls.RegCode
 Imports KHAzureFunctions
 Imports System.Text
 Imports System.Windows
@@ -53,6 +56,8 @@ Imports System.Windows.Input
 Imports KHNetCls2
 Imports KeyholeNetDoc
 Imports System.Security.Cryptography
+' Xml is System.Xml, not System.Security.Cryptography.Xml.
+Imports Xml = System.Xml
 Imports System.Reflection
 
 Partial Public Class KHNetDocumentGenerator
