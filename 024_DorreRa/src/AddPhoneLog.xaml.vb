@@ -57,10 +57,10 @@ Public Class AddPhoneLogWindow
         ActionStatus = status
         LoadData()        ' Add any initialization after the InitializeComponent() call.
         'Increase Performance of SpellCheck
-        If NetworkSecurity.FileExists(KeyhouseTempFolderPath & "\" & CurrentUser.msCurrentHandler & "_Dictionary.lex") Then
+        If NetworkSecurity.FileExists(EvlavelTempFolderPath & "\" & CurrentUser.msCurrentHandler & "_Dictionary.lex") Then
             ' The dictionary is attached only when the file exists; AddToDictionary creates it on
             ' first use.
-            txtMessage.SpellCheck.CustomDictionaries.Add(New Uri(KeyhouseTempFolderPath & "\" & CurrentUser.msCurrentHandler & "_Dictionary.lex"))
+            txtMessage.SpellCheck.CustomDictionaries.Add(New Uri(EvlavelTempFolderPath & "\" & CurrentUser.msCurrentHandler & "_Dictionary.lex"))
         End If
     End Sub
 
@@ -637,7 +637,7 @@ Public Class AddPhoneLogWindow
         ' The selected word is appended to the per-handler .lex file. The constructor loads that
         ' file the next time the dialog opens.
         CustomDictionaryChanged = True
-        Using writer = New StreamWriter(KeyhouseTempFolderPath & "\" & CurrentUser.msCurrentHandler & "_Dictionary.lex", True)
+        Using writer = New StreamWriter(EvlavelTempFolderPath & "\" & CurrentUser.msCurrentHandler & "_Dictionary.lex", True)
             writer.WriteLine(txtMessage.SelectedText)
         End Using
     End Sub

@@ -1,7 +1,7 @@
 Partial Public Class BillingGuideWindow
 
   Inherits System.Windows.Window
-  Implements DorreRa.IDialog
+  Implements IDialog
   Implements System.ComponentModel.INotifyPropertyChanged
 
 #Region "Properties & Variables"

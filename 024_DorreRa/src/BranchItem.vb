@@ -6,6 +6,12 @@ Public Class BranchItem
     Public Property Code As String
     Public Property Description As String
     Public Property Retired As Boolean
+    ''' <summary>A branch that is not retired.</summary>
+    Public ReadOnly Property Active As Boolean
+        Get
+            Return Not Retired
+        End Get
+    End Property
 
     Public Sub New()
         Me.New("")

@@ -85,7 +85,7 @@ Public Class CACommon
 			'kh_action_diary_attachments
 			Dim nTrackReference As Integer = CInt(Convert.ToInt64(DBCode.moKHD.ExecuteScalar(ResCode.GetSQLStatement("GetNextTrackReferenceInDiaryAttachments"), True).ToString))
 
-			Dim oDocumentItem As New KHNetworkSecurity.NSDocItem
+			Dim oDocumentItem As New NSDocItem
 
 
 			oDocumentItem.TrackReference = nTrackReference
@@ -105,20 +105,20 @@ Public Class CACommon
 				Return False
 			End If
 
-			If Not KHNetworkSecurity.NetworkSecurity.DirectoryExists(Globals.KeyhouseTempFolderPath) Then
-				KHNetworkSecurity.NetworkSecurity.DirectoryCreate(Globals.KeyhouseTempFolderPath)
+			If Not KHNetworkSecurity.NetworkSecurity.DirectoryExists(Globals.EvlavelTempFolderPath) Then
+				KHNetworkSecurity.NetworkSecurity.DirectoryCreate(Globals.EvlavelTempFolderPath)
 			End If
 
-			If Not KHNetworkSecurity.NetworkSecurity.DirectoryExists(System.IO.Path.Combine(Globals.KeyhouseTempFolderPath, "MoveActionTemp")) Then
-				KHNetworkSecurity.NetworkSecurity.DirectoryCreate(System.IO.Path.Combine(Globals.KeyhouseTempFolderPath, "MoveActionTemp"))
+			If Not KHNetworkSecurity.NetworkSecurity.DirectoryExists(System.IO.Path.Combine(Globals.EvlavelTempFolderPath, "MoveActionTemp")) Then
+				KHNetworkSecurity.NetworkSecurity.DirectoryCreate(System.IO.Path.Combine(Globals.EvlavelTempFolderPath, "MoveActionTemp"))
 			End If
 			Try
-				Globals.ClearFolder(System.IO.Path.Combine(Globals.KeyhouseTempFolderPath, "MoveActionTemp"), False)
+				Globals.ClearFolder(System.IO.Path.Combine(Globals.EvlavelTempFolderPath, "MoveActionTemp"), False)
 			Catch
 			End Try
 
-			KHNetworkSecurity.NetworkSecurity.FileCopy(CType(row.Item("TRACKREFERENCE"), Integer), 0, System.IO.Path.Combine(Globals.KeyhouseTempFolderPath, "MoveActionTemp", System.IO.Path.GetFileName(row.Item("FILEPATH").ToString.Trim)))
-			oDocumentItem.FilePath = System.IO.Path.Combine(Globals.KeyhouseTempFolderPath, "MoveActionTemp", System.IO.Path.GetFileName(row.Item("FILEPATH").ToString.Trim))
+			KHNetworkSecurity.NetworkSecurity.FileCopy(CType(row.Item("TRACKREFERENCE"), Integer), 0, System.IO.Path.Combine(Globals.EvlavelTempFolderPath, "MoveActionTemp", System.IO.Path.GetFileName(row.Item("FILEPATH").ToString.Trim)))
+			oDocumentItem.FilePath = System.IO.Path.Combine(Globals.EvlavelTempFolderPath, "MoveActionTemp", System.IO.Path.GetFileName(row.Item("FILEPATH").ToString.Trim))
 
 			Dim sTemp As String = ""
 			Dim sCaseID As String = row.Item("CASECODE").ToString.Trim
@@ -128,7 +128,7 @@ Public Class CACommon
 
 			Else
 				'5278
-				sTemp = KHNetworkSecurity.NSDocItem.GetKeyhouseLocation(sMatter, oDocumentItem.DocumentName, oDocumentItem.TrackReference)
+				sTemp = NSDocItem.GetKeyhouseLocation(sMatter, oDocumentItem.DocumentName, oDocumentItem.TrackReference)
 			End If
 
 			Dim sExt As String = String.Empty

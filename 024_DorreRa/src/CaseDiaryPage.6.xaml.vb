@@ -608,8 +608,8 @@ Partial Public Class CaseDiaryPage
 
 
                 If (sRightExt = "DOC" OrElse sRightExt = "DOCX" OrElse sRightExt = "RTF" OrElse sRightExt = "TXT" OrElse sRightExt = "ODT") Then
-                    Dim oNewItem As New KHNetworkSecurity.NSDocItem
-                    Dim oOriginalItem As New KHNetworkSecurity.NSDocItem
+                    Dim oNewItem As New NSDocItem
+                    Dim oOriginalItem As New NSDocItem
                     Dim sCompareResult As String
 
                     oNewItem.IMDocID = CStr(oRowRecord("IMDocID"))
@@ -684,8 +684,8 @@ Partial Public Class CaseDiaryPage
 
 
                 If (sRightExt = "DOC" OrElse sRightExt = "DOCX" OrElse sRightExt = "RTF" OrElse sRightExt = "TXT" OrElse sRightExt = "ODT") Then
-                    Dim oNewItem As New KHNetworkSecurity.NSDocItem
-                    Dim oOriginalItem As New KHNetworkSecurity.NSDocItem
+                    Dim oNewItem As New NSDocItem
+                    Dim oOriginalItem As New NSDocItem
                     Dim sCompareResult As String
 
                     oNewItem.IMDocID = CStr(oRowRecord("IMDocID"))

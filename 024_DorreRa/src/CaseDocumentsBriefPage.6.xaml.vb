@@ -293,8 +293,8 @@ Partial Public Class CaseDocumentsBriefPage
     End Sub
 
     Private Sub pvPreview_OpenDocument(sIMDocID As String, sFilePath As String, sType As String, sDocName As String, nTrackReference As Integer) Handles pvPreview.OpenDocument
-        Dim oDocList As New List(Of KHNetworkSecurity.NSDocItem)
-        Dim oDocument As New KHNetworkSecurity.NSDocItem
+        Dim oDocList As New List(Of NSDocItem)
+        Dim oDocument As New NSDocItem
         Dim msDocumentPath As String
 
         oDocument.IMDocID = sIMDocID
@@ -373,8 +373,8 @@ Partial Public Class CaseDocumentsBriefPage
     End Sub
 
     Private Sub moPreviewDialog_OpenDocument(sIMDocID As String, sFilePath As String, sType As String, sDocName As String, nTrackReference As Integer) Handles moPreviewDialog.OpenDocument
-        Dim oDocList As New List(Of KHNetworkSecurity.NSDocItem)
-        Dim oDocument As New KHNetworkSecurity.NSDocItem
+        Dim oDocList As New List(Of NSDocItem)
+        Dim oDocument As New NSDocItem
         Dim msDocumentPath As String
 
         oDocument.IMDocID = sIMDocID

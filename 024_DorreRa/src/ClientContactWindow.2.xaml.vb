@@ -113,7 +113,7 @@ Partial Public Class ClientContactWindow
 
         Dim listUnattached As List(Of String) = New List(Of String)()
         Dim email As New DocumentProcessor
-        email.Documents = New List(Of KHNetworkSecurity.NSDocItem)
+        email.Documents = New List(Of NSDocItem)
         ' Sends to the trimmed address in the email box, with no attachments. The processor is
         ' disposed right after sending.
         email.OverrideSendTo = txtEmail.Text.Trim()
@@ -615,7 +615,7 @@ Partial Public Class ClientContactWindow
 
     Private Sub BIMail_ItemClick_1(sender As Object, e As Xpf.Bars.ItemClickEventArgs)
         Dim email As New DocumentProcessor
-        email.Documents = New List(Of Global.KHNetworkSecurity.NSDocItem)
+        email.Documents = New List(Of NSDocItem)
         ' Sends to the focused row's address, not the client's own email box. The empty document
         ' list means no attachments.
         email.OverrideSendTo = gcOtherDetails.GetFocusedRowCellValue("EmailAddress").ToString.Trim

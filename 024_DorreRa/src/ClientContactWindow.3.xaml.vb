@@ -12,7 +12,7 @@ Imports DevExpress.Xpf.Bars
 
 Partial Public Class ClientContactWindow
     Inherits System.Windows.Window
-    Implements Global.DorreRa.IDialog, System.Windows.Markup.IComponentConnector
+    Implements IDialog, System.Windows.Markup.IComponentConnector
 
 
     ''' <summary>

@@ -324,6 +324,11 @@ Partial Public Class DatabaseWindow
         End Try
     End Sub
 
+    ''' <summary>Stores one of the current user's settings (statement SetUserSettings).</summary>
+    Public Sub UpdateUserSettings(ByVal sKey As String, ByVal sValue As String)
+        DBCode.ExecuteNonQueryStayConnected("SetUserSettings", CurrentUser.msCurrentHandler, sKey, sValue)
+    End Sub
+
     Public Sub RestoreMainWindow()
         If WindowState = WindowState.Minimized Then WindowState = WindowState.Normal
         Activate()

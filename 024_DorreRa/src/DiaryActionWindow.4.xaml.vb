@@ -23,7 +23,7 @@ Partial Public Class DiaryActionWindow
         ' The same reference is used for the document item, its filed location and the attachment
         ' row, so it is fetched before any of them are built.
         nextTrackReferenceNo = CLng(moKHD.ExecuteScalar(GetSQLStatement("GetNextTrackReferenceInDiaryAttachments"), True).ToString)
-        Dim _doc As New KHNetworkSecurity.NSDocItem
+        Dim _doc As New NSDocItem
         _doc.TrackReference = nextTrackReferenceNo
         _doc.FilePath = _FileName
         _doc.Type = Globals.Get3CharFileType(_FileName)
@@ -35,7 +35,7 @@ Partial Public Class DiaryActionWindow
         _ClientFileExtension = _FileName.Substring(_FileName.LastIndexOf(".") + 1)
 
         Dim _evlavelLocationFilePath As String
-        _evlavelLocationFilePath = KHNetworkSecurity.NSDocItem.GetEvlavelLocation(txtCase.Text, _doc.DocumentName, _doc.TrackReference)
+        _evlavelLocationFilePath = NSDocItem.GetEvlavelLocation(txtCase.Text, _doc.DocumentName, _doc.TrackReference)
 
         ' With no filing location the user is told and nothing is saved, listed or opened.
         If _evlavelLocationFilePath Is Nothing Then

@@ -256,7 +256,7 @@ Public Class DiaryItem
     ''' The templates are fetched by this item's ActionID, and each prepared email is tagged with
     ''' it. Logging failures are swallowed throughout so they never stop an email.
     ''' </summary>
-    Public Sub PrepareTemplateEmails(oDocs As List(Of KHNetworkSecurity.NSDocItem), sCaseCode As String, sActionCode As String)
+    Public Sub PrepareTemplateEmails(oDocs As List(Of NSDocItem), sCaseCode As String, sActionCode As String)
         'This next part does lookup Email Templates against this Action
         Try
             Globals.LogNavigation(System.Reflection.MethodBase.GetCurrentMethod.Name, "Start PrepareTemplateEmails", Nothing)

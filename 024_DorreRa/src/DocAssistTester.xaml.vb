@@ -5,7 +5,7 @@ Imports TelleVia
 ''' Interaction logic for DocAssistTester.xaml
 ''' </summary>
 Partial Public Class DocAssistTesterWindow
-	Implements Global.DorreRa.IDialog
+	Implements IDialog
 
 	''' <summary>
 	''' 14 Feb 2022
@@ -16,7 +16,7 @@ Partial Public Class DocAssistTesterWindow
 
 	End Sub
 
-#Region " Implements Global.DorreRa.IDialog "
+#Region " Implements IDialog "
 
 	''' <summary>
 	''' Use this to handle whether or not to process results

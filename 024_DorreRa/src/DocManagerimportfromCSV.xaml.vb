@@ -146,7 +146,7 @@ Public Class DocManagerImportFromCSV
         actionID = 0
 
         For Each docrow As DataRow In dtImportedAttachments.Rows
-            Dim newDoc As New KHNetworkSecurity.NSDocItem
+            Dim newDoc As New NSDocItem
             Try
                 newDoc.TrackReference = 0
                 ' The CSV path is always the DocId plus ".PDF" inside the import folder. For
@@ -310,7 +310,7 @@ Public Class DocManagerImportFromCSV
 
 
         For Each docrow As DataRow In dtImportedAttachments.Rows
-            Dim newDoc As New KHNetworkSecurity.NSDocItem
+            Dim newDoc As New NSDocItem
             Try
                 newDoc.TrackReference = 0
 

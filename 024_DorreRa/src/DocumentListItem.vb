@@ -2208,9 +2208,9 @@ Public Class DocumentListItem
                             ' The file is copied to the UNC path first, and to the plain path if
                             ' that reports failure. Storing in iManage and linking to the brief
                             ' happen only after a successful copy.
-                            bMovedOK = KHNetworkSecurity.NSDocItem.CopyToNewPath(sFilePath, sUncPath, sShortName, nTrackRef, 0, sMatter, bIsAttachToMakeReadonly)
+                            bMovedOK = NSDocItem.CopyToNewPath(sFilePath, sUncPath, sShortName, nTrackRef, 0, sMatter, bIsAttachToMakeReadonly)
                             If bMovedOK = False Then
-                                bMovedOK = KHNetworkSecurity.NSDocItem.CopyToNewPath(sFilePath, sPath, sShortName, nTrackRef, 0, sMatter, bIsAttachToMakeReadonly)
+                                bMovedOK = NSDocItem.CopyToNewPath(sFilePath, sPath, sShortName, nTrackRef, 0, sMatter, bIsAttachToMakeReadonly)
                             End If
                             If bMovedOK Then
                                 If IManageHandler.bImanageActive Then IManageHandler.StoreFile(nTrackRef.ToString)
@@ -2229,7 +2229,7 @@ Public Class DocumentListItem
                             ' throws, the new record is deleted and bCheck stops the navigation
                             ' below.
                             Try
-                                bMovedOK = KHNetworkSecurity.NSDocItem.CopyToNewPath(sFilePath, sPath, sShortName, nTrackRef, 0, sMatter, bIsAttachToMakeReadonly)
+                                bMovedOK = NSDocItem.CopyToNewPath(sFilePath, sPath, sShortName, nTrackRef, 0, sMatter, bIsAttachToMakeReadonly)
                                 If bMovedOK Then
                                     If IManageHandler.bImanageActive Then IManageHandler.StoreFile(nTrackRef.ToString)
                                     If oBrief IsNot Nothing Then

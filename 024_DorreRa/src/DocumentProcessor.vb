@@ -1641,7 +1641,7 @@ Public Class DocumentProcessor
 
             ' The sources are closed unsaved above, and the properties are removed from the
             ' comparison document before Word is made visible.
-            KHNetworkSecurity.NSDocItem.RemoveEvlavelProperties(oCompareDoc)
+            NSDocItem.RemoveEvlavelProperties(oCompareDoc)
             aw.Visible = True
         End If
 

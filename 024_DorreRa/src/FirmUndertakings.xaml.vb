@@ -813,7 +813,7 @@ Public Class FirmUndertakings
                 ' The CInt below throws if the next track reference exceeds the Int32 range. That
                 ' lands in the catch, which shows the capture error.
                 nTrackReference = Convert.ToInt64(DBCode.moKHD.ExecuteScalar(ResCode.GetSQLStatement("GetNextTrackReferenceInDiaryAttachments"), True).ToString)
-                Dim doBlobDoc As New KHNetworkSecurity.NSDocItem
+                Dim doBlobDoc As New NSDocItem
 
                 doBlobDoc.TrackReference = CInt(nTrackReference)
                 doBlobDoc.FilePath = ofd.FileName
@@ -829,7 +829,7 @@ Public Class FirmUndertakings
 
                 Dim oRes As String
                 'This function will get the actual location where the file will be saved
-                oRes = KHNetworkSecurity.NSDocItem.GetEvlavelLocation(sMatterCode, doBlobDoc.DocumentName, doBlobDoc.TrackReference) 'Evlavel location.TrackRefrence
+                oRes = NSDocItem.GetEvlavelLocation(sMatterCode, doBlobDoc.DocumentName, doBlobDoc.TrackReference) 'Evlavel location.TrackRefrence
 
                 ' With no storage location, nothing is inserted or saved.
                 If oRes Is Nothing Then
@@ -1098,15 +1098,15 @@ Public Class FirmUndertakings
 
     Private Sub pvPreview_OpenDocument(sIMDocID As String, sFilePath As String, sType As String, sDocName As String, nTrackReference As Integer) Handles pvPreview.OpenDocument
 
-        Dim oCurrentDocArray As New List(Of KHNetworkSecurity.NSDocItem)
+        Dim oCurrentDocArray As New List(Of NSDocItem)
 
         Dim nCheckoutStatus As Integer = 0
         Dim sMatterCode As String = String.Empty
         ' The matter code and checkout status are looked up from the track reference, but only the
         ' matter code is passed on.
-        KHNetworkSecurity.NSDocItem.GetDocumentContext(nTrackReference, sMatterCode, nCheckoutStatus)
+        NSDocItem.GetDocumentContext(nTrackReference, sMatterCode, nCheckoutStatus)
 
-        Dim oDocItem As New KHNetworkSecurity.NSDocItem
+        Dim oDocItem As New NSDocItem
         oDocItem.IMDocID = sIMDocID
         oDocItem.FilePath = sFilePath
         oDocItem.Type = sType

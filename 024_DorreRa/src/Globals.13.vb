@@ -193,13 +193,13 @@ Partial Public Class Globals
 
                 Dim DocAssistProcess As Process()
                 Dim DocAssistProcessItem As Process
-                DocAssistProcess = Diagnostics.Process.GetProcessesByName("BelnoRen")
+                DocAssistProcess = System.Diagnostics.Process.GetProcessesByName("BelnoRen")
                 ' A new instance is started only when none is running. Otherwise each running
                 ' instance is brought forward.
                 If DocAssistProcess.Length <= 0 Then
-                    Diagnostics.Process.Start(sDoc)
+                    System.Diagnostics.Process.Start(sDoc)
                 Else
-                    DocAssistProcess = Diagnostics.Process.GetProcesses()
+                    DocAssistProcess = System.Diagnostics.Process.GetProcesses()
 
                     For Each DocAssistProcessItem In DocAssistProcess
                         If DocAssistProcessItem.ProcessName = "BelnoRen" Then
@@ -373,7 +373,7 @@ Partial Public Class Globals
         sNewDatabaseName = CStr(loKey.GetValue("NewDatabaseName", sKHDData))
         If String.IsNullOrEmpty(sNewDatabaseName.Trim) Then sNewDatabaseName = sKHDData
 
-        Dim loXMl As New Xml.XmlDocument
+        Dim loXMl As New System.Xml.XmlDocument
         Try
             loXMl.LoadXml(sDatabaseListString)
         Catch
@@ -384,8 +384,8 @@ Partial Public Class Globals
             loXMl.LoadXml("<Databases/>")
         End If
 
-        Dim loAttrib As Xml.XmlAttribute
-        Dim loEle As Xml.XmlElement
+        Dim loAttrib As System.Xml.XmlAttribute
+        Dim loEle As System.Xml.XmlElement
 
         ' Every entry currently marked default="True" is cleared first. After saving, only the
         ' current server and database entry carries that value.
@@ -395,7 +395,7 @@ Partial Public Class Globals
         Next
 
         'Now get the data for our current Server and Database
-        loEle = DirectCast(loXMl.SelectSingleNode("Databases/database[@server=""" & sKHDServer & """][@database=""" & sKHDData & """]"), Xml.XmlElement)
+        loEle = DirectCast(loXMl.SelectSingleNode("Databases/database[@server=""" & sKHDServer & """][@database=""" & sKHDData & """]"), System.Xml.XmlElement)
 
         'Add a new element if needed
         If loEle Is Nothing Then
@@ -425,7 +425,7 @@ Partial Public Class Globals
             loEle.Attributes.SetNamedItem(loAttrib)
         Else
             'Make sure we don't flip the default back to false
-            loAttrib = DirectCast(loEle.Attributes.GetNamedItem("default"), Xml.XmlAttribute)
+            loAttrib = DirectCast(loEle.Attributes.GetNamedItem("default"), System.Xml.XmlAttribute)
             loAttrib.Value = "True"
         End If
 

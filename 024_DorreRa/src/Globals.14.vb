@@ -1,4 +1,8 @@
 Partial Public Class Globals
+    ' The Azure blob storage and PDF previewer settings and the diagnostic-log switch moved down to
+    ' KHCommonControls' Globals, which the parts below the program share; the program's callers
+    ' still name them on Globals.
+    Inherits KHCommonControls.Globals
 
 #Region " Properties "
 

@@ -741,7 +741,7 @@ Partial Public Class Globals
                 End If
             Next
         End If
-        Dim oThread As New Thread(Sub() DoLaunchThread(sFile, sDocMatter, oOwner, nTrackReference, nCurrentVersion, sOldFilePath, bRecalculate, bBringToFore))
+        Dim oThread As New Thread(Sub() LaunchDocumentThread(sFile, sDocMatter, oOwner, nTrackReference, nCurrentVersion, sOldFilePath, bRecalculate, bBringToFore))
         Dim oKHLaunchThread As New KHLaunchThread
         oKHLaunchThread.oThread = oThread
         oKHLaunchThread.sFile = sFile

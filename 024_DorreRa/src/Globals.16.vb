@@ -54,7 +54,7 @@ Partial Public Class Globals
         oWorker = New System.Threading.Thread(Sub()
                                                   ' Both the original path and the checked-out path go
                                                   ' to the worker.
-                                                  LaunchDocumentNoThread(sOldFile, sFile, sDocMatter, oOwner, bRecalculate, bBringToFore)
+                                                  LaunchDocumentThread(sFile, sDocMatter, oOwner, 0, 0, sOldFile, bRecalculate, bBringToFore)
                                               End Sub)
         oThread = New KHLaunchThread
         oThread.oThread = oWorker
@@ -124,8 +124,7 @@ Partial Public Class Globals
             msgBoxOption.Add(KHSkin.GetResourceString("OkButton"))
             ' Invoke runs the dialog on the UI thread and blocks this caller until it closes.
             Application.Current.Dispatcher.Invoke(Sub()
-                                                      Dim skinDoc = New KHMessageBox
-                                                      skinDoc.ShowDialogBox("You are about to open a PDF file with Adobe Protected view mode turned on (an option under View/Preferences), When in this mode, the PDF file cannot be saved locally and cannot be viewed in the document pane on Librarian. Turn off protected view if you wish to save or view the document in Librarian.", "", msgBoxOption, oOwner, VerticalAlignment.Top)
+                                                      ShowMessage(oOwner, "You are about to open a PDF file with Adobe Protected view mode turned on (an option under View/Preferences), When in this mode, the PDF file cannot be saved locally and cannot be viewed in the document pane on Librarian. Turn off protected view if you wish to save or view the document in Librarian.", "", MessageDialog.IconType.Information, msgBoxOption, Nothing, 1)
                                                   End Sub, DispatcherPriority.Render)
         End If
         If bLaunch Then

@@ -18,7 +18,7 @@ Partial Public Class Globals
     Public Shared Event ShowTemporaryMessage As ShowTemporaryMessageEventHandler
     Public Shared Event LogonAzureHandler As LogonAzureHandlerEventHandler
 
-    Private Shared moLocalSamUpToDate As Dictionary(Of String, Boolean)
+    Private Shared moLocalSamUpToDate As New Dictionary(Of String, Boolean)
     Public Shared LocalFrameworkSAM As String
     Private Shared WithEvents dtNewMatterSelected As System.Windows.Forms.Timer
     Private Shared msEvlavelTempFolderPath As String
@@ -369,7 +369,7 @@ Partial Public Class Globals
             'If we are using azure blob storage, the file will initially be encrypted and in the temp directory
             'we first have to decrypt and retrieve the file
             If UseAzureBlobStorage Then
-                Dim DocItem As New KHNetworkSecurity.NSDocItem
+                Dim DocItem As New NSDocItem
                 DocItem.FilePath = sFilename
                 DocItem.IMDocID = sIMDocID
                 DocItem.MatterCode = sCaseCode

@@ -8,6 +8,20 @@ Imports TelleVia
 
 Partial Public Class Globals
 #Region "Globals Definitions"
+    ' The stores behind the shared properties below: each is read from its setting on first use
+    ' (Nothing or 0 until then).
+    Private Shared mbEstFeeRequiredatMatterSetup As Boolean?
+    Private Shared msSiteGuid As String
+    Private Shared msSMTPServer As String
+    Private Shared moStrongRoomAdmin As HandlerListItem
+    Private Shared sKPIParameters As structureKPIParameters
+    Private Shared msPrintLedgerVisibility As String
+    Private Shared mnClaimSystemEnabled As Integer
+    Private Shared msSheriffEFTBankName, msSheriffEFTSortCode, msSheriffEFTAccountNumber, msSheriffEFTIBAN, msSheriffEFTBIC, msSheriffEFTOriginalIDNumber As String
+    Private Shared msPayeeEFTBankName, msPayeeEFTSortCode, msPayeeEFTAccountNumber, msPayeeEFTIBAN, msPayeeEFTBIC As String
+    Private Shared msEFTGeneratorLocation As String
+    Private Shared msHotfixVersion, msHotfixMajor, msHotfixMinor, msHotfixBuild, msHotfixRevision As String
+    Private Shared msCanUpgradeFromVersion, msCanUpgradeFromMajor, msCanUpgradeFromMinor, msCanUpgradeFromBuild, msCanUpgradeFromRevision As String
 #Region "Matters"
 
 #Region "NAS"

@@ -251,8 +251,8 @@ Partial Public Class Globals
 
 		' The thread is STA and not marked as a background thread, so the process waits for this
 		' query to finish. The result is thrown away and any error is swallowed.
-		Dim oNewThread As New Threading.Thread(Sub() DummyCallToDocFolderTree(sCase))
-		oNewThread.SetApartmentState(Threading.ApartmentState.STA)
+		Dim oNewThread As New System.Threading.Thread(Sub() DummyCallToDocFolderTree(sCase))
+		oNewThread.SetApartmentState(System.Threading.ApartmentState.STA)
 		oNewThread.Start()
 
 	End Sub

@@ -633,10 +633,10 @@ Partial Public Class Globals
         End If
         ' The first check runs after 1 second, then every 60 seconds.
         mdtKeepNetworkAlive.Interval = 60000
-        mtKeepNetworkAlive = New Threading.Thread(Sub() CheckSCWPFolderExists(KHNetworkSecurity.NetworkSecurity.SCWPFolder))
+        mtKeepNetworkAlive = New System.Threading.Thread(Sub() CheckSCWPFolderExists(KHNetworkSecurity.NetworkSecurity.SCWPFolder))
         ' The check runs on its own STA thread so a slow network folder does not block the UI
         ' thread.
-        mtKeepNetworkAlive.SetApartmentState(Threading.ApartmentState.STA)
+        mtKeepNetworkAlive.SetApartmentState(System.Threading.ApartmentState.STA)
         mtKeepNetworkAlive.Start()
     End Sub
 

@@ -365,7 +365,7 @@ Partial Public Class Globals
         Return KHNetworkSecurity.NetworkSecurity.DirectoryExists(path)
     End Function
     Public Shared Sub WaitForQuietTime(ByVal sApplicationName As String)
-        Dim oProcess() As Process = Diagnostics.Process.GetProcessesByName(sApplicationName)
+        Dim oProcess() As Process = System.Diagnostics.Process.GetProcessesByName(sApplicationName)
         For Each p As Process In oProcess
             Try
                 ' WaitForInputIdle throws for processes that have no message loop or have exited.

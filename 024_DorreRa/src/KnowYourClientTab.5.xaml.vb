@@ -250,8 +250,8 @@ Partial Public Class KnowYourClientTab
                                         ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("FolderNotExists", sFolderpath), ResCode.GetResourceString("HeaderError"), MessageDialog.IconType.Critical, _list, Nothing, 1)
                                     End If
                                 Else
-                                    Dim aSharedDocuments As New List(Of KHNetworkSecurity.NSDocItem)
-                                    Dim oDocument As New KHNetworkSecurity.NSDocItem
+                                    Dim aSharedDocuments As New List(Of NSDocItem)
+                                    Dim oDocument As New NSDocItem
                                     oDocument.IMDocID = dtActions.Rows(0)("IMDocID")
                                     oDocument.FilePath = dtActions.Rows(0)("FILEPATH")
                                     oDocument.Type = dtActions.Rows(0)("TYPE").ToString.Trim.ToUpper
@@ -346,8 +346,8 @@ Partial Public Class KnowYourClientTab
                             nFrmOpen.oTasksAddActionData = oTasksAddActionData
                             nFrmOpen.Show()
                         ElseIf dtOpenChoice.Rows(0)(0).ToString.Trim = "True" Then
-                            Dim aSharedDocuments As New List(Of KHNetworkSecurity.NSDocItem)
-                            Dim oDocument As New KHNetworkSecurity.NSDocItem
+                            Dim aSharedDocuments As New List(Of NSDocItem)
+                            Dim oDocument As New NSDocItem
                             oDocument.IMDocID = dtActions.Rows(0)("IMDocID")
                             oDocument.FilePath = dtActions.Rows(0)("FILEPATH")
                             oDocument.Type = dtActions.Rows(0)("TYPE").ToString.Trim.ToUpper

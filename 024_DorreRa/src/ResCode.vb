@@ -39,8 +39,12 @@ Public Class ResCode
         Return sSQL
     End Function
 
-    Public Shared Function GetResourceString(ByVal sKey As String, ByVal ParamArray sValues As String()) As String
-        Return KHSkins.KHSkin.GetResourceString(sKey, sValues)
+    ''' <summary>
+    ''' The text for sKey with its %01, %02, ... filled from oValues, which callers pass as text or as
+    ''' other values (shown as text).
+    ''' </summary>
+    Public Shared Function GetResourceString(ByVal sKey As String, ByVal ParamArray oValues As Object()) As String
+        Return KHSkins.KHSkin.GetResourceString(sKey, Array.ConvertAll(oValues, Function(o) If(o Is Nothing, Nothing, o.ToString)))
     End Function
 
     ''' <summary>

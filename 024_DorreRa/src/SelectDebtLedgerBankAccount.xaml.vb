@@ -5,7 +5,7 @@ Imports DevExpress.Xpf.Grid
 
 Public Class SelectBankDialog
     Implements IDisposable
-    Implements DorreRa.IDialog
+    Implements IDialog
 
     'VARIABLES
     Private _SelectedBank As BankListItem
@@ -20,7 +20,7 @@ Public Class SelectBankDialog
 
     'DIALOG PARAMETERS
     Private _Cancelled As Boolean
-    Public Property Cancelled As Boolean Implements DorreRa.IDialog.Cancelled
+    Public Property Cancelled As Boolean Implements IDialog.Cancelled
         Get
             Return _Cancelled
         End Get
@@ -30,13 +30,13 @@ Public Class SelectBankDialog
     End Property
 
     'DIALOG METHODS
-    Public Sub HandleCancel() Implements DorreRa.IDialog.HandleCancel
+    Public Sub HandleCancel() Implements IDialog.HandleCancel
 
     End Sub
-    Public Sub HandleAccepted() Implements DorreRa.IDialog.HandleAccepted
+    Public Sub HandleAccepted() Implements IDialog.HandleAccepted
 
     End Sub
-    Private Sub AfterLoad() Implements DorreRa.IDialog.AfterLoad
+    Private Sub AfterLoad() Implements IDialog.AfterLoad
         ' The grid is filled here rather than in the constructor, so it stays empty until
         ' AfterLoad is called through IDialog.
         Me.gBanks.ItemsSource = BankListItem.ListBanksForPostPayment

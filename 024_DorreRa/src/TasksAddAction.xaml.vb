@@ -128,10 +128,10 @@ Partial Public Class DiaryActionWindow
         Me.dpActionPostTime.IsEnabled = Globals.TimeRecorder
         ' Each custom dictionary added here is removed again in Window_Closing, so a text box that
         ' gets one here must also be cleared there.
-        If KHNetworkSecurity.NetworkSecurity.FileExists(Globals.KeyhouseTempFolderPath & "\" & CurrentUser.msCurrentHandler & "_Dictionary.lex") Then
-            Me.txtnotes.SpellCheck.CustomDictionaries.Add(New Uri(Globals.KeyhouseTempFolderPath & "\" & CurrentUser.msCurrentHandler & "_Dictionary.lex"))
-            Me.txtOtherNotes.SpellCheck.CustomDictionaries.Add(New Uri(Globals.KeyhouseTempFolderPath & "\" & CurrentUser.msCurrentHandler & "_Dictionary.lex"))
-            Me.txtSubject.SpellCheck.CustomDictionaries.Add(New Uri(Globals.KeyhouseTempFolderPath & "\" & CurrentUser.msCurrentHandler & "_Dictionary.lex"))
+        If KHNetworkSecurity.NetworkSecurity.FileExists(Globals.EvlavelTempFolderPath & "\" & CurrentUser.msCurrentHandler & "_Dictionary.lex") Then
+            Me.txtnotes.SpellCheck.CustomDictionaries.Add(New Uri(Globals.EvlavelTempFolderPath & "\" & CurrentUser.msCurrentHandler & "_Dictionary.lex"))
+            Me.txtOtherNotes.SpellCheck.CustomDictionaries.Add(New Uri(Globals.EvlavelTempFolderPath & "\" & CurrentUser.msCurrentHandler & "_Dictionary.lex"))
+            Me.txtSubject.SpellCheck.CustomDictionaries.Add(New Uri(Globals.EvlavelTempFolderPath & "\" & CurrentUser.msCurrentHandler & "_Dictionary.lex"))
         End If
         If StatusUpdate1 = StatusUpdateType.PhoneMessage Then
             ' A zero-height row hides the subject line without removing the controls, so
@@ -277,7 +277,7 @@ Partial Public Class DiaryActionWindow
         sDocumentDate = gvDiaryAttachment.GetCellValue(0, "DATEENTERED").ToString
         sDocClass = gvDiaryAttachment.GetCellValue(0, "DOCCLASS").ToString
 
-        Dim oDoc As New KHNetworkSecurity.NSDocItem
+        Dim oDoc As New NSDocItem
         oDoc.TrackReference = lTrackReference
         oDoc.FilePath = sCurrentFilePath
         oDoc.Type = Globals.Get3CharFileType(oDoc.FilePath)
