@@ -37,10 +37,19 @@ Public Class CurrentMatter
     Public Property TaskCurrentHandler As String
 
     ''' <summary>
-    ''' Opens sCase: its header replaces the one held. A case that the statement does not return
-    ''' leaves only its code and empty details.
+    ''' Opens sCase as the main window's matter: its header replaces the one held, then the pages
+    ''' that follow the open matter are told (CurrentMatterChanged).
     ''' </summary>
     Public Sub SetCurrentMatter(ByVal sCase As String)
+        GetMatter(sCase)
+        If Not DoNotRaiseCurrentMatterChangedEvent Then RaiseEvent CurrentMatterChanged()
+    End Sub
+
+    ''' <summary>
+    ''' Reads sCase's header into this object (a copy that a page or thread keeps for itself). A
+    ''' case that the statement does not return leaves only its code and empty details.
+    ''' </summary>
+    Public Sub GetMatter(ByVal sCase As String)
         Dim oRow As DataRow = Nothing
         Dim oDS As DataSet = DBCode.FillDataSetWithoutTransactionStayConnected("GetCurrentMatterHeader", sCase)
         If DBCode.HasDataSetTables(oDS) AndAlso DBCode.HasTableRows(oDS.Tables(0)) Then oRow = oDS.Tables(0).Rows(0)
@@ -68,8 +77,6 @@ Public Class CurrentMatter
         DebtBalance = Value(oRow, "DebtBalance")
         IMMatter = String.Empty
         If oDS IsNot Nothing Then oDS.Dispose()
-
-        If Not DoNotRaiseCurrentMatterChangedEvent Then RaiseEvent CurrentMatterChanged()
     End Sub
 
     ''' <summary>The column's text; sDefault where there is no row, no such column or a null.</summary>

@@ -14,7 +14,7 @@ Partial Public Class DiaryActionWindow
     Friend WithEvents img As System.Windows.Controls.Image
     Friend WithEvents btnAction1 As System.Windows.Controls.Button
     Friend WithEvents lblActionDescription As System.Windows.Controls.TextBlock
-    Friend WithEvents txtDueDate As DorreRa.DatePicker
+    Friend WithEvents txtDueDate As KHCommonControls.DatePicker
     Friend WithEvents ctxMenu1 As System.Windows.Controls.ContextMenu
     Friend WithEvents TaskSubTab As DevExpress.Xpf.Core.DXTabControl
     Friend WithEvents tabSubGeneral As DevExpress.Xpf.Core.DXTabItem

@@ -29,6 +29,47 @@ Public Class DatePicker
         End Set
     End Property
 
+    ''' <summary>The date, as EditValue; the name that the program's pages use.</summary>
+    Public Property DateTime As Date?
+        Get
+            Return EditValue
+        End Get
+        Set(ByVal value As Date?)
+            EditValue = value
+        End Set
+    End Property
+
+    ''' <summary>The latest date that the calendar offers; Nothing for none.</summary>
+    Public Property MaximumDate As Date?
+        Get
+            Return calDate.DisplayDateEnd
+        End Get
+        Set(ByVal value As Date?)
+            calDate.DisplayDateEnd = value
+        End Set
+    End Property
+
+    ''' <summary>The earliest date that the calendar offers; Nothing for none.</summary>
+    Public Property MinimumDate As Date?
+        Get
+            Return calDate.DisplayDateStart
+        End Get
+        Set(ByVal value As Date?)
+            calDate.DisplayDateStart = value
+        End Set
+    End Property
+
+    ''' <summary>While True, the date can be read but neither typed nor picked.</summary>
+    Public Property IsReadOnly As Boolean
+        Get
+            Return DateDisplay.IsReadOnly
+        End Get
+        Set(ByVal value As Boolean)
+            DateDisplay.IsReadOnly = value
+            btnCalendar.IsEnabled = Not value
+        End Set
+    End Property
+
     Public Sub New()
         Dim oPanel As New DockPanel
         DockPanel.SetDock(btnCalendar, Dock.Right)
