@@ -298,9 +298,9 @@ Public Class DynamicParameter
                         If rds(0).ToString = r(2).ToString Then
                             If String.IsNullOrEmpty(rds(1)) Then
                                 ' Only the first empty required entry is reported, and checking
-                                ' stops there.
+                                ' stops there; no report runs.
                                 MessageBox.Show("Please " & Convert.ToString(r(1)))
-                                Return ds
+                                Return Nothing
                             End If
                         End If
                     Next
@@ -311,7 +311,7 @@ Public Class DynamicParameter
 
         Catch ex As Exception
             err.LogError(ex)
-            ' On any error the failure is logged and Nothing is returned to the viewer.
+            ' On any error the failure is logged and Nothing is returned, so no report runs.
             Return Nothing
         End Try
         Return ds
@@ -319,9 +319,11 @@ Public Class DynamicParameter
 
     Private Sub btn_run_Click_1(sender As Object, e As RoutedEventArgs)
         Try
-            ' CreateUI runs here, so values are collected and required entries are checked as the
-            ' viewer is created.
-            report = New CRReport_viewer(CreateUI, rid, _path)
+            ' CreateUI runs here, so values are collected and required entries are checked before
+            ' the viewer is created.
+            Dim dsCriteria As DataSet = CreateUI()
+            If dsCriteria Is Nothing Then Exit Sub
+            report = New CRReport_viewer(dsCriteria, rid, _path)
             If oCReportResult Is Nothing Then
                 oCReportResult = New CReportResult()
             End If

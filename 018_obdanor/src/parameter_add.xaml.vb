@@ -430,7 +430,7 @@ Public Class parameter_add
         Try
             Me.grid_param.ItemsSource = Nothing
 
-            Dim owin As MainWindow
+            Dim owin As main_windows
             owin = kh_report.omain
             owin.dock_page.Children.Clear()
             If Me.txt_reportid.Text = "" Then

@@ -2,7 +2,7 @@
 namespace CrystalDecisions.Shared {
 	public enum ExportDestinationType { NoDestination, DiskFile }
 
-	public enum ExportFormatType { NoFormat, PortableDocFormat }
+	public enum ExportFormatType { NoFormat, PortableDocFormat, Excel, ExcelRecord, ExcelWorkbook }
 
 	public interface IExportDestinationOptions { }
 
