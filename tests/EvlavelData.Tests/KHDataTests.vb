@@ -123,4 +123,30 @@ Public Class KHDataTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' ErrorLog.LogError (the reports module's error log) with no server in sam.ini: spInsertErrorLog
+    ''' cannot run, so the error goes to a text file in the program folder. The file name joins the
+    ''' folder with a backslash, a plain character under Mono, so it is looked for under the whole tree.
+    ''' </summary>
+    <Fact>
+    Public Sub WithoutADatabaseErrorLogWritesTheErrorToATextFileInTheProgramFolder()
+        WriteSAM("[database]", "database=Cases")
+        Dim oError As Exception
+        Try
+            Throw New InvalidOperationException("The report file is missing.")
+        Catch ex As Exception
+            oError = ex
+        End Try
+
+        Call New ErrorLog().LogError(oError)
+
+        Dim aFiles = Directory.GetFiles(msRoot, "*LOGUserID0Date*.txt", SearchOption.AllDirectories)
+        Assert.Single(aFiles)
+        Assert.StartsWith(msProgram, aFiles(0))
+        Dim sText As String = File.ReadAllText(aFiles(0))
+        Assert.StartsWith("This is the current Error Logged Time : ", sText)
+        Assert.Contains("This is the current Error Message : " & Environment.NewLine & "--------------------------------------------" & Environment.NewLine & "The report file is missing.", sText)
+        Assert.Contains(NameOf(WithoutADatabaseErrorLogWritesTheErrorToATextFileInTheProgramFolder), sText)
+    End Sub
+
 End Class
