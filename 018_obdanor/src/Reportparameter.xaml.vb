@@ -7,9 +7,13 @@ Imports obdanor.KHReportCMod
 Imports System.Windows.Forms
 
 Friend Class ReportModule
+    ''' <summary>
+    ''' The handler that main_windows was opened for, else the one the host set in Globals.CurrentHandler
+    ''' (the criteria dialog opened for a record is given none).
+    ''' </summary>
     Public Shared Property GetUserCode As String
         Get
-            Return KHFUsercode
+            Return If(String.IsNullOrEmpty(KHFUsercode), Globals.CurrentHandler, KHFUsercode)
         End Get
         Private Set(ByVal value As String)
             KHFUsercode = value
