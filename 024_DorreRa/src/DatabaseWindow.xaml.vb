@@ -325,7 +325,7 @@ Partial Public Class DatabaseWindow
     End Sub
 
     ''' <summary>Stores one of the current user's settings (statement SetUserSettings).</summary>
-    Public Sub UpdateUserSettings(ByVal sKey As String, ByVal sValue As String)
+    Public Shared Sub UpdateUserSettings(ByVal sKey As String, ByVal sValue As String)
         DBCode.ExecuteNonQueryStayConnected("SetUserSettings", CurrentUser.msCurrentHandler, sKey, sValue)
     End Sub
 

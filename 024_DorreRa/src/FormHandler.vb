@@ -489,7 +489,7 @@ Public Class FormHandler
                         ' The "don't show again" choice is stored even when the close is
                         ' cancelled.
                         If bHideAndDontShowAgain Then
-                            ParentWindow.UpdateUserSettings("ClosePrompt", "False")
+                            DatabaseWindow.UpdateUserSettings("ClosePrompt", "False")
                             ShowClosePrompt = False
                         End If
 
@@ -497,7 +497,7 @@ Public Class FormHandler
                     End If
                 End If
                 If bHideAndDontShowAgain = True Then
-                    ParentWindow.UpdateUserSettings("ClosePrompt", "False")
+                    DatabaseWindow.UpdateUserSettings("ClosePrompt", "False")
                     ShowClosePrompt = False
                 End If
 

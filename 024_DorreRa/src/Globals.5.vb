@@ -687,10 +687,10 @@ Partial Public Class Globals
 		Set(ByVal value As Boolean)
 			If value = True Then
 				mnDoNotIncludeDiaryTextWhenEmailingAttachments_Prompt = 1
-				MaintainPreferenceWindow.UpdateUserSettings("DoNotIncludeDiaryTextWhenEmailingAttachments_Prompt", "True")
+				DatabaseWindow.UpdateUserSettings("DoNotIncludeDiaryTextWhenEmailingAttachments_Prompt", "True")
 			Else
 				mnDoNotIncludeDiaryTextWhenEmailingAttachments_Prompt = 2
-				MaintainPreferenceWindow.UpdateUserSettings("DoNotIncludeDiaryTextWhenEmailingAttachments_Prompt", "False")
+				DatabaseWindow.UpdateUserSettings("DoNotIncludeDiaryTextWhenEmailingAttachments_Prompt", "False")
 			End If
 		End Set
 
@@ -728,10 +728,10 @@ Partial Public Class Globals
 		Set(ByVal value As Boolean)
 			If value = True Then
 				mnDoNotIncludeDiaryTextWhenEmailingAttachments = 1
-				MaintainPreferenceWindow.UpdateUserSettings("DoNotIncludeDiaryTextWhenEmailingAttachments", "True")
+				DatabaseWindow.UpdateUserSettings("DoNotIncludeDiaryTextWhenEmailingAttachments", "True")
 			Else
 				mnDoNotIncludeDiaryTextWhenEmailingAttachments = 2
-				MaintainPreferenceWindow.UpdateUserSettings("DoNotIncludeDiaryTextWhenEmailingAttachments", "False")
+				DatabaseWindow.UpdateUserSettings("DoNotIncludeDiaryTextWhenEmailingAttachments", "False")
 			End If
 		End Set
 

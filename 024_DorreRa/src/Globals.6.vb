@@ -240,13 +240,13 @@ Partial Public Class Globals
         End Get
         Set(value As Boolean)
             ' Unlike UseEnterInSearches and RetainSearch, this setter persists the choice through
-            ' ParentWindow.UpdateUserSettings as well as updating the cache.
+            ' DatabaseWindow.UpdateUserSettings as well as updating the cache.
             If value = True Then
                 mnDoNotReloadGrids = 1
-                ParentWindow.UpdateUserSettings("DoNotReloadGrids", "True")
+                DatabaseWindow.UpdateUserSettings("DoNotReloadGrids", "True")
             Else
                 mnDoNotReloadGrids = 2
-                ParentWindow.UpdateUserSettings("DoNotReloadGrids", "False")
+                DatabaseWindow.UpdateUserSettings("DoNotReloadGrids", "False")
             End If
         End Set
     End Property

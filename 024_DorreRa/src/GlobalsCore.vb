@@ -74,18 +74,12 @@ Partial Public Class Globals
     Public Shared ApplyPasswordPolicy As Boolean
 #End Region
 
-#Region "Connections and the main window"
+#Region "Connections"
     ''' <summary>Tags a connection with the current handler, under whom its errors are logged.</summary>
     Public Shared Sub SetCurrentHandler(ByVal oData As EvlavelData.KHData)
         oData.CurrentHandlerCode = CurrentUser.msCurrentHandler
     End Sub
 
-    ''' <summary>The main window, which keeps the current user's settings.</summary>
-    Public Shared ReadOnly Property ParentWindow As DatabaseWindow
-        Get
-            Return oMainWindow
-        End Get
-    End Property
 #End Region
 
 #Region "Document properties"

@@ -3,6 +3,6 @@ Public Class MaintainPreferenceHeight
     ''' <summary>
     ''' Holds a reference to a parent window and nothing else.
     ''' </summary>
-    Public Property oWindow As ParentWindow
+    Public Property oWindow As DatabaseWindow
 
 End Class

@@ -522,7 +522,7 @@ Partial Public Class NewTimerPopup
             miTimeDaybookLimit = value
             ' Setting the limit also saves it as the user's TimeDayBookLimit setting, so the
             ' getter loads it on a later run.
-            ParentWindow.UpdateUserSettings("TimeDayBookLimit", miTimeDaybookLimit.ToString)
+            DatabaseWindow.UpdateUserSettings("TimeDayBookLimit", miTimeDaybookLimit.ToString)
 
         End Set
     End Property

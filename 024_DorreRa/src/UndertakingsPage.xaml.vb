@@ -789,7 +789,7 @@ Public Class UndertakingsPage
 
         gPreview.Width = nPreviewSize
 
-        MainWindow2.TaskLoadLayout = False
+        DatabaseWindow.TaskLoadLayout = False
     End Sub
 
     Public Sub StoreCasediaryLayout()
