@@ -170,7 +170,8 @@ Class Application
     ''' <summary>
     ''' The settings that the whole program reads from Globals: the accounts system (statement
     ''' IsSAM4) and its functions program, the local sam.ini that other folders are kept in step
-    ''' with, and the accounts defaults of the system configuration (SYSCONFetchConfigurationSettings).
+    ''' with, and the licensed name and accounts defaults of the system configuration
+    ''' (SYSCONFetchConfigurationSettings).
     ''' </summary>
     Private Shared Sub SetSharedSettings()
         Globals.IsSAM4 = (DBCode.ExecuteScalarStayConnected("IsSAM4") = 1)
@@ -186,6 +187,7 @@ Class Application
             DBOControlData.DefaultVAT = oRow("DefaultVAT").ToString.Trim
             DBOControlData.ExcludeVAT = oRow("VatExclude").ToString.Trim
             DBOControlData.DefaultVATCODE = oRow("DefaultVATCode").ToString.Trim
+            Globals.gLicensedName = oRow("LicenseName").ToString.Trim
         End If
     End Sub
 

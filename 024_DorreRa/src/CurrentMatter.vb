@@ -79,6 +79,14 @@ Public Class CurrentMatter
         If oDS IsNot Nothing Then oDS.Dispose()
     End Sub
 
+    ''' <summary>
+    ''' Points the matter search controls (the advanced search that the pages share) at the current
+    ''' handler, whose matters they search; the pages call it as they show a matter list.
+    ''' </summary>
+    Public Shared Sub UpdateSelectControls(ByVal bReload As Boolean)
+        KHWPFMatSearch.AdvancedMatterSearchFmw.msCurrentHandler = CurrentUser.msCurrentHandler
+    End Sub
+
     ''' <summary>The column's text; sDefault where there is no row, no such column or a null.</summary>
     Private Shared Function Value(ByVal oRow As DataRow, ByVal sColumn As String, Optional ByVal sDefault As String = "") As String
         If oRow Is Nothing OrElse Not oRow.Table.Columns.Contains(sColumn) OrElse IsDBNull(oRow(sColumn)) Then Return sDefault

@@ -67,6 +67,11 @@ Partial Public Class Globals
     End Sub
 #End Region
 
+#Region "Licence"
+    ''' <summary>The name the program is licensed to (the system configuration's LicenseName), set at the start.</summary>
+    Public Shared gLicensedName As String
+#End Region
+
 #Region "Logon settings"
     ''' <summary>Hides the logon page's "Link to Windows login" (system setting HideLinkWindowsLogin).</summary>
     Public Shared HideLinkToWindowsLogin As Boolean

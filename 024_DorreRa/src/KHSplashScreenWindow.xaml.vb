@@ -19,6 +19,13 @@ Public Class KHSplashScreenWindow
         progressBar.IsIndeterminate = isIndeterminate
     End Sub
 
+    ''' <summary>The fade-out, a resource of the window.</summary>
+    Private ReadOnly Property board As Media.Animation.Storyboard
+        Get
+            Return CType(Resources("board"), Media.Animation.Storyboard)
+        End Get
+    End Property
+
     Public Sub New()
         InitializeComponent()
         ' Reads the assembly containing this window, which need not be the started application.
