@@ -598,24 +598,6 @@ Partial Public Class Globals
         Next
         Return sSend
     End Function
-    Public Shared Function MakeFieldNameValid(ByVal sOriginal As String) As String
-        ' Empty input gives "novalue". Other characters are dropped, not replaced, so "Client-Ref
-        ' 1" becomes "ClientRef1" and input with no letters or digits gives "".
-        If String.IsNullOrEmpty(sOriginal) Then sOriginal = "novalue"
-        Dim sSend As String = ""
-        For I As Integer = 0 To sOriginal.Length - 1
-            Dim sChar As String = sOriginal.Substring(I, 1)
-            Select Case True
-                Case sChar >= "a" And sChar <= "z"
-                    sSend = sSend & sChar
-                Case sChar >= "A" And sChar <= "Z"
-                    sSend = sSend & sChar
-                Case sChar >= "0" And sChar <= "9"
-                    sSend = sSend & sChar
-            End Select
-        Next
-        Return sSend
-    End Function
     Public Shared Function HashString(ByVal StringToHash As String, ByVal sPrefix As String) As String
         Dim enc As New UTF32Encoding
         ' Every hash depends on sPrefix, CK and UTF-32 encoding. CK must be set before the first

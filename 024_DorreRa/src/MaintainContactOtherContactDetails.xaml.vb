@@ -206,7 +206,7 @@ Public Class MaintainContactOtherContactWindow
         For Each col As GridColumn In Me.dxgContactCategories.Columns
             Try
                 col.AllowFocus = False
-                col.Name = EvlavelData.Globals.MakeFieldNameValid(col.FieldName)
+                col.Name = Globals.MakeFieldNameValid(col.FieldName)
             Catch
             End Try
         Next

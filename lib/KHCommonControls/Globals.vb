@@ -306,4 +306,25 @@ Public Class Globals
         Return lsUseAdobeForPreview
     End Function
 
+    ' Moved down from the program's Globals, so that the lookup control (MyLookupControl), which
+    ' the parts share, reaches it; the program's callers still name it on Globals.
+    Public Shared Function MakeFieldNameValid(ByVal sOriginal As String) As String
+        ' Empty input gives "novalue". Other characters are dropped, not replaced, so "Client-Ref
+        ' 1" becomes "ClientRef1" and input with no letters or digits gives "".
+        If String.IsNullOrEmpty(sOriginal) Then sOriginal = "novalue"
+        Dim sSend As String = ""
+        For I As Integer = 0 To sOriginal.Length - 1
+            Dim sChar As String = sOriginal.Substring(I, 1)
+            Select Case True
+                Case sChar >= "a" And sChar <= "z"
+                    sSend = sSend & sChar
+                Case sChar >= "A" And sChar <= "Z"
+                    sSend = sSend & sChar
+                Case sChar >= "0" And sChar <= "9"
+                    sSend = sSend & sChar
+            End Select
+        Next
+        Return sSend
+    End Function
+
 End Class
