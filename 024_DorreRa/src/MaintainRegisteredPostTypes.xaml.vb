@@ -77,10 +77,10 @@ Partial Public Class MaintainRegisteredPostTypesWindow
         ' The Retired column is shown only while retired entries are listed.
         If cbShowRetired.IsChecked.GetValueOrDefault = True Then
             Me.gcRetired.Visible = True
-            Me.gRPT.ItemsSource = EvlavelData.RegisteredPostType.ListRegisteredPostTypes(True)
+            Me.gRPT.ItemsSource = RegisteredPostType.ListRegisteredPostTypes(True)
         Else
             Me.gcRetired.Visible = False
-            Me.gRPT.ItemsSource = EvlavelData.RegisteredPostType.ListRegisteredPostTypes(False)
+            Me.gRPT.ItemsSource = RegisteredPostType.ListRegisteredPostTypes(False)
         End If
     End Sub
 
@@ -123,7 +123,7 @@ Partial Public Class MaintainRegisteredPostTypesWindow
         ' button.
         If Me.gRPT.SelectedItems IsNot Nothing AndAlso Me.gRPT.SelectedItems.Count = 1 Then
             Dim frm As RegisteredPostTypeDialog
-            Dim oSel As EvlavelData.RegisteredPostType = DirectCast(Me.gRPT.SelectedItem, EvlavelData.RegisteredPostType)
+            Dim oSel As RegisteredPostType = DirectCast(Me.gRPT.SelectedItem, RegisteredPostType)
 
             frm = New RegisteredPostTypeDialog(oSel)
             frm.Owner = Window.GetWindow(Me)
@@ -153,15 +153,15 @@ Partial Public Class MaintainRegisteredPostTypesWindow
             Return
         End If
 
-        Dim oSel As EvlavelData.RegisteredPostType = frm.oSelectedRegisteredPostType
+        Dim oSel As RegisteredPostType = frm.oSelectedRegisteredPostType
         frm = Nothing
         ReloadGrid()
         SelectType(oSel)
     End Sub
-    Private Sub SelectType(ByVal oSel As EvlavelData.RegisteredPostType)
+    Private Sub SelectType(ByVal oSel As RegisteredPostType)
         ' This only works when the grid's source is a List; for any other source type nothing is
         ' selected.
-        Dim oLst As List(Of EvlavelData.RegisteredPostType) = TryCast(Me.gRPT.ItemsSource, List(Of EvlavelData.RegisteredPostType))
+        Dim oLst As List(Of RegisteredPostType) = TryCast(Me.gRPT.ItemsSource, List(Of RegisteredPostType))
         If oLst IsNot Nothing Then
             Dim lngCount As Integer = oLst.Count
             For i As Integer = 0 To lngCount - 1
@@ -205,7 +205,7 @@ Partial Public Class MaintainRegisteredPostTypesWindow
             Me.btnRetire.Visibility = Visibility.Collapsed
             Me.btnReinstate.Visibility = Visibility.Collapsed
         Else
-            Dim orpt As EvlavelData.RegisteredPostType = TryCast(Me.gRPT.SelectedItem, EvlavelData.RegisteredPostType)
+            Dim orpt As RegisteredPostType = TryCast(Me.gRPT.SelectedItem, RegisteredPostType)
             If orpt Is Nothing Then
                 Me.btnEdit.Visibility = Visibility.Collapsed
                 Me.btnDefault.Visibility = Visibility.Collapsed
@@ -237,7 +237,7 @@ Partial Public Class MaintainRegisteredPostTypesWindow
 
     Private Sub btnDefault_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnDefault.Click
         If Me.gRPT.SelectedItems IsNot Nothing AndAlso Me.gRPT.SelectedItems.Count = 1 Then
-            Dim oSel As EvlavelData.RegisteredPostType = TryCast(Me.gRPT.SelectedItem, EvlavelData.RegisteredPostType)
+            Dim oSel As RegisteredPostType = TryCast(Me.gRPT.SelectedItem, RegisteredPostType)
             If oSel IsNot Nothing Then
                 oSel.SetAsDefault = True
                 oSel.Save()
@@ -251,7 +251,7 @@ Partial Public Class MaintainRegisteredPostTypesWindow
 
     Private Sub btnRetire_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnRetire.Click
         If Me.gRPT.SelectedItems IsNot Nothing AndAlso Me.gRPT.SelectedItems.Count = 1 Then
-            Dim oSel As EvlavelData.RegisteredPostType = TryCast(Me.gRPT.SelectedItem, EvlavelData.RegisteredPostType)
+            Dim oSel As RegisteredPostType = TryCast(Me.gRPT.SelectedItem, RegisteredPostType)
             If oSel IsNot Nothing Then
                 oSel.Retired = True
                 oSel.Save()
@@ -265,7 +265,7 @@ Partial Public Class MaintainRegisteredPostTypesWindow
 
     Private Sub btnReinstate_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnReinstate.Click
         If Me.gRPT.SelectedItems IsNot Nothing AndAlso Me.gRPT.SelectedItems.Count = 1 Then
-            Dim oSel As EvlavelData.RegisteredPostType = TryCast(Me.gRPT.SelectedItem, EvlavelData.RegisteredPostType)
+            Dim oSel As RegisteredPostType = TryCast(Me.gRPT.SelectedItem, RegisteredPostType)
             If oSel IsNot Nothing Then
                 oSel.Retired = False
                 oSel.Save()

@@ -65,7 +65,7 @@ Public Class MergeCaseAssociate
                 oDlg.FormHeaderCaption.Text = AssociateLabel + "s With Same Email ID"
             End If
         Catch Ex As Exception
-            EvlaVel.Application.LogHandledError(Ex)
+            Application.LogHandledError(Ex)
         End Try
     End Sub
     Private Sub MergeCasae()
@@ -90,7 +90,7 @@ Public Class MergeCaseAssociate
                 Close()
             End If
         Catch Ex As Exception
-            EvlaVel.Application.LogHandledError(Ex)
+            Application.LogHandledError(Ex)
         End Try
     End Sub
     ''' <summary>
@@ -137,7 +137,7 @@ Public Class MergeCaseAssociate
                 Close()
             End If
         Catch Ex As Exception
-            EvlaVel.Application.LogHandledError(Ex)
+            Application.LogHandledError(Ex)
         End Try
     End Sub
     Private Sub dxgMergeCaseView_RowDoubleClick(sender As Object, e As RowDoubleClickEventArgs) Handles dxgMergeCaseView.RowDoubleClick

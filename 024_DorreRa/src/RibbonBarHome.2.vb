@@ -160,7 +160,7 @@ Partial Public Class RibbonBarHome
             End While
 
         Catch ex As Exception
-            Call EvlavelData.Application.LogHandledError(ex)
+            Call Application.LogHandledError(ex)
         End Try
 
         NewTimerPopup.ReloadDaybookGrid(True)
