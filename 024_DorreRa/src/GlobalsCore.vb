@@ -19,6 +19,8 @@ Partial Public Class Globals
     Private Declare Function SetWindowLong Lib "user32" Alias "SetWindowLongA" (ByVal hWnd As IntPtr, ByVal nIndex As Integer, ByVal dwNewLong As Integer) As Integer
     Private Declare Function SetForegroundWindow Lib "user32" (ByVal hWnd As IntPtr) As Boolean
     Private Declare Function AttachThreadInput Lib "user32" (ByVal idAttach As UInteger, ByVal idAttachTo As UInteger, ByVal fAttach As Boolean) As Boolean
+    ''' <summary>A value of an INI file, written into the lpReturnedString buffer; the count of its characters.</summary>
+    Public Declare Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
     ''' <summary>The network path of a mapped drive ("H:"), written into the lpszRemoteName buffer.</summary>
     Private Declare Function WNetGetConnection Lib "mpr.dll" Alias "WNetGetConnectionA" (ByVal lpszLocalName As String, ByVal lpszRemoteName As String, ByRef cbRemoteName As Integer) As Integer
     ''' <summary>A UNIVERSAL_NAME_INFO (dwInfoLevel 1) for a path on a mapped drive.</summary>
@@ -127,6 +129,8 @@ Partial Public Class Globals
 #Region "Shared by the pages"
     ''' <summary>The narratives offered while typing a diary note; the narrative statements return it.</summary>
     Public Shared dtNarratives As DataTable
+    ''' <summary>Set by the diary item window when its e-mail's subject and attachments are to be updated.</summary>
+    Public Shared UpdateSubjectAndAttachment As Boolean
     ''' <summary>How the task list shows: "GridView" or "CalendarView".</summary>
     Public Shared CurrentTaskViewType As String = "GridView"
 

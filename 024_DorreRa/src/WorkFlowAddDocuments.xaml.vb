@@ -330,7 +330,7 @@ Public Class WorkFlowAddDocumentsDialog
             Dim sDocumentFolder As String = String.Empty
             Dim sDocumentFolderUNC As String = String.Empty
             If Globals.UseAzureBlobStorage = True Then
-                sDocumentFolder = IO.Path.Combine(KeyhouseDocGenFolderPath, _CasePlan)
+                sDocumentFolder = IO.Path.Combine(EvlavelDocGenFolderPath, _CasePlan)
                 sDocumentFolderUNC = sDocumentFolder
 
                 If NetworkSecurity.DirectoryExists(sDocumentFolder) = False Then
@@ -529,8 +529,8 @@ Public Class WorkFlowAddDocumentsDialog
         Dim sUNCDocGenFolderFilePath As String = String.Empty
         Dim sNewStoredFilePath As String = String.Empty
         If Globals.UseAzureBlobStorage = True Then
-            sUNCDocGenFolderFilePath = IO.Path.Combine(KeyhouseDocGenFolderPath, _CasePlan, IO.Path.GetFileName(sTempFilePath))
-            sNewStoredFilePath = IO.Path.Combine(KeyhouseDocGenFolderPath, _CasePlan, IO.Path.GetFileName(sTempFilePath))
+            sUNCDocGenFolderFilePath = IO.Path.Combine(EvlavelDocGenFolderPath, _CasePlan, IO.Path.GetFileName(sTempFilePath))
+            sNewStoredFilePath = IO.Path.Combine(EvlavelDocGenFolderPath, _CasePlan, IO.Path.GetFileName(sTempFilePath))
         Else
             sUNCDocGenFolderFilePath = IO.Path.Combine(PrecedentFolder, _CasePlan, IO.Path.GetFileName(sTempFilePath))
             sNewStoredFilePath = IO.Path.Combine(PrecedentFolderUNC, _CasePlan, IO.Path.GetFileName(sTempFilePath))
@@ -615,8 +615,8 @@ Public Class WorkFlowAddDocumentsDialog
         Dim sDocumentFolderUNC As String = String.Empty
         Dim sDocumentFolderForSearchUNC As String = String.Empty
         If Globals.UseAzureBlobStorage = True Then
-            sDocumentFolder = IO.Path.Combine(KeyhouseDocGenFolderPath, _CasePlan)
-            sDocumentFolderUNC = IO.Path.Combine(KeyhouseDocGenFolderPath, _CasePlan)
+            sDocumentFolder = IO.Path.Combine(EvlavelDocGenFolderPath, _CasePlan)
+            sDocumentFolderUNC = IO.Path.Combine(EvlavelDocGenFolderPath, _CasePlan)
 
             sDocumentFolderForSearchUNC = IO.Path.Combine(PrecedentFolder, _CasePlan)
         Else

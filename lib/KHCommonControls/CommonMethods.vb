@@ -26,7 +26,7 @@ Public Class CommonMethods
         Return KeyValue
     End Function
 
-    Public Shared Function GetSystemSettingsBool(ByVal Keyname As String, ByVal bDefault As Boolean) As Boolean
+    Public Shared Function GetSystemSettingsBool(ByVal Keyname As String, Optional ByVal bDefault As Boolean = False) As Boolean
         Dim Keyvalue As Boolean = bDefault
         Dim oDT As DataTable = Nothing
         Dim oParams As OleDb.OleDbParameter()
