@@ -46,20 +46,20 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
         InitializeComponent()
 
         ' Set tooltips
-        bAddCaseButton.ToolTip = "Setup new " & DorreRa.CaseLabel & " plan/type"
+        bAddCaseButton.ToolTip = "Setup new " & Globals.CaseLabel & " plan/type"
 
-        bChangeCaseButton.ToolTip = "Change " & DorreRa.CaseLabel & " plan/type"
+        bChangeCaseButton.ToolTip = "Change " & Globals.CaseLabel & " plan/type"
 
-        bCopyCaseButton.ToolTip = "Copy " & DorreRa.CaseLabel & " plan/type"
+        bCopyCaseButton.ToolTip = "Copy " & Globals.CaseLabel & " plan/type"
 
-        bPasteCaseButton.ToolTip = "Paste " & DorreRa.CaseLabel & " plan/type"
+        bPasteCaseButton.ToolTip = "Paste " & Globals.CaseLabel & " plan/type"
 
-        ChkRetired.ToolTip = "Click here to show retired " & DorreRa.CaseLabel & " plans in the list"
+        ChkRetired.ToolTip = "Click here to show retired " & Globals.CaseLabel & " plans in the list"
 
-        barReport.ToolTip = "Report the selected " & DorreRa.CaseLabel & " plan"
-        barPrintAction.ToolTip = "Print the selected " & DorreRa.CaseLabel & " plan"
-        barImport.ToolTip = "Import " & DorreRa.CaseLabel & " plan"
-        barExport.ToolTip = "Export " & DorreRa.CaseLabel & " plan"
+        barReport.ToolTip = "Report the selected " & Globals.CaseLabel & " plan"
+        barPrintAction.ToolTip = "Print the selected " & Globals.CaseLabel & " plan"
+        barImport.ToolTip = "Import " & Globals.CaseLabel & " plan"
+        barExport.ToolTip = "Export " & Globals.CaseLabel & " plan"
         dfControl.DefaultRootName = DorreRa.DocFolderDefaultRootName
         LoadCaseTypeLookup()
     End Sub
@@ -239,20 +239,20 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
                 If OpenFile.FileName = "" Then
                     Dim customButtons As New List(Of String)
                     customButtons.Add(KHSkin.GetResourceString("OkButton"))
-                    ShowMessage(Me, "Please select the file", GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
+                    ShowMessage(Me, "Please select the file", GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
                     Exit Sub
                 End If
                 Dim oInfo As New System.IO.FileInfo(OpenFile.FileName)
                 If oInfo.Extension.ToString.ToLower <> ".zip" Then
                     Dim customButtons As New List(Of String)
                     customButtons.Add(KHSkin.GetResourceString("OkButton"))
-                    ShowMessage(Me, "Please Choose appropriate file", GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
+                    ShowMessage(Me, "Please Choose appropriate file", GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
                     Exit Sub
                 End If
                 If Not oInfo.Exists Then
                     Dim customButtons As New List(Of String)
                     customButtons.Add(KHSkin.GetResourceString("OkButton"))
-                    ShowMessage(Me, "File not found", GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
+                    ShowMessage(Me, "File not found", GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
                     Exit Sub
                 End If
             End If
@@ -290,7 +290,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
             If Not NetworkSecurity.FileExists(targetDir & "/files" & "/ExportCaseWorkFlow.xml") Then
                 Dim customButtons As New List(Of String)
                 customButtons.Add(KHSkin.GetResourceString("OkButton"))
-                ShowMessage(Me, "Please Choose appropriate file", GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
+                ShowMessage(Me, "Please Choose appropriate file", GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
                 Exit Sub
             End If
             oDataSet.ReadXml(targetDir & "/files" & "/ExportCaseWorkFlow.xml")
@@ -623,7 +623,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
             If rowsaffected <= 0 Then
                 Dim custombuttons As New List(Of String)
                 custombuttons.Add(KHSkin.GetResourceString("OkButton"))
-                ShowMessage(Window.GetWindow(Me), GetResourceString("CaseTypeExists", "", DorreRa.CaseLabel), GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, custombuttons, Nothing, 1)
+                ShowMessage(Window.GetWindow(Me), GetResourceString("CaseTypeExists", "", Globals.CaseLabel), GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, custombuttons, Nothing, 1)
             End If
 
             LoadCaseTypeLookup()
@@ -894,7 +894,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
 
             Dim customButtons As New List(Of String)
             customButtons.Add(KHSkin.GetResourceString("OkButton"))
-            ShowMessage(Window.GetWindow(Me), GetResourceString("CasePlan", DorreRa.CaseLabel), GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
+            ShowMessage(Window.GetWindow(Me), GetResourceString("CasePlan", Globals.CaseLabel), GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
             Exit Sub
         Else
             ' The copied plan code is kept on moCurrentAction rather than in this window, so it
@@ -908,7 +908,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
         If oMainWindow.moCurrentAction.Caseworkflow = "" Then
             Dim customButtons As New List(Of String)
             customButtons.Add(KHSkin.GetResourceString("OkButton"))
-            ShowMessage(Window.GetWindow(Me), GetResourceString("CasePlan", DorreRa.CaseLabel), GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
+            ShowMessage(Window.GetWindow(Me), GetResourceString("CasePlan", Globals.CaseLabel), GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
             Exit Sub
         Else
             PopupCasePlan.IsOpen = True
@@ -921,13 +921,13 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
             If String.IsNullOrEmpty(txtCasePlan.Text.Trim) Then
                 Dim customButtons As New List(Of String)
                 customButtons.Add(KHSkin.GetResourceString("OkButton"))
-                ShowMessage(Window.GetWindow(Me), GetResourceString("EnterCode"), GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
+                ShowMessage(Window.GetWindow(Me), GetResourceString("EnterCode"), GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
                 Exit Sub
             End If
             If String.IsNullOrEmpty(txtDescription.Text.Trim) Then
                 Dim customButtons As New List(Of String)
                 customButtons.Add(KHSkin.GetResourceString("OkButton"))
-                ShowMessage(Window.GetWindow(Me), GetResourceString("EnterDescription"), GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
+                ShowMessage(Window.GetWindow(Me), GetResourceString("EnterDescription"), GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
                 Exit Sub
             End If
             Dim oOutParam As New System.Data.OleDb.OleDbParameter("@Result", 0)
@@ -955,12 +955,12 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
             If oOutParam.Value = 0 Then
                 Dim customButtons As New List(Of String)
                 customButtons.Add(KHSkin.GetResourceString("OkButton"))
-                ShowMessage(Window.GetWindow(Me), GetResourceString("CaseTypeExists", txtCasePlan.Text.Trim, DorreRa.CaseLabel), GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
+                ShowMessage(Window.GetWindow(Me), GetResourceString("CaseTypeExists", txtCasePlan.Text.Trim, Globals.CaseLabel), GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
                 Exit Sub
             ElseIf oOutParam.Value = 2 Then
                 Dim customButtons As New List(Of String)
                 customButtons.Add(KHSkin.GetResourceString("OkButton"))
-                ShowMessage(Window.GetWindow(Me), GetResourceString("ActionCountExceed"), GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Critical, customButtons, Nothing, 1)
+                ShowMessage(Window.GetWindow(Me), GetResourceString("ActionCountExceed"), GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Critical, customButtons, Nothing, 1)
                 Exit Sub
             End If
             ' The plan rows are already copied in the database at this point. A missing source
@@ -971,7 +971,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
                     If Not NetworkSecurity.FileExists(oRow("OldDocumentPath")) Then
                         Dim customButtons As New List(Of String)
                         customButtons.Add(KHSkin.GetResourceString("OkButton"))
-                        ShowMessage(Window.GetWindow(Me), GetResourceString("FileNotFoundWithPath", CStr(oRow("OldDocumentPath"))), GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
+                        ShowMessage(Window.GetWindow(Me), GetResourceString("FileNotFoundWithPath", CStr(oRow("OldDocumentPath"))), GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
                     Else
                         Dim strNewFolder As String = oRow("NewDocumentFolder").ToString.Trim
                         Dim strNewDoc As String = oRow("NewDocumentPath").ToString.Trim
