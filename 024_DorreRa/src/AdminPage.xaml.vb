@@ -5,7 +5,6 @@ Imports System.Windows.Input
 Imports DevExpress.Xpf.Grid
 Imports DorreRa.Globals
 Imports KHSkins.KHSkin
-Imports DorreRa.ResCode
 
 ''' <summary>
 ''' Staff-user administration page: lists handlers with their decoded Active and Supervisor flags
@@ -76,7 +75,7 @@ Public Class AdminPage
         Dim oTable As DataTable = Nothing
         Dim oGroupRow As DataRow = Nothing
         Dim nCount As Integer = 0
-        m_oME = GetWindow(Me)
+        m_oME = Window.GetWindow(Me)
 
         oTable = FillDataSetWithoutTransactionStayConnected("GetHandlerActivations").Tables(0)
         ' Columns are made writable because the decoded text overwrites the fetched values in
@@ -202,7 +201,7 @@ Public Class AdminPage
             sActive = HashString(oRow.Item("Active"), oRow.Item("HandlerCode"))
             Dim oResponses As New List(Of String)
             oResponses.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
-            If CheckPasswordStandard(popResetHandlerPasswordPB.Password) = True Then
+            If CommonMethods.CheckPasswordStandard(popResetHandlerPasswordPB.Password) = True Then
                 ' A result of -1 is reported as a recently used password; any other result counts
                 ' as success.
                 If ExecuteNonQueryStayConnected("ChangeHandlerActivation", oRow.Item("HandlerCode"), sActive, sPword, "") = -1 Then
@@ -244,7 +243,7 @@ Public Class AdminPage
                         oChkBox.IsChecked = True
                         Dim oResponses As New List(Of String)
                         oResponses.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
-                        Dim nResponse = ShowMessage(GetWindow(Me), GetResourceString("SupervisorIsAlwaysAuthorised", mnLastErrorCode.ToString(), msLastError), GetResourceString("SupervisorIsAlwaysAuthorisedHeader"), MessageDialog.IconType.Information, oResponses, Nothing, 1)
+                        Dim nResponse = ShowMessage(Window.GetWindow(Me), GetResourceString("SupervisorIsAlwaysAuthorised", mnLastErrorCode.ToString(), msLastError), GetResourceString("SupervisorIsAlwaysAuthorisedHeader"), MessageDialog.IconType.Information, oResponses, Nothing, 1)
 
                         Return
 
@@ -475,7 +474,7 @@ Public Class AdminPage
                 Dim oResponses As New List(Of String)
                 oResponses.Add(GetResourceString("AdminLogonResetHeader"))
                 oResponses.Add(KHSkins.KHSkin.GetResourceString("CancelButton"))
-                Dim nResponse = ShowMessage(GetWindow(Me), GetResourceString("AdminLogonReset2"), GetResourceString("AdminLogonResetHeader"), MessageDialog.IconType.Exclamation, oResponses, Nothing, 2)
+                Dim nResponse = ShowMessage(Window.GetWindow(Me), GetResourceString("AdminLogonReset2"), GetResourceString("AdminLogonResetHeader"), MessageDialog.IconType.Exclamation, oResponses, Nothing, 2)
                 ' Only the first response goes ahead; 0 or 2 (Cancel) leave the ADM logon
                 ' untouched.
                 If nResponse = 0 OrElse nResponse = 2 Then Exit Sub
@@ -484,13 +483,13 @@ Public Class AdminPage
                 ' and close down now
                 oResponses = New List(Of String)
                 oResponses.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
-                nResponse = ShowMessage(GetWindow(Me), GetResourceString("AdminLogonReset3"), GetResourceString("AdminLogonResetHeader"), MessageDialog.IconType.Information, oResponses, Nothing, 1)
+                nResponse = ShowMessage(Window.GetWindow(Me), GetResourceString("AdminLogonReset3"), GetResourceString("AdminLogonResetHeader"), MessageDialog.IconType.Information, oResponses, Nothing, 1)
                 ' Once the ADM logon is deleted the application shuts down. The flag is raised
                 ' before the connection and the window are closed.
                 ClosingDown = True
 
                 CloseDBConnection()
-                GetWindow(Me).Close()
+                Window.GetWindow(Me).Close()
             End If
         End If
     End Sub

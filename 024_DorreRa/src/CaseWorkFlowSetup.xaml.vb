@@ -46,21 +46,21 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
         InitializeComponent()
 
         ' Set tooltips
-        bAddCaseButton.ToolTip = "Setup new " & DorreRa.CaseLabel & " plan/type"
+        bAddCaseButton.ToolTip = "Setup new " & Globals.CaseLabel & " plan/type"
 
-        bChangeCaseButton.ToolTip = "Change " & DorreRa.CaseLabel & " plan/type"
+        bChangeCaseButton.ToolTip = "Change " & Globals.CaseLabel & " plan/type"
 
-        bCopyCaseButton.ToolTip = "Copy " & DorreRa.CaseLabel & " plan/type"
+        bCopyCaseButton.ToolTip = "Copy " & Globals.CaseLabel & " plan/type"
 
-        bPasteCaseButton.ToolTip = "Paste " & DorreRa.CaseLabel & " plan/type"
+        bPasteCaseButton.ToolTip = "Paste " & Globals.CaseLabel & " plan/type"
 
-        ChkRetired.ToolTip = "Click here to show retired " & DorreRa.CaseLabel & " plans in the list"
+        ChkRetired.ToolTip = "Click here to show retired " & Globals.CaseLabel & " plans in the list"
 
-        barReport.ToolTip = "Report the selected " & DorreRa.CaseLabel & " plan"
-        barPrintAction.ToolTip = "Print the selected " & DorreRa.CaseLabel & " plan"
-        barImport.ToolTip = "Import " & DorreRa.CaseLabel & " plan"
-        barExport.ToolTip = "Export " & DorreRa.CaseLabel & " plan"
-        dfControl.DefaultRootName = DorreRa.DocFolderDefaultRootName
+        barReport.ToolTip = "Report the selected " & Globals.CaseLabel & " plan"
+        barPrintAction.ToolTip = "Print the selected " & Globals.CaseLabel & " plan"
+        barImport.ToolTip = "Import " & Globals.CaseLabel & " plan"
+        barExport.ToolTip = "Export " & Globals.CaseLabel & " plan"
+        dfControl.DefaultRootName = Globals.DocFolderDefaultRootName
         LoadCaseTypeLookup()
     End Sub
 #End Region
@@ -89,7 +89,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
             ' Removal follows the same rule, so the two must stay paired.
             Dim hWnd As IntPtr = New System.Windows.Interop.WindowInteropHelper(Me).Handle
             If hWnd <> IntPtr.Zero Then
-                System.Windows.Interop.HwndSource.FromHwnd(hWnd).RemoveHook(New System.Windows.Interop.HwndSourceHook(AddressOf DorreRa.WndProc))
+                System.Windows.Interop.HwndSource.FromHwnd(hWnd).RemoveHook(New System.Windows.Interop.HwndSourceHook(AddressOf Globals.WndProc))
             End If
         End If
     End Sub
@@ -109,7 +109,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
             WorkType = dxlookupCaseTypes.EditValue
 
             If Not WorkType Is Nothing Then
-                dfControl.DefaultRootName = DorreRa.DocFolderDefaultRootName
+                dfControl.DefaultRootName = Globals.DocFolderDefaultRootName
                 dfControl.MaintenanceMode = KHDocFolderTree.DocFolderMaintenanceMode.CASEPLAN
                 ' Folder id 0 together with the plan code as key makes the control load the plan's
                 ' tree through GetTreeView.
@@ -123,7 +123,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
                 Else
                     mbDocFoldersLoaded = False
                 End If
-                If DorreRa.UseDocFolders Then tiDocFolders.Visibility = System.Windows.Visibility.Visible
+                If Globals.UseDocFolders Then tiDocFolders.Visibility = System.Windows.Visibility.Visible
             End If
 
         End If
@@ -239,20 +239,20 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
                 If OpenFile.FileName = "" Then
                     Dim customButtons As New List(Of String)
                     customButtons.Add(KHSkin.GetResourceString("OkButton"))
-                    ShowMessage(Me, "Please select the file", GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
+                    ShowMessage(Me, "Please select the file", GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
                     Exit Sub
                 End If
                 Dim oInfo As New System.IO.FileInfo(OpenFile.FileName)
                 If oInfo.Extension.ToString.ToLower <> ".zip" Then
                     Dim customButtons As New List(Of String)
                     customButtons.Add(KHSkin.GetResourceString("OkButton"))
-                    ShowMessage(Me, "Please Choose appropriate file", GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
+                    ShowMessage(Me, "Please Choose appropriate file", GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
                     Exit Sub
                 End If
                 If Not oInfo.Exists Then
                     Dim customButtons As New List(Of String)
                     customButtons.Add(KHSkin.GetResourceString("OkButton"))
-                    ShowMessage(Me, "File not found", GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
+                    ShowMessage(Me, "File not found", GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
                     Exit Sub
                 End If
             End If
@@ -260,7 +260,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
             ' Import and export share this temp folder and empty it before use, so files left by
             ' an earlier run are not mixed into this one. If creating or clearing it fails, the
             ' path is left empty.
-            Dim sExtractPath As String = DorreRa.EvlavelTempFolderPath
+            Dim sExtractPath As String = Globals.EvlavelTempFolderPath
             sExtractPath = IO.Path.Combine(sExtractPath, "CaseWorkFlowExport")
             Try
                 If Not NetworkSecurity.DirectoryExists(sExtractPath) Then NetworkSecurity.DirectoryCreate(sExtractPath)
@@ -290,7 +290,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
             If Not NetworkSecurity.FileExists(targetDir & "/files" & "/ExportCaseWorkFlow.xml") Then
                 Dim customButtons As New List(Of String)
                 customButtons.Add(KHSkin.GetResourceString("OkButton"))
-                ShowMessage(Me, "Please Choose appropriate file", GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
+                ShowMessage(Me, "Please Choose appropriate file", GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
                 Exit Sub
             End If
             oDataSet.ReadXml(targetDir & "/files" & "/ExportCaseWorkFlow.xml")
@@ -383,7 +383,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
             oDataSet.WriteXml("ExportCaseWorkFlow.xml", System.Data.XmlWriteMode.WriteSchema)
             Dim rows As DataRow() = oDataSet.Tables(0).Select("WKCODE='" & dxlookupCaseTypes.EditValue.ToString().Replace("'", "''") & "'")
             Using zip As ZipFile = New ZipFile
-                Dim sExportFilePath As String = DorreRa.EvlavelTempFolderPath
+                Dim sExportFilePath As String = Globals.EvlavelTempFolderPath
                 sExportFilePath = IO.Path.Combine(sExportFilePath, "CaseWorkFlowExport")
                 Try
                     If Not NetworkSecurity.DirectoryExists(sExportFilePath) Then NetworkSecurity.DirectoryCreate(sExportFilePath)
@@ -425,10 +425,10 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
                                     ' The UNC precedent root is tried before the local one, and
                                     ' both matches ignore case. A path under neither root yields
                                     ' no file name, so that template is left out of the package.
-                                    If strPrecedentFilePath.ToLower.IndexOf(DorreRa.PrecedentFolderUNC.ToLower) = 0 Then
-                                        strPrecedentPathBase = DorreRa.PrecedentFolderUNC
-                                    ElseIf strPrecedentFilePath.ToLower.IndexOf(DorreRa.PrecedentFolder.ToLower) = 0 Then
-                                        strPrecedentPathBase = DorreRa.PrecedentFolder
+                                    If strPrecedentFilePath.ToLower.IndexOf(Globals.PrecedentFolderUNC.ToLower) = 0 Then
+                                        strPrecedentPathBase = Globals.PrecedentFolderUNC
+                                    ElseIf strPrecedentFilePath.ToLower.IndexOf(Globals.PrecedentFolder.ToLower) = 0 Then
+                                        strPrecedentPathBase = Globals.PrecedentFolder
                                     End If
                                     If Not String.IsNullOrEmpty(strPrecedentPathBase) Then
                                         ' The root is stripped to get a relative name. Example:
@@ -445,17 +445,17 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
                                         ' existence, downloaded into the temp folder under its
                                         ' relative name, and zipped from that copy. A failure at
                                         ' either step leaves that template out without a message.
-                                        If DorreRa.UseAzureBlobStorage = True Then
+                                        If Globals.UseAzureBlobStorage = True Then
                                             Dim oDocCheckResult As KHAzureFunctions.AzureResult = Nothing
                                             Try
-                                                oDocCheckResult = KHAzureFunctions.AzureFunctions.DocumentExistsInAzure(strPrecedentFileName, DorreRa.AzureBlobStorageTemplatesFolder)
+                                                oDocCheckResult = KHAzureFunctions.AzureFunctions.DocumentExistsInAzure(strPrecedentFileName, Globals.AzureBlobStorageTemplatesFolder)
                                             Catch
                                             End Try
                                             If oDocCheckResult IsNot Nothing Then
                                                 If oDocCheckResult.ErrorCode = KHAzureFunctions.AzureResult.AzureResultCode.Success Then
                                                     oDocCheckResult = Nothing
                                                     Try
-                                                        oDocCheckResult = KHAzureFunctions.AzureFunctions.DownloadDocumentFromAzure(strPrecedentFileName, DorreRa.AzureBlobStorageTemplatesFolder, sExportFilePath, strPrecedentFileName)
+                                                        oDocCheckResult = KHAzureFunctions.AzureFunctions.DownloadDocumentFromAzure(strPrecedentFileName, Globals.AzureBlobStorageTemplatesFolder, sExportFilePath, strPrecedentFileName)
                                                     Catch
                                                     End Try
                                                 Else
@@ -483,7 +483,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
 
                                             ' Without blob storage, files are read through the UNC
                                             ' root, even when FILEPATH began with the local root.
-                                            zip.AddFile(IO.Path.Combine(DorreRa.PrecedentFolderUNC, strPrecedentFileName), strRelativeFolderPath)
+                                            zip.AddFile(IO.Path.Combine(Globals.PrecedentFolderUNC, strPrecedentFileName), strRelativeFolderPath)
                                         End If
                                     End If
                                 End If
@@ -623,7 +623,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
             If rowsaffected <= 0 Then
                 Dim custombuttons As New List(Of String)
                 custombuttons.Add(KHSkin.GetResourceString("OkButton"))
-                ShowMessage(Window.GetWindow(Me), GetResourceString("CaseTypeExists", "", DorreRa.CaseLabel), GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, custombuttons, Nothing, 1)
+                ShowMessage(Window.GetWindow(Me), GetResourceString("CaseTypeExists", "", Globals.CaseLabel), GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, custombuttons, Nothing, 1)
             End If
 
             LoadCaseTypeLookup()
@@ -774,7 +774,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
                                 BusyOrNot.SetBusy()
                                 ' The five-second pause spaces out shell print jobs, and it blocks
                                 ' this window while it waits.
-                                Threading.Thread.Sleep(5000)
+                                System.Threading.Thread.Sleep(5000)
                         End Select
 
                     End If
@@ -894,7 +894,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
 
             Dim customButtons As New List(Of String)
             customButtons.Add(KHSkin.GetResourceString("OkButton"))
-            ShowMessage(Window.GetWindow(Me), GetResourceString("CasePlan", DorreRa.CaseLabel), GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
+            ShowMessage(Window.GetWindow(Me), GetResourceString("CasePlan", Globals.CaseLabel), GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
             Exit Sub
         Else
             ' The copied plan code is kept on moCurrentAction rather than in this window, so it
@@ -908,7 +908,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
         If oMainWindow.moCurrentAction.Caseworkflow = "" Then
             Dim customButtons As New List(Of String)
             customButtons.Add(KHSkin.GetResourceString("OkButton"))
-            ShowMessage(Window.GetWindow(Me), GetResourceString("CasePlan", DorreRa.CaseLabel), GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
+            ShowMessage(Window.GetWindow(Me), GetResourceString("CasePlan", Globals.CaseLabel), GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
             Exit Sub
         Else
             PopupCasePlan.IsOpen = True
@@ -921,13 +921,13 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
             If String.IsNullOrEmpty(txtCasePlan.Text.Trim) Then
                 Dim customButtons As New List(Of String)
                 customButtons.Add(KHSkin.GetResourceString("OkButton"))
-                ShowMessage(Window.GetWindow(Me), GetResourceString("EnterCode"), GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
+                ShowMessage(Window.GetWindow(Me), GetResourceString("EnterCode"), GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
                 Exit Sub
             End If
             If String.IsNullOrEmpty(txtDescription.Text.Trim) Then
                 Dim customButtons As New List(Of String)
                 customButtons.Add(KHSkin.GetResourceString("OkButton"))
-                ShowMessage(Window.GetWindow(Me), GetResourceString("EnterDescription"), GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
+                ShowMessage(Window.GetWindow(Me), GetResourceString("EnterDescription"), GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
                 Exit Sub
             End If
             Dim oOutParam As New System.Data.OleDb.OleDbParameter("@Result", 0)
@@ -955,12 +955,12 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
             If oOutParam.Value = 0 Then
                 Dim customButtons As New List(Of String)
                 customButtons.Add(KHSkin.GetResourceString("OkButton"))
-                ShowMessage(Window.GetWindow(Me), GetResourceString("CaseTypeExists", txtCasePlan.Text.Trim, DorreRa.CaseLabel), GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
+                ShowMessage(Window.GetWindow(Me), GetResourceString("CaseTypeExists", txtCasePlan.Text.Trim, Globals.CaseLabel), GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
                 Exit Sub
             ElseIf oOutParam.Value = 2 Then
                 Dim customButtons As New List(Of String)
                 customButtons.Add(KHSkin.GetResourceString("OkButton"))
-                ShowMessage(Window.GetWindow(Me), GetResourceString("ActionCountExceed"), GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Critical, customButtons, Nothing, 1)
+                ShowMessage(Window.GetWindow(Me), GetResourceString("ActionCountExceed"), GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Critical, customButtons, Nothing, 1)
                 Exit Sub
             End If
             ' The plan rows are already copied in the database at this point. A missing source
@@ -971,7 +971,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
                     If Not NetworkSecurity.FileExists(oRow("OldDocumentPath")) Then
                         Dim customButtons As New List(Of String)
                         customButtons.Add(KHSkin.GetResourceString("OkButton"))
-                        ShowMessage(Window.GetWindow(Me), GetResourceString("FileNotFoundWithPath", CStr(oRow("OldDocumentPath"))), GetResourceString("CaseActionFlow", DorreRa.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
+                        ShowMessage(Window.GetWindow(Me), GetResourceString("FileNotFoundWithPath", CStr(oRow("OldDocumentPath"))), GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
                     Else
                         Dim strNewFolder As String = oRow("NewDocumentFolder").ToString.Trim
                         Dim strNewDoc As String = oRow("NewDocumentPath").ToString.Trim
@@ -1334,11 +1334,11 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
     End Sub
 
     Private Sub dfControl_GetFolderIcon(nID As Integer, ByRef oImg() As Byte) Handles dfControl.GetFolderIcon
-        DorreRa.GetFolderIcon(nID, oImg)
+        Globals.GetFolderIcon(nID, oImg)
     End Sub
 
     Private Sub dfControl_StoreFolderIcon(oImg() As Byte, ByRef NewId As Integer) Handles dfControl.StoreFolderIcon
-        DorreRa.StoreFolderIcon(oImg, NewId)
+        Globals.StoreFolderIcon(oImg, NewId)
     End Sub
 
     Private Sub dfControl_GetTreeView(MaintenanceMode As KHDocFolderTree.DocFolderMaintenanceMode, sKey As String, iFolderID As Integer, ByRef oDS As DataSet) Handles dfControl.GetTreeView
@@ -1420,7 +1420,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
         ' Hook the wndproc for our form
         If System.Diagnostics.Debugger.IsAttached = False Then
             Dim windowSource As System.Windows.Interop.HwndSource = System.Windows.Interop.HwndSource.FromHwnd(New System.Windows.Interop.WindowInteropHelper(Me).Handle)
-            windowSource.AddHook(New System.Windows.Interop.HwndSourceHook(AddressOf DorreRa.WndProc))
+            windowSource.AddHook(New System.Windows.Interop.HwndSourceHook(AddressOf Globals.WndProc))
             windowSource = Nothing
         End If
     End Sub

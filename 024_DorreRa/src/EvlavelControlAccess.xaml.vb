@@ -20,10 +20,10 @@ Public Class EvlavelControlAccessDialog
       For colCount = 0 To numCols - 1
         Dim col As DevExpress.Xpf.Grid.GridColumn = New DevExpress.Xpf.Grid.GridColumn()
         col.UnboundType = DevExpress.Data.UnboundColumnType.Boolean
-        col.Header = item.Item(colCount)
-        Dim oFont As Drawing.Font = Nothing
-        Dim oFontStyle As Drawing.FontStyle = Drawing.FontStyle.Regular
-        oFont = New Drawing.Font(KHSkins.KHSkin.FontFamily, KHSkins.KHSkin.DefaultFontSize, oFontStyle)
+        col.Header = item(colCount)
+        Dim oFont As System.Drawing.Font = Nothing
+        Dim oFontStyle As System.Drawing.FontStyle = System.Drawing.FontStyle.Regular
+        oFont = New System.Drawing.Font(KHSkins.KHSkin.FontFamily, KHSkins.KHSkin.DefaultFontSize, oFontStyle)
         Dim textSize = System.Windows.Forms.TextRenderer.MeasureText(CType(col.Header, String), oFont)
         ' Width is the header text width plus 50 px of room for the check box and padding. For
         ' example, a 60 px header gives a 110 px column.
@@ -199,7 +199,7 @@ Public Class EvlavelControlAccessDialog
             ' Landscape B4, fitted to one page width, so all rights columns stay on one page
             ' across.
             printableControlLink.Landscape = True
-            printableControlLink.PaperKind = Drawing.Printing.PaperKind.B4
+            printableControlLink.PaperKind = System.Drawing.Printing.PaperKind.B4
             printableControlLink.PrintingSystem.Document.AutoFitToPagesWidth = 1
             printableControlLink.CreateDocument()
             printableControlLink.ExportToPdf(fileName)
@@ -208,7 +208,7 @@ Public Class EvlavelControlAccessDialog
           Case 2 'RTF
             Dim printableControlLink = New DevExpress.Xpf.Printing.PrintableControlLink(Me.gKHControlAccessView)
             printableControlLink.Landscape = True
-            printableControlLink.PaperKind = Drawing.Printing.PaperKind.B4
+            printableControlLink.PaperKind = System.Drawing.Printing.PaperKind.B4
             printableControlLink.PrintingSystem.Document.AutoFitToPagesWidth = 1
             printableControlLink.CreateDocument()
             printableControlLink.ExportToRtf(fileName)
@@ -219,14 +219,14 @@ Public Class EvlavelControlAccessDialog
             If ext(ext.Length - 1) = "xls" Then
               Dim printableControlLink = New DevExpress.Xpf.Printing.PrintableControlLink(Me.gKHControlAccessView)
               printableControlLink.Landscape = True
-              printableControlLink.PaperKind = Drawing.Printing.PaperKind.B4
+              printableControlLink.PaperKind = System.Drawing.Printing.PaperKind.B4
               printableControlLink.PrintingSystem.Document.AutoFitToPagesWidth = 1
               printableControlLink.CreateDocument()
               printableControlLink.ExportToXls(fileName)
             Else
               Dim printableControlLink = New DevExpress.Xpf.Printing.PrintableControlLink(Me.gKHControlAccessView)
               printableControlLink.Landscape = True
-              printableControlLink.PaperKind = Drawing.Printing.PaperKind.B4
+              printableControlLink.PaperKind = System.Drawing.Printing.PaperKind.B4
               printableControlLink.PrintingSystem.Document.AutoFitToPagesWidth = 1
               printableControlLink.CreateDocument()
               printableControlLink.ExportToXlsx(fileName)

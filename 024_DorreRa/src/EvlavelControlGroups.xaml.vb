@@ -372,7 +372,7 @@ Public Class EvlavelControlGroupItem
 
         Dim ds As DataSet = Nothing
         Try
-            ds = DBCode.FillDataSetStayConnected("EditCtlGroup", {Me.id, lsGroupName, liLock})
+            ds = DBCode.FillDataSetStayConnected("EditCtlGroup", New String() {Me.id, lsGroupName, liLock})
         Catch
         End Try
         If ds IsNot Nothing Then

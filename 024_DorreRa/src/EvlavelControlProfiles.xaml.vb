@@ -122,7 +122,7 @@ Public Class EvlavelControlProfilesDialog
         Dim iVal As Integer = If(e.Value, 0, 1)
         ' This runs on CellValueChanging, so the database is written as soon as the box is
         ' clicked, before the edit is committed. It makes one call per toggle.
-        DBCode.ExecuteNonQueryStayConnected("UpdateKHProfileGroupMembership", {oRow.ProfileID, e.Column.Header, iVal})
+        DBCode.ExecuteNonQueryStayConnected("UpdateKHProfileGroupMembership", New String() {oRow.ProfileID, e.Column.Header, iVal})
     End Sub
 
     Private Sub btnAddProfile_Click(sender As Object, e As RoutedEventArgs) Handles btnAddProfileButton.Click
@@ -169,7 +169,7 @@ Public Class EvlavelControlProfilesDialog
                         If oItem IsNot Nothing Then
                             ' One delete call per selected profile, then both lists are reloaded
                             ' once after the loop.
-                            DBCode.ExecuteNonQueryStayConnected("DeleteKHCtlProfile", {oItem.ProfileID})
+                            DBCode.ExecuteNonQueryStayConnected("DeleteKHCtlProfile", New String() {oItem.ProfileID})
                         End If
                     Next
                     gKHControlProfileGrid.ItemsSource = EvlavelControlProfileItem.ListHandlerControlProfileList()
@@ -207,7 +207,7 @@ Public Class EvlavelControlProfilesDialog
                 If oHandler IsNot Nothing Then
                     ' REPLACE is the mode passed here. Apply sends APPLY through the same
                     ' procedure with the same arguments.
-                    DBCode.ExecuteNonQueryStayConnected("KHCtlAddHandlerToProfile", {oProfile.ProfileID, oHandler.HandlerCode, "REPLACE"})
+                    DBCode.ExecuteNonQueryStayConnected("KHCtlAddHandlerToProfile", New String() {oProfile.ProfileID, oHandler.HandlerCode, "REPLACE"})
                 End If
             Next
             ' Clearing the combo means every action needs a fresh profile pick. Each early return
@@ -242,7 +242,7 @@ Public Class EvlavelControlProfilesDialog
             For idx As Integer = 0 To gKHProfileHandlers.SelectedItems.Count - 1
                 Dim oHandler As EvlavelHandlerProfileItem = TryCast(gKHProfileHandlers.SelectedItems(idx), EvlavelHandlerProfileItem)
                 If oHandler IsNot Nothing Then
-                    DBCode.ExecuteNonQueryStayConnected("KHCtlAddHandlerToProfile", {oProfile.ProfileID, oHandler.HandlerCode, "APPLY"})
+                    DBCode.ExecuteNonQueryStayConnected("KHCtlAddHandlerToProfile", New String() {oProfile.ProfileID, oHandler.HandlerCode, "APPLY"})
                 End If
             Next
             cboPHSelectProfileCombo.SelectedIndex = -1
@@ -260,7 +260,7 @@ Public Class EvlavelControlProfilesDialog
             If oHandler IsNot Nothing Then
                 ' The argument order differs from the add procedure: handler code, then mode, then
                 ' the row's own profile ID. Clear sends NOTHING instead of REMOVE.
-                DBCode.ExecuteNonQueryStayConnected("KHCtlRemoveHandlerFromProfile", {oHandler.HandlerCode, "REMOVE", oHandler.ProfileID})
+                DBCode.ExecuteNonQueryStayConnected("KHCtlRemoveHandlerFromProfile", New String() {oHandler.HandlerCode, "REMOVE", oHandler.ProfileID})
             End If
         Next
         gKHProfileHandlers.ItemsSource = EvlavelHandlerProfileItem.ListEvlavelHandlerProfileItems()
@@ -270,7 +270,7 @@ Public Class EvlavelControlProfilesDialog
         For idx As Integer = 0 To gKHProfileHandlers.SelectedItems.Count - 1
             Dim oHandler As EvlavelHandlerProfileItem = TryCast(gKHProfileHandlers.SelectedItems(idx), EvlavelHandlerProfileItem)
             If oHandler IsNot Nothing Then
-                DBCode.ExecuteNonQueryStayConnected("KHCtlRemoveHandlerFromProfile", {oHandler.HandlerCode, "NOTHING", oHandler.ProfileID})
+                DBCode.ExecuteNonQueryStayConnected("KHCtlRemoveHandlerFromProfile", New String() {oHandler.HandlerCode, "NOTHING", oHandler.ProfileID})
             End If
         Next
         gKHProfileHandlers.ItemsSource = EvlavelHandlerProfileItem.ListEvlavelHandlerProfileItems()

@@ -507,7 +507,7 @@ Partial Public Class Globals
             ' Evaluated on every read with no cache. Both conditions must hold, and the system
             ' setting defaults to False when absent. Because And does not short-circuit, the
             ' setting is read even for non-supervisors.
-            If KHSkin.IsSupervisor = System.Windows.Visibility.Visible And DorreRa.CommonMethods.GetSystemSettingsBool("EnableDestroyMatter", False) Then
+            If KHSkin.IsSupervisor = System.Windows.Visibility.Visible And CommonMethods.GetSystemSettingsBool("EnableDestroyMatter", False) Then
                 blnCanDestroy = True
             End If
             Return blnCanDestroy

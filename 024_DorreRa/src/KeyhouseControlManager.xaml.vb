@@ -60,7 +60,7 @@ Public Class KeyhouseControlManagerDialog
         End If
 
 
-        gKHControls.ItemsSource = KeyhouseControlItem.ControlList()
+        gKHControls.ItemsSource = EvlavelControlItem.ControlList()
         gKHControlsView.AutoWidth = True
     End Sub
     Sub New()
@@ -128,11 +128,11 @@ Public Class KeyhouseControlManagerDialog
         Dim oItems = gKHControls.ItemsSource
         If oItems IsNot Nothing Then
             If nChangedRowHandle >= 0 Then
-                Dim oChangedRow As KeyhouseControlItem = Nothing
+                Dim oChangedRow As EvlavelControlItem = Nothing
                 Try
                     ' The row comes from the current selection. The stored handle only shows
                     ' that an edit happened and which row to refresh.
-                    oChangedRow = TryCast(gKHControls.SelectedItem, KeyhouseControlItem)
+                    oChangedRow = TryCast(gKHControls.SelectedItem, EvlavelControlItem)
                 Catch
                 End Try
 
@@ -167,8 +167,8 @@ Public Class KeyhouseControlManagerDialog
         If gKHControls.ItemsSource IsNot Nothing Then
             If gKHControls.SelectedItems IsNot Nothing Then
                 If gKHControls.SelectedItems.Count = 1 Then
-                    Dim kItem As KeyhouseControlItem = TryCast(gKHControls.SelectedItem, KeyhouseControlItem)
-                    Dim diag As New KeyhouseControlFormDialog()
+                    Dim kItem As EvlavelControlItem = TryCast(gKHControls.SelectedItem, EvlavelControlItem)
+                    Dim diag As New EvlavelControlFormDialog()
                     diag.Owner = Window.GetWindow(Me)
                     diag.tbFormName.Text = kItem.FileName
                     diag.tbFormFriendlyName.Text = kItem.FormFriendlyName
@@ -176,7 +176,7 @@ Public Class KeyhouseControlManagerDialog
                     If diag.Cancelled = False Then
                         BusyOrNot.SetBusy()
 
-                        gKHControls.ItemsSource = KeyhouseControlItem.ControlList()
+                        gKHControls.ItemsSource = EvlavelControlItem.ControlList()
                         gKHControlsView.AutoWidth = True
                     End If
                 End If
@@ -339,7 +339,7 @@ Public Class KeyhouseControlManagerDialog
         cmSetFriendlyName.Visibility = Visibility.Collapsed
         If gKHControls.SelectedItems IsNot Nothing Then
             If gKHControls.SelectedItems.Count = 1 Then
-                If TypeOf gKHControls.SelectedItem Is KeyhouseControlItem Then
+                If TypeOf gKHControls.SelectedItem Is EvlavelControlItem Then
                     If bIsKeyhouseDB Then
                         cmSetFriendlyName.Visibility = Visibility.Visible
                     End If
@@ -355,7 +355,7 @@ Public Class KeyhouseControlManagerDialog
     Private Sub cmAddGroup_Click(sender As Object, e As RoutedEventArgs) Handles cmAddGroup.Click
         If gKHControls.SelectedItems IsNot Nothing Then
             If gKHControls.SelectedItems.Count = 1 Then
-                Dim kItem As KeyhouseControlItem = TryCast(gKHControls.SelectedItem, KeyhouseControlItem)
+                Dim kItem As EvlavelControlItem = TryCast(gKHControls.SelectedItem, EvlavelControlItem)
                 If kItem.HasFormFriendlyName Then
                     If kItem.FriendlyName <> "" Then
                         Dim nControlID = kItem.ID
@@ -375,7 +375,7 @@ Public Class KeyhouseControlManagerDialog
     Private Sub cmAddKeyhouseGroup_Click(sender As Object, e As RoutedEventArgs) Handles cmAddKeyhouseGroup.Click
         If gKHControls.SelectedItems IsNot Nothing Then
             If gKHControls.SelectedItems.Count = 1 Then
-                Dim kItem As KeyhouseControlItem = TryCast(gKHControls.SelectedItem, KeyhouseControlItem)
+                Dim kItem As EvlavelControlItem = TryCast(gKHControls.SelectedItem, EvlavelControlItem)
                 If kItem.HasFormFriendlyName Then
                     If kItem.FriendlyName <> "" Then
                         Dim nControlID = kItem.ID

@@ -1,4 +1,4 @@
-Public Class CommonMethods
+Partial Public Class CommonMethods
 #Region "Settings"
     ''' <summary>
     ''' Only the first matching row is read. A missing key or any logged error returns an empty

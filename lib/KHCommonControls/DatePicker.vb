@@ -7,7 +7,7 @@ Imports System.Windows.Controls.Primitives
 ''' EditValue is the date, or Nothing while the field is empty; text that is not a date puts back the
 ''' last date when the field is left.
 ''' </summary>
-Public Class DatePicker
+Partial Public Class DatePicker
     Inherits UserControl
 
     Public Shared ReadOnly EditValueProperty As DependencyProperty = DependencyProperty.Register("EditValue", GetType(Date?), GetType(DatePicker),

@@ -47,7 +47,7 @@ namespace DevExpress.Xpf.Editors {
 		}
 	}
 
-	public class TextEdit : TextEditBase {
+	public partial class TextEdit : TextEditBase {
 		public static readonly DependencyProperty MaskProperty = DP.Reg<TextEdit, string>("Mask");
 		public static readonly DependencyProperty MaskTypeProperty = DP.Reg<TextEdit, MaskType>("MaskType");
 		public static readonly DependencyProperty MaskUseAsDisplayFormatProperty = DP.Reg<TextEdit, bool>("MaskUseAsDisplayFormat");

@@ -11,7 +11,7 @@ using DevExpress.Xpf.Editors.Settings;
 using DevExpress.XtraGrid;
 
 namespace DevExpress.Xpf.Grid {
-	public class ColumnBase : FrameworkContentElement {
+	public partial class ColumnBase : FrameworkContentElement {
 		public static readonly DependencyProperty FieldNameProperty = DP.Reg<ColumnBase, string>("FieldName", string.Empty);
 		public static readonly DependencyProperty HeaderProperty = DP.Reg<ColumnBase, object>("Header");
 		public static readonly DependencyProperty HeaderTemplateProperty = DP.Reg<ColumnBase, DataTemplate>("HeaderTemplate");

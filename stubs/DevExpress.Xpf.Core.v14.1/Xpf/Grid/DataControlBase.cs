@@ -62,7 +62,9 @@ namespace DevExpress.Xpf.Grid {
 		public bool AllowPerPixelScrolling { get => (bool)GetValue(AllowPerPixelScrollingProperty); set => SetValue(AllowPerPixelScrollingProperty, value); }
 		public bool RetrieveFieldsAutomatically { get => (bool)GetValue(RetrieveFieldsAutomaticallyProperty); set => SetValue(RetrieveFieldsAutomaticallyProperty, value); }
 
-		public ObservableCollection<object> SelectedItems { get; } = new ObservableCollection<object>();
+		private readonly ObservableCollection<object> selectedItems = new ObservableCollection<object>();
+		/// <summary>The selected rows; setting it selects the rows given (none for Nothing).</summary>
+		public ObservableCollection<object> SelectedItems { get => selectedItems; set { var items = value == null ? new object[0] : System.Linq.Enumerable.ToArray(value); selectedItems.Clear(); foreach (object item in items) selectedItems.Add(item); } }
 
 		/// <summary>The rows of the items source, in their order.</summary>
 		protected internal IList DataRows {

@@ -8,7 +8,7 @@ namespace DevExpress.Xpf.Printing {
 	public interface IPrintableControl {
 	}
 
-	public class PrintableControlLink {
+	public partial class PrintableControlLink {
 		public PrintableControlLink(IPrintableControl printableControl) { PrintableControl = printableControl; }
 		public IPrintableControl PrintableControl { get; }
 		public bool Landscape { get; set; }
