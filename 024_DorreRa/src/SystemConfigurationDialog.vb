@@ -8,44 +8,6 @@ Partial Public Class SystemConfigurationDialog
 
 #Region "Members"
 
-    Friend WithEvents chkUseDocFolders As Global.System.Windows.Controls.CheckBox
-    Friend WithEvents txtDocFolderDefaultRootName As Global.System.Windows.Controls.TextBox
-    Friend WithEvents chkEnableDiaryDateShuffling As Global.System.Windows.Controls.CheckBox
-    Friend WithEvents cbTrustedConnection As Global.System.Windows.Controls.CheckBox
-    Friend WithEvents cbAzureCloudStorage As Global.System.Windows.Controls.CheckBox
-    Friend WithEvents tbAzureAccountName As Global.System.Windows.Controls.PasswordBox
-    Friend WithEvents tbAzureAccountKey As Global.System.Windows.Controls.PasswordBox
-    Friend WithEvents tbAzureTemplatesContainer As Global.System.Windows.Controls.TextBox
-    Friend WithEvents tbAzureClientContainer As Global.System.Windows.Controls.TextBox
-    Friend WithEvents tbAzureClientVersionsContainer As Global.System.Windows.Controls.TextBox
-    Friend WithEvents tbAzureBriefMirrorContainer As Global.System.Windows.Controls.TextBox
-    Friend WithEvents tbAzureBriefsContainer As Global.System.Windows.Controls.TextBox
-    Friend WithEvents txtStatuteDateWarning As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtUndertakingActionCode As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtUndertaking As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtStatuteDateActionCode As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents chkAutoCreateTask As Global.DevExpress.Xpf.Editors.CheckEdit
-    Friend WithEvents txtOutlookTPSPath As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtClarionExePath As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtOutlookExe As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents lueClientCode1 As Global.DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents lueClientCode2 As Global.DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents lueClientCode3 As Global.DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents txtHoldDays As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents lueClientGroup As Global.DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents lueTeam As Global.DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents lueFe As Global.DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents lueDept As Global.DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents lueWorkType As Global.DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents txtLastOutlay As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents lueCasePlan As Global.DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents lueNewReferral As Global.DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents lueAmdReferral As Global.DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents lueRejReferral As Global.DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents txtMandateNo As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtSolicitorNo As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents lueBankAcc As Global.DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents chkEnableClaimSystem As Global.DevExpress.Xpf.Editors.CheckEdit
 
 #End Region
 

@@ -141,7 +141,6 @@ Partial Public Class SystemConfigurationDialog
 
 
     End Function
-    Friend WithEvents chkDesktopOptionManualClientCode As System.Windows.Controls.RadioButton
 
 
 End Class

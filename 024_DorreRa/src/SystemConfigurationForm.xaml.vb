@@ -14,44 +14,17 @@ Partial Public Class SystemConfigurationDialog
 
     Friend WithEvents MaintainSystemConfiguration As SystemConfigurationDialog
     Friend WithEvents gMain As System.Windows.Controls.Grid
-    Friend WithEvents oDlg As DialogControl
     Friend WithEvents gBody As System.Windows.Controls.Grid
-    Friend WithEvents dcSystemConfiguration As DevExpress.Xpf.Core.DXTabControl
-    Friend WithEvents txtPrecedentFolder As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents rbStorageMethodClient As System.Windows.Controls.RadioButton
-    Friend WithEvents rbStorageMethodDate As System.Windows.Controls.RadioButton
-    Friend WithEvents txtLocation As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents rbNamingDescription As System.Windows.Controls.RadioButton
-    Friend WithEvents rbNamingTrackRef As System.Windows.Controls.RadioButton
     Friend WithEvents chkAttachmentAction As System.Windows.Controls.CheckBox
     Friend WithEvents chkUpdateDocFieldsOnCopy As System.Windows.Controls.CheckBox
     Friend WithEvents chkLeaveDocumentsOpenOnGenerate As System.Windows.Controls.CheckBox
     Friend WithEvents chkAllowMultipleCaptureWindows As System.Windows.Controls.CheckBox
-    Friend WithEvents chkUseDotNetDocumentGenerator As System.Windows.Controls.CheckBox
-    Friend WithEvents chkUseDotNetDocumentGeneratorUserPreference As System.Windows.Controls.CheckBox
     Friend WithEvents gSAM4Billing As System.Windows.Controls.Grid
-    Friend WithEvents chkUseDotNetSAM4Billing As System.Windows.Controls.CheckBox
-    Friend WithEvents chkUseDotNetSAM4BillingUserPreference As System.Windows.Controls.CheckBox
-    Friend WithEvents txtTimedaylimit As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtOsInvoicelimit As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtWIPLimit As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtDraftInvoicelimit As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents chkUseTeamLeader As System.Windows.Controls.CheckBox
     Friend WithEvents tbLogonWebPage As DevExpress.Xpf.Editors.TextEdit
     Friend WithEvents ChkAddAssociates As DevExpress.Xpf.Editors.CheckEdit
-    Friend WithEvents lkAssociateType As DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents chkDocumentSync As System.Windows.Controls.CheckBox
-    Friend WithEvents chkShowDashboard As System.Windows.Controls.CheckBox
     Friend WithEvents cmAdobe As System.Windows.Controls.ComboBox
-    Friend WithEvents chkUseClientDocumentFolderSecurity As System.Windows.Controls.CheckBox
     Friend WithEvents rSecuritySCWPFolder As System.Windows.Documents.Run
-    Friend WithEvents tbClientDocumentsSecurityUserName As System.Windows.Controls.TextBox
-    Friend WithEvents tbClientDocumentsSecurityPassword As System.Windows.Controls.PasswordBox
-    Friend WithEvents chkUsePrecedentsFolderSecurity As System.Windows.Controls.CheckBox
     Friend WithEvents rSecurityPrecedentsFolder As System.Windows.Documents.Run
-    Friend WithEvents tbPrecedentsSecurityUserName As System.Windows.Controls.TextBox
-    Friend WithEvents tbPrecedentsSecurityPassword As System.Windows.Controls.PasswordBox
-    Friend WithEvents chkUseCheckoutFunctionality As System.Windows.Controls.CheckBox
 
     Private Sub chkOutlookCheckDAT_Checked(sender As Object, e As RoutedEventArgs) Handles chkOutlookCheckDAT.Checked
         Dim oDS As DataSet = Nothing
@@ -108,7 +81,7 @@ Partial Public Class SystemConfigurationDialog
             ' The uncheck runs on a 10 ms Windows Forms timer, so it happens after this Checked
             ' handler has returned, not inside it. Any earlier pending timer is stopped and
             ' disposed first, so only one undo is ever queued.
-            mdtUndoOutlookCheckDAT = New Timer
+            mdtUndoOutlookCheckDAT = New System.Windows.Forms.Timer
             mdtUndoOutlookCheckDAT.Interval = 10
             mdtUndoOutlookCheckDAT.Start()
         Else
@@ -128,14 +101,14 @@ Partial Public Class SystemConfigurationDialog
                     Catch
                     End Try
                 End If
-                mdtUndoOutlookCheckDAT = New Timer
+                mdtUndoOutlookCheckDAT = New System.Windows.Forms.Timer
                 mdtUndoOutlookCheckDAT.Interval = 10
                 mdtUndoOutlookCheckDAT.Start()
             End If
         End If
     End Sub
 
-    Private Sub mdtUndoOutlookCheckDAT_Tick(sender As Object, e As EventArgs)
+    Private Sub mdtUndoOutlookCheckDAT_Tick(sender As Object, e As EventArgs) Handles mdtUndoOutlookCheckDAT.Tick
         If mdtUndoOutlookCheckDAT IsNot Nothing Then
             Try
                 mdtUndoOutlookCheckDAT.Stop()
