@@ -598,24 +598,6 @@ Partial Public Class Globals
         Next
         Return sSend
     End Function
-    Public Shared Function MakeFieldNameValid(ByVal sOriginal As String) As String
-        ' Empty input gives "novalue". Other characters are dropped, not replaced, so "Client-Ref
-        ' 1" becomes "ClientRef1" and input with no letters or digits gives "".
-        If String.IsNullOrEmpty(sOriginal) Then sOriginal = "novalue"
-        Dim sSend As String = ""
-        For I As Integer = 0 To sOriginal.Length - 1
-            Dim sChar As String = sOriginal.Substring(I, 1)
-            Select Case True
-                Case sChar >= "a" And sChar <= "z"
-                    sSend = sSend & sChar
-                Case sChar >= "A" And sChar <= "Z"
-                    sSend = sSend & sChar
-                Case sChar >= "0" And sChar <= "9"
-                    sSend = sSend & sChar
-            End Select
-        Next
-        Return sSend
-    End Function
     Public Shared Function HashString(ByVal StringToHash As String, ByVal sPrefix As String) As String
         Dim enc As New UTF32Encoding
         ' Every hash depends on sPrefix, CK and UTF-32 encoding. CK must be set before the first
@@ -657,7 +639,7 @@ Partial Public Class Globals
         Dim bUsingScrollbars As Boolean = False
         nReturnValue = ShowMessageWithTimeOutAndOptions(oOwner, sMessage, sTitle, nIcon, sButtons, sTooltips, nDefaultButton, False, False, bUsingScrollbars, bTimedOut, False, 0)
     End Sub
-    Public Shared Function ShowMessage(ByVal oOwner As System.Windows.Window, ByVal sMessage As String, ByVal sTitle As String, ByVal nIcon As MessageDialog.IconType, ByVal sButtons As Generic.List(Of String), ByVal sTooltips As Generic.List(Of String), ByVal nDefaultButton As Integer) As Integer
+    Public Shared Function ShowMessage(ByVal oOwner As System.Windows.Window, ByVal sMessage As String, ByVal sTitle As String, ByVal nIcon As MessageDialog.IconType, ByVal sButtons As Generic.List(Of String), Optional ByVal sTooltips As Generic.List(Of String) = Nothing, Optional ByVal nDefaultButton As Integer = 1) As Integer
         If IsAutoLoggingOff = True Then Return nDefaultButton
         Dim bTimedOut As Boolean = False
         Dim bUsingScrollbars As Boolean = False
