@@ -752,12 +752,12 @@ Public Class Timer
                      {New OleDbParameter("@FECode", CurrentUser.msCurrentHandler),
                       New OleDbParameter("@HSEClientGroup", ""),
                       New OleDbParameter("@UpdByHandler", CurrentUser.msCurrentHandler),
-                      New OleDbParameter("@User", Security.Principal.WindowsIdentity.GetCurrent.Name)}
+                      New OleDbParameter("@User", System.Security.Principal.WindowsIdentity.GetCurrent.Name)}
 
                     ds = oKHData.FillDataSet((ResCode.GetSQLStatement("PostMyDayBook")), params, True)
                 Else
                     ' Same four values, in the same order, as the parameters built above.
-                    ds = DBCode.FillDataSetStayConnected("PostMyDayBook", {CurrentUser.msCurrentHandler, "", CurrentUser.msCurrentHandler, Security.Principal.WindowsIdentity.GetCurrent.Name})
+                    ds = DBCode.FillDataSetStayConnected("PostMyDayBook", {CurrentUser.msCurrentHandler, "", CurrentUser.msCurrentHandler, System.Security.Principal.WindowsIdentity.GetCurrent.Name})
                 End If
             Catch ex As Exception
             End Try

@@ -58,7 +58,7 @@ Partial Public Class RMSetAlarmDialog
             moAlarm.Message = tbAlarmDetail.Text
             ' The date is taken at midnight, so adding the minutes gives the full time: that date
             ' plus 870 minutes is 14:30.
-            moAlarm.OriginalDate = DateAdd(DateInterval.Minute, mteTime.ValueInMinutes, dpDate.EditValue)
+            moAlarm.OriginalDate = DateAdd(DateInterval.Minute, mteTime.ValueInMinutes, dpDate.EditValue.Value)
             ' A new alarm starts with its deferred date equal to its original date.
             moAlarm.DeferredDate = moAlarm.OriginalDate
 

@@ -7,7 +7,7 @@ using DevExpress.Xpf.Docking.Base;
 
 namespace DevExpress.Xpf.Docking {
 	[ContentProperty("LayoutRoot")]
-	public class DockLayoutManager : Control {
+	public partial class DockLayoutManager : Control {
 		public static readonly DependencyProperty LayoutRootProperty = DP.Reg<DockLayoutManager, LayoutGroup>("LayoutRoot");
 		public static readonly DependencyProperty AllowCustomizationProperty = DP.Reg<DockLayoutManager, bool>("AllowCustomization", true);
 		public static readonly DependencyProperty ClosePageButtonShowModeProperty = DP.Reg<DockLayoutManager, ClosePageButtonShowMode>("ClosePageButtonShowMode");

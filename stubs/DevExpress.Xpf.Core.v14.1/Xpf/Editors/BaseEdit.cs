@@ -4,7 +4,7 @@ using System.Windows.Controls;
 using DevExpress.Xpf.Editors.Validation;
 
 namespace DevExpress.Xpf.Editors {
-	public class BaseEdit : Control {
+	public partial class BaseEdit : Control {
 		public static readonly DependencyProperty EditValueProperty = DP.TwoWay<BaseEdit, object>("EditValue", null,
 			(d, e) => ((BaseEdit)d).OnEditValueChanged(e.OldValue, e.NewValue));
 		public static readonly DependencyProperty IsReadOnlyProperty = DP.Reg<BaseEdit, bool>("IsReadOnly");

@@ -95,7 +95,7 @@ namespace DevExpress.Xpf.Editors {
 	}
 
 	[System.Windows.Markup.ContentProperty("Items")]
-	public class ComboBoxEdit : LookUpEditBase {
+	public partial class ComboBoxEdit : LookUpEditBase {
 		public static readonly DependencyProperty FreeFormInputProperty = DP.Reg<ComboBoxEdit, bool>("FreeFormInput");
 		public bool FreeFormInput { get => (bool)GetValue(FreeFormInputProperty); set => SetValue(FreeFormInputProperty, value); }
 	}

@@ -10,7 +10,7 @@ using DevExpress.Data;
 using DevExpress.Xpf.Grid.TreeList;
 
 namespace DevExpress.Xpf.Grid {
-	public abstract class DataControlBase : Control {
+	public abstract partial class DataControlBase : Control {
 		public const int InvalidRowHandle = int.MinValue + 1;
 		public const int AutoFilterRowHandle = int.MinValue + 2;
 		public const int NewItemRowHandle = int.MinValue + 3;

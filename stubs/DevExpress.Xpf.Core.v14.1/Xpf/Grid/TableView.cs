@@ -4,7 +4,7 @@ using System.Windows;
 using System.Windows.Controls;
 
 namespace DevExpress.Xpf.Grid {
-	public class TableView : GridViewBase {
+	public partial class TableView : GridViewBase {
 		public static readonly DependencyProperty AutoWidthProperty = DP.Reg<TableView, bool>("AutoWidth");
 		public static readonly DependencyProperty ShowIndicatorProperty = DP.Reg<TableView, bool>("ShowIndicator", true);
 		public static readonly DependencyProperty IndicatorWidthProperty = DP.Reg<TableView, double>("IndicatorWidth", 17d);

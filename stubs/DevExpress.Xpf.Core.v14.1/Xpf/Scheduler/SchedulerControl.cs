@@ -18,7 +18,7 @@ namespace DevExpress.Xpf.Scheduler {
 		public PopupMenu Menu { get; }
 	}
 
-	public class SchedulerControl : Control {
+	public partial class SchedulerControl : Control {
 		public event InplaceEditorEventHandler InplaceEditorShowing;
 		public event SchedulerMenuEventHandler PopupMenuShowing;
 		public event System.EventHandler SelectionChanged;
@@ -27,7 +27,7 @@ namespace DevExpress.Xpf.Scheduler {
 		public SchedulerStorage Storage { get => (SchedulerStorage)GetValue(StorageProperty); set => SetValue(StorageProperty, value); }
 	}
 
-	public class SchedulerStorage : FrameworkContentElement {
+	public partial class SchedulerStorage : FrameworkContentElement {
 		public event FetchAppointmentsEventHandler FetchAppointments;
 		public event PersistentObjectCancelEventHandler FilterAppointment;
 
