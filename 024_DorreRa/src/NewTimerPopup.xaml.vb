@@ -232,7 +232,7 @@ Partial Public Class NewTimerPopup
                 For Each aItem As TimerPopupDaybookItem In aList
                     If aItem.RecordID = nRecordID Then
                         If aItem.TimeInMinutes >= 0 Then
-                            oNewTimerPopup.RestartTimer(aItem, True)
+                            oNewTimerPopup.RestartSelectedTimer(aItem, True)
                         End If
 
                         ' The current matter moves only when sync is on and the dialog changed the
@@ -395,52 +395,4 @@ Partial Public Class NewTimerPopup
     Private Shared miTimeDaybookLimit As Decimal = (-1)
     Private oRotator As Rotator
 
-    Friend WithEvents window As NewTimerPopup
-    Friend WithEvents gMain As System.Windows.Controls.Grid
-    Friend WithEvents gStartTimer As System.Windows.Controls.Grid
-    Friend WithEvents StartTimerButtonImg As System.Windows.Controls.Image
-    Friend WithEvents gStopTimer As System.Windows.Controls.Grid
-    Friend WithEvents StopTimerButtonImg2 As System.Windows.Controls.Image
-    Friend WithEvents gTimerName As System.Windows.Controls.Grid
-    Friend WithEvents lTimerMatter As System.Windows.Controls.TextBlock
-    Friend WithEvents lblTimer As System.Windows.Controls.TextBlock
-    Friend WithEvents btnPopupTimeSlip As System.Windows.Controls.Grid
-    Friend WithEvents tbLetterAOnOff As System.Windows.Documents.Run
-    Friend WithEvents tbLetterA As System.Windows.Controls.TextBlock
-    Friend WithEvents chkSyncRequired As System.Windows.Controls.CheckBox
-    Friend WithEvents bShowButton As System.Windows.Controls.Grid
-    Friend WithEvents bHideButton As System.Windows.Controls.Grid
-    Friend WithEvents bEmptyTimer As System.Windows.Controls.Grid
-    Friend WithEvents ViewAllButton As System.Windows.Controls.Grid
-    Friend WithEvents minButton As System.Windows.Controls.Grid
-    Friend WithEvents MinButtonImg As System.Windows.Controls.Image
-    Friend WithEvents xButton As System.Windows.Controls.Grid
-    Friend WithEvents XButtonImg As System.Windows.Controls.Image
-    Friend WithEvents gOthers As System.Windows.Controls.Grid
-    Friend WithEvents gClientNameMinWidth As System.Windows.Controls.Grid
-    Friend WithEvents gCommentsMinWidth As System.Windows.Controls.Grid
-    Friend WithEvents gMatterDetailsMinWidth As System.Windows.Controls.Grid
-    Friend WithEvents gColumnHeaders As System.Windows.Controls.Grid
-    Friend WithEvents gMatterCodeWidth As System.Windows.Controls.Grid
-    Friend WithEvents tbMatterCodeWidthGuide As System.Windows.Controls.TextBlock
-    Friend WithEvents gActionsWidth As System.Windows.Controls.Grid
-    Friend WithEvents gTimeWidth As System.Windows.Controls.Grid
-    Friend WithEvents tbTimeWidthGuide As System.Windows.Controls.TextBlock
-    Friend WithEvents gClientNameWidth As System.Windows.Controls.Grid
-    Friend WithEvents gMatterDescriptionWidth As System.Windows.Controls.Grid
-    Friend WithEvents gCommentsWidth As System.Windows.Controls.Grid
-    Friend WithEvents gDateWidth As System.Windows.Controls.Grid
-    Friend WithEvents tbDateWidthGuide As System.Windows.Controls.TextBlock
-    Friend WithEvents lvDaybook As System.Windows.Controls.ListView
-    Friend WithEvents mAddTimer As System.Windows.Controls.MenuItem
-    Friend WithEvents mChangeTimer As System.Windows.Controls.MenuItem
-    Friend WithEvents mDeleteTimer As System.Windows.Controls.MenuItem
-    Friend WithEvents mStartTimer As System.Windows.Controls.MenuItem
-    Friend WithEvents gcMatterCode As System.Windows.Controls.GridViewColumn
-    Friend WithEvents gcActions As System.Windows.Controls.GridViewColumn
-    Friend WithEvents gcTime As System.Windows.Controls.GridViewColumn
-    Friend WithEvents gcName As System.Windows.Controls.GridViewColumn
-    Friend WithEvents gcMatterDetails As System.Windows.Controls.GridViewColumn
-    Friend WithEvents gcComment As System.Windows.Controls.GridViewColumn
-    Friend WithEvents gcDate As System.Windows.Controls.GridViewColumn
 End Class

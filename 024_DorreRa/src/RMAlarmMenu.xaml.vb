@@ -56,8 +56,8 @@ Public Class RMAlarmMenuWindow
                 ' values are used unscaled.
                 If hdesktopdc <> IntPtr.Zero Then
                     Try
-                        Dim screenGraphics As Drawing.Graphics =
-                                Drawing.Graphics.FromHdc(hdesktopdc)
+                        Dim screenGraphics As System.Drawing.Graphics =
+                                System.Drawing.Graphics.FromHdc(hdesktopdc)
                         ' Ratio of the screen DPI to the 96 DPI baseline, e.g. 120 DPI gives 1.25.
                         xscale = screenGraphics.DpiX / 96
                         yscale = screenGraphics.DpiY / 96
@@ -93,8 +93,8 @@ Public Class RMAlarmMenuWindow
                 End Try
                 If hdesktopdc <> IntPtr.Zero Then
                     Try
-                        Dim screenGraphics As Drawing.Graphics =
-                                Drawing.Graphics.FromHdc(hdesktopdc)
+                        Dim screenGraphics As System.Drawing.Graphics =
+                                System.Drawing.Graphics.FromHdc(hdesktopdc)
                         xscale = screenGraphics.DpiX / 96
                         yscale = screenGraphics.DpiY / 96
                     Catch ex As Exception

@@ -202,12 +202,12 @@ Partial Public Class TasksCalenderView
         Try
             Dim Param() As OleDb.OleDbParameter = New OleDb.OleDbParameter() {New OleDb.OleDbParameter("@DIARYID", id)}
             Dim dtActiontable As DataTable = DBCode.moKHD.FillDataTableWithoutTransaction(ResCode.GetSQLStatement("CCFetchDiaryAttachments"), Param)
-            Dim modocslist As New List(Of KHNetworkSecurity.NSDocItem)
+            Dim modocslist As New List(Of NSDocItem)
             For Each odrAttachments As DataRow In dtActiontable.Rows
                 Dim path As String = odrAttachments("LFILEPATH").ToString().Trim()
                 If Not path = Nothing Then
                     If KHNetworkSecurity.NetworkSecurity.FileExists(path.ToString().Trim()) Then
-                        Dim oIMDoc As New KHNetworkSecurity.NSDocItem
+                        Dim oIMDoc As New NSDocItem
                         oIMDoc.IMDocID = CType(odrAttachments("IMDocID"), String)
                         oIMDoc.FilePath = odrAttachments("LFILEPATH").ToString().Trim()
                         oIMDoc.DocumentName = odrAttachments("NAME").ToString().Trim()
@@ -274,7 +274,7 @@ Partial Public Class TasksCalenderView
         Try
             Dim Param() As OleDb.OleDbParameter = New OleDb.OleDbParameter() {New OleDb.OleDbParameter("@DIARYID", Actionid)}
             Dim dtActiontable As DataTable = DBCode.moKHD.FillDataTableWithoutTransaction(ResCode.GetSQLStatement("CCFetchDiaryAttachments"), Param)
-            Dim modocslist As New List(Of KHNetworkSecurity.NSDocItem)
+            Dim modocslist As New List(Of NSDocItem)
             For Each odrAttachments As DataRow In dtActiontable.Rows
                 Dim bAdd As Boolean
                 bAdd = False
@@ -292,7 +292,7 @@ Partial Public Class TasksCalenderView
                         If KHNetworkSecurity.NetworkSecurity.FileExists(path.ToString().Trim()) Then
                             If odrAttachments("TYPE") = "WAV" Then
                                 If (CheckDictation(path) = False) Then
-                                    Dim oIMDoc As New KHNetworkSecurity.NSDocItem
+                                    Dim oIMDoc As New NSDocItem
                                     oIMDoc.IMDocID = CType(odrAttachments("IMDocID"), String)
                                     oIMDoc.FilePath = odrAttachments("LFILEPATH").ToString().Trim()
                                     oIMDoc.DocumentName = odrAttachments("NAME").ToString().Trim()
@@ -300,7 +300,7 @@ Partial Public Class TasksCalenderView
                                     modocslist.Add(oIMDoc)
                                 End If
                             Else
-                                Dim oIMDoc As New KHNetworkSecurity.NSDocItem
+                                Dim oIMDoc As New NSDocItem
                                 oIMDoc.IMDocID = CType(odrAttachments("IMDocID"), String)
                                 oIMDoc.FilePath = odrAttachments("LFILEPATH").ToString().Trim()
                                 oIMDoc.DocumentName = odrAttachments("NAME").ToString().Trim()

@@ -24,7 +24,7 @@ Partial Public Class TasksCalenderView
                 slButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
                 ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("TakeAlarm"), ResCode.GetResourceString("ErrorHeader"), MessageDialog.IconType.Information, slButtons, Nothing, 1)
             Else
-                Dim oSnoozeMaintenance As New ItemDialog(CInt(scTasks.SelectedAppointments(0).Id), "Action")
+                Dim oSnoozeMaintenance As New RMSetAlarmDialog(CInt(scTasks.SelectedAppointments(0).Id), "Action")
                 oSnoozeMaintenance.Owner = Window.GetWindow(Me)
                 oSnoozeMaintenance.ShowDialog()
             End If
@@ -52,7 +52,7 @@ Partial Public Class TasksCalenderView
     Private Sub dtAlarmCase_Tick(sender As Object, e As EventArgs) Handles dtAlarmCase.Tick
         Try
             KillMyTimers(True)
-            Dim oSnoozeMaintenance As New ItemDialog(CInt(scTasks.SelectedAppointments(0).Id), "Case")
+            Dim oSnoozeMaintenance As New RMSetAlarmDialog(CInt(scTasks.SelectedAppointments(0).Id), "Case")
             oSnoozeMaintenance.Owner = Window.GetWindow(Me)
             oSnoozeMaintenance.ShowDialog()
         Catch ex As Exception

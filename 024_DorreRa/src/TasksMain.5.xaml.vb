@@ -75,7 +75,7 @@ Partial Public Class TasksMain
                         Dim oPreview As New DocumentPreview()
                         Dim bcllink = New PrintableControlLink(dxgTaskView)
                         bcllink.Landscape = True
-                        bcllink.PaperKind = Drawing.Printing.PaperKind.B4
+                        bcllink.PaperKind = System.Drawing.Printing.PaperKind.B4
                         ' Scales the printed grid to one page wide on landscape B4.
                         bcllink.PrintingSystem.Document.AutoFitToPagesWidth = 1
                         bcllink.CreateDocument()
@@ -86,7 +86,7 @@ Partial Public Class TasksMain
                         Dim oPreview As New DocumentPreview()
                         Dim bcllink = New PrintableControlLink(dxgTaskView)
                         bcllink.Landscape = True
-                        bcllink.PaperKind = Drawing.Printing.PaperKind.B4
+                        bcllink.PaperKind = System.Drawing.Printing.PaperKind.B4
                         bcllink.PrintingSystem.Document.AutoFitToPagesWidth = 1
                         bcllink.CreateDocument()
                         bcllink.ExportToRtf(sPath)

@@ -161,7 +161,7 @@ Partial Public Class TasksMain
                 Dim lButtonLabels As New List(Of String) From {KHSkin.GetResourceString("OkButton", New String() {})}
                 Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("TakeAlarm"), ResCode.GetResourceString("ErrorHeader"), MessageDialog.IconType.Information, lButtonLabels, Nothing, 1)
             Else
-                Dim oAF As New ItemDialog(dxgDiary.GetFocusedRowCellValue("ACTIONID"), "Action") With {
+                Dim oAF As New RMSetAlarmDialog(dxgDiary.GetFocusedRowCellValue("ACTIONID"), "Action") With {
                     .Owner = Window.GetWindow(Me)
                 }
                 oAF.ShowDialog()
@@ -177,7 +177,7 @@ Partial Public Class TasksMain
             KillMyTimers(True)
             ' The case alarm is keyed by the action ID and, unlike the action alarm, has no
             ' DStatus check.
-            Dim oAF As New ItemDialog(dxgDiary.GetFocusedRowCellValue("ACTIONID"), "Case") With {
+            Dim oAF As New RMSetAlarmDialog(dxgDiary.GetFocusedRowCellValue("ACTIONID"), "Case") With {
                 .Owner = Window.GetWindow(Me)
             }
             oAF.ShowDialog()

@@ -810,7 +810,7 @@ Public Class Timer
                 frmAutoPostDayBook = True
                 ' Passing the current record id lets the window edit the entry the stopwatch is
                 ' writing to.
-                Dim frmPostTime As New TimeEntryWindow(iTimerRecordId, #1/1/1900#, "")
+                Dim frmPostTime As New DaybookEntryDialog(iTimerRecordId, #1/1/1900#, "")
                 frmPostTime.Owner = System.Windows.Window.GetWindow(_Me)
                 frmPostTime.Topmost = True
                 frmPostTime.ShowDialog()

@@ -14,6 +14,34 @@ Partial Public Class RMSetAlarmDialog
         dcLoad.DoLoaded(Me)
     End Sub
 
+    Private mnActionID As Integer = 0
+    Private msAlarmFor As String = String.Empty
+
+    ''' <summary>
+    ''' An alarm on a diary action ("Action": linked to the action) or on the action's case ("Case"):
+    ''' the action's case and subject are filled in when the dialog has loaded.
+    ''' </summary>
+    Public Sub New(ByVal nActionID As Integer, ByVal sAlarmFor As String)
+        Me.New()
+        mnActionID = nActionID
+        msAlarmFor = sAlarmFor
+    End Sub
+
+    Private Sub SetActionAlarm()
+        If mnActionID = 0 Then Exit Sub
+        If msAlarmFor = "Action" Then moAlarm.LinkID = mnActionID.ToString
+        Try
+            Dim oTable As DataTable = DBCode.moKHD.FillDataTableWithoutTransaction(ResCode.GetSQLStatement("FetchDiaryItemByID"), New OleDb.OleDbParameter("@ActionID", OleDb.OleDbType.Integer) With {.Value = mnActionID})
+            If oTable IsNot Nothing AndAlso oTable.Rows.Count > 0 Then
+                msMatter.CurrentMatter = oTable.Rows(0)("CASECODE").ToString.Trim
+                tbAlarmTitle.Text = oTable.Rows(0)("SUBJECT").ToString.Trim
+                GetMatterDescription()
+            End If
+        Catch ex As Exception
+            Application.LogHandledError(ex)
+        End Try
+    End Sub
+
     Public Sub AfterLoad() Implements IDialog.AfterLoad
 
         moAlarm = New RMAlarmItem
@@ -42,6 +70,7 @@ Partial Public Class RMSetAlarmDialog
         dpDate.EditValue = Today
         ' Minutes since midnight, so at 14:30 the time field starts at 870.
         mteTime.ValueInMinutes = DateDiff(DateInterval.Minute, Today, Date.Now)
+        SetActionAlarm()
         mbLoading = False
     End Sub
 
