@@ -298,8 +298,8 @@ Partial Public Class NewTimerPopup
                         If aDict.ContainsKey(nRecordID) AndAlso aDict.Item(nRecordID).StopwatchStatus = 0 Then bDontDeleteRunningID = True
 
                         If Not bDontDeleteRunningID Then
-                            Dim oParams(0) As Data.OleDb.OleDbParameter
-                            Dim oParam As Data.OleDb.OleDbParameter = New Data.OleDb.OleDbParameter("@RecordID", OleDb.OleDbType.Integer)
+                            Dim oParams(0) As System.Data.OleDb.OleDbParameter
+                            Dim oParam As System.Data.OleDb.OleDbParameter = New System.Data.OleDb.OleDbParameter("@RecordID", OleDb.OleDbType.Integer)
                             oParam.Value = nRecordID
                             oParams(0) = oParam
                             DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("DeleteMyDayBook"), oParams, True)
@@ -311,8 +311,8 @@ Partial Public Class NewTimerPopup
 
                             BusyOrNot.SetBusy()
                             If nResult = 1 Then
-                                Dim oParams(0) As Data.OleDb.OleDbParameter
-                                Dim oParam As Data.OleDb.OleDbParameter = New Data.OleDb.OleDbParameter("@RecordID", OleDb.OleDbType.Integer)
+                                Dim oParams(0) As System.Data.OleDb.OleDbParameter
+                                Dim oParam As System.Data.OleDb.OleDbParameter = New System.Data.OleDb.OleDbParameter("@RecordID", OleDb.OleDbType.Integer)
                                 oParam.Value = nRecordID
                                 oParams(0) = oParam
                                 DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("DeleteMyDayBook"), oParams, True)

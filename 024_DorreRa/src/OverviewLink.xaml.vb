@@ -9,17 +9,6 @@ Partial Public Class MyOverviewLink
     Inherits System.Windows.Controls.UserControl
     Implements ICenterForm
 
-    Friend WithEvents UserName As Global.System.Windows.Controls.TextBlock
-    Friend WithEvents Todaydate As Global.System.Windows.Controls.TextBlock
-    Friend WithEvents dockManager1 As Global.DevExpress.Xpf.Docking.DockLayoutManager
-    Friend WithEvents bdrHideFinance As Global.System.Windows.Controls.Border
-    Friend WithEvents tbEffectivelyCompleted As Global.System.Windows.Controls.TextBlock
-    Friend WithEvents tbexpeddate As Global.System.Windows.Controls.TextBlock
-    Friend WithEvents tbnoestgiven As Global.System.Windows.Controls.TextBlock
-    Friend WithEvents tbappestfee As Global.System.Windows.Controls.TextBlock
-    Friend WithEvents tbcaselockup As Global.System.Windows.Controls.TextBlock
-    Friend WithEvents tbMoneyLaunderingchecks As Global.System.Windows.Controls.TextBlock
-    Friend WithEvents tbnoestimategiven As Global.System.Windows.Controls.TextBlock
 
     Private WithEvents timerSave As Windows.Forms.Timer
     Private WithEvents _parentWindow As Window

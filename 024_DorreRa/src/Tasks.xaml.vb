@@ -333,7 +333,7 @@ Partial Public Class TasksCalenderView
         End Try
     End Sub
 
-    Public Function CheckDictation(ByVal FilePath2 As String) As Boolean
+    Public Shared Function CheckDictation(ByVal FilePath2 As String) As Boolean
         Dim Dict() As Process = Process.GetProcessesByName("tnpbuddy")
         For Each d In Dict
             If d.ProcessName.StartsWith("tnpbuddy") Then

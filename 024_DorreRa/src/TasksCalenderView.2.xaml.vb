@@ -454,7 +454,7 @@ Partial Public Class TasksCalenderView
             ' Any of them leaves nError at 1 and blocks the update.
             If nError = 0 Then
                 ' Parameters are passed in order: handler, then action id.
-                DBCode.ExecuteNonQueryStayConnected("TakeAction", {CurrentUser.msCurrentHandler, nID})
+                DBCode.ExecuteNonQueryStayConnected("TakeAction", {CurrentUser.msCurrentHandler, nID.ToString})
             End If
 
             ' The calendar reloads even when no update was made.

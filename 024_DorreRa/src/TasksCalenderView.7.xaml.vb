@@ -155,7 +155,7 @@ Partial Public Class TasksCalenderView
             ' size once pinned.
             gPreview.Width = mlPreviewWidth
             ''set filter grid settings
-            Dim strFilterString As String = GetUserSettings(CurrentUser.msCurrentHandler, "TaskCalendarViewFilterString")
+            Dim strFilterString As String = CommonMethods.GetUserSettings(CurrentUser.msCurrentHandler, "TaskCalendarViewFilterString")
             ' The saved filter is pipe-separated. Field 0 is a comma list of checked actions, and
             ' field 2 is a view name for ChangeCalenderViewType. An empty setting splits to a
             ' single field and leaves both the filter and the view untouched.

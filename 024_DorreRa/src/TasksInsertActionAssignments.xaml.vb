@@ -285,7 +285,7 @@ Public Class TasksInsertActionAssignmentsDialog
         parameters(0) = New OleDbParameter("@CODE", CurrentUser.msCurrentHandler)
         ' Reads row 0 of the delegate query; an empty result throws and is logged by
         ' Window_Loaded_1, leaving no row preselected.
-        Dim Delegate_code As String = moKHD.FillDataTableWithoutTransaction(GetSQLStatement("CCGetCurrentDelegate"), parameters)(0)("DELEGATE").ToString().Trim()
+        Dim Delegate_code As String = moKHD.FillDataTableWithoutTransaction(GetSQLStatement("CCGetCurrentDelegate"), parameters).Rows(0)("DELEGATE").ToString().Trim()
         SelectDiaryItem(Delegate_code)
     End Sub
     Public Sub SelectDiaryItem(CODE As String)

@@ -182,10 +182,10 @@ Partial Public Class TasksMain
                                                             ' If the dialog is not accepted, aPro keeps all the
                                                             ' fetched rows and they are still sent below.
                                                             If x.ShowDialog() = True Then
-                                                                aPro = NextActionXML
+                                                                aPro = CACommon.NextActionXML
                                                                 ' Cleared after reading so the selection is not
                                                                 ' reused for a later selected item.
-                                                                _NextActionXML = Nothing
+                                                                CACommon._NextActionXML = Nothing
 
                                                             End If
                                                         End If

@@ -244,7 +244,7 @@ Partial Public Class TasksMain
                             If dtRow("TYPE") = "WAV" Then
                                 ' Dictations are queued only when CheckDictation returns False for
                                 ' the path.
-                                If CheckDictation(sPath) = False Then
+                                If TasksCalenderView.CheckDictation(sPath) = False Then
                                     Dim nsdocitem As New NSDocItem
                                     nsdocitem.IMDocID = (dtRow("IMDocID"))
                                     nsdocitem.FilePath = dtRow("LFILEPATH").ToString.Trim()

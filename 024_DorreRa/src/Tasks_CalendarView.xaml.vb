@@ -373,7 +373,7 @@ Partial Public Class TasksCalenderView
 
     End Sub
 
-    Private Sub scTasks_EditAppointmentFormShowing(sender As Object, e As DevExpress.Xpf.Scheduler.EditAppointmentFormEventArgs)
+    Private Sub scTasks_EditAppointmentFormShowing(sender As Object, e As DevExpress.Xpf.Scheduler.EditAppointmentFormEventArgs) Handles scTasks.EditAppointmentFormShowing
 
 
         ' A mouse request opens the case diary and a menu request opens the action for

@@ -7,13 +7,16 @@ using System.Collections.ObjectModel;
 using System.Windows.Media;
 using DevExpress.XtraScheduler;
 using DevExpress.XtraScheduler.Services;
+using DevExpress.Utils.Commands;
 
 namespace DevExpress.Xpf.Scheduler {
 	public delegate void EditAppointmentFormEventHandler(object sender, EditAppointmentFormEventArgs e);
 
 	public class EditAppointmentFormEventArgs : EventArgs {
-		public EditAppointmentFormEventArgs(Appointment appointment) { Appointment = appointment; }
+		public EditAppointmentFormEventArgs(Appointment appointment, CommandSourceType commandSourceType) { Appointment = appointment; CommandSourceType = commandSourceType; }
 		public Appointment Appointment { get; }
+		/// <summary>Whether the mouse (a double click) or a menu asked for the form.</summary>
+		public CommandSourceType CommandSourceType { get; }
 		public bool Cancel { get; set; }
 	}
 
@@ -49,8 +52,8 @@ namespace DevExpress.Xpf.Scheduler {
 		public void RemoveService(Type serviceType) { services.Remove(serviceType); }
 
 		/// <summary>Raises EditAppointmentFormShowing for an appointment; True when no handler cancelled the form.</summary>
-		public bool ShowEditAppointmentForm(Appointment appointment) {
-			var args = new EditAppointmentFormEventArgs(appointment);
+		public bool ShowEditAppointmentForm(Appointment appointment, CommandSourceType commandSourceType) {
+			var args = new EditAppointmentFormEventArgs(appointment, commandSourceType);
 			EditAppointmentFormShowing?.Invoke(this, args);
 			return !args.Cancel;
 		}
