@@ -2,10 +2,7 @@ Imports System.Windows
 Imports System.Windows.Threading
 
 ' Members of Globals that area 04 (tasks, calendar, time, reminders, overview) calls and no file holds.
-' Globals also takes the shared settings that moved to KHCommonControls' Globals (UseAzureBlobStorage,
-' DebugLogging, the Azure storage and previewer settings): TasksMain, KHTasksMain.
 Partial Public Class Globals
-    Inherits KHCommonControls.Globals
 
     ''' <summary>
     ''' The message with one default, the first button, and no tooltips (KHTasksMain, TasksMain.7,
