@@ -2,6 +2,7 @@ Imports KHCommonControls
 Imports Xunit
 
 ''' <summary>The password policy that changing and resetting a handler's password go through.</summary>
+<Collection("Settings without a database")>
 Public Class PasswordStandardTests
 
     <Fact>

@@ -7,6 +7,7 @@ Imports Xunit
 ''' a fresh temporary folder) names a program folder whose sam.ini names a server that cannot be
 ''' reached, so each call goes as far as OLE DB.
 ''' </summary>
+<Collection("Settings without a database")>
 Public Class SharedProcTests
     Implements IDisposable
 
