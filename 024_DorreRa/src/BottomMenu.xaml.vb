@@ -141,7 +141,7 @@ Partial Public Class BottomMenu
 	''' <summary>
 	''' Has no As clause, so it returns Object: the centre page now shown. The result is Nothing
 	''' when sName matches no case below, "Setup" included. The control must be hosted in a
-	''' MainWindow2, because the cast and wWin are used unchecked.
+	''' DatabaseWindow, because the cast and wWin are used unchecked.
 	''' </summary>
 	Public Function SetActive(ByVal sName As String)
 		Dim poRegistry As Microsoft.Win32.RegistryKey = RegCode.GetAppRegistryKey()
@@ -157,7 +157,7 @@ Partial Public Class BottomMenu
 
 		LogNavigation(Reflection.MethodBase.GetCurrentMethod.Name, "Set Other Items Inactive", Nothing)
 
-		Dim wWin As MainWindow2 = CType(Window.GetWindow(Me), MainWindow2)
+		Dim wWin As DatabaseWindow = CType(Window.GetWindow(Me), DatabaseWindow)
 		Dim centerPage As Object = Nothing
 
 		wWin.MainCenterForm.HideLoadedControls(sName)

@@ -657,7 +657,7 @@ Partial Public Class Globals
         Dim bUsingScrollbars As Boolean = False
         nReturnValue = ShowMessageWithTimeOutAndOptions(oOwner, sMessage, sTitle, nIcon, sButtons, sTooltips, nDefaultButton, False, False, bUsingScrollbars, bTimedOut, False, 0)
     End Sub
-    Public Shared Function ShowMessage(ByVal oOwner As System.Windows.Window, ByVal sMessage As String, ByVal sTitle As String, ByVal nIcon As MessageDialog.IconType, ByVal sButtons As Generic.List(Of String), ByVal sTooltips As Generic.List(Of String), ByVal nDefaultButton As Integer) As Integer
+    Public Shared Function ShowMessage(ByVal oOwner As System.Windows.Window, ByVal sMessage As String, ByVal sTitle As String, ByVal nIcon As MessageDialog.IconType, ByVal sButtons As Generic.List(Of String), Optional ByVal sTooltips As Generic.List(Of String) = Nothing, Optional ByVal nDefaultButton As Integer = 1) As Integer
         If IsAutoLoggingOff = True Then Return nDefaultButton
         Dim bTimedOut As Boolean = False
         Dim bUsingScrollbars As Boolean = False

@@ -73,7 +73,7 @@ Public Class RibbonBarHelp
         Dim TDFString As String = Encryption.Decrypt(DBCode.moKHD.TDF)
 
 
-        Dim UpdateCurrentPath As String = KeyhouseDeployedPath(Globals.KeyhouseProgramLocation)
+        Dim UpdateCurrentPath As String = KeyhouseDeployedPath(Globals.EvlavelProgramLocation)
 
         ' Currently space making the transition from the EXE does not work
         ' We need to replace all spaces with a ? in order to pass along the correct path
@@ -83,12 +83,12 @@ Public Class RibbonBarHelp
 
         Try
 
-            If KHNetworkSecurity.NetworkSecurity.FileExists(Globals.KeyhouseProgramLocation + "ObroVio.exe") = True Then
+            If KHNetworkSecurity.NetworkSecurity.FileExists(Globals.EvlavelProgramLocation + "ObroVio.exe") = True Then
 
                 ' Arguments form one comma-separated string in a fixed order. A comma inside any
                 ' value shifts every field after it. Decrypted values travel in plain text on the
                 ' command line.
-                updateProcessRL = System.Diagnostics.Process.Start(Globals.KeyhouseProgramLocation + "ObroVio.exe", CurrentVersionString + "," + UpdateServerString + "," + UpdateDatabaseString + "," + UpdateInstanceString + "," + TDFString + "," + UpdateCurrentPath)
+                updateProcessRL = System.Diagnostics.Process.Start(Globals.EvlavelProgramLocation + "ObroVio.exe", CurrentVersionString + "," + UpdateServerString + "," + UpdateDatabaseString + "," + UpdateInstanceString + "," + TDFString + "," + UpdateCurrentPath)
 
             Else
 
@@ -140,7 +140,7 @@ Public Class RibbonBarHelp
     End Sub
 
     Private Sub GetTaskManager()
-        Dim keyhouseDeployedLocation As String = KeyhouseDeployedPath(Globals.KeyhouseProgramLocation)
+        Dim keyhouseDeployedLocation As String = KeyhouseDeployedPath(Globals.EvlavelProgramLocation)
         Dim winTaskManager As New TaskManager(keyhouseDeployedLocation)
         winTaskManager.Owner = Window.GetWindow(Me)
         winTaskManager.ShowDialog()

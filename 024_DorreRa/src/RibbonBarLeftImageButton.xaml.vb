@@ -14,7 +14,7 @@ Partial Public Class RibbonImageButton
     Private msEnabledTooltip As String
 
 
-    Public Property EnabledToolTip As String
+    Public Property EnabledToolTip As String Implements KHButtons.KHBtn.EnabledToolTip
         Get
             Return msEnabledTooltip
         End Get
@@ -23,7 +23,7 @@ Partial Public Class RibbonImageButton
         End Set
     End Property
 
-    Public Property DisabledTooltip As String
+    Public Property DisabledTooltip As String Implements KHButtons.KHBtn.DisabledTooltip
         Get
             Return msDisabledTooltip
         End Get
@@ -50,13 +50,13 @@ Partial Public Class RibbonImageButton
     End Sub
 
     ''' <summary>
-    ''' Returns a boxed Boolean that is true when enabled.
+    ''' True when enabled.
     ''' </summary>
-    Public Function GetEnabled() As Object Implements KHButtons.KHBtn.GetEnabled
+    Public Function GetEnabled() As Boolean Implements KHButtons.KHBtn.GetEnabled
         GetEnabled = Not (mbIsDisabled)
     End Function
 
-    Public Property ImageWidth As Double
+    Public Property ImageWidth As Double Implements KHButtons.KHBtn.ImageWidth
         Get
             Return imgIcon.Width
         End Get
@@ -65,7 +65,7 @@ Partial Public Class RibbonImageButton
         End Set
     End Property
 
-    Public Property ImageHeight As Double
+    Public Property ImageHeight As Double Implements KHButtons.KHBtn.ImageHeight
         Get
             Return imgIcon.Height
         End Get

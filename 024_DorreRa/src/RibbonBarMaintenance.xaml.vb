@@ -247,18 +247,18 @@ Public Class RibbonBarMaintenance
 
     End Sub
 
-    Private WithEvents m_oME As MainWindow2
+    Private WithEvents m_oME As DatabaseWindow
 
     ''' <summary>
     ''' The main window reference is captured only when the popup is about to open, and the Open
     ''' state is then toggled. CType raises InvalidCastException if this control is not hosted in a
-    ''' MainWindow2.
+    ''' DatabaseWindow.
     ''' </summary>
     Private Sub ClickGenTypeDropdown()
 
         ' GetWindow returns Nothing when the control is not in a window. CType of Nothing gives
         ' Nothing rather than raising.
-        If gGeneralTypesAndStatusesPopup.IsOpen = False Then m_oME = CType(System.Windows.Window.GetWindow(Me), MainWindow2)
+        If gGeneralTypesAndStatusesPopup.IsOpen = False Then m_oME = CType(System.Windows.Window.GetWindow(Me), DatabaseWindow)
 
         gGeneralTypesAndStatusesPopup.IsOpen = Not gGeneralTypesAndStatusesPopup.IsOpen
     End Sub

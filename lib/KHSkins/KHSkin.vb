@@ -5,7 +5,7 @@ Imports System.Windows.Media.Imaging
 ''' main window shows (which bars and pages are visible). Static fields hold no WPF types, so the
 ''' text lookup also works where WPF does not load.
 ''' </summary>
-Public NotInheritable Class KHSkin
+Partial Public NotInheritable Class KHSkin
 
     Private Shared moStrings As Resources.ResourceSet
     Private Shared msCurrentView As String = "Logon"
