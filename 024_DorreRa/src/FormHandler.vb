@@ -157,7 +157,7 @@ Public Class FormHandler
 
                 If nScreenHandle <> IntPtr.Zero Then
                     Try
-                        Dim gfx As Drawing.Graphics = Drawing.Graphics.FromHdc(nScreenHandle)
+                        Dim gfx As System.Drawing.Graphics = System.Drawing.Graphics.FromHdc(nScreenHandle)
                         ' WorkingArea is in device pixels, while WPF Left and Width are in 1/96
                         ' inch units. At 144 DPI the scale is 1.5, so a 2880 px wide working area
                         ' becomes a width of 1920.
@@ -207,7 +207,7 @@ Public Class FormHandler
 
             If nScreenHandle <> IntPtr.Zero Then
                 Try
-                    Dim gfx As Drawing.Graphics = Drawing.Graphics.FromHdc(nScreenHandle)
+                    Dim gfx As System.Drawing.Graphics = System.Drawing.Graphics.FromHdc(nScreenHandle)
                     oScreenXDpi = gfx.DpiX / 96
                     oScreenYDpi = gfx.DpiY / 96
                 Catch ex As Exception
@@ -559,7 +559,7 @@ Public Class FormHandler
 
                         If nScreenHandle <> IntPtr.Zero Then
                             Try
-                                Dim gfx As Drawing.Graphics = Drawing.Graphics.FromHdc(nScreenHandle)
+                                Dim gfx As System.Drawing.Graphics = System.Drawing.Graphics.FromHdc(nScreenHandle)
                                 oScreenXDpi = gfx.DpiX / 96
                                 oScreenYDpi = gfx.DpiY / 96
                             Catch ex As Exception
@@ -599,7 +599,7 @@ Public Class FormHandler
 
                     If nScreenHandle <> IntPtr.Zero Then
                         Try
-                            Dim gfx As Drawing.Graphics = Drawing.Graphics.FromHdc(nScreenHandle)
+                            Dim gfx As System.Drawing.Graphics = System.Drawing.Graphics.FromHdc(nScreenHandle)
                             oScreenXDpi = gfx.DpiX / 96
                             oScreenYDpi = gfx.DpiY / 96
                         Catch ex As Exception

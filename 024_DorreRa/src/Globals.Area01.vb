@@ -1,22 +1,15 @@
 Imports System.IO
-Imports System.Windows.Threading
 Imports KHNetworkSecurity
 
 ''' <summary>
 ''' Members of Globals that the shell, ribbon, navigation and search pages (area 01) call and no
-''' file holds: FWDoEvents (called in 46 files), LogNavigation (BottomMenu, CenterPage, RibbonBar,
-''' SideMenuClientCase, CaseSearchMyViewPage, WaitForProcessToExit and others), CurrentTaskViewType
-''' (BottomMenu, SideMenuTasks, RibbonBarHome, MyOverviewLink, Tasks_CalendarView), InIDE
+''' file holds: LogNavigation (BottomMenu, CenterPage, RibbonBar, SideMenuClientCase,
+''' CaseSearchMyViewPage, WaitForProcessToExit and others), InIDE
 ''' (LoadScreen and others), HideLinkToWindowsLogin and ApplyPasswordPolicy (LogonPage,
 ''' DatabaseWindow), gLicensedName (Activation), GetEmbeddedResourceBytes (CaseSearchMyViewPage,
 ''' MaintainCustomViews, ConflictSearch).
 ''' </summary>
 Partial Public Class Globals
-
-    ''' <summary>
-    ''' "GridView" or "CalendarView": which of the two task pages the Tasks section opens.
-    ''' </summary>
-    Public Shared CurrentTaskViewType As String = String.Empty
 
     ''' <summary>
     ''' Set at logon from the system settings HideLinkWindowsLogin and ApplyPasswordPolicy.
@@ -26,21 +19,6 @@ Partial Public Class Globals
 
     Private Shared msNavigationLogFile As String
     Private Shared mlLastNavigationLog As Long
-
-    ''' <summary>
-    ''' Lets the dispatcher process every message queued so far (painting, input, bindings)
-    ''' before the caller goes on, as the WinForms DoEvents does for a form.
-    ''' </summary>
-    Public Shared Sub FWDoEvents()
-        Dim oFrame As New DispatcherFrame()
-        Dispatcher.CurrentDispatcher.BeginInvoke(DispatcherPriority.Background, New DispatcherOperationCallback(AddressOf ExitFrame), oFrame)
-        Dispatcher.PushFrame(oFrame)
-    End Sub
-
-    Private Shared Function ExitFrame(oFrame As Object) As Object
-        CType(oFrame, DispatcherFrame).Continue = False
-        Return Nothing
-    End Function
 
     ''' <summary>
     ''' Writes a step of the navigation to the navigation log when the NavigationLogEnabled flag

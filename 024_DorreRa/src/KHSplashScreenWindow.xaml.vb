@@ -19,6 +19,15 @@ Public Class KHSplashScreenWindow
         progressBar.IsIndeterminate = isIndeterminate
     End Sub
 
+    ''' <summary>
+    ''' The fade-out of the view's resources (a resource's name makes no field of the window).
+    ''' </summary>
+    Private ReadOnly Property board As System.Windows.Media.Animation.Storyboard
+        Get
+            Return CType(Resources("board"), System.Windows.Media.Animation.Storyboard)
+        End Get
+    End Property
+
     Public Sub New()
         InitializeComponent()
         ' Reads the assembly containing this window, which need not be the started application.

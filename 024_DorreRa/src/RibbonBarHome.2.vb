@@ -80,9 +80,9 @@ Partial Public Class RibbonBarHome
                 attribute.Value = sComment
                 root.Attributes.SetNamedItem(attribute)
             End If
-            Dim paramXML As Data.OleDb.OleDbParameter = New System.Data.OleDb.OleDbParameter("@xml", OleDb.OleDbType.VarWChar, -1)
+            Dim paramXML As System.Data.OleDb.OleDbParameter = New System.Data.OleDb.OleDbParameter("@xml", OleDb.OleDbType.VarWChar, -1)
             paramXML.Value = doc.OuterXml
-            Dim aParams() As Data.OleDb.OleDbParameter = {paramXML}
+            Dim aParams() As System.Data.OleDb.OleDbParameter = {paramXML}
             Dim bTryInsertAgain As Boolean = True
 
             While bTryInsertAgain = True
@@ -160,7 +160,7 @@ Partial Public Class RibbonBarHome
             End While
 
         Catch ex As Exception
-            Call EvlavelData.Application.LogHandledError(ex)
+            Call Application.LogHandledError(ex)
         End Try
 
         NewTimerPopup.ReloadDaybookGrid(True)

@@ -153,7 +153,7 @@ Partial Public Class RibbonBarHome
                         If GenerateDoc(CInt(sSelectedActionID), CurrentUser.msCurrentHandler, oMainWindow) = True Then
                             oTasks.Updatedelegation(CInt(sSelectedActionID))
                             If Not DotNetDocumentGeneratorActive Then
-                                If Not CommonMethods.GetSystemSettingsBool("LeaveDocumentsOpenOnGenerate") Then
+                                If Not CommonMethods.GetSystemSettingsBool("LeaveDocumentsOpenOnGenerate", False) Then
                                     oTasks.Generate_OpenDoc(Convert.ToInt64(oTasks.dxgDiary.GetCellValue(rowHandle, "ACTIONID")), iTrackReference)
                                 End If
                             End If
@@ -232,7 +232,7 @@ Partial Public Class RibbonBarHome
                             oDiary.SelectDiaryItem(selItem.ACTIONID)
                         End If
                         If Not DotNetDocumentGeneratorActive Then
-                            If Not CommonMethods.GetSystemSettingsBool("LeaveDocumentsOpenOnGenerate") Then
+                            If Not CommonMethods.GetSystemSettingsBool("LeaveDocumentsOpenOnGenerate", False) Then
                                 oDiary.DoDiaryAttachmentGridBindAfterLoad(iActionId)
                             End If
                         End If
@@ -270,7 +270,7 @@ Partial Public Class RibbonBarHome
                     If GenerateDoc(CInt(sActionID), CurrentUser.msCurrentHandler, oMainWindow) = True Then
                         oCalendarView.Updatedelegation(CInt(sActionID))
                         If Not DotNetDocumentGeneratorActive Then
-                            If Not CommonMethods.GetSystemSettingsBool("LeaveDocumentsOpenOnGenerate") Then
+                            If Not CommonMethods.GetSystemSettingsBool("LeaveDocumentsOpenOnGenerate", False) Then
                                 oCalendarView.Generate_OpenDoc(Convert.ToInt64(sActionID), iTrackReference)
                             End If
                         End If

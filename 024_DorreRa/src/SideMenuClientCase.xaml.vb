@@ -194,7 +194,7 @@ Partial Public Class SideMenuClientCase
                     Exit Sub
                 End If
 
-                oProcess = New Diagnostics.Process
+                oProcess = New System.Diagnostics.Process
                 oProcess.StartInfo.FileName = sProgramPath
                 oProcess.StartInfo.UseShellExecute = False
                 oProcess.StartInfo.RedirectStandardOutput = False
@@ -248,7 +248,7 @@ Partial Public Class SideMenuClientCase
                     Dim oProcess As Process = Nothing
                     Dim bIsStarted As Boolean = False
                     Try
-                        oProcess = New Diagnostics.Process
+                        oProcess = New System.Diagnostics.Process
                         oProcess.StartInfo.FileName = Globals.SAM4AccFunctionsLocation
                         oProcess.StartInfo.UseShellExecute = False
                         oProcess.StartInfo.RedirectStandardOutput = False

@@ -30,7 +30,7 @@ Partial Public Class SideMenuSearchOpen : Inherits UserControl
     ''' hides it.
     ''' </summary>
     Public Sub RefreshDataContext() Implements ISideBar.RefreshDataContext
-        KeyhouseData.CurrentUser.SetControlAccess(Me)
+        CurrentUser.SetControlAccess(Me)
         If Globals.PrintLedgerVisibility = "True" Then
             smPrintLedger.IsVisible = True
         Else
@@ -237,11 +237,11 @@ Partial Public Class SideMenuSearchOpen : Inherits UserControl
             .MainRibbonBar.Visibility = Visibility.Visible
 
             '' force the controls attached to the user to display correctly
-            Dim myObjSRFM As KeyhouseData.StrongRoomFileManager = Nothing
+            Dim myObjSRFM As StrongRoomFileManager = Nothing
             ' The first StrongRoomFileManager in the centre page has its access mode set to
             ' "ItemEnquiry", and only while it is visible.
             For Each item In .MainCenterForm.gCenterPage.Children
-                If myObjSRFM Is Nothing Then myObjSRFM = TryCast(item, KeyhouseData.StrongRoomFileManager)
+                If myObjSRFM Is Nothing Then myObjSRFM = TryCast(item, StrongRoomFileManager)
             Next
             If myObjSRFM.Visibility = Visibility.Visible Then
                 myObjSRFM.SetStrongRoomAccessFrom("ItemEnquiry")

@@ -3,7 +3,7 @@ using System;
 using System.Windows;
 
 namespace DevExpress.Xpf.Editors {
-	public class DateEdit : PopupBaseEdit {
+	public partial class DateEdit : PopupBaseEdit {
 		public static readonly DependencyProperty DateTimeProperty = DP.TwoWay<DateEdit, DateTime>("DateTime", DateTime.MinValue,
 			(d, e) => { var edit = (DateEdit)d; if (!Equals(edit.EditValue, e.NewValue)) edit.EditValue = e.NewValue; });
 		public static readonly DependencyProperty MinValueProperty = DP.Reg<DateEdit, DateTime?>("MinValue");

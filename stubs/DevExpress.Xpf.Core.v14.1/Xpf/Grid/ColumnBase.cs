@@ -112,7 +112,7 @@ namespace DevExpress.Xpf.Grid {
 	}
 
 	/// <summary>A column collection that also finds a column by its field name.</summary>
-	public class ColumnCollectionBase<TColumn> : ObservableCollection<TColumn> where TColumn : ColumnBase {
+	public partial class ColumnCollectionBase<TColumn> : ObservableCollection<TColumn> where TColumn : ColumnBase {
 		public TColumn this[string fieldName] => this.FirstOrDefault(column => column.FieldName == fieldName);
 		public TColumn GetColumnByFieldName(string fieldName) { return this[fieldName]; }
 	}

@@ -7,7 +7,7 @@ using DevExpress.Xpf.Editors;
 using DevExpress.Xpf.Printing;
 
 namespace DevExpress.Xpf.Grid {
-	public abstract class DataViewBase : Control, IPrintableControl {
+	public abstract partial class DataViewBase : Control, IPrintableControl {
 		public static readonly DependencyProperty FocusedRowHandleProperty = DP.TwoWay<DataViewBase, int>("FocusedRowHandle", DataControlBase.InvalidRowHandle,
 			(d, e) => ((DataViewBase)d).OnFocusedRowHandleChanged((int)e.NewValue));
 		public static readonly DependencyProperty FocusedRowProperty = DP.TwoWay<DataViewBase, object>("FocusedRow");
