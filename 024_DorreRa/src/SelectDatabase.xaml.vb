@@ -14,12 +14,12 @@ Public Class SelectDatabaseDialog
     End Property
 
     'VARIABLES
-    Private _SelectedDatabase As SQLDatabase
-    Public Property SelectedDatabase As SQLDatabase
+    Private _SelectedDatabase As KHCaseImport.SQLDatabase
+    Public Property SelectedDatabase As KHCaseImport.SQLDatabase
         Get
             Return _SelectedDatabase
         End Get
-        Set(ByVal value As SQLDatabase)
+        Set(ByVal value As KHCaseImport.SQLDatabase)
             _SelectedDatabase = value
         End Set
     End Property
@@ -48,7 +48,7 @@ Public Class SelectDatabaseDialog
     End Sub
 
     'CONSTRUCTOR
-    Public Sub New(ByVal oDatabases As List(Of SQLDatabase))
+    Public Sub New(ByVal oDatabases As List(Of KHCaseImport.SQLDatabase))
 
         ' This call is required by the designer.
         Me.InitializeComponent()
@@ -73,7 +73,7 @@ Public Class SelectDatabaseDialog
 
                     ' TryCast gives Nothing for any item that is not an SQLDatabase, so such a row
                     ' keeps the dialog open.
-                    Me.SelectedDatabase = TryCast(Me.gDatabases.SelectedItem, SQLDatabase)
+                    Me.SelectedDatabase = TryCast(Me.gDatabases.SelectedItem, KHCaseImport.SQLDatabase)
                     If Me.SelectedDatabase Is Nothing = False Then
 
                         Me.Cancelled = False

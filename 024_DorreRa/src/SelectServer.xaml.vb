@@ -29,13 +29,13 @@ Public Class SelectServerDialog
         End Set
     End Property
 
-    Private _SelectedServer As SQLServer
+    Private _SelectedServer As KHCaseImport.SQLServer
 
-    Public Property SelectedServer As SQLServer
+    Public Property SelectedServer As KHCaseImport.SQLServer
         Get
             Return _SelectedServer
         End Get
-        Set(value As SQLServer)
+        Set(value As KHCaseImport.SQLServer)
             _SelectedServer = value
         End Set
     End Property
@@ -66,7 +66,7 @@ Public Class SelectServerDialog
         ' nothing to save
     End Sub
 
-    Public Sub New(oServers As List(Of SQLServer))
+    Public Sub New(oServers As List(Of KHCaseImport.SQLServer))
 
         ' This call is required by the designer.
         InitializeComponent()
@@ -86,7 +86,7 @@ Public Class SelectServerDialog
         ' Only a left double-click inside a data row selects; other double-clicks are ignored.
         If e.HitInfo.InRow AndAlso e.ChangedButton = MouseButton.Left Then
             If Me.gServers.SelectedItem IsNot Nothing Then
-                Me.SelectedServer = TryCast(Me.gServers.SelectedItem, SQLServer)
+                Me.SelectedServer = TryCast(Me.gServers.SelectedItem, KHCaseImport.SQLServer)
                 If Me.SelectedServer IsNot Nothing Then
                     Me.Cancelled = False
                     Me.Close()
@@ -99,7 +99,7 @@ Public Class SelectServerDialog
         ' OK uses only the typed name, not the grid selection; blank text, or text starting
         ' with a backslash, leaves the dialog open.
         If tbManualServerName.Text.Trim <> "" AndAlso tbManualServerName.Text.IndexOf("\") <> 0 Then
-            Dim oSer As New SQLServer
+            Dim oSer As New KHCaseImport.SQLServer
             ' Splits at the first backslash, so "HOST\SQLEXPRESS" gives Server "HOST" and
             ' Instance "SQLEXPRESS"; without a backslash, Instance is empty.
             If tbManualServerName.Text.IndexOf("\") > -1 Then
