@@ -240,13 +240,13 @@ Partial Public Class Globals
         End Get
         Set(value As Boolean)
             ' Unlike UseEnterInSearches and RetainSearch, this setter persists the choice through
-            ' ParentWindow.UpdateUserSettings as well as updating the cache.
+            ' DatabaseWindow.UpdateUserSettings as well as updating the cache.
             If value = True Then
                 mnDoNotReloadGrids = 1
-                ParentWindow.UpdateUserSettings("DoNotReloadGrids", "True")
+                DatabaseWindow.UpdateUserSettings("DoNotReloadGrids", "True")
             Else
                 mnDoNotReloadGrids = 2
-                ParentWindow.UpdateUserSettings("DoNotReloadGrids", "False")
+                DatabaseWindow.UpdateUserSettings("DoNotReloadGrids", "False")
             End If
         End Set
     End Property
@@ -507,7 +507,7 @@ Partial Public Class Globals
             ' Evaluated on every read with no cache. Both conditions must hold, and the system
             ' setting defaults to False when absent. Because And does not short-circuit, the
             ' setting is read even for non-supervisors.
-            If KHSkin.IsSupervisor = System.Windows.Visibility.Visible And DorreRa.CommonMethods.GetSystemSettingsBool("EnableDestroyMatter", False) Then
+            If KHSkin.IsSupervisor = System.Windows.Visibility.Visible And KHCommonControls.CommonMethods.GetSystemSettingsBool("EnableDestroyMatter", False) Then
                 blnCanDestroy = True
             End If
             Return blnCanDestroy

@@ -19,12 +19,10 @@ Public Class KHSplashScreenWindow
         progressBar.IsIndeterminate = isIndeterminate
     End Sub
 
-    ''' <summary>
-    ''' The fade-out of the view's resources (a resource's name makes no field of the window).
-    ''' </summary>
-    Private ReadOnly Property board As System.Windows.Media.Animation.Storyboard
+    ''' <summary>The fade-out, a resource of the window.</summary>
+    Private ReadOnly Property board As Media.Animation.Storyboard
         Get
-            Return CType(Resources("board"), System.Windows.Media.Animation.Storyboard)
+            Return CType(Resources("board"), Media.Animation.Storyboard)
         End Get
     End Property
 
