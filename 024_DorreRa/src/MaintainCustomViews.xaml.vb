@@ -710,6 +710,22 @@ Partial Public Class MaintainCustomViewsDialog
 
 #Region "ContextMenuHandlers"
 
+    ''' <summary>
+    ''' The column list's menu items; the menu is a resource of the list, so its names make no
+    ''' fields of the window.
+    ''' </summary>
+    Private ReadOnly Property mnuVRemove As MenuItem
+        Get
+            Return CType(LogicalTreeHelper.FindLogicalNode(CType(lvVColumns.Resources("lvColumnsCM"), ContextMenu), "mnuVRemove"), MenuItem)
+        End Get
+    End Property
+
+    Private ReadOnly Property mnuVEdit As MenuItem
+        Get
+            Return CType(LogicalTreeHelper.FindLogicalNode(CType(lvVColumns.Resources("lvColumnsCM"), ContextMenu), "mnuVEdit"), MenuItem)
+        End Get
+    End Property
+
     Private Sub RemoveThisItem(sender As Object, e As RoutedEventArgs)
         ' The Tag holds the right-clicked column, set in lvVColumns_ContextMenuOpening. It is
         ' cleared here so a later menu cannot act on a stale column.

@@ -115,6 +115,12 @@ Partial Public Class RibbonBarHome
                 Dim oConflictSearch As New ConflictSearchWindow With {.Owner = Window.GetWindow(Me)}
                 oConflictSearch.Show()
 
+            Case "dp_PrintLabel"
+                ' The label list of the client on the know your client page, else of the matter.
+                moWhichPopup = If(VisiblePage(Of KnowYourClientTab)() IsNot Nothing, WhichPopup.Clientlabel, WhichPopup.Matterlabel)
+                dtShowPopup = New System.Windows.Forms.Timer With {.Interval = 100}
+                dtShowPopup.Start()
+
             ' Documents and set-up
             Case "dpDocuments_Capture"
                 CaptureDocuments()
@@ -128,7 +134,7 @@ Partial Public Class RibbonBarHome
                 DocumentAssist()
 
             ' Time recording and the day book
-            Case "dpTimeRecording_StartTimer", "dpDaybook_StartTime"
+            Case "dpTimeRecording_StartTimer"
                 StartTimer()
             Case "dpTimeRecording_StartBlankTimer", "dpDaybook_StartBlankTimer"
                 Dim bPopupLoaded As Boolean = NewTimerPopup.PopupLoaded
@@ -296,6 +302,9 @@ Partial Public Class RibbonBarHome
     ''' </summary>
     Private Sub dpPrint_MouseUp(sender As Object, e As MouseButtonEventArgs) Handles dpPrint.MouseUp
         If Globals.oMainWindow Is Nothing Then Exit Sub
+        ' Only the print button and its arrow; the group's other items have commands of their own.
+        Dim oSource As DependencyObject = TryCast(e.OriginalSource, DependencyObject)
+        If oSource Is Nothing OrElse Not (oSource Is img_PrintExpandable OrElse dp_Print.IsAncestorOf(oSource)) Then Exit Sub
         If VisiblePage(Of UndertakingsPage)() IsNot Nothing Then
             poPrintUndertakings.IsOpen = True
             m_oPopupUndertakingsOwner = Window.GetWindow(Me)
