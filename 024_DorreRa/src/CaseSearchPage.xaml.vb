@@ -1,7 +1,6 @@
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input
-Imports System.Xml
 Imports KHWPFMatSearch
 
 ''' <summary>
@@ -52,40 +51,19 @@ Partial Public Class CaseSearchPage
     End Property
 
     ''' <summary>
-    ''' The matters of the matter search statement (at most 500) for the text and closed option,
-    ''' kept to the fee earner's when sFeeEarner is given.
+    ''' The matters of the matter search statement for the text and closed option, kept to the fee
+    ''' earner's when sFeeEarner is given.
     ''' </summary>
     Public Shared Function FindMatters(sSearch As String, sClosed As String, sFeeEarner As String) As List(Of MatterListEntry)
         Dim oMatters As New List(Of MatterListEntry)
-        Dim oDS As DataSet = DBCode.FillDataSetWithoutTransactionStayConnected("XMLMatterSearch", MatterSearchXml(sSearch, sClosed, CurrentUser.msCurrentHandler))
-        If oDS Is Nothing OrElse oDS.Tables.Count = 0 Then Return oMatters
-        For Each oRow As DataRow In oDS.Tables(0).Rows
+        Dim oFound As DataSet = DBCode.FillDataSetWithoutTransactionStayConnected("XMLMatterSearch", CaseSearchMatters.SearchXml(sSearch, sClosed, CurrentUser.msCurrentHandler))
+        For Each oRow As DataRow In CaseSearchMatters.Rows(oFound, sFeeEarner)
             Dim oValue As Func(Of String, String) = Function(sColumn) If(oRow.Table.Columns.Contains(sColumn), oRow(sColumn).ToString.Trim, String.Empty)
-            If String.IsNullOrEmpty(sFeeEarner) OrElse String.Equals(oValue("FeeCode"), sFeeEarner, StringComparison.OrdinalIgnoreCase) Then
-                oMatters.Add(New MatterListEntry With {.Matter = oValue("Code"), .ClientCode = oValue("ClientCode"), .Name = oValue("Name"),
-                             .Description = oValue("Description"), .FE = oValue("FeeCode"), .Closed = If(oValue("Closed") = String.Empty, "N", oValue("Closed"))})
-            End If
+            oMatters.Add(New MatterListEntry With {.Matter = oValue("Code"), .ClientCode = oValue("ClientCode"), .Name = oValue("Name"),
+                         .Description = oValue("Description"), .FE = oValue("FeeCode"), .Closed = If(oValue("Closed") = String.Empty, "N", oValue("Closed"))})
         Next
-        oDS.Dispose()
+        If oFound IsNot Nothing Then oFound.Dispose()
         Return oMatters
-    End Function
-
-    ''' <summary>
-    ''' The search the matter search statement takes, in the form the matter selector and the
-    ''' advanced search send it.
-    ''' </summary>
-    Public Shared Function MatterSearchXml(sSearch As String, sClosed As String, sHandler As String) As String
-        Dim oSearch As New XmlDocument
-        Dim oElement As XmlElement = oSearch.CreateElement("search")
-        oSearch.AppendChild(oElement)
-        oElement.SetAttribute("closed", sClosed)
-        oElement.SetAttribute("howmany", "500")
-        oElement.SetAttribute("handler", sHandler)
-        oElement.SetAttribute("which", "2")
-        oElement.SetAttribute("orderby", "Code")
-        oElement.SetAttribute("order", "ASC")
-        oElement.SetAttribute("search", sSearch)
-        Return oSearch.OuterXml
     End Function
 
     Private Sub btnSearch_Click(sender As Object, e As RoutedEventArgs) Handles btnSearch.Click
