@@ -167,13 +167,13 @@ Partial Public Class RibbonBarHome
         ' "Adobe". The registry value and the previewer setting are always written together.
         If oEvlavelDoc IsNot Nothing And cmAdobe.SelectedItem Is oEvlavelDoc Then
             oKey.SetValue("UseAdobeForPreview", "Evlavel")
-            PreviewControl.AdobePreviewer = "Evlavel"
+            KHPreviewControl.PreviewControl.AdobePreviewer = "Evlavel"
         ElseIf oGhostScript IsNot Nothing And cmAdobe.SelectedItem Is oGhostScript Then
             oKey.SetValue("UseAdobeForPreview", "GhostScript")
-            PreviewControl.AdobePreviewer = "GhostScript"
+            KHPreviewControl.PreviewControl.AdobePreviewer = "GhostScript"
         Else
             oKey.SetValue("UseAdobeForPreview", "Adobe")
-            PreviewControl.AdobePreviewer = "Adobe"
+            KHPreviewControl.PreviewControl.AdobePreviewer = "Adobe"
         End If
 
     End Sub
