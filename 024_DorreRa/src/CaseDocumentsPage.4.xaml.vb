@@ -18,7 +18,7 @@ Partial Public Class CaseDocumentsPage
     ''' <summary>
     ''' All four values go back through ByRef parameters.
     ''' </summary>
-    Private Sub dfControl_GetDisplaySettings(ByRef oFontFamily As System.Windows.Media.FontFamily, ByRef dFontSize As Double, ByRef nDefaultTextBoxHeight As Integer, ByRef oWindowBackground As System.Windows.Media.SolidColorBrush)
+    Private Sub dfControl_GetDisplaySettings(ByRef oFontFamily As System.Windows.Media.FontFamily, ByRef dFontSize As Double, ByRef nDefaultTextBoxHeight As Integer, ByRef oWindowBackground As System.Windows.Media.SolidColorBrush) Handles dfControl.GetDisplaySettings
 
         oFontFamily = Me.FontFamily
         dFontSize = Me.FontSize
@@ -81,7 +81,7 @@ Partial Public Class CaseDocumentsPage
         End If
     End Sub
 
-    Private Sub dfControl_DocumentsPasted(nID As Integer)
+    Private Sub dfControl_DocumentsPasted(nID As Integer) Handles dfControl.DocumentsPasted
         ' SelectedFolderChanged is detached for the whole paste so the folder selections done
         ' while pasting don't fire it. Every return below re-attaches it first, so any new exit
         ' path must do the same.
@@ -287,7 +287,7 @@ Partial Public Class CaseDocumentsPage
         UpdateDocFolderCount(nID)
     End Sub
 
-    Private Sub dfControl_DoReset()
+    Private Sub dfControl_DoReset() Handles dfControl.DoReset
         Dim bResult = DBCode.ExecuteNonQueryStayConnected(
             "ResetMatterDocFolderTree",
             {dfControl.KeyValue}
@@ -512,7 +512,7 @@ Partial Public Class CaseDocumentsPage
     ''' <summary>
     ''' In multi-select mode the share uses the multi purpose instead of the single public one.
     ''' </summary>
-    Private Sub dfControl_ShareFolderID(oFolder As DocFolderItem)
+    Private Sub dfControl_ShareFolderID(oFolder As DocFolderItem) Handles dfControl.ShareFolderID
         If dfControl.MultiSelectMode = True Then
             FileSharingGlobals.ShareFolderToggle(oFolder, Window.GetWindow(Me), FileSharingPurposeWindow.FileSharingPurposes.nPublicMulti)
         Else
@@ -520,32 +520,32 @@ Partial Public Class CaseDocumentsPage
         End If
     End Sub
 
-    Private Sub dfControl_LinkFolderID(oFolder As DocFolderItem)
+    Private Sub dfControl_LinkFolderID(oFolder As DocFolderItem) Handles dfControl.LinkFolderID
         FileSharingGlobals.ShareFolderToggle(oFolder, Window.GetWindow(Me), FileSharingPurposeWindow.FileSharingPurposes.nEvlavel)
     End Sub
 
-    Private Sub dfControl_ViewFolderInBrowser(oFolder As DocFolderItem)
+    Private Sub dfControl_ViewFolderInBrowser(oFolder As DocFolderItem) Handles dfControl.ViewFolderInBrowser
         FileSharingGlobals.ViewFolderInBrowser(oFolder, Window.GetWindow(Me))
     End Sub
 
-    Private Sub dfControl_MaintainFolderPrivilegesInBrowser(oFolder As DocFolderItem)
+    Private Sub dfControl_MaintainFolderPrivilegesInBrowser(oFolder As DocFolderItem) Handles dfControl.MaintainFolderPrivilegesInBrowser
         FileSharingGlobals.MaintainFolderPermissionsInBrowser(oFolder, Window.GetWindow(Me))
     End Sub
 
-    Private Sub dfControl_FolderShareSync()
+    Private Sub dfControl_FolderShareSync() Handles dfControl.FolderShareSync
         FileSharingGlobals.LaunchSynchronizeFolderShares()
 
     End Sub
 
-    Private Sub dfControl_RequestFiles(oFolder As DocFolderItem)
+    Private Sub dfControl_RequestFiles(oFolder As DocFolderItem) Handles dfControl.RequestFiles
         FileSharingGlobals.RequestFiles(oFolder, Window.GetWindow(Me))
     End Sub
 
-    Private Sub dfControl_NotifyUsers(oFolder As DocFolderItem)
+    Private Sub dfControl_NotifyUsers(oFolder As DocFolderItem) Handles dfControl.NotifyUsers
         FileSharingGlobals.NotifyUsers(oFolder, Window.GetWindow(Me))
     End Sub
 
-    Private Sub dfControl_LinkInviteFolderID(oFolder As DocFolderItem)
+    Private Sub dfControl_LinkInviteFolderID(oFolder As DocFolderItem) Handles dfControl.LinkInviteFolderID
         FileSharingGlobals.LinkInviteFolder(oFolder, Window.GetWindow(Me))
     End Sub
 
