@@ -35,7 +35,7 @@ Partial Public Class CaseDocumentsBriefPage
                 sMsgList.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
                 ' A brief that has not been generated cannot be finalised. The message has a
                 ' single OK button, and this branch never toggles the lock whatever it returns.
-                nRetVal = DorreRa.Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("CannotFinaliseIncompleteBrief"), ResCode.GetResourceString("CannotFinaliseIncompleteBriefHeader"), MessageDialog.IconType.Exclamation, sMsgList, , 1)
+                nRetVal = DorreRa.Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("CannotFinaliseIncompleteBrief"), ResCode.GetResourceString("CannotFinaliseIncompleteBriefHeader"), MessageDialog.IconType.Exclamation, sMsgList, Nothing, 1)
                 If nRetVal <> 0 Then
                     Exit Sub
                 End If
@@ -512,7 +512,7 @@ Partial Public Class CaseDocumentsBriefPage
         If oBrief.Finalised = 1 Then
             sMsgList = New List(Of String)
             sMsgList.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
-            nRetVal = DorreRa.Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("BriefFinalised"), ResCode.GetResourceString("BriefFinalisedHeader"), MessageDialog.IconType.Information, sMsgList, , 1)
+            nRetVal = DorreRa.Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("BriefFinalised"), ResCode.GetResourceString("BriefFinalisedHeader"), MessageDialog.IconType.Information, sMsgList, Nothing, 1)
         Else
             oTOCForm = New DocManagerBriefTocDialog
             With oTOCForm
@@ -590,7 +590,7 @@ Partial Public Class CaseDocumentsBriefPage
             sMsgList.Add(KHSkins.KHSkin.GetResourceString("YesButton"))
             sMsgList.Add(KHSkins.KHSkin.GetResourceString("NoButton"))
             sTmp = ResCode.GetResourceString("CouldNotVerifyDocsContent", {vbNewLine & sNotVerifiedMsg & vbNewLine}) & vbNewLine & vbNewLine & ResCode.GetResourceString("CouldNotVerifyDocsContinue")
-            nRetVal = DorreRa.Globals.ShowMessage(Window.GetWindow(Me), sTmp, ResCode.GetResourceString("CouldNotVerifyDocsHeader"), MessageDialog.IconType.Critical, sMsgList, , 1)
+            nRetVal = DorreRa.Globals.ShowMessage(Window.GetWindow(Me), sTmp, ResCode.GetResourceString("CouldNotVerifyDocsHeader"), MessageDialog.IconType.Critical, sMsgList, Nothing, 1)
             ' Only No (2) fails verification. Yes (1) or a return of 0 continues. When every file
             ' is found, the result is True and the user is not asked.
             If nRetVal = 2 Then

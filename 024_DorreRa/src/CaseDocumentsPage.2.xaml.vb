@@ -566,7 +566,7 @@ Partial Public Class CaseDocumentsPage
         oReturnMatterSummary = Nothing
         DoMatterSearch(Window.GetWindow(Me), oReturnMatterSummary)
         If Not oReturnMatterSummary Is Nothing Then
-            DocumentListItem.CopyDocuments(Clipboard.GetText, Clipboard.GetDataObject, oReturnMatterSummary.Matter, DocumentListItem.GoToWhere.DocManager)
+            DocumentListItem.CopyDocuments(Clipboard.GetText, Clipboard.GetDataObject, oReturnMatterSummary.Matter, DocumentListItem.GoToWhere.DocManager, String.Empty)
             ' The page is reloaded for whichever matter is current once the copy has run.
             SetCurrentMatterAndFormFields(oMainWindow.moCurrentMatter.MatterCode)
             InitialPageLoad()

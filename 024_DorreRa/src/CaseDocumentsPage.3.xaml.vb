@@ -107,7 +107,7 @@ Partial Public Class CaseDocumentsPage
                         Dim buttons1 As New List(Of String)
                         buttons1.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
                         Globals.ShowMessage(Window.GetWindow(Me), "You don't have permission to write the file '" & System.IO.Path.GetFileName(grdDocuments58.GetCellValue(objectItem, "FilePath")) & "' on the path '" & DropboxfolderLocn & "'", Globals.CaseLabel & " Document",
-                                                                  MessageDialog.IconType.Warning, buttons1, , 1)
+                                                                  MessageDialog.IconType.Warning, buttons1, Nothing, 1)
                         Continue For
                     End Try
 
@@ -121,14 +121,14 @@ Partial Public Class CaseDocumentsPage
                 Dim buttons As New List(Of String)
                 buttons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
                 Globals.ShowMessage(Window.GetWindow(Me), messages.ToString(), Globals.CaseLabel & " Document",
-                                    MessageDialog.IconType.Warning, buttons, , 1)
+                                    MessageDialog.IconType.Warning, buttons, Nothing, 1)
                 Exit Sub
             End If
 
             Dim buttons2 As New List(Of String)
             buttons2.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
             Globals.ShowMessage(Window.GetWindow(Me), "Selected file(s) from the " & Globals.CaseLabel & " '" & Globals.oMainWindow.moCurrentMatter.MatterCode & "' successfully moved to dropbox on '" & DropboxfolderLocn.ToString() & "'", Globals.CaseLabel & " Document",
-                MessageDialog.IconType.Information, buttons2, , 1)
+                MessageDialog.IconType.Information, buttons2, Nothing, 1)
 
 
         Catch ex As Exception
@@ -522,7 +522,7 @@ Partial Public Class CaseDocumentsPage
                         Dim buttons As New List(Of String)
                         buttons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
                         Globals.ShowMessage(Window.GetWindow(Me), "Please select documents to Import.", Globals.CaseLabel & " Document",
-            MessageDialog.IconType.Question, buttons, , 1)
+            MessageDialog.IconType.Question, buttons, Nothing, 1)
                         Exit Sub
                     End If
                 End If
@@ -570,14 +570,14 @@ Partial Public Class CaseDocumentsPage
             Messages = New List(Of String)()
             Messages.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
             Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("FileInUseException"), ResCode.GetResourceString("ImportCaseDiary", {Globals.CaseLabel}),
-                      MessageDialog.IconType.Warning, Messages, , 1)
+                      MessageDialog.IconType.Warning, Messages, Nothing, 1)
         Catch ex As InvalidOperationException
 
             Dim Messages = New List(Of String)()
             Messages = New List(Of String)
             Messages.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
             Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("InstallDrivers"), ResCode.GetResourceString("ImportCaseDiary", {Globals.CaseLabel}),
-                        MessageDialog.IconType.Warning, Messages, , 1)
+                        MessageDialog.IconType.Warning, Messages, Nothing, 1)
 
         Catch ex As Exception
             Application.LogHandledError(ex)

@@ -665,8 +665,8 @@ Partial Public Class CaseDocumentsPage
         End If
 
         ' The loader's remembered selection is restored after the preview.
-        If Threaders.moTDCP.oSI IsNot Nothing Then
-            grdDocuments58.SelectedItem = Threaders.moTDCP.oSI
+        If Threaders.moTDCP.SelectedItem IsNot Nothing Then
+            grdDocuments58.SelectedItem = Threaders.moTDCP.SelectedItem
             grdDocuments58.CurrentItem = grdDocuments58.SelectedItem
         End If
 

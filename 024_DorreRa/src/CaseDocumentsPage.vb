@@ -18,7 +18,6 @@ Imports DevExpress.Xpf.Printing
 ''' <summary>
 ''' User Control that contains DevExpress grid control, used for Document tab.
 ''' </summary>
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class CaseDocumentsPage
     Inherits System.Windows.Controls.UserControl
     Implements ICenterForm
@@ -50,15 +49,15 @@ Partial Public Class CaseDocumentsPage
     Private m_oMatterSelector As MatterSelector
 
     ''' <summary>
-    ''' With System.Windows.Forms imported, Timer here resolves to the Windows Forms timer. Its Tick
+    ''' These are Windows Forms timers (the program's own Timer window shares the name). Each Tick
     ''' is raised through the message loop of the creating thread, not a pool thread.
     ''' </summary>
-    Private WithEvents dtInitialLoad As Timer
-    Private WithEvents dtSelectDocument As Timer
-    Private WithEvents dtUnpinnedPreview As Timer
+    Private WithEvents dtInitialLoad As System.Windows.Forms.Timer
+    Private WithEvents dtSelectDocument As System.Windows.Forms.Timer
+    Private WithEvents dtUnpinnedPreview As System.Windows.Forms.Timer
     Private AdvancedSearcher As AdvancedDocumentSearchPanel
-    Private WithEvents dtGoToCase As Timer
-    Private WithEvents mdtRefocusTimer As Timer
+    Private WithEvents dtGoToCase As System.Windows.Forms.Timer
+    Private WithEvents mdtRefocusTimer As System.Windows.Forms.Timer
     Private mnRefocusCounter As Integer
 
     Private mbLoading As Boolean
@@ -84,7 +83,7 @@ Partial Public Class CaseDocumentsPage
     Private disposedValue As Boolean    ' To detect redundant calls
 
     Private moDocumentProcessor As DocumentProcessor
-    Private BrowseFiles As Microsoft.Win32.OpenFileDialog
+    Private BrowseFiles As System.Windows.Forms.OpenFileDialog
     ''' <summary>
     ''' All four strings start as Nothing, not String.Empty, until assigned.
     ''' </summary>

@@ -64,7 +64,7 @@ Public Class DocumentAssistWindow
             ' The focused FIELDNAME is captured before the editor opens, because LoadTree replaces
             ' the grid's data and the focus would otherwise be lost.
             Dim ID As Object = DocumentAssistGrid.GetCellValue(CInt(DocumentAssistGridView.FocusedRowHandle.ToString().Trim()), "FIELDNAME")
-            Dim documentassist As New DocumentAssistEditor("True", "", "", "")
+            Dim documentassist As New AddDocumentAssistDialog("True", "", "", "")
             documentassist.Owner = Window.GetWindow(Me)
             If documentassist.ShowDialog() = True Then
                 If chkcommon.IsChecked = True Then
@@ -84,7 +84,7 @@ Public Class DocumentAssistWindow
     Private Sub bAddTask_ItemClick(ByVal sender As Object, ByVal e As DevExpress.Xpf.Bars.ItemClickEventArgs) Handles bAddTask.ItemClick
         Try
             Dim ID As Object = DocumentAssistGrid.GetCellValue(CInt(DocumentAssistGridView.FocusedRowHandle.ToString().Trim()), "FIELDNAME")
-            Dim documentassist As New DocumentAssistEditor("True", "", "", "")
+            Dim documentassist As New AddDocumentAssistDialog("True", "", "", "")
             documentassist.Owner = Window.GetWindow(Me)
             If documentassist.ShowDialog() = True Then
                 If chkcommon.IsChecked = True Then
@@ -107,7 +107,7 @@ Public Class DocumentAssistWindow
                 ' ItemArray(3) holds the prefix (for example "CAN:" or "LCN:") and ItemArray(4)
                 ' the field name. These are positional, so they depend on the column order
                 ' returned by the DocumentAssistTree statement.
-                Dim documentassist As New DocumentAssistEditor("False", "", CStr(CType(DocumentAssistGridView.FocusedNode.Content, DataRowView).Row.ItemArray(3)), CStr(CType(DocumentAssistGridView.FocusedNode.Content, DataRowView).Row.ItemArray(4)))
+                Dim documentassist As New AddDocumentAssistDialog("False", "", CStr(CType(DocumentAssistGridView.FocusedNode.Content, DataRowView).Row.ItemArray(3)), CStr(CType(DocumentAssistGridView.FocusedNode.Content, DataRowView).Row.ItemArray(4)))
                 documentassist.Owner = Window.GetWindow(Me)
                 If documentassist.ShowDialog() = True Then
                     If chkcommon.IsChecked = True Then
@@ -127,7 +127,7 @@ Public Class DocumentAssistWindow
         Try
             Dim ID As Object = DocumentAssistGrid.GetCellValue(CInt(DocumentAssistGridView.FocusedRowHandle.ToString().Trim()), "FIELDNAME")
             If Not String.IsNullOrEmpty(CStr(ID)) Then
-                Dim documentassist As New DocumentAssistEditor("False", "", CStr(CType(DocumentAssistGridView.FocusedNode.Content, DataRowView).Row.ItemArray(3)), CStr(CType(DocumentAssistGridView.FocusedNode.Content, DataRowView).Row.ItemArray(4)))
+                Dim documentassist As New AddDocumentAssistDialog("False", "", CStr(CType(DocumentAssistGridView.FocusedNode.Content, DataRowView).Row.ItemArray(3)), CStr(CType(DocumentAssistGridView.FocusedNode.Content, DataRowView).Row.ItemArray(4)))
                 documentassist.Owner = Window.GetWindow(Me)
                 If documentassist.ShowDialog() = True Then
                     If chkcommon.IsChecked = True Then
@@ -244,7 +244,7 @@ Public Class DocumentAssistWindow
                     If lkContactTypes.EditValue Is Nothing Then
                         Dim controlList As New List(Of String)
                         controlList.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
-                        DorreRa.Globals.ShowMessage(m_oME, ResCode.GetResourceString("DocumentAssociateType"), ResCode.GetResourceString("DocumentAssists"), MessageBoxes.IconType.Warning, controlList, Nothing, 1)
+                        DorreRa.Globals.ShowMessage(m_oME, ResCode.GetResourceString("DocumentAssociateType"), ResCode.GetResourceString("DocumentAssists"), MessageDialog.IconType.Warning, controlList, Nothing, 1)
                         Exit Sub
                     Else
                         If chkdocumentname.IsChecked = True Then
@@ -421,7 +421,7 @@ Public Class DocumentAssistWindow
                 Else
                     controlList = New List(Of String)
                     controlList.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
-                    DorreRa.Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("NoViewsAvailable"), ResCode.GetResourceString("DocumentAssists"), MessageBoxes.IconType.Exclamation, controlList, Nothing, 1)
+                    DorreRa.Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("NoViewsAvailable"), ResCode.GetResourceString("DocumentAssists"), MessageDialog.IconType.Exclamation, controlList, Nothing, 1)
                 End If
             End If
         Catch ex As Exception
@@ -817,7 +817,7 @@ Public Class DocumentAssistWindow
             Dim controlList As List(Of String)
             controlList = New List(Of String)
             controlList.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
-            DorreRa.Globals.ShowMessage(m_oME, "'" + dtImport("FIELDNAME").ToString().Trim() + "' " + ret, ResCode.GetResourceString("DocumentAssists"), MessageBoxes.IconType.Warning, controlList, Nothing, 1)
+            DorreRa.Globals.ShowMessage(m_oME, "'" + dtImport("FIELDNAME").ToString().Trim() + "' " + ret, ResCode.GetResourceString("DocumentAssists"), MessageDialog.IconType.Warning, controlList, Nothing, 1)
         End If
     End Sub
 End Class

@@ -152,7 +152,7 @@ namespace DevExpress.Xpf.Grid {
 		public void ExportToPdf(string filePath) { throw new System.NotSupportedException("The DevExpress stand-in cannot export to PDF."); }
 	}
 
-	public class GridViewBase : DataViewBase {
+	public partial class GridViewBase : DataViewBase {
 		public static readonly DependencyProperty IsFocusedRowProperty = DP.Att<GridViewBase, bool>("IsFocusedRow");
 		public static bool GetIsFocusedRow(DependencyObject element) { return (bool)element.GetValue(IsFocusedRowProperty); }
 		public static void SetIsFocusedRow(DependencyObject element, bool value) { element.SetValue(IsFocusedRowProperty, value); }

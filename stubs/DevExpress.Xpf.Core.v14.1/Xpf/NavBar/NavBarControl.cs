@@ -7,7 +7,7 @@ using System.Windows.Markup;
 
 namespace DevExpress.Xpf.NavBar {
 	[ContentProperty("Groups")]
-	public class NavBarControl : Control {
+	public partial class NavBarControl : Control {
 		public static readonly DependencyProperty ViewProperty = DP.Reg<NavBarControl, NavBarViewBase>("View");
 		public NavBarViewBase View { get => (NavBarViewBase)GetValue(ViewProperty); set => SetValue(ViewProperty, value); }
 		public ObservableCollection<NavBarGroup> Groups { get; } = new ObservableCollection<NavBarGroup>();
@@ -26,7 +26,7 @@ namespace DevExpress.Xpf.NavBar {
 	}
 
 	[ContentProperty("Items")]
-	public class NavBarGroup : FrameworkContentElement {
+	public partial class NavBarGroup : FrameworkContentElement {
 		public static readonly DependencyProperty HeaderProperty = DP.Reg<NavBarGroup, object>("Header");
 		public static readonly DependencyProperty IsExpandedProperty = DP.TwoWay<NavBarGroup, bool>("IsExpanded", true);
 		public static readonly DependencyProperty IsVisibleProperty = DP.Reg<NavBarGroup, bool>("IsVisible", true);
