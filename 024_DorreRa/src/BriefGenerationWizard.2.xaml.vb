@@ -67,7 +67,7 @@ Partial Public Class BriefGenerationWizard
     ''' One-shot timer: stop, disable and drop it before starting so StartBriefGenerator runs only
     ''' once per OK click.
     ''' </summary>
-    Private Sub mdtStart_Tick(sender As Object, e As EventArgs)
+    Private Sub mdtStart_Tick(sender As Object, e As EventArgs) Handles mdtStart.Tick
         mdtStart.Stop()
         mdtStart.Enabled = False
         Me.mdtStart = Nothing
@@ -138,114 +138,4 @@ Partial Public Class BriefGenerationWizard
         End If
     End Sub
 
-    ''' <summary>
-    ''' Controls named in the XAML. WithEvents lets the Handles clauses above attach to them.
-    ''' </summary>
-    Friend WithEvents DocManagerGenerateBriefWizard As Global.DorreRa.BriefGenerationWizard
-
-    Friend WithEvents gMain As System.Windows.Controls.Grid
-
-    Friend WithEvents gBody As System.Windows.Controls.Grid
-
-    Friend WithEvents gBriefGenerationWizard As System.Windows.Controls.Grid
-
-    Friend WithEvents BGenProgramSelector As System.Windows.Controls.Grid
-
-    Friend WithEvents BGenProgamSelectorClassic As System.Windows.Controls.RadioButton
-
-    Friend WithEvents BGenProgamSelectorNew As System.Windows.Controls.RadioButton
-
-    Friend WithEvents BGenProgramSelectorOk As System.Windows.Controls.Button
-
-    Friend WithEvents BGenProgramSelectorCancel As System.Windows.Controls.Button
-
-    Friend WithEvents BGenLoading As System.Windows.Controls.Grid
-
-    Friend WithEvents tbLoading1 As System.Windows.Controls.TextBlock
-
-    Friend WithEvents tbLoading2 As System.Windows.Controls.TextBlock
-
-    Friend WithEvents BGenLoadingCurrentSection As System.Windows.Controls.Label
-
-    Friend WithEvents BGenLoadingCurrentDoc As System.Windows.Controls.TextBlock
-
-    Friend WithEvents pbCheckDocuments As System.Windows.Controls.ProgressBar
-
-    Friend WithEvents BGenPreprocessing As System.Windows.Controls.Grid
-
-    Friend WithEvents lvGenPreprocessing As System.Windows.Controls.ListView
-
-    Friend WithEvents lvPreProcess_col As System.Windows.Controls.GridViewColumn
-
-    Friend WithEvents btnBGenPrepCancel As System.Windows.Controls.Button
-
-    Friend WithEvents btnBGenPrepNext As System.Windows.Controls.Button
-
-    Friend WithEvents BGenRenderSettings As System.Windows.Controls.Grid
-
-    Friend WithEvents bdrPrintQuality As System.Windows.Controls.Border
-
-    Friend WithEvents radPrintQuality72 As System.Windows.Controls.RadioButton
-
-    Friend WithEvents radPrintQuality150 As System.Windows.Controls.RadioButton
-
-    Friend WithEvents radPrintQuality300 As System.Windows.Controls.RadioButton
-
-    Friend WithEvents bdrColourDepth As System.Windows.Controls.Border
-
-    Friend WithEvents radColourDepth0 As System.Windows.Controls.RadioButton
-
-    Friend WithEvents radColourDepth1 As System.Windows.Controls.RadioButton
-
-    Friend WithEvents radColourDepth2 As System.Windows.Controls.RadioButton
-
-    Friend WithEvents radColourDepth3 As System.Windows.Controls.RadioButton
-
-    Friend WithEvents btnBGenRendCancel As System.Windows.Controls.Button
-
-    Friend WithEvents btnBGenRendPrevious As System.Windows.Controls.Button
-
-    Friend WithEvents btnBGenRendNext As System.Windows.Controls.Button
-
-    Friend WithEvents gUseOutlook As System.Windows.Controls.Grid
-
-    Friend WithEvents chkUseOutlook As System.Windows.Controls.CheckBox
-
-    Friend WithEvents BGenProcessDocs As System.Windows.Controls.Grid
-
-    Friend WithEvents BGenProcessDocsCurrentSection As System.Windows.Controls.Label
-
-    Friend WithEvents BGenProcessDocsCurrentDoc As System.Windows.Controls.TextBlock
-
-    Friend WithEvents pbProcessDocsSection As System.Windows.Controls.ProgressBar
-
-    Friend WithEvents pbProcessDocsSectionText As System.Windows.Controls.TextBlock
-
-    Friend WithEvents pbProcessDocsCheckDocuments As System.Windows.Controls.ProgressBar
-
-    Friend WithEvents pbProcessDocsCheckDocumentsText As System.Windows.Controls.TextBlock
-
-    Friend WithEvents BGenOutputSettings As System.Windows.Controls.Grid
-
-    Friend WithEvents bdrPrintOrder As System.Windows.Controls.Border
-
-    Friend WithEvents cboOutputOrder As System.Windows.Controls.ComboBox
-
-    Friend WithEvents bdrFooter As System.Windows.Controls.Border
-
-    Friend WithEvents cboOutputPageNumbering As System.Windows.Controls.ComboBox
-
-    Friend WithEvents chkOutputPageTotals As System.Windows.Controls.CheckBox
-
-    Friend WithEvents cboOutputFooterFontName As System.Windows.Controls.ComboBox
-
-    Friend WithEvents cboOutputFooterFont As System.Windows.Controls.ComboBox
-
-    Friend WithEvents chkOutputFooterBold As System.Windows.Controls.CheckBox
-
-    Friend WithEvents chkOutputNoFooter As System.Windows.Controls.CheckBox
-
-    Friend WithEvents chkOutputHighContrast As System.Windows.Controls.CheckBox
-
-    Friend WithEvents cboOutputTOCFontName As System.Windows.Controls.ComboBox
 End Class

@@ -17,5 +17,9 @@ Partial Public Class BriefGenerationWizard
         PDFOnly = 2
         WordAndPDF = 3
         PDFOptimised = 4
+        ''' <summary>
+        ''' The folder option's other name: only the brief's XML is kept and its folder opened.
+        ''' </summary>
+        XMLOnly = 0
     End Enum
 End Class

@@ -111,7 +111,7 @@ Partial Public Class BriefGenerationWizard
         FWDoEvents()
     End Sub
 
-    Private Sub tmrGenProgress_Tick(sender As Object, e As EventArgs)
+    Private Sub tmrGenProgress_Tick(sender As Object, e As EventArgs) Handles tmrGenProgress.Tick
         ' bClassic keeps the flag's value from before this tick. It decides the classic-only steps
         ' below, because the flag is forced to True on the next line.
         Dim bClassic As Boolean = mbClassicBriefGenerator

@@ -146,7 +146,7 @@ Partial Public Class CaseDocumentsPage
     End Sub
 
     Private Sub dfControl_GetFolderIcon(ByVal nID As Integer, ByRef oImg() As Byte) Handles dfControl.GetFolderIcon
-        DorreRa.GetFolderIcon(nID, oImg)
+        Globals.GetFolderIcon(nID, oImg)
     End Sub
 
     Private Sub dfControl_CopyDocsToFolder(ByVal sXML As String) Handles dfControl.CopyDocsToFolder
