@@ -124,7 +124,7 @@ Partial Public Class BriefGenerationWizard
                             ' The output name "Document" matches the Document.pdf blob that is
                             ' removed before upload.
                             oRetPdf = LanneVan.Pose.ConvertToPDF(sFirstPath, sMirrorPath, "Document", True, oConvertToPDF)
-                            If oRetPdf.Response = LanneVan.Pose.ConverterResponse.Success Then
+                            If oRetPdf.Response = LanneVan.Pose.ConverterResponse.ok Then
                                 Try
                                     ' The mirror takes the original's last write time. If that
                                     ' cannot be set, the copy counts as failed and the fallback

@@ -269,8 +269,8 @@ Public Class BriefInfo
             Dim nTrackReference As Integer = 0
 
             Dim oParams() As System.Data.OleDb.OleDbParameter = {
-                New System.Data.OleDb.OleDbParameter("BriefID", Data.OleDb.OleDbType.Integer) With {.Value = Me.ID},
-                New System.Data.OleDb.OleDbParameter("DocumentType", Data.OleDb.OleDbType.Integer) With {.Value = CInt(BriefInfo.BriefDocType.Word)}
+                New System.Data.OleDb.OleDbParameter("BriefID", System.Data.OleDb.OleDbType.Integer) With {.Value = Me.ID},
+                New System.Data.OleDb.OleDbParameter("DocumentType", System.Data.OleDb.OleDbType.Integer) With {.Value = CInt(BriefInfo.BriefDocType.Word)}
             }
 
             Dim oDs As DataSet = Nothing
@@ -331,8 +331,8 @@ Public Class BriefInfo
             Dim nTrackReference As Integer = 0
 
             Dim oParams() As System.Data.OleDb.OleDbParameter = {
-                New System.Data.OleDb.OleDbParameter("BriefID", Data.OleDb.OleDbType.Integer) With {.Value = Me.ID},
-                New System.Data.OleDb.OleDbParameter("DocumentType", Data.OleDb.OleDbType.Integer) With {.Value = CInt(BriefInfo.BriefDocType.PDF)}
+                New System.Data.OleDb.OleDbParameter("BriefID", System.Data.OleDb.OleDbType.Integer) With {.Value = Me.ID},
+                New System.Data.OleDb.OleDbParameter("DocumentType", System.Data.OleDb.OleDbType.Integer) With {.Value = CInt(BriefInfo.BriefDocType.PDF)}
             }
 
             Dim oDs As DataSet = Nothing
@@ -390,8 +390,8 @@ Public Class BriefInfo
             Dim nTrackReference As Integer = 0
 
             Dim oParams() As System.Data.OleDb.OleDbParameter = {
-                New System.Data.OleDb.OleDbParameter("BriefID", Data.OleDb.OleDbType.Integer) With {.Value = Me.ID},
-                New System.Data.OleDb.OleDbParameter("DocumentType", Data.OleDb.OleDbType.Integer) With {.Value = CInt(BriefInfo.BriefDocType.XML)}
+                New System.Data.OleDb.OleDbParameter("BriefID", System.Data.OleDb.OleDbType.Integer) With {.Value = Me.ID},
+                New System.Data.OleDb.OleDbParameter("DocumentType", System.Data.OleDb.OleDbType.Integer) With {.Value = CInt(BriefInfo.BriefDocType.XML)}
             }
 
             Dim oDs As DataSet = Nothing
@@ -497,8 +497,8 @@ Public Class BriefInfo
         Dim nWordTrackReference As Integer = 0
 
         Dim oParams() As System.Data.OleDb.OleDbParameter = {
-                New System.Data.OleDb.OleDbParameter("BriefID", Data.OleDb.OleDbType.Integer) With {.Value = Me.ID},
-                New System.Data.OleDb.OleDbParameter("DocumentType", Data.OleDb.OleDbType.Integer) With {.Value = CInt(nType)}
+                New System.Data.OleDb.OleDbParameter("BriefID", System.Data.OleDb.OleDbType.Integer) With {.Value = Me.ID},
+                New System.Data.OleDb.OleDbParameter("DocumentType", System.Data.OleDb.OleDbType.Integer) With {.Value = CInt(nType)}
             }
 
         Dim oDs As DataSet = Nothing
@@ -528,8 +528,8 @@ Public Class BriefInfo
             sWordFilePath = sFilePath
         Else
             oParams = {
-                New System.Data.OleDb.OleDbParameter("BriefID", Data.OleDb.OleDbType.Integer) With {.Value = Me.ID},
-                New System.Data.OleDb.OleDbParameter("DocumentType", Data.OleDb.OleDbType.Integer) With {.Value = CInt(BriefDocType.PDF)}
+                New System.Data.OleDb.OleDbParameter("BriefID", System.Data.OleDb.OleDbType.Integer) With {.Value = Me.ID},
+                New System.Data.OleDb.OleDbParameter("DocumentType", System.Data.OleDb.OleDbType.Integer) With {.Value = CInt(BriefDocType.PDF)}
             }
 
             oDs = Nothing

@@ -128,7 +128,7 @@ Public Class CACommon
 
 			Else
 				'5278
-				sTemp = NSDocItem.GetKeyhouseLocation(sMatter, oDocumentItem.DocumentName, oDocumentItem.TrackReference)
+				sTemp = NSDocItem.GetEvlavelLocation(sMatter, oDocumentItem.DocumentName, oDocumentItem.TrackReference)
 			End If
 
 			Dim sExt As String = String.Empty
@@ -215,7 +215,7 @@ Public Class CACommon
 							End If
 						End If
 					End If
-					oDocumentItem.SaveAsKeyhouseDocument(sMatter, bReadonlyWhenComplete)
+					oDocumentItem.SaveAsEvlavelDocument(sMatter, bReadonlyWhenComplete)
 
 				Else
 					Dim oButtons As New List(Of String)

@@ -43,7 +43,7 @@ Partial Public Class CaseDocumentsBriefPage
                 sMsgList = New List(Of String)
                 sMsgList.Add(KHSkins.KHSkin.GetResourceString("YesButton"))
                 sMsgList.Add(KHSkins.KHSkin.GetResourceString("NoButton"))
-                nRetVal = DorreRa.Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("AboutToFinaliseBrief"), ResCode.GetResourceString("AboutToFinaliseBriefHeader"), MessageDialog.IconType.Question, sMsgList, , 2)
+                nRetVal = DorreRa.Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("AboutToFinaliseBrief"), ResCode.GetResourceString("AboutToFinaliseBriefHeader"), MessageDialog.IconType.Question, sMsgList, Nothing, 2)
                 ' Only the first button (Yes, returned as 1) goes ahead. A return of 2 (No) or 0
                 ' leaves the brief unchanged.
                 If nRetVal = 0 OrElse nRetVal = 2 Then
@@ -89,7 +89,7 @@ Partial Public Class CaseDocumentsBriefPage
             sMsgList = New List(Of String)
             sMsgList.Add(KHSkins.KHSkin.GetResourceString("YesButton"))
             sMsgList.Add(KHSkins.KHSkin.GetResourceString("NoButton"))
-            nRetVal = DorreRa.Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("ReopenFinalisedBrief"), ResCode.GetResourceString("ReopenFinalisedBriefHeader"), MessageDialog.IconType.Question, sMsgList, , 2)
+            nRetVal = DorreRa.Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("ReopenFinalisedBrief"), ResCode.GetResourceString("ReopenFinalisedBriefHeader"), MessageDialog.IconType.Question, sMsgList, Nothing, 2)
 
             ' As in FinaliseBrief, only a return of 1 (Yes) reopens the brief.
             If nRetVal = 0 OrElse nRetVal = 2 Then
@@ -170,8 +170,8 @@ Partial Public Class CaseDocumentsBriefPage
 
     Private Sub DockToggle()
 
-        Dim oMainWin As MainWindow
-        Dim oMatter As Matter
+        Dim oMainWin As DatabaseWindow
+        Dim oMatter As CurrentMatter
 
         ' A null dialog means the preview is docked, so this call undocks it. When the dialog
         ' exists, closing it redocks the preview through moPreviewDialog_Closed.

@@ -123,7 +123,7 @@ Partial Public Class CaseDocumentsBriefPage
 
 #End Region
 
-    Public Sub RefreshDataContext() Implements DorreRa.ICenterForm.RefreshDataContext
+    Public Sub RefreshDataContext() Implements ICenterForm.RefreshDataContext
         CurrentUser.SetControlAccess(Me)
     End Sub
 
@@ -134,7 +134,7 @@ Partial Public Class CaseDocumentsBriefPage
     ''' and restores saved settings. Otherwise it unhooks the selector and saves the preview
     ''' settings the same way Dispose does, but leaves pvPreview and the temp subfolder alone.
     ''' </summary>
-    Public Sub ReloadPage() Implements DorreRa.ICenterForm.ReloadPage
+    Public Sub ReloadPage() Implements ICenterForm.ReloadPage
         Dim oSettingsKey = RegCode.GetAppRegistryKey()
 
         ' oBrief must be set before this call; the title is read whether or not the page is
@@ -270,7 +270,7 @@ Partial Public Class CaseDocumentsBriefPage
     ''' Clearing the WithEvents field also detaches any Handles-clause handlers bound to the timer.
     ''' The processor is always told True, whatever bClearPreview is.
     ''' </summary>
-    Private Sub KillMyTimers(ByVal bClearPreview As Boolean) Implements DorreRa.ICenterForm.KillMyTimers
+    Private Sub KillMyTimers(ByVal bClearPreview As Boolean) Implements ICenterForm.KillMyTimers
         If mdtProcessDocument IsNot Nothing Then
             Try
                 mdtProcessDocument.Stop()

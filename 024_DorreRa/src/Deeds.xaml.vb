@@ -234,7 +234,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
                 ' The type is the three characters after the dot, upper-cased: ".docx" gives
                 ' "DOC", and ".wav" gives "WAV", which marks a dictation file.
                 Dim DocType As String = Path.GetExtension(oFile.FileName).ToString.Substring(1, 3).ToUpper()
-                Dim FilePath As String = DocItem.GetKeyhouseLocation(MatterCode, oDoc.DocumentName, oDoc.TrackReference)
+                Dim FilePath As String = DocItem.GetEvlavelLocation(MatterCode, oDoc.DocumentName, oDoc.TrackReference)
 
                 ' A Nothing location means no storage path could be built for the matter. The
                 ' user is told, and no row or file is created.
@@ -296,7 +296,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
                     If msDocumentNamingMethod <> "T" Then oDoc.DocumentName = Document.Substring(0, Document.LastIndexOf("_"))
 
                     'Now Save Actual File as Keyhouse Document
-                    oDoc.SaveAsKeyhouseDocument(MatterCode, bReadOnlyFiles)
+                    oDoc.SaveAsEvlavelDocument(MatterCode, bReadOnlyFiles)
                 Else
                     Dim slMessage As New List(Of String)
                     slMessage.Add(KHSkin.GetResourceString("OkButton"))

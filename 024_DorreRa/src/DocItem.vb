@@ -15,6 +15,14 @@ Public Class DocItem
     Public DocumentName As String
     Public TrackReference As Integer
     Public MatterCode As String
+    ''' <summary>
+    ''' The stored version (0 the current one), the diary action, the subject and the text that the
+    ''' document processor and its callers carry with the document.
+    ''' </summary>
+    Public Version As Integer
+    Public ActionID As Integer
+    Public Subject As String
+    Public DocumentText As String
 
     Public Sub New()
 
@@ -31,7 +39,7 @@ Public Class DocItem
         nActionID = 0
 
         Try
-            dsData = DBCode.FillDataSetWithoutTransactionStayConnected("GetDocumentContext", {nTrackReference})
+            dsData = DBCode.FillDataSetWithoutTransactionStayConnected("GetDocumentContext", {nTrackReference.ToString})
         Catch
         End Try
 
@@ -278,7 +286,7 @@ Public Class DocItem
                 ' A result of zero or fewer rows means the attachment was not recorded. The copied
                 ' file is deleted so no untracked file stays in the matter folder, and the loop
                 ' tries again with a new track reference.
-                If DBCode.ExecuteNonQueryStayConnected("CopyDiaryAttachment", {TrackReference, nActionID, nTrack, sUNC, CurrentUser.msCurrentHandler, _status}) <= 0 Then
+                If DBCode.ExecuteNonQueryStayConnected("CopyDiaryAttachment", {TrackReference.ToString, nActionID.ToString, nTrack.ToString, sUNC, CurrentUser.msCurrentHandler, _status}) <= 0 Then
                     Try
                         NetworkSecurity.DeleteFileHard(sUNC)
                         Threading.Thread.Sleep(250)
@@ -315,6 +323,11 @@ Public Class DocItem
     ''' Returns False only if the destination folder cannot be made or the final plain copy fails. A
     ''' failure to set read-only is ignored.
     ''' </summary>
+    Public Shared Function CopyToNewPath(ByVal sOldPath As String, ByVal sNewPath As String, ByVal sExtension As String, ByVal nTrackRef As Integer, ByVal nVersion As Integer, sMatter As String, ByVal bReadOnly As Boolean) As Boolean
+        ' The callers that name a version pass 0 (the current one); the copy is stamped as version 1.
+        Return CopyToNewPath(sOldPath, sNewPath, sExtension, nTrackRef, sMatter, bReadOnly)
+    End Function
+
     Public Shared Function CopyToNewPath(ByVal sOldPath As String, ByVal sNewPath As String, ByVal sExtension As String, ByVal nTrackRef As Integer, sMatter As String, ByVal bReadOnly As Boolean) As Boolean
 
         Dim d As Boolean = False

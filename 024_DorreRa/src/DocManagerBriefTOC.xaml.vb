@@ -94,7 +94,7 @@ Public Class DocManagerBriefTocDialog
         ' The whole row is saved, name and date together, whichever cell was edited.
         Dim oBDI As BriefDocInfo = TryCast(e.Row, BriefDocInfo)
         If oBDI IsNot Nothing Then
-            DBCode.ExecuteNonQueryStayConnected("UpdateBriefDocument", {oBDI.recordid.ToString, oBDI.DocumentName, oBDI.DocumentDateTime})
+            DBCode.ExecuteNonQueryStayConnected("UpdateBriefDocument", {oBDI.recordid.ToString, oBDI.DocumentName, Format(oBDI.DocumentDateTime, "yyyyMMdd HH:mm:ss")})
         End If
     End Sub
 
@@ -176,7 +176,7 @@ Public Class DocManagerBriefTocDialog
             End If
 
             ' The first failed update stops the loop, and the grid is not reloaded or cleared.
-            If DBCode.ExecuteNonQueryStayConnected("UpdateBriefDocument", {oBDI.recordid.ToString, oBDI.DocumentName, oBDI.DocumentDateTime}) <= 0 Then
+            If DBCode.ExecuteNonQueryStayConnected("UpdateBriefDocument", {oBDI.recordid.ToString, oBDI.DocumentName, Format(oBDI.DocumentDateTime, "yyyyMMdd HH:mm:ss")}) <= 0 Then
                 Exit Sub
             End If
 

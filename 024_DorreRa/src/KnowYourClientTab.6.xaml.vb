@@ -106,7 +106,7 @@ Partial Public Class KnowYourClientTab
                     sType = sType.Substring(1)
                 End If
 
-                Dim sPath As String = NSDocItem.GetKeyhouseLocation(Globals.oMainWindow.moCurrentMatter.MatterCode, oNewDoc.DocumentName, oNewDoc.TrackReference)
+                Dim sPath As String = NSDocItem.GetEvlavelLocation(Globals.oMainWindow.moCurrentMatter.MatterCode, oNewDoc.DocumentName, oNewDoc.TrackReference)
                 If sPath Is Nothing Then
                     'Unable to create the storage folder
                     Dim asButtons As New List(Of String)
@@ -147,7 +147,7 @@ Partial Public Class KnowYourClientTab
                         oNewDoc.DocumentName = sFileName.Substring(0, sFileName.LastIndexOf("_"))
                     End If
                     ' The file is saved only after its diary attachment row has been inserted.
-                    oNewDoc.SaveAsKeyhouseDocument(Globals.oMainWindow.moCurrentMatter.MatterCode, blnMakeReadonly)
+                    oNewDoc.SaveAsEvlavelDocument(Globals.oMainWindow.moCurrentMatter.MatterCode, blnMakeReadonly)
                 Else
                     Dim asButtons As New List(Of String)
                     asButtons.Add(GetResourceString("OkButton"))

@@ -125,7 +125,7 @@ Partial Public Class DiaryAttachmentWindow
 
                 Dim newItemType As String = System.IO.Path.GetExtension(oDialog.FileName).ToString().Substring(1)
 
-                Dim lsWhere As String = NSDocItem.GetKeyhouseLocation(matterCode, newItem.DocumentName, newItem.TrackReference)
+                Dim lsWhere As String = NSDocItem.GetEvlavelLocation(matterCode, newItem.DocumentName, newItem.TrackReference)
 
                 ' With no storage location there is nowhere to put the file, so the user is told
                 ' and nothing is inserted or saved.
@@ -183,7 +183,7 @@ Partial Public Class DiaryAttachmentWindow
 
                     End If
 
-                    newItem.SaveAsKeyhouseDocument(matterCode, mbMakeFileReadonly)
+                    newItem.SaveAsEvlavelDocument(matterCode, mbMakeFileReadonly)
 
                 Else
                     Dim saResponses As New List(Of String)

@@ -84,7 +84,7 @@ Partial Public Class MaintainSystemFileDocumentsDialog
 
 #Region " Methods "
 
-    Public Sub KillMyTimers(Optional ByVal bClearPreview As Boolean = True)
+    Public Sub KillMyTimers(ByVal bClearPreview As Boolean) Implements IDialog.KillMyTimers
 
     End Sub
 
@@ -93,7 +93,7 @@ Partial Public Class MaintainSystemFileDocumentsDialog
 #Region " Window Methods "
 
     Private Sub Window_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
-        KillMyTimers()
+        KillMyTimers(True)
     End Sub
 
     Public Sub SaveWindowState() Implements IDialog.SaveWindowState

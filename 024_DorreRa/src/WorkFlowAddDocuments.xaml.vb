@@ -330,7 +330,7 @@ Public Class WorkFlowAddDocumentsDialog
             Dim sDocumentFolder As String = String.Empty
             Dim sDocumentFolderUNC As String = String.Empty
             If Globals.UseAzureBlobStorage = True Then
-                sDocumentFolder = IO.Path.Combine(KeyhouseDocGenFolderPath, _CasePlan)
+                sDocumentFolder = IO.Path.Combine(EvlavelDocGenFolderPath, _CasePlan)
                 sDocumentFolderUNC = sDocumentFolder
 
                 If NetworkSecurity.DirectoryExists(sDocumentFolder) = False Then
@@ -529,8 +529,8 @@ Public Class WorkFlowAddDocumentsDialog
         Dim sUNCDocGenFolderFilePath As String = String.Empty
         Dim sNewStoredFilePath As String = String.Empty
         If Globals.UseAzureBlobStorage = True Then
-            sUNCDocGenFolderFilePath = IO.Path.Combine(KeyhouseDocGenFolderPath, _CasePlan, IO.Path.GetFileName(sTempFilePath))
-            sNewStoredFilePath = IO.Path.Combine(KeyhouseDocGenFolderPath, _CasePlan, IO.Path.GetFileName(sTempFilePath))
+            sUNCDocGenFolderFilePath = IO.Path.Combine(EvlavelDocGenFolderPath, _CasePlan, IO.Path.GetFileName(sTempFilePath))
+            sNewStoredFilePath = IO.Path.Combine(EvlavelDocGenFolderPath, _CasePlan, IO.Path.GetFileName(sTempFilePath))
         Else
             sUNCDocGenFolderFilePath = IO.Path.Combine(PrecedentFolder, _CasePlan, IO.Path.GetFileName(sTempFilePath))
             sNewStoredFilePath = IO.Path.Combine(PrecedentFolderUNC, _CasePlan, IO.Path.GetFileName(sTempFilePath))
@@ -598,7 +598,7 @@ Public Class WorkFlowAddDocumentsDialog
 
             End Try
             Dim foundtemplate = Precedent.OpenPrecedent(txtCode.Text, sPreviousDocumentNewStoredFilePath)
-            If foundtemplate = Precedent.PrecedentResult.Success Then
+            If foundtemplate = Precedent.PrecedentResult.Ok Then
                 StartDocAssist()
             End If
         End If
@@ -615,8 +615,8 @@ Public Class WorkFlowAddDocumentsDialog
         Dim sDocumentFolderUNC As String = String.Empty
         Dim sDocumentFolderForSearchUNC As String = String.Empty
         If Globals.UseAzureBlobStorage = True Then
-            sDocumentFolder = IO.Path.Combine(KeyhouseDocGenFolderPath, _CasePlan)
-            sDocumentFolderUNC = IO.Path.Combine(KeyhouseDocGenFolderPath, _CasePlan)
+            sDocumentFolder = IO.Path.Combine(EvlavelDocGenFolderPath, _CasePlan)
+            sDocumentFolderUNC = IO.Path.Combine(EvlavelDocGenFolderPath, _CasePlan)
 
             sDocumentFolderForSearchUNC = IO.Path.Combine(PrecedentFolder, _CasePlan)
         Else
@@ -1041,13 +1041,13 @@ Public Class WorkFlowAddDocumentsDialog
     ''' This changes the grid rows only. Nothing is stored until Apply Changes.
     ''' </summary>
     Private Sub cmOyezFieldIgnore_Click(sender As Object, e As RoutedEventArgs) Handles cmOyezFieldIgnore.Click
-        Dim oRowView As Data.DataRowView
-        Dim oRow As Data.DataRow = Nothing
+        Dim oRowView As System.Data.DataRowView
+        Dim oRow As System.Data.DataRow = Nothing
         If gOyezFields.SelectedItems IsNot Nothing Then
             For i As Integer = 0 To gOyezFields.SelectedItems.Count - 1
                 oRowView = Nothing
                 oRow = Nothing
-                oRowView = TryCast(gOyezFields.SelectedItems(i), Data.DataRowView)
+                oRowView = TryCast(gOyezFields.SelectedItems(i), System.Data.DataRowView)
                 If oRowView IsNot Nothing Then oRow = oRowView.Row
 
                 If oRow.Table.Columns.Contains("Ignore") Then oRow("Ignore") = "Yes"
@@ -1058,13 +1058,13 @@ Public Class WorkFlowAddDocumentsDialog
     End Sub
 
     Private Sub cmOyezFieldUnIgnore_Click(sender As Object, e As RoutedEventArgs) Handles cmOyezFieldUnIgnore.Click
-        Dim oRowView As Data.DataRowView
-        Dim oRow As Data.DataRow = Nothing
+        Dim oRowView As System.Data.DataRowView
+        Dim oRow As System.Data.DataRow = Nothing
         If gOyezFields.SelectedItems IsNot Nothing Then
             For i As Integer = 0 To gOyezFields.SelectedItems.Count - 1
                 oRowView = Nothing
                 oRow = Nothing
-                oRowView = TryCast(gOyezFields.SelectedItems(i), Data.DataRowView)
+                oRowView = TryCast(gOyezFields.SelectedItems(i), System.Data.DataRowView)
                 If oRowView IsNot Nothing Then oRow = oRowView.Row
 
                 If oRow.Table.Columns.Contains("Ignore") Then oRow("Ignore") = "No"
@@ -1168,13 +1168,13 @@ Public Class WorkFlowAddDocumentsDialog
     ''' Only prefix and field name are cleared; SUFFIX is kept.
     ''' </summary>
     Private Sub cmOyezFieldClear_Click(sender As Object, e As RoutedEventArgs) Handles cmOyezFieldClear.Click
-        Dim oRowView As Data.DataRowView
-        Dim oRow As Data.DataRow = Nothing
+        Dim oRowView As System.Data.DataRowView
+        Dim oRow As System.Data.DataRow = Nothing
         If gOyezFields.SelectedItems IsNot Nothing Then
             For i As Integer = 0 To gOyezFields.SelectedItems.Count - 1
                 oRowView = Nothing
                 oRow = Nothing
-                oRowView = TryCast(gOyezFields.SelectedItems(i), Data.DataRowView)
+                oRowView = TryCast(gOyezFields.SelectedItems(i), System.Data.DataRowView)
                 If oRowView IsNot Nothing Then oRow = oRowView.Row
 
                 If oRow.Table.Columns.Contains("FilePrefix") Then oRow("FilePrefix") = ""
@@ -1193,8 +1193,8 @@ Public Class WorkFlowAddDocumentsDialog
         Dim sFilePrefix As String = ""
         Dim sFieldName As String = ""
         Dim sSuffix As String = ""
-        Dim oRowView As Data.DataRowView
-        Dim oRow As Data.DataRow = Nothing
+        Dim oRowView As System.Data.DataRowView
+        Dim oRow As System.Data.DataRow = Nothing
         If String.IsNullOrEmpty(sCode) = False Then
             If gOyezFields.SelectedItems IsNot Nothing Then
                 Dim i As Integer
@@ -1230,7 +1230,7 @@ Public Class WorkFlowAddDocumentsDialog
                     For i = 0 To gOyezFields.SelectedItems.Count - 1
                         oRowView = Nothing
                         oRow = Nothing
-                        oRowView = TryCast(gOyezFields.SelectedItems(i), Data.DataRowView)
+                        oRowView = TryCast(gOyezFields.SelectedItems(i), System.Data.DataRowView)
                         If oRowView IsNot Nothing Then oRow = oRowView.Row
 
                         If oRow.Table.Columns.Contains("FilePrefix") Then oRow("FilePrefix") = sFilePrefix

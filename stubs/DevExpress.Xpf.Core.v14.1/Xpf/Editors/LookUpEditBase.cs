@@ -25,7 +25,7 @@ namespace DevExpress.Xpf.Editors {
 		public event RoutedEventHandler SelectedIndexChanged;
 
 		readonly ArrayList items = new ArrayList();
-		public IList Items => items;
+		public ArrayList Items => items;
 
 		public object ItemsSource { get => GetValue(ItemsSourceProperty); set => SetValue(ItemsSourceProperty, value); }
 		public string DisplayMember { get => (string)GetValue(DisplayMemberProperty); set => SetValue(DisplayMemberProperty, value); }
