@@ -254,26 +254,26 @@ Partial Public Class CaseDocumentsPage
     End Sub
 
     ''' <summary>
-    ''' A column header asks for its filter: the dialog of that column, then the list again.
+    ''' A column header with no picker of its own (PromptType Other) asks the page for its filter:
+    ''' the page's picker for that column, then the list again.
     ''' </summary>
     Private Sub moDBSortingAndFilteringHandler_PromptFilter(ByVal oMe As FilterColumnHeaderControl) Handles moDBSortingAndFilteringHandler.PromptFilter
         Dim sMatter As String = Globals.oMainWindow.moCurrentMatter.MatterCode
-        Dim oDialog As IDialog = Nothing
+        Dim oDialog As Object
         Select Case oMe.HeaderName
             Case "khDocClass"
-                oDialog = New DocClassFilterDialog("Documents", sMatter, oMe.Filter)
+                oDialog = New DocClassFilterDialog("Diary", sMatter, oMe.Filter)
             Case "khPrecedent"
-                oDialog = New PrecedentFilterDialog("Documents", sMatter, oMe.Filter)
+                oDialog = New PrecedentFilterDialog("Diary", sMatter, oMe.Filter)
             Case "khSource"
-                oDialog = New SourceFilterDialog("Documents", sMatter, oMe.Filter)
+                oDialog = New SourceFilterDialog("Diary", sMatter, oMe.Filter)
             Case Else
                 Exit Sub
         End Select
-        Dim oWindow As Window = CType(oDialog, Window)
-        oWindow.Owner = Window.GetWindow(Me)
-        oWindow.ShowDialog()
+        oDialog.Owner = Window.GetWindow(Me)
+        oDialog.ShowDialog()
         If Not oDialog.Cancelled Then
-            oMe.Filter = CallByName(oDialog, "SelectedFilter", CallType.Get)
+            oMe.Filter = If(String.IsNullOrEmpty(oDialog.Filter), String.Empty, oDialog.Filter)
             RefreshDocumentList()
         End If
     End Sub
