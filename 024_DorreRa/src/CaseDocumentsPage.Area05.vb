@@ -282,6 +282,17 @@ Partial Public Class CaseDocumentsPage
 
 #Region "Compare"
 
+    Private Function ToDocItem(ByVal oItem As DocumentListItem) As NSDocItem
+        Dim oDoc As New NSDocItem
+        oDoc.IMDocID = oItem.RowIMDocID
+        oDoc.FilePath = oItem.FilePath
+        oDoc.Type = oItem.RowFileType
+        oDoc.DocumentName = oItem.DocumentName
+        oDoc.TrackReference = oItem.TrackReference
+        oDoc.MatterCode = Globals.oMainWindow.moCurrentMatter.MatterCode
+        Return oDoc
+    End Function
+
     ''' <summary>
     ''' The two selected documents, the first selected as the original.
     ''' </summary>
@@ -289,14 +300,7 @@ Partial Public Class CaseDocumentsPage
         If grdDocuments58.SelectedItems Is Nothing OrElse grdDocuments58.SelectedItems.Count <> 2 Then Return False
         Dim aDocs As New List(Of NSDocItem)
         For Each oItem As DocumentListItem In grdDocuments58.SelectedItems
-            Dim oDoc As New NSDocItem
-            oDoc.IMDocID = oItem.RowIMDocID
-            oDoc.FilePath = oItem.FilePath
-            oDoc.Type = oItem.RowFileType
-            oDoc.DocumentName = oItem.DocumentName
-            oDoc.TrackReference = oItem.TrackReference
-            oDoc.MatterCode = Globals.oMainWindow.moCurrentMatter.MatterCode
-            aDocs.Add(oDoc)
+            aDocs.Add(ToDocItem(oItem))
         Next
         oDoc1 = aDocs(0)
         oDoc2 = aDocs(1)
@@ -342,15 +346,8 @@ Partial Public Class CaseDocumentsPage
         Dim oFiles As New List(Of String)
         sMissing = String.Empty
         For Each oItem As DocumentListItem In SelectedDocuments()
-            Dim oDoc As New NSDocItem
-            oDoc.IMDocID = oItem.RowIMDocID
-            oDoc.FilePath = oItem.FilePath
-            oDoc.Type = oItem.RowFileType
-            oDoc.DocumentName = oItem.DocumentName
-            oDoc.TrackReference = oItem.TrackReference
-            oDoc.MatterCode = Globals.oMainWindow.moCurrentMatter.MatterCode
             Dim sError As String = String.Empty
-            Dim sFile As String = moDocumentProcessor.GetDocument(oDoc, False, sError)
+            Dim sFile As String = moDocumentProcessor.GetDocument(ToDocItem(oItem), False, sError)
             If Not String.IsNullOrEmpty(sFile) AndAlso File.Exists(sFile) Then
                 oFiles.Add(sFile)
             Else
