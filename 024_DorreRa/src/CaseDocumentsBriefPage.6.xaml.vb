@@ -35,7 +35,7 @@ Partial Public Class CaseDocumentsBriefPage
                 sMsgList.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
                 ' A brief that has not been generated cannot be finalised. The message has a
                 ' single OK button, and this branch never toggles the lock whatever it returns.
-                nRetVal = DorreRa.Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("CannotFinaliseIncompleteBrief"), ResCode.GetResourceString("CannotFinaliseIncompleteBriefHeader"), MessageDialog.IconType.Exclamation, sMsgList, , 1)
+                nRetVal = DorreRa.Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("CannotFinaliseIncompleteBrief"), ResCode.GetResourceString("CannotFinaliseIncompleteBriefHeader"), MessageDialog.IconType.Exclamation, sMsgList, Nothing, 1)
                 If nRetVal <> 0 Then
                     Exit Sub
                 End If
@@ -43,7 +43,7 @@ Partial Public Class CaseDocumentsBriefPage
                 sMsgList = New List(Of String)
                 sMsgList.Add(KHSkins.KHSkin.GetResourceString("YesButton"))
                 sMsgList.Add(KHSkins.KHSkin.GetResourceString("NoButton"))
-                nRetVal = DorreRa.Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("AboutToFinaliseBrief"), ResCode.GetResourceString("AboutToFinaliseBriefHeader"), MessageDialog.IconType.Question, sMsgList, , 2)
+                nRetVal = DorreRa.Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("AboutToFinaliseBrief"), ResCode.GetResourceString("AboutToFinaliseBriefHeader"), MessageDialog.IconType.Question, sMsgList, Nothing, 2)
                 ' Only the first button (Yes, returned as 1) goes ahead. A return of 2 (No) or 0
                 ' leaves the brief unchanged.
                 If nRetVal = 0 OrElse nRetVal = 2 Then
@@ -89,7 +89,7 @@ Partial Public Class CaseDocumentsBriefPage
             sMsgList = New List(Of String)
             sMsgList.Add(KHSkins.KHSkin.GetResourceString("YesButton"))
             sMsgList.Add(KHSkins.KHSkin.GetResourceString("NoButton"))
-            nRetVal = DorreRa.Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("ReopenFinalisedBrief"), ResCode.GetResourceString("ReopenFinalisedBriefHeader"), MessageDialog.IconType.Question, sMsgList, , 2)
+            nRetVal = DorreRa.Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("ReopenFinalisedBrief"), ResCode.GetResourceString("ReopenFinalisedBriefHeader"), MessageDialog.IconType.Question, sMsgList, Nothing, 2)
 
             ' As in FinaliseBrief, only a return of 1 (Yes) reopens the brief.
             If nRetVal = 0 OrElse nRetVal = 2 Then
@@ -170,8 +170,8 @@ Partial Public Class CaseDocumentsBriefPage
 
     Private Sub DockToggle()
 
-        Dim oMainWin As MainWindow
-        Dim oMatter As Matter
+        Dim oMainWin As DatabaseWindow
+        Dim oMatter As CurrentMatter
 
         ' A null dialog means the preview is docked, so this call undocks it. When the dialog
         ' exists, closing it redocks the preview through moPreviewDialog_Closed.
@@ -512,7 +512,7 @@ Partial Public Class CaseDocumentsBriefPage
         If oBrief.Finalised = 1 Then
             sMsgList = New List(Of String)
             sMsgList.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
-            nRetVal = DorreRa.Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("BriefFinalised"), ResCode.GetResourceString("BriefFinalisedHeader"), MessageDialog.IconType.Information, sMsgList, , 1)
+            nRetVal = DorreRa.Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("BriefFinalised"), ResCode.GetResourceString("BriefFinalisedHeader"), MessageDialog.IconType.Information, sMsgList, Nothing, 1)
         Else
             oTOCForm = New DocManagerBriefTocDialog
             With oTOCForm
@@ -590,7 +590,7 @@ Partial Public Class CaseDocumentsBriefPage
             sMsgList.Add(KHSkins.KHSkin.GetResourceString("YesButton"))
             sMsgList.Add(KHSkins.KHSkin.GetResourceString("NoButton"))
             sTmp = ResCode.GetResourceString("CouldNotVerifyDocsContent", {vbNewLine & sNotVerifiedMsg & vbNewLine}) & vbNewLine & vbNewLine & ResCode.GetResourceString("CouldNotVerifyDocsContinue")
-            nRetVal = DorreRa.Globals.ShowMessage(Window.GetWindow(Me), sTmp, ResCode.GetResourceString("CouldNotVerifyDocsHeader"), MessageDialog.IconType.Critical, sMsgList, , 1)
+            nRetVal = DorreRa.Globals.ShowMessage(Window.GetWindow(Me), sTmp, ResCode.GetResourceString("CouldNotVerifyDocsHeader"), MessageDialog.IconType.Critical, sMsgList, Nothing, 1)
             ' Only No (2) fails verification. Yes (1) or a return of 0 continues. When every file
             ' is found, the result is True and the user is not asked.
             If nRetVal = 2 Then

@@ -18,7 +18,6 @@ Imports DevExpress.Xpf.Printing
 ''' <summary>
 ''' User Control that contains DevExpress grid control, used for Document tab.
 ''' </summary>
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class CaseDocumentsPage
     Inherits System.Windows.Controls.UserControl
     Implements ICenterForm
@@ -50,15 +49,15 @@ Partial Public Class CaseDocumentsPage
     Private m_oMatterSelector As MatterSelector
 
     ''' <summary>
-    ''' With System.Windows.Forms imported, Timer here resolves to the Windows Forms timer. Its Tick
+    ''' These are Windows Forms timers (the program's own Timer window shares the name). Each Tick
     ''' is raised through the message loop of the creating thread, not a pool thread.
     ''' </summary>
-    Private WithEvents dtInitialLoad As Timer
-    Private WithEvents dtSelectDocument As Timer
-    Private WithEvents dtUnpinnedPreview As Timer
+    Private WithEvents dtInitialLoad As System.Windows.Forms.Timer
+    Private WithEvents dtSelectDocument As System.Windows.Forms.Timer
+    Private WithEvents dtUnpinnedPreview As System.Windows.Forms.Timer
     Private AdvancedSearcher As AdvancedDocumentSearchPanel
-    Private WithEvents dtGoToCase As Timer
-    Private WithEvents mdtRefocusTimer As Timer
+    Private WithEvents dtGoToCase As System.Windows.Forms.Timer
+    Private WithEvents mdtRefocusTimer As System.Windows.Forms.Timer
     Private mnRefocusCounter As Integer
 
     Private mbLoading As Boolean
@@ -84,7 +83,7 @@ Partial Public Class CaseDocumentsPage
     Private disposedValue As Boolean    ' To detect redundant calls
 
     Private moDocumentProcessor As DocumentProcessor
-    Private BrowseFiles As Microsoft.Win32.OpenFileDialog
+    Private BrowseFiles As System.Windows.Forms.OpenFileDialog
     ''' <summary>
     ''' All four strings start as Nothing, not String.Empty, until assigned.
     ''' </summary>
@@ -99,88 +98,7 @@ Partial Public Class CaseDocumentsPage
 
 #End Region
 
-#Region "Controls"
 
-    Friend WithEvents gPage As System.Windows.Controls.Grid
-    Friend WithEvents gPageColumnPreview As System.Windows.Controls.ColumnDefinition
-    Friend WithEvents gcIssue As System.Windows.Controls.GridViewColumn
-    Friend WithEvents gcData As System.Windows.Controls.GridViewColumn
-    Friend WithEvents grdDocuments58_Search As GridSearchBar
-    Friend WithEvents gDocListHolder As System.Windows.Controls.Grid
-    Friend WithEvents gCurrentFolder As System.Windows.Controls.Grid
-    Friend WithEvents tbCurrentFolder As System.Windows.Controls.TextBox
-    Friend WithEvents gDocFolders As System.Windows.Controls.Grid
-    Friend WithEvents gDocFoldersToggle As System.Windows.Controls.Grid
-    Friend WithEvents tbDocFoldersToggle As System.Windows.Controls.TextBlock
-    Friend WithEvents tbDocFoldersToggleAngle As System.Windows.Media.RotateTransform
-    Friend WithEvents gDocFolderTreePin As System.Windows.Controls.Grid
-    Friend WithEvents iDocFolderTreePinSet As System.Windows.Controls.Image
-    Friend WithEvents iDocFolderTreeUnPin As System.Windows.Controls.Image
-    Friend WithEvents btnDocFolderMaintenance As System.Windows.Controls.Button
-    Friend WithEvents gDocFolderTree As System.Windows.Controls.Grid
-    Friend WithEvents dfControl As KHDocFolderTree.DocFolderControl
-    Friend WithEvents gSplitterDocFolders As System.Windows.Controls.GridSplitter
-    Friend WithEvents grdDocuments58 As DevExpress.Xpf.Grid.GridControl
-    Friend WithEvents grdDocuments58TableView As DevExpress.Xpf.Grid.TableView
-    Friend WithEvents colDocumentType As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colDocumentAtt As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colDocumentInDocFolder As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colDocumentName As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colVersion As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colDiaryDate As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colDocumentDate As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colDocumentClass As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colDocumentSource As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colDocumentEmailFrom As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colDocumentEmailTo As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colDocumentEmailSubject As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colDocumentFilePath As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colDocumentTrackReference As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colDiaryTime As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colDocumentTime As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colDocumentActionID As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colPrecedentName As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents cmProperties As System.Windows.Controls.MenuItem
-    Friend WithEvents cmDocumentText As System.Windows.Controls.MenuItem
-    Friend WithEvents cmHistory As System.Windows.Controls.MenuItem
-    Friend WithEvents cmClassify As System.Windows.Controls.MenuItem
-    Friend WithEvents cmPrint As System.Windows.Controls.MenuItem
-    Friend WithEvents cmPrintAsPDF As System.Windows.Controls.MenuItem
-    Friend WithEvents cmConvertToPDF As System.Windows.Controls.MenuItem
-    Friend WithEvents cmEmail As System.Windows.Controls.MenuItem
-    Friend WithEvents cmEmailAsPDF As System.Windows.Controls.MenuItem
-    Friend WithEvents cmEmailOriginalAndAsPDF As System.Windows.Controls.MenuItem
-    Friend WithEvents cmEmailAsEncryptedPDF As System.Windows.Controls.MenuItem
-    Friend WithEvents cmOpenCase As System.Windows.Controls.MenuItem
-    Friend WithEvents cmCompareWithWord As System.Windows.Controls.MenuItem
-    Friend WithEvents cmCompareWithWorkshare As System.Windows.Controls.MenuItem
-    Friend WithEvents cmCompareWithLitera As System.Windows.Controls.MenuItem
-    Friend WithEvents cmRemoveFromDocFolder As System.Windows.Controls.MenuItem
-    Friend WithEvents cmCopyDocs As System.Windows.Controls.MenuItem
-    Friend WithEvents cmCopyDocsToCase As System.Windows.Controls.MenuItem
-    Friend WithEvents cmCopyDocPath As System.Windows.Controls.MenuItem
-    Friend WithEvents cmPasteDocs As System.Windows.Controls.MenuItem
-    Friend WithEvents cmPasteDocsToAction As System.Windows.Controls.MenuItem
-    Friend WithEvents cmPasteDocsToCase As System.Windows.Controls.MenuItem
-    Friend WithEvents cmImport As System.Windows.Controls.MenuItem
-    Friend WithEvents cmCaseCapture As System.Windows.Controls.MenuItem
-    Friend WithEvents cmImportCSV As System.Windows.Controls.MenuItem
-    Friend WithEvents cmNuix As System.Windows.Controls.MenuItem
-    Friend WithEvents cmExportTo As System.Windows.Controls.MenuItem
-    Friend WithEvents cmWindowsFolder As System.Windows.Controls.MenuItem
-    Friend WithEvents cmZipFileMnu As System.Windows.Controls.MenuItem
-    Friend WithEvents cmMailZip As System.Windows.Controls.MenuItem
-    Friend WithEvents cmMyBriefCase As System.Windows.Controls.MenuItem
-    Friend WithEvents cmMyDropbox As System.Windows.Controls.MenuItem
-    Friend WithEvents cmPDFExport As System.Windows.Controls.MenuItem
-    Friend WithEvents gWait As System.Windows.Controls.Grid
-    Friend WithEvents gSplitterPreview As System.Windows.Controls.GridSplitter
-    Friend WithEvents gPreviewer As System.Windows.Controls.Grid
-    Friend WithEvents pvPreview As KHPreviewControl.PreviewControl
-    Friend WithEvents gPreviewToggle As System.Windows.Controls.Grid
-    Friend WithEvents poDocInfo As System.Windows.Controls.Primitives.Popup
-
-#End Region
 
 #Region "Methods"
 
