@@ -150,7 +150,7 @@ Public Class MaintainClientOtherDetailsDialog
 #Region "Page_Load"
     Private Sub PageLoadData()
 
-        Dim oTable As New Data.DataTable
+        Dim oTable As New System.Data.DataTable
         oTable = DBCode.moKHD.FillDataTableWithoutTransaction(ResCode.GetSQLStatement("OtherCaseDetailsloadCmb"))
         cmbDetails.ItemsSource = oTable
 

@@ -75,7 +75,7 @@ Public Class MergeCaseAssociate
             Buttons.Add(KHSkins.KHSkin.GetResourceString("CancelButton"))
             ' The prompt shows the current name code and the focused row's name code. A selection
             ' of 1 is taken as confirmation.
-            Dim selection As Integer = GetWindow(Me).ShowMessage(GetResourceString("MergeCase", New String() {_Namecode, dxgMergeCase.GetFocusedRowCellValue("NAMECODE").ToString().Trim(), CaseLabel, AssociateLabel}), GetResourceString("CaseAssociate", New String() {CaseLabel, AssociateLabel}), MessageDialog.IconType.Question, Buttons, Nothing, 1)
+            Dim selection As Integer = ShowMessage(GetWindow(Me), GetResourceString("MergeCase", New String() {_Namecode, dxgMergeCase.GetFocusedRowCellValue("NAMECODE").ToString().Trim(), CaseLabel, AssociateLabel}), GetResourceString("CaseAssociate", New String() {CaseLabel, AssociateLabel}), MessageDialog.IconType.Question, Buttons, Nothing, 1)
             If selection = 1 Then
                 Dim parameters() As OleDbParameter = _
                        {New OleDbParameter("@NAMECODE", _Namecode),
@@ -117,7 +117,7 @@ Public Class MergeCaseAssociate
                 Dim Buttons As New List(Of String)
                 Buttons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
                 Buttons.Add(KHSkins.KHSkin.GetResourceString("CancelButton"))
-                Dim selection As Integer = GetWindow(Me).ShowMessage(GetResourceString("AssociateAlreadyExist", New String() {oAssociateType, CaseLabel, AssociateLabel}), GetResourceString("CaseAssociate", New String() {CaseLabel, AssociateLabel}), MessageDialog.IconType.Question, Buttons, Nothing, 1)
+                Dim selection As Integer = ShowMessage(GetWindow(Me), GetResourceString("AssociateAlreadyExist", New String() {oAssociateType, CaseLabel, AssociateLabel}), GetResourceString("CaseAssociate", New String() {CaseLabel, AssociateLabel}), MessageDialog.IconType.Question, Buttons, Nothing, 1)
                 If selection = 1 Then
                     IsAddAnyway = 1
                 End If

@@ -183,9 +183,9 @@ Partial Public Class MoveCaseWizard
             ' Output string parameters need a size to receive a value: 8 characters for the code
             ' and 100 for the message.
             p1.Size = 8
-            p1.Direction = Data.ParameterDirection.Output
+            p1.Direction = System.Data.ParameterDirection.Output
             p2.Size = 100
-            p2.Direction = Data.ParameterDirection.Output
+            p2.Direction = System.Data.ParameterDirection.Output
 
             DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("WizFetchContactCode"), aParams, True)
             oResult = p1.Value()
@@ -409,7 +409,7 @@ Partial Public Class MoveCaseWizard
             aParams(0) = New OleDbParameter("@FromCase", Globals.oMainWindow.moCurrentMatter.MatterCode)
             aParams(1) = New OleDbParameter("@ToCase", ClientCode & "/" & txtMatterCode.Text)
             aParams(2) = oTempMatterCodesParam
-            oTempMatterCodesParam.Direction = Data.ParameterDirection.Output
+            oTempMatterCodesParam.Direction = System.Data.ParameterDirection.Output
             oTempMatterCodesParam.Size = 255
 
             ' The scalar result is ignored; the outcome comes from the output parameter.
@@ -539,7 +539,7 @@ Partial Public Class MoveCaseWizard
         Dim iResult As Integer
         oResultParam = New OleDbParameter("@Result", "")
         oResultParam.Size = 8
-        oResultParam.Direction = Data.ParameterDirection.Output
+        oResultParam.Direction = System.Data.ParameterDirection.Output
 
         ReDim aParams(13)
         aParams(0) = New OleDbParameter("@Code", txtMoveCaseClientCode.Text)

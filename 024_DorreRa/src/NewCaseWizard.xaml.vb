@@ -703,7 +703,7 @@ Public Class NewMatterWizard
                     ds.Tables(15).Columns.Add("BackgroundColour", Type.GetType("System.String"))
                     ds.Tables(15).Columns.Add("BackgroundColourInt", Type.GetType("System.Int32"))
                     For Each row As Object In ds.Tables(15).Rows
-                        Dim colour As Drawing.Color
+                        Dim colour As System.Drawing.Color
                         Dim backgroundInt As Integer
                         ' A null RGBColour is passed to Globals.GetColour as -1.
                         If IsDBNull(row.Item("RGBColour")) Then

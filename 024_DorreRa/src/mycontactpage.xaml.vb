@@ -13,7 +13,7 @@ Imports DevExpress.Xpf.Docking.Base
 Partial Public Class MyContactPage
     Implements ICenterForm, IDisposable
     Private WithEvents m_oME As Window
-    Private WithEvents dtInitialLoad As Timer
+    Private WithEvents dtInitialLoad As System.Windows.Forms.Timer
     Private mbLoading As Boolean
     Dim disposedValue As Boolean
     ''' <summary>
@@ -43,7 +43,7 @@ Partial Public Class MyContactPage
 
         ' Loading waits 100 ms on a timer instead of running here. A timer left pending from an
         ' earlier call is stopped first, so only one load runs.
-        dtInitialLoad = New Timer
+        dtInitialLoad = New System.Windows.Forms.Timer
         dtInitialLoad.Interval = 100
         dtInitialLoad.Start()
     End Sub

@@ -80,10 +80,11 @@ namespace DevExpress.Xpf.Grid {
 	}
 
 	/// <summary>The search box of a grid view.</summary>
-	public class GridSearchControl : System.Windows.Controls.Control {
+	public partial class GridSearchControl : System.Windows.Controls.Control {
 	}
 
 	public abstract partial class DataViewBase {
-		public GridSearchControl SearchControl { get; set; }
+		public GridSearchControl SearchControl => searchControl ?? (searchControl = new GridSearchControl(this));
+		GridSearchControl searchControl;
 	}
 }

@@ -5,15 +5,14 @@ using System.Windows.Data;
 namespace DevExpress.Xpf.Grid {
 	public partial class TableView {
 		/// <summary>The box the search text is typed into; its text is the view's SearchString.</summary>
-		public TextBox SearchControl {
+		public new GridSearchControl SearchControl {
 			get {
 				if (searchControl == null) {
-					searchControl = new TextBox();
-					searchControl.SetBinding(TextBox.TextProperty, new Binding(nameof(SearchString)) { Source = this, Mode = BindingMode.TwoWay, UpdateSourceTrigger = UpdateSourceTrigger.PropertyChanged });
+					searchControl = new GridSearchControl(this);
 				}
 				return searchControl;
 			}
 		}
-		TextBox searchControl;
+		GridSearchControl searchControl;
 	}
 }

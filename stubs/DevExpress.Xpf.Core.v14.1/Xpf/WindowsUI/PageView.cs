@@ -17,7 +17,7 @@ namespace DevExpress.Xpf.WindowsUI {
 		protected override DependencyObject GetContainerForItemOverride() { return new PageViewItem(); }
 	}
 
-	public class PageViewItem : HeaderedContentControl {
+	public partial class PageViewItem : HeaderedContentControl {
 	}
 
 	public class FlipView : Selector {
