@@ -80,33 +80,6 @@ Partial Public Class CaseSummaryPage
 
 #Region " Controls "
 
-    Friend WithEvents gPage As System.Windows.Controls.Grid
-    Friend WithEvents gvComment As System.Windows.Controls.Grid
-    Friend WithEvents brdtick As System.Windows.Controls.Border
-    Friend WithEvents MouseTarget As DevExpress.Xpf.LayoutControl.LayoutGroup
-    Friend WithEvents txtStatuteLimits As System.Windows.Controls.TextBlock
-    Friend WithEvents gCaseStatus As System.Windows.Controls.Grid
-    Friend WithEvents lblCaseStatus As System.Windows.Controls.TextBlock
-    Friend WithEvents txtLastActionFE As System.Windows.Controls.TextBlock
-    Friend WithEvents txtLastActionDate As System.Windows.Controls.TextBlock
-    Friend WithEvents txtLastActionText As System.Windows.Controls.TextBlock
-    Friend WithEvents txtLastMilestoneFE As System.Windows.Controls.TextBlock
-    Friend WithEvents txtLastMilestoneDate As System.Windows.Controls.TextBlock
-    Friend WithEvents txtLastMilestoneText As System.Windows.Controls.TextBlock
-    Friend WithEvents txtNextActionFE As System.Windows.Controls.TextBlock
-    Friend WithEvents txtNextActionDate As System.Windows.Controls.TextBlock
-    Friend WithEvents txtNextActionText As System.Windows.Controls.TextBlock
-    Friend WithEvents txtLastTimeEntryFE As System.Windows.Controls.TextBlock
-    Friend WithEvents txtLastTimeEntryDate As System.Windows.Controls.TextBlock
-    Friend WithEvents txtLastTimeEntryComment As System.Windows.Controls.TextBlock
-    Friend WithEvents lblCourtDates As System.Windows.Controls.Label
-    Friend WithEvents gCourtDates As System.Windows.Controls.Grid
-    Friend WithEvents lblOSDates As System.Windows.Controls.Label
-    Friend WithEvents gOSDates As System.Windows.Controls.Grid
-    Friend WithEvents lblUndertakings As System.Windows.Controls.Label
-    Friend WithEvents gUndertakings As System.Windows.Controls.Grid
-    Friend WithEvents gWorkInProgress As System.Windows.Controls.Grid
-    Friend WithEvents gActivity As System.Windows.Controls.Grid
 
 #End Region
 
