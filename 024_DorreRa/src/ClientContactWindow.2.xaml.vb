@@ -15,7 +15,7 @@ Imports KHSkins
 
 Partial Public Class ClientContactWindow
     Inherits System.Windows.Window
-    Implements IComponentConnector, IDialog
+    Implements IDialog
 
 #Region "Person"
 

@@ -12,7 +12,7 @@ Imports DevExpress.Xpf.Bars
 
 Partial Public Class ClientContactWindow
     Inherits System.Windows.Window
-    Implements IDialog, System.Windows.Markup.IComponentConnector
+    Implements IDialog
 
 
     ''' <summary>

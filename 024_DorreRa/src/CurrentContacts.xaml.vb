@@ -11,7 +11,6 @@ Imports DevExpress.Xpf.Printing
 Imports DevExpress.XtraPrinting
 Imports DevExpress.Xpf.DXPrinting
 
-
 Partial Public Class ClientContactWindow
     Inherits Window
     Implements IDialog
@@ -29,7 +28,6 @@ Partial Public Class ClientContactWindow
             _Cancelled = value
         End Set
     End Property
-
 
     Private WithEvents m_oMatterSelector As MatterSelector
     Private _LinkToCode As String
@@ -64,28 +62,6 @@ Partial Public Class ClientContactWindow
     Private OldChargeLevel As Integer = 0
     Private ChargeRateLevel As Integer = 0
     Private AMLCount As Integer = 0
-
-    Friend WithEvents txtClientCode As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtClientName As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtAddress As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtEmail As DevExpress.Xpf.Editors.ButtonEdit
-    Friend WithEvents btnEmail As DevExpress.Xpf.Editors.ButtonInfo
-    Friend WithEvents txtWarningMessage As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents chkIsApproved As DevExpress.Xpf.Editors.CheckEdit
-    Friend WithEvents dpApprovedDate As DatePicker
-    Friend WithEvents dxgClientContact_Search As GridSearchBar
-    Friend WithEvents gcOtherDetails As DevExpress.Xpf.Grid.GridControl
-    Friend WithEvents atSetCompositeBilling As System.Windows.Controls.AccessText
-    Friend WithEvents gcCrossRef As DevExpress.Xpf.Grid.GridControl
-    Friend WithEvents gcCategories As DevExpress.Xpf.Grid.GridControl
-    Friend WithEvents chkLiquidation As DevExpress.Xpf.Editors.CheckEdit
-    Friend WithEvents chkIsDeceased As DevExpress.Xpf.Editors.CheckEdit
-    Friend WithEvents ddDeceasedDate As DatePicker
-    Friend WithEvents txtLegalName As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtLegalAddress As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents gcClientChargeOutRateIndicator As DevExpress.Xpf.Grid.GridControl
-    Friend WithEvents lkChargeGroup As DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents lblError As System.Windows.Controls.Label
 
     Public Sub HandleCancel() Implements IDialog.HandleCancel
 

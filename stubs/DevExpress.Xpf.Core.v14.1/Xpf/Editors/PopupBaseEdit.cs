@@ -3,7 +3,7 @@ using System.Windows;
 using System.Windows.Controls;
 
 namespace DevExpress.Xpf.Editors {
-	public class ButtonEdit : TextEdit {
+	public partial class ButtonEdit : TextEdit {
 		public static readonly DependencyProperty IsTextEditableProperty = DP.Reg<ButtonEdit, bool>("IsTextEditable", true);
 
 		public bool IsTextEditable { get => (bool)GetValue(IsTextEditableProperty); set => SetValue(IsTextEditableProperty, value); }
