@@ -1117,10 +1117,10 @@ Partial Public Class CaseAssociatesDialog
             ' The first insert passes ForceNewConnum. If it returns Nothing, the insert is
             ' repeated with 0. ForceNewConnum is then reset, so a forced connection number applies
             ' to a single insert only.
-            Dim oParam1 As Object = DBCode.FillDataSetStayConnected("InsertCaseContactForProfessional", {_CaseCode, dtv("TYPECODE").ToString, dtv("CODE").ToString, ForceNewConnum, 0})
+            Dim oParam1 As Object = DBCode.FillDataSetStayConnected("InsertCaseContactForProfessional", {_CaseCode, dtv("TYPECODE").ToString, dtv("CODE").ToString, ForceNewConnum.ToString, "0"})
             If oParam1 Is Nothing = True Then
                 ForceNewConnum = 0
-                DBCode.FillDataSetStayConnected("InsertCaseContactForProfessional", {_CaseCode, dtv("TYPECODE").ToString, dtv("CODE").ToString, ForceNewConnum, 0})
+                DBCode.FillDataSetStayConnected("InsertCaseContactForProfessional", {_CaseCode, dtv("TYPECODE").ToString, dtv("CODE").ToString, ForceNewConnum.ToString, "0"})
             End If
             ForceNewConnum = 0
             Me.MultiAddStatus = 1
