@@ -9,7 +9,6 @@ Imports EvlavelLibWPF
 Imports System.Windows
 Imports System.Windows.Controls
 
-
 Partial Public Class CaseAssociateWindow
     Inherits Window
     Implements IDialog
@@ -56,7 +55,6 @@ Partial Public Class CaseAssociateWindow
     Dim TempTradingAddress As String = String.Empty
     Dim TempLegalAddress As String = String.Empty
 
-
     Private _FromAddAssociate As Boolean = False
     Private msOtherType As String = String.Empty
     Public msCmbType As String = String.Empty
@@ -66,7 +64,6 @@ Partial Public Class CaseAssociateWindow
     ''' caller assigns the property.
     ''' </summary>
     Private _oAssociateCode As String = String.Empty
-
 
     Public Property oAssociateCode As String
         Get
@@ -161,8 +158,4 @@ Partial Public Class CaseAssociateWindow
     ''' one of these fields moves its handlers to the new object.
     ''' </summary>
     Friend WithEvents CaseAssociatesAdd As CaseAssociateWindow
-    Friend WithEvents gMain As System.Windows.Controls.Grid
-    Friend WithEvents oDlg As DialogControl
-    Friend WithEvents gBody As System.Windows.Controls.Grid
-    Friend WithEvents cmbType As DevExpress.Xpf.Grid.LookUp.LookUpEdit
 End Class
