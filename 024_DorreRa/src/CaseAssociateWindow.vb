@@ -65,14 +65,7 @@ Partial Public Class CaseAssociateWindow
 
     ''' <summary>The professional's contacts (the shared CACommon table) and other types.</summary>
     Private Sub ConstructDataTable()
-        If CACommon.dtCaseAssociateContactsPro Is Nothing Then
-            Dim dtContacts As New DataTable
-            dtContacts.Columns.Add("KEYID", GetType(Integer))
-            For Each sColumn As String In {"NAME", "ADDRESS", "SALUTATION", "JOBTITLE", "EMAIL", "RELATIONSHIP", "PHONE", "FAX", "MOBILE", "NOTES"}
-                dtContacts.Columns.Add(sColumn, GetType(String))
-            Next
-            CACommon.dtCaseAssociateContactsPro = dtContacts
-        End If
+        If CACommon.dtCaseAssociateContactsPro Is Nothing Then CACommon.dtCaseAssociateContactsPro = CaseAssociatesNameAdd.NewContactsTable()
         gvCaseContact.ItemsSource = CACommon.dtCaseAssociateContactsPro
         If dtOtherCaseType.Columns.Count = 0 Then
             For Each sColumn As String In {"NAMECODE", "TYPECODE", "BakTypeCode", "DESCRIPTION", "UsedInCase"}

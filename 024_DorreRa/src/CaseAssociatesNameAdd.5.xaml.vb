@@ -44,19 +44,22 @@ Partial Public Class CaseAssociatesNameAdd
         Next
     End Sub
 
+    ''' <summary>The columns of an associate's contacts, as SaveAssociatesInfo writes them back.</summary>
+    Friend Shared Function NewContactsTable() As DataTable
+        Dim dtContacts As New DataTable
+        dtContacts.Columns.Add("KEYID", GetType(Integer))
+        For Each sColumn As String In {"NAME", "ADDRESS", "SALUTATION", "JOBTITLE", "EMAIL", "RELATIONSHIP", "PHONE", "FAX", "MOBILE", "NOTES"}
+            dtContacts.Columns.Add(sColumn, GetType(String))
+        Next
+        Return dtContacts
+    End Function
+
     ''' <summary>
     ''' The tables the contacts and other-types grids edit, until the record's own are loaded: the
     ''' columns SaveAssociatesInfo writes back.
     ''' </summary>
     Private Sub ConstructDataTable()
-        If CACommon.dtCaseAssociateContacts Is Nothing Then
-            Dim dtContacts As New DataTable
-            dtContacts.Columns.Add("KEYID", GetType(Integer))
-            For Each sColumn As String In {"NAME", "ADDRESS", "SALUTATION", "JOBTITLE", "EMAIL", "RELATIONSHIP", "PHONE", "FAX", "MOBILE", "NOTES"}
-                dtContacts.Columns.Add(sColumn, GetType(String))
-            Next
-            CACommon.dtCaseAssociateContacts = dtContacts
-        End If
+        If CACommon.dtCaseAssociateContacts Is Nothing Then CACommon.dtCaseAssociateContacts = NewContactsTable()
         gvCaseContact.ItemsSource = CACommon.dtCaseAssociateContacts
         If dtOtherCaseType.Columns.Count = 0 Then
             For Each sColumn As String In {"NAMECODE", "TYPECODE", "BakTypeCode", "DESCRIPTION", "UsedInCase", "SEARCHCODE"}

@@ -25,30 +25,39 @@ Partial Public Class CategoryDialog
         End If
     End Sub
 
+    Private Sub LoadCategories()
+        mdtCategories = BindCategoryLists(lkCategoryType, lkCategory)
+    End Sub
+
     ''' <summary>
     ''' CONFetchCategoryTypes: the category types (0: CTCode, CTDescription) and their categories (1:
-    ''' CTCode, CCode, CDescription).
+    ''' CTCode, CCode, CDescription), bound to the two lists; returns the categories.
     ''' </summary>
-    Private Sub LoadCategories()
+    Friend Shared Function BindCategoryLists(ByVal lkCategoryType As DevExpress.Xpf.Grid.LookUp.LookUpEdit, ByVal lkCategory As DevExpress.Xpf.Grid.LookUp.LookUpEdit) As DataTable
         Try
             Dim ds As DataSet = DBCode.moKHD.FillDataSetFromStatementWithoutTransaction(ResCode.GetSQLStatement("CONFetchCategoryTypes"), True)
-            If ds Is Nothing OrElse ds.Tables.Count < 2 Then Exit Sub
+            If ds Is Nothing OrElse ds.Tables.Count < 2 Then Return Nothing
             lkCategoryType.ValueMember = "CTCode"
             lkCategoryType.DisplayMember = "CTDescription"
             lkCategoryType.ItemsSource = ds.Tables(0)
-            mdtCategories = ds.Tables(1)
             lkCategory.ValueMember = "CCode"
             lkCategory.DisplayMember = "CDescription"
-            lkCategory.ItemsSource = mdtCategories.DefaultView
+            lkCategory.ItemsSource = ds.Tables(1).DefaultView
+            Return ds.Tables(1)
         Catch ex As Exception
             Application.LogHandledError(ex)
+            Return Nothing
         End Try
-    End Sub
+    End Function
 
     ''' <summary>Only the categories of the chosen type are offered.</summary>
+    Friend Shared Sub FilterCategories(ByVal dtCategories As DataTable, ByVal oCategoryType As Object)
+        If dtCategories Is Nothing Then Exit Sub
+        dtCategories.DefaultView.RowFilter = If(oCategoryType Is Nothing, "", "CTCode = '" & oCategoryType.ToString.Replace("'", "''") & "'")
+    End Sub
+
     Private Sub lkCategoryType_SelectedIndexChanged(ByVal sender As Object, ByVal e As RoutedEventArgs)
-        If mdtCategories Is Nothing Then Exit Sub
-        mdtCategories.DefaultView.RowFilter = If(lkCategoryType.EditValue Is Nothing, "", "CTCode = '" & lkCategoryType.EditValue.ToString.Replace("'", "''") & "'")
+        FilterCategories(mdtCategories, lkCategoryType.EditValue)
     End Sub
 
     Private Sub btnOk_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)

@@ -39,26 +39,12 @@ Partial Public Class MaintainClientContactCategories
         Return CType(FindName("txtPrompt" & n), DevExpress.Xpf.Editors.TextEdit)
     End Function
 
-    ''' <summary>The category types and their categories (CONFetchCategoryTypes, as CategoryDialog reads them).</summary>
     Private Sub LoadCategories()
-        Try
-            Dim ds As DataSet = DBCode.moKHD.FillDataSetFromStatementWithoutTransaction(ResCode.GetSQLStatement("CONFetchCategoryTypes"), True)
-            If ds Is Nothing OrElse ds.Tables.Count < 2 Then Exit Sub
-            lkCategoryType.ValueMember = "CTCode"
-            lkCategoryType.DisplayMember = "CTDescription"
-            lkCategoryType.ItemsSource = ds.Tables(0)
-            mdtCategories = ds.Tables(1)
-            lkCategory.ValueMember = "CCode"
-            lkCategory.DisplayMember = "CDescription"
-            lkCategory.ItemsSource = mdtCategories.DefaultView
-        Catch ex As Exception
-            Application.LogHandledError(ex)
-        End Try
+        mdtCategories = CategoryDialog.BindCategoryLists(lkCategoryType, lkCategory)
     End Sub
 
     Private Sub lkCategoryType_SelectedIndexChanged(ByVal sender As Object, ByVal e As RoutedEventArgs)
-        If mdtCategories Is Nothing Then Exit Sub
-        mdtCategories.DefaultView.RowFilter = If(lkCategoryType.EditValue Is Nothing, "", "CTCode = '" & lkCategoryType.EditValue.ToString.Replace("'", "''") & "'")
+        CategoryDialog.FilterCategories(mdtCategories, lkCategoryType.EditValue)
     End Sub
 
     Private Sub btnOk_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
