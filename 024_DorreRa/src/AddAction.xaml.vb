@@ -116,6 +116,10 @@ Partial Public Class CaseActionWindow
     Public Sub KillMyTimers(ByVal bClearPreview As Boolean) Implements IDialog.KillMyTimers
     End Sub
 
+    Public Sub SaveWindowState() Implements IDialog.SaveWindowState
+
+    End Sub
+
     'Close the timer on close of the window.
     Private Sub Window_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         ' Closing is raised before the window goes away and can still be cancelled through e,

@@ -17,6 +17,25 @@ Partial Public Class DiaryAttachmentWindow
     Private WithEvents m_oME As System.Windows.Window
     Public Property Cancelled As Boolean Implements IDialog.Cancelled
 
+    Public Sub HandleCancel() Implements IDialog.HandleCancel
+
+    End Sub
+
+    Public Sub HandleAccepted() Implements IDialog.HandleAccepted
+
+    End Sub
+
+    Private Sub AfterLoad() Implements IDialog.AfterLoad
+
+    End Sub
+
+    Public Sub KillMyTimers(bClearPreview As Boolean) Implements IDialog.KillMyTimers
+    End Sub
+
+    Public Sub SaveWindowState() Implements IDialog.SaveWindowState
+
+    End Sub
+
     Private _number As Integer
     Private _itemCode As String
     Private _IsEdit As Boolean = False

@@ -3,7 +3,7 @@ Imports System.Windows.Controls
 
 Public Class SourceFilterDialog
 	Inherits Window
-	Implements DorreRa.IDialog
+	Implements IDialog
 
 #Region "Properties"
 	Private moSources As List(Of SourceFilterItem)

@@ -487,7 +487,7 @@ Public Class ThreadedDiaryPage
     ''' <summary>
     ''' Contains any thrown exception or a null value if the thread ran without any errors
     ''' </summary>
-    Public Property ex As System.Exception
+    Public Property ex As System.Exception Implements IThreadedData.ex
 #Region "Diary Notifications"
     Public Event NotificationFinished()
     Public moDSNotification As DataSet = Nothing
@@ -1208,7 +1208,7 @@ Public Class ThreadedDiaryPage
     ''' close together produce a single Finished event. Once the count is at or below zero, every
     ''' further call raises Finished again.
     ''' </summary>
-    Public Sub SetFinished()
+    Public Sub SetFinished() Implements IThreadedData.SetFinished
         If Not mtFinished Is Nothing Then
             RemoveHandler mtFinished.Tick, AddressOf mtFinished_Tick
             Try
