@@ -32,13 +32,6 @@ Partial Public Class CaseDiaryPage
     Implements ICanGoBack
 
 
-    Friend WithEvents lkActionTypes As DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents gCenterPanelWPF As System.Windows.Controls.Grid
-    Friend WithEvents grdDiary58_Search As GridSearchBar
-    Friend WithEvents tbSearch As System.Windows.Controls.TextBlock
-    Friend WithEvents grdDiary58 As GridControl
-    Friend WithEvents gWait As System.Windows.Controls.Grid
-    Friend WithEvents AttachmentSplitter As System.Windows.Controls.GridSplitter
 
 
 
