@@ -11,7 +11,7 @@ Public Class DatePicker
     Inherits UserControl
 
     Public Shared ReadOnly EditValueProperty As DependencyProperty = DependencyProperty.Register("EditValue", GetType(Date?), GetType(DatePicker),
-        New FrameworkPropertyMetadata(Nothing, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, AddressOf EditValueChanged))
+        New FrameworkPropertyMetadata(Nothing, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, AddressOf EditValuePropertyChanged))
 
     Private Const DisplayFormat As String = "dd MMM yyyy"
 
@@ -81,10 +81,18 @@ Public Class DatePicker
         AddHandler DateDisplay.LostFocus, AddressOf DateDisplay_LostFocus
     End Sub
 
-    Private Shared Sub EditValueChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
+    ''' <summary>Raised when the date changes, typed, picked or set.</summary>
+    Public Event EditValueChanged As EventHandler
+
+    Private Shared Sub EditValuePropertyChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
         Dim oPicker As DatePicker = CType(d, DatePicker)
         Dim oDate As Date? = CType(e.NewValue, Date?)
         oPicker.DateDisplay.Text = If(oDate.HasValue, oDate.Value.ToString(DisplayFormat), String.Empty)
+        oPicker.RaiseEditValueChanged()
+    End Sub
+
+    Private Sub RaiseEditValueChanged()
+        RaiseEvent EditValueChanged(Me, EventArgs.Empty)
     End Sub
 
     ''' <summary>Moves the focus to the text of the date.</summary>
