@@ -19,7 +19,7 @@ Partial Public Class CaseDiaryPage
     ''' <summary>
     ''' Handlers declared with Handles on this field run only while it holds an instance.
     ''' </summary>
-    Private WithEvents moDBSortingAndFilteringHandler As DBSortingAndFilteringHandler
+    Private WithEvents moDBSortingAndFilteringHandler As DBSortingAndFilteringHandler = New DBSortingAndFilteringHandler()
 
     Private Property TaskAddActionOriginalActionID() As Integer
         Get

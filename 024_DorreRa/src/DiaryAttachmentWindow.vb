@@ -75,14 +75,14 @@ Partial Public Class DiaryAttachmentWindow
     Friend WithEvents txtBoxNo As DevExpress.Xpf.Editors.TextEdit
     Friend WithEvents txtSearchCode As DevExpress.Xpf.Editors.TextEdit
     Friend WithEvents lblFeeEarner As System.Windows.Controls.Label
-    Friend WithEvents txtEntryDate As DatePicker
-    Friend WithEvents txtDestroyDate As DatePicker
+    Friend WithEvents txtEntryDate As KHCommonControls.DatePicker
+    Friend WithEvents txtDestroyDate As KHCommonControls.DatePicker
     Friend WithEvents rbIsFileOpen As System.Windows.Controls.RadioButton
     Friend WithEvents spCloseFileDetails As System.Windows.Controls.Grid
     Friend WithEvents txtDeedsAddress As DevExpress.Xpf.Editors.TextEdit
     Friend WithEvents tbDate As System.Windows.Controls.TextBlock
     Friend WithEvents tbDueDate As System.Windows.Controls.TextBlock
-    Friend WithEvents txtDueDate As DatePicker
+    Friend WithEvents txtDueDate As KHCommonControls.DatePicker
     Friend WithEvents tbComment As System.Windows.Controls.TextBlock
     Friend WithEvents txtDeedsComment As DevExpress.Xpf.Editors.TextEdit
     Friend WithEvents tbPropertyOwner As System.Windows.Controls.TextBlock
@@ -96,9 +96,9 @@ Partial Public Class DiaryAttachmentWindow
     Friend WithEvents tbManageFilewills As DevExpress.Xpf.Core.DXTabItem
     Friend WithEvents txtWillTestator As DevExpress.Xpf.Editors.TextEdit
     Friend WithEvents txtWillTestatorAddress As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtWillDate As DatePicker
+    Friend WithEvents txtWillDate As KHCommonControls.DatePicker
     Friend WithEvents txtWillEstate As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtDeceasedDate As DatePicker
+    Friend WithEvents txtDeceasedDate As KHCommonControls.DatePicker
     Friend WithEvents txtWillExecutor1 As DevExpress.Xpf.Editors.TextEdit
     Friend WithEvents txtWillExecutorAddress1 As DevExpress.Xpf.Editors.TextEdit
     Friend WithEvents txtWillExecutor2 As DevExpress.Xpf.Editors.TextEdit

@@ -661,7 +661,7 @@ Public Class DiaryItem
     ''' Appends timed entries to a single log file for each application run. The first call sets up
     ''' the file and writes the start line.
     ''' </summary>
-    Public Shared Sub LogDiary(sText As String, ex As Exception)
+    Public Shared Sub LogDiary(sText As String, Optional ex As Exception = Nothing)
         If LoggingFlags.DiaryLogEnabled = False Then Exit Sub
         Dim sLogText As String = String.Empty
         If String.IsNullOrEmpty(msDiaryLogFile) = True Then

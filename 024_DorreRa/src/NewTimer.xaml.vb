@@ -23,7 +23,7 @@ Partial Public Class DiaryActionWindow
 
     Friend WithEvents txtCase As DevExpress.Xpf.Editors.TextEdit
     Friend WithEvents txtActionCode As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtDate As DatePicker
+    Friend WithEvents txtDate As KHCommonControls.DatePicker
     Friend WithEvents txtSubject As System.Windows.Controls.TextBox
     Friend WithEvents txtCaller As DevExpress.Xpf.Editors.TextEdit
     Friend WithEvents txtnotes As System.Windows.Controls.TextBox

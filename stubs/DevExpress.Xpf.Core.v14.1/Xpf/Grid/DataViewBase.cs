@@ -7,7 +7,7 @@ using DevExpress.Xpf.Editors;
 using DevExpress.Xpf.Printing;
 
 namespace DevExpress.Xpf.Grid {
-	public abstract class DataViewBase : Control, IPrintableControl {
+	public abstract partial class DataViewBase : Control, IPrintableControl {
 		public static readonly DependencyProperty FocusedRowHandleProperty = DP.TwoWay<DataViewBase, int>("FocusedRowHandle", DataControlBase.InvalidRowHandle,
 			(d, e) => ((DataViewBase)d).OnFocusedRowHandleChanged((int)e.NewValue));
 		public static readonly DependencyProperty FocusedRowProperty = DP.TwoWay<DataViewBase, object>("FocusedRow");
@@ -152,7 +152,7 @@ namespace DevExpress.Xpf.Grid {
 		public void ExportToPdf(string filePath) { throw new System.NotSupportedException("The DevExpress stand-in cannot export to PDF."); }
 	}
 
-	public class GridViewBase : DataViewBase {
+	public partial class GridViewBase : DataViewBase {
 		public static readonly DependencyProperty IsFocusedRowProperty = DP.Att<GridViewBase, bool>("IsFocusedRow");
 		public static bool GetIsFocusedRow(DependencyObject element) { return (bool)element.GetValue(IsFocusedRowProperty); }
 		public static void SetIsFocusedRow(DependencyObject element, bool value) { element.SetValue(IsFocusedRowProperty, value); }
