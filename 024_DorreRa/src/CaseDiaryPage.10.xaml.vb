@@ -25,6 +25,11 @@ Partial Public Class CaseDiaryPage
     ''' </summary>
     Public Enum AfterFetchAction
         SelectID
+        ''' <summary>
+        ''' The same request as SelectID (value 0): FetchAndSelectAction and moTDP_Finished name it
+        ''' None where no other request is pending.
+        ''' </summary>
+        None = 0
     End Enum
 
 #End Region

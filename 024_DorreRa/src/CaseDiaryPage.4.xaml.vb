@@ -262,7 +262,7 @@ Partial Public Class CaseDiaryPage
                         ' saved or default class.
                         Dim Choice = ShowMessageWithDocumentClassSelector(Window.GetWindow(Me), ResCode.GetResourceString("PasteDocumentsCaseQuestion",
                                                         Globals.oMainWindow.moCurrentMatter.MatterDescription, Globals.CaseLabel),
-                                                        ResCode.GetResourceString("PasteDocumentsQuestionHeader"), MessageDialog.IconType.Question, oChoices, , 1, False, True, bAskForClass, bOkToPaste, False, sClass)
+                                                        ResCode.GetResourceString("PasteDocumentsQuestionHeader"), MessageDialog.IconType.Question, oChoices, Nothing, 1, False, True, bAskForClass, bOkToPaste, False, sClass)
 
                         ' Any answer other than 1 cancels the paste.
                         If Choice <> 1 Then Exit Sub 'The user actually decided not to copy
