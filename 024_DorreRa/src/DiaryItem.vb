@@ -625,7 +625,7 @@ Public Class DiaryItem
                             ' in all. The page counter then advances whether or not the delete
                             ' succeeded.
                             Do While nRetries > 0 And oRep.ErrorCode <> AzureResult.AzureResultCode.Success
-                                Threading.Thread.Sleep(200)
+                                System.Threading.Thread.Sleep(200)
                                 nRetries -= 1
                                 oRep = AzureFunctions.DeleteAzureDocument(sCheckPath, Globals.AzureBlobStorageBriefMirrors)
                             Loop
@@ -641,7 +641,7 @@ Public Class DiaryItem
                             Dim oRep As AzureResult = Nothing
                             oRep = AzureFunctions.DeleteAzureDocument(sPath, Globals.AzureBlobStorageClientVersionsFolder)
                             Do While nRetries > 0 And oRep.ErrorCode <> AzureResult.AzureResultCode.Success
-                                Threading.Thread.Sleep(200)
+                                System.Threading.Thread.Sleep(200)
                                 nRetries -= 1
                                 oRep = AzureFunctions.DeleteAzureDocument(sPath, Globals.AzureBlobStorageClientVersionsFolder)
                             Loop
