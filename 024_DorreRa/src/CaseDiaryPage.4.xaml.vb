@@ -47,7 +47,7 @@ Partial Public Class CaseDiaryPage
             Dim sFilePath As String = dxgAttachments.GetCellValue(i, "FILEPATH")
             If Not NetworkSecurity.FileExists(CInt(dxgAttachments.GetCellValue(i, "TRACKREFERENCE")), 0, sFilePath) Then
                 Dim asOptions As New List(Of String) From {GetResourceString("OkButton")}
-                ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("AttachmentNotFound", sFilePath), ResCode.GetResourceString("ErrorHeader"), oImageType:=MessageDialog.IconType.Critical, asOptions:=asOptions)
+                ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("AttachmentNotFound", sFilePath), ResCode.GetResourceString("ErrorHeader"), nIcon:=MessageDialog.IconType.Critical, sButtons:=asOptions)
                 ' Rows already imported for earlier selected attachments are discarded too, so the
                 ' cut is all or nothing.
                 CACommon.dtCaseAttchment = Nothing
@@ -56,7 +56,7 @@ Partial Public Class CaseDiaryPage
                 ' The in-use check only applies to files outside Azure blob storage.
                 If NetworkSecurity.FileIsInUse(sFilePath) Then
                     Dim asOptions As New List(Of String) From {GetResourceString("OkButton")}
-                    ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("FileCutCopyPaste", "copy", sFilePath), ResCode.GetResourceString("Tasks"), oImageType:=MessageDialog.IconType.Exclamation, asOptions:=asOptions)
+                    ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("FileCutCopyPaste", "copy", sFilePath), ResCode.GetResourceString("Tasks"), nIcon:=MessageDialog.IconType.Exclamation, sButtons:=asOptions)
                     CACommon.dtCaseAttchment = Nothing
                     Exit Sub
                 End If
@@ -624,7 +624,7 @@ Partial Public Class CaseDiaryPage
             'DT5646 moved the undertakings check to here
             If oSelectedDiaryItem.ACTIONTYPE = "U" And CanMaintainUndertakings = False Then
                 Dim asOptions As New List(Of String) From {(GetResourceString("OkButton"))}
-                ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("NotAuthorisedToMaintainUndertakings"), ResCode.GetResourceString("CaseDiary", Globals.CaseLabel), oImageType:=MessageDialog.IconType.Information, asOptions:=asOptions)
+                ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("NotAuthorisedToMaintainUndertakings"), ResCode.GetResourceString("CaseDiary", Globals.CaseLabel), nIcon:=MessageDialog.IconType.Information, sButtons:=asOptions)
                 Exit Sub
             End If
 
