@@ -1014,7 +1014,7 @@ Partial Public Class CaseDiaryPage
                 Case 0, 2
                     Dim oLink As New DevExpress.Xpf.Printing.PrintableControlLink(dxgTaskView)
                     oLink.Landscape = True
-                    oLink.PaperKind = Drawing.Printing.PaperKind.B4
+                    oLink.PaperKind = System.Drawing.Printing.PaperKind.B4
                     oLink.PrintingSystem.Document.AutoFitToPagesWidth = 1
                     oLink.CreateDocument()
                     If nFileType = 0 Then oLink.ExportToPdf(sPath) Else oLink.ExportToRtf(sPath)

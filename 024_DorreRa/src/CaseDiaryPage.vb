@@ -134,7 +134,7 @@ Partial Public Class CaseDiaryPage
     ''' Reassigning this field moves the Handles-bound result handlers to the new object. The old
     ''' one then no longer raises into this page.
     ''' </summary>
-    Private WithEvents oTasksAddActionResult As TaskAddActionResult
+    Friend WithEvents oTasksAddActionResult As TaskAddActionResult
     Dim dtListofAttachments As DataTable
 
     ''' <summary>

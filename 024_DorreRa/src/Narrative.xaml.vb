@@ -15,9 +15,6 @@ Partial Public Class DiaryActionWindow
     Inherits System.Windows.Window
     Implements IDialog
 
-    Friend WithEvents txtOtherNotes As System.Windows.Controls.TextBox
-    Friend WithEvents PopupIn As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents gvIntellisense As DevExpress.Xpf.Editors.ListBoxEdit
 
 #Region "Intellisense"
 

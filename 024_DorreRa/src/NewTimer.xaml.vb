@@ -21,15 +21,6 @@ Partial Public Class DiaryActionWindow
     Private msTempFolder As String
     Private WithEvents m_oME As Window
 
-    Friend WithEvents txtCase As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtActionCode As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtDate As KHCommonControls.DatePicker
-    Friend WithEvents txtSubject As System.Windows.Controls.TextBox
-    Friend WithEvents txtCaller As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtnotes As System.Windows.Controls.TextBox
-    Friend WithEvents CMessage As System.Windows.Controls.RadioButton
-    Friend WithEvents gvDiaryAttachment As DevExpress.Xpf.Grid.GridControl
-    Friend WithEvents gvAction As DevExpress.Xpf.Grid.GridControl
 
     ''' <summary>
     ''' Adds a daybook time entry for this case, then writes the date and notes into it. If that

@@ -8,7 +8,7 @@ namespace DevExpress.Xpf.Bars {
 	public abstract class BarItemLinkBase : FrameworkContentElement {
 	}
 
-	public class BarItemLink : BarItemLinkBase {
+	public partial class BarItemLink : BarItemLinkBase {
 		public static readonly DependencyProperty BarItemNameProperty = DP.Reg<BarItemLink, string>("BarItemName");
 		public string BarItemName { get => (string)GetValue(BarItemNameProperty); set => SetValue(BarItemNameProperty, value); }
 		public BarItem Item { get; set; }
