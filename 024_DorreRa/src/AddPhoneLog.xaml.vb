@@ -14,6 +14,7 @@ Imports System.Windows.Documents
 Imports System.Windows.Input
 Imports System.Globalization
 Imports DevExpress.Xpf.Core.Native
+Imports KHNetworkSecurity
 
 #End Region ' Imports...
 
@@ -865,7 +866,7 @@ Public Class AddPhoneLogWindow
                 btnEmail.Visibility = Visibility.Hidden
             Else
                 If dtCaller.Rows.Count > 0 Then
-                    If dtCaller(0)("EMAIL").ToString.Trim Is Nothing Then
+                    If dtCaller.Rows(0)("EMAIL").ToString.Trim Is Nothing Then
                         btnEmail.Visibility = Visibility.Hidden
                     End If
                 End If

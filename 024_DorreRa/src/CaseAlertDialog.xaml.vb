@@ -8,13 +8,6 @@ Partial Public Class CaseAlertDialog
 
     Private _Cancelled As Boolean
 
-    Friend WithEvents DashboardCaseAlert As CaseAlertDialog
-    Friend WithEvents gMain As Grid
-    Friend WithEvents oDlg As DialogControl
-    Friend WithEvents gBody As Grid
-    Friend WithEvents CaseGrid As GridControl
-    Friend WithEvents CaseGridView As TableView
-    Friend WithEvents bPrint As Button
 
     ''' <summary>
     ''' Setting this only stores the flag; it neither closes the window nor calls HandleCancel.

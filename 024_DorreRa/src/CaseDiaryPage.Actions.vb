@@ -136,6 +136,15 @@ Partial Public Class CaseDiaryPage
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Opens the first selected diary item for modification, as the Modify menu item does. Used by the action window
+    ''' after it moves an action to this matter and selects it here.
+    ''' </summary>
+    Public Sub ModifySelectedAction()
+        Dim oAction As CaseDiaryItem = GetFirstSelectedDiaryItem()
+        If oAction IsNot Nothing Then ModifyExistingAction(oAction)
+    End Sub
+
     Private Sub dtShowAssignments_Tick(sender As Object, e As EventArgs) Handles dtShowAssignments.Tick
         Try
             KillMyTimers(True)
@@ -486,7 +495,7 @@ Partial Public Class CaseDiaryPage
             If oAction.DStatus <> "0" Then
                 Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("TakeAlarm"), ResCode.GetResourceString("ErrorHeader"), MessageDialog.IconType.Information, New List(Of String) From {KHSkin.GetResourceString("OkButton")}, Nothing, 1)
             Else
-                Dim oAF As New ItemDialog(oAction.ACTIONID, "Action") With {.Owner = Window.GetWindow(Me)}
+                Dim oAF As New RMSetAlarmDialog(oAction.ACTIONID, "Action") With {.Owner = Window.GetWindow(Me)}
                 oAF.ShowDialog()
             End If
         Catch ex As Exception
@@ -497,7 +506,7 @@ Partial Public Class CaseDiaryPage
     Private Sub dtAlarmCase_Tick(sender As Object, e As EventArgs) Handles dtAlarmCase.Tick
         Try
             KillMyTimers(True)
-            Dim oAF As New ItemDialog(FocusedActionID(), "Case") With {.Owner = Window.GetWindow(Me)}
+            Dim oAF As New RMSetAlarmDialog(FocusedActionID(), "Case") With {.Owner = Window.GetWindow(Me)}
             oAF.ShowDialog()
         Catch ex As Exception
             Application.LogHandledError(ex)

@@ -15,7 +15,6 @@ Partial Public Class CaseAlertDialog
     Inherits Window
     Implements IDialog
 
-    Private _contentLoaded As Boolean
 
 #Region "Class Methods"
 
@@ -103,7 +102,7 @@ Partial Public Class CaseAlertDialog
                 Globals.DoOpenCase(CaseGrid.GetCellValue(CaseGrid.View.FocusedRowHandle, "Code"))
             End If
         Catch ex As Exception
-            LogHandledError(ex)
+            Application.LogHandledError(ex)
         End Try
     End Sub
 
@@ -182,7 +181,7 @@ Partial Public Class CaseAlertDialog
 
 
         Catch ex As Exception
-            LogHandledError(ex)
+            Application.LogHandledError(ex)
         End Try
     End Sub
     Public Sub SaveFile()

@@ -120,7 +120,7 @@ Partial Public Class DiaryActionWindow
             Else
                 ' The database is updated first, and the fee earner lookup then shows the new
                 ' owner so a later save does not write back the old one.
-                DBCode.ExecuteNonQueryStayConnected("TakeAction", {CurrentUser.msCurrentHandler, actionid})
+                DBCode.ExecuteNonQueryStayConnected("TakeAction", {CurrentUser.msCurrentHandler, CStr(actionid)})
                 lkFeeHandler.EditValue = CurrentUser.msCurrentHandler
                 Call DiaryDelegations(actionid, 2, 0)
 
@@ -204,7 +204,7 @@ Partial Public Class DiaryActionWindow
         If e.Data.GetDataPresent(DataFormats.FileDrop) Then
             ' The attachment grid is rebound only when the paste succeeds. A failed paste leaves
             ' the grid unchanged.
-            If DoPasteDocsToAction(e.Data, actionid, txtSubject.Text.Trim, Window.GetWindow(Me)) Then
+            If CACommon.DoPasteDocsToAction(e.Data, actionid, txtSubject.Text.Trim, Window.GetWindow(Me)) Then
                 DiaryAttachmentgridbind(actionid)
             Else
                 Exit Sub

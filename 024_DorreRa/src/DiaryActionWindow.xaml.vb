@@ -27,7 +27,7 @@ Partial Public Class DiaryActionWindow
     Private Sub lkFeeHandler_SelectedIndexChanged(sender As Object, e As RoutedEventArgs) Handles lkFeeHandler.SelectedIndexChanged
         ' Each delegation row overwrites IsEnabled, so only the last row decides whether Add
         ' Action is enabled; an empty table leaves the button as it was.
-        For Each DR As Data.DataRow In dtDiaryDelegations.Rows
+        For Each DR As System.Data.DataRow In dtDiaryDelegations.Rows
             If DR("DELTYPE").ToString.Trim = "Released" Then
                 bAddAction.IsEnabled = False
             ElseIf lkFeeHandler.EditValue <> CurrentUser.msCurrentHandler Then
@@ -132,9 +132,9 @@ Partial Public Class DiaryActionWindow
                     ' which is discarded here.
                     If Clipboard.GetDataObject.GetDataPresent(DataFormats.FileDrop) Then
 
-                        dtCaseAttchment = Nothing
+                        CACommon.dtCaseAttchment = Nothing
 
-                        If DoPasteDocsToAction(Clipboard.GetDataObject, actionid, txtSubject.Text.Trim, Window.GetWindow(Me)) Then
+                        If CACommon.DoPasteDocsToAction(Clipboard.GetDataObject, actionid, txtSubject.Text.Trim, Window.GetWindow(Me)) Then
                             DiaryAttachmentgridbind(actionid)
                         End If
 
@@ -143,26 +143,26 @@ Partial Public Class DiaryActionWindow
                 End If
 
 
-                If Not dtCaseAttchment Is Nothing Then
+                If Not CACommon.dtCaseAttchment Is Nothing Then
 
-                    For Each row In dtCaseAttchment.Rows
-                        nextTrackReferenceNo = SaveAttachment(row, txtCase.Text.ToString.Trim, actionid, Window.GetWindow(Me))
+                    For Each row In CACommon.dtCaseAttchment.Rows
+                        nextTrackReferenceNo = CACommon.SaveAttachment(row, txtCase.Text.ToString.Trim, actionid, Window.GetWindow(Me))
                         ' A track reference above zero means the copy was saved. Only then is the
                         ' original removed on Cut, so a failed save keeps the source.
                         If nextTrackReferenceNo > 0 Then
 
-                            If _CopyOrCut = "Cut" Then
+                            If CACommon._CopyOrCut = "Cut" Then
                                 Dim strTrackReference As Integer = CInt(row("TRACKREFERENCE").ToString().Trim())
                                 Dim strOldLocation As String = row("FILEPATH").ToString().Trim()
 
-                                DeleteAttachment(strTrackReference, strOldLocation, Window.GetWindow(Me))
+                                DiaryItemAtt.DeleteAttachment(strTrackReference, strOldLocation, Window.GetWindow(Me))
                             End If
 
                             DiaryAttachmentgridbind(actionid)
 
                             ' A newly saved attachment is opened for modification once it shows up
                             ' in the rebound attachment table.
-                            For Each drw As Data.DataRow In dtAttchment.Rows
+                            For Each drw As System.Data.DataRow In dtAttchment.Rows
                                 If drw("TRACKREFERENCE") = nextTrackReferenceNo Then
                                     ModifyDocument(nextTrackReferenceNo)
                                 End If
@@ -173,8 +173,8 @@ Partial Public Class DiaryActionWindow
 
                     ' The pending list is pasted only once; clearing it also ends Cut mode for
                     ' later pastes.
-                    _CopyOrCut = ""
-                    dtCaseAttchment = Nothing
+                    CACommon._CopyOrCut = ""
+                    CACommon.dtCaseAttchment = Nothing
 
                     ' This resets the Cut and Copy button images after a paste.
                     Dim imageUri As New Uri("pack://application:,,,/Images/Cut.png", UriKind.Absolute)

@@ -212,7 +212,7 @@ Public Class DiaryItem
                                         End If
                                         ' sToMatter is only assigned after the loop, so here it
                                         ' still holds the value the caller passed in.
-                                        If NSDocItem.CopyToNewPath(sCurrentPath, sFolder, sExtension, CInt(oRow("TRACKREFERENCE")), 0, sToMatter, bMakeReadonlyAfterMoving) Then
+                                        If NSDocItem.CopyToNewPath(sCurrentPath, sFolder, sExtension, CInt(oRow("TRACKREFERENCE")), sToMatter, bMakeReadonlyAfterMoving) Then
                                             ' The attachment row is repointed only after the copy
                                             ' succeeds, and the original is deleted only after
                                             ' that. A failed delete is ignored and leaves the

@@ -125,7 +125,7 @@ Partial Public Class DiaryAttachmentWindow
 
                 Dim newItemType As String = System.IO.Path.GetExtension(oDialog.FileName).ToString().Substring(1)
 
-                Dim lsWhere As String = NSDocItem.GetKeyhouseLocation(matterCode, newItem.DocumentName, newItem.TrackReference)
+                Dim lsWhere As String = NSDocItem.GetEvlavelLocation(matterCode, newItem.DocumentName, newItem.TrackReference)
 
                 ' With no storage location there is nowhere to put the file, so the user is told
                 ' and nothing is inserted or saved.
@@ -183,7 +183,7 @@ Partial Public Class DiaryAttachmentWindow
 
                     End If
 
-                    newItem.SaveAsKeyhouseDocument(matterCode, mbMakeFileReadonly)
+                    newItem.SaveAsEvlavelDocument(matterCode, mbMakeFileReadonly)
 
                 Else
                     Dim saResponses As New List(Of String)
@@ -310,13 +310,13 @@ Partial Public Class DiaryAttachmentWindow
         Try
             ' Both lists are reloaded, "F" for from and "T" for to, so that a contact added in the
             ' dialog appears in them.
-            lods = DBCode.FillDataSetWithoutTransactionStayConnected("ListCaseContacts", {_matterCode, "0", _number, "F"})
+            lods = DBCode.FillDataSetWithoutTransactionStayConnected("ListCaseContacts", {_matterCode, "0", CStr(_number), "F"})
             If lods.Tables IsNot Nothing AndAlso lods.Tables.Count > 0 Then
                 cmbFromWhomCode.ItemsSource = lods.Tables(0)
             End If
             lods = Nothing
 
-            lods = DBCode.FillDataSetWithoutTransactionStayConnected("ListCaseContacts", {_matterCode, "0", _number, "T"})
+            lods = DBCode.FillDataSetWithoutTransactionStayConnected("ListCaseContacts", {_matterCode, "0", CStr(_number), "T"})
 
             If lods.Tables IsNot Nothing AndAlso lods.Tables.Count > 0 Then
                 cmbToWhomCode.ItemsSource = lods.Tables(0)
@@ -352,13 +352,13 @@ Partial Public Class DiaryAttachmentWindow
 
         Dim lods As DataSet = Nothing
         Try
-            lods = DBCode.FillDataSetWithoutTransactionStayConnected("ListCaseContacts", {_matterCode, "0", _number, "F"})
+            lods = DBCode.FillDataSetWithoutTransactionStayConnected("ListCaseContacts", {_matterCode, "0", CStr(_number), "F"})
             If lods.Tables IsNot Nothing AndAlso lods.Tables.Count > 0 Then
                 cmbFromWhomCode.ItemsSource = lods.Tables(0)
             End If
             lods = Nothing
 
-            lods = DBCode.FillDataSetWithoutTransactionStayConnected("ListCaseContacts", {_matterCode, "0", _number, "T"})
+            lods = DBCode.FillDataSetWithoutTransactionStayConnected("ListCaseContacts", {_matterCode, "0", CStr(_number), "T"})
 
             If lods.Tables IsNot Nothing AndAlso lods.Tables.Count > 0 Then
                 cmbToWhomCode.ItemsSource = lods.Tables(0)

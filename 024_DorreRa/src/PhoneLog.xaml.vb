@@ -291,7 +291,7 @@ Partial Public Class PhoneLogDialog
             If nResult = 1 Then
                 ' Shares are removed before the action itself. If that fails, the action is kept
                 ' and the user is told.
-                If Not DeleteActionShares(DxgPhoneLog.GetFocusedRowCellValue("actionid")) Then
+                If Not FileSharingGlobals.DeleteActionShares(DxgPhoneLog.GetFocusedRowCellValue("actionid")) Then
                     Dim bvButtons As New List(Of String)
                     bvButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
                     ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("FileSharingUnableToMod"),

@@ -22,7 +22,7 @@ namespace DevExpress.Xpf.Editors {
 		public Stretch Stretch { get => (Stretch)GetValue(StretchProperty); set => SetValue(StretchProperty, value); }
 	}
 
-	public class ListBoxEdit : BaseEdit {
+	public partial class ListBoxEdit : BaseEdit {
 		public static readonly DependencyProperty ItemsSourceProperty = DP.Reg<ListBoxEdit, object>("ItemsSource");
 		public static readonly DependencyProperty DisplayMemberProperty = DP.Reg<ListBoxEdit, string>("DisplayMember");
 		public static readonly DependencyProperty ValueMemberProperty = DP.Reg<ListBoxEdit, string>("ValueMember");
