@@ -168,7 +168,7 @@ Partial Public Class DiaryAttachmentWindow
 
 #Region "Fetch the client info"
     Private Sub FetchClientInfobyMatterCode()
-        Dim dt As New Data.DataTable
+        Dim dt As New System.Data.DataTable
         Dim MatterCodeParameter(0) As System.Data.OleDb.OleDbParameter
         MatterCodeParameter(0) = New OleDbParameter("@MatterCode", txtClientCode.Text)
         dt = DBCode.moKHD.FillDataTableWithoutTransaction(GetSQLStatement("StrongRoomFetchClientProfilebyClientCode"), MatterCodeParameter)
@@ -199,7 +199,7 @@ Partial Public Class DiaryAttachmentWindow
     ''' that need it restore it afterwards.
     ''' </summary>
     Private Sub DiaryAttachmentgridbind(id As Integer)
-        Dim dt As Data.DataTable
+        Dim dt As System.Data.DataTable
         Dim ProfileParameters(0) As System.Data.OleDb.OleDbParameter
         ProfileParameters(0) = New OleDbParameter("@DIARYID", id)
         dt = DBCode.moKHD.FillDataTableWithoutTransaction(GetSQLStatement("CCFetchDiaryAttachments"), ProfileParameters)

@@ -11,17 +11,6 @@ Partial Public Class DiaryAttachmentWindow
     Private _ActionID As Integer
     Private moDocumentProcessor As DocumentProcessor
 
-    Friend WithEvents tbManageFilesGeneral As DevExpress.Xpf.Core.DXTabItem
-    Friend WithEvents lkItemType As DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents txtItemCode As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtDescription As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents lkFeeEarner As DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents rbIsFileClose As System.Windows.Controls.RadioButton
-    Friend WithEvents txtCloseDate As KHCommonControls.DatePicker
-    Friend WithEvents txtCloseFileNo As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents tbManageFiledeeds As DevExpress.Xpf.Core.DXTabItem
-    Friend WithEvents chkAccountable As DevExpress.Xpf.Editors.CheckEdit
-    Friend WithEvents txtDeedsDate As KHCommonControls.DatePicker
 
     Private Sub bDeleteDocument_ItemClick(sender As Object, e As RoutedEventArgs) Handles bDeleteDocument.Click
 

@@ -289,7 +289,7 @@ Partial Public Class DiaryAttachmentWindow
     ''' The associates dialog works on the main window's current matter. That matter is switched to
     ''' this window's matter for the dialog and switched back after both pickers are reloaded.
     ''' </summary>
-    Private Sub btn_AddToProfessional_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub btn_AddToProfessional_Click(sender As Object, e As RoutedEventArgs) Handles btn_AddToProfessional.Click
 
 
         Dim lsOriginalMatterCode As String
@@ -334,7 +334,7 @@ Partial Public Class DiaryAttachmentWindow
         ' The list is opened so the user can pick the contact just added.
         cmbToWhomCode.IsPopupOpen = True
     End Sub
-    Private Sub btn_AddFromProfessional_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub btn_AddFromProfessional_Click(sender As Object, e As RoutedEventArgs) Handles btn_AddFromProfessional.Click
 
         Dim lsOriginalMatterCode As String
         lsOriginalMatterCode = Globals.oMainWindow.moCurrentMatter.MatterCode
@@ -468,7 +468,7 @@ Partial Public Class DiaryAttachmentWindow
     ''' Clearing the client also hides the client info tab and drops the matter list, since matters
     ''' belong to the client.
     ''' </summary>
-    Private Sub btnClearCode_MouseLeftButtonUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
+    Private Sub btnClearCode_MouseLeftButtonUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles btnClearCode.MouseLeftButtonUp
         If Not txtClientCode.Text = String.Empty Then
             txtClientCode.Text = String.Empty
             txtClientName.Text = String.Empty
@@ -479,7 +479,7 @@ Partial Public Class DiaryAttachmentWindow
 
         End If
     End Sub
-    Private Sub txtClientCode_GotFocus(sender As Object, e As System.Windows.RoutedEventArgs)
+    Private Sub txtClientCode_GotFocus(sender As Object, e As System.Windows.RoutedEventArgs) Handles txtClientCode.GotFocus
         If txtClientCode.Text <> "" Then
             ' The clear button shows only when there is a code and contact selection is allowed.
             If btnSelectContact.IsEnabled Then
@@ -489,7 +489,7 @@ Partial Public Class DiaryAttachmentWindow
             btnClearCode.Visibility = Windows.Visibility.Hidden
         End If
     End Sub
-    Private Sub txtClientCode_LostFocus(sender As Object, e As System.Windows.RoutedEventArgs)
+    Private Sub txtClientCode_LostFocus(sender As Object, e As System.Windows.RoutedEventArgs) Handles txtClientCode.LostFocus
         btnClearCode.Visibility = Windows.Visibility.Hidden
     End Sub
 
@@ -497,7 +497,7 @@ Partial Public Class DiaryAttachmentWindow
     ''' Contacts belong to the matter, so clearing it empties both from/to pairs and disables the
     ''' pickers.
     ''' </summary>
-    Private Sub btnMatterCodeClear_Click(sender As Object, e As System.Windows.RoutedEventArgs)
+    Private Sub btnMatterCodeClear_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles btnMatterCodeClear.Click
 
         If txtMatterCode.EditValue <> "" Then
             txtMatterCode.Text = String.Empty

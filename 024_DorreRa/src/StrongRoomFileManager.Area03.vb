@@ -1,0 +1,10 @@
+''' <summary>
+''' The number of the strong-room item saved last. Set and read by DiaryAttachmentWindow's save (InsertFileItems and
+''' the diary rows it then writes, area 03) and likewise by MaintainStrongRoomManageFileWindow's save; the rest of the
+''' strong-room file manager page is area 10's.
+''' </summary>
+Partial Public Class StrongRoomFileManager
+
+    Public Shared oFileNumber As Integer
+
+End Class
