@@ -1,0 +1,61 @@
+Imports System.Data.OleDb
+Imports System.Windows
+
+''' <summary>
+''' An e-mail that an action template sends: its addressees, subject and text. Added or changed from the action window's
+''' Email tab; read with FetchWorkFlowEmail and saved with SaveWorkFlowEmail; DeleteWorkFlowEmail removes one.
+''' </summary>
+Partial Public Class EmailDialog
+    Inherits Window
+
+    Private ReadOnly msMode As String
+    Private ReadOnly msRecordID As String
+    Private ReadOnly msActionCode As String
+
+    ''' <param name="sMode">"Add" or "Modify".</param>
+    ''' <param name="sRecordID">The e-mail's record (empty when adding).</param>
+    ''' <param name="sActionCode">The action template's code.</param>
+    Public Sub New(ByVal sMode As String, ByVal sRecordID As String, ByVal sActionCode As String)
+        InitializeComponent()
+        msMode = sMode
+        msRecordID = If(sRecordID, String.Empty).ToString.Trim
+        msActionCode = sActionCode
+        Title = sActionCode & " - " & If(sMode = "Modify", "Change E-mail", "Add E-mail")
+        If sMode = "Modify" Then LoadEmail()
+    End Sub
+
+    Private Sub LoadEmail()
+        Try
+            Dim dt As DataTable = DBCode.moKHD.FillDataTableWithoutTransaction(ResCode.GetSQLStatement("FetchWorkFlowEmail"), {New OleDbParameter("@RecordID", msRecordID)})
+            txtTo.Text = FirstRowText(dt, "ADDRESSTO")
+            txtCC.Text = FirstRowText(dt, "CCTO")
+            txtBCC.Text = FirstRowText(dt, "BCCTO")
+            txtSubject.Text = FirstRowText(dt, "SUBJECT")
+            txtBody.Text = FirstRowText(dt, "TEXT")
+        Catch ex As Exception
+            Application.LogHandledError(ex)
+        End Try
+    End Sub
+
+    Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs) Handles btnOK.Click
+        If txtTo.Text.Trim = String.Empty Then
+            lblError.Text = ResCode.GetResourceString("EnterEmailAddress")
+            txtTo.Focus()
+            Exit Sub
+        End If
+        Try
+            DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("SaveWorkFlowEmail"),
+                {New OleDbParameter("@RecordID", If(msMode = "Modify", msRecordID, "0")), New OleDbParameter("@ActionCode", msActionCode),
+                 New OleDbParameter("@AddressTo", txtTo.Text.Trim), New OleDbParameter("@CCTo", txtCC.Text.Trim), New OleDbParameter("@BCCTo", txtBCC.Text.Trim),
+                 New OleDbParameter("@Subject", txtSubject.Text.Trim), New OleDbParameter("@Text", txtBody.Text)}, True)
+            DialogResult = True
+        Catch ex As Exception
+            Application.LogHandledError(ex)
+        End Try
+    End Sub
+
+    Private Sub btnCancel_Click(sender As Object, e As RoutedEventArgs) Handles btnCancel.Click
+        DialogResult = False
+    End Sub
+
+End Class
