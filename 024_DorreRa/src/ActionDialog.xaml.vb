@@ -21,45 +21,25 @@ Partial Public Class ActionDialog
         msActionCode = sActionCode
         mnOrder = nOrder
         Title = sActionCode & " - " & If(sMode = "Modify", "Change Command", "Add Command")
-        If sMode = "Modify" Then LoadCommand()
-    End Sub
-
-    Private Sub LoadCommand()
-        Try
-            Dim dt As DataTable = DBCode.moKHD.FillDataTableWithoutTransaction(ResCode.GetSQLStatement("FetchActionCommand"),
-                {New OleDbParameter("@ActionCode", msActionCode), New OleDbParameter("@Order", mnOrder)})
+        If sMode = "Modify" Then
+            Dim dt As DataTable = FetchRecord("FetchActionCommand", New OleDbParameter("@ActionCode", msActionCode), New OleDbParameter("@Order", mnOrder))
             txtOrder.Text = mnOrder.ToString
             txtCommand.Text = FirstRowText(dt, "COMMAND")
             txtParameters.Text = FirstRowText(dt, "PARAMETERS")
-        Catch ex As Exception
-            Application.LogHandledError(ex)
-        End Try
+        End If
     End Sub
 
     Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs) Handles btnOK.Click
         Dim nOrder As Integer
         If Not Integer.TryParse(txtOrder.Text.Trim, nOrder) OrElse nOrder < 0 Then
-            lblError.Text = ResCode.GetResourceString("EnterOrder")
-            txtOrder.Focus()
-            Exit Sub
+            Refuse(lblError, txtOrder, "EnterOrder")
+        ElseIf txtCommand.Text.Trim = String.Empty Then
+            Refuse(lblError, txtCommand, "EnterCommand")
+        Else
+            SaveAndClose(Me, "SaveActionCommand", New OleDbParameter("@Mode", msMode), New OleDbParameter("@ActionCode", msActionCode),
+                New OleDbParameter("@OldOrder", mnOrder), New OleDbParameter("@Order", nOrder), New OleDbParameter("@Command", txtCommand.Text.Trim),
+                New OleDbParameter("@Parameters", txtParameters.Text.Trim))
         End If
-        If txtCommand.Text.Trim = String.Empty Then
-            lblError.Text = ResCode.GetResourceString("EnterCommand")
-            txtCommand.Focus()
-            Exit Sub
-        End If
-        Try
-            DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("SaveActionCommand"),
-                {New OleDbParameter("@Mode", msMode), New OleDbParameter("@ActionCode", msActionCode), New OleDbParameter("@OldOrder", mnOrder),
-                 New OleDbParameter("@Order", nOrder), New OleDbParameter("@Command", txtCommand.Text.Trim), New OleDbParameter("@Parameters", txtParameters.Text.Trim)}, True)
-            DialogResult = True
-        Catch ex As Exception
-            Application.LogHandledError(ex)
-        End Try
-    End Sub
-
-    Private Sub btnCancel_Click(sender As Object, e As RoutedEventArgs) Handles btnCancel.Click
-        DialogResult = False
     End Sub
 
 End Class

@@ -1,11 +1,40 @@
+Imports System.Data.OleDb
+Imports System.Windows
 Imports System.Windows.Controls
 
 ''' <summary>
-''' Small helpers the action set-up dialogs (ActionDialog, TaskDialog, EmailDialog, FollowUpAction,
-''' AssociatedDocumentDialog) share: the code a combo box's chosen item stands for, choosing an item by its code, and
-''' the text of a row's column.
+''' What the action set-up dialogs (ActionDialog, TaskDialog, EmailDialog, FollowUpAction, AssociatedDocumentDialog)
+''' share: reading the record they change, refusing an entry, saving and closing, the code a combo box's chosen item
+''' stands for, choosing an item by its code, the text of a row's column and an action code's description. Their Cancel
+''' buttons are the windows' cancel buttons.
 ''' </summary>
 Friend Module ActionSetupDialogs
+
+    ''' <summary>The record a dialog changes (sSqlID with its parameters); Nothing when it cannot be read (logged).</summary>
+    Friend Function FetchRecord(sSqlID As String, ParamArray oParams As OleDbParameter()) As DataTable
+        Try
+            Return DBCode.moKHD.FillDataTableWithoutTransaction(ResCode.GetSQLStatement(sSqlID), oParams)
+        Catch ex As Exception
+            Application.LogHandledError(ex)
+            Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>Shows why an entry is refused (a resource text) and puts the cursor in the field.</summary>
+    Friend Sub Refuse(lblError As TextBlock, oField As UIElement, sResourceKey As String)
+        lblError.Text = ResCode.GetResourceString(sResourceKey)
+        oField.Focus()
+    End Sub
+
+    ''' <summary>Saves with sSqlID and closes the dialog with True; a failed save is logged and leaves it open.</summary>
+    Friend Sub SaveAndClose(oDialog As Window, sSqlID As String, ParamArray oParams As OleDbParameter())
+        Try
+            DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement(sSqlID), oParams, True)
+            oDialog.DialogResult = True
+        Catch ex As Exception
+            Application.LogHandledError(ex)
+        End Try
+    End Sub
 
     ''' <summary>The Tag (code) of the chosen item, or an empty string.</summary>
     Friend Function ChosenCode(oCombo As ComboBox) As String
@@ -35,7 +64,7 @@ Friend Module ActionSetupDialogs
     ''' <summary>The description of an action code (ValidateEnteredActionCode), or an empty string for a code that is not one.</summary>
     Friend Function ActionDescription(sActionCode As String) As String
         If String.IsNullOrWhiteSpace(sActionCode) Then Return String.Empty
-        Dim sResult As String = Convert.ToString(DBCode.moKHD.ExecuteScalar(ResCode.GetSQLStatement("ValidateEnteredActionCode"), {New OleDb.OleDbParameter("@ActionCode", sActionCode.Trim)}, True))
+        Dim sResult As String = Convert.ToString(DBCode.moKHD.ExecuteScalar(ResCode.GetSQLStatement("ValidateEnteredActionCode"), {New OleDbParameter("@ActionCode", sActionCode.Trim)}, True))
         Return If(sResult Is Nothing OrElse sResult = "0", String.Empty, sResult.Trim)
     End Function
 

@@ -22,13 +22,8 @@ Partial Public Class AssociatedDocumentDialog
         msActionCode = sActionCode
         msOldDocument = If(sDocument, String.Empty).Trim
         Title = sActionCode & " - " & If(sMode = "Modify", "Change Associated Document", "Add Associated Document")
-        If sMode = "Modify" Then LoadDocument()
-    End Sub
-
-    Private Sub LoadDocument()
-        Try
-            Dim dt As DataTable = DBCode.moKHD.FillDataTableWithoutTransaction(ResCode.GetSQLStatement("FetchActionDocument"),
-                {New OleDbParameter("@ActionCode", msActionCode), New OleDbParameter("@Document", msOldDocument)})
+        If sMode = "Modify" Then
+            Dim dt As DataTable = FetchRecord("FetchActionDocument", New OleDbParameter("@ActionCode", msActionCode), New OleDbParameter("@Document", msOldDocument))
             txtCode.Text = If(FirstRowText(dt, "CODE") = String.Empty, msOldDocument, FirstRowText(dt, "CODE"))
             txtName.Text = FirstRowText(dt, "NAME")
             txtFilePath.Text = FirstRowText(dt, "FILEPATH")
@@ -37,9 +32,7 @@ Partial Public Class AssociatedDocumentDialog
             chkOptional.IsChecked = (FirstRowText(dt, "OPTIONAL") = "Y")
             chkStore.IsChecked = (FirstRowText(dt, "STORE") = "Y")
             chkOverWrite.IsChecked = (FirstRowText(dt, "OVERWRITE") = "Y")
-        Catch ex As Exception
-            Application.LogHandledError(ex)
-        End Try
+        End If
     End Sub
 
     Private Sub btnBrowse_Click(sender As Object, e As RoutedEventArgs) Handles btnBrowse.Click
@@ -53,30 +46,16 @@ Partial Public Class AssociatedDocumentDialog
 
     Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs) Handles btnOK.Click
         If txtCode.Text.Trim = String.Empty Then
-            lblError.Text = ResCode.GetResourceString("EnterCode")
-            txtCode.Focus()
-            Exit Sub
+            Refuse(lblError, txtCode, "EnterCode")
+        ElseIf txtFilePath.Text.Trim = String.Empty Then
+            Refuse(lblError, txtFilePath, "SelectFile")
+        Else
+            SaveAndClose(Me, "SaveActionDocument", New OleDbParameter("@Mode", msMode), New OleDbParameter("@ActionCode", msActionCode),
+                New OleDbParameter("@OldDocument", msOldDocument), New OleDbParameter("@Code", txtCode.Text.Trim), New OleDbParameter("@Name", txtName.Text.Trim),
+                New OleDbParameter("@FilePath", txtFilePath.Text.Trim), New OleDbParameter("@Type", txtType.Text.Trim), New OleDbParameter("@Docclass", txtDocClass.Text.Trim),
+                New OleDbParameter("@STORE", If(chkStore.IsChecked = True, "Y", "N")), New OleDbParameter("@OverWrite", If(chkOverWrite.IsChecked = True, "Y", "N")),
+                New OleDbParameter("@OPTIONAL", If(chkOptional.IsChecked = True, "Y", "N")))
         End If
-        If txtFilePath.Text.Trim = String.Empty Then
-            lblError.Text = ResCode.GetResourceString("SelectFile")
-            txtFilePath.Focus()
-            Exit Sub
-        End If
-        Try
-            DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("SaveActionDocument"),
-                {New OleDbParameter("@Mode", msMode), New OleDbParameter("@ActionCode", msActionCode), New OleDbParameter("@OldDocument", msOldDocument),
-                 New OleDbParameter("@Code", txtCode.Text.Trim), New OleDbParameter("@Name", txtName.Text.Trim), New OleDbParameter("@FilePath", txtFilePath.Text.Trim),
-                 New OleDbParameter("@Type", txtType.Text.Trim), New OleDbParameter("@Docclass", txtDocClass.Text.Trim),
-                 New OleDbParameter("@STORE", If(chkStore.IsChecked = True, "Y", "N")), New OleDbParameter("@OverWrite", If(chkOverWrite.IsChecked = True, "Y", "N")),
-                 New OleDbParameter("@OPTIONAL", If(chkOptional.IsChecked = True, "Y", "N"))}, True)
-            DialogResult = True
-        Catch ex As Exception
-            Application.LogHandledError(ex)
-        End Try
-    End Sub
-
-    Private Sub btnCancel_Click(sender As Object, e As RoutedEventArgs) Handles btnCancel.Click
-        DialogResult = False
     End Sub
 
 End Class

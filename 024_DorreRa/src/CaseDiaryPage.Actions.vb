@@ -51,76 +51,61 @@ Partial Public Class CaseDiaryPage
         fAddAction.Show()
     End Sub
 
-    Private Sub bAction_Click(sender As Object, e As RoutedEventArgs) Handles bAction.Click
+    ''' <summary>
+    ''' The diary menu items that open a window start its timer, so that the menu closes first; the timer's tick does the work.
+    ''' </summary>
+    Private Sub DiaryMenuItem_Click(sender As Object, e As RoutedEventArgs) Handles bAction.Click, bNote.Click, bAppointment.Click, bPhMsg.Click, bModifyAction.Click, _
+            bShowAssignments.Click, bAssignAction.Click, bAlarmAction.Click, bAlarmCase.Click, bEmailAction.Click, _
+            bEmailActionTemplate.Click, bCreateOutlookTask.Click, bGenerateDocs.Click
         KillMyTimers(True)
-        StartPageTimer(dtNewAction)
+        If sender Is bAction Then
+            StartPageTimer(dtNewAction)
+        ElseIf sender Is bNote Then
+            StartPageTimer(dtNote)
+        ElseIf sender Is bAppointment Then
+            StartPageTimer(dtAppointment)
+        ElseIf sender Is bPhMsg Then
+            StartPageTimer(dtPhnMsg)
+        ElseIf sender Is bModifyAction Then
+            StartPageTimer(dtModifyAction)
+        ElseIf sender Is bShowAssignments Then
+            StartPageTimer(dtShowAssignments)
+        ElseIf sender Is bAssignAction Then
+            StartPageTimer(dtAssginAction)
+        ElseIf sender Is bAlarmAction Then
+            StartPageTimer(dtAlarmAction)
+        ElseIf sender Is bAlarmCase Then
+            StartPageTimer(dtAlarmCase)
+        ElseIf sender Is bEmailAction Then
+            StartPageTimer(dtOutlookNew)
+        ElseIf sender Is bEmailActionTemplate Then
+            StartPageTimer(dtOutlookTemplate)
+        ElseIf sender Is bCreateOutlookTask Then
+            StartPageTimer(dtOutlook)
+        ElseIf sender Is bGenerateDocs Then
+            StartPageTimer(dtGenerateDoc)
+        End If
     End Sub
 
-    Private Sub bNote_Click(sender As Object, e As RoutedEventArgs) Handles bNote.Click
-        KillMyTimers(True)
-        StartPageTimer(dtNote)
-    End Sub
-
-    Private Sub bAppointment_Click(sender As Object, e As RoutedEventArgs) Handles bAppointment.Click
-        KillMyTimers(True)
-        StartPageTimer(dtAppointment)
-    End Sub
-
-    Private Sub bPhMsg_Click(sender As Object, e As RoutedEventArgs) Handles bPhMsg.Click
-        KillMyTimers(True)
-        StartPageTimer(dtPhnMsg)
-    End Sub
-
-    Private Sub bModifyAction_Click(sender As Object, e As RoutedEventArgs) Handles bModifyAction.Click
-        KillMyTimers(True)
-        StartPageTimer(dtModifyAction)
-    End Sub
-
-    Private Sub bShowAssignments_Click(sender As Object, e As RoutedEventArgs) Handles bShowAssignments.Click
-        KillMyTimers(True)
-        StartPageTimer(dtShowAssignments)
-    End Sub
-
-    Private Sub bAssignAction_Click(sender As Object, e As RoutedEventArgs) Handles bAssignAction.Click
-        KillMyTimers(True)
-        StartPageTimer(dtAssginAction)
-    End Sub
-
-    Private Sub dtNewAction_Tick(sender As Object, e As EventArgs) Handles dtNewAction.Tick
+    ''' <summary>
+    ''' A new action, note, appointment or phone message on the current matter (none on a closed one), in the action
+    ''' window, which is told which menu item opened it.
+    ''' </summary>
+    Private Sub NewDiaryEntry_Tick(sender As Object, e As EventArgs) Handles dtNewAction.Tick, dtNote.Tick, dtAppointment.Tick, dtPhnMsg.Tick
         Try
+            ' Which timer ticked is read first: KillMyTimers clears them all.
+            Dim nType As StatusUpdateType = StatusUpdateType.Action
+            Dim sFromAction As String = "CaseDiaryAddNewAction"
+            If sender Is dtNote Then
+                nType = StatusUpdateType.Note : sFromAction = "CaseDiaryNewNote"
+            ElseIf sender Is dtAppointment Then
+                nType = StatusUpdateType.Appointment : sFromAction = "CaseDiaryNewAppointment"
+            ElseIf sender Is dtPhnMsg Then
+                nType = StatusUpdateType.PhoneMessage : sFromAction = "CaseDiaryNewPhoneMessage"
+            End If
             KillMyTimers(True)
             If Globals.oMainWindow.moCurrentMatter.Closed Then Exit Sub
-            ShowActionWindow("ADD", 0, StatusUpdateType.Action, "CaseDiaryAddNewAction")
-        Catch ex As Exception
-            Application.LogHandledError(ex)
-        End Try
-    End Sub
-
-    Private Sub dtNote_Tick(sender As Object, e As EventArgs) Handles dtNote.Tick
-        Try
-            KillMyTimers(True)
-            If Globals.oMainWindow.moCurrentMatter.Closed Then Exit Sub
-            ShowActionWindow("ADD", 0, StatusUpdateType.Note, "CaseDiaryNewNote")
-        Catch ex As Exception
-            Application.LogHandledError(ex)
-        End Try
-    End Sub
-
-    Private Sub dtAppointment_Tick(sender As Object, e As EventArgs) Handles dtAppointment.Tick
-        Try
-            KillMyTimers(True)
-            If Globals.oMainWindow.moCurrentMatter.Closed Then Exit Sub
-            ShowActionWindow("ADD", 0, StatusUpdateType.Appointment, "CaseDiaryNewAppointment")
-        Catch ex As Exception
-            Application.LogHandledError(ex)
-        End Try
-    End Sub
-
-    Private Sub dtPhnMsg_Tick(sender As Object, e As EventArgs) Handles dtPhnMsg.Tick
-        Try
-            KillMyTimers(True)
-            If Globals.oMainWindow.moCurrentMatter.Closed Then Exit Sub
-            ShowActionWindow("ADD", 0, StatusUpdateType.PhoneMessage, "CaseDiaryNewPhoneMessage")
+            ShowActionWindow("ADD", 0, nType, sFromAction)
         Catch ex As Exception
             Application.LogHandledError(ex)
         End Try
@@ -474,16 +459,6 @@ Partial Public Class CaseDiaryPage
 
 #Region "Alarms"
 
-    Private Sub bAlarmAction_Click(sender As Object, e As RoutedEventArgs) Handles bAlarmAction.Click
-        KillMyTimers(True)
-        StartPageTimer(dtAlarmAction)
-    End Sub
-
-    Private Sub bAlarmCase_Click(sender As Object, e As RoutedEventArgs) Handles bAlarmCase.Click
-        KillMyTimers(True)
-        StartPageTimer(dtAlarmCase)
-    End Sub
-
     ''' <summary>
     ''' An alarm is set only on an action that is not completed.
     ''' </summary>
@@ -517,21 +492,6 @@ Partial Public Class CaseDiaryPage
 
 #Region "E-mail and Outlook"
 
-    Private Sub bEmailAction_Click(sender As Object, e As RoutedEventArgs) Handles bEmailAction.Click
-        KillMyTimers(True)
-        StartPageTimer(dtOutlookNew)
-    End Sub
-
-    Private Sub bEmailActionTemplate_Click(sender As Object, e As RoutedEventArgs) Handles bEmailActionTemplate.Click
-        KillMyTimers(True)
-        StartPageTimer(dtOutlookTemplate)
-    End Sub
-
-    Private Sub bCreateOutlookTask_Click(sender As Object, e As RoutedEventArgs) Handles bCreateOutlookTask.Click
-        KillMyTimers(True)
-        StartPageTimer(dtOutlook)
-    End Sub
-
     Private Sub bviaOutlook_Click(sender As Object, e As RoutedEventArgs) Handles bviaOutlook.Click
         StopTimer(mdtDoApptOut)
         mdtDoApptOut = New System.Windows.Forms.Timer With {.Interval = 100, .Tag = "launch"}
@@ -541,7 +501,7 @@ Partial Public Class CaseDiaryPage
     ''' <summary>
     ''' The running Outlook, or a new one.
     ''' </summary>
-    Private Shared Function GetOutlook() As Object
+    Friend Shared Function GetOutlook() As Object
         Try
             Return GetObject("", "Outlook.Application")
         Catch
@@ -691,11 +651,6 @@ Partial Public Class CaseDiaryPage
 #End Region
 
 #Region "Documents of an action"
-
-    Private Sub bGenerateDocs_Click(sender As Object, e As RoutedEventArgs) Handles bGenerateDocs.Click
-        KillMyTimers(True)
-        StartPageTimer(dtGenerateDoc)
-    End Sub
 
     ''' <summary>
     ''' Generates the documents of the selected actions; the documents added are shown unless the

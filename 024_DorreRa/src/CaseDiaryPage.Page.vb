@@ -349,38 +349,35 @@ Partial Public Class CaseDiaryPage
     ''' wide: a drag below that is cancelled.
     ''' </summary>
     Private Sub gsPreviewSplitter_DragCompleted(sender As Object, e As System.Windows.Controls.Primitives.DragCompletedEventArgs) Handles gsPreviewSplitter.DragCompleted
-        Try
-            gPreview.Width = Math.Max(300, gMainContainer.ColumnDefinitions(3).ActualWidth - 8)
-            gMainContainer.ColumnDefinitions(3).Width = GridLength.Auto
-        Catch
-        End Try
+        SplitterDragged(gPreview, 3)
     End Sub
 
     Private Sub gsPreviewSplitter_DragDelta(sender As Object, e As System.Windows.Controls.Primitives.DragDeltaEventArgs) Handles gsPreviewSplitter.DragDelta
-        Try
-            If gMainContainer.ColumnDefinitions(3).ActualWidth - 8 < 300 Then
-                gsPreviewSplitter.CancelDrag()
-                gPreview.Width = 300
-                gMainContainer.ColumnDefinitions(3).Width = GridLength.Auto
-            End If
-        Catch
-        End Try
+        SplitterDragging(gsPreviewSplitter, gPreview, 3)
     End Sub
 
     Private Sub gsActionSplitter_DragCompleted(sender As Object, e As System.Windows.Controls.Primitives.DragCompletedEventArgs) Handles gsActionSplitter.DragCompleted
+        SplitterDragged(gAction, 1)
+    End Sub
+
+    Private Sub gsActionSplitter_DragDelta(sender As Object, e As System.Windows.Controls.Primitives.DragDeltaEventArgs) Handles gsActionSplitter.DragDelta
+        SplitterDragging(gsActionSplitter, gAction, 1)
+    End Sub
+
+    Private Sub SplitterDragged(oPane As FrameworkElement, nColumn As Integer)
         Try
-            gAction.Width = Math.Max(300, gMainContainer.ColumnDefinitions(1).ActualWidth - 8)
-            gMainContainer.ColumnDefinitions(1).Width = GridLength.Auto
+            oPane.Width = Math.Max(300, gMainContainer.ColumnDefinitions(nColumn).ActualWidth - 8)
+            gMainContainer.ColumnDefinitions(nColumn).Width = GridLength.Auto
         Catch
         End Try
     End Sub
 
-    Private Sub gsActionSplitter_DragDelta(sender As Object, e As System.Windows.Controls.Primitives.DragDeltaEventArgs) Handles gsActionSplitter.DragDelta
+    Private Sub SplitterDragging(oSplitter As GridSplitter, oPane As FrameworkElement, nColumn As Integer)
         Try
-            If gMainContainer.ColumnDefinitions(1).ActualWidth - 8 < 300 Then
-                gsActionSplitter.CancelDrag()
-                gAction.Width = 300
-                gMainContainer.ColumnDefinitions(1).Width = GridLength.Auto
+            If gMainContainer.ColumnDefinitions(nColumn).ActualWidth - 8 < 300 Then
+                oSplitter.CancelDrag()
+                oPane.Width = 300
+                gMainContainer.ColumnDefinitions(nColumn).Width = GridLength.Auto
             End If
         Catch
         End Try

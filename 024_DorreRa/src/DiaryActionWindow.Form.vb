@@ -546,13 +546,18 @@ Partial Public Class DiaryActionWindow
     End Sub
 
     ''' <summary>
+    ''' Attachments hang on the saved action: an entry not saved yet is saved first. False when it still has no id.
+    ''' </summary>
+    Private Function SavedFirst(sender As Object) As Boolean
+        If actionid = 0 Then bSave_ItemClick(sender, Nothing)
+        Return actionid <> 0
+    End Function
+
+    ''' <summary>
     ''' A file picked from disk is filed with the action; an entry not saved yet is saved first.
     ''' </summary>
     Private Sub bAddAttachment_ItemClick(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs) Handles bAddAttachment.ItemClick, bAddDocument.ItemClick
-        If actionid = 0 Then
-            bSave_ItemClick(sender, Nothing)
-            If actionid = 0 Then Exit Sub
-        End If
+        If Not SavedFirst(sender) Then Exit Sub
         Dim oDialog As New Forms.OpenFileDialog With {.Filter = "All files (*.*)|*.*", .Title = ResCode.GetResourceString("OpenFile")}
         If oDialog.ShowDialog(New Win32Wrapper(Me)) = Forms.DialogResult.OK Then
             AddAttachment(oDialog.FileName)
@@ -564,10 +569,7 @@ Partial Public Class DiaryActionWindow
     ''' A folder is linked to the action: an attachment of type FOL named after its path.
     ''' </summary>
     Private Sub bAddLinktoFolder_ItemClick(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs) Handles bAddLinktoFolder.ItemClick, bAddLinkDocument.ItemClick
-        If actionid = 0 Then
-            bSave_ItemClick(sender, Nothing)
-            If actionid = 0 Then Exit Sub
-        End If
+        If Not SavedFirst(sender) Then Exit Sub
         Dim oDialog As New Forms.FolderBrowserDialog()
         If oDialog.ShowDialog(New Win32Wrapper(Me)) = Forms.DialogResult.OK Then
             Dim nTrackReference As Long = Convert.ToInt64(DBCode.moKHD.ExecuteScalar(ResCode.GetSQLStatement("GetNextTrackReferenceInDiaryAttachments"), True).ToString())
@@ -756,24 +758,12 @@ Partial Public Class DiaryActionWindow
 
 #Region "Outlook"
 
-    Private Shared Function GetOutlook() As Object
-        Try
-            Return GetObject("", "Outlook.Application")
-        Catch
-        End Try
-        Try
-            Return CreateObject("Outlook.Application")
-        Catch
-        End Try
-        Return Nothing
-    End Function
-
     ''' <summary>
     ''' The action as an Outlook appointment (1) or task (3), shown for the user to keep.
     ''' </summary>
     Private Sub ShowInOutlook(ByVal nItemType As Integer)
         Try
-            Dim oApp As Object = GetOutlook()
+            Dim oApp As Object = CaseDiaryPage.GetOutlook()
             If oApp Is Nothing Then Exit Sub
             Dim oItem As Object = oApp.CreateItem(nItemType)
             oItem.Subject = txtSubject.Text

@@ -18,44 +18,27 @@ Partial Public Class EmailDialog
     Public Sub New(ByVal sMode As String, ByVal sRecordID As String, ByVal sActionCode As String)
         InitializeComponent()
         msMode = sMode
-        msRecordID = If(sRecordID, String.Empty).ToString.Trim
+        msRecordID = If(sRecordID, String.Empty).Trim
         msActionCode = sActionCode
         Title = sActionCode & " - " & If(sMode = "Modify", "Change E-mail", "Add E-mail")
-        If sMode = "Modify" Then LoadEmail()
-    End Sub
-
-    Private Sub LoadEmail()
-        Try
-            Dim dt As DataTable = DBCode.moKHD.FillDataTableWithoutTransaction(ResCode.GetSQLStatement("FetchWorkFlowEmail"), {New OleDbParameter("@RecordID", msRecordID)})
+        If sMode = "Modify" Then
+            Dim dt As DataTable = FetchRecord("FetchWorkFlowEmail", New OleDbParameter("@RecordID", msRecordID))
             txtTo.Text = FirstRowText(dt, "ADDRESSTO")
             txtCC.Text = FirstRowText(dt, "CCTO")
             txtBCC.Text = FirstRowText(dt, "BCCTO")
             txtSubject.Text = FirstRowText(dt, "SUBJECT")
             txtBody.Text = FirstRowText(dt, "TEXT")
-        Catch ex As Exception
-            Application.LogHandledError(ex)
-        End Try
+        End If
     End Sub
 
     Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs) Handles btnOK.Click
         If txtTo.Text.Trim = String.Empty Then
-            lblError.Text = ResCode.GetResourceString("EnterEmailAddress")
-            txtTo.Focus()
-            Exit Sub
+            Refuse(lblError, txtTo, "EnterEmailAddress")
+        Else
+            SaveAndClose(Me, "SaveWorkFlowEmail", New OleDbParameter("@RecordID", If(msMode = "Modify", msRecordID, "0")),
+                New OleDbParameter("@ActionCode", msActionCode), New OleDbParameter("@AddressTo", txtTo.Text.Trim), New OleDbParameter("@CCTo", txtCC.Text.Trim),
+                New OleDbParameter("@BCCTo", txtBCC.Text.Trim), New OleDbParameter("@Subject", txtSubject.Text.Trim), New OleDbParameter("@Text", txtBody.Text))
         End If
-        Try
-            DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("SaveWorkFlowEmail"),
-                {New OleDbParameter("@RecordID", If(msMode = "Modify", msRecordID, "0")), New OleDbParameter("@ActionCode", msActionCode),
-                 New OleDbParameter("@AddressTo", txtTo.Text.Trim), New OleDbParameter("@CCTo", txtCC.Text.Trim), New OleDbParameter("@BCCTo", txtBCC.Text.Trim),
-                 New OleDbParameter("@Subject", txtSubject.Text.Trim), New OleDbParameter("@Text", txtBody.Text)}, True)
-            DialogResult = True
-        Catch ex As Exception
-            Application.LogHandledError(ex)
-        End Try
-    End Sub
-
-    Private Sub btnCancel_Click(sender As Object, e As RoutedEventArgs) Handles btnCancel.Click
-        DialogResult = False
     End Sub
 
 End Class

@@ -10,7 +10,6 @@ Imports System.Windows
 Partial Public Class FollowUpAction
     Inherits Window
 
-    Private ReadOnly msMode As String
     Private ReadOnly msActionCode As String
     Private ReadOnly msOldNextAction As String
 
@@ -20,27 +19,19 @@ Partial Public Class FollowUpAction
     ''' <param name="sNextAction">The next action to change (empty when adding).</param>
     Public Sub New(ByVal sMode As String, ByVal sActionCode As String, ByVal sActionDescription As String, ByVal sNextAction As String)
         InitializeComponent()
-        msMode = sMode
         msActionCode = sActionCode
         msOldNextAction = If(sNextAction, String.Empty).Trim
         txtAction.Text = sActionCode & " - " & sActionDescription
         ChooseCode(cmbWhenType, "D")
-        If sMode = "Modify" Then LoadFollowUp()
-    End Sub
-
-    Private Sub LoadFollowUp()
-        Try
-            Dim dt As DataTable = DBCode.moKHD.FillDataTableWithoutTransaction(ResCode.GetSQLStatement("FetchFollowupAction"),
-                {New OleDbParameter("@Action", msActionCode), New OleDbParameter("@NextAction", msOldNextAction)})
+        If sMode = "Modify" Then
+            Dim dt As DataTable = FetchRecord("FetchFollowupAction", New OleDbParameter("@Action", msActionCode), New OleDbParameter("@NextAction", msOldNextAction))
             txtNextAction.Text = msOldNextAction
             txtNextDescription.Text = ActionDescription(msOldNextAction)
             txtDecision.Text = FirstRowText(dt, "DECISION")
             chkOptional.IsChecked = (FirstRowText(dt, "OPTIONAL") = "Y")
             txtWhen.Text = FirstRowText(dt, "WHEN")
             ChooseCode(cmbWhenType, FirstRowText(dt, "WHENTYPE"))
-        Catch ex As Exception
-            Application.LogHandledError(ex)
-        End Try
+        End If
     End Sub
 
     Private Sub txtNextAction_LostFocus(sender As Object, e As RoutedEventArgs) Handles txtNextAction.LostFocus
@@ -51,29 +42,15 @@ Partial Public Class FollowUpAction
         Dim nWhen As Integer
         txtNextDescription.Text = ActionDescription(txtNextAction.Text)
         If txtNextDescription.Text = String.Empty Then
-            lblError.Text = ResCode.GetResourceString("InvalidActionCode")
-            txtNextAction.Focus()
-            Exit Sub
+            Refuse(lblError, txtNextAction, "InvalidActionCode")
+        ElseIf txtWhen.Text.Trim <> String.Empty AndAlso Not Integer.TryParse(txtWhen.Text.Trim, nWhen) Then
+            Refuse(lblError, txtWhen, "EnterTimeFrame")
+        Else
+            SaveAndClose(Me, "SaveFollowupAction", New OleDbParameter("@Action", msActionCode), New OleDbParameter("@OldNextAction", msOldNextAction),
+                New OleDbParameter("@NextAction", txtNextAction.Text.Trim), New OleDbParameter("@Decision", txtDecision.Text.Trim),
+                New OleDbParameter("@Optional", If(chkOptional.IsChecked = True, "Y", "N")), New OleDbParameter("@WhenType", ChosenCode(cmbWhenType)),
+                New OleDbParameter("@When", nWhen))
         End If
-        If txtWhen.Text.Trim <> String.Empty AndAlso Not Integer.TryParse(txtWhen.Text.Trim, nWhen) Then
-            lblError.Text = ResCode.GetResourceString("EnterTimeFrame")
-            txtWhen.Focus()
-            Exit Sub
-        End If
-        Try
-            DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("SaveFollowupAction"),
-                {New OleDbParameter("@Action", msActionCode), New OleDbParameter("@OldNextAction", msOldNextAction),
-                 New OleDbParameter("@NextAction", txtNextAction.Text.Trim), New OleDbParameter("@Decision", txtDecision.Text.Trim),
-                 New OleDbParameter("@Optional", If(chkOptional.IsChecked = True, "Y", "N")), New OleDbParameter("@WhenType", ChosenCode(cmbWhenType)),
-                 New OleDbParameter("@When", nWhen)}, True)
-            DialogResult = True
-        Catch ex As Exception
-            Application.LogHandledError(ex)
-        End Try
-    End Sub
-
-    Private Sub btnCancel_Click(sender As Object, e As RoutedEventArgs) Handles btnCancel.Click
-        DialogResult = False
     End Sub
 
 End Class

@@ -21,24 +21,18 @@ Partial Public Class TaskDialog
         InitializeComponent()
         msMode = sMode
         msActionCode = sActionCode
-        msRecordID = If(sRecordID, String.Empty).ToString.Trim
+        msRecordID = If(sRecordID, String.Empty).Trim
         txtAction.Text = sActionCode & " - " & sActionDescription
         ChooseCode(cmbTimeFrame, "D")
         ChooseCode(cmbStatus, "0")
-        If sMode = "Modify" Then LoadTask()
-    End Sub
-
-    Private Sub LoadTask()
-        Try
-            Dim dt As DataTable = DBCode.moKHD.FillDataTableWithoutTransaction(ResCode.GetSQLStatement("FetchDependentAction"), {New OleDbParameter("@RecordID", msRecordID)})
+        If sMode = "Modify" Then
+            Dim dt As DataTable = FetchRecord("FetchDependentAction", New OleDbParameter("@RecordID", msRecordID))
             txtDependentAction.Text = FirstRowText(dt, "DEPENDENTACTIONCODE")
             txtDependentDescription.Text = ActionDescription(txtDependentAction.Text)
             txtTimeFrameAmount.Text = FirstRowText(dt, "TIMEFRAMEAMOUNT")
             ChooseCode(cmbTimeFrame, FirstRowText(dt, "TIMEFRAME"))
             ChooseCode(cmbStatus, FirstRowText(dt, "STATUS"))
-        Catch ex As Exception
-            Application.LogHandledError(ex)
-        End Try
+        End If
     End Sub
 
     Private Sub txtDependentAction_LostFocus(sender As Object, e As RoutedEventArgs) Handles txtDependentAction.LostFocus
@@ -49,28 +43,15 @@ Partial Public Class TaskDialog
         Dim nAmount As Integer
         txtDependentDescription.Text = ActionDescription(txtDependentAction.Text)
         If txtDependentDescription.Text = String.Empty Then
-            lblError.Text = ResCode.GetResourceString("InvalidActionCode")
-            txtDependentAction.Focus()
-            Exit Sub
+            Refuse(lblError, txtDependentAction, "InvalidActionCode")
+        ElseIf Not Integer.TryParse(txtTimeFrameAmount.Text.Trim, nAmount) OrElse nAmount < 0 Then
+            Refuse(lblError, txtTimeFrameAmount, "EnterTimeFrame")
+        Else
+            SaveAndClose(Me, "SaveDependentAction", New OleDbParameter("@RecordID", If(msMode = "Modify", msRecordID, "0")),
+                New OleDbParameter("@ActionCode", msActionCode), New OleDbParameter("@DependentActionCode", txtDependentAction.Text.Trim),
+                New OleDbParameter("@TimeFrame", ChosenCode(cmbTimeFrame)), New OleDbParameter("@TimeFramAmount", nAmount),
+                New OleDbParameter("@Status", ChosenCode(cmbStatus)))
         End If
-        If Not Integer.TryParse(txtTimeFrameAmount.Text.Trim, nAmount) OrElse nAmount < 0 Then
-            lblError.Text = ResCode.GetResourceString("EnterTimeFrame")
-            txtTimeFrameAmount.Focus()
-            Exit Sub
-        End If
-        Try
-            DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("SaveDependentAction"),
-                {New OleDbParameter("@RecordID", If(msMode = "Modify", msRecordID, "0")), New OleDbParameter("@ActionCode", msActionCode),
-                 New OleDbParameter("@DependentActionCode", txtDependentAction.Text.Trim), New OleDbParameter("@TimeFrame", ChosenCode(cmbTimeFrame)),
-                 New OleDbParameter("@TimeFramAmount", nAmount), New OleDbParameter("@Status", ChosenCode(cmbStatus))}, True)
-            DialogResult = True
-        Catch ex As Exception
-            Application.LogHandledError(ex)
-        End Try
-    End Sub
-
-    Private Sub btnCancel_Click(sender As Object, e As RoutedEventArgs) Handles btnCancel.Click
-        DialogResult = False
     End Sub
 
 End Class
