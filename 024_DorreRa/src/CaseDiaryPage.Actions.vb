@@ -533,17 +533,27 @@ Partial Public Class CaseDiaryPage
     End Function
 
     ''' <summary>
+    ''' A new Outlook item (0 an e-mail, 3 a task) about the focused action, whose row (GetDairyInfoForOutLookTask) and
+    ''' id come back; Nothing without a focused action or without Outlook.
+    ''' </summary>
+    Private Function NewOutlookItem(ByVal nItemType As Integer, ByRef oRow As DataRow, ByRef nActionID As Integer) As Object
+        oRow = FocusedActionForOutlook(nActionID)
+        If oRow Is Nothing Then Return Nothing
+        Dim oApp As Object = GetOutlook()
+        If oApp Is Nothing Then Return Nothing
+        Return oApp.CreateItem(nItemType)
+    End Function
+
+    ''' <summary>
     ''' An Outlook task for the focused action, addressed to its recipient, due on its due date.
     ''' </summary>
     Private Sub dtOutlook_Tick(sender As Object, e As EventArgs) Handles dtOutlook.Tick
         Try
             KillMyTimers(True)
             Dim nActionID As Integer
-            Dim oRow As DataRow = FocusedActionForOutlook(nActionID)
-            If oRow Is Nothing Then Exit Sub
-            Dim oApp As Object = GetOutlook()
-            If oApp Is Nothing Then Exit Sub
-            Dim oItem As Object = oApp.CreateItem(3)
+            Dim oRow As DataRow = Nothing
+            Dim oItem As Object = NewOutlookItem(3, oRow, nActionID)
+            If oItem Is Nothing Then Exit Sub
             oItem.Assign()
             oItem.Recipients.Add(If(oRow("ADDRESSTO").ToString.Trim.Length > 0, oRow("ADDRESSTO").ToString.Trim, "~"))
             oItem.Subject = If(oRow("ADDRESSTO").ToString.Trim.Length > 0, oRow("ADDRESSTO").ToString, oRow("TEXT1").ToString)
@@ -565,11 +575,9 @@ Partial Public Class CaseDiaryPage
         Try
             KillMyTimers(True)
             Dim nActionID As Integer
-            Dim oRow As DataRow = FocusedActionForOutlook(nActionID)
-            If oRow Is Nothing Then Exit Sub
-            Dim oApp As Object = GetOutlook()
-            If oApp Is Nothing Then Exit Sub
-            Dim oItem As Object = oApp.CreateItem(0)
+            Dim oRow As DataRow = Nothing
+            Dim oItem As Object = NewOutlookItem(0, oRow, nActionID)
+            If oItem Is Nothing Then Exit Sub
             Dim oAction As CaseDiaryItem = GetFirstSelectedDiaryItem()
             oItem.Subject = If(oAction IsNot Nothing, oAction.SUBJECT, oRow("TEXT1").ToString)
             oItem.Body = OutlookBody(oRow, nActionID)

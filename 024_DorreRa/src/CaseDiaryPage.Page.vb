@@ -300,48 +300,29 @@ Partial Public Class CaseDiaryPage
     ''' Each pin toggles its pane between docked and shown from its strip.
     ''' </summary>
     Private Sub gPreviewPin_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs) Handles gPreviewPin.MouseLeftButtonUp
-        If gPreviewToggle.Visibility = Visibility.Collapsed Then
-            iPreviewPinSet.Visibility = Visibility.Visible
-            iPreviewUnPin.Visibility = Visibility.Collapsed
-            gPreviewToggle.Visibility = Visibility.Visible
-            gsPreviewSplitter.Visibility = Visibility.Hidden
-        Else
-            gPreviewToggle.Visibility = Visibility.Collapsed
-            gsPreviewSplitter.Visibility = Visibility.Visible
-            iPreviewUnPin.Visibility = Visibility.Visible
-            iPreviewPinSet.Visibility = Visibility.Collapsed
-        End If
+        TogglePin(gPreviewToggle, iPreviewPinSet, iPreviewUnPin, gsPreviewSplitter, Visibility.Hidden)
     End Sub
 
     Private Sub gActionPin_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs) Handles gActionPin.MouseLeftButtonUp
-        If gActionToggle.Visibility = Visibility.Collapsed Then
-            iActionPinSet.Visibility = Visibility.Visible
-            iActionUnPin.Visibility = Visibility.Collapsed
-            gActionToggle.Visibility = Visibility.Visible
-            gsActionSplitter.Visibility = Visibility.Hidden
-        Else
-            gActionToggle.Visibility = Visibility.Collapsed
-            gsActionSplitter.Visibility = Visibility.Visible
-            iActionUnPin.Visibility = Visibility.Visible
-            iActionPinSet.Visibility = Visibility.Collapsed
-        End If
+        TogglePin(gActionToggle, iActionPinSet, iActionUnPin, gsActionSplitter, Visibility.Hidden)
     End Sub
 
     Private Sub gAttachPin_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs) Handles gAttachPin.MouseLeftButtonUp
-        If gAttachToggle.Visibility = Visibility.Collapsed Then
-            iAttachPinSet.Visibility = Visibility.Visible
-            iAttachUnPin.Visibility = Visibility.Collapsed
-            gAttachToggle.Visibility = Visibility.Visible
-            AttachmentSplitter.Visibility = Visibility.Collapsed
-            bdrAttach.Margin = New Thickness(3, 2, 3, 2)
-        Else
-            gAttachToggle.Visibility = Visibility.Collapsed
-            AttachmentSplitter.Visibility = Visibility.Visible
-            bdrAttach.Margin = New Thickness(3, 2, 3, 6)
-            iAttachUnPin.Visibility = Visibility.Visible
-            iAttachPinSet.Visibility = Visibility.Collapsed
-        End If
+        bdrAttach.Margin = If(TogglePin(gAttachToggle, iAttachPinSet, iAttachUnPin, AttachmentSplitter, Visibility.Collapsed), New Thickness(3, 2, 3, 2), New Thickness(3, 2, 3, 6))
     End Sub
+
+    ''' <summary>
+    ''' Moves a pane from docked to its strip (True) or back: the strip and the pin's two images swap, and the pane's
+    ''' splitter is hidden (as nHidden) while the pane is on its strip.
+    ''' </summary>
+    Private Shared Function TogglePin(oStrip As UIElement, oPinSet As UIElement, oUnPin As UIElement, oSplitter As UIElement, nHidden As Visibility) As Boolean
+        Dim bToStrip As Boolean = (oStrip.Visibility = Visibility.Collapsed)
+        oStrip.Visibility = If(bToStrip, Visibility.Visible, Visibility.Collapsed)
+        oPinSet.Visibility = If(bToStrip, Visibility.Visible, Visibility.Collapsed)
+        oUnPin.Visibility = If(bToStrip, Visibility.Collapsed, Visibility.Visible)
+        oSplitter.Visibility = If(bToStrip, nHidden, Visibility.Visible)
+        Return bToStrip
+    End Function
 
     ''' <summary>
     ''' A dragged splitter leaves its column at a fixed width; the width moves to the pane, less

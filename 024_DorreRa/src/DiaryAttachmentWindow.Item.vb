@@ -147,14 +147,7 @@ Partial Public Class DiaryAttachmentWindow
     Private Sub SetVisibilityTabs(ByVal ViewType As String)
         Select Case ViewType
             Case "History"
-                tbManageFilesGeneral.Visibility = Visibility.Collapsed
-                tbManageFilesItemHistroy.Visibility = Visibility.Visible
-                tbManageFilesItemDiary.Visibility = Visibility.Collapsed
-                tbManageFilesClientInfo.Visibility = Visibility.Collapsed
-                tbManageFilewills.Visibility = Visibility.Collapsed
-                tbManageFiledeeds.Visibility = Visibility.Collapsed
-                tbManageFiles.SelectedItem = tbManageFilesItemHistroy
-                btnInsertFileItem.Visibility = Visibility.Collapsed
+                ShowOnlyTab(tbManageFilesItemHistroy)
                 Me.Title = ResCode.GetResourceString("StrongroomHistory")
             Case "ManageFiles"
                 tbManageFilesGeneral.Visibility = Visibility.Visible
@@ -183,17 +176,21 @@ Partial Public Class DiaryAttachmentWindow
                 btnInsertFileItem.IsEnabled = False
                 Me.Title = ResCode.GetResourceString("StrongRoomViewFile")
             Case "Diary"
-                tbManageFilesGeneral.Visibility = Visibility.Collapsed
-                tbManageFilesItemHistroy.Visibility = Visibility.Collapsed
-                tbManageFilesItemDiary.Visibility = Visibility.Visible
-                tbManageFilesClientInfo.Visibility = Visibility.Collapsed
-                tbManageFilewills.Visibility = Visibility.Collapsed
-                tbManageFiledeeds.Visibility = Visibility.Collapsed
-                tbManageFiles.SelectedItem = tbManageFilesItemDiary
-                btnInsertFileItem.Visibility = Visibility.Collapsed
+                ShowOnlyTab(tbManageFilesItemDiary)
                 Me.Title = ResCode.GetResourceString("StrongRoomDiary")
         End Select
         FetchClientInfobyMatterCode()
+    End Sub
+
+    ''' <summary>
+    ''' Shows one of the item's tabs alone, selected, with no OK button (the history and diary views).
+    ''' </summary>
+    Private Sub ShowOnlyTab(oTab As DevExpress.Xpf.Core.DXTabItem)
+        For Each oOther As DevExpress.Xpf.Core.DXTabItem In {tbManageFilesGeneral, tbManageFilesItemHistroy, tbManageFilesItemDiary, tbManageFilesClientInfo, tbManageFilewills, tbManageFiledeeds}
+            oOther.Visibility = If(oOther Is oTab, Visibility.Visible, Visibility.Collapsed)
+        Next
+        tbManageFiles.SelectedItem = oTab
+        btnInsertFileItem.Visibility = Visibility.Collapsed
     End Sub
 
     ''' <summary>
