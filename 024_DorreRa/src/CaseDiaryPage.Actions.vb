@@ -130,23 +130,21 @@ Partial Public Class CaseDiaryPage
         If oAction IsNot Nothing Then ModifyExistingAction(oAction)
     End Sub
 
-    Private Sub dtShowAssignments_Tick(sender As Object, e As EventArgs) Handles dtShowAssignments.Tick
+    ''' <summary>
+    ''' The focused action's assignments, shown or to be added to, in the action window.
+    ''' </summary>
+    Private Sub Assignments_Tick(sender As Object, e As EventArgs) Handles dtShowAssignments.Tick, dtAssginAction.Tick
         Try
+            ' Which timer ticked is read first: KillMyTimers clears them all.
+            Dim bAssign As Boolean = (sender Is dtAssginAction)
             KillMyTimers(True)
             Dim nActionID As Integer = FocusedActionID()
             If nActionID = 0 Then Exit Sub
-            ShowActionWindow("Modify", nActionID, StatusUpdateType.ShowAssignment, "CaseDiaryShowAssignments")
-        Catch ex As Exception
-            Application.LogHandledError(ex)
-        End Try
-    End Sub
-
-    Private Sub dtAssginAction_Tick(sender As Object, e As EventArgs) Handles dtAssginAction.Tick
-        Try
-            KillMyTimers(True)
-            Dim nActionID As Integer = FocusedActionID()
-            If nActionID = 0 Then Exit Sub
-            ShowActionWindow("Modify", nActionID, StatusUpdateType.AssignAction, "CaseDiaryAssignAction")
+            If bAssign Then
+                ShowActionWindow("Modify", nActionID, StatusUpdateType.AssignAction, "CaseDiaryAssignAction")
+            Else
+                ShowActionWindow("Modify", nActionID, StatusUpdateType.ShowAssignment, "CaseDiaryShowAssignments")
+            End If
         Catch ex As Exception
             Application.LogHandledError(ex)
         End Try

@@ -367,15 +367,11 @@ Partial Public Class CaseDiaryPage
     ''' ReloadPage reads back, and the preview follows it.
     ''' </summary>
     Private Sub pvPreview_CheckedPreviewDocument() Handles pvPreview.CheckedPreviewDocument
-        StopTimer(dtPreviewChecked)
-        dtPreviewChecked = New System.Windows.Forms.Timer With {.Interval = 50}
-        dtPreviewChecked.Start()
+        StartPageTimer(dtPreviewChecked)
     End Sub
 
     Private Sub pvPreview_UncheckedPreviewDocument() Handles pvPreview.UncheckedPreviewDocument
-        StopTimer(dtPreviewUnchecked)
-        dtPreviewUnchecked = New System.Windows.Forms.Timer With {.Interval = 50}
-        dtPreviewUnchecked.Start()
+        StartPageTimer(dtPreviewUnchecked)
     End Sub
 
     Private Sub dtPreviewChecked_Tick(sender As Object, e As EventArgs) Handles dtPreviewChecked.Tick
@@ -445,15 +441,11 @@ Partial Public Class CaseDiaryPage
     ''' The preview's arrows page through the attachments of the selected action.
     ''' </summary>
     Private Sub pvPreview_ShowNextDocument() Handles pvPreview.ShowNextDocument
-        StopTimer(dtShowNextDoc)
-        dtShowNextDoc = New System.Windows.Forms.Timer With {.Interval = 50}
-        dtShowNextDoc.Start()
+        StartPageTimer(dtShowNextDoc)
     End Sub
 
     Private Sub pvPreview_ShowPreviousDocument() Handles pvPreview.ShowPreviousDocument
-        StopTimer(dtShowPreviousDoc)
-        dtShowPreviousDoc = New System.Windows.Forms.Timer With {.Interval = 50}
-        dtShowPreviousDoc.Start()
+        StartPageTimer(dtShowPreviousDoc)
     End Sub
 
     Private Sub dtShowNextDoc_Tick(sender As Object, e As EventArgs) Handles dtShowNextDoc.Tick
