@@ -212,7 +212,7 @@ Public Class DiaryItem
                                         End If
                                         ' sToMatter is only assigned after the loop, so here it
                                         ' still holds the value the caller passed in.
-                                        If NSDocItem.CopyToNewPath(sCurrentPath, sFolder, sExtension, CInt(oRow("TRACKREFERENCE")), 0, sToMatter, bMakeReadonlyAfterMoving) Then
+                                        If NSDocItem.CopyToNewPath(sCurrentPath, sFolder, sExtension, CInt(oRow("TRACKREFERENCE")), sToMatter, bMakeReadonlyAfterMoving) Then
                                             ' The attachment row is repointed only after the copy
                                             ' succeeds, and the original is deleted only after
                                             ' that. A failed delete is ignored and leaves the
@@ -625,7 +625,7 @@ Public Class DiaryItem
                             ' in all. The page counter then advances whether or not the delete
                             ' succeeded.
                             Do While nRetries > 0 And oRep.ErrorCode <> AzureResult.AzureResultCode.Success
-                                Threading.Thread.Sleep(200)
+                                System.Threading.Thread.Sleep(200)
                                 nRetries -= 1
                                 oRep = AzureFunctions.DeleteAzureDocument(sCheckPath, Globals.AzureBlobStorageBriefMirrors)
                             Loop
@@ -641,7 +641,7 @@ Public Class DiaryItem
                             Dim oRep As AzureResult = Nothing
                             oRep = AzureFunctions.DeleteAzureDocument(sPath, Globals.AzureBlobStorageClientVersionsFolder)
                             Do While nRetries > 0 And oRep.ErrorCode <> AzureResult.AzureResultCode.Success
-                                Threading.Thread.Sleep(200)
+                                System.Threading.Thread.Sleep(200)
                                 nRetries -= 1
                                 oRep = AzureFunctions.DeleteAzureDocument(sPath, Globals.AzureBlobStorageClientVersionsFolder)
                             Loop
@@ -661,7 +661,7 @@ Public Class DiaryItem
     ''' Appends timed entries to a single log file for each application run. The first call sets up
     ''' the file and writes the start line.
     ''' </summary>
-    Public Shared Sub LogDiary(sText As String, ex As Exception)
+    Public Shared Sub LogDiary(sText As String, Optional ex As Exception = Nothing)
         If LoggingFlags.DiaryLogEnabled = False Then Exit Sub
         Dim sLogText As String = String.Empty
         If String.IsNullOrEmpty(msDiaryLogFile) = True Then
