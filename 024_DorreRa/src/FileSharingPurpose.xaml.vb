@@ -277,10 +277,10 @@ Public Class FileSharingPurposeWindow : Inherits Window : Implements IDialog
         End If
         tbMatterName.Text = msMatterName
         tbFolderName.Text = msFolderName
-        cmServerTypes.ItemsSource = KHFileShare.FileShareServerType.GetFileShareServerTypes
+        cmServerTypes.ItemsSource = FileShareServerType.GetFileShareServerTypes
 
-        Dim oServerMapping As Dictionary(Of Integer, KHFileShare.FileShareMatterMapping) = KHFileShare.FileShareMatterMapping.GetFileShareMatterMappings(oMainWindow.moCurrentMatter.MatterCode)
-        KHFileShare.FileShareClientMapping.GetFileShareClientMappings(oMainWindow.moCurrentMatter.ClientCode)
+        Dim oServerMapping As Dictionary(Of Integer, FileShareMatterMapping) = FileShareMatterMapping.GetFileShareMatterMappings(oMainWindow.moCurrentMatter.MatterCode)
+        FileShareClientMapping.GetFileShareClientMappings(oMainWindow.moCurrentMatter.ClientCode)
         Dim oRoots As Dictionary(Of Integer, FileShareRootFolder) = FileShareRootFolder.GetFileShareRootFolders(0)
         Dim oActiveRoot As FileShareRootFolder = Nothing
 
