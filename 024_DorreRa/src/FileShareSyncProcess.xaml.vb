@@ -35,11 +35,11 @@ Public Class FileShareSyncWindow
   ''' </summary>
   Public Shared ReadOnly Property FileSyncParametersObject As FileShareSyncParameters
     Get
-      If DorreRa.FileShareSyncWindow.moFileShareSyncProcessParameters.ContainsKey(Threading.Thread.CurrentThread.ManagedThreadId) Then
-        Return DorreRa.FileShareSyncWindow.moFileShareSyncProcessParameters.Item(Threading.Thread.CurrentThread.ManagedThreadId)
+      If DorreRa.FileShareSyncWindow.moFileShareSyncProcessParameters.ContainsKey(System.Threading.Thread.CurrentThread.ManagedThreadId) Then
+        Return DorreRa.FileShareSyncWindow.moFileShareSyncProcessParameters.Item(System.Threading.Thread.CurrentThread.ManagedThreadId)
       Else
-        DorreRa.FileShareSyncWindow.moFileShareSyncProcessParameters.Add(Threading.Thread.CurrentThread.ManagedThreadId, New FileShareSyncParameters)
-        Return DorreRa.FileShareSyncWindow.moFileShareSyncProcessParameters.Item(Threading.Thread.CurrentThread.ManagedThreadId)
+        DorreRa.FileShareSyncWindow.moFileShareSyncProcessParameters.Add(System.Threading.Thread.CurrentThread.ManagedThreadId, New FileShareSyncParameters)
+        Return DorreRa.FileShareSyncWindow.moFileShareSyncProcessParameters.Item(System.Threading.Thread.CurrentThread.ManagedThreadId)
       End If
     End Get
   End Property

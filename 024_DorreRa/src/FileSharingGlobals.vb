@@ -738,7 +738,7 @@ Public Class FileSharingGlobals
                                 ' local file is uploaded.
                                 If Math.Abs((DateDiff(DateInterval.Second, dReferencedDocModified, oServerDoc.KHModificationDate))) >= 2 Then
                                     If dReferencedDocModified < oServerDoc.KHModificationDate Then
-                                        Dim oDS As Data.DataSet = Nothing
+                                        Dim oDS As System.Data.DataSet = Nothing
                                         Dim bUpdatedLocal As Boolean = False
                                         Dim nDocumentVersionID As Integer = 0
                                         Try

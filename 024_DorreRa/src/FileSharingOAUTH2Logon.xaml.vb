@@ -55,10 +55,10 @@ Partial Public Class OAuth2LogonWindow
         Public dwHitRate As UInteger
         Public dwSizeLow As UInteger
         Public dwSizeHigh As UInteger
-        Public LastModifiedTime As FILETIME
-        Public ExpireTime As FILETIME
-        Public LastAccessTime As FILETIME
-        Public LastSyncTime As FILETIME
+        Public LastModifiedTime As ComTypes.FILETIME
+        Public ExpireTime As ComTypes.FILETIME
+        Public LastAccessTime As ComTypes.FILETIME
+        Public LastSyncTime As ComTypes.FILETIME
         Public lpHeaderInfo As IntPtr
         Public dwHeaderInfoSize As UInteger
         Public lpszFileExtension As IntPtr

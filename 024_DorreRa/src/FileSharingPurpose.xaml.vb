@@ -256,12 +256,12 @@ Public Class FileSharingPurposeWindow : Inherits Window : Implements IDialog
     ''' </summary>
     Private Sub SetDefaultValues(nPurpose As FileSharingPurposes)
         'File Sharing Matter Folder ID
-        Dim sRootName As String = GetConfigurationSetting("FileSharingRootFolderName")
+        Dim sRootName As String = SharedProc.GetConfigurationSetting("FileSharingRootFolderName")
         ' A missing root folder setting is created with the default name and written back, so
         ' later reads find it.
         If String.IsNullOrEmpty(sRootName) Then
             sRootName = "Evlavel"
-            SetConfigurationSetting("FileSharingRootFolderName", sRootName)
+            SharedProc.SetConfigurationSetting("FileSharingRootFolderName", sRootName)
         End If
         tbRootFolder.Text = sRootName
 
@@ -323,7 +323,7 @@ Public Class FileSharingPurposeWindow : Inherits Window : Implements IDialog
             If Not oActiveRoot Is Nothing Then
                 ' Any failure in the logon check or the lookup is swallowed. oHandler then stays
                 ' Nothing and the values read from the root remain.
-                Try : CheckFileSharingLogons(CurrentUser.msCurrentHandler, oActiveRoot.ServerDocFolderID) : oHandler = KHFileShare.FileShareHandler.FileShares(oActiveRoot.ServerName) : Catch : End Try
+                Try : FileSharingGlobals.CheckFileSharingLogons(CurrentUser.msCurrentHandler, oActiveRoot.ServerDocFolderID) : oHandler = KHFileShare.FileShareHandler.FileShares(oActiveRoot.ServerName) : Catch : End Try
             End If
 
             ' A live connection's credentials and IDs replace the values read from the stored root
@@ -582,10 +582,10 @@ Public Class FileSharingPurposeWindow : Inherits Window : Implements IDialog
             Dim sRootName As String = tbRootFolder.Text
             ' The root folder name is taken from the text box, then configuration, then
             ' "Evlavel", which is also written to configuration.
-            If String.IsNullOrEmpty(sRootName) Then sRootName = GetConfigurationSetting("FileSharingRootFolderName")
+            If String.IsNullOrEmpty(sRootName) Then sRootName = SharedProc.GetConfigurationSetting("FileSharingRootFolderName")
             If String.IsNullOrEmpty(sRootName) Then
                 sRootName = "Evlavel"
-                SetConfigurationSetting("FileSharingRootFolderName", sRootName)
+                SharedProc.SetConfigurationSetting("FileSharingRootFolderName", sRootName)
             End If
             If Not oHandler.FileShareConnection.SharingRootFolder Is Nothing Then
                 ' The name match is exact and case-sensitive. If several children share the name,
@@ -744,7 +744,7 @@ Public Class FileSharingPurposeWindow : Inherits Window : Implements IDialog
         odlg.DefaultExt = "FENDAREX"
         odlg.DereferenceLinks = True
         odlg.Filter = "Evlavel File Sharing Files (*.FENDAREX)|*.FENDAREX"
-        odlg.InitialDirectory = GetDownloadsFolder()
+        odlg.InitialDirectory = FileSharingGlobals.GetDownloadsFolder()
         odlg.Title = "Select Evlavel File Sharing Export File"
         odlg.Multiselect = False
         ' The file is first treated as encrypted. If decryption or reading fails, it is read again

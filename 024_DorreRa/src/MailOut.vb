@@ -738,7 +738,7 @@ Public Class MailOut
             ' back against the action. The search above matches on exactly these values.
             oAppt.Save()
             DBCode.ExecuteNonQueryStayConnected("UpdateConversationIndex",
-                                                {nActionID, CDate(oAppt.CreationTime).ToString("yyyyMMdd HH:mm:ss"), oAppt.Organizer.ToString})
+                                                {nActionID.ToString, CDate(oAppt.CreationTime).ToString("yyyyMMdd HH:mm:ss"), oAppt.Organizer.ToString})
         End If
 
         If bLaunch Then

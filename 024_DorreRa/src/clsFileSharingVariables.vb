@@ -88,7 +88,7 @@ Public Class FileShareRootFolder
             ' database ID here and a return of 0 counts as a failed save.
             ServerID = DBCode.ExecuteScalarStayConnected("FileSharingAddServer", {ServerID.ToString, ServerTypeID.ToString, ServerName,
                 ServerHost, msAdminUserId, msAdminPassword, ServerFolderID, ServerClientFolderURL, ServerClientFolderPermissionsURL, ServerDocFolderID.ToString, sCollabMatter, sCollabFolder,
-                    sClientID, sSecret, SiteID, Domain, CInt(ProxyType).ToString, ProxyServer, ProxyPort, sCollabMatterCode, sCollabMatterFolderID})
+                    sClientID, sSecret, SiteID, Domain, CInt(ProxyType).ToString, ProxyServer, ProxyPort.ToString, sCollabMatterCode, sCollabMatterFolderID})
 
             If ServerID = 0 Then
                 Return False
