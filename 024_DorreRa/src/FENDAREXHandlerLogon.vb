@@ -12,12 +12,13 @@ Public Class FENDAREXHandlerLogon
     ''' <summary>
     ''' The handler's logons to the servers of a document folder (FileShareRootFolder's choice of
     ''' servers for it), signing in to each server that has no open session: with the stored
-    ''' credentials, else, with bWithPrompt, through the logon dialog. Nothing when the stored
-    ''' credentials cannot be read; an empty list when no server is logged on.
+    ''' credentials, else, with bWithPrompt, through the logon dialog; without bWithPrompt it only
+    ''' counts what the stored credentials open. Nothing when the stored credentials cannot be read;
+    ''' an empty list when no server is logged on.
     ''' </summary>
     Public Shared Function GetFENDAREXHandlerLogons(ByVal sHandler As String,
                                                     ByVal nDocFolderID As Integer,
-                                                    Optional ByVal bWithPrompt As Boolean = True) As List(Of FENDAREXHandlerLogon)
+                                                    Optional ByVal bWithPrompt As Boolean = False) As List(Of FENDAREXHandlerLogon)
         Dim oCredentials As Dictionary(Of Integer, String()) = GetHandlerCredentials(sHandler)
         If oCredentials Is Nothing Then Return Nothing
 
