@@ -282,7 +282,7 @@ Partial Public Class ACLedgerPage
                         pl.Landscape = True
                         ' PDF and RTF share the same layout: landscape B4, scaled to one page
                         ' wide.
-                        pl.PaperKind = Drawing.Printing.PaperKind.B4
+                        pl.PaperKind = System.Drawing.Printing.PaperKind.B4
                         pl.PrintingSystem.Document.AutoFitToPagesWidth = 1
                         pl.CreateDocument()
                         pl.ExportToPdf(SaveFileName)
@@ -291,7 +291,7 @@ Partial Public Class ACLedgerPage
                     Case 2 'RTF
                         Dim pl As PrintableControlLink = New PrintableControlLink(dxgACLedgerView)
                         pl.Landscape = True
-                        pl.PaperKind = Drawing.Printing.PaperKind.B4
+                        pl.PaperKind = System.Drawing.Printing.PaperKind.B4
                         pl.PrintingSystem.Document.AutoFitToPagesWidth = 1
                         pl.CreateDocument()
                         pl.ExportToRtf((SaveFileName))

@@ -24,7 +24,7 @@ Partial Public Class ChequeRequestDialog
             ' Validation runs only while the request is not yet Released, so a released request is
             ' saved without checking the client or associate fields.
             Dim oValidationResult As ValidationResult = (Validate(Action))
-            If oValidationResult = ValidationResult.Fail Then
+            If oValidationResult = ValidationResult.StayOnScreen Then
                 ' Callers read 0 as "not saved, stay on the screen" and -1 as "validation asked to
                 ' close the screen"; a successful save returns the new ID instead.
                 Return 0
@@ -85,9 +85,9 @@ Partial Public Class ChequeRequestDialog
                                                                               m_oCheque.FeeEarnerCode, m_oCheque.ThirdParty, "N",
                                                                               m_oCheque.Supplier,
                                                                               m_oCheque.MatterCode, m_oCheque.OutlayCode,
-                                                                              IIf(chkClientPayment.IsChecked = True, "Y", "N"),
-                                                                              IIf(chkEFTYorN.IsChecked = True, "Y", "N"),
-                                                                              IIf(chkOnceOffPayment.IsChecked = True, "Y", "N"),
+                                                                              If(chkClientPayment.IsChecked = True, "Y", "N"),
+                                                                              If(chkEFTYorN.IsChecked = True, "Y", "N"),
+                                                                              If(chkOnceOffPayment.IsChecked = True, "Y", "N"),
                                                                               If(chkClientPayment.IsChecked, txtClientCode.EditValue.ToString, ""),
                                                                               If(chkOnceOffPayment.IsChecked, lkCaseAssociate.EditValue.ToString, ""),
                                                                               CurrentUser.msCurrentHandler, Action})

@@ -249,7 +249,7 @@ Public Class CreditorsLedgerWindow
                         Dim compositeLink = New PrintableControlLink(gvCreditorsView)
 
                         compositeLink.Landscape = True
-                        compositeLink.PaperKind = Drawing.Printing.PaperKind.B4
+                        compositeLink.PaperKind = System.Drawing.Printing.PaperKind.B4
                         ' Scales the grid so its full width fits on one page, in landscape B4.
                         compositeLink.PrintingSystem.Document.AutoFitToPagesWidth = 1
                         compositeLink.CreateDocument()
@@ -263,7 +263,7 @@ Public Class CreditorsLedgerWindow
                         Dim compositeLink = New PrintableControlLink(gvCreditorsView)
 
                         compositeLink.Landscape = True
-                        compositeLink.PaperKind = Drawing.Printing.PaperKind.B4
+                        compositeLink.PaperKind = System.Drawing.Printing.PaperKind.B4
                         compositeLink.PrintingSystem.Document.AutoFitToPagesWidth = 1
                         compositeLink.CreateDocument()
                         compositeLink.ExportToRtf(strFileName)

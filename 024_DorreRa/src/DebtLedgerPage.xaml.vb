@@ -493,7 +493,7 @@ Public Class DebtLedgerPage
                         Pdflinks.Landscape = True
                         ' The PDF and RTF paths both use landscape B4, with AutoFitToPagesWidth 1
                         ' squeezing all columns onto one page width.
-                        Pdflinks.PaperKind = Drawing.Printing.PaperKind.B4
+                        Pdflinks.PaperKind = System.Drawing.Printing.PaperKind.B4
                         Pdflinks.PrintingSystem.Document.AutoFitToPagesWidth = 1
                         Pdflinks.CreateDocument()
                         Pdflinks.ExportToPdf(Filename)
@@ -502,7 +502,7 @@ Public Class DebtLedgerPage
                     Case 2 'RTF
                         Dim Printlinks As New PrintableControlLink(CostingTableview)
                         Printlinks.Landscape = True
-                        Printlinks.PaperKind = Drawing.Printing.PaperKind.B4
+                        Printlinks.PaperKind = System.Drawing.Printing.PaperKind.B4
                         Printlinks.PrintingSystem.Document.AutoFitToPagesWidth = 1
                         Printlinks.CreateDocument()
                         Printlinks.ExportToRtf(Filename)

@@ -84,7 +84,7 @@ Partial Public Class ManagePrintLedgerWindow
                 lkHandler.ItemsSource = dt
             End If
         Catch ex As Exception
-            Call LogHandledError(ex)
+            Call Application.LogHandledError(ex)
         End Try
     End Sub
 
@@ -126,7 +126,7 @@ Partial Public Class ManagePrintLedgerWindow
                 Next
             End If
         Catch ex As Exception
-            Call LogHandledError(ex)
+            Call Application.LogHandledError(ex)
         End Try
     End Sub
 
@@ -187,7 +187,7 @@ Partial Public Class ManagePrintLedgerWindow
                 End If
             End If
         Catch ex As Exception
-            Call LogHandledError(ex)
+            Call Application.LogHandledError(ex)
         End Try
     End Sub
 
@@ -215,7 +215,7 @@ Partial Public Class ManagePrintLedgerWindow
 
             FillDataSetWithoutTransactionStayConnected("PrintLedgerFunctions", xdDoc.OuterXml)
         Catch ex As Exception
-            Call LogHandledError(ex)
+            Call Application.LogHandledError(ex)
         End Try
     End Sub
 

@@ -238,7 +238,7 @@ Public Class MyChequesPage
                     If bResult = True Then
                         ' Waiting here keeps the list reload below from running until the external
                         ' program has closed.
-                        Call DoWaitForProcessToExit(oProc, Window.GetWindow(Me))
+                        Call WaitForProcessToExit.DoWaitForProcessToExit(oProc, Window.GetWindow(Me))
                     End If
                 Catch ex As Exception
                 End Try
@@ -344,7 +344,7 @@ Public Class MyChequesPage
 
                             Try
                                 If bResult = True Then
-                                    Call DoWaitForProcessToExit(oProc, Window.GetWindow(Me))
+                                    Call WaitForProcessToExit.DoWaitForProcessToExit(oProc, Window.GetWindow(Me))
                                 End If
                             Catch ex As Exception
                             End Try

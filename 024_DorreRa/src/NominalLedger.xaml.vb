@@ -258,7 +258,7 @@ Public Class NominalLedgerDialog
                         Dim oViewer As New DevExpress.Xpf.Printing.DocumentPreview
                         Dim link As New DevExpress.Xpf.Printing.PrintableControlLink(gvNominalView)
                         link.Landscape = True
-                        link.PaperKind = Drawing.Printing.PaperKind.B4
+                        link.PaperKind = System.Drawing.Printing.PaperKind.B4
                         ' Scales the printed grid down to one B4 landscape page wide.
                         link.PrintingSystem.Document.AutoFitToPagesWidth = 1
                         link.CreateDocument()
@@ -271,7 +271,7 @@ Public Class NominalLedgerDialog
                         Dim oViewer As New DevExpress.Xpf.Printing.DocumentPreview
                         Dim link As New DevExpress.Xpf.Printing.PrintableControlLink(gvNominalView)
                         link.Landscape = True
-                        link.PaperKind = Drawing.Printing.PaperKind.B4
+                        link.PaperKind = System.Drawing.Printing.PaperKind.B4
                         link.PrintingSystem.Document.AutoFitToPagesWidth = 1
                         link.CreateDocument()
                         link.ExportToRtf(sSaveFileName)

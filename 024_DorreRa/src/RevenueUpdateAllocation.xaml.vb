@@ -79,7 +79,7 @@ Public Class DebtAllocationDialog
             End If
             gvDebtDetails.ItemsSource = odtDebtBreakdowns
         Catch ex As Exception
-            EvlavelCN.Application.LogHandledError(ex)
+            Application.LogHandledError(ex)
         End Try
     End Sub
 
@@ -133,7 +133,7 @@ Public Class DebtAllocationDialog
             End If
 
         Catch ex As Exception
-            EvlavelCN.Application.LogHandledError(ex)
+            Application.LogHandledError(ex)
         End Try
     End Sub
 
@@ -158,7 +158,7 @@ Public Class DebtAllocationDialog
             End If
             CheckNegativeValues()
         Catch ex As Exception
-            EvlavelCN.Application.LogHandledError(ex)
+            Application.LogHandledError(ex)
         End Try
     End Sub
     ''' <summary>

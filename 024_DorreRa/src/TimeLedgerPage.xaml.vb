@@ -285,7 +285,7 @@ Public Class TimeLedgerPage
                             ' and reported in a single message after the loop.
                             If dxgTimeLedger.GetCellValue(iRow, "BILLEDAMOUNT") = 0 Then
                                 DBCode.ExecuteNonQueryStayConnected("MoveTimeEntry",
-                                        {dxgTimeLedger.GetCellValue(iRow, "RecordID"), oMatterEntry.Matter, CurrentUser.msCurrentHandler,
+                                        {dxgTimeLedger.GetCellValue(iRow, "RecordID").ToString, oMatterEntry.Matter, CurrentUser.msCurrentHandler,
                                         WindowsIdentity.GetCurrent.Name})
                             Else
                                 iUnChangedChargeOTHER = iUnChangedChargeOTHER + 1
@@ -655,7 +655,7 @@ Public Class TimeLedgerPage
                         Or dxgTimeLedger.GetCellValue(iRow, "CHARGE") Is Nothing And dxgTimeLedger.GetCellValue(iRow, "BILLEDAMOUNT") Is Nothing Then
 
                         DBCode.ExecuteNonQueryStayConnected("MarkTimeEntryStatus",
-                            {dxgTimeLedger.GetCellValue(iRow, "RecordID"), iStatus.ToString, IIf(iStatus = 1, InvoiceNumberDialog.iInvoiceNumber, 0), CurrentUser.msCurrentHandler,
+                            {dxgTimeLedger.GetCellValue(iRow, "RecordID").ToString, iStatus.ToString, If(iStatus = 1, InvoiceNumberDialog.iInvoiceNumber, 0).ToString, CurrentUser.msCurrentHandler,
                             WindowsIdentity.GetCurrent.Name})
                     Else
                         iUnMarkedChargeOTHER = iUnMarkedChargeOTHER + 1
@@ -728,7 +728,7 @@ Public Class TimeLedgerPage
                     Case 0
                         Dim link As New PrintableControlLink(Me.TimeLedgerView)
                         link.Landscape = True
-                        link.PaperKind = Drawing.Printing.PaperKind.B4
+                        link.PaperKind = System.Drawing.Printing.PaperKind.B4
                         ' Landscape B4, scaled so all columns fit on one page width.
                         link.PrintingSystem.Document.AutoFitToPagesWidth = 1
                         link.CreateDocument()
@@ -740,7 +740,7 @@ Public Class TimeLedgerPage
                     Case 2
                         Dim link As New PrintableControlLink(Me.TimeLedgerView)
                         link.Landscape = True
-                        link.PaperKind = Drawing.Printing.PaperKind.B4
+                        link.PaperKind = System.Drawing.Printing.PaperKind.B4
                         link.PrintingSystem.Document.AutoFitToPagesWidth = 1
                         link.CreateDocument()
                         link.ExportToRtf(sFileName)
