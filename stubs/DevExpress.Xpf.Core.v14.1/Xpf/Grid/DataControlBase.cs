@@ -158,7 +158,7 @@ namespace DevExpress.Xpf.Grid {
 	}
 
 	[ContentProperty("Columns")]
-	public class GridControl : DataControlBase {
+	public partial class GridControl : DataControlBase {
 		public static readonly DependencyProperty AutoExpandAllGroupsProperty = DP.Reg<GridControl, bool>("AutoExpandAllGroups");
 
 		public event CustomSummaryEventHandler CustomSummary;
