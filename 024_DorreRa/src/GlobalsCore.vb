@@ -19,6 +19,8 @@ Partial Public Class Globals
     Private Declare Function SetWindowLong Lib "user32" Alias "SetWindowLongA" (ByVal hWnd As IntPtr, ByVal nIndex As Integer, ByVal dwNewLong As Integer) As Integer
     Private Declare Function SetForegroundWindow Lib "user32" (ByVal hWnd As IntPtr) As Boolean
     Private Declare Function AttachThreadInput Lib "user32" (ByVal idAttach As UInteger, ByVal idAttachTo As UInteger, ByVal fAttach As Boolean) As Boolean
+    ''' <summary>A value of an INI file, written into the lpReturnedString buffer; the count of its characters.</summary>
+    Public Declare Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
     ''' <summary>The network path of a mapped drive ("H:"), written into the lpszRemoteName buffer.</summary>
     Private Declare Function WNetGetConnection Lib "mpr.dll" Alias "WNetGetConnectionA" (ByVal lpszLocalName As String, ByVal lpszRemoteName As String, ByRef cbRemoteName As Integer) As Integer
     ''' <summary>A UNIVERSAL_NAME_INFO (dwInfoLevel 1) for a path on a mapped drive.</summary>
@@ -67,6 +69,11 @@ Partial Public Class Globals
     End Sub
 #End Region
 
+#Region "Licence"
+    ''' <summary>The name the program is licensed to (the system configuration's LicenseName), set at the start.</summary>
+    Public Shared gLicensedName As String
+#End Region
+
 #Region "Logon settings"
     ''' <summary>Hides the logon page's "Link to Windows login" (system setting HideLinkWindowsLogin).</summary>
     Public Shared HideLinkToWindowsLogin As Boolean
@@ -74,18 +81,12 @@ Partial Public Class Globals
     Public Shared ApplyPasswordPolicy As Boolean
 #End Region
 
-#Region "Connections and the main window"
+#Region "Connections"
     ''' <summary>Tags a connection with the current handler, under whom its errors are logged.</summary>
     Public Shared Sub SetCurrentHandler(ByVal oData As EvlavelData.KHData)
         oData.CurrentHandlerCode = CurrentUser.msCurrentHandler
     End Sub
 
-    ''' <summary>The main window, which keeps the current user's settings.</summary>
-    Public Shared ReadOnly Property ParentWindow As DatabaseWindow
-        Get
-            Return oMainWindow
-        End Get
-    End Property
 #End Region
 
 #Region "Document properties"
@@ -128,6 +129,8 @@ Partial Public Class Globals
 #Region "Shared by the pages"
     ''' <summary>The narratives offered while typing a diary note; the narrative statements return it.</summary>
     Public Shared dtNarratives As DataTable
+    ''' <summary>Set by the diary item window when its e-mail's subject and attachments are to be updated.</summary>
+    Public Shared UpdateSubjectAndAttachment As Boolean
     ''' <summary>How the task list shows: "GridView" or "CalendarView".</summary>
     Public Shared CurrentTaskViewType As String = "GridView"
 
