@@ -1346,7 +1346,7 @@ Public Class ChequeRequestWindow
             ' is configured.
             Exit Sub
         End If
-        Dim oAcDialog As LedgerDialog = New LedgerDialog(m_oCheque.MatterCode)
+        Dim oAcDialog As ACLedgerWindow = New ACLedgerWindow(m_oCheque.MatterCode)
         oAcDialog.Owner = Window.GetWindow(Me)
         oAcDialog.ShowDialog()
     End Sub

@@ -502,7 +502,7 @@ Partial Public Class ChequeRequestDialog
             End If
 
         Else
-            Dim oOfficeLedgerWindow As New LedgerDialog(m_oCheque.MatterCode)
+            Dim oOfficeLedgerWindow As New ACLedgerWindow(m_oCheque.MatterCode)
             oOfficeLedgerWindow.Owner = Window.GetWindow(Me)
             oOfficeLedgerWindow.ShowDialog()
         End If

@@ -45,7 +45,7 @@ Partial Public Class ChequeRequestDialog
         leBanksDescription = New System.Windows.Controls.TextBlock()
         chkEFTViewbox = New System.Windows.Controls.Viewbox()
         chkEFTYorN = New System.Windows.Controls.CheckBox()
-        deRequestDate = New DatePicker()
+        deRequestDate = New KHCommonControls.DatePicker()
         lePayee = New MyLookupControl()
         txtValue = New DevExpress.Xpf.Editors.TextEdit()
         chkClientPaymentViewbox = New System.Windows.Controls.Viewbox()

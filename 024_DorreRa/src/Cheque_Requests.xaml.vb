@@ -7,7 +7,7 @@ Imports KeyhouseRestAPIAdapter.Resources
 
 Partial Public Class ChequeRequestDialog
     Inherits System.Windows.Window
-    Implements IDialog, System.Windows.Markup.IComponentConnector, System.Windows.Markup.IStyleConnector
+    Implements IDialog
 
     ''' <summary>
     ''' Typed as this dialog class itself. Because it is WithEvents, any Handles clause on it
@@ -44,10 +44,9 @@ Partial Public Class ChequeRequestDialog
     Friend WithEvents chkEFTYorN As System.Windows.Controls.CheckBox
 
     ''' <summary>
-    ''' This is the standard WPF DatePicker, so SelectedDate is nullable and is Nothing when
-    ''' cleared.
+    ''' The program's date field, so EditValue is nullable and is Nothing when cleared.
     ''' </summary>
-    Friend WithEvents deRequestDate As DatePicker
+    Friend WithEvents deRequestDate As KHCommonControls.DatePicker
 
     Friend WithEvents txtValue As DevExpress.Xpf.Editors.TextEdit
 

@@ -24,7 +24,7 @@ Public Class InvoiceCreditNoteDialog2
         ' This call is required by the designer.
         InitializeComponent()
 
-        Me.SetSizeFromAppSkin(750, 655)
+        KHSkins.AppSkin.SetSizeFromAppSkin(Me, 750, 655)
         PopulateValues(ds)
     End Sub
 

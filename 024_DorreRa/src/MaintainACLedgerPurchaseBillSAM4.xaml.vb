@@ -77,7 +77,7 @@ Public Class PurchaseBillMaintenanceDialog : Inherits Window : Implements IDialo
             Dim oRow As DataRowView = CType(dxgPurchaseBill.GetRow(dxgPurchaseBillView.FocusedRowHandle), DataRowView)
             ' Date, reference and posting reference are passed as the display text, already
             ' trimmed and in short-date form.
-            Dim oPurchaseBillDetailDialog As New PurchaseBillDetailDialog(Me.lPostingPref.Text, Me.lDate.Text, Me.lRef.Text, oRow.Item("OUTLAY").ToString, _
+            Dim oPurchaseBillDetailDialog As Window = NewDetailDialog(Me.lPostingPref.Text, Me.lDate.Text, Me.lRef.Text, oRow.Item("OUTLAY").ToString, _
                                                                     String.Empty, oRow.Item("MATTER").ToString, String.Empty, _
                                                                     oRow.Item("VatCode").ToString, oRow.Item("LineTotal").ToString, oRow.Item("VATVAL").ToString, _
                                                                     oRow.Item("NARR").ToString)
@@ -89,6 +89,15 @@ Public Class PurchaseBillMaintenanceDialog : Inherits Window : Implements IDialo
             Application.LogHandledError(oEx)
         End Try
     End Sub
+
+    ''' <summary>
+    ''' The window of one line of the bill: SAM4's here; the ledgers without SAM4 open theirs
+    ''' (BankDetailWindow).
+    ''' </summary>
+    Protected Overridable Function NewDetailDialog(ByVal sPostingRef As String, ByVal sDate As String, ByVal sRef As String, ByVal sType As String, ByVal sOutlayCode As String,
+                                                   ByVal sMatter As String, ByVal sMatterDetails As String, ByVal sVatCode As String, ByVal sGross As String, ByVal sVat As String, ByVal sNarrative As String) As Window
+        Return New PurchaseBillDetailDialog(sPostingRef, sDate, sRef, sType, sOutlayCode, sMatter, sMatterDetails, sVatCode, sGross, sVat, sNarrative)
+    End Function
 
     Private Sub MaintainACLedgerPurchaseBillSAM4_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown, MyBase.KeyDown
 

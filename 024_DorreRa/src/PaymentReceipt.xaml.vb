@@ -480,15 +480,15 @@ Public Class PaymentReceiptDialog
             ' SAM4 not detected so display our ledger
         Else
 
-            Dim oLedgerDialog As LedgerDialog
+            Dim oLedgerDialog As ACLedgerWindow
             ' The ledger uses the selector's matter and falls back to the matter captured when the
             ' dialog loaded.
             If msCase Is Nothing Then
-                oLedgerDialog = New LedgerDialog(m_oCheque.MatterCode)
+                oLedgerDialog = New ACLedgerWindow(m_oCheque.MatterCode)
             ElseIf String.IsNullOrEmpty(msCase.CurrentMatter) Then
-                oLedgerDialog = New LedgerDialog(m_oCheque.MatterCode)
+                oLedgerDialog = New ACLedgerWindow(m_oCheque.MatterCode)
             Else
-                oLedgerDialog = New LedgerDialog(msCase.CurrentMatter)
+                oLedgerDialog = New ACLedgerWindow(msCase.CurrentMatter)
             End If
 
             oLedgerDialog.Owner = Window.GetWindow(Me)
