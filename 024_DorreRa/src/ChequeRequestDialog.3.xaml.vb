@@ -17,7 +17,7 @@ Partial Public Class ChequeRequestDialog
 #Region "Client Code Picking"
     Private Sub btnSelectContact_Click_1(sender As Object, e As RoutedEventArgs)
         Try
-            Dim oSearchContacts As New ContactSearchDialog(False) 'Pass False value as parameter to lock down searching contact by client name
+            Dim oSearchContacts As New ContactSelectionDialog(False) 'Pass False value as parameter to lock down searching contact by client name
             oSearchContacts.Owner = Window.GetWindow(Me)
             oSearchContacts.ShowDialog()
             ' The search dialog is disposed on both the cancel path and the selection path.
