@@ -25,11 +25,11 @@ Partial Public Class MaintainStrongRoomManageFileWindow
     Private Sub HistoryDocument(ByVal nTrackreference As Integer)
 
         Dim hItem As DocumentListItem = Nothing
-        Dim oForm As DocumentViewer = Nothing
+        Dim oForm As DocumentHistoryWindow = Nothing
 
         Try
             hItem = DocumentListItem.GetDocument(nTrackreference)
-            oForm = New DocumentViewer(hItem)
+            oForm = New DocumentHistoryWindow(hItem)
             oForm.Owner = Window.GetWindow(Me)
             ' The viewer is given its own temporary folder to work in.
             oForm.msTempFolder = CreateATempFolder(False)
@@ -434,7 +434,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
             Globals.oMainWindow.moCurrentMatter.MatterCode = _matterCode
         End If
 
-        Dim oContacts As New ProfessionalContactsDialog("")
+        Dim oContacts As New CaseAssociatesDialog("")
         oContacts.Owner = Window.GetWindow(Me)
         oContacts.ShowDialog()
 
@@ -476,7 +476,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
             Globals.oMainWindow.moCurrentMatter.MatterCode = _matterCode
         End If
 
-        Dim oContacts As New ProfessionalContactsDialog("")
+        Dim oContacts As New CaseAssociatesDialog("")
         oContacts.Owner = Window.GetWindow(Me)
         oContacts.ShowDialog()
 

@@ -74,6 +74,24 @@ Partial Public Class MaintainStrongRoomManageFileWindow
     End Sub
 
     ''' <summary>
+    ''' A client code that cannot be edited cannot be cleared either.
+    ''' </summary>
+    Private Sub txtClientCode_IsEnabledChanged(sender As Object, e As DependencyPropertyChangedEventArgs)
+        If Not txtClientCode.IsEnabled Then btnClearCode.Visibility = Windows.Visibility.Hidden
+    End Sub
+
+    ''' <summary>
+    ''' The item's fields key up here. The window does not accept with Enter (AcceptWithEnter is off), so
+    ''' Enter moves on to the next field.
+    ''' </summary>
+    Private Sub initJobHandlers(sender As Object, e As KeyEventArgs)
+        If e.Key <> Key.Enter Then Exit Sub
+        Dim oField As UIElement = TryCast(sender, UIElement)
+        If oField IsNot Nothing Then oField.MoveFocus(New TraversalRequest(FocusNavigationDirection.Next))
+        e.Handled = True
+    End Sub
+
+    ''' <summary>
     ''' A Nothing EditValue compares equal to an empty string in this Object comparison, so an unset
     ''' matter skips the whole block.
     ''' </summary>

@@ -36,9 +36,10 @@ Partial Public Class MaintainStrongRoomManageFileWindow
 
     ''' <summary>
     ''' Shared across every instance of this window, so diary rows for an unsaved item stay in
-    ''' memory after the dialog closes and are seen by the next one.
+    ''' memory after the dialog closes and are seen by the next one. It is the table that the item
+    ''' diary window (StrongRoomItemDiaryWindow) fills for an item not saved yet.
     ''' </summary>
-    Public Shared dtDiary As New DataTable
+    Public Shared dtDiary As DataTable = DiaryAttachmentWindow.dtDiary
 
 #End Region
 
@@ -209,7 +210,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
         ' mandatory field passed.
         If String.IsNullOrEmpty(lblError.Text) = True Then
             If Not txtItemCode.Text = String.Empty Then
-                Dim objDiaryInsert As New DiaryEntryDialog(_number, txtItemCode.Text)
+                Dim objDiaryInsert As New StrongRoomItemDiaryWindow(_number, txtItemCode.Text)
                 objDiaryInsert.Owner = Window.GetWindow(Me)
                 ' A zero _number means the item is not saved yet, so its diary lives in the shared
                 ' dtDiary rather than being reloaded from the database.
@@ -233,7 +234,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
             Else
                 Dim MessageButtons As New List(Of String)
                 MessageButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
-                ShowMessage(Window.GetWindow(Me), KeyhouseCOM.ResCode.GetResourceString("ItemCodeEmptyErrorMsg"), KeyhouseCOM.ResCode.GetResourceString("ItemCodeEmptyErrorHeader"), MessageIcons.IconType.Information, MessageButtons, Nothing, 1)
+                ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("ItemCodeEmptyErrorMsg"), ResCode.GetResourceString("ItemCodeEmptyErrorHeader"), MessageIcons.IconType.Information, MessageButtons, Nothing, 1)
                 tbManageFilesGeneral.IsSelected = True
                 txtItemCode.Focus()
             End If
@@ -268,7 +269,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
                 FetchDiaryDetails()
                 ' Unlike Insert, an empty item code here closes nothing and shows no message.
                 If Not txtItemCode.Text = "" Then
-                    Dim objDiaryChange As New DiaryEntryDialog(_number, txtItemCode.Text, _Date, _Details, _Complete, _RecordId)
+                    Dim objDiaryChange As New StrongRoomItemDiaryWindow(_number, txtItemCode.Text, _Date, _Details, _Complete, _RecordId)
                     objDiaryChange.Owner = Window.GetWindow(Me)
                     Dim IsDiaryChanged As Boolean
                     IsDiaryChanged = objDiaryChange.ShowDialog().GetValueOrDefault()
@@ -286,7 +287,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
             Else
                 Dim MessageButtons As New List(Of String)
                 MessageButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
-                ShowMessage(Window.GetWindow(Me), KeyhouseCOM.ResCode.GetResourceString("StrongRoomNoFileSelectedMsg"), KeyhouseCOM.ResCode.GetResourceString("StrongRoomNoFileSelectedHeader"), MessageIcons.IconType.Information, MessageButtons, Nothing, 1)
+                ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("StrongRoomNoFileSelectedMsg"), ResCode.GetResourceString("StrongRoomNoFileSelectedHeader"), MessageIcons.IconType.Information, MessageButtons, Nothing, 1)
 
             End If
         End If

@@ -50,7 +50,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
         End If
     End Sub
 
-    Private Sub MaintainStrongRoomManageFile_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles MaintainStrongRoomManageFileWin.Loaded
+    Private Sub MaintainStrongRoomManageFile_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         Dim moKHDS As DataSet = Nothing
         Try
             Dim oDBParameters(0) As OleDbParameter
@@ -102,7 +102,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
     End Sub
 
     Private Sub btnSelectContact_Click_1(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-        Dim frmSelect As New ContactSelectDialog(True)
+        Dim frmSelect As New ContactSelectionDialog(True)
 
         frmSelect.Owner = Window.GetWindow(Me)
         frmSelect.ShowDialog()
@@ -136,7 +136,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
         FetchDiaryDetails()
         ' Without an item code there is nothing to tie the entry to, so no dialog is shown.
         If Not txtItemCode.Text = "" Then
-            Dim ManageFile As New DiaryEntryDialog(_number, txtItemCode.Text, _Date, _Details, _Complete, _RecordId)
+            Dim ManageFile As New StrongRoomItemDiaryWindow(_number, txtItemCode.Text, _Date, _Details, _Complete, _RecordId)
             ManageFile.Owner = Window.GetWindow(Me)
             If ManageFile.ShowDialog Then
                 ' An item number of 0 means the item is not yet saved. Its diary lives only in the
@@ -163,6 +163,17 @@ Partial Public Class MaintainStrongRoomManageFileWindow
 
     Private Sub rbIsFileOpen_Checked(sender As Object, e As RoutedEventArgs) Handles rbIsFileOpen.Checked
         spCloseFileDetails.Visibility = Windows.Visibility.Collapsed
+    End Sub
+
+    Private Sub rbIsFileClose_UnChecked(sender As Object, e As RoutedEventArgs)
+        spCloseFileDetails.Visibility = Windows.Visibility.Collapsed
+    End Sub
+
+    ''' <summary>
+    ''' Keeps the selected diary row's date, details, completion and record id for Change.
+    ''' </summary>
+    Private Sub dxgDiary_SelectionChanged(sender As Object, e As DevExpress.Xpf.Grid.GridSelectionChangedEventArgs)
+        FetchDiaryDetails()
     End Sub
 
     Private Sub btnManageFileItemCancel_Click_1(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
@@ -304,7 +315,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
         End Try
     End Sub
 
-    Private Sub bAddLinkDocument_ItemClick(sender As Object, e As RoutedEventArgs) Handles bAddLinkDocument.Click
+    Private Sub bAddLinkDocument_ItemClick(sender As Object, e As RoutedEventArgs) Handles bAddLinkDocument.Click, bAddFolder.Click
         ' Same order as adding a document: create the diary action before linking, then rebind
         ' with the updated action ID.
         If _ActionID = 0 Then
@@ -476,6 +487,66 @@ Partial Public Class MaintainStrongRoomManageFileWindow
     ''' Every attachment action, paste included, is enabled only when a row is selected at mouse
     ''' down.
     ''' </summary>
+    ''' <summary>
+    ''' Files dragged from outside are offered as a copy, except in view mode.
+    ''' </summary>
+    Private Sub AttachmentGrid_DragEnter(sender As Object, e As DragEventArgs)
+        If _ViewMode <> "ViewMode" AndAlso e.Data.GetDataPresent(DataFormats.FileDrop) Then
+            e.Effects = DragDropEffects.Copy
+        Else
+            e.Effects = DragDropEffects.None
+        End If
+        e.Handled = True
+    End Sub
+
+    Private Sub AttachmentGrid_DragOver(sender As Object, e As DragEventArgs)
+        AttachmentGrid_DragEnter(sender, e)
+    End Sub
+
+    ''' <summary>
+    ''' Dropped files are attached to the item's diary action as Paste attaches them; an item without
+    ''' an action gets one first, as Add Document does.
+    ''' </summary>
+    Private Sub Attachmentcontrol_Drop(sender As Object, e As DragEventArgs)
+        If _ViewMode = "ViewMode" OrElse Not e.Data.GetDataPresent(DataFormats.FileDrop) Then Exit Sub
+        Try
+            If _ActionID = 0 Then
+                DiaryInsert()
+                UpdateActionID()
+            End If
+            If CACommon.DoPasteDocsToAction(e.Data, _ActionID, "", Window.GetWindow(Me)) Then
+                DiaryAttachmentgridbind(_ActionID)
+            End If
+        Catch ex As Exception
+            Call DorreRa.Application.LogHandledError(ex)
+        End Try
+    End Sub
+
+    Private Sub AttachmentGrid_MouseEnter(sender As Object, e As MouseEventArgs)
+        bpaste.ToolTip = CACommon.PasteTooltip()
+    End Sub
+
+    Private mAttachmentDragStart As Point?
+
+    Private Sub AttachmentView_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
+        mAttachmentDragStart = e.GetPosition(gvDiaryAttachment)
+    End Sub
+
+    ''' <summary>
+    ''' Dragging a selected attachment out of the grid drags its file, where the file exists.
+    ''' </summary>
+    Private Sub Diary_AttachmentMouseMove(sender As Object, e As MouseEventArgs)
+        If e.LeftButton <> MouseButtonState.Pressed OrElse Not mAttachmentDragStart.HasValue Then Exit Sub
+        Dim oMoved As Vector = e.GetPosition(gvDiaryAttachment) - mAttachmentDragStart.Value
+        If Math.Abs(oMoved.X) < SystemParameters.MinimumHorizontalDragDistance AndAlso Math.Abs(oMoved.Y) < SystemParameters.MinimumVerticalDragDistance Then Exit Sub
+        mAttachmentDragStart = Nothing
+        Dim oRow As DataRowView = TryCast(gvDiaryAttachment.SelectedItem, DataRowView)
+        If oRow Is Nothing Then Exit Sub
+        Dim sFilePath As String = oRow("FILEPATH").ToString.Trim
+        If Not NetworkSecurity.FileExists(sFilePath) Then Exit Sub
+        DragDrop.DoDragDrop(gvDiaryAttachment, New DataObject(DataFormats.FileDrop, New String() {sFilePath}), DragDropEffects.Copy)
+    End Sub
+
     Private Sub gvDiaryAttachment_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles gvDiaryAttachment.MouseDown
         If gvDiaryAttachment.SelectedItems.Count = 0 Then
             bcopy.IsEnabled = False

@@ -203,6 +203,11 @@ Partial Public Class RibbonBarHome
                     End If
                 End If
 
+            ' The strong room's items
+            Case "dpStrongroomFileAddNew", "dpStrongroomFileChange", "dpStrongroomFileView", "dpStrongroomFileDelete", "dpStrongroomHistory", "dpStrongroomDiary"
+                Dim oStrongRoom As StrongRoomFileManager = VisiblePage(Of StrongRoomFileManager)()
+                If oStrongRoom IsNot Nothing Then oStrongRoom.ProcessPage(msName)
+
             ' Professional associates and the associates' import and export
             Case "dpAddAssociate", "dpEditAssociate", "dpDeleteAssociate", "dpImportAssociate", "dpExportAssociate"
                 Dim oProfessionals As CaseAssociatesProfessionalPage = VisiblePage(Of CaseAssociatesProfessionalPage)()

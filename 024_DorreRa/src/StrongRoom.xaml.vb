@@ -15,6 +15,11 @@ Partial Public Class MaintainStrongRoomManageFileWindow
 
 #Region "Variables"
 
+    ''' <summary>
+    ''' The action type of the loaded item's diary action (the item row's ActionType).
+    ''' </summary>
+    Private _ActiontypeofStrongroom As Long
+
 #End Region
 
 #Region "Procedures"
