@@ -8,16 +8,6 @@ Imports KHPreviewControl
 Partial Public Class KnowYourClientTab
     Inherits System.Windows.Controls.UserControl
 
-    Friend WithEvents tbClientRecord As DevExpress.Xpf.Core.DXTabItem
-    Friend WithEvents gcActivityGrid As DevExpress.Xpf.Grid.GridControl
-    Friend WithEvents pvPreview As KHPreviewControl.PreviewControl
-    Friend WithEvents binsert As System.Windows.Controls.MenuItem
-    Friend WithEvents bChange As System.Windows.Controls.MenuItem
-    Friend WithEvents bDelete As System.Windows.Controls.MenuItem
-    Friend WithEvents tbActivity As DevExpress.Xpf.Core.DXTabItem
-    Friend WithEvents gcDiaryRecord As DevExpress.Xpf.Grid.GridControl
-    Friend WithEvents pvaPreview As KHPreviewControl.PreviewControl
-    Friend WithEvents gcOtherDetails As DevExpress.Xpf.Grid.GridControl
 
     ''' <summary>
     ''' Index of the attachment row being previewed; it is reset to 0 for each new row.

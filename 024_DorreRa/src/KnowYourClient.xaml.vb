@@ -39,13 +39,6 @@ Partial Public Class KnowYourClientTab
     Private gcDiaryRecordSelectedIndex As Integer = 0
 
 #Region "Controls"
-    Friend WithEvents gcCategories_Search As GridSearchBar
-    Friend WithEvents cmbStatus As DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents cmbClientType As DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents cmdIntroductionBy As DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents gcActivityGrid_Search As GridSearchBar
-    Friend WithEvents gcDiaryRecord_Search As GridSearchBar
-    Friend WithEvents dxgClientContact_Search As GridSearchBar
 #End Region
 
 #Region "Constructor"

@@ -207,6 +207,13 @@ Partial Public Class KnowYourClientTab
     End Sub
 
     ''' <summary>
+    ''' The ID code list has the focus as soon as the popup asks for the code.
+    ''' </summary>
+    Private Sub PopupIDCode_Opened(ByVal sender As Object, ByVal e As System.EventArgs)
+        lkIDCode.Focus()
+    End Sub
+
+    ''' <summary>
     ''' Saves the know-your-client fields for the current client. A missing combo value is sent as
     ''' "0", and a missing status as an empty string. Errors are logged and the user sees nothing.
     ''' </summary>

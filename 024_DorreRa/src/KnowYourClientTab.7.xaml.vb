@@ -527,7 +527,7 @@ Partial Public Class KnowYourClientTab
 
                 'Record a preview access in the document consult log.
                 If dtActivityTabPreviewAttachment.Rows(_ID).Item("TRACKREFERENCE") <> 0 Then _
-                    Models.DocumentListItem.LogAccess(dtActivityTabPreviewAttachment.Rows(_ID).Item("TRACKREFERENCE"), "Preview")
+                    DocumentListItem.LogAccess(dtActivityTabPreviewAttachment.Rows(_ID).Item("TRACKREFERENCE"), "Preview")
 
                 Me.pvaPreview.PreviewFile(
                     dtActivityTabPreviewAttachment.Rows(_ID).Item("DOCUMENT").ToString.Trim(),
@@ -581,7 +581,7 @@ Partial Public Class KnowYourClientTab
 
                 'Record a preview access in the document consult log.
                 If dtActivityTabPreviewAttachment.Rows(nPreviewRow).Item("TRACKREFERENCE") <> 0 Then _
-                    Models.DocumentListItem.LogAccess(dtActivityTabPreviewAttachment.Rows(nPreviewRow).Item("TRACKREFERENCE"), "Preview")
+                    DocumentListItem.LogAccess(dtActivityTabPreviewAttachment.Rows(nPreviewRow).Item("TRACKREFERENCE"), "Preview")
 
                 Me.pvaPreview.PreviewFile(
                     dtActivityTabPreviewAttachment.Rows(nPreviewRow).Item("DOCUMENT").ToString.Trim(),

@@ -12,18 +12,6 @@ Partial Public Class KnowYourClientTab
     Public _ActionType As String
 
     Public WithEvents oTasksAddActionResult As TaskAddActionResult
-    Friend WithEvents gcCategories As DevExpress.Xpf.Grid.GridControl
-    Friend WithEvents binsertCategory As System.Windows.Controls.MenuItem
-    Friend WithEvents bModifyCategory As System.Windows.Controls.MenuItem
-    Friend WithEvents bDeleteCategory As System.Windows.Controls.MenuItem
-    Friend WithEvents RowSCDD As System.Windows.Controls.RowDefinition
-    Friend WithEvents cmbType As DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents chkApprovedMoneyLaundering As System.Windows.Controls.CheckBox
-    Friend WithEvents dpApprovedDate As DatePicker
-    Friend WithEvents lblApprovedDateBY As System.Windows.Controls.TextBlock
-    Friend WithEvents bActivityGoTo As System.Windows.Controls.MenuItem
-    Friend WithEvents DynamicLayout As DevExpress.Xpf.LayoutControl.LayoutControl
-    Friend WithEvents dxgTaskView As DevExpress.Xpf.Grid.TableView
 
     Private Sub btnOk_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnOk.Click
         Try

@@ -123,7 +123,7 @@ Public Class MaintainOfficersEntry
             If deResigned.EditValue IsNot Nothing Then
                 ' Resigned must be strictly after Appointed, so a same-day pair is rejected. This
                 ' branch sets no error message.
-                If deAppointed.SelectedDate >= deResigned.SelectedDate Then
+                If deAppointed.EditValue >= deResigned.EditValue Then
                     Return "False"
                 End If
             End If

@@ -27,7 +27,7 @@ namespace DevExpress.Xpf.Core {
 		public object Item { get; }
 	}
 
-	public class DXTabControl : Selector {
+	public partial class DXTabControl : Selector {
 		public static readonly DependencyProperty SelectedTabIndexProperty = DP.TwoWay<DXTabControl, int>("SelectedTabIndex", -1,
 			(d, e) => ((DXTabControl)d).SelectedIndex = (int)e.NewValue);
 		public static readonly DependencyProperty ClosePageButtonShowModeProperty = DP.Reg<DXTabControl, ClosePageButtonShowMode>("ClosePageButtonShowMode");

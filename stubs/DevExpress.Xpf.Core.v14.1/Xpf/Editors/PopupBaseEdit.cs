@@ -9,7 +9,7 @@ namespace DevExpress.Xpf.Editors {
 		public bool IsTextEditable { get => (bool)GetValue(IsTextEditableProperty); set => SetValue(IsTextEditableProperty, value); }
 	}
 
-	public class PopupBaseEdit : ButtonEdit {
+	public partial class PopupBaseEdit : ButtonEdit {
 		public static readonly DependencyProperty IsPopupOpenProperty = DP.TwoWay<PopupBaseEdit, bool>("IsPopupOpen", false,
 			(d, e) => { if (!(bool)e.NewValue) ((PopupBaseEdit)d).OnPopupClosed(); });
 		public static readonly DependencyProperty ShowSizeGripProperty = DP.Reg<PopupBaseEdit, bool>("ShowSizeGrip", true);

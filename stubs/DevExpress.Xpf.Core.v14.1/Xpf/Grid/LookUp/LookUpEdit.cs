@@ -4,7 +4,7 @@ using DevExpress.Xpf.Editors;
 using DevExpress.Xpf.Editors.Settings;
 
 namespace DevExpress.Xpf.Grid.LookUp {
-	public class LookUpEdit : LookUpEditBase {
+	public partial class LookUpEdit : LookUpEditBase {
 		public static readonly DependencyProperty AutoPopulateColumnsProperty = DP.Reg<LookUpEdit, bool>("AutoPopulateColumns", true);
 		public static readonly DependencyProperty IsPopupAutoWidthProperty = DP.Reg<LookUpEdit, bool>("IsPopupAutoWidth", true);
 		public static readonly DependencyProperty ForceLoadPopupProperty = DP.Reg<LookUpEdit, bool>("ForceLoadPopup");
