@@ -134,7 +134,7 @@ Partial Public Class CaseDiaryPage
     ''' Reassigning this field moves the Handles-bound result handlers to the new object. The old
     ''' one then no longer raises into this page.
     ''' </summary>
-    Private WithEvents oTasksAddActionResult As TaskAddActionResult
+    Friend WithEvents oTasksAddActionResult As TaskAddActionResult
     Dim dtListofAttachments As DataTable
 
     ''' <summary>
@@ -145,60 +145,5 @@ Partial Public Class CaseDiaryPage
     Private WithEvents dtSetColumnChooserHeaders As DispatcherTimer
 
     Private disposedValue As Boolean ' To detect redundant calls
-
-    ''' <summary>
-    ''' Each warning banner is four fields: a Grid, its TextBlock, and an Ignore and an Ok button.
-    ''' Handles clauses refer to these exact field names, so renaming one requires the matching
-    ''' handler clause to change too.
-    ''' </summary>
-    Friend WithEvents spWIPNotificationMessage As System.Windows.Controls.Grid
-    Friend WithEvents lblWIPError As System.Windows.Controls.TextBlock
-    Friend WithEvents btnWIPIgnore As System.Windows.Controls.Button
-    Friend WithEvents btnWIPOk As System.Windows.Controls.Button
-    Friend WithEvents spDebtorsNotificationMessage As System.Windows.Controls.Grid
-    Friend WithEvents lblDebtorNotification As System.Windows.Controls.TextBlock
-    Friend WithEvents btnDebtorIgnore As System.Windows.Controls.Button
-    Friend WithEvents btnDebtorOk As System.Windows.Controls.Button
-    Friend WithEvents spStatuteNotificationMessage As System.Windows.Controls.Grid
-    Friend WithEvents lblStatuteNotification As System.Windows.Controls.TextBlock
-    Friend WithEvents btnStatuteIgnore As System.Windows.Controls.Button
-    Friend WithEvents btnStatuteOk As System.Windows.Controls.Button
-    Friend WithEvents spExpectedBillDateNotificationMessage As System.Windows.Controls.Grid
-    Friend WithEvents lblExpectedBillDateNotification As System.Windows.Controls.TextBlock
-    Friend WithEvents btnExpectedBillDateIgnore As System.Windows.Controls.Button
-    Friend WithEvents btnExpectedBillDateOk As System.Windows.Controls.Button
-    Friend WithEvents spLastActionNotificationMessage As System.Windows.Controls.Grid
-    Friend WithEvents lblLastActionNotification As System.Windows.Controls.TextBlock
-    Friend WithEvents btnLastActionIgnore As System.Windows.Controls.Button
-    Friend WithEvents btnLastActionOk As System.Windows.Controls.Button
-    Friend WithEvents spLockupValueNotificationMessage As System.Windows.Controls.Grid
-    Friend WithEvents lblLockupValueNotification As System.Windows.Controls.TextBlock
-    Friend WithEvents btnLockupValueIgnore As System.Windows.Controls.Button
-    Friend WithEvents btnLockupValueOk As System.Windows.Controls.Button
-    Friend WithEvents spIsAlarmCommentNotificationMessage As System.Windows.Controls.Grid
-    Friend WithEvents lblIsAlarmCommentNotification As System.Windows.Controls.TextBlock
-    Friend WithEvents gsPreviewSplitter As System.Windows.Controls.GridSplitter
-    Friend WithEvents gPreviewWPF As System.Windows.Controls.Grid
-    Friend WithEvents bdrPreview As System.Windows.Controls.Border
-    Friend WithEvents gPreview As System.Windows.Controls.Grid
-    Friend WithEvents gPreviewPin As System.Windows.Controls.Grid
-    Friend WithEvents iPreviewPinSet As System.Windows.Controls.Image
-    Friend WithEvents iPreviewUnPin As System.Windows.Controls.Image
-    Friend WithEvents pvPreview As KHPreviewControl.PreviewControl
-    Friend WithEvents gPreviewToggle As System.Windows.Controls.Grid
-    Friend WithEvents tbPreviewToggle As System.Windows.Controls.TextBlock
-    ''' <summary>
-    ''' PushToDate.SelectedDate is a Nullable(Of Date). It is Nothing until a date is picked, so
-    ''' reads must check HasValue before using Value.
-    ''' </summary>
-    Friend WithEvents PopupPushDate As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents PushToDate As DatePicker
-    Friend WithEvents lblActionCount As System.Windows.Controls.Label
-    Friend WithEvents btn_ok As System.Windows.Controls.Button
-    Friend WithEvents btn_cancel As System.Windows.Controls.Button
-    Friend WithEvents PopupIDCode As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents lkIDCode As DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents btnIDCode As System.Windows.Controls.Button
-    Friend WithEvents btnIDCodeCancel As System.Windows.Controls.Button
 
 End Class

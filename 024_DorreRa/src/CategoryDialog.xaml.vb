@@ -1,81 +1,80 @@
 Imports System.Data.OleDb
+Imports System.Windows
 
 ''' <summary>
-''' Adds (mode 0) or changes (mode 1) one category of a client: its category type and category
-''' (the client details and Know Your Client pages). DialogResult is True once it is saved.
+''' Adds a category to a client, or changes one (the know your client page's categories, the contacts page's
+''' categories). The category type comes from the "Category Type" list (CategoryTypeDialog maintains it); the
+''' record is saved with CONSaveCategory, a record id of 0 adding it. OK closes it with DialogResult True.
 ''' </summary>
-Partial Public Class CategoryDialog
-    Inherits Window
+Public Class CategoryDialog
+    Implements IDialog
 
     Private ReadOnly msClientCode As String
-    Private ReadOnly mnMode As Integer
     Private ReadOnly mnRecordId As Integer
-    Private mdtCategories As DataTable
 
-    Public Sub New(ByVal sClientCode As String, ByVal sClientName As String, ByVal nMode As Integer, ByVal sCode As String, ByVal sCategoryType As String, ByVal nRecordId As Integer)
+    Public Property Cancelled As Boolean = True Implements IDialog.Cancelled
+
+    ''' <param name="nMode">0 adds a category, 1 changes the one given by sCode, sCategoryType and nRecordId.</param>
+    Public Sub New(ByVal sClientCode As String, ByVal sClientName As String, ByVal nMode As Integer,
+                   ByVal sCode As String, ByVal sCategoryType As String, ByVal nRecordId As Integer)
         InitializeComponent()
         msClientCode = sClientCode
-        mnMode = nMode
-        mnRecordId = nRecordId
-        tbClient.Text = sClientName
-        LoadCategories()
-        If mnMode = 1 Then
-            lkCategoryType.EditValue = If(sCategoryType, "").Trim
-            lkCategory.EditValue = If(sCode, "").Trim
+        mnRecordId = If(nMode = 0, 0, nRecordId)
+        tbClient.Text = sClientCode & " - " & sClientName
+        Title = If(nMode = 0, "Add Client Category", "Change Client Category")
+        Try
+            Dim oParams As OleDbParameter() = {New OleDbParameter("@mastername", "Category Type"), New OleDbParameter("@retired", "")}
+            lkCategoryType.ItemsSource = DBCode.moKHD.FillDataTableWithoutTransaction(ResCode.GetSQLStatement("MaintainLoadMaster"), oParams)
+        Catch ex As Exception
+            Application.LogHandledError(ex)
+        End Try
+        If nMode <> 0 Then
+            lkCategoryType.EditValue = If(sCategoryType, String.Empty).Trim
+            txtCode.Text = If(sCode, String.Empty).Trim
         End If
+        dcLoad.DoLoaded(Me)
     End Sub
 
-    Private Sub LoadCategories()
-        mdtCategories = BindCategoryLists(lkCategoryType, lkCategory)
+    Public Sub AfterLoad() Implements IDialog.AfterLoad
     End Sub
 
     ''' <summary>
-    ''' CONFetchCategoryTypes: the category types (0: CTCode, CTDescription) and their categories (1:
-    ''' CTCode, CCode, CDescription), bound to the two lists; returns the categories.
+    ''' A category type and a code are needed; without them nothing is saved and the dialog stays open.
     ''' </summary>
-    Friend Shared Function BindCategoryLists(ByVal lkCategoryType As DevExpress.Xpf.Grid.LookUp.LookUpEdit, ByVal lkCategory As DevExpress.Xpf.Grid.LookUp.LookUpEdit) As DataTable
+    Public Sub HandleAccepted() Implements IDialog.HandleAccepted
+        If lkCategoryType.EditValue Is Nothing OrElse lkCategoryType.EditValue.ToString.Trim = "" Then Exit Sub
+        If txtCode.Text.Trim = "" Then Exit Sub
         Try
-            Dim ds As DataSet = DBCode.moKHD.FillDataSetFromStatementWithoutTransaction(ResCode.GetSQLStatement("CONFetchCategoryTypes"), True)
-            If ds Is Nothing OrElse ds.Tables.Count < 2 Then Return Nothing
-            lkCategoryType.ValueMember = "CTCode"
-            lkCategoryType.DisplayMember = "CTDescription"
-            lkCategoryType.ItemsSource = ds.Tables(0)
-            lkCategory.ValueMember = "CCode"
-            lkCategory.DisplayMember = "CDescription"
-            lkCategory.ItemsSource = ds.Tables(1).DefaultView
-            Return ds.Tables(1)
+            Dim oParams As OleDbParameter() = {New OleDbParameter("@RecordId", mnRecordId),
+                                               New OleDbParameter("@ClientCode", msClientCode),
+                                               New OleDbParameter("@CategoryType", lkCategoryType.EditValue.ToString.Trim),
+                                               New OleDbParameter("@Code", txtCode.Text.Trim)}
+            DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("CONSaveCategory"), oParams, True)
         Catch ex As Exception
             Application.LogHandledError(ex)
-            Return Nothing
-        End Try
-    End Function
-
-    ''' <summary>Only the categories of the chosen type are offered.</summary>
-    Friend Shared Sub FilterCategories(ByVal dtCategories As DataTable, ByVal oCategoryType As Object)
-        If dtCategories Is Nothing Then Exit Sub
-        dtCategories.DefaultView.RowFilter = If(oCategoryType Is Nothing, "", "CTCode = '" & oCategoryType.ToString.Replace("'", "''") & "'")
-    End Sub
-
-    Private Sub lkCategoryType_SelectedIndexChanged(ByVal sender As Object, ByVal e As RoutedEventArgs)
-        FilterCategories(mdtCategories, lkCategoryType.EditValue)
-    End Sub
-
-    Private Sub btnOk_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
-        If lkCategoryType.EditValue Is Nothing OrElse lkCategory.EditValue Is Nothing Then
-            lblError.Text = ResCode.GetResourceString("SelectCategory")
             Exit Sub
-        End If
-        Try
-            Dim oParams() As OleDbParameter = {New OleDbParameter("@RecordId", mnRecordId),
-                                                New OleDbParameter("@ClientCode", msClientCode),
-                                                New OleDbParameter("@CategoryType", lkCategoryType.EditValue.ToString.Trim),
-                                                New OleDbParameter("@Code", lkCategory.EditValue.ToString.Trim),
-                                                New OleDbParameter("@UserCode", CurrentUser.msCurrentHandler)}
-            DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement(If(mnMode = 1, "CONUpdateCategory", "CONInsertCategory")), oParams, True)
-            DialogResult = True
-        Catch ex As Exception
-            Application.LogHandledError(ex)
         End Try
+        Cancelled = False
+        DialogResult = True
+    End Sub
+
+    Public Sub HandleCancel() Implements IDialog.HandleCancel
+        Cancelled = True
+        DialogResult = False
+    End Sub
+
+    Public Sub KillMyTimers(bClearPreview As Boolean) Implements IDialog.KillMyTimers
+    End Sub
+
+    Public Sub SaveWindowState() Implements IDialog.SaveWindowState
+    End Sub
+
+    Private Sub btnOk_Click(sender As Object, e As RoutedEventArgs) Handles btnOk.Click
+        HandleAccepted()
+    End Sub
+
+    Private Sub btnCancel_Click(sender As Object, e As RoutedEventArgs) Handles btnCancel.Click
+        HandleCancel()
     End Sub
 
 End Class

@@ -17,6 +17,25 @@ Partial Public Class DiaryAttachmentWindow
     Private WithEvents m_oME As System.Windows.Window
     Public Property Cancelled As Boolean Implements IDialog.Cancelled
 
+    Public Sub HandleCancel() Implements IDialog.HandleCancel
+
+    End Sub
+
+    Public Sub HandleAccepted() Implements IDialog.HandleAccepted
+
+    End Sub
+
+    Private Sub AfterLoad() Implements IDialog.AfterLoad
+
+    End Sub
+
+    Public Sub KillMyTimers(bClearPreview As Boolean) Implements IDialog.KillMyTimers
+    End Sub
+
+    Public Sub SaveWindowState() Implements IDialog.SaveWindowState
+
+    End Sub
+
     Private _number As Integer
     Private _itemCode As String
     Private _IsEdit As Boolean = False
@@ -36,59 +55,6 @@ Partial Public Class DiaryAttachmentWindow
     Public Shared dtDiary As New DataTable
     Private mbLoading As Boolean = False
 
-    Friend WithEvents MaintainStrongRoomManageFile As DiaryAttachmentWindow
-    Friend WithEvents gMain As System.Windows.Controls.Grid
-    Friend WithEvents DialogHost As DialogControl
-    Friend WithEvents gBody As System.Windows.Controls.Grid
-    Friend WithEvents tbManageFiles As DevExpress.Xpf.Core.DXTabControl
-    Friend WithEvents spManageFilesGeneral As System.Windows.Controls.Grid
-    Friend WithEvents chkNeedsAttention As System.Windows.Controls.CheckBox
-    Friend WithEvents tgFileStatus As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents txtClientCode As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents btnClearCode As System.Windows.Controls.Image
-    Friend WithEvents btnSelectContact As System.Windows.Controls.Button
-    Friend WithEvents txtMatterCode As DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents btnMatterCodeClear As System.Windows.Controls.Button
-    Friend WithEvents txtClientName As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtMatterDescription As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents lkLocation As DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents lblBoxNo As System.Windows.Controls.Label
-    Friend WithEvents txtBoxNo As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtSearchCode As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents lblFeeEarner As System.Windows.Controls.Label
-    Friend WithEvents txtEntryDate As DatePicker
-    Friend WithEvents txtDestroyDate As DatePicker
-    Friend WithEvents rbIsFileOpen As System.Windows.Controls.RadioButton
-    Friend WithEvents spCloseFileDetails As System.Windows.Controls.Grid
-    Friend WithEvents txtDeedsAddress As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents tbDate As System.Windows.Controls.TextBlock
-    Friend WithEvents tbDueDate As System.Windows.Controls.TextBlock
-    Friend WithEvents txtDueDate As DatePicker
-    Friend WithEvents tbComment As System.Windows.Controls.TextBlock
-    Friend WithEvents txtDeedsComment As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents tbPropertyOwner As System.Windows.Controls.TextBlock
-    Friend WithEvents txtDeedsPropertyOwner As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents tbFromWhom As System.Windows.Controls.TextBlock
-    Friend WithEvents cmbFromWhomCode As DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents txtDeedsFromWhomName As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents tbToWhom As System.Windows.Controls.TextBlock
-    Friend WithEvents cmbToWhomCode As DevExpress.Xpf.Grid.LookUp.LookUpEdit
-    Friend WithEvents txtDeedsToWhomName As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents tbManageFilewills As DevExpress.Xpf.Core.DXTabItem
-    Friend WithEvents txtWillTestator As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtWillTestatorAddress As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtWillDate As DatePicker
-    Friend WithEvents txtWillEstate As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtDeceasedDate As DatePicker
-    Friend WithEvents txtWillExecutor1 As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtWillExecutorAddress1 As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtWillExecutor2 As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtWillExecutorAddress2 As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtWillExecutor3 As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtWillExecutorAddress3 As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtWillExecutor4 As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents txtWillExecutorAddress4 As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents tbManageFilesItemHistroy As DevExpress.Xpf.Core.DXTabItem
 
     ''' <summary>
     ''' Opens an existing item by its number. bReadOnly picks "ViewMode" or "EditMode". An

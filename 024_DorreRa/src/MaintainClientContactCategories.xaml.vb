@@ -39,12 +39,30 @@ Partial Public Class MaintainClientContactCategories
         Return CType(FindName("txtPrompt" & n), DevExpress.Xpf.Editors.TextEdit)
     End Function
 
+    ''' <summary>
+    ''' CONFetchCategoryTypes: the category types (0: CTCode, CTDescription) and their categories (1:
+    ''' CTCode, CCode, CDescription).
+    ''' </summary>
     Private Sub LoadCategories()
-        mdtCategories = CategoryDialog.BindCategoryLists(lkCategoryType, lkCategory)
+        Try
+            Dim ds As DataSet = DBCode.moKHD.FillDataSetFromStatementWithoutTransaction(ResCode.GetSQLStatement("CONFetchCategoryTypes"), True)
+            If ds Is Nothing OrElse ds.Tables.Count < 2 Then Exit Sub
+            lkCategoryType.ValueMember = "CTCode"
+            lkCategoryType.DisplayMember = "CTDescription"
+            lkCategoryType.ItemsSource = ds.Tables(0)
+            mdtCategories = ds.Tables(1)
+            lkCategory.ValueMember = "CCode"
+            lkCategory.DisplayMember = "CDescription"
+            lkCategory.ItemsSource = mdtCategories.DefaultView
+        Catch ex As Exception
+            Application.LogHandledError(ex)
+        End Try
     End Sub
 
+    ''' <summary>Only the categories of the chosen type are offered.</summary>
     Private Sub lkCategoryType_SelectedIndexChanged(ByVal sender As Object, ByVal e As RoutedEventArgs)
-        CategoryDialog.FilterCategories(mdtCategories, lkCategoryType.EditValue)
+        If mdtCategories Is Nothing Then Exit Sub
+        mdtCategories.DefaultView.RowFilter = If(lkCategoryType.EditValue Is Nothing, "", "CTCode = '" & lkCategoryType.EditValue.ToString.Replace("'", "''") & "'")
     End Sub
 
     Private Sub btnOk_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)

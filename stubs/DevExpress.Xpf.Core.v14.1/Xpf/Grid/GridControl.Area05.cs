@@ -34,10 +34,6 @@ namespace DevExpress.Xpf.Grid {
 		public ListSortDirection SortOrder { get; set; }
 	}
 
-	public partial class GridViewBase {
-		public static readonly System.Windows.DependencyProperty VisibleColumnsProperty = DP.Reg<GridViewBase, System.Collections.IList>("VisibleColumns");
-		public System.Collections.IList VisibleColumns { get => (System.Collections.IList)GetValue(VisibleColumnsProperty); set => SetValue(VisibleColumnsProperty, value); }
-	}
 
 	/// <summary>A row's visual element.</summary>
 	public class GridRow : System.Windows.Controls.ContentControl { }

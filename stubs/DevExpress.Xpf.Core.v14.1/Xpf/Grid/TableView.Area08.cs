@@ -25,6 +25,4 @@ namespace DevExpress.Xpf.Grid {
 		public IList<GridCellData> FixedNoneCellData { get; } = new List<GridCellData>();
 	}
 
-	public class EditGridCellData : GridCellData {
-	}
 }
