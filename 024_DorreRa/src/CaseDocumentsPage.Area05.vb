@@ -495,4 +495,23 @@ Partial Public Class CaseDocumentsPage
 
 #End Region
 
+#Region "Print"
+
+    ''' <summary>
+    ''' The selected documents sent to the printer (the ribbon's Print while this page shows, and the
+    ''' grid's Print menu item).
+    ''' </summary>
+    Public Sub printDocument() Handles cmPrint.Click
+        Dim oDocs As New List(Of NSDocItem)
+        For Each oItem As DocumentListItem In SelectedDocuments()
+            oDocs.Add(ToDocItem(oItem))
+        Next
+        If oDocs.Count = 0 Then Exit Sub
+        CheckDocumentProcessor()
+        moDocumentProcessor.Documents = oDocs
+        moDocumentProcessor.DocumentPrint()
+    End Sub
+
+#End Region
+
 End Class

@@ -42,7 +42,7 @@ Partial Public Class TimeWriteOffWindow
         ' Add any initialization after the InitializeComponent() call.
         LIWriteOffSave.Height = New GridLength(0)
         LIWriteOff.Height = New GridLength(0)
-        txtDate.SelectedDate = DateTime.Today
+        txtDate.DateTime = DateTime.Today
         TimeWriteoffClass.AddTimeWriteOffTable()
         txtMatterCode.Text = IIf(oMainWindow.moCurrentMatter.MatterCode Is Nothing, String.Empty, oMainWindow.moCurrentMatter.MatterCode)
     End Sub
@@ -106,9 +106,9 @@ Partial Public Class TimeWriteOffWindow
                 Dim dt As New DataTable
                 Dim oParams(1) As OleDb.OleDbParameter
                 oParams(0) = New OleDb.OleDbParameter("@Matter", txtMatterCode.Text.Trim)
-                ' If no date is selected, SelectedDate.Value throws. The date is sent as eight
+                ' If no date is selected, DateTime.Value throws. The date is sent as eight
                 ' digit yyyyMMdd text.
-                oParams(1) = New OleDb.OleDbParameter("@Date", txtDate.SelectedDate.Value.ToString("yyyyMMdd"))
+                oParams(1) = New OleDb.OleDbParameter("@Date", txtDate.DateTime.Value.ToString("yyyyMMdd"))
                 dt = moKHD.FillDataTableWithoutTransaction(GetSQLStatement("GetWriteOff"), oParams)
 
                 ' GetTimeWriteOff was set to Nothing above and is read below, so this call must
@@ -139,7 +139,7 @@ Partial Public Class TimeWriteOffWindow
                     Dim oParams(5) As OleDb.OleDbParameter
                     oParams(0) = New OleDb.OleDbParameter("@Matter", txtMatterCode.Text.Trim)
                     oParams(1) = New OleDb.OleDbParameter("@FEEEARN", Wip.Item("FeeEarn").ToString)
-                    oParams(2) = New OleDb.OleDbParameter("@DATE", txtDate.SelectedDate.Value.ToString("yyyyMMdd"))
+                    oParams(2) = New OleDb.OleDbParameter("@DATE", txtDate.DateTime.Value.ToString("yyyyMMdd"))
                     oParams(3) = New OleDb.OleDbParameter("@TIME", Wip.Item("WipMins").ToString)
                     oParams(4) = New OleDb.OleDbParameter("@CHARGE", Wip.Item("WipValue").ToString)
                     ' The row's Type value is what is sent as @IsChargeable.
