@@ -1,48 +1,16 @@
-Imports System.Windows
-
 ''' <summary>
 ''' The charge types (master Charge Type), opened from the Maintenance ribbon's Charge Types. A charge
 ''' type's tax head goes to the entry window in its retired argument.
 ''' </summary>
 Public Class ChargeTypeDialog
-    Implements IDialog
-
-    Private moTable As MasterCodeTable
-
-#Region "Dialog Support"
-    Public Property Cancelled As Boolean Implements IDialog.Cancelled
-
-    Public Sub HandleCancel() Implements IDialog.HandleCancel
-    End Sub
-
-    Public Sub HandleAccepted() Implements IDialog.HandleAccepted
-    End Sub
-
-    ''' <summary>
-    ''' The grid is first filled here, after the dialog has loaded.
-    ''' </summary>
-    Private Sub AfterLoad() Implements IDialog.AfterLoad
-        moTable.LoadGrid()
-    End Sub
-
-    Public Sub KillMyTimers(ByVal bClearPreview As Boolean) Implements IDialog.KillMyTimers
-    End Sub
-
-    Public Sub SaveWindowState() Implements IDialog.SaveWindowState
-    End Sub
-#End Region
 
     Public Sub New()
         InitializeComponent()
-        moTable = New MasterCodeTable(Me, "Charge Type", gvChargeTypes, AddressOf AddCode, AddressOf ChangeCode)
+        SetUp("Charge Type", gvChargeTypes)
     End Sub
 
-    Private Sub AddCode()
-        moTable.Edit(New MaintenanceEntryWindow("", "Charge Type", "", "", "", "", -1, 0, 0D, 0D), "")
-    End Sub
-
-    Private Sub ChangeCode()
-        moTable.Edit(New MaintenanceEntryWindow(moTable.Cell("Code"), "Charge Type", moTable.Cell("Description"), "", moTable.Cell("Tax Head"), "", -1, 0, 0D, 0D), moTable.Cell("Code"))
+    Protected Overrides Sub ChangeCode()
+        Edit(New MaintenanceEntryWindow(Cell("Code"), "Charge Type", Cell("Description"), "", Cell("Tax Head"), "", -1, 0, 0D, 0D), Cell("Code"))
     End Sub
 
 End Class

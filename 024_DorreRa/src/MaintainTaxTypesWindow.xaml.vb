@@ -1,47 +1,11 @@
-Imports System.Windows
-
 ''' <summary>
 ''' The PPS tax types (master TaxType), opened from the Maintenance ribbon's PPS Tax Types.
 ''' </summary>
 Public Class MaintainTaxTypesWindow
-    Implements IDialog
-
-    Private moTable As MasterCodeTable
-
-#Region "Dialog Support"
-    Public Property Cancelled As Boolean Implements IDialog.Cancelled
-
-    Public Sub HandleCancel() Implements IDialog.HandleCancel
-    End Sub
-
-    Public Sub HandleAccepted() Implements IDialog.HandleAccepted
-    End Sub
-
-    ''' <summary>
-    ''' The grid is first filled here, after the dialog has loaded.
-    ''' </summary>
-    Private Sub AfterLoad() Implements IDialog.AfterLoad
-        moTable.LoadGrid()
-    End Sub
-
-    Public Sub KillMyTimers(ByVal bClearPreview As Boolean) Implements IDialog.KillMyTimers
-    End Sub
-
-    Public Sub SaveWindowState() Implements IDialog.SaveWindowState
-    End Sub
-#End Region
 
     Public Sub New()
         InitializeComponent()
-        moTable = New MasterCodeTable(Me, "TaxType", gvTaxTypes, AddressOf AddCode, AddressOf ChangeCode)
-    End Sub
-
-    Private Sub AddCode()
-        moTable.Edit(New MaintenanceEntryWindow("", "TaxType", "", "", "", "", -1, 0, 0D, 0D), "")
-    End Sub
-
-    Private Sub ChangeCode()
-        moTable.Edit(New MaintenanceEntryWindow(moTable.Cell("Code"), "TaxType", moTable.Cell("Description"), "", "", "", -1, 0, 0D, 0D), moTable.Cell("Code"))
+        SetUp("TaxType", gvTaxTypes)
     End Sub
 
 End Class

@@ -1,48 +1,16 @@
-Imports System.Windows
-
 ''' <summary>
 ''' The undertaking statuses (master Undertaking), opened from the Maintenance ribbon's Undertaking
-''' Status. The entry window edits the status text and keeps the code as the key.
+''' Status. The entry window edits the status text (its ustatus argument) and keeps the code as the key.
 ''' </summary>
 Public Class MaintainUndertakingStatusWindow
-    Implements IDialog
-
-    Private moTable As MasterCodeTable
-
-#Region "Dialog Support"
-    Public Property Cancelled As Boolean Implements IDialog.Cancelled
-
-    Public Sub HandleCancel() Implements IDialog.HandleCancel
-    End Sub
-
-    Public Sub HandleAccepted() Implements IDialog.HandleAccepted
-    End Sub
-
-    ''' <summary>
-    ''' The grid is first filled here, after the dialog has loaded.
-    ''' </summary>
-    Private Sub AfterLoad() Implements IDialog.AfterLoad
-        moTable.LoadGrid()
-    End Sub
-
-    Public Sub KillMyTimers(ByVal bClearPreview As Boolean) Implements IDialog.KillMyTimers
-    End Sub
-
-    Public Sub SaveWindowState() Implements IDialog.SaveWindowState
-    End Sub
-#End Region
 
     Public Sub New()
         InitializeComponent()
-        moTable = New MasterCodeTable(Me, "Undertaking", gvUndertakingStatus, AddressOf AddCode, AddressOf ChangeCode)
+        SetUp("Undertaking", gvUndertakingStatus)
     End Sub
 
-    Private Sub AddCode()
-        moTable.Edit(New MaintenanceEntryWindow("", "Undertaking", "", "", "", "", -1, 0, 0D, 0D), "")
-    End Sub
-
-    Private Sub ChangeCode()
-        moTable.Edit(New MaintenanceEntryWindow(moTable.Cell("Code"), "Undertaking", moTable.Cell("Description"), moTable.Cell("Description"), moTable.Cell("Retired"), "", -1, 0, 0D, 0D), moTable.Cell("Code"))
+    Protected Overrides Sub ChangeCode()
+        Edit(New MaintenanceEntryWindow(Cell("Code"), "Undertaking", Cell("Description"), Cell("Description"), Cell("Retired"), "", -1, 0, 0D, 0D), Cell("Code"))
     End Sub
 
 End Class

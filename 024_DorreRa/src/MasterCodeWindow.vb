@@ -8,59 +8,78 @@ Imports DevExpress.Xpf.Grid
 Imports KHSkins
 
 ''' <summary>
-''' The grid of one master code table, shared by the code-table windows that the Maintenance ribbon
-''' opens (DepartmentsDialog, MaintainWorkTypesWindow, FeeEarnerDialog, ...). The rows come from
-''' MaintainLoadMaster and are deleted through MaintainDeleteMaster, both by master name, as in the
-''' other code-table windows. The window's own named elements are joined here: btn_insert,
-''' btn_change, btn_delete, the grid menu's gvAddMenu, gvChangeMenu and gvDeleteMenu, a double click
-''' on a row, chk_retired (show retired codes) and Escape; a window leaves out those it lacks.
+''' The base of the code-table windows that the Maintenance ribbon opens (DepartmentsDialog,
+''' MaintainWorkTypesWindow, FeeEarnerDialog, ...): the grid of one master code table. The rows come
+''' from MaintainLoadMaster and are deleted through MaintainDeleteMaster, both by master name, and a
+''' code is added and changed in the maintenance entry window, as in the other code-table windows.
+''' The window's own named elements are joined here: btn_insert, btn_change, btn_delete, the grid
+''' menu's gvAddMenu, gvChangeMenu and gvDeleteMenu, a double click on a row (with a change button),
+''' chk_retired (show retired codes) and Escape; a window leaves out those it lacks.
 ''' </summary>
-Public Class MasterCodeTable
+Public Class MasterCodeWindow
+    Inherits Window
+    Implements IDialog
 
-    Private ReadOnly moWindow As Window
-    Private ReadOnly msMasterName As String
-    Private ReadOnly moGrid As GridControl
-    Private ReadOnly msCodeField As String
-    Private ReadOnly mfnAdd As Action
-    Private ReadOnly mfnChange As Action
-    Private ReadOnly moRetired As CheckEdit
+    Private msMasterName As String
+    Private moGrid As GridControl
+    Private msCodeField As String
+    Private moRetired As CheckEdit
+
+#Region "Dialog Support"
+    Public Property Cancelled As Boolean Implements IDialog.Cancelled
+
+    Public Sub HandleCancel() Implements IDialog.HandleCancel
+    End Sub
+
+    Public Sub HandleAccepted() Implements IDialog.HandleAccepted
+    End Sub
 
     ''' <summary>
-    ''' fnAdd and fnChange open the window's entry dialog (see Edit); fnChange is only called when a
-    ''' row is focused. sCodeField is the column that holds the code.
+    ''' The grid is first filled here, after the dialog has loaded.
     ''' </summary>
-    Public Sub New(ByVal oWindow As Window, ByVal sMasterName As String, ByVal oGrid As GridControl, ByVal fnAdd As Action, ByVal fnChange As Action, Optional ByVal sCodeField As String = "Code")
-        moWindow = oWindow
+    Private Sub AfterLoad() Implements IDialog.AfterLoad
+        LoadGrid()
+    End Sub
+
+    Public Sub KillMyTimers(ByVal bClearPreview As Boolean) Implements IDialog.KillMyTimers
+    End Sub
+
+    Public Sub SaveWindowState() Implements IDialog.SaveWindowState
+    End Sub
+#End Region
+
+    ''' <summary>
+    ''' Called by the window after InitializeComponent: its master name, its grid and the column that
+    ''' holds the code.
+    ''' </summary>
+    Protected Sub SetUp(ByVal sMasterName As String, ByVal oGrid As GridControl, Optional ByVal sCodeField As String = "Code")
         msMasterName = sMasterName
         moGrid = oGrid
         msCodeField = sCodeField
-        mfnAdd = fnAdd
-        mfnChange = fnChange
 
-        Dim oButton As Button = TryCast(moWindow.FindName("btn_insert"), Button)
-        If oButton IsNot Nothing Then AddHandler oButton.Click, Sub() DoAdd()
-        oButton = TryCast(moWindow.FindName("btn_change"), Button)
-        If oButton IsNot Nothing Then AddHandler oButton.Click, Sub() DoChange()
-        oButton = TryCast(moWindow.FindName("btn_delete"), Button)
+        Dim oButton As Button = TryCast(FindName("btn_insert"), Button)
+        If oButton IsNot Nothing Then AddHandler oButton.Click, Sub() AddCode()
+        oButton = TryCast(FindName("btn_change"), Button)
+        If oButton IsNot Nothing Then
+            AddHandler oButton.Click, Sub() DoChange()
+            Dim oView As TableView = TryCast(moGrid.View, TableView)
+            If oView IsNot Nothing Then AddHandler oView.RowDoubleClick, AddressOf View_RowDoubleClick
+        End If
+        oButton = TryCast(FindName("btn_delete"), Button)
         If oButton IsNot Nothing Then AddHandler oButton.Click, Sub() Delete()
 
-        Dim oItem As BarButtonItem = TryCast(moWindow.FindName("gvAddMenu"), BarButtonItem)
-        If oItem IsNot Nothing Then AddHandler oItem.ItemClick, Sub() DoAdd()
-        oItem = TryCast(moWindow.FindName("gvChangeMenu"), BarButtonItem)
+        Dim oItem As BarButtonItem = TryCast(FindName("gvAddMenu"), BarButtonItem)
+        If oItem IsNot Nothing Then AddHandler oItem.ItemClick, Sub() AddCode()
+        oItem = TryCast(FindName("gvChangeMenu"), BarButtonItem)
         If oItem IsNot Nothing Then AddHandler oItem.ItemClick, Sub() DoChange()
-        oItem = TryCast(moWindow.FindName("gvDeleteMenu"), BarButtonItem)
+        oItem = TryCast(FindName("gvDeleteMenu"), BarButtonItem)
         If oItem IsNot Nothing Then AddHandler oItem.ItemClick, Sub() Delete()
 
-        Dim oView As TableView = TryCast(moGrid.View, TableView)
-        If oView IsNot Nothing Then AddHandler oView.RowDoubleClick, AddressOf View_RowDoubleClick
-
-        moRetired = TryCast(moWindow.FindName("chk_retired"), CheckEdit)
+        moRetired = TryCast(FindName("chk_retired"), CheckEdit)
         If moRetired IsNot Nothing Then
             AddHandler moRetired.Checked, Sub() LoadGrid()
             AddHandler moRetired.Unchecked, Sub() LoadGrid()
         End If
-
-        AddHandler moWindow.KeyDown, AddressOf Window_KeyDown
     End Sub
 
     ''' <summary>
@@ -80,20 +99,32 @@ Public Class MasterCodeTable
     End Sub
 
     ''' <summary>The focused row's value in the column, trimmed; empty when there is none.</summary>
-    Public Function Cell(ByVal sField As String) As String
+    Protected Function Cell(ByVal sField As String) As String
         If moGrid.VisibleRowCount = 0 Then Return ""
         Dim oValue As Object = moGrid.GetFocusedRowCellValue(sField)
         If oValue Is Nothing OrElse IsDBNull(oValue) Then Return ""
         Return oValue.ToString.Trim
     End Function
 
+    ''' <summary>A new code of the table, in the maintenance entry window.</summary>
+    Protected Overridable Sub AddCode()
+        Edit(New MaintenanceEntryWindow("", msMasterName, "", "", "", "", -1, 0, 0D, 0D), "")
+    End Sub
+
+    ''' <summary>
+    ''' The focused code in the maintenance entry window, with its description and retired flag.
+    ''' </summary>
+    Protected Overridable Sub ChangeCode()
+        Edit(New MaintenanceEntryWindow(Cell(msCodeField), msMasterName, Cell("Description"), "", Cell("Retired"), "", -1, 0, 0D, 0D), Cell(msCodeField))
+    End Sub
+
     ''' <summary>
     ''' Shows the entry dialog over the window. When it returns True the grid is reloaded and the
     ''' saved code selected: sCode when changing, else the code the entry window saved last.
     ''' </summary>
-    Public Sub Edit(ByVal oEntry As Window, ByVal sCode As String)
+    Protected Sub Edit(ByVal oEntry As Window, ByVal sCode As String)
         Try
-            oEntry.Owner = moWindow
+            oEntry.Owner = Me
             If oEntry.ShowDialog = True Then
                 LoadGrid()
                 SelectCode(If(sCode = "", MaintenanceEntryWindow.Category_Code, sCode))
@@ -103,24 +134,21 @@ Public Class MasterCodeTable
         End Try
     End Sub
 
-    Private Sub DoAdd()
-        If mfnAdd IsNot Nothing Then mfnAdd()
-    End Sub
-
+    ''' <summary>A change needs a focused code.</summary>
     Private Sub DoChange()
-        If mfnChange IsNot Nothing AndAlso Cell(msCodeField) <> "" Then mfnChange()
+        If Cell(msCodeField) <> "" Then ChangeCode()
     End Sub
 
     ''' <summary>
     ''' After a Yes to the question, deletes the focused code and takes its row out of the grid.
     ''' </summary>
-    Public Sub Delete()
+    Private Sub Delete()
         Try
             If Cell(msCodeField) = "" Then Exit Sub
             Dim aButtons As New List(Of String)
             aButtons.Add(KHSkin.GetResourceString("YesButton"))
             aButtons.Add(KHSkin.GetResourceString("NoButton"))
-            If Globals.ShowMessage(moWindow, ResCode.GetResourceString("AboutToDelete"), ResCode.GetResourceString("AboutToDeleteHeader"), MessageDialog.IconType.Question, aButtons, Nothing, 2) <> 1 Then Exit Sub
+            If Globals.ShowMessage(Me, ResCode.GetResourceString("AboutToDelete"), ResCode.GetResourceString("AboutToDeleteHeader"), MessageDialog.IconType.Question, aButtons, Nothing, 2) <> 1 Then Exit Sub
             Dim oParams() As OleDbParameter = {New OleDbParameter("@mastername", msMasterName),
                                                New OleDbParameter("@code", Cell(msCodeField))}
             DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("MaintainDeleteMaster"), oParams, True)
@@ -133,7 +161,7 @@ Public Class MasterCodeTable
     End Sub
 
     ''' <summary>Selects and focuses the row whose code is sCode, when there is one.</summary>
-    Public Sub SelectCode(ByVal sCode As String)
+    Protected Sub SelectCode(ByVal sCode As String)
         If moGrid.ItemsSource Is Nothing OrElse String.IsNullOrEmpty(sCode) Then Exit Sub
         For nRow As Integer = 0 To moGrid.VisibleRowCount - 1
             If Convert.ToString(moGrid.GetCellValue(nRow, msCodeField)).Trim = sCode.Trim Then
@@ -155,8 +183,8 @@ Public Class MasterCodeTable
         DoChange()
     End Sub
 
-    Private Sub Window_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs)
-        If e.Key = Key.Escape Then moWindow.Close()
+    Private Sub MasterCodeWindow_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs) Handles Me.KeyDown
+        If e.Key = Key.Escape Then Close()
     End Sub
 
 End Class
