@@ -32,6 +32,12 @@ Public Class DialogControl
     ''' <summary>Declared for the dialogs whose preview can be docked out; this header never raises it.</summary>
     Public Event SetPreviewHandler()
 
+    ''' <summary>
+    ''' Raised for each dialog once it has loaded and run its AfterLoad: the program applies its handlers'
+    ''' control access there, as its own dialog header does.
+    ''' </summary>
+    Public Shared Event DialogLoaded(ByVal oDialog As Window)
+
     Public ReadOnly FormHeaderCaption As New TextBlock With {.VerticalAlignment = VerticalAlignment.Center, .Margin = New Thickness(6, 2, 6, 2), .FontWeight = FontWeights.Bold}
     Private WithEvents gHeader As New DockPanel With {.Background = Brushes.Transparent}
     Private WithEvents MinButton As Button = HeaderButton("_", "Minimise")
@@ -127,6 +133,7 @@ Public Class DialogControl
         End If
         UpdateButtons()
         If m_oMEObj IsNot Nothing Then m_oMEObj.AfterLoad()
+        RaiseEvent DialogLoaded(oME)
     End Sub
 
     ''' <summary>Lets the next DoLoaded set the window up again, as after a change of CanMaximize.</summary>
