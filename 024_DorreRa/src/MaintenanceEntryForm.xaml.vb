@@ -1296,6 +1296,9 @@ Public Class MaintenanceEntryWindow
                 Case "Client Group"
                     ooparam = {New OleDbParameter("@mastertype", "Client Group"), New OleDbParameter("@code", TryCast(Me.FindName("txt_code"), TextEdit).Text), New OleDbParameter("@description", TryCast(Me.FindName("txt_desc"), TextEdit).Text), New OleDbParameter("@retired", ""), New OleDbParameter("@childcare", ""), New OleDbParameter("@RGBColour", "")}
                     moKHD.ExecuteNonQuery(GetSQLStatement("MaintainInsertMaster"), ooparam, True)
+                Case "Contact Category"
+                    ooparam = {New OleDbParameter("@mastertype", "Contact Category"), New OleDbParameter("@code", TryCast(Me.FindName("txt_code"), TextEdit).Text), New OleDbParameter("@description", TryCast(Me.FindName("txt_desc"), TextEdit).Text), New OleDbParameter("@retired", ""), New OleDbParameter("@childcare", ""), New OleDbParameter("@RGBColour", "")}
+                    moKHD.ExecuteNonQuery(GetSQLStatement("MaintainInsertMaster"), ooparam, True)
                 Case "HandlerChargeGroup"
                     ' HandlerChargeGroup passes five extra parameters after the common six.
                     ' Because OleDb binds by position, the order must match MaintainInsertMaster
