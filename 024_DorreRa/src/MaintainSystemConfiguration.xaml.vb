@@ -40,21 +40,6 @@ Partial Public Class SystemConfigurationDialog
     Friend WithEvents tbAutoLogoffTime As System.Windows.Controls.TextBox
     Friend WithEvents lkStrongRoomAdmin As DevExpress.Xpf.Grid.LookUp.LookUpEdit
     Friend WithEvents ResetPath As System.Windows.Controls.Button
-    ''' <summary>
-    ''' The grid and its TableView are separate objects. Focus, selection and editing state are
-    ''' kept on the view, while the grid holds the rows.
-    ''' </summary>
-    Friend WithEvents gOutlookFields As DevExpress.Xpf.Grid.GridControl
-    Friend WithEvents colOutlookName As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colTable As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents colColumn As DevExpress.Xpf.Grid.GridColumn
-    Friend WithEvents gOutlookFieldsView As DevExpress.Xpf.Grid.TableView
-    ''' <summary>
-    ''' These menu items raise Click like buttons, and their handlers attach through Handles on
-    ''' these WithEvents fields.
-    ''' </summary>
-    Friend WithEvents cmAddOutlookField As System.Windows.Controls.MenuItem
-    Friend WithEvents cmDeleteOutlookField As System.Windows.Controls.MenuItem
     Friend WithEvents tbFirmDomainAddress As System.Windows.Controls.TextBox
     Friend WithEvents tbRevenue As DevExpress.Xpf.Core.DXTabItem
     Friend WithEvents btnDefaultClientSelect As System.Windows.Controls.Button
@@ -86,6 +71,7 @@ Partial Public Class SystemConfigurationDialog
             FetchSystemConfigurationFromDB()
             LoadEFTDetails()
             LoadLabels()
+            LoadOutlookFields()
             ShowHidePaymentReceiptBank()
         Catch ex As Exception
             Application.LogHandledError(ex)

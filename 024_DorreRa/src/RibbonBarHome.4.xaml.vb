@@ -151,9 +151,16 @@ Partial Public Class RibbonBarHome
                 If oDayBook IsNot Nothing Then oDayBook.PostDaybook(MyDayBookPage.UpdateRestrictions.SelectedOnly)
 
             ' Ledgers, bills and cheques
-            Case "dpACLedger_AddComment"
+            Case "dpACLedger_AddComment", "dpCreateFNL"
                 Dim oLedger As ACLedgerPage = VisiblePage(Of ACLedgerPage)()
-                If oLedger IsNot Nothing Then oLedger.AddComment()
+                Dim oLedgerSAM4 As ACLedgerPageSAM4 = VisiblePage(Of ACLedgerPageSAM4)()
+                If msName = "dpCreateFNL" Then
+                    If oLedger IsNot Nothing Then oLedger.CreateFNL()
+                    If oLedgerSAM4 IsNot Nothing Then oLedgerSAM4.CreateFNL()
+                Else
+                    If oLedger IsNot Nothing Then oLedger.AddComment()
+                    If oLedgerSAM4 IsNot Nothing Then oLedgerSAM4.AddComment()
+                End If
             Case "dpAddBill", "dpEditBill", "dpDeleteBill"
                 Dim oBills As MyBillsPage = VisiblePage(Of MyBillsPage)()
                 Dim oBillsSAM4 As MyBillsPageSAM4 = VisiblePage(Of MyBillsPageSAM4)()
