@@ -1016,11 +1016,15 @@ Public Class CenterPage
         If ctr IsNot Nothing Then
             ctr.Visibility = Visibility.Visible
             ' Any nWhat other than 1 clears the fee earner lookup before ReloadPage, including 0
-            ' and negative values. mbLoading is True while the value changes, and it is set back
-            ' before the reload.
+            ' and negative values; 1 (my matters) sets it back to the current handler. mbLoading is
+            ' True while the value changes, and it is set back before the reload.
             If nWhat <> 1 Then
                 ctr.mbLoading = True
                 ctr.lkFeeEarner.EditValue = Nothing
+                ctr.mbLoading = False
+            Else
+                ctr.mbLoading = True
+                ctr.lkFeeEarner.EditValue = CurrentUser.msCurrentHandler
                 ctr.mbLoading = False
             End If
             ctr.ReloadPage()

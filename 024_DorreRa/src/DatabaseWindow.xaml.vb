@@ -146,6 +146,11 @@ Partial Public Class DatabaseWindow
             ShowLogonMessage("LogonProblems", "LogonProblemsHeader", MessageDialog.IconType.Exclamation)
             Exit Sub
         End If
+        ' "Link to Windows login": this Windows user logs on as the handler from now on
+        ' (GetHandlerFromWindowsLogon reads the link).
+        If MainCenterForm.khLogonPage.chkLogonLinkToWindowsLogin.IsChecked = True Then
+            DBCode.ExecuteNonQueryStayConnected("SetHandlerWindowsLogon", sHandler, DBCode.moKHD.CurrentLogon)
+        End If
         LogonAs(sHandler, oLogon)
     End Sub
 
@@ -273,6 +278,42 @@ Partial Public Class DatabaseWindow
         moRMAlarmHandler = New RMAlarmHandler
         CheckActivityMonitor()
     End Sub
+
+#End Region
+
+#Region "Quick search"
+
+    ''' <summary>
+    ''' The header's quick search: Enter sends the text to the search bar of the centre page showing,
+    ''' which searches at once (IsQuickSearch) also where searches wait for Enter; on the matter
+    ''' lists it searches them.
+    ''' </summary>
+    Private Sub SearchText_KeyDown(sender As Object, e As KeyEventArgs) Handles SearchText.KeyDown
+        If e.Key <> Key.Enter Then Exit Sub
+        e.Handled = True
+        For Each oPage As UIElement In MainCenterForm.gCenterPage.Children
+            If Not oPage.IsVisible Then Continue For
+            Dim oBar As GridSearchBar = FindSearchBar(oPage)
+            If oBar IsNot Nothing Then
+                IsQuickSearch = True
+                oBar.ForceSearch(SearchText.Text)
+            ElseIf TypeOf oPage Is CaseSearchPage Then
+                CType(oPage, CaseSearchPage).txtSearch.Text = SearchText.Text
+                CType(oPage, CaseSearchPage).ReloadPage()
+            End If
+        Next
+    End Sub
+
+    ''' <summary>The first visible search bar in oElement's logical tree; Nothing where there is none.</summary>
+    Private Shared Function FindSearchBar(ByVal oElement As Object) As GridSearchBar
+        If TypeOf oElement Is GridSearchBar AndAlso CType(oElement, GridSearchBar).IsVisible Then Return CType(oElement, GridSearchBar)
+        If Not TypeOf oElement Is DependencyObject Then Return Nothing
+        For Each oChild As Object In LogicalTreeHelper.GetChildren(CType(oElement, DependencyObject))
+            Dim oBar As GridSearchBar = FindSearchBar(oChild)
+            If oBar IsNot Nothing Then Return oBar
+        Next
+        Return Nothing
+    End Function
 
 #End Region
 
