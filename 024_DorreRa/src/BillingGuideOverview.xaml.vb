@@ -561,14 +561,14 @@ Partial Public Class BillingGuideWindow
         ' Report parameters are a flat "name;value;name;value" string. For draft 123 this starts
         ' "BillingNo;123;ToDate;" followed by the write-down date converted to text. Each report
         ' expects its own parameter names, hence ToDate, Todate and mToDate below.
-        CommonMethods.RunReport(mWindow, "Actual Billing Guide Report", "BillingNo;" & m_oBill.DraftNo.ToString & ";" & "ToDate;" & m_oBill.WriteDown, True, True)
+        RunReport(mWindow, "Actual Billing Guide Report", "BillingNo;" & m_oBill.DraftNo.ToString & ";" & "ToDate;" & m_oBill.WriteDown, True, True)
     End Sub
 
     Private Sub gBillingGuideByFE_MouseLeftButtonUp() Handles gBillingGuideByFE.MouseLeftButtonUp
         poPrintBillingGuide.IsOpen = False
         BusyOrNot.SetBusy()
         Dim mWindow As Window = Window.GetWindow(Me)
-        CommonMethods.RunReport(mWindow, "Actual Billing Guide By Fee Earner", "BillingNo;" & m_oBill.DraftNo.ToString & ";" & "ToDate;" & m_oBill.WriteDown, True, True)
+        RunReport(mWindow, "Actual Billing Guide By Fee Earner", "BillingNo;" & m_oBill.DraftNo.ToString & ";" & "ToDate;" & m_oBill.WriteDown, True, True)
     End Sub
 
     Private Sub gCompFeesBillingGuide_MouseLeftButtonUp() Handles gCompFeesBillingGuide.MouseLeftButtonUp
@@ -576,14 +576,14 @@ Partial Public Class BillingGuideWindow
         BusyOrNot.SetBusy()
         Dim mWindow As Window = Window.GetWindow(Me)
         ' This report takes BillingGuideNo rather than BillingNo.
-        CommonMethods.RunReport(mWindow, "Fees Billing Guide Report", "BillingGuideNo;" & m_oBill.DraftNo.ToString & ";" & "Todate;" & m_oBill.WriteDown, True, True)
+        RunReport(mWindow, "Fees Billing Guide Report", "BillingGuideNo;" & m_oBill.DraftNo.ToString & ";" & "Todate;" & m_oBill.WriteDown, True, True)
     End Sub
 
     Private Sub gCompOutlayBillingGuide_MouseLeftButtonUp() Handles gCompOutlayBillingGuide.MouseLeftButtonUp
         poPrintCompBillingGuide.IsOpen = False
         BusyOrNot.SetBusy()
         Dim mWindow As Window = Window.GetWindow(Me)
-        CommonMethods.RunReport(mWindow, "Outlay Billing Guide", "BillingNo;" & m_oBill.DraftNo.ToString & ";" & "mToDate;" & m_oBill.WriteDown, True, True)
+        RunReport(mWindow, "Outlay Billing Guide", "BillingNo;" & m_oBill.DraftNo.ToString & ";" & "mToDate;" & m_oBill.WriteDown, True, True)
     End Sub
 
     ''' <summary>
