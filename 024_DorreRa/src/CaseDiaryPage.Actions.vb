@@ -862,7 +862,7 @@ Partial Public Class CaseDiaryPage
 
     ''' <summary>
     ''' Writes a diary action of the open matter, dated now for the current handler
-    ''' (CCModifyDiaryDetails); nActionID 0 adds one. Returns the action's id.
+    ''' (CCModifyDiaryDetails); nActionID 0 adds one (CCInsertDiaryDetails). Returns the action's id.
     ''' </summary>
     Private Function SaveDiaryEntry(ByVal nActionID As Integer, ByVal sActionType As String, ByVal nStatus As Integer, ByVal sSubject As String) As Integer
         Dim dateLocal As Date = Globals.GetUTCTime(Date.ParseExact(DateTime.Now.ToString("yyyyMMdd HH:mm"), "yyyyMMdd HH:mm", System.Globalization.CultureInfo.InvariantCulture))
@@ -916,7 +916,7 @@ Partial Public Class CaseDiaryPage
             New OleDbParameter("@Flag", 0),
             New OleDbParameter("@KYC", "N"),
             nResult}
-        DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("CCModifyDiaryDetails"), aParam, True)
+        DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement(If(nActionID = 0, "CCInsertDiaryDetails", "CCModifyDiaryDetails")), aParam, True)
         Dim nNewActionID As Integer = 0
         Integer.TryParse(Convert.ToString(nResult.Value), nNewActionID)
         Return If(nActionID <> 0, nActionID, nNewActionID)

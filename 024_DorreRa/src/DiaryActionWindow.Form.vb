@@ -6,7 +6,7 @@ Imports KHSkins
 
 ''' <summary>
 ''' The action window's own loading and saving: the lookups and the stored action (CCFetchAllDiary)
-''' or a new action's defaults, the checks before a save, the save itself (CCModifyDiaryDetails)
+''' or a new action's defaults, the checks before a save, the save itself (CCInsertDiaryDetails/CCModifyDiaryDetails)
 ''' and what the caller is told afterwards, the matter and action code pickers, the action's
 ''' attachments and delegations, and the commands of the ribbon that act on them.
 ''' </summary>
@@ -352,8 +352,8 @@ Partial Public Class DiaryActionWindow
     Private mbSaved As Boolean = False
 
     ''' <summary>
-    ''' Writes the entry (CCModifyDiaryDetails); a new one takes the id returned and its owner's
-    ''' delegation. The diary that opened the window, and any page showing the action, are told.
+    ''' Writes the entry (CCModifyDiaryDetails); a new one is inserted (CCInsertDiaryDetails) and takes the
+    ''' id returned and its owner's delegation. The opener and any page showing the action are told its id.
     ''' </summary>
     Private Sub SaveDiary()
         Try
@@ -413,7 +413,7 @@ Partial Public Class DiaryActionWindow
                 New OleDbParameter("@Flag", If(lkFlag.EditValue, 0)),
                 New OleDbParameter("@KYC", If(PKYC.IsChecked, "Y", "N")),
                 oResult}
-            DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("CCModifyDiaryDetails"), oParams, True)
+            DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement(If(actionid = 0, "CCInsertDiaryDetails", "CCModifyDiaryDetails")), oParams, True)
 
             If actionid = 0 Then
                 Integer.TryParse(Convert.ToString(oResult.Value), actionid)
@@ -429,6 +429,7 @@ Partial Public Class DiaryActionWindow
             RaiseEvent ReloadAction(actionid)
             If oTasksAddActionData IsNot Nothing AndAlso oTasksAddActionData.oTaskAddActionResult IsNot Nothing Then
                 oTasksAddActionData.DialogResult = True
+                oTasksAddActionData.OriginalActionID = actionid
                 oTasksAddActionData.Text1 = txtnotes.Text
                 oTasksAddActionData.Subject = txtSubject.Text
                 oTasksAddActionData.oTaskAddActionResult.RaiseResult(oTasksAddActionData)
