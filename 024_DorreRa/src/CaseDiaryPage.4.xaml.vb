@@ -371,6 +371,9 @@ Partial Public Class CaseDiaryPage
                     mnAfterFetchAction = AfterFetchAction.SelectID
                     mnAfterFetchActionID = oResult.OriginalActionID
                     If oResult.DialogResult Then FetchDiaryAction(CaseDiaryRetrievalMode.ThreadedForPage)
+                Case "CaseDiaryModifyAction"
+                    ' The window reloads the modified row itself when grids are not reloaded.
+                    If oResult.DialogResult AndAlso Not Globals.DoNotReloadGrids Then FetchAndSelectAction(oResult.OriginalActionID)
                 Case Else
             End Select
         End If
