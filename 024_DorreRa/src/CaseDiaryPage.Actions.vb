@@ -222,9 +222,14 @@ Partial Public Class CaseDiaryPage
         Dim sMessage As String = If(oAction.FNCODE = CurrentUser.msCurrentHandler, "ConfirmDeleteAction", "ConfirmDeleteOtherAction")
         Dim oButtons As New List(Of String) From {KHSkin.GetResourceString("YesButton"), KHSkin.GetResourceString("NoButton")}
         If Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString(sMessage), ResCode.GetResourceString("ConfirmDeleteHeader"), MessageDialog.IconType.Question, oButtons, Nothing, 2) <> 1 Then Exit Sub
+        If Not FileSharingGlobals.DeleteActionShares(oAction.ACTIONID) Then
+            Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("FileSharingUnableToMod"), ResCode.GetResourceString("CannotProceed"), MessageDialog.IconType.Exclamation, New List(Of String) From {KHSkin.GetResourceString("OkButton")}, Nothing, 1)
+            Exit Sub
+        End If
         Dim sResult As String = DiaryItem.DeleteAction(oAction.ACTIONID)
-        If Not String.IsNullOrEmpty(sResult) Then
+        If sResult <> "True" Then
             Globals.ShowMessage(Window.GetWindow(Me), sResult, ResCode.GetResourceString("ErrorHeader"), MessageDialog.IconType.Exclamation, New List(Of String) From {KHSkin.GetResourceString("OkButton")}, Nothing, 1)
+            Exit Sub
         End If
         If Globals.DoNotReloadGrids Then
             moDiaryItemsSource.RemoveItem(oAction)
