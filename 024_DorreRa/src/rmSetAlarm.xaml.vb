@@ -22,9 +22,11 @@ Partial Public Class RMSetAlarmDialog
     ''' the action's case and subject are filled in when the dialog has loaded.
     ''' </summary>
     Public Sub New(ByVal nActionID As Integer, ByVal sAlarmFor As String)
-        Me.New()
+        ' The ids are set before the load, whose AfterLoad links the alarm to them.
         mnActionID = nActionID
         msAlarmFor = sAlarmFor
+        InitializeComponent()
+        dcLoad.DoLoaded(Me)
     End Sub
 
     Private Sub SetActionAlarm()
