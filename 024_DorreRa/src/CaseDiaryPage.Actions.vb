@@ -222,9 +222,14 @@ Partial Public Class CaseDiaryPage
         Dim sMessage As String = If(oAction.FNCODE = CurrentUser.msCurrentHandler, "ConfirmDeleteAction", "ConfirmDeleteOtherAction")
         Dim oButtons As New List(Of String) From {KHSkin.GetResourceString("YesButton"), KHSkin.GetResourceString("NoButton")}
         If Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString(sMessage), ResCode.GetResourceString("ConfirmDeleteHeader"), MessageDialog.IconType.Question, oButtons, Nothing, 2) <> 1 Then Exit Sub
+        If Not FileSharingGlobals.DeleteActionShares(oAction.ACTIONID) Then
+            Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("FileSharingUnableToMod"), ResCode.GetResourceString("CannotProceed"), MessageDialog.IconType.Exclamation, New List(Of String) From {KHSkin.GetResourceString("OkButton")}, Nothing, 1)
+            Exit Sub
+        End If
         Dim sResult As String = DiaryItem.DeleteAction(oAction.ACTIONID)
-        If Not String.IsNullOrEmpty(sResult) Then
+        If sResult <> "True" Then
             Globals.ShowMessage(Window.GetWindow(Me), sResult, ResCode.GetResourceString("ErrorHeader"), MessageDialog.IconType.Exclamation, New List(Of String) From {KHSkin.GetResourceString("OkButton")}, Nothing, 1)
+            Exit Sub
         End If
         If Globals.DoNotReloadGrids Then
             moDiaryItemsSource.RemoveItem(oAction)
@@ -862,7 +867,7 @@ Partial Public Class CaseDiaryPage
 
     ''' <summary>
     ''' Writes a diary action of the open matter, dated now for the current handler
-    ''' (CCModifyDiaryDetails); nActionID 0 adds one. Returns the action's id.
+    ''' (CCModifyDiaryDetails); nActionID 0 adds one (CCInsertDiaryDetails). Returns the action's id.
     ''' </summary>
     Private Function SaveDiaryEntry(ByVal nActionID As Integer, ByVal sActionType As String, ByVal nStatus As Integer, ByVal sSubject As String) As Integer
         Dim dateLocal As Date = Globals.GetUTCTime(Date.ParseExact(DateTime.Now.ToString("yyyyMMdd HH:mm"), "yyyyMMdd HH:mm", System.Globalization.CultureInfo.InvariantCulture))
@@ -916,7 +921,7 @@ Partial Public Class CaseDiaryPage
             New OleDbParameter("@Flag", 0),
             New OleDbParameter("@KYC", "N"),
             nResult}
-        DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("CCModifyDiaryDetails"), aParam, True)
+        DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement(If(nActionID = 0, "CCInsertDiaryDetails", "CCModifyDiaryDetails")), aParam, True)
         Dim nNewActionID As Integer = 0
         Integer.TryParse(Convert.ToString(nResult.Value), nNewActionID)
         Return If(nActionID <> 0, nActionID, nNewActionID)
