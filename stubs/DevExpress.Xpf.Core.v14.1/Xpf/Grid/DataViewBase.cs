@@ -134,22 +134,35 @@ namespace DevExpress.Xpf.Grid {
 		public void BestFitColumns() { }
 		public int GetRowHandleByMouseEventArgs(MouseEventArgs e) { return FocusedRowHandle; }
 
-		/// <summary>Writes the rows as text: a line of the visible columns' captions, then a line a row, tab-separated.</summary>
-		public void ExportToText(string filePath) {
-			if (DataControl == null) return;
+		/// <summary>The visible columns' captions, in their order, and each row's cells under them.</summary>
+		void GetTable(out System.Collections.Generic.List<string> captions, out System.Collections.Generic.List<object[]> rows) {
 			var columns = new System.Collections.Generic.List<ColumnBase>();
 			foreach (ColumnBase column in DataControl.AllColumns) if (column.Visible) columns.Add(column);
 			columns.Sort((a, b) => a.VisibleIndex.CompareTo(b.VisibleIndex));
-			var text = new System.Text.StringBuilder();
-			text.AppendLine(string.Join("\t", columns.ConvertAll(c => System.Convert.ToString(c.HeaderCaption))));
+			captions = columns.ConvertAll(c => System.Convert.ToString(c.HeaderCaption));
+			rows = new System.Collections.Generic.List<object[]>();
 			for (int rowHandle = 0; rowHandle < DataControl.VisibleRowCount; rowHandle++)
-				text.AppendLine(string.Join("\t", columns.ConvertAll(c => System.Convert.ToString(DataControl.GetCellValue(rowHandle, c)))));
+				rows.Add(columns.ConvertAll(c => DataControl.GetCellValue(rowHandle, c)).ToArray());
+		}
+		/// <summary>Writes the rows as text: a line of the visible columns' captions, then a line a row, tab-separated.</summary>
+		public void ExportToText(string filePath) {
+			if (DataControl == null) return;
+			GetTable(out var captions, out var rows);
+			var text = new System.Text.StringBuilder();
+			text.AppendLine(string.Join("\t", captions));
+			foreach (object[] row in rows) text.AppendLine(string.Join("\t", System.Array.ConvertAll<object, string>(row, System.Convert.ToString)));
 			System.IO.File.WriteAllText(filePath, text.ToString());
 		}
-		public void ExportToXls(string filePath) { throw new System.NotSupportedException("The DevExpress stand-in cannot export to XLS."); }
-		public void ExportToXlsx(string filePath) { throw new System.NotSupportedException("The DevExpress stand-in cannot export to XLSX."); }
+		/// <summary>Writes the visible columns and rows as a workbook, PDF or RTF table (XtraPrinting.TableExport); the link passes its paper.</summary>
+		internal void Export(string filePath, string format, bool landscape = false, System.Drawing.Printing.PaperKind paperKind = System.Drawing.Printing.PaperKind.Letter) {
+			if (DataControl == null) return;
+			GetTable(out var captions, out var rows);
+			DevExpress.XtraPrinting.TableExport.Write(filePath, format, captions, rows, landscape, paperKind);
+		}
+		public void ExportToXls(string filePath) { Export(filePath, "xls"); }
+		public void ExportToXlsx(string filePath) { Export(filePath, "xlsx"); }
 		public void ExportToXlsx(string filePath, DevExpress.XtraPrinting.XlsxExportOptions options) { ExportToXlsx(filePath); }
-		public void ExportToPdf(string filePath) { throw new System.NotSupportedException("The DevExpress stand-in cannot export to PDF."); }
+		public void ExportToPdf(string filePath) { Export(filePath, "pdf"); }
 	}
 
 	public partial class GridViewBase : DataViewBase {

@@ -1,9 +1,9 @@
-// Stand-in for DevExpress (DevExpress.Xpf.Printing): export of a printed grid to Excel, which the stand-in refuses (no renderer).
-using System;
+// Stand-in for DevExpress (DevExpress.Xpf.Printing): export of a printed grid to Excel, the view's visible columns and rows as a workbook.
+using DevExpress.Xpf.Grid;
 
 namespace DevExpress.Xpf.Printing {
 	public partial class PrintableControlLink {
-		public void ExportToXls(string filePath) { throw new NotSupportedException("The DevExpress stand-in cannot render a document to XLS."); }
-		public void ExportToXlsx(string filePath) { throw new NotSupportedException("The DevExpress stand-in cannot render a document to XLSX."); }
+		public void ExportToXls(string filePath) { ((DataViewBase)PrintableControl).Export(filePath, "xls"); }
+		public void ExportToXlsx(string filePath) { ((DataViewBase)PrintableControl).Export(filePath, "xlsx"); }
 	}
 }

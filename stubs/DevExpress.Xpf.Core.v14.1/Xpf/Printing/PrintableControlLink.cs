@@ -1,7 +1,8 @@
 // Stand-in for DevExpress (DevExpress.Xpf.Printing): the link that prints or exports a printable control (a grid view).
-// The stand-in has no document renderer: CreateDocument keeps the page settings, and exporting to PDF or RTF is refused.
-using System;
+// CreateDocument keeps the page settings; exporting to PDF or RTF writes the view's visible columns and rows as a table
+// on the link's paper (XtraPrinting.TableExport).
 using System.Drawing.Printing;
+using DevExpress.Xpf.Grid;
 using DevExpress.XtraPrinting;
 
 namespace DevExpress.Xpf.Printing {
@@ -17,7 +18,7 @@ namespace DevExpress.Xpf.Printing {
 		public bool DocumentCreated { get; private set; }
 
 		public void CreateDocument() { DocumentCreated = true; }
-		public void ExportToPdf(string filePath) { throw new NotSupportedException("The DevExpress stand-in cannot render a document to PDF."); }
-		public void ExportToRtf(string filePath) { throw new NotSupportedException("The DevExpress stand-in cannot render a document to RTF."); }
+		public void ExportToPdf(string filePath) { ((DataViewBase)PrintableControl).Export(filePath, "pdf", Landscape, PaperKind); }
+		public void ExportToRtf(string filePath) { ((DataViewBase)PrintableControl).Export(filePath, "rtf", Landscape, PaperKind); }
 	}
 }
