@@ -1,17 +1,41 @@
 Imports System.Data
 Imports System.Data.OleDb
 Imports EvlavelData
+Imports KHAzureFunctions
 
 ''' <summary>
 ''' The members that reach a document by its track reference, and the settings that the document
 ''' store reads from the database. A document lives on the file share at the FILEPATH of its
-''' [dbo].[DiaryAttachments] row; version n of it sits beside it as name_Vn.ext.
+''' [dbo].[DiaryAttachments] row; version n of it sits beside it as name_Vn.ext. With the setting
+''' UseAzureBlobStorage it lives in a blob instead (see FindDocumentBlob), reached through the
+''' storage account that the program gives KHAzureFunctions.
 ''' </summary>
 Partial Public Class NetworkSecurity
 
-    Private Shared mnUseAzureBlobStorage As Integer
+    Friend Shared mnUseAzureBlobStorage As Integer
     Private Shared msPrecedentsFolder As String = String.Empty
     Private Shared msSCWPFolder As String = String.Empty
+    Private Shared ReadOnly moCheckouts As New List(Of Checkout)
+
+    ''' <summary>Where a document's version lies in blob storage, and the file name that its record gives it.</summary>
+    Friend Class DocumentBlob
+        Public Container As String
+        Public Name As String
+        Public FileName As String
+    End Class
+
+    ''' <summary>A document checked out to a handler in blob storage: its blob, and the copy fetched for it with that copy's write time then.</summary>
+    Private Class Checkout
+        Public Handler As String
+        Public TrackReference As Integer
+        Public Version As Integer
+        Public Blob As DocumentBlob
+        Public Copy As String
+        Public Written As Date
+    End Class
+
+    ''' <summary>The blob of a track reference's version: FindDocumentBlob, which asks the database.</summary>
+    Friend Shared DocumentBlobOf As Func(Of Integer, Integer, DocumentBlob) = AddressOf FindDocumentBlob
 
     ''' <summary>
     ''' The setting UseAzureBlobStorage, read once through ky_NETGetSettings; only "True" turns it on,
@@ -19,19 +43,54 @@ Partial Public Class NetworkSecurity
     ''' </summary>
     Public Shared ReadOnly Property UseAzureBlobStorage As Boolean
         Get
-            If mnUseAzureBlobStorage = 0 Then
-                mnUseAzureBlobStorage = 2
-                Try
-                    Using oData As New KHData
-                        Dim oTable As DataTable = oData.FillDataTable("[dbo].[ky_NETGetSettings]", {New OleDbParameter("@keyname", "UseAzureBlobStorage")}, False)
-                        If oTable.Rows.Count > 0 AndAlso oTable.Rows(0)("KeyValue").ToString.Trim = "True" Then mnUseAzureBlobStorage = 1
-                    End Using
-                Catch
-                End Try
-            End If
+            If mnUseAzureBlobStorage = 0 Then mnUseAzureBlobStorage = If(Setting("UseAzureBlobStorage", "") = "True", 1, 2)
             Return mnUseAzureBlobStorage = 1
         End Get
     End Property
+
+    ''' <summary>A setting read through ky_NETGetSettings; sDefault when it is empty or cannot be read.</summary>
+    Private Shared Function Setting(ByVal sKey As String, ByVal sDefault As String) As String
+        Try
+            Using oData As New KHData
+                Dim oTable As DataTable = oData.FillDataTable("[dbo].[ky_NETGetSettings]", {New OleDbParameter("@keyname", sKey)}, False)
+                If oTable.Rows.Count > 0 AndAlso oTable.Rows(0)("KeyValue").ToString.Trim <> "" Then Return oTable.Rows(0)("KeyValue").ToString.Trim
+            End Using
+        Catch
+        End Try
+        Return sDefault
+    End Function
+
+    ''' <summary>
+    ''' A document's blob as the program names it: MatterUniqueID\TrackReference.ext in the container
+    ''' of the setting AzureBlobStorageClientFolder ("clientdocuments"), and version n as
+    ''' MatterUniqueID\TrackReference_Vn.ext in AzureBlobStorageClientVersionsFolder
+    ''' ("clientdocumentversions"). The extension and file name come from the record's FILEPATH, the
+    ''' matter from the document's context (GetDocumentContext, then GetCurrentMatterHeader).
+    ''' </summary>
+    Private Shared Function FindDocumentBlob(ByVal nTrackReference As Integer, ByVal nVersion As Integer) As DocumentBlob
+        Dim sPath As String = DocumentPath(nTrackReference, nVersion)
+        Dim sMatterUniqueID As String
+        Using oData As New KHData
+            Dim sMatter As String = oData.FillDataTableWithoutTransaction("GetDocumentContext", New OleDbParameter("@TrackReference", nTrackReference)).Rows(0)("MatterCode").ToString.Trim
+            sMatterUniqueID = oData.FillDataTableWithoutTransaction("GetCurrentMatterHeader", New OleDbParameter("@Matter", sMatter)).Rows(0)("MatterUniqueID").ToString.Trim
+        End Using
+        Return New DocumentBlob With {
+            .Container = If(nVersion > 0, Setting("AzureBlobStorageClientVersionsFolder", "clientdocumentversions"), Setting("AzureBlobStorageClientFolder", "clientdocuments")),
+            .Name = sMatterUniqueID & "\" & nTrackReference & If(nVersion > 0, "_V" & nVersion, "") & Path.GetExtension(sPath),
+            .FileName = Path.GetFileName(sPath)}
+    End Function
+
+    ''' <summary>Raises an IOException when a blob call did not work, holding the storage's own exception where there is one.</summary>
+    Private Shared Sub CheckBlobResult(ByVal oResult As AzureResult, ByVal oBlob As DocumentBlob)
+        If oResult.ErrorCode <> AzureResult.AzureResultCode.Success Then
+            Throw New IOException("The blob '" & oBlob.Name & "' of '" & oBlob.Container & "': " & oResult.ErrorCode.ToString & ".", oResult.Ex)
+        End If
+    End Sub
+
+    ''' <summary>Uploads sSource as the blob, with the file name of its record as the blob's FileName.</summary>
+    Private Shared Sub StoreBlob(ByVal sSource As String, ByVal oBlob As DocumentBlob)
+        CheckBlobResult(AzureFunctions.UploadDocumentToAzure(sSource, oBlob.Name, oBlob.Container, New AzureMetaData From {{"FileName", oBlob.FileName}}), oBlob)
+    End Sub
 
     ''' <summary>The precedents folder (column PRECEDENTFOLDER of GetPrecedentFolderpath); kept once it is found.</summary>
     Public Shared ReadOnly Property PrecedentsFolder As String
@@ -88,20 +147,40 @@ Partial Public Class NetworkSecurity
         DeleteFileHard(sPath)
     End Sub
 
-    ''' <summary>Copies a document's version out of the store to sDestination, over a file that is there.</summary>
+    ''' <summary>
+    ''' Copies a document's version out of the store to sDestination, over a file that is there. In
+    ''' blob storage it is downloaded; the first copy of a checked-out version is the checkout's.
+    ''' </summary>
     Public Shared Sub FileCopy(ByVal nTrackReference As Integer, ByVal nVersion As Integer, ByVal sDestination As String)
-        LargeFileCopy(DocumentPath(nTrackReference, nVersion), sDestination)
+        If Not UseAzureBlobStorage Then
+            LargeFileCopy(DocumentPath(nTrackReference, nVersion), sDestination)
+            Exit Sub
+        End If
+        Dim oBlob As DocumentBlob = DocumentBlobOf(nTrackReference, nVersion)
+        CheckBlobResult(AzureFunctions.DownloadDocumentFromAzure(oBlob.Name, oBlob.Container, Path.GetDirectoryName(sDestination), Path.GetFileName(sDestination)), oBlob)
+        SyncLock moCheckouts
+            Dim oCheckout As Checkout = moCheckouts.Find(Function(o) o.TrackReference = nTrackReference AndAlso o.Version = nVersion AndAlso o.Copy Is Nothing)
+            If oCheckout IsNot Nothing Then
+                oCheckout.Copy = sDestination
+                oCheckout.Written = File.GetLastWriteTime(sDestination)
+            End If
+        End SyncLock
     End Sub
 
     ''' <summary>
-    ''' Stores sSource as the document's version: copies it to the path that the store keeps for it.
-    ''' bResult tells whether it worked and oException holds the error when it did not.
+    ''' Stores sSource as the document's version: copies it to the path that the store keeps for it,
+    ''' or uploads it to its blob. bResult tells whether it worked and oException holds the error
+    ''' when it did not.
     ''' </summary>
     Public Shared Sub FileCopy(ByVal sSource As String, ByVal nTrackReference As Integer, ByVal nVersion As Integer, ByRef bResult As Boolean, ByRef oException As Exception)
         bResult = False
         oException = Nothing
         Try
-            LargeFileCopy(sSource, DocumentPath(nTrackReference, nVersion))
+            If UseAzureBlobStorage Then
+                StoreBlob(sSource, DocumentBlobOf(nTrackReference, nVersion))
+            Else
+                LargeFileCopy(sSource, DocumentPath(nTrackReference, nVersion))
+            End If
             bResult = True
         Catch ex As Exception
             oException = ex
@@ -126,19 +205,65 @@ Partial Public Class NetworkSecurity
 
     ''' <summary>
     ''' The path to open a document from. On the file share the document is opened where it is, so
-    ''' this is sFile while it exists, and empty (not checked out) when it does not.
+    ''' this is sFile while it exists, and empty (not checked out) when it does not. In blob storage
+    ''' a document with a track reference is checked out to sHandler while its blob exists, and sFile
+    ''' is returned: the launch fetches the copy that it opens through FileCopy, and ReviewCheckouts
+    ''' checks that copy back in.
     ''' </summary>
     Public Shared Function FileCheckout(ByVal sFile As String, ByVal oOwner As Object, ByVal sHandler As String, ByVal nTrackReference As Integer, ByVal nVersion As Integer) As String
+        If UseAzureBlobStorage AndAlso nTrackReference <> 0 Then
+            Dim oBlob As DocumentBlob
+            Try
+                oBlob = DocumentBlobOf(nTrackReference, nVersion)
+            Catch
+                Return String.Empty
+            End Try
+            If AzureFunctions.DocumentExistsInAzure(oBlob.Name, oBlob.Container).ErrorCode <> AzureResult.AzureResultCode.Success Then Return String.Empty
+            SyncLock moCheckouts
+                If Not moCheckouts.Exists(Function(o) o.TrackReference = nTrackReference AndAlso o.Version = nVersion) Then
+                    moCheckouts.Add(New Checkout With {.Handler = sHandler, .TrackReference = nTrackReference, .Version = nVersion, .Blob = oBlob})
+                End If
+            End SyncLock
+            Return sFile
+        End If
         If File.Exists(sFile) Then Return sFile
         Return String.Empty
     End Function
 
-    ''' <summary>Hands back the documents that sHandler has checked out; a document opened where it lies on the file share has none.</summary>
+    ''' <summary>
+    ''' Hands back the documents that sHandler has checked out; a document opened where it lies on
+    ''' the file share has none. In blob storage a checkout whose copy is no longer open is let go
+    ''' of, its copy first checked back in (uploaded to the blob) when it was changed after it was
+    ''' fetched; a copy still open, or one that could not be uploaded, stays checked out.
+    ''' </summary>
     Public Shared Sub ReviewCheckouts(ByVal sHandler As String)
+        SyncLock moCheckouts
+            For Each oCheckout As Checkout In moCheckouts.FindAll(Function(o) o.Handler = sHandler)
+                If oCheckout.Copy IsNot Nothing AndAlso File.Exists(oCheckout.Copy) Then
+                    If FileIsInUse(oCheckout.Copy) Then Continue For
+                    Try
+                        If File.GetLastWriteTime(oCheckout.Copy) <> oCheckout.Written Then StoreBlob(oCheckout.Copy, oCheckout.Blob)
+                    Catch
+                        Continue For
+                    End Try
+                End If
+                moCheckouts.Remove(oCheckout)
+            Next
+        End SyncLock
     End Sub
 
-    ''' <summary>Brings the stored copy's properties up to date with the record; on the file share the file is the stored copy.</summary>
+    ''' <summary>
+    ''' Brings the stored copy's properties up to date with the record; on the file share the file is
+    ''' the stored copy. A blob's FileName takes the file name of the record's FILEPATH (a renamed
+    ''' document keeps its blob). A failure leaves the properties as they were.
+    ''' </summary>
     Public Shared Sub UpdateMetaData(ByVal nTrackReference As Integer, ByVal nVersion As Integer)
+        If Not UseAzureBlobStorage Then Exit Sub
+        Try
+            Dim oBlob As DocumentBlob = DocumentBlobOf(nTrackReference, nVersion)
+            AzureFunctions.UpdateDocumentMetadataToAzure(oBlob.Name, oBlob.Container, New AzureMetaData From {{"FileName", oBlob.FileName}})
+        Catch
+        End Try
     End Sub
 
 End Class

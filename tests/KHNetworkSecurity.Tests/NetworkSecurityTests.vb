@@ -1,4 +1,5 @@
 Imports System.IO
+Imports KHAzureFunctions
 Imports KHNetworkSecurity
 Imports Xunit
 
@@ -147,6 +148,84 @@ Public Class NetworkSecurityTests
         Assert.False(NetworkSecurity.FileIsInUse(sFile))
         Assert.True(NetworkSecurity.TryFileAccess(sFile))
         Assert.False(NetworkSecurity.FileIsInUse(Path.Combine(msFolder, "missing.txt")))
+    End Sub
+
+End Class
+
+''' <summary>
+''' The documents by track reference in blob storage, against the local storage emulator (azurite)
+''' that .ci/run starts. The setting and each track reference's blob come from the database, which
+''' is not reached here: the setting is taken as on, and the blobs are named as the lookup names them.
+''' </summary>
+Public Class NetworkSecurityBlobTests
+    Implements IDisposable
+
+    Private Const AccountKey As String = "Eby8vdM02xNOcqFlqUwJPLlmEtlCDXJ1OUzFT50uSRZ6IFsuFq2UVErCz4I6tq/K1SZFPTOtr/KBHBeksoGMGw=="
+    Private ReadOnly msContainer As String = "n" & Guid.NewGuid.ToString("N")
+    Private ReadOnly msFolder As String = Path.Combine(Path.GetTempPath, "nsb" & Guid.NewGuid.ToString("N"))
+    Private ReadOnly moLookup As Func(Of Integer, Integer, NetworkSecurity.DocumentBlob) = NetworkSecurity.DocumentBlobOf
+    Private msFileName As String = "Letter_7.docx"
+
+    Public Sub New()
+        AzureFunctions.AccountName = "devstoreaccount1"
+        AzureFunctions.AccountKey = AccountKey
+        AzureFunctions.BlobEndpoint = If(Environment.GetEnvironmentVariable("AZURITE_BLOB_ENDPOINT"), "http://127.0.0.1:10000/devstoreaccount1")
+        Directory.CreateDirectory(msFolder)
+        NetworkSecurity.mnUseAzureBlobStorage = 1
+        NetworkSecurity.DocumentBlobOf = Function(nTrackReference, nVersion) New NetworkSecurity.DocumentBlob With {
+            .Container = msContainer, .Name = "42\" & nTrackReference & ".docx", .FileName = msFileName}
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        NetworkSecurity.DocumentBlobOf = moLookup
+        NetworkSecurity.mnUseAzureBlobStorage = 0
+        Directory.Delete(msFolder, True)
+    End Sub
+
+    Private Function StoredText(nTrackReference As Integer) As String
+        Dim sCopy = Path.Combine(msFolder, "stored.docx")
+        NetworkSecurity.FileCopy(nTrackReference, 0, sCopy)
+        Return File.ReadAllText(sCopy)
+    End Function
+
+    <Fact>
+    Public Sub ACheckedOutDocumentIsFetchedFromItsBlobAndItsChangedCopyCheckedBackInOnceLetGo()
+        File.WriteAllText(Path.Combine(msFolder, "first.docx"), "first")
+        AzureFunctions.UploadDocumentToAzure(Path.Combine(msFolder, "first.docx"), "42\7.docx", msContainer)
+        Assert.Equal("", NetworkSecurity.FileCheckout("\\share\Cases\Letter_8.docx", Nothing, "AB", 8, 0))
+        Assert.Equal("\\share\Cases\Letter_7.docx", NetworkSecurity.FileCheckout("\\share\Cases\Letter_7.docx", Nothing, "AB", 7, 0))
+
+        ' The launch fetches the copy that it opens; the user edits it and keeps it open.
+        Dim sCopy = Path.Combine(msFolder, "Letter_7.docx")
+        NetworkSecurity.FileCopy(7, 0, sCopy)
+        Assert.Equal("first", File.ReadAllText(sCopy))
+        Using oOpen As New StreamWriter(New FileStream(sCopy, FileMode.Create, FileAccess.Write, FileShare.None))
+            oOpen.Write("edited")
+            oOpen.Flush()
+            NetworkSecurity.ReviewCheckouts("AB")
+        End Using
+        Assert.Equal("first", StoredText(7))
+
+        NetworkSecurity.ReviewCheckouts("CD")
+        Assert.Equal("first", StoredText(7))
+        NetworkSecurity.ReviewCheckouts("AB")
+        Assert.Equal("edited", StoredText(7))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateMetaDataGivesTheBlobTheFileNameOfItsRecord()
+        File.WriteAllText(Path.Combine(msFolder, "d.docx"), "x")
+        Dim bStored As Boolean
+        Dim oError As Exception = Nothing
+        NetworkSecurity.FileCopy(Path.Combine(msFolder, "d.docx"), 9, 0, bStored, oError)
+        Assert.True(bStored)
+        msFileName = "Renamed_9.docx"
+        NetworkSecurity.UpdateMetaData(9, 0)
+
+        Dim oAccount = Microsoft.WindowsAzure.Storage.CloudStorageAccount.Parse("DefaultEndpointsProtocol=http;AccountName=devstoreaccount1;AccountKey=" & AccountKey & ";BlobEndpoint=" & AzureFunctions.BlobEndpoint)
+        Dim oBlob = oAccount.CreateCloudBlobClient.GetContainerReference(msContainer).GetBlockBlobReference("42\9.docx")
+        oBlob.FetchAttributes()
+        Assert.Equal("Renamed_9.docx", oBlob.Metadata("FileName"))
     End Sub
 
 End Class
