@@ -458,7 +458,7 @@ Partial Public Class CaseDocumentsPage
     End Sub
 
 #Region "DocMan Search"
-    Private Sub grdDocuments58_Search_PinChanged()
+    Private Sub grdDocuments58_Search_PinChanged() Handles grdDocuments58_Search.PinChanged
         ViewPinningSettings.CaseDocumentsViewPinned = grdDocuments58_Search.Pinned
     End Sub
 

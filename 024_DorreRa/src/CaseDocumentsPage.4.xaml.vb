@@ -53,7 +53,7 @@ Partial Public Class CaseDocumentsPage
     ''' The current folder is worked out before the reload, so the same folder can be re-selected
     ''' afterwards.
     ''' </summary>
-    Private Sub oDFM_TreeChanged()
+    Private Sub oDFM_TreeChanged() Handles oDFM.TreeChanged
         SetCurrentFolder()
         ' The tree is only rebuilt while it is shown.
         If gDocFolderTree.Visibility = Windows.Visibility.Visible Then

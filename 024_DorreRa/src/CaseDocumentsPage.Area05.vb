@@ -347,7 +347,7 @@ Partial Public Class CaseDocumentsPage
         sMissing = String.Empty
         For Each oItem As DocumentListItem In SelectedDocuments()
             Dim sError As String = String.Empty
-            Dim sFile As String = moDocumentProcessor.GetDocument(ToDocItem(oItem), False, sError)
+            Dim sFile As String = moDocumentProcessor.GetDocument(ToDocItem(oItem), True, sError)
             If Not String.IsNullOrEmpty(sFile) AndAlso File.Exists(sFile) Then
                 oFiles.Add(sFile)
             Else

@@ -160,8 +160,6 @@ Partial Public Class CaseDocumentsPage
 
 		mbLoading = True
 
-		SetCurrentFolder()
-
 		' The folder-changed handler is detached first, so resetting FolderID and reloading the
 		' tree does not raise a folder change that starts another load.
 		If mbDocFoldersPinned = True Then
@@ -581,6 +579,7 @@ Partial Public Class CaseDocumentsPage
 
 		CheckDocumentProcessor()
 
+		SetCurrentFolder()
 		InitialPageLoad()
 
 		' A document is preselected only when at least one preselect value is set. That selection
