@@ -368,6 +368,87 @@ Partial Public Class CaseDocumentsPage
         Me.OpenCase()
     End Sub
 
+    ''' <summary>
+    ''' The grid menu's document verbs: the selected documents handed to the document processor.
+    ''' </summary>
+    Private Sub cmDocumentVerb_Click(sender As Object, e As RoutedEventArgs) Handles cmPrintAsPDF.Click, cmConvertToPDF.Click, cmEmail.Click, cmEmailAsPDF.Click, cmEmailOriginalAndAsPDF.Click, cmEmailAsEncryptedPDF.Click
+        Dim oDocs As List(Of NSDocItem) = SelectedDocuments().ConvertAll(AddressOf ToDocItem)
+        If oDocs.Count = 0 Then Exit Sub
+        CheckDocumentProcessor()
+        moDocumentProcessor.Documents = oDocs
+        Select Case CType(sender, MenuItem).Name
+            Case "cmPrintAsPDF" : moDocumentProcessor.DocumentPrintAsPDF()
+            Case "cmConvertToPDF" : moDocumentProcessor.DocumentConvertToPDF()
+            Case "cmEmail" : moDocumentProcessor.DocumentEmail()
+            Case "cmEmailAsPDF" : moDocumentProcessor.DocumentEmailPDF()
+            Case "cmEmailOriginalAndAsPDF" : moDocumentProcessor.DocumentEmailBoth()
+            Case "cmEmailAsEncryptedPDF" : moDocumentProcessor.DocumentEmailEncryptedPDF()
+        End Select
+    End Sub
+
+    ''' <summary>
+    ''' The selected document's properties; the list is fetched again once they are saved.
+    ''' </summary>
+    Private Sub cmProperties_Click(sender As Object, e As RoutedEventArgs) Handles cmProperties.Click
+        Dim oItem As DocumentListItem = TryCast(grdDocuments58.SelectedItem, DocumentListItem)
+        If oItem Is Nothing Then Exit Sub
+        Dim sSubject As String = oItem.Subject
+        If CACommon.ModifyDocument(oItem.TrackReference, oItem.RowFileType, oItem.FilePath, oItem.ActionID, sSubject, String.Empty, Window.GetWindow(Me)) Then RefreshDocumentList()
+    End Sub
+
+    ''' <summary>
+    ''' The stored text of the selected documents read again from their files.
+    ''' </summary>
+    Private Sub cmDocumentText_Click(sender As Object, e As RoutedEventArgs) Handles cmDocumentText.Click
+        For Each oItem As DocumentListItem In SelectedDocuments()
+            If oItem.TrackReference <> 0 Then Globals.UpdateDocumentText(oItem.TrackReference)
+        Next
+    End Sub
+
+    Private Sub cmHistory_Click(sender As Object, e As RoutedEventArgs) Handles cmHistory.Click
+        Dim oItem As DocumentListItem = TryCast(grdDocuments58.SelectedItem, DocumentListItem)
+        If oItem Is Nothing Then Exit Sub
+        Using oHistory As New DocumentHistoryWindow(oItem) With {.Owner = Window.GetWindow(Me), .msTempFolder = Globals.CreateATempFolder(False)}
+            oHistory.ShowDialog()
+        End Using
+        RefreshDocumentList()
+    End Sub
+
+    ''' <summary>
+    ''' The selected documents get the class chosen; iManage documents keep theirs.
+    ''' </summary>
+    Private Sub cmClassify_Click(sender As Object, e As RoutedEventArgs) Handles cmClassify.Click
+        If SelectedDocuments().Count = 0 Then Exit Sub
+        Using oAf As New CategoriseDialog With {.Owner = Window.GetWindow(Me)}
+            oAf.ShowDialog()
+            ' Closed without a choice, the dialog leaves Cancelled False and no class.
+            If oAf.Cancelled OrElse String.IsNullOrEmpty(oAf.SelectedClassCode) Then Exit Sub
+            Dim bIManageDoc As Boolean = False
+            For Each oItem As DocumentListItem In SelectedDocuments()
+                If String.IsNullOrEmpty(oItem.RowIMDocID) Then DBCode.ExecuteNonQueryStayConnected("ReclassifyDocManagerDoc", oItem.TrackReference.ToString, oAf.SelectedClassCode) Else bIManageDoc = True
+            Next
+            RefreshDocumentList()
+            If bIManageDoc Then ShowExportMessage(ResCode.GetResourceString("ImanageDocsCannotBeReclassified"), MessageDialog.IconType.Exclamation)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The selected documents taken out of the folder listed (All is no folder).
+    ''' </summary>
+    Private Sub cmRemoveFromDocFolder_Click(sender As Object, e As RoutedEventArgs) Handles cmRemoveFromDocFolder.Click
+        If mnCurrentDocFolder = 0 OrElse SelectedDocuments().Count = 0 Then Exit Sub
+        Dim oDoc As New XmlDocument
+        oDoc.AppendChild(oDoc.CreateElement("removedocsfromfolders"))
+        For Each oItem As DocumentListItem In SelectedDocuments()
+            Dim oRemove As XmlElement = oDoc.CreateElement("remove")
+            oRemove.SetAttribute("trackreference", oItem.TrackReference.ToString)
+            oRemove.SetAttribute("fromfolder", mnCurrentDocFolder.ToString)
+            oDoc.DocumentElement.AppendChild(oRemove)
+        Next
+        DBCode.ExecuteNonQueryStayConnected("RemoveDocsFromDocFolder", oDoc.OuterXml)
+        RefreshDocumentList()
+    End Sub
+
     Private Sub gcDiaryDate_Sort(sender As Object, e As Input.MouseButtonEventArgs)
         'Changed so if you 2nd-click on the diary date topic, it REVERSES the ordering
         Dim IsCurrentDescending As Boolean = False
