@@ -285,13 +285,17 @@ Partial Public Class BriefGenerationWizard
                 oDocs.Sort(Function(a, b) a.SortOrder.CompareTo(b.SortOrder))
             End If
             For Each oBD As BriefDocInfo In oDocs
-                Dim oDocument As XmlElement = oXml.CreateElement("Document")
-                oDocument.SetAttribute("section", nSection.ToString)
-                oDocument.SetAttribute("sectionname", oSection.Section)
-                oDocument.SetAttribute("name", oBD.DocumentName)
-                oDocument.SetAttribute("date", XmlConvert.ToString(oBD.DocumentDateTime, XmlDateTimeSerializationMode.Local))
-                oDocument.SetAttribute("path", Path.Combine(Path.GetDirectoryName(MirrorFile(oBD)), "Document.pdf"))
-                oRequest.AppendChild(oDocument)
+                ' An entry for each file the chosen generator made: the page images (classic) or the PDF.
+                Dim sMirror As String = MirrorFile(oBD)
+                For Each sPath As String In If(mbClassicBriefGenerator, MirrorPages(Path.GetDirectoryName(sMirror)), New List(Of String) From {sMirror})
+                    Dim oDocument As XmlElement = oXml.CreateElement("Document")
+                    oDocument.SetAttribute("section", nSection.ToString)
+                    oDocument.SetAttribute("sectionname", oSection.Section)
+                    oDocument.SetAttribute("name", oBD.DocumentName)
+                    oDocument.SetAttribute("date", XmlConvert.ToString(oBD.DocumentDateTime, XmlDateTimeSerializationMode.Local))
+                    oDocument.SetAttribute("path", sPath)
+                    oRequest.AppendChild(oDocument)
+                Next
             Next
         Next
         Return oXml

@@ -19,6 +19,17 @@ Public Class Functions
         Return Path.Combine(sMirror, "Page_" & (10000 + nPage).ToString.Substring(1) & ".png")
     End Function
 
+    ''' <summary>
+    ''' The mirror's page images in page order: Page_0001.png on until a page is missing.
+    ''' </summary>
+    Public Shared Function MirrorPages(ByVal sMirror As String) As List(Of String)
+        Dim oPages As New List(Of String)
+        Do While File.Exists(PageFile(sMirror, oPages.Count + 1))
+            oPages.Add(PageFile(sMirror, oPages.Count + 1))
+        Loop
+        Return oPages
+    End Function
+
     Private Shared Function WorkFolder(ByVal sGuid As String) As String
         If String.IsNullOrEmpty(sGuid) Then sGuid = Guid.NewGuid.ToString.Replace("-", "")
         Dim sFolder As String = Path.Combine(Path.GetTempPath, sGuid)

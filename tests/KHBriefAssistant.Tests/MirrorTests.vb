@@ -46,4 +46,13 @@ Public Class MirrorTests
         Assert.Equal({"Page_0001.png"}, Directory.GetFiles(sMirror).Select(Function(s) Path.GetFileName(s)).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub TheBriefRequestTakesAMirrorsPagesUpToTheFirstMissingOne()
+        Dim sMirror As String = Path.Combine(msFolder, "Mirror")
+        Assert.True(KHBriefAssistant.Functions.CreateMirrorFallback(Path.Combine(msFolder, "Gone.pdf"), sMirror, String.Empty, String.Empty))
+        File.WriteAllText(Path.Combine(sMirror, "Page_0003.png"), String.Empty)
+
+        Assert.Equal({Path.Combine(sMirror, "Page_0001.png")}, KHBriefAssistant.Functions.MirrorPages(sMirror).ToArray())
+    End Sub
+
 End Class
