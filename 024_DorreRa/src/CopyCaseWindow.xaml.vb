@@ -33,13 +33,19 @@ Partial Public Class CopyCaseWindow
         Return {New OleDbParameter("@SourceMatter", txtSourceMatter.Text), New OleDbParameter("@TargetMatter", sTarget)}
     End Function
 
+    ''' <summary>CopyCaseMatterCheck as the merge and write-off windows send it: the case code, read from the @Result output (1: the database holds the case).</summary>
+    Private Function MatterExists(ByVal sCase As String) As Boolean
+        Dim pResult As New OleDbParameter("@Result", "") With {.Direction = ParameterDirection.Output, .Size = 255}
+        DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("CopyCaseMatterCheck"), {New OleDbParameter("@CaseCode", sCase), pResult}, True)
+        Return Integer.Parse(pResult.Value.ToString) = 1
+    End Function
+
     Private Sub btnCopy_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
         Dim sTarget As String = txtTargetMatter.Text.Trim
         Dim lstButtons As New List(Of String) From {KHSkins.KHSkin.GetResourceString("OkButton")}
         Try
-            ' The target must be another case the database holds (CopyCaseMatterCheck returns 1).
-            If sTarget = String.Empty OrElse sTarget = txtSourceMatter.Text OrElse
-               Convert.ToInt32(DBCode.moKHD.ExecuteScalar(ResCode.GetSQLStatement("CopyCaseMatterCheck"), MatterParams(sTarget), True)) <> 1 Then
+            ' The target must be another case the database holds.
+            If sTarget = String.Empty OrElse sTarget = txtSourceMatter.Text OrElse Not MatterExists(sTarget) Then
                 Globals.ShowMessage(Me, ResCode.GetResourceString("ValidMatter", Globals.MatterLabel, sTarget), Title, MessageDialog.IconType.Warning, lstButtons, Nothing, 1)
                 Exit Sub
             End If
