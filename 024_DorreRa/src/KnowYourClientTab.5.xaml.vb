@@ -87,7 +87,7 @@ Partial Public Class KnowYourClientTab
         ' other sender passes an empty name to SaveDynamicValue.
         If sender.GetType.FullName = "DevExpress.Xpf.Editors.TextEdit" Then
             sName = CType(sender, DevExpress.Xpf.Editors.TextEdit).Name
-        ElseIf sender.GetType.FullName = "KHCommonControls.DatePicker" Then
+        ElseIf sender.GetType.FullName = "DorreRa.DatePicker" Then
             sName = CType(sender, KHCommonControls.DatePicker).Name
         ElseIf sender.GetType.FullName = "System.Windows.Controls.RadioButton" Then
             sName = CType(sender, RadioButton).Name

@@ -50,7 +50,7 @@ Partial Public Class KnowYourClientTab
                         sText = CType(CType(CType(DynamicLayout.Children(index), DevExpress.Xpf.LayoutControl.LayoutGroup).Children(1), DevExpress.Xpf.LayoutControl.LayoutItem).Content, DevExpress.Xpf.Grid.LookUp.LookUpEdit).EditValue
                     ElseIf CType(CType(DynamicLayout.Children(index), DevExpress.Xpf.LayoutControl.LayoutGroup).Children(1), DevExpress.Xpf.LayoutControl.LayoutItem).Content.ToString = "DevExpress.Xpf.Editors.SpinEdit" Then
                         sText = CType(CType(CType(DynamicLayout.Children(index), DevExpress.Xpf.LayoutControl.LayoutGroup).Children(1), DevExpress.Xpf.LayoutControl.LayoutItem).Content, DevExpress.Xpf.Editors.SpinEdit).Value
-                    ElseIf CType(CType(DynamicLayout.Children(index), DevExpress.Xpf.LayoutControl.LayoutGroup).Children(1), DevExpress.Xpf.LayoutControl.LayoutItem).Content.ToString = "KHCommonControls.DatePicker" Then
+                    ElseIf CType(CType(DynamicLayout.Children(index), DevExpress.Xpf.LayoutControl.LayoutGroup).Children(1), DevExpress.Xpf.LayoutControl.LayoutItem).Content.ToString = "DorreRa.DatePicker" Then
                         sDateTime = Convert.ToString(CType(CType(CType(DynamicLayout.Children(index), DevExpress.Xpf.LayoutControl.LayoutGroup).Children(1), DevExpress.Xpf.LayoutControl.LayoutItem).Content, DatePicker).EditValue)
                     End If
                     ' Contains is used because a WPF RadioButton's ToString adds its content and
