@@ -660,6 +660,18 @@ Partial Public Class ClientContactWindow
         End Try
     End Sub
 
+    ''' <summary>Deletes the focused print ledger cost of the client, once confirmed (as the matter window does for the matter).</summary>
+    Private Sub btnPrintLedgerCostsDelete_Click(sender As Object, e As RoutedEventArgs)
+        If dxgPrintLedgerCosts.VisibleRowCount = 0 Then Exit Sub
+        Dim oRow As DataRowView = TryCast(dxgPrintLedgerCosts.GetFocusedRow, DataRowView)
+        If oRow Is Nothing Then Exit Sub
+        Dim lstButtons As New List(Of String) From {KHSkins.KHSkin.GetResourceString("YesButton"), KHSkins.KHSkin.GetResourceString("NoButton")}
+        If Globals.ShowMessage(Me, ResCode.GetResourceString("DeletePrintLedgerCost"), ResCode.GetResourceString("ConfirmDelete"), MessageDialog.IconType.Question, lstButtons, Nothing, 1) = 1 Then
+            DBCode.FillDataSetWithoutTransactionStayConnected("DeletePrintLedgerCost", {Convert.ToString(oRow("RecordID")), "client"})
+            FetchPrintLedgerCosts()
+        End If
+    End Sub
+
     Private Sub gcTVPrintLedgerCosts_RowDoubleClick(sender As Object, e As Xpf.Grid.RowDoubleClickEventArgs) Handles gcTVPrintLedgerCosts.RowDoubleClick
 
         ' Only a left double-click with one selected row opens the editor. The record comes from
