@@ -68,7 +68,7 @@ Partial Public Class CaseAssociateWindow
         If CACommon.dtCaseAssociateContactsPro Is Nothing Then CACommon.dtCaseAssociateContactsPro = CaseAssociatesNameAdd.NewContactsTable()
         gvCaseContact.ItemsSource = CACommon.dtCaseAssociateContactsPro
         If dtOtherCaseType.Columns.Count = 0 Then
-            For Each sColumn As String In {"NAMECODE", "TYPECODE", "BakTypeCode", "DESCRIPTION", "UsedInCase"}
+            For Each sColumn As String In {"NAMECODE", "TYPECODE", "BakTypeCode", "DESCRIPTION", "UsedInCase", "SEARCHCODE"}
                 dtOtherCaseType.Columns.Add(sColumn, GetType(String))
             Next
         End If
@@ -143,6 +143,61 @@ Partial Public Class CaseAssociateWindow
                                                                txtBankAddress, txtBankSortCode, txtBankAccNo, txtIBan, txtBic, txtEFTEmailAddress}
             AddHandler oEdit.EditValueChanged, AddressOf FieldEditValueChanged
         Next
+    End Sub
+
+#End Region
+
+#Region "Contacts, other types and other details (the work CaseAssociatesNameAdd joins its items to)"
+
+    Private Sub AddContact() Handles dpAddContact.MouseLeftButtonUp, bInsert.ItemClick
+        ConstructDataTable()
+        CaseAssociatesShared.AddContact(gvCaseContact, CACommon.dtCaseAssociateContactsPro)
+    End Sub
+
+    Private Sub EditContact() Handles dpEditContact.MouseLeftButtonUp, bChange.ItemClick
+        CaseAssociatesShared.EditContact(gvCaseContact)
+    End Sub
+
+    Private Sub DeleteContact() Handles dpDeleteContact.MouseLeftButtonUp, bDelete.ItemClick
+        CaseAssociatesShared.DeleteContact(gvCaseContact, txtCode.Text)
+    End Sub
+
+    Private Sub AddCaseType() Handles dpAddTypes.MouseLeftButtonUp, bbInsert.ItemClick
+        CaseAssociatesShared.AddCaseType(EditCaseType, msOtherType, cmbOtherType, lbOtherTypeHeaderLabel, gdBackground, lbOtherTypeHeader)
+    End Sub
+
+    Private Sub EditType() Handles dpEditType.MouseLeftButtonUp, bbChange.ItemClick
+        CaseAssociatesShared.EditType(gvOtherTypes, EditCaseType, msOtherType, cmbOtherType, lbOtherTypeHeaderLabel, gdBackground, lbOtherTypeHeader)
+    End Sub
+
+    Private Sub DeleteType() Handles dpDeleteType.MouseLeftButtonUp, bbDelete.ItemClick
+        If CaseAssociatesShared.DeleteType(gvOtherTypes, dtOtherCaseType, OnEdit = 1, txtCode.Text) Then CaseAssociatesShared.SetOtherTypeButtons(gvOtherTypes, cmbType, dpEditType, dpDeleteType, bbChange, bbDelete)
+    End Sub
+
+    Private Sub btn_InsertType_Click() Handles btn_InsertType.Click
+        CaseAssociatesShared.InsertType(Me, cmbOtherType, dtOtherCaseType, EditCaseType, msOtherType, txtCode.Text, gvOtherTypes, dpAddTypes, dpEditType, dpDeleteType, lbOtherTypeHeaderLabel, gdBackground, lbOtherTypeHeader)
+    End Sub
+
+    Private Sub btn_CloseType_Click() Handles btn_CloseType.Click
+        CaseAssociatesShared.CloseTypeEntry(gdBackground, lbOtherTypeHeader)
+    End Sub
+
+    ''' <summary>The professional's other details, as LoadUDF reads them (no case).</summary>
+    Private Sub AddUDF() Handles dpAddUDF.MouseLeftButtonUp, bInsertUDF.Click
+        If CaseAssociatesShared.AddUDF(Me, AssociateCode, "") Then LoadUDF()
+    End Sub
+
+    Private Sub EditUDF() Handles dpEditUDF.MouseLeftButtonUp, bChangeUDF.Click
+        If CaseAssociatesShared.EditUDF(Me, gcOtherDetails, AssociateCode, "") Then LoadUDF()
+    End Sub
+
+    Private Sub DeleteUDF() Handles dpDeleteUDF.MouseLeftButtonUp, bDeleteUDF.Click
+        If CaseAssociatesShared.DeleteUDF(Me, gcOtherDetails, AssociateCode) Then LoadUDF()
+    End Sub
+
+    ''' <summary>The export menu's items in SaveFile's order: 0 PDF, 1 text, 2 RTF, 3 Excel.</summary>
+    Private Sub ExportOtherDetails(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles bExportPDFMenu.Click, bExportTxtMenu.Click, bExportRTFMenu.Click, bExportExcelMenu.Click
+        CaseAssociatesShared.SaveFile(tvOtherDetails, Array.IndexOf({bExportPDFMenu, bExportTxtMenu, bExportRTFMenu, bExportExcelMenu}, sender))
     End Sub
 
 #End Region

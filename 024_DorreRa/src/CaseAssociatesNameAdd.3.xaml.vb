@@ -62,162 +62,16 @@ Partial Public Class CaseAssociatesNameAdd
 
     End Sub
 
-    ''' <summary>
-    ''' Everything starts hidden and disabled, so edit and delete become available only on the path
-    ''' below.
-    ''' </summary>
     Private Sub SetOtherTypeButtons()
-        If dpEditType IsNot Nothing Then
-            dpEditType.Visibility = Visibility.Hidden
-        End If
-        If dpDeleteType IsNot Nothing Then
-            dpDeleteType.Visibility = Visibility.Hidden
-        End If
-        If bbChange IsNot Nothing Then
-            bbChange.IsEnabled = False
-        End If
-        If bbDelete IsNot Nothing Then
-            bbDelete.IsEnabled = False
-        End If
-        If gvOtherTypes IsNot Nothing Then
-            If gvOtherTypes.SelectedItems IsNot Nothing Then
-                ' Edit and delete apply only when exactly one row is selected.
-                If gvOtherTypes.SelectedItems.Count = 1 Then
-                    Dim selecteditem = gvOtherTypes.SelectedItems
-                    Dim rowview As System.Data.DataRowView = Nothing
-                    Try
-                        rowview = TryCast(gvOtherTypes.SelectedItems(0), DataRowView)
-                    Catch
-                    End Try
-                    If rowview IsNot Nothing Then
-                        ' The row matching the main type in cmbType never gets edit or delete.
-                        If rowview("TYPECODE").ToString <> cmbType.EditValue Then
-                            ' A type marked as used in the case stays locked. Only "N" unlocks it.
-                            If rowview("UsedInCase").ToString = "N" Then
-                                dpEditType.Visibility = Visibility.Visible
-                                dpDeleteType.Visibility = Visibility.Visible
-                                bbChange.IsEnabled = True
-                                bbDelete.IsEnabled = True
-                            Else
-                                dpEditType.Visibility = Visibility.Hidden
-                                dpDeleteType.Visibility = Visibility.Hidden
-                                bbChange.IsEnabled = False
-                                bbDelete.IsEnabled = False
-                            End If
-                        End If
-                    End If
-                End If
-            End If
-        End If
+        CaseAssociatesShared.SetOtherTypeButtons(gvOtherTypes, cmbType, dpEditType, dpDeleteType, bbChange, bbDelete)
     End Sub
+
     Private Sub btn_InsertType_Click(sender As Object, e As RoutedEventArgs)
-        Try
-            If ValidateType() Then
-                Dim sInsertedRec As String = String.Empty
-                Dim OutPutCaseAsociateContactParam As New OleDbParameter("@Result", "")
-
-                Dim OutPutCaseAsociateContactParams() As OleDbParameter = {New OleDbParameter("@TypeCode", cmbOtherType.EditValue.ToString.Trim),
-                                                                           OutPutCaseAsociateContactParam}
-                ' The output parameter needs a direction and a size before the call. A description
-                ' longer than 50 characters comes back cut to 50.
-                OutPutCaseAsociateContactParam.Direction = ParameterDirection.Output
-                OutPutCaseAsociateContactParam.Size = 50
-
-                DBCode.moKHD.ExecuteScalar(ResCode.GetSQLStatement("OtherTypeDescription"), OutPutCaseAsociateContactParams, True)
-
-                ' The value is read from the parameter after the call, not from the ExecuteScalar
-                ' result.
-                sInsertedRec = OutPutCaseAsociateContactParam.Value.ToString
-
-                ' A value of 1 rewrites the row for msOtherType in place. Any other value adds a
-                ' new row.
-                If EditCaseType = 1 Then
-                    Try
-                        ' Columns are made writable and TYPECODE is widened before the row is
-                        ' written, so column limits carried over from loading the table do not
-                        ' reject the new values.
-                        For Each columnn As DataColumn In dtOtherCaseType.Columns
-                            columnn.ReadOnly = False
-                        Next
-                        dtOtherCaseType.Columns("TYPECODE").MaxLength = 100
-
-                        ' Single quotes are doubled for the DataTable filter syntax, so O'Brien
-                        ' becomes 'O''Brien'.
-                        Dim rowsToErase As System.Data.DataRow() = dtOtherCaseType.Select("TYPECODE = '" & msOtherType.Replace("'", "''") & "'")
-                        '改了用户的习惯输入方法,所以改这里的程序，应该检测插入时，所输入的类型是不是已经存在，
-                        Dim strSource As String = "TYPECODE = '" & cmbOtherType.Text.Replace("'", "''") & "'"
-                        Dim rows() As System.Data.DataRow = dtOtherCaseType.Select(strSource)
-                        '如果找不到先前的条件,意味着这是没有修改过类型或者与先前输入的类型不一致,这样可以检测重复型的
-                        If rows.Length = 0 Or rowsToErase(0)("TYPECODE") = If(rows.Length = 0, "0", rows(0)("TYPECODE")) Then
-                            rowsToErase(0)("TYPECODE") = cmbOtherType.EditValue
-                            rowsToErase(0)("SEARCHCODE") = sInsertedRec
-                            cmbOtherType.Text = String.Empty
-
-
-                            ' After an edit, add, edit and delete are shown again without checking
-                            ' the used flag. The next selection change rechecks it.
-                            dpAddTypes.Visibility = Visibility.Visible
-                            dpEditType.Visibility = Visibility.Visible
-                            dpDeleteType.Visibility = Visibility.Visible
-                            lbOtherTypeHeaderLabel.Text = ResCode.GetResourceString("AddOtherTypes")
-                            gvOtherTypes.ItemsSource = dtOtherCaseType.DefaultView
-                        Else '如果已知与先前输入的类型一致,那么不提示已知重复,只提示不能输入相同类型
-
-                            Dim MBButtons As New List(Of String)
-                            MBButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
-
-                            Globals.ShowMessage(GetWindow(Me), ResCode.GetResourceString("DuplicateNotAllowed"), ResCode.GetResourceString("CaseAssociate", Globals.CaseLabel, Globals.AssociateLabel), MessageDialog.IconType.Warning, MBButtons, Nothing, 1)
-                        End If
-
-                    Catch ex As Exception
-                        Application.LogHandledError(ex)
-                    End Try
-                Else
-                    lbOtherTypeHeaderLabel.Text = ResCode.GetResourceString("AddOtherTypes")
-                    Dim rowstocheck As System.Data.DataRow() = dtOtherCaseType.Select("TYPECODE = '" & cmbOtherType.Text.Replace("'", "''") & "'")
-
-                    'Check if types is not null
-                    If cmbOtherType.Text <> "" Then
-                        If rowstocheck.Length = 0 Then
-                            ' The values are positional and must follow the column order of
-                            ' dtOtherCaseType.
-                            dtOtherCaseType.Rows.Add(txtCode.Text, cmbOtherType.EditValue, cmbOtherType.EditValue, cmbOtherType.Text, "N")
-                            Dim newTable As New DataTable
-                            ' When the grid already shows rows, it is bound to a merged copy so
-                            ' that it gets a new ItemsSource. New types still go into
-                            ' dtOtherCaseType.
-                            If gvOtherTypes.VisibleRowCount > 0 Then
-                                newTable.Merge(dtOtherCaseType)
-                                gvOtherTypes.ItemsSource = newTable
-                            Else
-                                gvOtherTypes.ItemsSource = dtOtherCaseType
-                            End If
-                        Else
-                            Dim MBButtons As New List(Of String)
-                            MBButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
-
-                            Globals.ShowMessage(GetWindow(Me), ResCode.GetResourceString("DuplicateNotAllowed"), ResCode.GetResourceString("CaseAssociate", Globals.CaseLabel, Globals.AssociateLabel), MessageDialog.IconType.Warning, MBButtons, Nothing, 1)
-                        End If
-                    Else
-                        Dim MBButtons As New List(Of String)
-                        MBButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
-
-                        Globals.ShowMessage(GetWindow(Me), ResCode.GetResourceString("SelectCase", Globals.CaseLabel), ResCode.GetResourceString("CaseAssociate", Globals.CaseLabel, Globals.AssociateLabel), MessageDialog.IconType.Warning, MBButtons, Nothing, 1)
-                    End If
-                End If
-                ' The type popup closes after every outcome, including a duplicate warning.
-                gdBackground.Visibility = Visibility.Hidden
-                lbOtherTypeHeader.Visibility = Visibility.Hidden
-            End If
-        Catch ex As Exception
-            Application.LogHandledError(ex)
-        End Try
-
+        CaseAssociatesShared.InsertType(GetWindow(Me), cmbOtherType, dtOtherCaseType, EditCaseType, msOtherType, txtCode.Text, gvOtherTypes, dpAddTypes, dpEditType, dpDeleteType, lbOtherTypeHeaderLabel, gdBackground, lbOtherTypeHeader)
     End Sub ' btn_InsertType_Click
 
     Private Sub btn_CloseType_Click(sender As Object, e As RoutedEventArgs)
-        gdBackground.Visibility = Visibility.Hidden
-        lbOtherTypeHeader.Visibility = Visibility.Hidden
+        CaseAssociatesShared.CloseTypeEntry(gdBackground, lbOtherTypeHeader)
     End Sub ' btn_CloseType_Click
 
     Private Sub cmbType_SelectedIndexChanged(sender As Object, e As RoutedEventArgs)

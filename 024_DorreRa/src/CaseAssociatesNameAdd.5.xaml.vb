@@ -71,50 +71,27 @@ Partial Public Class CaseAssociatesNameAdd
 
 #Region "Contacts"
 
-    Private Function FocusedContact() As DataRow
-        If gvCaseContact.VisibleRowCount = 0 Then Return Nothing
-        Dim oRow As DataRowView = TryCast(gvCaseContact.GetFocusedRow, DataRowView)
-        Return If(oRow Is Nothing, Nothing, oRow.Row)
-    End Function
-
     ''' <summary>A new, empty contact row (KEYID 0 until saved), focused for typing in.</summary>
     Private Sub AddContact()
         ConstructDataTable()
-        Dim oRow As DataRow = CACommon.dtCaseAssociateContacts.NewRow
-        oRow("KEYID") = 0
-        CACommon.dtCaseAssociateContacts.Rows.Add(oRow)
-        gvCaseContact.View.FocusedRowHandle = gvCaseContact.VisibleRowCount - 1
-        Edit()
+        CaseAssociatesShared.AddContact(gvCaseContact, CACommon.dtCaseAssociateContacts)
     End Sub
 
     ''' <summary>The contacts grid takes the typing for the focused contact.</summary>
     Private Sub Edit()
-        If FocusedContact() Is Nothing Then Exit Sub
-        gvCaseContactView.AllowEditing = True
-        gvCaseContact.View.Focus()
+        CaseAssociatesShared.EditContact(gvCaseContact)
     End Sub
 
-    ''' <summary>Removes the focused contact; a saved one is deleted from the associate too.</summary>
+    ''' <summary>Removes the focused contact (a saved one from the associate too), unassigning it when it was the case's.</summary>
     Private Sub DeleteContact()
-        Dim oRow As DataRow = FocusedContact()
-        If oRow Is Nothing Then Exit Sub
-        Try
-            If Not IsDBNull(oRow("KEYID")) AndAlso CInt(oRow("KEYID")) > 0 Then
-                Dim oParams() As OleDb.OleDbParameter = {New OleDb.OleDbParameter("@NameCode", txtCode.Text),
-                                                          New OleDb.OleDbParameter("@Id", oRow("KEYID"))}
-                DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("DeleteCaseContact"), oParams, True)
-            End If
-            If msAssContact = oRow("KEYID").ToString Then UnAssign()
-            oRow.Delete()
-            CACommon.dtCaseAssociateContacts.AcceptChanges()
-        Catch ex As Exception
-            Application.LogHandledError(ex)
-        End Try
+        Dim oRow As DataRow = CaseAssociatesShared.FocusedContact(gvCaseContact)
+        Dim sKeyId As String = If(oRow Is Nothing, String.Empty, oRow("KEYID").ToString)
+        If CaseAssociatesShared.DeleteContact(gvCaseContact, txtCode.Text) AndAlso msAssContact = sKeyId Then UnAssign()
     End Sub
 
     ''' <summary>The focused contact becomes the one this case deals with.</summary>
     Private Sub Assign()
-        Dim oRow As DataRow = FocusedContact()
+        Dim oRow As DataRow = CaseAssociatesShared.FocusedContact(gvCaseContact)
         If oRow Is Nothing Then Exit Sub
         msAssContact = oRow("KEYID").ToString
         txtAssName.Text = oRow("NAME").ToString
@@ -139,28 +116,13 @@ Partial Public Class CaseAssociatesNameAdd
 
 #Region "Other types"
 
-    Private Sub ShowTypeEntry(ByVal sHeader As String)
-        lbOtherTypeHeaderLabel.Text = sHeader
-        gdBackground.Visibility = Visibility.Visible
-        lbOtherTypeHeader.Visibility = Visibility.Visible
-        cmbOtherType.Focus()
-    End Sub
-
     Private Sub AddCaseType()
-        EditCaseType = 0
-        msOtherType = String.Empty
-        cmbOtherType.EditValue = Nothing
-        ShowTypeEntry(ResCode.GetResourceString("AddOtherTypes"))
+        CaseAssociatesShared.AddCaseType(EditCaseType, msOtherType, cmbOtherType, lbOtherTypeHeaderLabel, gdBackground, lbOtherTypeHeader)
     End Sub
 
     ''' <summary>Changes the focused other type, unless it is used in a case.</summary>
     Private Sub EditType()
-        Dim oRow As DataRowView = TryCast(gvOtherTypes.SelectedItem, DataRowView)
-        If oRow Is Nothing OrElse oRow("UsedInCase").ToString <> "N" Then Exit Sub
-        EditCaseType = 1
-        msOtherType = oRow("TYPECODE").ToString
-        cmbOtherType.EditValue = msOtherType
-        ShowTypeEntry(ResCode.GetResourceString("ChangeOtherTypes"))
+        CaseAssociatesShared.EditType(gvOtherTypes, EditCaseType, msOtherType, cmbOtherType, lbOtherTypeHeaderLabel, gdBackground, lbOtherTypeHeader)
     End Sub
 
     Private Sub UpdateTypes()
@@ -173,32 +135,8 @@ Partial Public Class CaseAssociatesNameAdd
 
     ''' <summary>Removes the focused other type, unless it is used in a case.</summary>
     Private Sub DeleteType()
-        Dim oRow As DataRowView = TryCast(gvOtherTypes.SelectedItem, DataRowView)
-        If oRow Is Nothing OrElse oRow("UsedInCase").ToString <> "N" Then Exit Sub
-        Try
-            If OnEdit = 1 Then
-                Dim oParams() As OleDb.OleDbParameter = {New OleDb.OleDbParameter("@NameCode", txtCode.Text),
-                                                          New OleDb.OleDbParameter("@TypeCode", oRow("TYPECODE").ToString)}
-                DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("DeleteAssociateOtherType"), oParams, True)
-            End If
-            For Each oType As DataRow In dtOtherCaseType.Select("TYPECODE = '" & oRow("TYPECODE").ToString.Replace("'", "''") & "'")
-                dtOtherCaseType.Rows.Remove(oType)
-            Next
-            gvOtherTypes.ItemsSource = dtOtherCaseType.DefaultView
-            SetOtherTypeButtons()
-        Catch ex As Exception
-            Application.LogHandledError(ex)
-        End Try
+        If CaseAssociatesShared.DeleteType(gvOtherTypes, dtOtherCaseType, OnEdit = 1, txtCode.Text) Then SetOtherTypeButtons()
     End Sub
-
-    Private Function ValidateType() As Boolean
-        If cmbOtherType.EditValue Is Nothing OrElse cmbOtherType.EditValue.ToString.Trim = String.Empty Then
-            Dim lstButtons As New List(Of String) From {KHSkins.KHSkin.GetResourceString("OkButton")}
-            Globals.ShowMessage(GetWindow(Me), ResCode.GetResourceString("DocumentAssociateType"), ResCode.GetResourceString("CaseAssociate", Globals.CaseLabel, Globals.AssociateLabel), MessageDialog.IconType.Warning, lstButtons, Nothing, 1)
-            Return False
-        End If
-        Return True
-    End Function
 
 #End Region
 
@@ -298,61 +236,20 @@ Partial Public Class CaseAssociatesNameAdd
 
     ''' <summary>A field picked for the associate, then its value.</summary>
     Private Sub AddUDF()
-        If txtCode.Text.Trim = String.Empty Then Exit Sub
-        Dim oAdd As New AssociateOtherDetailAddWindow(txtCode.Text) With {.Owner = Me}
-        If oAdd.ShowDialog() = True AndAlso oAdd.FieldName <> String.Empty Then
-            Dim oValue As New AssociateOtherDetailDialog(txtCode.Text, "AUD:", oAdd.FieldName, CaseCode) With {.Owner = Me}
-            oValue.ShowDialog()
-        End If
-        LoadUDF()
+        If CaseAssociatesShared.AddUDF(Me, txtCode.Text, CaseCode) Then LoadUDF()
     End Sub
 
     Private Sub EditUDF()
-        If gcOtherDetails.VisibleRowCount = 0 Then Exit Sub
-        Dim oField As Object = gcOtherDetails.GetFocusedRowCellValue("FIELDNAME")
-        If oField Is Nothing Then Exit Sub
-        Dim oValue As New AssociateOtherDetailDialog(txtCode.Text, "AUD:", oField.ToString.Trim, CaseCode) With {.Owner = Me}
-        oValue.ShowDialog()
-        LoadUDF()
+        If CaseAssociatesShared.EditUDF(Me, gcOtherDetails, txtCode.Text, CaseCode) Then LoadUDF()
     End Sub
 
     Private Sub DeleteUDF()
-        If gcOtherDetails.VisibleRowCount = 0 Then Exit Sub
-        Dim oField As Object = gcOtherDetails.GetFocusedRowCellValue("FIELDNAME")
-        If oField Is Nothing Then Exit Sub
-        Dim lstButtons As New List(Of String) From {KHSkins.KHSkin.GetResourceString("YesButton"), KHSkins.KHSkin.GetResourceString("NoButton")}
-        If Globals.ShowMessage(GetWindow(Me), ResCode.GetResourceString("ConfirmDelete"), ResCode.GetResourceString("OtherCaseDetails", Globals.AssociateLabel), MessageDialog.IconType.Question, lstButtons, Nothing, 2) <> 1 Then Exit Sub
-        Try
-            Dim oParams() As OleDb.OleDbParameter = {New OleDb.OleDbParameter("@NAMECODE", txtCode.Text),
-                                                      New OleDb.OleDbParameter("@FILEPREFIX", "AUD:"),
-                                                      New OleDb.OleDbParameter("@FIELDNAME", oField.ToString.Trim)}
-            DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("DeleteAssociateUDF"), oParams, True)
-        Catch ex As Exception
-            Application.LogHandledError(ex)
-        End Try
-        LoadUDF()
+        If CaseAssociatesShared.DeleteUDF(GetWindow(Me), gcOtherDetails, txtCode.Text) Then LoadUDF()
     End Sub
 
     ''' <summary>Exports the other details: 0 PDF, 1 text, 2 RTF, 3 Excel.</summary>
     Private Sub SaveFile(ByVal nFileType As Integer)
-        Try
-            Dim oSave As New System.Windows.Forms.SaveFileDialog With {.RestoreDirectory = True}
-            oSave.Filter = {"PDF Files|*.pdf", "TEXT Files|*.txt", "RTF Files|*.rtf", "Excel File|*.xls|Excel File|*.xlsx"}(nFileType)
-            If oSave.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Exit Sub
-            Select Case nFileType
-                Case 0 : tvOtherDetails.ExportToPdf(oSave.FileName)
-                Case 1 : tvOtherDetails.ExportToText(oSave.FileName)
-                Case 2 : Call New DevExpress.Xpf.Printing.PrintableControlLink(tvOtherDetails).ExportToRtf(oSave.FileName)
-                Case 3
-                    If oSave.FileName.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) Then
-                        tvOtherDetails.ExportToXls(oSave.FileName)
-                    Else
-                        tvOtherDetails.ExportToXlsx(oSave.FileName)
-                    End If
-            End Select
-        Catch ex As Exception
-            Application.LogHandledError(ex)
-        End Try
+        CaseAssociatesShared.SaveFile(tvOtherDetails, nFileType)
     End Sub
 
 #End Region
