@@ -308,17 +308,17 @@ Partial Public Class CaseDocumentsPage
         Return True
     End Function
 
-    Private Sub CompareWithWord()
+    Public Sub CompareWithWord()
         Dim oDoc1 As NSDocItem = Nothing, oDoc2 As NSDocItem = Nothing
         If SelectedPair(oDoc1, oDoc2) Then DocumentProcessor.CompareWithWord(oDoc1, oDoc2, msTempFolder, Window.GetWindow(Me))
     End Sub
 
-    Private Sub CompareWithWorkshare()
+    Public Sub CompareWithWorkshare()
         Dim oDoc1 As NSDocItem = Nothing, oDoc2 As NSDocItem = Nothing
         If SelectedPair(oDoc1, oDoc2) Then DocumentProcessor.CompareWithWorkshare(oDoc1, oDoc2, msTempFolder, Window.GetWindow(Me))
     End Sub
 
-    Private Sub CompareWithLitera()
+    Public Sub CompareWithLitera()
         Dim oDoc1 As NSDocItem = Nothing, oDoc2 As NSDocItem = Nothing
         If SelectedPair(oDoc1, oDoc2) Then DocumentProcessor.CompareWithLitera(oDoc1, oDoc2, msTempFolder, Window.GetWindow(Me))
     End Sub

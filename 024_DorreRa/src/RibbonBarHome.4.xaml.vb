@@ -35,6 +35,8 @@ Partial Public Class RibbonBarHome
                 aoGroups = {bdrResetPanels, bdrPrint}
             Case sName = "ClientCategory"
                 aoGroups = {bdrClientCategory}
+            Case sName = "KYC"
+                aoGroups = {bdrClientCategory, bdrClientContacts, bdrMoneyLaundering, bdrPrint}
             Case sName = "ClientContacts"
                 aoGroups = {bdrClientContacts}
             Case sName = "MoneyLaundering"
@@ -52,9 +54,7 @@ Partial Public Class RibbonBarHome
             Case sName = "SearchOpenStrongRoomItemEnquiry", sName = "ClientStrongRoomItemEnquiry"
                 aoGroups = {bdrMaintainItems, bdrItemEnquiry, bdrItemHistory, bdrPrint}
             Case sName = "SearchOpenProfessionalAssociates"
-                aoGroups = {bdrAssociate}
-            Case sName = "SearchOpenMyContactPage"
-                aoGroups = {bdrContact}
+                aoGroups = {bdrAssociate, bdrContact}
             Case sName = "SearchOpenBills"
                 aoGroups = {bdrBills}
             Case sName = "SearchOpenCheques"
@@ -82,6 +82,7 @@ Partial Public Class RibbonBarHome
         poPrintUndertakings.IsOpen = False
         poPrintTimeLedgers.IsOpen = False
         poPrintFirmUndertakings.IsOpen = False
+        poPrintCase.IsOpen = False
 
         If tmrClickedRibbonBarItem Is Nothing Then
             tmrClickedRibbonBarItem = New System.Windows.Forms.Timer With {.Interval = 100}
@@ -120,6 +121,21 @@ Partial Public Class RibbonBarHome
                 moWhichPopup = If(VisiblePage(Of KnowYourClientTab)() IsNot Nothing, WhichPopup.Clientlabel, WhichPopup.Matterlabel)
                 dtShowPopup = New System.Windows.Forms.Timer With {.Interval = 100}
                 dtShowPopup.Start()
+            Case "dpPrintCase_ActivityReport"
+                CasePrintHelper.PrintCaseActivityReport(Window.GetWindow(Me))
+            Case "dpPrintCase_SummaryReport"
+                CasePrintHelper.PrintCaseSummary(Window.GetWindow(Me))
+            Case "dpPrintTimeLedgers_Full", "dpPrintTimeLedgers_FullNoMoney", "dpPrintTimeLedgers_WIP", "dpPrintTimeLedgers_WIPNoMoney", "gPrintTimeLedgers_WIPActivity"
+                Dim oTimeLedger As TimeLedgerPage = VisiblePage(Of TimeLedgerPage)()
+                If oTimeLedger IsNot Nothing Then
+                    Select Case msName
+                        Case "dpPrintTimeLedgers_Full" : oTimeLedger.PrintFullLedger()
+                        Case "dpPrintTimeLedgers_FullNoMoney" : oTimeLedger.PrintFullLedgerNoMoney()
+                        Case "dpPrintTimeLedgers_WIP" : oTimeLedger.PrintWIPLedger()
+                        Case "dpPrintTimeLedgers_WIPNoMoney" : oTimeLedger.PrintWIPLedgerNoMoney()
+                        Case "gPrintTimeLedgers_WIPActivity" : oTimeLedger.PrintWIPActivity()
+                    End Select
+                End If
 
             ' Documents and set-up
             Case "dpDocuments_Capture"
@@ -161,6 +177,32 @@ Partial Public Class RibbonBarHome
                     If oLedger IsNot Nothing Then oLedger.AddComment()
                     If oLedgerSAM4 IsNot Nothing Then oLedgerSAM4.AddComment()
                 End If
+            Case "dpACLedger_SetClientReserve", "dpShowAccountLedgerFromCheques", "dpShowAccountLedgerFromBills"
+                Globals.ShowACLedgerDialog(Window.GetWindow(Me), Globals.oMainWindow.moCurrentMatter.MatterCode)
+            Case "dpACLedger_DebtorsLedger"
+                With Globals.oMainWindow
+                    .MainCenterForm.GetDebtLedgerPage()
+                    .MainRibbonBar.grbHome.SetView("DebtLedger")
+                    .MainRibbonBar.SetCurrentTab("Home")
+                    .MainRibbonBar.Visibility = Visibility.Visible
+                    .RefreshDataContext()
+                End With
+            Case "dpACLedger_BillingGuide", "dpTimeLedger_BillingGuide"
+                ' The current matter's billing guide, started as the ledgers start it.
+                Try
+                    Dim sBillingGuide As String = IO.Path.Combine(IO.Path.GetDirectoryName(Globals.GetUNCPath(Reflection.Assembly.GetExecutingAssembly.Location)), "WinDevPrograms")
+                    Globals.BringLocalSamUpToDate(sBillingGuide)
+                    Using oProcess As Process = Process.Start(New ProcessStartInfo(IO.Path.Combine(sBillingGuide, "BillingGuidePaid.exe"), "/MatterCode=" & Globals.oMainWindow.moCurrentMatter.MatterCode) With {.WindowStyle = ProcessWindowStyle.Normal})
+                        If oProcess IsNot Nothing Then WaitForProcessToExit.DoWaitForProcessToExit(oProcess, Window.GetWindow(Me))
+                    End Using
+                Catch ex As Exception
+                    Application.LogHandledError(ex)
+                End Try
+            Case "dpTimeLedger_WriteOff"
+                Dim oWriteOff As New TimeWriteOffWindow With {.Owner = Window.GetWindow(Me)}
+                oWriteOff.ShowDialog()
+                Dim oTimeLedger As TimeLedgerPage = VisiblePage(Of TimeLedgerPage)()
+                If oTimeLedger IsNot Nothing Then oTimeLedger.ReloadPage()
             Case "dpAddBill", "dpEditBill", "dpDeleteBill"
                 Dim oBills As MyBillsPage = VisiblePage(Of MyBillsPage)()
                 Dim oBillsSAM4 As MyBillsPageSAM4 = VisiblePage(Of MyBillsPageSAM4)()
@@ -186,10 +228,13 @@ Partial Public Class RibbonBarHome
                 End If
 
             ' Undertakings
-            Case "dpUndertakings_Edit", "dpUndertakings_Delete", "dpUndertakings_Discharge"
+            Case "dpUndertakings_Add", "dpUndertakings_Edit", "dpUndertakings_Delete", "dpUndertakings_Discharge"
                 Dim oUndertakings As UndertakingsPage = VisiblePage(Of UndertakingsPage)()
                 Dim oFirmUndertakings As FirmUndertakings = VisiblePage(Of FirmUndertakings)()
                 Select Case msName
+                    Case "dpUndertakings_Add"
+                        If oUndertakings IsNot Nothing Then oUndertakings.AddUndertakings()
+                        If oFirmUndertakings IsNot Nothing Then oFirmUndertakings.bAddMenu.RaiseEvent(New RoutedEventArgs(MenuItem.ClickEvent))
                     Case "dpUndertakings_Edit"
                         If oUndertakings IsNot Nothing Then oUndertakings.EditUndertakings()
                         If oFirmUndertakings IsNot Nothing Then oFirmUndertakings.EditUndertakings()
@@ -209,6 +254,16 @@ Partial Public Class RibbonBarHome
                         oUndertakings.PrintUndertakingsByClient()
                     End If
                 End If
+
+            ' The case's associates
+            Case "dpAssociates_Add", "dpAssociates_AddAssociates"
+                Dim oAdd As New CaseAssociatesDialog(Globals.oMainWindow.moCurrentMatter.MatterCode, CaseAssociatesDialog.MatterStatus.MatterExists) With {.Owner = Window.GetWindow(Me)}
+                oAdd.ShowDialog()
+                Dim oCaseAssociates As CaseAssociatesPage = VisiblePage(Of CaseAssociatesPage)()
+                If oCaseAssociates IsNot Nothing Then oCaseAssociates.ReloadPage()
+            Case "dpAssociates_AddProfessional"
+                Dim oProfessional As New CaseAssociateWindow(False) With {.Owner = Window.GetWindow(Me)}
+                oProfessional.ShowDialog()
 
             ' The strong room's items
             Case "dpStrongroomFileAddNew", "dpStrongroomFileChange", "dpStrongroomFileView", "dpStrongroomFileDelete", "dpStrongroomHistory", "dpStrongroomDiary"
@@ -261,6 +316,21 @@ Partial Public Class RibbonBarHome
             Case "dpDocumentManager_Properties", "dpDocumentManager_Classify", "dpDocumentManager_Email"
                 Dim oBriefPage As CaseDocumentsBriefPage = VisiblePage(Of CaseDocumentsBriefPage)()
                 If oBriefPage IsNot Nothing Then oBriefPage.ProcessPage(msName)
+                ' The documents page's own Properties, Classify and Email items.
+                Dim oDocuments As CaseDocumentsPage = VisiblePage(Of CaseDocumentsPage)()
+                If oDocuments IsNot Nothing Then
+                    Dim oMenuItem As MenuItem = If(msName = "dpDocumentManager_Properties", oDocuments.cmProperties, If(msName = "dpDocumentManager_Classify", oDocuments.cmClassify, oDocuments.cmEmail))
+                    oMenuItem.RaiseEvent(New RoutedEventArgs(MenuItem.ClickEvent))
+                End If
+            Case "dpCompareWithWord", "dpCompareWithWorkshare", "dpCompareWithLitera"
+                Dim oDocuments As CaseDocumentsPage = VisiblePage(Of CaseDocumentsPage)()
+                If oDocuments IsNot Nothing Then
+                    Select Case msName
+                        Case "dpCompareWithWord" : oDocuments.CompareWithWord()
+                        Case "dpCompareWithWorkshare" : oDocuments.CompareWithWorkshare()
+                        Case "dpCompareWithLitera" : oDocuments.CompareWithLitera()
+                    End Select
+                End If
             Case Else
                 ' The brief builder's items carry the action that the brief page's ProcessPage runs.
                 Dim sBriefAction As String = BriefAction(msName)

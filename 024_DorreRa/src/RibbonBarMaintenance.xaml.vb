@@ -502,6 +502,11 @@ Public Class RibbonBarMaintenance
                     Call MaintainTimeWriteOff()
                 Case "dpContacts_ContactCategories"
                     Call MaintainContactCategory()
+                Case "dpContacts_ContactTypes"
+                    Call MaintainContactType()
+                Case "dpContacts_AssociateTypes"
+                    Dim oWindow As New CaseAssociateTypeWindow(0, "") With {.Owner = System.Windows.Window.GetWindow(Me)}
+                    oWindow.ShowDialog()
                 Case "dpPractice_Types"
                     Call ClickGenTypeDropdown()
                 Case "dp_CaseDiaryImport"

@@ -298,7 +298,7 @@ Public Class UndertakingsPage
 
 #Region "Add"
 
-    Private Sub AddUndertakings()
+    Public Sub AddUndertakings()
         Dim oUndertakings As New UndertakingDialog("")
         oUndertakings.Owner = Window.GetWindow(Me)
         oUndertakings.ShowDialog()
