@@ -1,5 +1,7 @@
 // Stand-in for the Office applications (no document engine): what an open document, workbook or
-// presentation holds, and how it is read from and written to a path as a plain file.
+// presentation holds, and how it is read from and written to a path: as held, or, once SaveAs has
+// asked for another format, as a .docx of its paragraphs, plain text or an .xlsx of its cells
+// (OfficeFormats.cs).
 using System;
 using System.IO;
 using System.Runtime.InteropServices;
@@ -69,21 +71,45 @@ namespace Microsoft.Office.Interop
             get { return _content != null ? 0 : _text.Length; }
         }
 
-        /// <summary>Writes the file to a path (an opened file's bytes, or a new one's text) and makes it the file's path.</summary>
-        public void SaveAs(object fileName)
+        /// <summary>The bytes opened; null for a new file, which holds its Text.</summary>
+        internal byte[] Content
+        {
+            get { return _content; }
+        }
+
+        /// <summary>The format the file is written in (set by SaveAs with a file format); null writes it as held.</summary>
+        public string Format { get; private set; }
+
+        /// <summary>
+        /// Writes the file to a path and makes it the file's path: in format (OfficeFormats.Docx,
+        /// Text or Xlsx) when given, from then on also for Save; else in the format it has.
+        /// </summary>
+        public void SaveAs(object fileName, string format = null)
         {
             string path = Convert.ToString(fileName);
-            WriteTo(path);
+            Write(path, format ?? Format);
+            Format = format ?? Format;
             FullName = path;
         }
 
         /// <summary>Writes the file to a path (an export) without changing the file's own path.</summary>
         public void WriteTo(object fileName)
         {
-            string path = Convert.ToString(fileName);
+            Write(Convert.ToString(fileName), Format);
+        }
+
+        private void Write(string path, string format)
+        {
             if (string.IsNullOrEmpty(path))
                 throw new COMException("A file name is required.");
-            File.WriteAllBytes(path, _content ?? Encoding.UTF8.GetBytes(_text.ToString()));
+            File.WriteAllBytes(path, OfficeFormats.Write(this, format) ?? _content ?? Encoding.UTF8.GetBytes(_text.ToString()));
+        }
+
+        /// <summary>A fixed-format export (PDF, XPS) lays out pages, which needs a renderer that the stand-in lacks: it refuses.</summary>
+        public static void RefuseFixedFormat(object fileName)
+        {
+            throw new COMException("The document could not be exported to " + Convert.ToString(fileName)
+                + ": a fixed-format export (PDF or XPS) needs a page renderer, which this stand-in does not have.");
         }
 
         public void Save()

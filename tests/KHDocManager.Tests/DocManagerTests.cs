@@ -169,6 +169,37 @@ public class DocManagerTests : IDisposable
     }
 
     [Fact]
+    public void ConvertDocumentThroughWordWritesATextOrRichTextFileAsADocxOfItsParagraphs()
+    {
+        string sTxt = Path.Combine(msSource, "letter.txt");
+        File.WriteAllText(sTxt, "Dear Sir\r\nYour [CASENAME] file.\r\n");
+        string sRtf = Path.Combine(msSource, "memo.rtf");
+        File.WriteAllText(sRtf, @"{\rtf1\ansi{\fonttbl{\f0 Arial;}}\f0\pard Memo to \b staff\b0 .\par Second line\par}");
+
+        foreach (string sName in new[] { "letter", "memo" })
+        {
+            DocManagerResult oResult = DocManager.ConvertDocument(Path.Combine(msSource, sName + (sName == "letter" ? ".txt" : ".rtf")), msTarget);
+
+            Assert.Null(oResult.DocManagerException);
+            Assert.Equal(Path.Combine(msTarget, sName + ".docx"), oResult.Output);
+        }
+        // Each result is a package whose paragraphs hold the text, not the source bytes under a .docx name.
+        foreach (var oCase in new[] { new[] { "letter", "Dear Sir", "Your [CASENAME] file." }, new[] { "memo", "Memo to staff.", "Second line" } })
+        {
+            XmlDocument oBody = ReadPart(Path.Combine(msTarget, oCase[0] + ".docx"), "word/document.xml");
+            XmlNamespaceManager oNames = Names(oBody);
+            XmlNodeList oParagraphs = oBody.SelectNodes("//w:p", oNames);
+            Assert.Equal(2, oParagraphs.Count);
+            for (int i = 0; i < 2; i++)
+            {
+                StringBuilder oText = new StringBuilder();
+                foreach (XmlNode oRun in oParagraphs[i].SelectNodes(".//w:t", oNames)) oText.Append(oRun.InnerText);
+                Assert.Equal(oCase[i + 1], oText.ToString());
+            }
+        }
+    }
+
+    [Fact]
     public void SetEvlavelDocumentPropertiesWritesTheFourPropertiesAndTheFieldsThatShowThem()
     {
         string sDocx = MakePackage("generated.docx", "_rels/.rels", Rels(""),

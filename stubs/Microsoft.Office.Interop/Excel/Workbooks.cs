@@ -1,5 +1,6 @@
 // Stand-in for the Excel interop assembly (Microsoft.Office.Interop.Excel): the open workbooks, one
-// workbook (its file, custom properties and flags) and its window.
+// workbook (its file, custom properties and flags) and its window. SaveAs as xlOpenXMLWorkbook writes
+// an .xlsx of a .csv's cells; a fixed-format (PDF) export, which needs a renderer, refuses.
 using System;
 using System.Runtime.InteropServices;
 using Microsoft.Office.Core;
@@ -97,11 +98,18 @@ namespace Microsoft.Office.Interop.Excel
                 Save();
                 return;
             }
-            _file.SaveAs(Filename);
+            _file.SaveAs(Filename, OfficeFile.IsGiven(FileFormat) ? SaveFormat(Convert.ToInt32(FileFormat)) : null);
             if (OfficeFile.IsGiven(ReadOnlyRecommended))
                 this.ReadOnlyRecommended = Convert.ToBoolean(ReadOnlyRecommended);
             ReadOnly = false;
             Saved = true;
+        }
+
+        private static string SaveFormat(int fileFormat)
+        {
+            if (fileFormat == (int)XlFileFormat.xlOpenXMLWorkbook)
+                return OfficeFormats.Xlsx;
+            throw new COMException("The stand-in saves a workbook only as an .xlsx (xlOpenXMLWorkbook), not in file format " + fileFormat + ".");
         }
 
         public void SaveAs2([Optional] object FileName, [Optional] object FileFormat, [Optional] object Password,
@@ -113,12 +121,12 @@ namespace Microsoft.Office.Interop.Excel
                 ConflictResolution, AddToMru, TextCodepage, TextVisualLayout, Local);
         }
 
-        /// <summary>Writes the workbook's content to Filename (no engine renders it).</summary>
+        /// <summary>Refuses: a PDF export needs a renderer that the stand-in lacks.</summary>
         public void ExportAsFixedFormat(XlFixedFormatType Type, [Optional] object Filename, [Optional] object Quality,
             [Optional] object IncludeDocProperties, [Optional] object IgnorePrintAreas, [Optional] object From,
             [Optional] object To, [Optional] object OpenAfterPublish, [Optional] object FixedFormatExtClassPtr)
         {
-            _file.WriteTo(Filename);
+            OfficeFile.RefuseFixedFormat(Filename);
         }
 
         /// <summary>Closes the workbook, saving it first when SaveChanges is True (or xlSaveChanges).</summary>

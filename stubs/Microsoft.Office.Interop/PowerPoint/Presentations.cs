@@ -1,5 +1,6 @@
 // Stand-in for the PowerPoint interop assembly (Microsoft.Office.Interop.PowerPoint): the open
 // presentations, one presentation (its file, custom properties and flags), its window and print options.
+// A fixed-format (PDF) export, which needs a renderer, refuses.
 using System;
 using System.Runtime.InteropServices;
 using Microsoft.Office.Core;
@@ -86,7 +87,7 @@ namespace Microsoft.Office.Interop.PowerPoint
             Saved = MsoTriState.msoTrue;
         }
 
-        /// <summary>Writes the presentation's content to Path (no engine renders the slides).</summary>
+        /// <summary>Refuses: a PDF export needs a renderer that the stand-in lacks.</summary>
         public void ExportAsFixedFormat(string Path, PpFixedFormatType FixedFormatType,
             PpFixedFormatIntent Intent, MsoTriState FrameSlides = MsoTriState.msoFalse,
             PpPrintHandoutOrder HandoutOrder = PpPrintHandoutOrder.ppPrintHandoutVerticalFirst,
@@ -95,7 +96,7 @@ namespace Microsoft.Office.Interop.PowerPoint
             bool IncludeDocProperties = false, bool KeepIRMSettings = true, bool DocStructureTags = true,
             bool BitmapMissingFonts = true, bool UseISO19005_1 = false, object ExternalExporter = null)
         {
-            _file.WriteTo(Path);
+            OfficeFile.RefuseFixedFormat(Path);
         }
 
         /// <summary>Prints to PrintOptions.ActivePrinter; the stand-in host has no printers.</summary>

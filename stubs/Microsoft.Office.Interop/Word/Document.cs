@@ -1,6 +1,7 @@
 // Stand-in for the Word interop assembly (Microsoft.Office.Interop.Word): one open document. It keeps
 // the file it was opened from (or the text typed into a new one), its custom properties and its window;
-// saving and exporting write that content to the path asked for as a plain file.
+// saving writes that content to the path asked for, in the file format asked for (a .docx of its
+// paragraphs, or plain text); a fixed-format (PDF) export, which needs a renderer, refuses.
 using System;
 using System.Collections.Generic;
 using System.Runtime.InteropServices;
@@ -154,10 +155,19 @@ namespace Microsoft.Office.Interop.Word
                 Save();
                 return;
             }
-            File.SaveAs(FileName);
+            File.SaveAs(FileName, OfficeFile.IsGiven(FileFormat) ? SaveFormat(Convert.ToInt32(FileFormat)) : null);
             if (OfficeFile.IsGiven(ReadOnlyRecommended))
                 this.ReadOnlyRecommended = Convert.ToBoolean(ReadOnlyRecommended);
             ReadOnly = false;
+        }
+
+        private static string SaveFormat(int fileFormat)
+        {
+            if (fileFormat == (int)WdSaveFormat.wdFormatDocumentDefault)
+                return OfficeFormats.Docx;
+            if (fileFormat == (int)WdSaveFormat.wdFormatText)
+                return OfficeFormats.Text;
+            throw new COMException("The stand-in saves a document only as a .docx (wdFormatDocumentDefault) or as text (wdFormatText), not in file format " + fileFormat + ".");
         }
 
         public void SaveAs2([Optional] ref object FileName, [Optional] ref object FileFormat, [Optional] ref object LockComments,
@@ -174,14 +184,14 @@ namespace Microsoft.Office.Interop.Word
                 this.CompatibilityMode = Convert.ToInt32(CompatibilityMode);
         }
 
-        /// <summary>Writes the document's content to OutputFileName (no engine renders it).</summary>
+        /// <summary>Refuses: a PDF export needs a renderer that the stand-in lacks.</summary>
         public void ExportAsFixedFormat(string OutputFileName, WdExportFormat ExportFormat, bool OpenAfterExport = false,
             WdExportOptimizeFor OptimizeFor = WdExportOptimizeFor.wdExportOptimizeForPrint, WdExportRange Range = WdExportRange.wdExportAllDocument,
             int From = 1, int To = 1, WdExportItem Item = WdExportItem.wdExportDocumentContent, bool IncludeDocProps = false,
             bool KeepIRM = true, WdExportCreateBookmarks CreateBookmarks = WdExportCreateBookmarks.wdExportCreateNoBookmarks,
             bool DocStructureTags = true, bool BitmapMissingFonts = true, bool UseISO19005_1 = false)
         {
-            File.WriteTo(OutputFileName);
+            OfficeFile.RefuseFixedFormat(OutputFileName);
         }
 
         /// <summary>Closes the document, saving it first when SaveChanges asks for it (True or wdSaveChanges).</summary>
