@@ -1,5 +1,9 @@
-// Stand-in for the dtSearch engine's search job (see IndexFolder.cs): every term of the request
-// that is not an operator or a field name must match a word of the document.
+// Stand-in for the dtSearch engine's search job (see IndexFolder.cs): the request is a boolean
+// expression over the document's words. "or" joins alternatives; "and" (also "andany", "to", w/N or
+// no word at all) joins terms that must all match; "not" leaves out documents that match what follows
+// it ("lease not mortgage"); brackets group. "Field contains (x)" tests x against the document's words,
+// as a folder holds no fields. A term matches a word of the document (* and ? are wildcards); an
+// operator standing where a term should ("(lease) and (or) and (mortgage)") asks nothing.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -20,26 +24,70 @@ namespace dtSearch.Engine {
 		public void Execute() {
 			Results = new SearchResults();
 			MaxFilesExceeded = false;
-			var terms = new List<Regex>();
-			var tokens = Regex.Matches(Request ?? "", @"[\p{L}\p{N}_'*?]+").Cast<Match>().ToList();
-			for (int i = 0; i < tokens.Count; i++) {
-				string token = tokens[i].Value;
-				if (Operators.Contains(token.ToLowerInvariant())) continue;
-				if (i + 1 < tokens.Count && tokens[i + 1].Value.Equals("contains", StringComparison.OrdinalIgnoreCase)) continue;
-				if (Regex.IsMatch(token, @"^w/\d+$")) continue;
-				if (token.Trim('*', '?').Length == 0) continue;
-				terms.Add(IndexFolder.WordPattern(token));
+			tokens = Regex.Matches(Request ?? "", @"[()]|(?i:w/\d+)|[\p{L}\p{N}_'*?]+").Cast<Match>().Select(m => m.Value).ToList();
+			position = 0;
+			Func<string[], bool> request = null;
+			while (position < tokens.Count) {
+				request = Join(request, Any(), (a, b) => a && b);
+				position++; // past a ")" with no "(" before it
 			}
-			if (terms.Count == 0) return;
+			if (request == null) return;
 			foreach (string index in IndexesToSearch) {
 				foreach (string file in IndexFolder.Documents(index)) {
 					string[] words;
 					try { words = IndexFolder.Words(IndexFolder.Text(file)).ToArray(); } catch { continue; }
-					if (!terms.All(t => words.Any(w => t.IsMatch(w)))) continue;
+					if (!request(words)) continue;
 					if (MaxFilesToRetrieve > 0 && Results.Count >= MaxFilesToRetrieve) { MaxFilesExceeded = true; return; }
 					Results.Add(file);
 				}
 			}
+		}
+
+		List<string> tokens;
+		int position;
+
+		bool At(string word) => position < tokens.Count && tokens[position].Equals(word, StringComparison.OrdinalIgnoreCase);
+
+		/// <summary>Joins two tests; a missing one (null) asks nothing, so the other stands alone.</summary>
+		static Func<string[], bool> Join(Func<string[], bool> a, Func<string[], bool> b, Func<bool, bool, bool> how) =>
+			a == null ? b : b == null ? a : words => how(a(words), b(words));
+
+		/// <summary>Alternatives joined by "or".</summary>
+		Func<string[], bool> Any() {
+			var test = All();
+			while (At("or")) { position++; test = Join(test, All(), (a, b) => a || b); }
+			return test;
+		}
+
+		/// <summary>Terms that must all match, up to an "or" or a closing bracket.</summary>
+		Func<string[], bool> All() {
+			Func<string[], bool> test = null;
+			while (position < tokens.Count && !At("or") && !At(")")) {
+				if (At("and") || At("andany") || At("to") || Regex.IsMatch(tokens[position], @"^(?i:w/\d+)$")) { position++; continue; }
+				test = Join(test, One(), (a, b) => a && b);
+			}
+			return test;
+		}
+
+		/// <summary>A term, "not" and what follows it, a bracketed group, or a field's "contains" and its value.</summary>
+		Func<string[], bool> One() {
+			string token = tokens[position++];
+			if (token.Equals("not", StringComparison.OrdinalIgnoreCase)) {
+				var inner = position < tokens.Count && !At(")") && !At("or") ? One() : null;
+				return inner == null ? null : (Func<string[], bool>)(words => !inner(words));
+			}
+			if (token == "(") {
+				var group = Any();
+				if (At(")")) position++;
+				return group;
+			}
+			if (At("contains")) {
+				position++;
+				return position < tokens.Count && !At(")") && !At("or") ? One() : null;
+			}
+			if (Operators.Contains(token.ToLowerInvariant()) || token.Trim('*', '?').Length == 0) return null;
+			var pattern = IndexFolder.WordPattern(token);
+			return words => words.Any(w => pattern.IsMatch(w));
 		}
 
 		public void Dispose() { }

@@ -49,6 +49,25 @@ Public Class DocumentSearchTests
         Assert.Equal(String.Empty, oSearch.Search("nothing*here", 10))
     End Sub
 
+    <Theory>
+    <InlineData("lease or landlord", "Deed.htm|Memo.txt")>
+    <InlineData("tenant not lease", "Lease.txt")>
+    <InlineData("((tenant)) and ((DocumentDisplayName contains(lease)) or (DocumentDisplayName contains(rent)))", "Deed.htm|Lease.txt")>
+    Public Sub OrNotAndBracketsChooseTheDocuments(sRequest As String, sFound As String)
+        Dim oSearch As New KHDTSearch.DocumentSearch
+        oSearch.AddIndex(msIndex)
+
+        Dim oXml As New XmlDocument
+        oXml.LoadXml(oSearch.Search(sRequest, 100))
+
+        Dim oNames As New List(Of String)
+        For Each oName As XmlNode In oXml.SelectNodes("dtSearchResults/Item/Filename")
+            oNames.Add(Path.GetFileName(oName.InnerText))
+        Next
+        oNames.Sort(StringComparer.Ordinal)
+        Assert.Equal(sFound, String.Join("|", oNames))
+    End Sub
+
     <Fact>
     Public Sub TheWordListOffersTheIndexWordsThatMatch()
         Using oList As New KHDTSearch.cWordListBuilder
