@@ -2124,29 +2124,31 @@ Public Class AzureFunctions
                             If Not (String.IsNullOrEmpty(sLastModified)) Then
                                 Try
                                     If String.IsNullOrEmpty(sLastModified) Then
-                                        dResult = oBlockBlob.Properties.LastModified.Value.DateTime
+                                        dResult = oBlockBlob.Properties.LastModified.Value.UtcDateTime
                                     ElseIf Not DateTime.TryParseExact(sLastModified, "yyyyMMddHHmmss", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dResult) Then
-                                        dResult = oBlockBlob.Properties.LastModified.Value.DateTime
+                                        dResult = oBlockBlob.Properties.LastModified.Value.UtcDateTime
                                     ElseIf (DateTime.Compare(dResult, DateTime.MinValue) = 0) Then
-                                        dResult = oBlockBlob.Properties.LastModified.Value.DateTime
+                                        dResult = oBlockBlob.Properties.LastModified.Value.UtcDateTime
                                     End If
 
                                 Catch ex As Exception
-                                    dResult = oBlockBlob.Properties.LastModified.Value.DateTime
+                                    dResult = oBlockBlob.Properties.LastModified.Value.UtcDateTime
                                 End Try
                                 ' Exit Try skips the plain server-time fallback below.
                                 Exit Try
                             End If
 
                             Try
-                                dResult = oBlockBlob.Properties.LastModified.Value.DateTime
+                                dResult = oBlockBlob.Properties.LastModified.Value.UtcDateTime
                             Catch
                             End Try
 
                         Catch ex As Exception
-                            dResult = oBlockBlob.Properties.LastModified.Value.DateTime
+                            dResult = oBlockBlob.Properties.LastModified.Value.UtcDateTime
                         End Try
                 End Select
+                ' The metadata holds the local write time; the server's time is already UTC (its Kind
+                ' says so), which ToUniversalTime leaves as it is.
                 If nValue = FileTimeValue.LastWriteTimeUtc Then dResult = dResult.ToUniversalTime()
 
             Catch ex As Exception

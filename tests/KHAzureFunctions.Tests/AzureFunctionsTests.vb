@@ -64,6 +64,28 @@ Public Class AzureFunctionsTests
     End Sub
 
     <Fact>
+    Public Sub TheUtcWriteTimeOfABlobWithoutTheWriteTimeEntryIsTheServersTime()
+        ' An empty caller key removes the entry, so the server's time is given. A zone away from UTC
+        ' (Mono reads TZ) makes a shift by the local offset show.
+        Dim sZone = Environment.GetEnvironmentVariable("TZ")
+        Environment.SetEnvironmentVariable("TZ", "Asia/Tokyo")
+        TimeZoneInfo.ClearCachedData()
+        Try
+            Dim oMeta As New AzureMetaData From {{"LastModified", ""}}
+            AzureFunctions.UploadDocumentToAzure(MakeFile("s.docx", "x", New Date(2020, 1, 2)), "s.docx", msContainer, oMeta)
+            Dim oResult As AzureResult = Nothing
+
+            Dim dUtc = AzureFunctions.GetDocumentFileTime("s.docx", msContainer, AzureFunctions.FileTimeValue.LastWriteTimeUtc, oResult)
+
+            Assert.Equal(Code.Ok, oResult.ErrorCode)
+            Assert.True(Math.Abs((dUtc - Date.UtcNow).TotalMinutes) < 10, dUtc.ToString("o") & " against " & Date.UtcNow.ToString("o"))
+        Finally
+            Environment.SetEnvironmentVariable("TZ", sZone)
+            TimeZoneInfo.ClearCachedData()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub DeleteRemovesTheBlobAndAMissingBlobOrContainerIsReported()
         AzureFunctions.UploadDocumentToAzure(MakeFile("d.pdf", "x", Date.Now), "d.pdf", msContainer)
         Assert.Equal(Code.Ok, AzureFunctions.DeleteAzureDocument("d.pdf", msContainer).ErrorCode)
