@@ -95,6 +95,11 @@ Public Class DatePicker
         RaiseEvent EditValueChanged(Me, EventArgs.Empty)
     End Sub
 
+    ''' <summary>The type's full name alone, as the program's pages test a field's kind (a ContentControl adds its content).</summary>
+    Public Overrides Function ToString() As String
+        Return Me.GetType.FullName
+    End Function
+
     ''' <summary>Moves the focus to the text of the date.</summary>
     Public Shadows Function Focus() As Boolean
         Return DateDisplay.Focus()
