@@ -15,7 +15,7 @@ Imports KHSkins
 ''' Setup dialog for case plans. The shared code, Description, WorkType and NewAddedCaseType values
 ''' are visible to other windows and outlive any single instance of this dialog.
 ''' </summary>
-Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
+Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog, DocAssistHost
 
 #Region " Construction "
     Public SelectedActionCode As String
@@ -723,6 +723,11 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog
 
     Private Sub dpDocumentAssists_MouseUp_1(sender As Object, e As Input.MouseButtonEventArgs)
         StartDocAssist()
+    End Sub
+
+    ''' <summary>Document Assist's code (message 4099) is pasted into the field that has the focus here.</summary>
+    Public Sub PasteDocAssistCode() Implements DocAssistHost.PasteDocAssistCode
+        DatabaseWindow.PasteDocAssistCode(Me)
     End Sub
 
     ''' <summary>

@@ -59,6 +59,7 @@ Partial Public Class DatabaseWindow
         End With
         AddHandler Globals.LogonAzureHandler, AddressOf LogonAzureHandler
         AddHandler InputManager.Current.PostProcessInput, AddressOf ProcessActivity
+        EventManager.RegisterClassHandler(GetType(Window), Keyboard.GotKeyboardFocusEvent, New KeyboardFocusChangedEventHandler(AddressOf Window_GotKeyboardFocus), True)
     End Sub
 
 #Region "Window events"

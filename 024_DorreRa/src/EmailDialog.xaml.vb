@@ -7,6 +7,7 @@ Imports System.Windows
 ''' </summary>
 Partial Public Class EmailDialog
     Inherits Window
+    Implements DocAssistHost
 
     Private ReadOnly msMode As String
     Private ReadOnly msRecordID As String
@@ -39,6 +40,11 @@ Partial Public Class EmailDialog
                 New OleDbParameter("@ActionCode", msActionCode), New OleDbParameter("@AddressTo", txtTo.Text.Trim), New OleDbParameter("@CCTo", txtCC.Text.Trim),
                 New OleDbParameter("@BCCTo", txtBCC.Text.Trim), New OleDbParameter("@Subject", txtSubject.Text.Trim), New OleDbParameter("@Text", txtBody.Text))
         End If
+    End Sub
+
+    ''' <summary>Document Assist's code (message 4099) is pasted into the field that has the focus here.</summary>
+    Public Sub PasteDocAssistCode() Implements DocAssistHost.PasteDocAssistCode
+        DatabaseWindow.PasteDocAssistCode(Me)
     End Sub
 
 End Class

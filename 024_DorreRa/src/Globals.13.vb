@@ -713,14 +713,14 @@ Partial Public Class Globals
 
             If Windows.Application.Current IsNot Nothing _
                        AndAlso Windows.Application.Current.Windows IsNot Nothing Then
-                ' Every open DocAssistHost window pastes, not just the first one found.
+                ' Only the window the user worked in last pastes (Document Assist is the active one now).
                 For Each w As Windows.Window In Windows.Application.Current.Windows
                     Dim app As DocAssistHost = Nothing
                     Try
                         app = TryCast(w, DocAssistHost)
                     Catch ex As Exception
                     End Try
-                    If app IsNot Nothing Then
+                    If app IsNot Nothing AndAlso w Is DatabaseWindow.moLastActiveWindow Then
                         app.PasteDocAssistCode()
                     End If
 

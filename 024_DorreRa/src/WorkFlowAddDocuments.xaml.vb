@@ -13,7 +13,7 @@ Imports KHSkins
 Imports KHNetworkSecurity
 
 Public Class WorkFlowAddDocumentsDialog
-    Implements IDialog
+    Implements IDialog, DocAssistHost
     Private _Cancelled As Boolean
     Property Cancelled As Boolean Implements IDialog.Cancelled
         Get
@@ -420,6 +420,11 @@ Public Class WorkFlowAddDocumentsDialog
     Private Sub OpenDocumentAssist()
         StartDocAssist()
 
+    End Sub
+
+    ''' <summary>Document Assist's code (message 4099) is pasted into the field that has the focus here.</summary>
+    Public Sub PasteDocAssistCode() Implements DocAssistHost.PasteDocAssistCode
+        DatabaseWindow.PasteDocAssistCode(Me)
     End Sub
     ''' <summary>
     ''' DOCX and XLSX are created as a blank TXT or CSV and converted. The other listed formats ask
