@@ -79,6 +79,7 @@ Public Class DatePicker
         pCalendar.PlacementTarget = DateDisplay
         Content = oPanel
         AddHandler DateDisplay.LostFocus, AddressOf DateDisplay_LostFocus
+        AddHandler DateDisplay.TextChanged, AddressOf DateDisplay_TextChanged
     End Sub
 
     ''' <summary>Raised when the date changes, typed, picked or set.</summary>
@@ -114,6 +115,17 @@ Public Class DatePicker
             DateDisplay.Text = dValue.ToString(DisplayFormat)
         Else
             DateDisplay.Text = If(EditValue.HasValue, EditValue.Value.ToString(DisplayFormat), String.Empty)
+        End If
+    End Sub
+
+    ''' <summary>Text that a page sets (a stored date, or empty) is the date; typed text is taken when the field is left.</summary>
+    Private Sub DateDisplay_TextChanged(ByVal sender As Object, ByVal e As TextChangedEventArgs)
+        Dim dValue As Date
+        If DateDisplay.IsKeyboardFocused Then Exit Sub
+        If String.IsNullOrWhiteSpace(DateDisplay.Text) Then
+            EditValue = Nothing
+        ElseIf Date.TryParse(DateDisplay.Text, dValue) Then
+            EditValue = dValue.Date
         End If
     End Sub
 
