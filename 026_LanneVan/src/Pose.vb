@@ -2361,7 +2361,8 @@ Public Class Pose
     ''' <remarks>
     ''' Request: &lt;BriefRequest folder word pdf toc name author description tocfont tocfontsize toctitlebold toctablebold
     ''' tocleftalign tocpagebysection toclastpage tocsectionheader tocpagination footer footerfont footerfontsize footerbold
-    ''' footerhighcontrast leftfooter rightfooter&gt; with one &lt;Document section sectionname name date path/&gt; per entry
+    ''' footerhighcontrast leftfooter rightfooter&gt; with one &lt;Document section sectionname name date path/&gt; per entry;
+    ''' consecutive page images (.png) from one folder in one section are the pages of one entry
     ''' </remarks>
     Public Shared Sub ProduceBrief64()
 
@@ -2389,23 +2390,52 @@ Public Class Pose
         If oRequest Is Nothing Then Exit Sub
 
         Dim oBriefDocuments As New List(Of BriefDocument)
+        Dim oPageImages As New Dictionary(Of BriefDocument, List(Of String))
         Try
             For Each oEntry As System.Xml.XmlElement In oRequest.SelectNodes("Document")
+                'A classic document comes as its page images, one entry each from its mirror folder: they are the pages of one document
+                Dim oPrevious As BriefDocument = oBriefDocuments.LastOrDefault
+                If oPrevious IsNot Nothing AndAlso oPageImages.ContainsKey(oPrevious) AndAlso oPrevious.nSection = CInt(BriefRequestNumber(oEntry, "section", 0)) AndAlso System.IO.Path.GetDirectoryName(oPrevious.sPath) = System.IO.Path.GetDirectoryName(oEntry.GetAttribute("path")) Then
+                    oPageImages(oPrevious).Add(oEntry.GetAttribute("path"))
+                    Continue For
+                End If
                 Dim oBriefDocument As New BriefDocument
                 oBriefDocument.nSection = CInt(BriefRequestNumber(oEntry, "section", 0))
                 oBriefDocument.sSection = oEntry.GetAttribute("sectionname")
                 oBriefDocument.sDocument = oEntry.GetAttribute("name")
                 If Not String.IsNullOrEmpty(oEntry.GetAttribute("date")) Then oBriefDocument.dDocumentDate = System.Xml.XmlConvert.ToDateTime(oEntry.GetAttribute("date"), System.Xml.XmlDateTimeSerializationMode.Local)
                 oBriefDocument.sPath = oEntry.GetAttribute("path")
+                If System.IO.Path.GetExtension(oBriefDocument.sPath).ToLower = ".png" Then oPageImages.Add(oBriefDocument, New List(Of String) From {oBriefDocument.sPath})
                 oBriefDocuments.Add(oBriefDocument)
             Next
         Catch
             Exit Sub
         End Try
 
-        'Count the pages: each document follows on from the one before
         SetBriefProgress(sProgress, "Counting Pages", 0, 0)
         GetPDFLicence()
+        Dim sTempFile As String = "BriefDocument" & Date.Now.ToString("yyyyMMddHHmmss")
+        Dim oCopies As New List(Of String)
+
+        'A classic document's page images, each made a PDF page, become the one PDF that holds it
+        For Each oPageDocument As KeyValuePair(Of BriefDocument, List(Of String)) In oPageImages
+            Dim oPages As New List(Of BriefDocument)
+            For Each sImage As String In oPageDocument.Value
+                Dim oResult As ConverterResult = ConvertToPDF(sImage, AsposeTemp, sTempFile & "_Page" & (oCopies.Count + 1).ToString, True)
+                If oResult.Response <> ConverterResponse.ok Then Continue For
+                oCopies.Add(oResult.ConvertedFile)
+                oPages.Add(New BriefDocument With {.sPath = oResult.ConvertedFile})
+            Next
+            Dim sDocument As String = System.IO.Path.Combine(AsposeTemp, sTempFile & "_Pages" & (oCopies.Count + 1).ToString & ".pdf")
+            Try
+                System.IO.File.Move(ProduceBrief(oPages, String.Empty, String.Empty, False, True) & ".pdf", sDocument)
+                oCopies.Add(sDocument)
+                oPageDocument.Key.sPath = sDocument
+            Catch
+            End Try
+        Next
+
+        'Count the pages: each document follows on from the one before
         Dim nTotalPages As Integer = 0
         For Each oBriefDocument As BriefDocument In oBriefDocuments
             Dim nPages As Integer = 0
@@ -2430,8 +2460,6 @@ Public Class Pose
         Next
 
         'Add the footers to copies, so the documents themselves stay as they are
-        Dim sTempFile As String = "BriefDocument" & Date.Now.ToString("yyyyMMddHHmmss")
-        Dim oCopies As New List(Of String)
         If BriefRequestFlag(oRequest, "footer", True) Then
             Dim nDoc As Integer = 0
             For Each oBriefDocument As BriefDocument In oBriefDocuments
