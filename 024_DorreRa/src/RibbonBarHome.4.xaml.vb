@@ -262,6 +262,7 @@ Partial Public Class RibbonBarHome
                 Dim oCaseAssociates As CaseAssociatesPage = VisiblePage(Of CaseAssociatesPage)()
                 If oCaseAssociates IsNot Nothing Then oCaseAssociates.ReloadPage()
             Case "dpAssociates_AddProfessional"
+                CACommon.dtCaseAssociateContactsPro = Nothing
                 Dim oProfessional As New CaseAssociateWindow(False) With {.Owner = Window.GetWindow(Me)}
                 oProfessional.ShowDialog()
 
