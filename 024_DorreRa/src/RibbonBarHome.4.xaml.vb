@@ -177,8 +177,16 @@ Partial Public Class RibbonBarHome
                     If oLedger IsNot Nothing Then oLedger.AddComment()
                     If oLedgerSAM4 IsNot Nothing Then oLedgerSAM4.AddComment()
                 End If
-            Case "dpACLedger_SetClientReserve", "dpShowAccountLedgerFromCheques", "dpShowAccountLedgerFromBills"
+            Case "dpACLedger_SetClientReserve"
                 Globals.ShowACLedgerDialog(Window.GetWindow(Me), Globals.oMainWindow.moCurrentMatter.MatterCode)
+            Case "dpShowAccountLedgerFromCheques", "dpShowAccountLedgerFromBills"
+                ' The lists span many matters: the ledger is the selected row's matter's.
+                Dim oCheques As MyChequesPage = VisiblePage(Of MyChequesPage)()
+                Dim oBills As MyBillsPage = VisiblePage(Of MyBillsPage)()
+                Dim oBillsSAM4 As MyBillsPageSAM4 = VisiblePage(Of MyBillsPageSAM4)()
+                If oCheques IsNot Nothing AndAlso TypeOf oCheques.gCheques.SelectedItem Is ChequeListItem Then Globals.ShowACLedgerDialog(Window.GetWindow(Me), CType(oCheques.gCheques.SelectedItem, ChequeListItem).MatterCode)
+                If oBills IsNot Nothing AndAlso TypeOf oBills.gBills.SelectedItem Is BillListItem Then Globals.ShowACLedgerDialog(Window.GetWindow(Me), CType(oBills.gBills.SelectedItem, BillListItem).Matter)
+                If oBillsSAM4 IsNot Nothing AndAlso TypeOf oBillsSAM4.gBills.SelectedItem Is BillListItemSAM4 Then Globals.ShowACLedgerDialog(Window.GetWindow(Me), CType(oBillsSAM4.gBills.SelectedItem, BillListItemSAM4).Matter)
             Case "dpACLedger_DebtorsLedger"
                 With Globals.oMainWindow
                     .MainCenterForm.GetDebtLedgerPage()
