@@ -27,7 +27,7 @@ Partial Public Class RibbonBarHome
                 aoGroups = {bdrActions, bdrPrint, bdrDocuments, bdrSetup, bdrTimeRecording, bdrDictation}
             Case sName = "CaseDocumentsBrief"
                 aoGroups = {bdrDocumentManagerBriefSections, bdrDocumentManagerBriefMove, bdrDocumentManagerBriefTemplates, bdrDocumentManagerBriefMaintenance, bdrDocumentManagerBriefStay, bdrDocumentManagerDocument, bdrDocumentManagerPreview}
-            Case sName = "CaseDocuments", sName = "SearchOpenDocuments"
+            Case sName = "CaseDocuments"
                 aoGroups = {bdrDocumentManagerDocument, bdrDocumentManagerBrief, bdrDocumentManagerPreview, bdrCompare, bdrDTSearch, bdrPrint}
             Case sName = "Undertakings"
                 aoGroups = {bdrUndertakings, bdrPrint}
