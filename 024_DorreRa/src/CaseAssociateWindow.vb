@@ -206,7 +206,8 @@ Partial Public Class CaseAssociateWindow
 
     ''' <summary>
     ''' Saves the professional (not linked to any case) as one XML record (XMLInsertProfessional) with
-    ''' its contacts; closes with DialogResult True when the database reports it saved.
+    ''' its contacts; once the database reports it saved, its other types added or changed here
+    ''' (InsertCaseType, as the case associate window saves them) and closes with DialogResult True.
     ''' </summary>
     Private Sub btn_Insert_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles btn_Insert.Click
         If cmbType.EditValue Is Nothing Then
@@ -253,6 +254,12 @@ Partial Public Class CaseAssociateWindow
             DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("XMLInsertProfessional"), oParams, True)
             If Not IsDBNull(oResult.Value) AndAlso CInt(oResult.Value) = 1 Then
                 oAssociateCode = txtCode.Text
+                For Each oType As DataRow In dtOtherCaseType.Rows
+                    If oType.RowState = DataRowState.Unchanged Then Continue For
+                    Dim oTypeParams() As OleDb.OleDbParameter = {New OleDb.OleDbParameter("@NameCode", txtCode.Text.Trim), New OleDb.OleDbParameter("@TypeCode", oType("TYPECODE")),
+                                                                  New OleDb.OleDbParameter("@BakTypeCode", oType("BakTypeCode")), New OleDb.OleDbParameter("@SearchCode", String.Empty)}
+                    DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("InsertCaseType"), oTypeParams, True)
+                Next
                 DialogResult = True
             Else
                 lblErrMessage.Text = ResCode.GetResourceString("CaseAssociateAlreadyExist", txtCode.Text, Globals.CaseLabel, Globals.AssociateLabel)
