@@ -12,6 +12,7 @@ Module Program
             oWindow = New ScanCapture.MainWindow(args(0))
         Else
             oWindow = New ScanCapture.MainWindow(args)
+            oWindow.selectFiles = args
         End If
         Dim oApp As New System.Windows.Application
         oApp.Run(oWindow)
