@@ -21,6 +21,13 @@ Public Class GridExportTests
     End Function
 
     <Fact>
+    Public Sub Columns_OfTheSameVisibleIndex_KeepTheirDeclaredOrder()
+        ' The order a view hands the writer; the views' columns set no VisibleIndex (-1), and 024's ledgers have 17-30.
+        Dim oColumns = Enumerable.Range(0, 20).Select(Function(i) "C" & i.ToString("00")).ToList()
+        Assert.Equal(oColumns, TableExport.InVisibleOrder(oColumns, Function(c) -1))
+    End Sub
+
+    <Fact>
     Public Sub Xlsx_HoldsTheCaptionsThenTheRows_NumbersAndDatesAsValues()
         Using oDocument = DocumentFormat.OpenXml.Packaging.SpreadsheetDocument.Open(Export("xlsx"), False)
             Dim oRows = oDocument.WorkbookPart.WorksheetParts.First().Worksheet.Descendants(Of DocumentFormat.OpenXml.Spreadsheet.Row)().ToList()

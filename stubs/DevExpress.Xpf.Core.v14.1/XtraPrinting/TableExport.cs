@@ -31,6 +31,9 @@ namespace DevExpress.XtraPrinting {
 			}
 		}
 
+		/// <summary>The columns by visible index; columns of the same index keep their declared order.</summary>
+		internal static List<T> InVisibleOrder<T>(IEnumerable<T> columns, Func<T, int> visibleIndex) { return columns.OrderBy(visibleIndex).ToList(); }
+
 		static bool IsNumber(object value) {
 			TypeCode code = value == null ? TypeCode.Empty : Type.GetTypeCode(value.GetType());
 			return code >= TypeCode.SByte && code <= TypeCode.Decimal;

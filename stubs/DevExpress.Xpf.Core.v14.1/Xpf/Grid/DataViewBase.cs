@@ -138,7 +138,7 @@ namespace DevExpress.Xpf.Grid {
 		void GetTable(out System.Collections.Generic.List<string> captions, out System.Collections.Generic.List<object[]> rows) {
 			var columns = new System.Collections.Generic.List<ColumnBase>();
 			foreach (ColumnBase column in DataControl.AllColumns) if (column.Visible) columns.Add(column);
-			columns.Sort((a, b) => a.VisibleIndex.CompareTo(b.VisibleIndex));
+			columns = DevExpress.XtraPrinting.TableExport.InVisibleOrder(columns, c => c.VisibleIndex);
 			captions = columns.ConvertAll(c => System.Convert.ToString(c.HeaderCaption));
 			rows = new System.Collections.Generic.List<object[]>();
 			for (int rowHandle = 0; rowHandle < DataControl.VisibleRowCount; rowHandle++)
