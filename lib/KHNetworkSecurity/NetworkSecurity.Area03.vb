@@ -3,9 +3,13 @@
 ''' </summary>
 Partial Public Class NetworkSecurity
 
-    ''' <summary>The matter's document version at sPath, deleted as DeleteFileHard(sPath) does.</summary>
+    ''' <summary>The matter's document version: in blob storage, with a track reference, its blob under the matter nMatterUniqueID; else the file at sPath, deleted as DeleteFileHard(sPath) does.</summary>
     Public Shared Sub DeleteFileHard(ByVal nMatterUniqueID As Integer, ByVal nTrackReference As Integer, ByVal nVersion As Integer, ByVal sPath As String, ByVal bClearAttributes As Boolean)
-        DeleteFileHard(sPath, bClearAttributes)
+        If UseAzureBlobStorage AndAlso nTrackReference <> 0 Then
+            DeleteBlob(MatterDocumentBlob(nMatterUniqueID, nTrackReference, nVersion))
+        Else
+            DeleteFileHard(sPath, bClearAttributes)
+        End If
     End Sub
 
 End Class

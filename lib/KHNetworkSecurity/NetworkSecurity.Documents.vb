@@ -92,6 +92,23 @@ Partial Public Class NetworkSecurity
         CheckBlobResult(AzureFunctions.UploadDocumentToAzure(sSource, oBlob.Name, oBlob.Container, New AzureMetaData From {{"FileName", oBlob.FileName}}), oBlob)
     End Sub
 
+    ''' <summary>Whether the blob exists.</summary>
+    Private Shared Function BlobExists(ByVal oBlob As DocumentBlob) As Boolean
+        Return AzureFunctions.DocumentExistsInAzure(oBlob.Name, oBlob.Container).ErrorCode = AzureResult.AzureResultCode.Success
+    End Function
+
+    ''' <summary>Deletes the blob; a blob that is not there is no error.</summary>
+    Private Shared Sub DeleteBlob(ByVal oBlob As DocumentBlob)
+        CheckBlobResult(AzureFunctions.DeleteAzureDocument(oBlob.Name, oBlob.Container), oBlob)
+    End Sub
+
+    ''' <summary>The blob of a track reference's version as DocumentBlobOf names it, but under the matter nMatterUniqueID (where a moved document was).</summary>
+    Private Shared Function MatterDocumentBlob(ByVal nMatterUniqueID As Integer, ByVal nTrackReference As Integer, ByVal nVersion As Integer) As DocumentBlob
+        Dim oBlob As DocumentBlob = DocumentBlobOf(nTrackReference, nVersion)
+        oBlob.Name = nMatterUniqueID & oBlob.Name.Substring(oBlob.Name.IndexOf("\"c))
+        Return oBlob
+    End Function
+
     ''' <summary>The precedents folder (column PRECEDENTFOLDER of GetPrecedentFolderpath); kept once it is found.</summary>
     Public Shared ReadOnly Property PrecedentsFolder As String
         Get
@@ -134,17 +151,25 @@ Partial Public Class NetworkSecurity
         Return sPath
     End Function
 
-    ''' <summary>Whether the document at sPath exists.</summary>
+    ''' <summary>Whether the document's version exists: in blob storage, with a track reference, its blob; else the file at sPath.</summary>
     Public Shared Function FileExists(ByVal nTrackReference As Integer, ByVal nVersion As Integer, ByVal sPath As String) As Boolean
+        If UseAzureBlobStorage AndAlso nTrackReference <> 0 Then Return BlobExists(DocumentBlobOf(nTrackReference, nVersion))
         Return File.Exists(sPath)
     End Function
 
+    ''' <summary>As FileExists, with the blob looked for under the matter nMatterUniqueID.</summary>
     Public Shared Function FileExists(ByVal nMatterUniqueID As Integer, ByVal nTrackReference As Integer, ByVal nVersion As Integer, ByVal sPath As String) As Boolean
+        If UseAzureBlobStorage AndAlso nTrackReference <> 0 Then Return BlobExists(MatterDocumentBlob(nMatterUniqueID, nTrackReference, nVersion))
         Return File.Exists(sPath)
     End Function
 
+    ''' <summary>Deletes the document's version: in blob storage, with a track reference, its blob; else the file at sPath, as DeleteFileHard(sPath) does.</summary>
     Public Shared Sub DeleteFileHard(ByVal nTrackReference As Integer, ByVal nVersion As Integer, ByVal sPath As String)
-        DeleteFileHard(sPath)
+        If UseAzureBlobStorage AndAlso nTrackReference <> 0 Then
+            DeleteBlob(DocumentBlobOf(nTrackReference, nVersion))
+        Else
+            DeleteFileHard(sPath)
+        End If
     End Sub
 
     ''' <summary>
@@ -189,9 +214,26 @@ Partial Public Class NetworkSecurity
 
     ''' <summary>
     ''' Keeps the document's current file as its next version (name_Vn.ext) and puts sSource in its
-    ''' place. sHandler and sComment say who did it and why; the file share has no place for them.
+    ''' place; in blob storage the current blob is kept as the next version's blob and sSource
+    ''' uploaded in its place. sHandler and sComment say who did it and why; the store has no place
+    ''' for them.
     ''' </summary>
     Public Shared Sub FileSaveNewVersion(ByVal nTrackReference As Integer, ByVal sSource As String, ByVal sTarget As String, ByVal sHandler As String, ByVal sComment As String)
+        If UseAzureBlobStorage Then
+            Dim oCurrent As DocumentBlob = DocumentBlobOf(nTrackReference, 0)
+            Dim nNext As Integer = 1
+            Do While BlobExists(DocumentBlobOf(nTrackReference, nNext))
+                nNext += 1
+            Loop
+            If BlobExists(oCurrent) Then
+                Dim sKept As String = Path.GetTempFileName
+                CheckBlobResult(AzureFunctions.DownloadDocumentFromAzure(oCurrent.Name, oCurrent.Container, Path.GetDirectoryName(sKept), Path.GetFileName(sKept)), oCurrent)
+                StoreBlob(sKept, DocumentBlobOf(nTrackReference, nNext))
+                File.Delete(sKept)
+            End If
+            StoreBlob(sSource, oCurrent)
+            Exit Sub
+        End If
         Dim sCurrent As String = DocumentPath(nTrackReference, 0)
         Dim nVersion As Integer = 1
         Do While File.Exists(DocumentPath(nTrackReference, nVersion))
@@ -218,7 +260,7 @@ Partial Public Class NetworkSecurity
             Catch
                 Return String.Empty
             End Try
-            If AzureFunctions.DocumentExistsInAzure(oBlob.Name, oBlob.Container).ErrorCode <> AzureResult.AzureResultCode.Success Then Return String.Empty
+            If Not BlobExists(oBlob) Then Return String.Empty
             SyncLock moCheckouts
                 If Not moCheckouts.Exists(Function(o) o.TrackReference = nTrackReference AndAlso o.Version = nVersion) Then
                     moCheckouts.Add(New Checkout With {.Handler = sHandler, .TrackReference = nTrackReference, .Version = nVersion, .Blob = oBlob})

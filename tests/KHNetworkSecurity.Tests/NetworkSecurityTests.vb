@@ -173,7 +173,7 @@ Public Class NetworkSecurityBlobTests
         Directory.CreateDirectory(msFolder)
         NetworkSecurity.mnUseAzureBlobStorage = 1
         NetworkSecurity.DocumentBlobOf = Function(nTrackReference, nVersion) New NetworkSecurity.DocumentBlob With {
-            .Container = msContainer, .Name = "42\" & nTrackReference & ".docx", .FileName = msFileName}
+            .Container = msContainer, .Name = "42\" & nTrackReference & If(nVersion > 0, "_V" & nVersion, "") & ".docx", .FileName = msFileName}
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -182,9 +182,9 @@ Public Class NetworkSecurityBlobTests
         Directory.Delete(msFolder, True)
     End Sub
 
-    Private Function StoredText(nTrackReference As Integer) As String
+    Private Function StoredText(nTrackReference As Integer, Optional nVersion As Integer = 0) As String
         Dim sCopy = Path.Combine(msFolder, "stored.docx")
-        NetworkSecurity.FileCopy(nTrackReference, 0, sCopy)
+        NetworkSecurity.FileCopy(nTrackReference, nVersion, sCopy)
         Return File.ReadAllText(sCopy)
     End Function
 
@@ -210,6 +210,35 @@ Public Class NetworkSecurityBlobTests
         Assert.Equal("first", StoredText(7))
         NetworkSecurity.ReviewCheckouts("AB")
         Assert.Equal("edited", StoredText(7))
+    End Sub
+
+    <Fact>
+    Public Sub ADocumentsBlobIsFoundAndDeletedHardAlsoUnderTheMatterGiven()
+        Dim sFile = Path.Combine(msFolder, "e.docx")
+        File.WriteAllText(sFile, "x")
+        AzureFunctions.UploadDocumentToAzure(sFile, "42\12.docx", msContainer)
+        AzureFunctions.UploadDocumentToAzure(sFile, "41\12.docx", msContainer)
+        Assert.True(NetworkSecurity.FileExists(12, 0, "\\share\Cases\e.docx"))
+        Assert.True(NetworkSecurity.FileExists(41, 12, 0, "\\share\Cases\e.docx"))
+
+        NetworkSecurity.DeleteFileHard(41, 12, 0, sFile, False)
+        Assert.False(NetworkSecurity.FileExists(41, 12, 0, sFile))
+        Assert.True(NetworkSecurity.FileExists(12, 0, sFile))
+        NetworkSecurity.DeleteFileHard(12, 0, sFile)
+        Assert.False(NetworkSecurity.FileExists(12, 0, sFile))
+    End Sub
+
+    <Fact>
+    Public Sub ANewVersionKeepsTheCurrentBlobAsTheNextVersionAndStoresTheSourceInItsPlace()
+        For Each sText In {"zero", "one", "two"}
+            File.WriteAllText(Path.Combine(msFolder, sText & ".docx"), sText)
+        Next
+        AzureFunctions.UploadDocumentToAzure(Path.Combine(msFolder, "zero.docx"), "42\13_V1.docx", msContainer)
+        AzureFunctions.UploadDocumentToAzure(Path.Combine(msFolder, "one.docx"), "42\13.docx", msContainer)
+        NetworkSecurity.FileSaveNewVersion(13, Path.Combine(msFolder, "two.docx"), "\\share\Cases\Letter_13.docx", "AB", "")
+        Assert.Equal("two", StoredText(13))
+        Assert.Equal("one", StoredText(13, 2))
+        Assert.Equal("zero", StoredText(13, 1))
     End Sub
 
     <Fact>
