@@ -15,17 +15,21 @@ Partial Public Class NetworkSecurity
     Friend Shared mnUseAzureBlobStorage As Integer
     Private Shared msPrecedentsFolder As String = String.Empty
     Private Shared msSCWPFolder As String = String.Empty
-    Private Shared ReadOnly moCheckouts As New List(Of Checkout)
+    Friend Shared ReadOnly moCheckouts As New List(Of Checkout)
+    Friend Shared mbCheckoutsRead As Boolean
+
+    ''' <summary>Where the checkouts are kept between sessions (XML in the user's local application data), so that the first review of the next start checks in what the last session left.</summary>
+    Friend Shared CheckoutsFile As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Evlavel", "Checkouts.xml")
 
     ''' <summary>Where a document's version lies in blob storage, and the file name that its record gives it.</summary>
-    Friend Class DocumentBlob
+    Public Class DocumentBlob
         Public Container As String
         Public Name As String
         Public FileName As String
     End Class
 
     ''' <summary>A document checked out to a handler in blob storage: its blob, and the copy fetched for it with that copy's write time then.</summary>
-    Private Class Checkout
+    Public Class Checkout
         Public Handler As String
         Public TrackReference As Integer
         Public Version As Integer
@@ -109,6 +113,29 @@ Partial Public Class NetworkSecurity
         Return oBlob
     End Function
 
+    ''' <summary>Once a session, before the checkouts are first used: adds those that CheckoutsFile keeps from the last session.</summary>
+    Private Shared Sub ReadCheckouts()
+        If mbCheckoutsRead Then Exit Sub
+        mbCheckoutsRead = True
+        Try
+            Using oStream As New FileStream(CheckoutsFile, FileMode.Open, FileAccess.Read)
+                moCheckouts.AddRange(CType(New Xml.Serialization.XmlSerializer(GetType(List(Of Checkout))).Deserialize(oStream), List(Of Checkout)))
+            End Using
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>Keeps the checkouts in CheckoutsFile after a change; where it cannot be written they stay to this session.</summary>
+    Private Shared Sub WriteCheckouts()
+        Try
+            Directory.CreateDirectory(Path.GetDirectoryName(CheckoutsFile))
+            Using oStream As New FileStream(CheckoutsFile, FileMode.Create, FileAccess.Write)
+                Call New Xml.Serialization.XmlSerializer(GetType(List(Of Checkout))).Serialize(oStream, moCheckouts)
+            End Using
+        Catch
+        End Try
+    End Sub
+
     ''' <summary>The precedents folder (column PRECEDENTFOLDER of GetPrecedentFolderpath); kept once it is found.</summary>
     Public Shared ReadOnly Property PrecedentsFolder As String
         Get
@@ -184,10 +211,12 @@ Partial Public Class NetworkSecurity
         Dim oBlob As DocumentBlob = DocumentBlobOf(nTrackReference, nVersion)
         CheckBlobResult(AzureFunctions.DownloadDocumentFromAzure(oBlob.Name, oBlob.Container, Path.GetDirectoryName(sDestination), Path.GetFileName(sDestination)), oBlob)
         SyncLock moCheckouts
+            ReadCheckouts()
             Dim oCheckout As Checkout = moCheckouts.Find(Function(o) o.TrackReference = nTrackReference AndAlso o.Version = nVersion AndAlso o.Copy Is Nothing)
             If oCheckout IsNot Nothing Then
                 oCheckout.Copy = sDestination
                 oCheckout.Written = File.GetLastWriteTime(sDestination)
+                WriteCheckouts()
             End If
         End SyncLock
     End Sub
@@ -262,8 +291,10 @@ Partial Public Class NetworkSecurity
             End Try
             If Not BlobExists(oBlob) Then Return String.Empty
             SyncLock moCheckouts
+                ReadCheckouts()
                 If Not moCheckouts.Exists(Function(o) o.TrackReference = nTrackReference AndAlso o.Version = nVersion) Then
                     moCheckouts.Add(New Checkout With {.Handler = sHandler, .TrackReference = nTrackReference, .Version = nVersion, .Blob = oBlob})
+                    WriteCheckouts()
                 End If
             End SyncLock
             Return sFile
@@ -273,13 +304,15 @@ Partial Public Class NetworkSecurity
     End Function
 
     ''' <summary>
-    ''' Hands back the documents that sHandler has checked out; a document opened where it lies on
-    ''' the file share has none. In blob storage a checkout whose copy is no longer open is let go
-    ''' of, its copy first checked back in (uploaded to the blob) when it was changed after it was
-    ''' fetched; a copy still open, or one that could not be uploaded, stays checked out.
+    ''' Hands back the documents that sHandler has checked out, also those that the last session left
+    ''' (see CheckoutsFile); a document opened where it lies on the file share has none. In blob
+    ''' storage a checkout whose copy is no longer open is let go of, its copy first checked back in
+    ''' (uploaded to the blob) when it was changed after it was fetched; a copy still open, or one
+    ''' that could not be uploaded, stays checked out.
     ''' </summary>
     Public Shared Sub ReviewCheckouts(ByVal sHandler As String)
         SyncLock moCheckouts
+            ReadCheckouts()
             For Each oCheckout As Checkout In moCheckouts.FindAll(Function(o) o.Handler = sHandler)
                 If oCheckout.Copy IsNot Nothing AndAlso File.Exists(oCheckout.Copy) Then
                     If FileIsInUse(oCheckout.Copy) Then Continue For
@@ -290,6 +323,7 @@ Partial Public Class NetworkSecurity
                     End Try
                 End If
                 moCheckouts.Remove(oCheckout)
+                WriteCheckouts()
             Next
         End SyncLock
     End Sub

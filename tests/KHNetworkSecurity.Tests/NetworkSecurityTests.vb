@@ -164,6 +164,7 @@ Public Class NetworkSecurityBlobTests
     Private ReadOnly msContainer As String = "n" & Guid.NewGuid.ToString("N")
     Private ReadOnly msFolder As String = Path.Combine(Path.GetTempPath, "nsb" & Guid.NewGuid.ToString("N"))
     Private ReadOnly moLookup As Func(Of Integer, Integer, NetworkSecurity.DocumentBlob) = NetworkSecurity.DocumentBlobOf
+    Private ReadOnly msCheckoutsFile As String = NetworkSecurity.CheckoutsFile
     Private msFileName As String = "Letter_7.docx"
 
     Public Sub New()
@@ -172,12 +173,14 @@ Public Class NetworkSecurityBlobTests
         AzureFunctions.BlobEndpoint = If(Environment.GetEnvironmentVariable("AZURITE_BLOB_ENDPOINT"), "http://127.0.0.1:10000/devstoreaccount1")
         Directory.CreateDirectory(msFolder)
         NetworkSecurity.mnUseAzureBlobStorage = 1
+        NetworkSecurity.CheckoutsFile = Path.Combine(msFolder, "Checkouts.xml")
         NetworkSecurity.DocumentBlobOf = Function(nTrackReference, nVersion) New NetworkSecurity.DocumentBlob With {
             .Container = msContainer, .Name = "42\" & nTrackReference & If(nVersion > 0, "_V" & nVersion, "") & ".docx", .FileName = msFileName}
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         NetworkSecurity.DocumentBlobOf = moLookup
+        NetworkSecurity.CheckoutsFile = msCheckoutsFile
         NetworkSecurity.mnUseAzureBlobStorage = 0
         Directory.Delete(msFolder, True)
     End Sub
@@ -210,6 +213,22 @@ Public Class NetworkSecurityBlobTests
         Assert.Equal("first", StoredText(7))
         NetworkSecurity.ReviewCheckouts("AB")
         Assert.Equal("edited", StoredText(7))
+    End Sub
+
+    <Fact>
+    Public Sub ACheckoutThatTheLastSessionLeftIsCheckedInAtTheFirstReviewOfTheNextStart()
+        File.WriteAllText(Path.Combine(msFolder, "first.docx"), "first")
+        AzureFunctions.UploadDocumentToAzure(Path.Combine(msFolder, "first.docx"), "42\14.docx", msContainer)
+        NetworkSecurity.FileCheckout("\\share\Cases\Letter_14.docx", Nothing, "AB", 14, 0)
+        Dim sCopy = Path.Combine(msFolder, "Letter_14.docx")
+        NetworkSecurity.FileCopy(14, 0, sCopy)
+        File.WriteAllText(sCopy, "edited")
+
+        ' The program closes with the copy changed; the next start has only what was kept.
+        NetworkSecurity.moCheckouts.Clear()
+        NetworkSecurity.mbCheckoutsRead = False
+        NetworkSecurity.ReviewCheckouts("AB")
+        Assert.Equal("edited", StoredText(14))
     End Sub
 
     <Fact>
