@@ -113,6 +113,17 @@ Partial Public Class NetworkSecurity
         Return oBlob
     End Function
 
+    ''' <summary>
+    ''' The blob that holds a track reference's version. A version is kept in the versions container
+    ''' only once a newer one is saved, so a version without a blob there is the current one: the
+    ''' document's own blob.
+    ''' </summary>
+    Private Shared Function StoredBlob(ByVal nTrackReference As Integer, ByVal nVersion As Integer) As DocumentBlob
+        Dim oBlob As DocumentBlob = DocumentBlobOf(nTrackReference, nVersion)
+        If nVersion > 0 AndAlso Not BlobExists(oBlob) Then oBlob = DocumentBlobOf(nTrackReference, 0)
+        Return oBlob
+    End Function
+
     ''' <summary>Once a session, before the checkouts are first used: adds those that CheckoutsFile keeps from the last session.</summary>
     Private Shared Sub ReadCheckouts()
         If mbCheckoutsRead Then Exit Sub
@@ -180,7 +191,7 @@ Partial Public Class NetworkSecurity
 
     ''' <summary>Whether the document's version exists: in blob storage, with a track reference, its blob; else the file at sPath.</summary>
     Public Shared Function FileExists(ByVal nTrackReference As Integer, ByVal nVersion As Integer, ByVal sPath As String) As Boolean
-        If UseAzureBlobStorage AndAlso nTrackReference <> 0 Then Return BlobExists(DocumentBlobOf(nTrackReference, nVersion))
+        If UseAzureBlobStorage AndAlso nTrackReference <> 0 Then Return BlobExists(StoredBlob(nTrackReference, nVersion))
         Return File.Exists(sPath)
     End Function
 
@@ -208,7 +219,7 @@ Partial Public Class NetworkSecurity
             LargeFileCopy(DocumentPath(nTrackReference, nVersion), sDestination)
             Exit Sub
         End If
-        Dim oBlob As DocumentBlob = DocumentBlobOf(nTrackReference, nVersion)
+        Dim oBlob As DocumentBlob = StoredBlob(nTrackReference, nVersion)
         CheckBlobResult(AzureFunctions.DownloadDocumentFromAzure(oBlob.Name, oBlob.Container, Path.GetDirectoryName(sDestination), Path.GetFileName(sDestination)), oBlob)
         SyncLock moCheckouts
             ReadCheckouts()
@@ -285,7 +296,7 @@ Partial Public Class NetworkSecurity
         If UseAzureBlobStorage AndAlso nTrackReference <> 0 Then
             Dim oBlob As DocumentBlob
             Try
-                oBlob = DocumentBlobOf(nTrackReference, nVersion)
+                oBlob = StoredBlob(nTrackReference, nVersion)
             Catch
                 Return String.Empty
             End Try
@@ -314,16 +325,35 @@ Partial Public Class NetworkSecurity
         SyncLock moCheckouts
             ReadCheckouts()
             For Each oCheckout As Checkout In moCheckouts.FindAll(Function(o) o.Handler = sHandler)
-                If oCheckout.Copy IsNot Nothing AndAlso File.Exists(oCheckout.Copy) Then
-                    If FileIsInUse(oCheckout.Copy) Then Continue For
-                    Try
-                        If File.GetLastWriteTime(oCheckout.Copy) <> oCheckout.Written Then StoreBlob(oCheckout.Copy, oCheckout.Blob)
-                    Catch
-                        Continue For
-                    End Try
-                End If
-                moCheckouts.Remove(oCheckout)
-                WriteCheckouts()
+                CheckIn(oCheckout)
+            Next
+        End SyncLock
+    End Sub
+
+    ''' <summary>Lets go of a checkout whose copy is no longer open, the copy first uploaded when it was changed; False where it stays checked out.</summary>
+    Private Shared Function CheckIn(ByVal oCheckout As Checkout) As Boolean
+        If oCheckout.Copy IsNot Nothing AndAlso File.Exists(oCheckout.Copy) Then
+            If FileIsInUse(oCheckout.Copy) Then Return False
+            Try
+                If File.GetLastWriteTime(oCheckout.Copy) <> oCheckout.Written Then StoreBlob(oCheckout.Copy, oCheckout.Blob)
+            Catch
+                Return False
+            End Try
+        End If
+        moCheckouts.Remove(oCheckout)
+        WriteCheckouts()
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' A checked-out copy at sPath is checked in before it is deleted (the program clears its temp
+    ''' folders, where the copies lie); an IOException where it stays checked out, so the copy stays.
+    ''' </summary>
+    Private Shared Sub CheckInCopy(ByVal sPath As String)
+        SyncLock moCheckouts
+            ReadCheckouts()
+            For Each oCheckout As Checkout In moCheckouts.FindAll(Function(o) o.Copy IsNot Nothing AndAlso String.Equals(Path.GetFullPath(o.Copy), Path.GetFullPath(sPath), StringComparison.OrdinalIgnoreCase))
+                If Not CheckIn(oCheckout) Then Throw New IOException("The copy '" & sPath & "' is still checked out.")
             Next
         End SyncLock
     End Sub

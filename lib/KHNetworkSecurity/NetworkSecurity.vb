@@ -88,10 +88,12 @@ Partial Public Class NetworkSecurity
 
     ''' <summary>
     ''' Deletes a file that may be read-only, hidden or a system file: its attributes are cleared first
-    ''' unless bClearAttributes is False. A missing file is no error.
+    ''' unless bClearAttributes is False. A missing file is no error. A checked-out copy is checked in
+    ''' first (CheckInCopy).
     ''' </summary>
     Public Shared Sub DeleteFileHard(ByVal sPath As String, Optional ByVal bClearAttributes As Boolean = True)
         If Not File.Exists(sPath) Then Exit Sub
+        CheckInCopy(sPath)
         If bClearAttributes Then
             File.SetAttributes(sPath, FileAttributes.Normal)
         End If

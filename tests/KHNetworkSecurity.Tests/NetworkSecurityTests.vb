@@ -232,6 +232,20 @@ Public Class NetworkSecurityBlobTests
     End Sub
 
     <Fact>
+    Public Sub ACheckedOutCopyThatTheProgramDeletesIsCheckedInFirst()
+        File.WriteAllText(Path.Combine(msFolder, "first.docx"), "first")
+        AzureFunctions.UploadDocumentToAzure(Path.Combine(msFolder, "first.docx"), "42\15.docx", msContainer)
+        NetworkSecurity.FileCheckout("\\share\Cases\Letter_15.docx", Nothing, "AB", 15, 1)
+        Dim sCopy = Path.Combine(msFolder, "Letter_15.docx")
+        NetworkSecurity.FileCopy(15, 1, sCopy)
+        File.WriteAllText(sCopy, "edited")
+
+        NetworkSecurity.DeleteFileHard(sCopy, False)
+        Assert.False(File.Exists(sCopy))
+        Assert.Equal("edited", StoredText(15))
+    End Sub
+
+    <Fact>
     Public Sub ADocumentsBlobIsFoundAndDeletedHardAlsoUnderTheMatterGiven()
         Dim sFile = Path.Combine(msFolder, "e.docx")
         File.WriteAllText(sFile, "x")
@@ -258,6 +272,8 @@ Public Class NetworkSecurityBlobTests
         Assert.Equal("two", StoredText(13))
         Assert.Equal("one", StoredText(13, 2))
         Assert.Equal("zero", StoredText(13, 1))
+        ' Version 3 has no blob of its own: it is the current one.
+        Assert.Equal("two", StoredText(13, 3))
     End Sub
 
     <Fact>
