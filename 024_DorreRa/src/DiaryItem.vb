@@ -225,8 +225,11 @@ Public Class DiaryItem
 
                                                 End Try
                                             Else
+                                                ' The copy is stored as the document's blob, now under the new matter, before the old one goes.
+                                                Dim bStored As Boolean = False
+                                                NetworkSecurity.FileCopy(sFolder, CInt(oRow("TRACKREFERENCE")), 0, bStored, Nothing)
                                                 Try
-                                                    NetworkSecurity.DeleteFileHard(nFromMatterID, CInt(oRow("TRACKREFERENCE")), 0, sCurrentPath, False)
+                                                    If bStored Then NetworkSecurity.DeleteFileHard(nFromMatterID, CInt(oRow("TRACKREFERENCE")), 0, sCurrentPath, False)
                                                 Catch exDel As Exception
 
                                                 End Try
