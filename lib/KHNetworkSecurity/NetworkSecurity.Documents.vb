@@ -15,17 +15,21 @@ Partial Public Class NetworkSecurity
     Friend Shared mnUseAzureBlobStorage As Integer
     Private Shared msPrecedentsFolder As String = String.Empty
     Private Shared msSCWPFolder As String = String.Empty
-    Private Shared ReadOnly moCheckouts As New List(Of Checkout)
+    Friend Shared ReadOnly moCheckouts As New List(Of Checkout)
+    Friend Shared mbCheckoutsRead As Boolean
+
+    ''' <summary>Where the checkouts are kept between sessions (XML in the user's local application data), so that the first review of the next start checks in what the last session left.</summary>
+    Friend Shared CheckoutsFile As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Evlavel", "Checkouts.xml")
 
     ''' <summary>Where a document's version lies in blob storage, and the file name that its record gives it.</summary>
-    Friend Class DocumentBlob
+    Public Class DocumentBlob
         Public Container As String
         Public Name As String
         Public FileName As String
     End Class
 
     ''' <summary>A document checked out to a handler in blob storage: its blob, and the copy fetched for it with that copy's write time then.</summary>
-    Private Class Checkout
+    Public Class Checkout
         Public Handler As String
         Public TrackReference As Integer
         Public Version As Integer
@@ -92,6 +96,57 @@ Partial Public Class NetworkSecurity
         CheckBlobResult(AzureFunctions.UploadDocumentToAzure(sSource, oBlob.Name, oBlob.Container, New AzureMetaData From {{"FileName", oBlob.FileName}}), oBlob)
     End Sub
 
+    ''' <summary>Whether the blob exists.</summary>
+    Private Shared Function BlobExists(ByVal oBlob As DocumentBlob) As Boolean
+        Return AzureFunctions.DocumentExistsInAzure(oBlob.Name, oBlob.Container).ErrorCode = AzureResult.AzureResultCode.Success
+    End Function
+
+    ''' <summary>Deletes the blob; a blob that is not there is no error.</summary>
+    Private Shared Sub DeleteBlob(ByVal oBlob As DocumentBlob)
+        CheckBlobResult(AzureFunctions.DeleteAzureDocument(oBlob.Name, oBlob.Container), oBlob)
+    End Sub
+
+    ''' <summary>The blob of a track reference's version as DocumentBlobOf names it, but under the matter nMatterUniqueID (where a moved document was).</summary>
+    Private Shared Function MatterDocumentBlob(ByVal nMatterUniqueID As Integer, ByVal nTrackReference As Integer, ByVal nVersion As Integer) As DocumentBlob
+        Dim oBlob As DocumentBlob = DocumentBlobOf(nTrackReference, nVersion)
+        oBlob.Name = nMatterUniqueID & oBlob.Name.Substring(oBlob.Name.IndexOf("\"c))
+        Return oBlob
+    End Function
+
+    ''' <summary>
+    ''' The blob that holds a track reference's version. A version is kept in the versions container
+    ''' only once a newer one is saved, so a version without a blob there is the current one: the
+    ''' document's own blob.
+    ''' </summary>
+    Private Shared Function StoredBlob(ByVal nTrackReference As Integer, ByVal nVersion As Integer) As DocumentBlob
+        Dim oBlob As DocumentBlob = DocumentBlobOf(nTrackReference, nVersion)
+        If nVersion > 0 AndAlso Not BlobExists(oBlob) Then oBlob = DocumentBlobOf(nTrackReference, 0)
+        Return oBlob
+    End Function
+
+    ''' <summary>Once a session, before the checkouts are first used: adds those that CheckoutsFile keeps from the last session.</summary>
+    Private Shared Sub ReadCheckouts()
+        If mbCheckoutsRead Then Exit Sub
+        mbCheckoutsRead = True
+        Try
+            Using oStream As New FileStream(CheckoutsFile, FileMode.Open, FileAccess.Read)
+                moCheckouts.AddRange(CType(New Xml.Serialization.XmlSerializer(GetType(List(Of Checkout))).Deserialize(oStream), List(Of Checkout)))
+            End Using
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>Keeps the checkouts in CheckoutsFile after a change; where it cannot be written they stay to this session.</summary>
+    Private Shared Sub WriteCheckouts()
+        Try
+            Directory.CreateDirectory(Path.GetDirectoryName(CheckoutsFile))
+            Using oStream As New FileStream(CheckoutsFile, FileMode.Create, FileAccess.Write)
+                Call New Xml.Serialization.XmlSerializer(GetType(List(Of Checkout))).Serialize(oStream, moCheckouts)
+            End Using
+        Catch
+        End Try
+    End Sub
+
     ''' <summary>The precedents folder (column PRECEDENTFOLDER of GetPrecedentFolderpath); kept once it is found.</summary>
     Public Shared ReadOnly Property PrecedentsFolder As String
         Get
@@ -134,17 +189,25 @@ Partial Public Class NetworkSecurity
         Return sPath
     End Function
 
-    ''' <summary>Whether the document at sPath exists.</summary>
+    ''' <summary>Whether the document's version exists: in blob storage, with a track reference, its blob; else the file at sPath.</summary>
     Public Shared Function FileExists(ByVal nTrackReference As Integer, ByVal nVersion As Integer, ByVal sPath As String) As Boolean
+        If UseAzureBlobStorage AndAlso nTrackReference <> 0 Then Return BlobExists(StoredBlob(nTrackReference, nVersion))
         Return File.Exists(sPath)
     End Function
 
+    ''' <summary>As FileExists, with the blob looked for under the matter nMatterUniqueID.</summary>
     Public Shared Function FileExists(ByVal nMatterUniqueID As Integer, ByVal nTrackReference As Integer, ByVal nVersion As Integer, ByVal sPath As String) As Boolean
+        If UseAzureBlobStorage AndAlso nTrackReference <> 0 Then Return BlobExists(MatterDocumentBlob(nMatterUniqueID, nTrackReference, nVersion))
         Return File.Exists(sPath)
     End Function
 
+    ''' <summary>Deletes the document's version: in blob storage, with a track reference, its blob; else the file at sPath, as DeleteFileHard(sPath) does.</summary>
     Public Shared Sub DeleteFileHard(ByVal nTrackReference As Integer, ByVal nVersion As Integer, ByVal sPath As String)
-        DeleteFileHard(sPath)
+        If UseAzureBlobStorage AndAlso nTrackReference <> 0 Then
+            DeleteBlob(DocumentBlobOf(nTrackReference, nVersion))
+        Else
+            DeleteFileHard(sPath)
+        End If
     End Sub
 
     ''' <summary>
@@ -156,13 +219,15 @@ Partial Public Class NetworkSecurity
             LargeFileCopy(DocumentPath(nTrackReference, nVersion), sDestination)
             Exit Sub
         End If
-        Dim oBlob As DocumentBlob = DocumentBlobOf(nTrackReference, nVersion)
+        Dim oBlob As DocumentBlob = StoredBlob(nTrackReference, nVersion)
         CheckBlobResult(AzureFunctions.DownloadDocumentFromAzure(oBlob.Name, oBlob.Container, Path.GetDirectoryName(sDestination), Path.GetFileName(sDestination)), oBlob)
         SyncLock moCheckouts
+            ReadCheckouts()
             Dim oCheckout As Checkout = moCheckouts.Find(Function(o) o.TrackReference = nTrackReference AndAlso o.Version = nVersion AndAlso o.Copy Is Nothing)
             If oCheckout IsNot Nothing Then
                 oCheckout.Copy = sDestination
                 oCheckout.Written = File.GetLastWriteTime(sDestination)
+                WriteCheckouts()
             End If
         End SyncLock
     End Sub
@@ -189,9 +254,26 @@ Partial Public Class NetworkSecurity
 
     ''' <summary>
     ''' Keeps the document's current file as its next version (name_Vn.ext) and puts sSource in its
-    ''' place. sHandler and sComment say who did it and why; the file share has no place for them.
+    ''' place; in blob storage the current blob is kept as the next version's blob and sSource
+    ''' uploaded in its place. sHandler and sComment say who did it and why; the store has no place
+    ''' for them.
     ''' </summary>
     Public Shared Sub FileSaveNewVersion(ByVal nTrackReference As Integer, ByVal sSource As String, ByVal sTarget As String, ByVal sHandler As String, ByVal sComment As String)
+        If UseAzureBlobStorage Then
+            Dim oCurrent As DocumentBlob = DocumentBlobOf(nTrackReference, 0)
+            Dim nNext As Integer = 1
+            Do While BlobExists(DocumentBlobOf(nTrackReference, nNext))
+                nNext += 1
+            Loop
+            If BlobExists(oCurrent) Then
+                Dim sKept As String = Path.GetTempFileName
+                CheckBlobResult(AzureFunctions.DownloadDocumentFromAzure(oCurrent.Name, oCurrent.Container, Path.GetDirectoryName(sKept), Path.GetFileName(sKept)), oCurrent)
+                StoreBlob(sKept, DocumentBlobOf(nTrackReference, nNext))
+                File.Delete(sKept)
+            End If
+            StoreBlob(sSource, oCurrent)
+            Exit Sub
+        End If
         Dim sCurrent As String = DocumentPath(nTrackReference, 0)
         Dim nVersion As Integer = 1
         Do While File.Exists(DocumentPath(nTrackReference, nVersion))
@@ -214,14 +296,16 @@ Partial Public Class NetworkSecurity
         If UseAzureBlobStorage AndAlso nTrackReference <> 0 Then
             Dim oBlob As DocumentBlob
             Try
-                oBlob = DocumentBlobOf(nTrackReference, nVersion)
+                oBlob = StoredBlob(nTrackReference, nVersion)
             Catch
                 Return String.Empty
             End Try
-            If AzureFunctions.DocumentExistsInAzure(oBlob.Name, oBlob.Container).ErrorCode <> AzureResult.AzureResultCode.Success Then Return String.Empty
+            If Not BlobExists(oBlob) Then Return String.Empty
             SyncLock moCheckouts
+                ReadCheckouts()
                 If Not moCheckouts.Exists(Function(o) o.TrackReference = nTrackReference AndAlso o.Version = nVersion) Then
                     moCheckouts.Add(New Checkout With {.Handler = sHandler, .TrackReference = nTrackReference, .Version = nVersion, .Blob = oBlob})
+                    WriteCheckouts()
                 End If
             End SyncLock
             Return sFile
@@ -231,23 +315,45 @@ Partial Public Class NetworkSecurity
     End Function
 
     ''' <summary>
-    ''' Hands back the documents that sHandler has checked out; a document opened where it lies on
-    ''' the file share has none. In blob storage a checkout whose copy is no longer open is let go
-    ''' of, its copy first checked back in (uploaded to the blob) when it was changed after it was
-    ''' fetched; a copy still open, or one that could not be uploaded, stays checked out.
+    ''' Hands back the documents that sHandler has checked out, also those that the last session left
+    ''' (see CheckoutsFile); a document opened where it lies on the file share has none. In blob
+    ''' storage a checkout whose copy is no longer open is let go of, its copy first checked back in
+    ''' (uploaded to the blob) when it was changed after it was fetched; a copy still open, or one
+    ''' that could not be uploaded, stays checked out.
     ''' </summary>
     Public Shared Sub ReviewCheckouts(ByVal sHandler As String)
         SyncLock moCheckouts
+            ReadCheckouts()
             For Each oCheckout As Checkout In moCheckouts.FindAll(Function(o) o.Handler = sHandler)
-                If oCheckout.Copy IsNot Nothing AndAlso File.Exists(oCheckout.Copy) Then
-                    If FileIsInUse(oCheckout.Copy) Then Continue For
-                    Try
-                        If File.GetLastWriteTime(oCheckout.Copy) <> oCheckout.Written Then StoreBlob(oCheckout.Copy, oCheckout.Blob)
-                    Catch
-                        Continue For
-                    End Try
-                End If
-                moCheckouts.Remove(oCheckout)
+                CheckIn(oCheckout)
+            Next
+        End SyncLock
+    End Sub
+
+    ''' <summary>Lets go of a checkout whose copy is no longer open, the copy first uploaded when it was changed; False where it stays checked out.</summary>
+    Private Shared Function CheckIn(ByVal oCheckout As Checkout) As Boolean
+        If oCheckout.Copy IsNot Nothing AndAlso File.Exists(oCheckout.Copy) Then
+            If FileIsInUse(oCheckout.Copy) Then Return False
+            Try
+                If File.GetLastWriteTime(oCheckout.Copy) <> oCheckout.Written Then StoreBlob(oCheckout.Copy, oCheckout.Blob)
+            Catch
+                Return False
+            End Try
+        End If
+        moCheckouts.Remove(oCheckout)
+        WriteCheckouts()
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' A checked-out copy at sPath is checked in before it is deleted (the program clears its temp
+    ''' folders, where the copies lie); an IOException where it stays checked out, so the copy stays.
+    ''' </summary>
+    Private Shared Sub CheckInCopy(ByVal sPath As String)
+        SyncLock moCheckouts
+            ReadCheckouts()
+            For Each oCheckout As Checkout In moCheckouts.FindAll(Function(o) o.Copy IsNot Nothing AndAlso String.Equals(Path.GetFullPath(o.Copy), Path.GetFullPath(sPath), StringComparison.OrdinalIgnoreCase))
+                If Not CheckIn(oCheckout) Then Throw New IOException("The copy '" & sPath & "' is still checked out.")
             Next
         End SyncLock
     End Sub

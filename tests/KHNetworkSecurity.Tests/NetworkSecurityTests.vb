@@ -164,6 +164,7 @@ Public Class NetworkSecurityBlobTests
     Private ReadOnly msContainer As String = "n" & Guid.NewGuid.ToString("N")
     Private ReadOnly msFolder As String = Path.Combine(Path.GetTempPath, "nsb" & Guid.NewGuid.ToString("N"))
     Private ReadOnly moLookup As Func(Of Integer, Integer, NetworkSecurity.DocumentBlob) = NetworkSecurity.DocumentBlobOf
+    Private ReadOnly msCheckoutsFile As String = NetworkSecurity.CheckoutsFile
     Private msFileName As String = "Letter_7.docx"
 
     Public Sub New()
@@ -172,19 +173,21 @@ Public Class NetworkSecurityBlobTests
         AzureFunctions.BlobEndpoint = If(Environment.GetEnvironmentVariable("AZURITE_BLOB_ENDPOINT"), "http://127.0.0.1:10000/devstoreaccount1")
         Directory.CreateDirectory(msFolder)
         NetworkSecurity.mnUseAzureBlobStorage = 1
+        NetworkSecurity.CheckoutsFile = Path.Combine(msFolder, "Checkouts.xml")
         NetworkSecurity.DocumentBlobOf = Function(nTrackReference, nVersion) New NetworkSecurity.DocumentBlob With {
-            .Container = msContainer, .Name = "42\" & nTrackReference & ".docx", .FileName = msFileName}
+            .Container = msContainer, .Name = "42\" & nTrackReference & If(nVersion > 0, "_V" & nVersion, "") & ".docx", .FileName = msFileName}
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         NetworkSecurity.DocumentBlobOf = moLookup
+        NetworkSecurity.CheckoutsFile = msCheckoutsFile
         NetworkSecurity.mnUseAzureBlobStorage = 0
         Directory.Delete(msFolder, True)
     End Sub
 
-    Private Function StoredText(nTrackReference As Integer) As String
+    Private Function StoredText(nTrackReference As Integer, Optional nVersion As Integer = 0) As String
         Dim sCopy = Path.Combine(msFolder, "stored.docx")
-        NetworkSecurity.FileCopy(nTrackReference, 0, sCopy)
+        NetworkSecurity.FileCopy(nTrackReference, nVersion, sCopy)
         Return File.ReadAllText(sCopy)
     End Function
 
@@ -210,6 +213,67 @@ Public Class NetworkSecurityBlobTests
         Assert.Equal("first", StoredText(7))
         NetworkSecurity.ReviewCheckouts("AB")
         Assert.Equal("edited", StoredText(7))
+    End Sub
+
+    <Fact>
+    Public Sub ACheckoutThatTheLastSessionLeftIsCheckedInAtTheFirstReviewOfTheNextStart()
+        File.WriteAllText(Path.Combine(msFolder, "first.docx"), "first")
+        AzureFunctions.UploadDocumentToAzure(Path.Combine(msFolder, "first.docx"), "42\14.docx", msContainer)
+        NetworkSecurity.FileCheckout("\\share\Cases\Letter_14.docx", Nothing, "AB", 14, 0)
+        Dim sCopy = Path.Combine(msFolder, "Letter_14.docx")
+        NetworkSecurity.FileCopy(14, 0, sCopy)
+        File.WriteAllText(sCopy, "edited")
+
+        ' The program closes with the copy changed; the next start has only what was kept.
+        NetworkSecurity.moCheckouts.Clear()
+        NetworkSecurity.mbCheckoutsRead = False
+        NetworkSecurity.ReviewCheckouts("AB")
+        Assert.Equal("edited", StoredText(14))
+    End Sub
+
+    <Fact>
+    Public Sub ACheckedOutCopyThatTheProgramDeletesIsCheckedInFirst()
+        File.WriteAllText(Path.Combine(msFolder, "first.docx"), "first")
+        AzureFunctions.UploadDocumentToAzure(Path.Combine(msFolder, "first.docx"), "42\15.docx", msContainer)
+        NetworkSecurity.FileCheckout("\\share\Cases\Letter_15.docx", Nothing, "AB", 15, 1)
+        Dim sCopy = Path.Combine(msFolder, "Letter_15.docx")
+        NetworkSecurity.FileCopy(15, 1, sCopy)
+        File.WriteAllText(sCopy, "edited")
+
+        NetworkSecurity.DeleteFileHard(sCopy, False)
+        Assert.False(File.Exists(sCopy))
+        Assert.Equal("edited", StoredText(15))
+    End Sub
+
+    <Fact>
+    Public Sub ADocumentsBlobIsFoundAndDeletedHardAlsoUnderTheMatterGiven()
+        Dim sFile = Path.Combine(msFolder, "e.docx")
+        File.WriteAllText(sFile, "x")
+        AzureFunctions.UploadDocumentToAzure(sFile, "42\12.docx", msContainer)
+        AzureFunctions.UploadDocumentToAzure(sFile, "41\12.docx", msContainer)
+        Assert.True(NetworkSecurity.FileExists(12, 0, "\\share\Cases\e.docx"))
+        Assert.True(NetworkSecurity.FileExists(41, 12, 0, "\\share\Cases\e.docx"))
+
+        NetworkSecurity.DeleteFileHard(41, 12, 0, sFile, False)
+        Assert.False(NetworkSecurity.FileExists(41, 12, 0, sFile))
+        Assert.True(NetworkSecurity.FileExists(12, 0, sFile))
+        NetworkSecurity.DeleteFileHard(12, 0, sFile)
+        Assert.False(NetworkSecurity.FileExists(12, 0, sFile))
+    End Sub
+
+    <Fact>
+    Public Sub ANewVersionKeepsTheCurrentBlobAsTheNextVersionAndStoresTheSourceInItsPlace()
+        For Each sText In {"zero", "one", "two"}
+            File.WriteAllText(Path.Combine(msFolder, sText & ".docx"), sText)
+        Next
+        AzureFunctions.UploadDocumentToAzure(Path.Combine(msFolder, "zero.docx"), "42\13_V1.docx", msContainer)
+        AzureFunctions.UploadDocumentToAzure(Path.Combine(msFolder, "one.docx"), "42\13.docx", msContainer)
+        NetworkSecurity.FileSaveNewVersion(13, Path.Combine(msFolder, "two.docx"), "\\share\Cases\Letter_13.docx", "AB", "")
+        Assert.Equal("two", StoredText(13))
+        Assert.Equal("one", StoredText(13, 2))
+        Assert.Equal("zero", StoredText(13, 1))
+        ' Version 3 has no blob of its own: it is the current one.
+        Assert.Equal("two", StoredText(13, 3))
     End Sub
 
     <Fact>
