@@ -94,10 +94,10 @@ namespace DevExpress.Xpf.DemoBase.Internal {
             Parent.DemoModuleViewChanged += onParentDemoModuleViewChanged.Handler;
             OnParentDemoModuleViewChanged(Parent, new ThePropertyChangedEventArgs<DemoModuleControlView>(DemoModuleControlView.Demo, Parent.DemoModuleView));
 
-            // Subscribed with the method directly, not through its weak wrapper, and with no
-            // catch-up call, so IsOptionsExpanded keeps its default false until the parent raises
-            // a change.
+            // Subscribed with the method directly, not through its weak wrapper, followed by a
+            // catch-up call so IsOptionsExpanded starts from the parent's current value.
             Parent.IsOptionsExpandedChanged += OnParentIsOptionsExpandedChanged;
+            OnParentIsOptionsExpandedChanged(Parent, new ThePropertyChangedEventArgs<bool>(false, Parent.IsOptionsExpanded));
 
             Parent.DemoFlowDirectionChanged += onParentDemoFlowDirectionChanged.Handler;
             OnParentDemoFlowDirectionChanged(Parent, new ThePropertyChangedEventArgs<FlowDirection>(FlowDirection.LeftToRight, Parent.DemoFlowDirection));
@@ -237,6 +237,7 @@ namespace DevExpress.Xpf.DemoBase.Internal {
 
         void RaiseAllowThemesChanged() {
             UpdateAllowTouchThemes();
+            UpdateAllowDarkThemes();
         }
         void RaiseSupportTouchThemesChanged() {
             UpdateAllowTouchThemes();
@@ -246,8 +247,7 @@ namespace DevExpress.Xpf.DemoBase.Internal {
         }
         /// <summary>
         /// Touch and dark theme availability need both the global theme switch and the module's
-        /// support. AllowThemes changes only refresh touch themes, so AllowDarkThemes is recomputed
-        /// only when SupportDarkThemes changes.
+        /// support. AllowThemes changes refresh both, and each Support change refreshes its own.
         /// </summary>
         void UpdateAllowTouchThemes() {
             AllowTouchThemes = AllowThemes && SupportTouchThemes;
