@@ -1123,8 +1123,9 @@ namespace KHDocManager
                             else
                             {
                                 NetworkSecurity.FileCopy(sOriginal, text3, true);
-                                docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.Info;
+                                docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.SuccessfullyConvertedOriginalCopiedToNewLocation;
                                 docManagerResult.DocManagerAdditionalOutput = "Original file was converted successfully. Copied to new location.";
+                                docManagerResult.Output = text3;
                             }
                             NetworkSecurity.FileSetAttributes(text3, FileAttributes.Normal);
                             NetworkSecurity.FileSetLastWriteTime(text3, lastWriteTime);
@@ -2362,7 +2363,7 @@ namespace KHDocManager
                     xmlDocument.Load(Path.Combine(sTempFolder, "_rels", ".rels"));
                     xmlNamespaceManager = new XmlNamespaceManager(xmlDocument.NameTable);
                     xmlNamespaceManager.AddNamespace("w", "http://schemas.openxmlformats.org/package/2006/relationships");
-                    XmlElement xmlElement = (XmlElement)xmlDocument.SelectSingleNode("w:Relationships/w:Relationship[@Target=\"custom.xml\"]", xmlNamespaceManager);
+                    XmlElement xmlElement = (XmlElement)xmlDocument.SelectSingleNode("w:Relationships/w:Relationship[@Target=\"docProps/custom.xml\"]", xmlNamespaceManager);
                     if (xmlElement == null)
                     {
                         int num = 0;
@@ -2392,13 +2393,23 @@ namespace KHDocManager
                         xmlAttribute.Value = "rId" + (num + 1).ToString();
                         xmlElement.Attributes.SetNamedItem(xmlAttribute);
                         xmlAttribute = xmlDocument.CreateAttribute("Type");
-                        xmlAttribute.Value = "http://schemas.openxmlformats.org/officeDocument/2006/relationships/xml";
+                        xmlAttribute.Value = "http://schemas.openxmlformats.org/officeDocument/2006/relationships/custom-properties";
                         xmlElement.Attributes.SetNamedItem(xmlAttribute);
                         xmlAttribute = xmlDocument.CreateAttribute("Target");
-                        xmlAttribute.Value = "custom.xml";
+                        xmlAttribute.Value = "docProps/custom.xml";
                         xmlElement.Attributes.SetNamedItem(xmlAttribute);
                         xmlDocument.Save(Path.Combine(sTempFolder, "_rels", ".rels"));
                         zipFile.UpdateFile(Path.Combine(sTempFolder, "_rels", ".rels"), "_rels");
+                        // The new part also needs its content type, or Office ignores it.
+                        zipFile["[Content_Types].xml"].Extract(sTempFolder, ExtractExistingFileAction.OverwriteSilently);
+                        xmlDocument = new XmlDocument();
+                        xmlDocument.Load(Path.Combine(sTempFolder, "[Content_Types].xml"));
+                        xmlElement = xmlDocument.CreateElement("Override", "http://schemas.openxmlformats.org/package/2006/content-types");
+                        xmlElement.SetAttribute("PartName", "/docProps/custom.xml");
+                        xmlElement.SetAttribute("ContentType", "application/vnd.openxmlformats-officedocument.custom-properties+xml");
+                        xmlDocument.DocumentElement.AppendChild(xmlElement);
+                        xmlDocument.Save(Path.Combine(sTempFolder, "[Content_Types].xml"));
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "[Content_Types].xml"), "");
                     }
                 }
                 xmlDocument = new XmlDocument();
@@ -2602,7 +2613,10 @@ namespace KHDocManager
                                 if (xmlElement7 != null)
                                 {
                                     xmlElement7 = (XmlElement)xmlElement7.SelectSingleNode("w:t", xmlNamespaceManager2);
-                                    xmlElement7.InnerText = sEvlavelSiteID;
+                                    if (xmlElement7 != null)
+                                    {
+                                        xmlElement7.InnerText = sEvlavelSiteID;
+                                    }
                                 }
                             }
                         }
@@ -2630,7 +2644,10 @@ namespace KHDocManager
                                 if (xmlElement7 != null)
                                 {
                                     xmlElement7 = (XmlElement)xmlElement7.SelectSingleNode("w:t", xmlNamespaceManager2);
-                                    xmlElement7.InnerText = sEvlavelTrackReference;
+                                    if (xmlElement7 != null)
+                                    {
+                                        xmlElement7.InnerText = sEvlavelTrackReference;
+                                    }
                                 }
                             }
                         }
@@ -2658,7 +2675,10 @@ namespace KHDocManager
                                 if (xmlElement7 != null)
                                 {
                                     xmlElement7 = (XmlElement)xmlElement7.SelectSingleNode("w:t", xmlNamespaceManager2);
-                                    xmlElement7.InnerText = sEvlavelVersionNumber;
+                                    if (xmlElement7 != null)
+                                    {
+                                        xmlElement7.InnerText = sEvlavelVersionNumber;
+                                    }
                                 }
                             }
                         }
