@@ -111,7 +111,7 @@ public class DocManagerTests : IDisposable
     [Fact]
     public void ConvertDocumentSendsWordFilesToTheDocxConverterAndSpreadsheetsToTheXlsxConverter()
     {
-        // Both are stamped, so each converter only copies them to the target, and says so in its own way.
+        // Both are stamped, so each converter only copies them to the target and says where.
         string sDocx = MakeStampedPackage("letter.docx", "word/document.xml");
         string sXlsx = MakeStampedPackage("sheet.xlsx", "xl/workbook.xml");
 
@@ -122,7 +122,8 @@ public class DocManagerTests : IDisposable
         Assert.Equal(DocManagerResult.AdditionalOutputCode.SuccessfullyConvertedOriginalCopiedToNewLocation, oDocx.DocManagerAdditionalOutputCode);
         Assert.Equal(Path.Combine(msTarget, "letter.docx"), oDocx.Output);
         Assert.Null(oXlsx.DocManagerException);
-        Assert.Equal(DocManagerResult.AdditionalOutputCode.Info, oXlsx.DocManagerAdditionalOutputCode);
+        Assert.Equal(DocManagerResult.AdditionalOutputCode.SuccessfullyConvertedOriginalCopiedToNewLocation, oXlsx.DocManagerAdditionalOutputCode);
+        Assert.Equal(Path.Combine(msTarget, "sheet.xlsx"), oXlsx.Output);
         Assert.Equal(new DateTime(2024, 1, 2, 3, 4, 5), File.GetLastWriteTime(Path.Combine(msTarget, "letter.docx")));
         Assert.Equal(new DateTime(2024, 1, 2, 3, 4, 5), File.GetLastWriteTime(Path.Combine(msTarget, "sheet.xlsx")));
     }
@@ -206,7 +207,9 @@ public class DocManagerTests : IDisposable
             "docProps/custom.xml", "<?xml version=\"1.0\" encoding=\"UTF-8\" standalone=\"yes\"?><Properties xmlns=\"http://schemas.openxmlformats.org/officeDocument/2006/custom-properties\" xmlns:vt=\"http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes\">"
                 + "<property fmtid=\"{D5CDD505-2E9C-101B-9397-08002B2CF9AE}\" pid=\"2\" name=\"Client\"><vt:lpwstr>Acme</vt:lpwstr></property>"
                 + "<property fmtid=\"{D5CDD505-2E9C-101B-9397-08002B2CF9AE}\" pid=\"5\" name=\"EvlavelTrackReference\"><vt:lpwstr>1</vt:lpwstr></property></Properties>",
-            "word/document.xml", Body(Field("EvlavelSiteID", "old-site") + Field("EvlavelTrackReference", "1") + Field("EvlavelVersionNumber", "0")));
+            "word/document.xml", Body(Field("EvlavelSiteID", "old-site") + Field("EvlavelTrackReference", "1") + Field("EvlavelVersionNumber", "0")
+                // A field whose shown result is empty: the separate marker is followed by the end marker.
+                + "<w:p><w:r><w:fldChar w:fldCharType=\"begin\"/></w:r><w:r><w:instrText> DOCPROPERTY EvlavelSiteID  \\* MERGEFORMAT </w:instrText></w:r><w:r><w:fldChar w:fldCharType=\"separate\"/></w:r><w:r><w:fldChar w:fldCharType=\"end\"/></w:r></w:p>"));
 
         DocManagerResult oResult = DocManager.SetEvlavelDocumentProperties(sDocx, "site-7", "4321", "SMI/0001", "2");
 
@@ -224,6 +227,7 @@ public class DocManagerTests : IDisposable
         XmlDocument oBody = ReadPart(sDocx, "word/document.xml");
         XmlNamespaceManager oWords = Names(oBody);
         Assert.Equal(" DOCPROPERTY EvlavelSiteID site-7 \\* MERGEFORMAT ", oBody.SelectNodes("//w:instrText", oWords)[0].InnerText);
+        Assert.Equal(" DOCPROPERTY EvlavelSiteID site-7 \\* MERGEFORMAT ", oBody.SelectNodes("//w:instrText", oWords)[3].InnerText);
         XmlNodeList oShown = oBody.SelectNodes("//w:t", oWords);
         Assert.Equal(new[] { "site-7", "4321", "2" }, new[] { oShown[0].InnerText, oShown[1].InnerText, oShown[2].InnerText });
     }
@@ -231,7 +235,8 @@ public class DocManagerTests : IDisposable
     [Fact]
     public void SetEvlavelDocumentPropertiesAddsTheCustomPartAndItsRelationshipWhenThereIsNone()
     {
-        string sXlsx = MakePackage("book.xlsx", "_rels/.rels", Rels(""), "xl/workbook.xml", "<workbook/>");
+        string sXlsx = MakePackage("book.xlsx", "_rels/.rels", Rels(""), "xl/workbook.xml", "<workbook/>",
+            "[Content_Types].xml", "<Types xmlns=\"http://schemas.openxmlformats.org/package/2006/content-types\"><Default Extension=\"xml\" ContentType=\"application/xml\"/></Types>");
 
         DocManagerResult oResult = DocManager.SetEvlavelDocumentProperties(sXlsx, "site-7", "4321", "SMI/0001", "2");
 
@@ -240,7 +245,11 @@ public class DocManagerTests : IDisposable
         XmlNamespaceManager oNames = Names(oCustom);
         Assert.Equal("4321", oCustom.SelectSingleNode("x:Properties/x:property[@name='EvlavelTrackReference'][@pid='4']/vt:lpwstr", oNames).InnerText);
         XmlDocument oRels = ReadPart(sXlsx, "_rels/.rels");
-        Assert.Equal("rId4", ((XmlElement)oRels.SelectSingleNode("r:Relationships/r:Relationship[@Target='custom.xml']", Names(oRels))).GetAttribute("Id"));
+        XmlElement oRelationship = (XmlElement)oRels.SelectSingleNode("r:Relationships/r:Relationship[@Target='docProps/custom.xml']", Names(oRels));
+        Assert.Equal("rId4", oRelationship.GetAttribute("Id"));
+        Assert.Equal("http://schemas.openxmlformats.org/officeDocument/2006/relationships/custom-properties", oRelationship.GetAttribute("Type"));
+        XmlDocument oTypes = ReadPart(sXlsx, "[Content_Types].xml");
+        Assert.Equal("application/vnd.openxmlformats-officedocument.custom-properties+xml", ((XmlElement)oTypes.DocumentElement.LastChild).GetAttribute("ContentType"));
     }
 
     [Fact]
