@@ -52,8 +52,8 @@ namespace KHDocManager
         /// </summary>
         public static DocManagerResult ConvertDocument(string sOriginal, string sPath)
         {
-            string text = ((sOriginal.LastIndexOf(".") >= 0) ? sOriginal.Substring(sOriginal.LastIndexOf(".") + 1).ToUpper() : string.Empty);
-            switch (text)
+            string sFileType = ((sOriginal.LastIndexOf(".") >= 0) ? sOriginal.Substring(sOriginal.LastIndexOf(".") + 1).ToUpper() : string.Empty);
+            switch (sFileType)
             {
                 case "HTM":
                 case "HTML":
@@ -70,12 +70,12 @@ namespace KHDocManager
                 case "ODS":
                     return ConvertToXLSX(sOriginal, sPath);
             }
-            DocManagerResult obj = new DocManagerResult();
-            obj.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType;
-            obj.DocManagerException = new Exception("There is no converter for this type of document");
-            obj.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo;
-            obj.DocManagerAdditionalOutput = ((Operators.CompareString(text, string.Empty, TextCompare: false) != 0) ? ("Cannot convert document " + sOriginal + " of type \"" + text + "\"") : ("Cannot convert document " + sOriginal + ". It contains no extension so we cannot establish its type"));
-            return obj;
+            DocManagerResult docManagerResult = new DocManagerResult();
+            docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType;
+            docManagerResult.DocManagerException = new Exception("There is no converter for this type of document");
+            docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo;
+            docManagerResult.DocManagerAdditionalOutput = ((Operators.CompareString(sFileType, string.Empty, TextCompare: false) != 0) ? ("Cannot convert document " + sOriginal + " of type \"" + sFileType + "\"") : ("Cannot convert document " + sOriginal + ". It contains no extension so we cannot establish its type"));
+            return docManagerResult;
         }
 
         /// <summary>
@@ -85,45 +85,45 @@ namespace KHDocManager
         /// </summary>
         public static DocManagerResult ConvertToDOCX(string sOriginal, string sPath)
         {
-            bool flag = false;
-            bool flag2 = false;
+            bool bWordStarted = false;
+            bool bResaveWordStarted = false;
             DocManagerResult docManagerResult = new DocManagerResult();
             Word.Application application = null;
             Word.Document document = null;
             // The temp folder is created first so that each early failure below can delete it.
-            DocManagerResult docManagerResult2 = CreateTempPath();
-            if (docManagerResult2.DocManagerException != null)
+            DocManagerResult oTempPathResult = CreateTempPath();
+            if (oTempPathResult.DocManagerException != null)
             {
-                return docManagerResult2;
+                return oTempPathResult;
             }
-            string text = docManagerResult2.Output;
-            docManagerResult2 = null;
+            string sTempFolder = oTempPathResult.Output;
+            oTempPathResult = null;
             docManagerResult.CurrentAction = "Extract File Name";
-            string sTemp = string.Empty;
+            string sFileName = string.Empty;
             string sFilePath = string.Empty;
-            if (!ExtractFilePath(sOriginal, text, docManagerResult, ref sTemp, ref sFilePath))
+            if (!ExtractFilePath(sOriginal, sTempFolder, docManagerResult, ref sFileName, ref sFilePath))
             {
                 return docManagerResult;
             }
             docManagerResult.CurrentAction = "Check target path";
-            if (!CheckTargetPath(docManagerResult, text, sFilePath, ref sPath))
+            if (!CheckTargetPath(docManagerResult, sTempFolder, sFilePath, ref sPath))
             {
                 return docManagerResult;
             }
             docManagerResult.CurrentAction = "Check original file";
-            if (!CheckOriginalFile(sOriginal, docManagerResult, text))
+            if (!CheckOriginalFile(sOriginal, docManagerResult, sTempFolder))
             {
                 return docManagerResult;
             }
             docManagerResult.CurrentAction = "Extract File Extension";
             string sFileExtension = string.Empty;
-            if (!ExtractFileExtension(sOriginal, text, sTemp, docManagerResult, ref sFileExtension))
+            if (!ExtractFileExtension(sOriginal, sTempFolder, sFileName, docManagerResult, ref sFileExtension))
             {
                 return docManagerResult;
             }
-            string text2 = sFileExtension.ToUpper();
+            string sFileType = sFileExtension.ToUpper();
             docManagerResult.CurrentAction = "Check file type";
-            switch (text2)
+            switch (sFileType)
             {
                 case "HTM":
                 case "HTML":
@@ -135,14 +135,13 @@ namespace KHDocManager
                 case "ODT":
                     break;
                 default:
-                    Exception converted = new Exception("Cannot convert a document of type " + text2 + " to DOCX");
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType;
-                    docManagerResult.DocManagerException = converted;
+                    docManagerResult.DocManagerException = new Exception("Cannot convert a document of type " + sFileType + " to DOCX");
                     try
                     {
-                        if (NetworkSecurity.DirectoryExists(text))
+                        if (NetworkSecurity.DirectoryExists(sTempFolder))
                         {
-                            NetworkSecurity.DirectoryDelete(text, true);
+                            NetworkSecurity.DirectoryDelete(sTempFolder, true);
                         }
                     }
                     catch (Exception)
@@ -150,34 +149,34 @@ namespace KHDocManager
                     }
                     return docManagerResult;
             }
-            string text3 = string.Empty;
+            string sTargetFile = string.Empty;
             docManagerResult.CurrentAction = "Check if already DOCX";
             try
             {
                 // A DOCX that is not a valid archive is first opened in Word and saved over itself
                 // in the default format, so the stamp check below can read it.
-                if (Operators.CompareString(text2, "DOCX", TextCompare: false) == 0)
+                if (Operators.CompareString(sFileType, "DOCX", TextCompare: false) == 0)
                 {
-                    text3 = Path.Combine(sPath, sTemp);
+                    sTargetFile = Path.Combine(sPath, sFileName);
                     if (!Conversions.ToBoolean(IsValidZip(sOriginal)))
                     {
-                        Exception ex = null;
+                        Exception oResaveWordError = null;
                         try
                         {
                             // Word is found by trying a running instance, then GetObject, then a
-                            // new instance. flag2 is set only for a new instance, so Quit is
-                            // called only on an instance this code started. A shared instance is
-                            // only released.
+                            // new instance. bResaveWordStarted is set only for a new instance, so
+                            // Quit is called only on an instance this code started. A shared
+                            // instance is only released.
                             application = Marshal.GetActiveObject("Word.Application") as Word.Application;
                             if (application != null)
                             {
-                                ex = null;
+                                oResaveWordError = null;
                             }
                         }
-                        catch (Exception ex2)
+                        catch (Exception ex)
                         {
                             application = null;
-                            ex = ex2;
+                            oResaveWordError = ex;
                         }
                         if (application == null)
                         {
@@ -188,14 +187,14 @@ namespace KHDocManager
                                 application = Interaction.GetObject("", "Word.Application") as Word.Application;
                                 if (application != null)
                                 {
-                                    ex = null;
+                                    oResaveWordError = null;
                                 }
                             }
-                            catch (Exception ex3)
+                            catch (Exception ex)
                             {
-                                if (ex == null)
+                                if (oResaveWordError == null)
                                 {
-                                    ex = ex3;
+                                    oResaveWordError = ex;
                                 }
                                 application = null;
                             }
@@ -207,20 +206,20 @@ namespace KHDocManager
                                 application = (Word.Application)Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("000209FF-0000-0000-C000-000000000046")));
                                 if (application != null)
                                 {
-                                    ex = null;
-                                    flag2 = true;
+                                    oResaveWordError = null;
+                                    bResaveWordStarted = true;
                                 }
                             }
-                            catch (Exception ex4)
+                            catch (Exception ex)
                             {
-                                ex = ex4;
+                                oResaveWordError = ex;
                             }
                         }
-                        if (ex != null)
+                        if (oResaveWordError != null)
                         {
                             if (application != null)
                             {
-                                if (flag2)
+                                if (bResaveWordStarted)
                                 {
                                     try
                                     {
@@ -243,7 +242,7 @@ namespace KHDocManager
                                 application = null;
                             }
                             docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                            docManagerResult.DocManagerException = ex;
+                            docManagerResult.DocManagerException = oResaveWordError;
                             return docManagerResult;
                         }
                         docManagerResult.CurrentAction = "Open temporary copy";
@@ -270,11 +269,11 @@ namespace KHDocManager
                             // is read back in case Word changed it.
                             sOriginal = Conversions.ToString(FileName);
                         }
-                        catch (Exception ex5)
+                        catch (Exception ex)
                         {
                             // Only errors whose message mentions corruption are retried, with
                             // OpenAndRepair set.
-                            if (ex5.Message.IndexOf("corrupted", 0, StringComparison.CurrentCultureIgnoreCase) > -1)
+                            if (ex.Message.IndexOf("corrupted", 0, StringComparison.CurrentCultureIgnoreCase) > -1)
                             {
                                 try
                                 {
@@ -300,14 +299,14 @@ namespace KHDocManager
                                 catch (Exception)
                                 {
                                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                                    docManagerResult.DocManagerException = ex5;
+                                    docManagerResult.DocManagerException = ex;
                                     return docManagerResult;
                                 }
                             }
                             else
                             {
                                 docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                                docManagerResult.DocManagerException = ex5;
+                                docManagerResult.DocManagerException = ex;
                                 return docManagerResult;
                             }
                         }
@@ -354,7 +353,7 @@ namespace KHDocManager
                         {
                         }
                         document = null;
-                        if (flag2)
+                        if (bResaveWordStarted)
                         {
                             try
                             {
@@ -397,22 +396,22 @@ namespace KHDocManager
                     // the target when the target is a different folder.
                     if (Conversions.ToBoolean(IsValidZip(sOriginal)))
                     {
-                        xmlDocument = GetEvlavelXML(sOriginal, text);
+                        xmlDocument = GetEvlavelXML(sOriginal, sTempFolder);
                         DateTime lastWriteTime = NetworkSecurity.FileGetLastWriteTime(sOriginal);
                         if (xmlDocument != null)
                         {
-                            XmlAttribute xmlAttribute = (XmlAttribute)((XmlElement)xmlDocument.SelectSingleNode("evlavel")).Attributes.GetNamedItem("lastevlavelsave");
+                            XmlAttribute oLastSaveAttribute = (XmlAttribute)xmlDocument.SelectSingleNode("evlavel").Attributes.GetNamedItem("lastevlavelsave");
                             // Both sides are yyyyMMddHHmmssfff timestamps read as plain numbers,
                             // so the 5000 limit is in digit units, not milliseconds. Only within
                             // one minute does it equal five seconds: ...120000000 against
                             // ...120004999 differs by 4999 and counts as a match. Across a minute
                             // boundary, ...120059999 against ...120100000 differs by 40001, so the
                             // file is treated as not stamped.
-                            long num = Convert.ToInt64(lastWriteTime.ToString("yyyyMMddHHmmssfff"));
-                            long num2 = Convert.ToInt64(xmlAttribute.Value);
+                            long nStampWritten = Convert.ToInt64(lastWriteTime.ToString("yyyyMMddHHmmssfff"));
+                            long nStampSaved = Convert.ToInt64(oLastSaveAttribute.Value);
                             // Any larger gap means the file was written after the last stamp, so
                             // the stamp is dropped and the file is converted again.
-                            if (Math.Abs(checked(num - num2)) > 5000L)
+                            if (Math.Abs(checked(nStampWritten - nStampSaved)) > 5000L)
                             {
                                 xmlDocument = null;
                             }
@@ -425,87 +424,87 @@ namespace KHDocManager
                                 // Folders are compared as strings with exact case. The same folder
                                 // written differently is treated as a different folder, and the
                                 // file is copied over itself.
-                                if (Operators.CompareString(Path.GetDirectoryName(sOriginal), Path.GetDirectoryName(text3), TextCompare: false) == 0)
+                                if (Operators.CompareString(Path.GetDirectoryName(sOriginal), Path.GetDirectoryName(sTargetFile), TextCompare: false) == 0)
                                 {
                                     docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.FileAlreadyConvertedSuccessfully;
                                     docManagerResult.DocManagerAdditionalOutput = "File has already been converted successfully";
                                 }
                                 else
                                 {
-                                    NetworkSecurity.FileCopy(sOriginal, text3, true);
+                                    NetworkSecurity.FileCopy(sOriginal, sTargetFile, true);
                                     docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.SuccessfullyConvertedOriginalCopiedToNewLocation;
                                     docManagerResult.DocManagerAdditionalOutput = "Original file was converted successfully. Copied to new location.";
-                                    docManagerResult.Output = text3;
+                                    docManagerResult.Output = sTargetFile;
                                 }
                                 // The target gets normal attributes and keeps the original write
                                 // time, so its stamp still matches.
-                                NetworkSecurity.FileSetAttributes(text3, FileAttributes.Normal);
-                                NetworkSecurity.FileSetLastWriteTime(text3, lastWriteTime);
+                                NetworkSecurity.FileSetAttributes(sTargetFile, FileAttributes.Normal);
+                                NetworkSecurity.FileSetLastWriteTime(sTargetFile, lastWriteTime);
                             }
-                            catch (Exception ex6)
+                            catch (Exception ex)
                             {
                                 docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                                docManagerResult.DocManagerException = ex6;
+                                docManagerResult.DocManagerException = ex;
                             }
                             return docManagerResult;
                         }
                     }
                 }
                 docManagerResult.CurrentAction = "Copy Original file to Temporary location";
-                string text4 = string.Empty;
-                string path2 = string.Empty;
+                string sTempCopy = string.Empty;
+                string sTempDocx = string.Empty;
                 try
                 {
-                    text4 = Path.Combine(text, sTemp);
-                    NetworkSecurity.FileCopy(sOriginal, text4, true);
+                    sTempCopy = Path.Combine(sTempFolder, sFileName);
+                    NetworkSecurity.FileCopy(sOriginal, sTempCopy, true);
                     // The target name replaces the last extension with .docx. A name without an
                     // extension gets .docx appended.
-                    int num3 = sTemp.LastIndexOf(".");
-                    if (num3 < 0)
+                    int nLastDot = sFileName.LastIndexOf(".");
+                    if (nLastDot < 0)
                     {
-                        path2 = Path.Combine(text, sTemp + ".docx");
-                        text3 = Path.Combine(sPath, sTemp + ".docx");
+                        sTempDocx = Path.Combine(sTempFolder, sFileName + ".docx");
+                        sTargetFile = Path.Combine(sPath, sFileName + ".docx");
                     }
                     else
                     {
-                        path2 = Path.Combine(text, sTemp.Substring(0, num3) + ".docx");
-                        text3 = Path.Combine(sPath, sTemp.Substring(0, num3) + ".docx");
+                        sTempDocx = Path.Combine(sTempFolder, sFileName.Substring(0, nLastDot) + ".docx");
+                        sTargetFile = Path.Combine(sPath, sFileName.Substring(0, nLastDot) + ".docx");
                     }
                 }
-                catch (Exception ex7)
+                catch (Exception ex)
                 {
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                    docManagerResult.DocManagerException = ex7;
+                    docManagerResult.DocManagerException = ex;
                     return docManagerResult;
                 }
                 docManagerResult.CurrentAction = "Make sure temporary copy is not read only";
                 try
                 {
-                    NetworkSecurity.FileSetAttributes(text4, FileAttributes.Normal);
+                    NetworkSecurity.FileSetAttributes(sTempCopy, FileAttributes.Normal);
                 }
-                catch (Exception ex8)
+                catch (Exception ex)
                 {
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                    docManagerResult.DocManagerException = ex8;
+                    docManagerResult.DocManagerException = ex;
                     return docManagerResult;
                 }
-                // flag is true only when Word is started below. It decides whether the finally
-                // block quits Word.
-                flag = false;
+                // bWordStarted is true only when Word is started below. It decides whether the
+                // finally block quits Word.
+                bWordStarted = false;
                 docManagerResult.CurrentAction = "Create Word Application Object";
-                Exception ex9 = null;
+                Exception oWordError = null;
                 try
                 {
                     application = Marshal.GetActiveObject("Word.Application") as Word.Application;
                     if (application != null)
                     {
-                        ex9 = null;
+                        oWordError = null;
                     }
                 }
-                catch (Exception ex10)
+                catch (Exception ex)
                 {
                     application = null;
-                    ex9 = ex10;
+                    oWordError = ex;
                 }
                 if (application == null)
                 {
@@ -514,14 +513,14 @@ namespace KHDocManager
                         application = Interaction.GetObject("", "Word.Application") as Word.Application;
                         if (application != null)
                         {
-                            ex9 = null;
+                            oWordError = null;
                         }
                     }
-                    catch (Exception ex11)
+                    catch (Exception ex)
                     {
-                        if (ex9 == null)
+                        if (oWordError == null)
                         {
-                            ex9 = ex11;
+                            oWordError = ex;
                         }
                         application = null;
                     }
@@ -533,20 +532,20 @@ namespace KHDocManager
                         application = (Word.Application)Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("000209FF-0000-0000-C000-000000000046")));
                         if (application != null)
                         {
-                            ex9 = null;
-                            flag = true;
+                            oWordError = null;
+                            bWordStarted = true;
                         }
                     }
-                    catch (Exception ex12)
+                    catch (Exception ex)
                     {
-                        ex9 = ex12;
+                        oWordError = ex;
                     }
                 }
-                if (ex9 != null)
+                if (oWordError != null)
                 {
                     if (application != null)
                     {
-                        if (flag)
+                        if (bWordStarted)
                         {
                             try
                             {
@@ -569,13 +568,13 @@ namespace KHDocManager
                         application = null;
                     }
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                    docManagerResult.DocManagerException = ex9;
+                    docManagerResult.DocManagerException = oWordError;
                     return docManagerResult;
                 }
                 docManagerResult.CurrentAction = "Open temporary copy";
                 try
                 {
-                    object FileName = text4;
+                    object FileName = sTempCopy;
                     object ConfirmConversions = false;
                     object ReadOnly = false;
                     object AddToRecentFiles = Missing.Value;
@@ -592,15 +591,15 @@ namespace KHDocManager
                     object NoEncodingDialog = Missing.Value;
                     object XMLTransform = Missing.Value;
                     document = application.Documents.Open(ref FileName, ref ConfirmConversions, ref ReadOnly, ref AddToRecentFiles, ref PasswordDocument, ref PasswordTemplate, ref Revert, ref WritePasswordDocument, ref WritePasswordTemplate, ref Format, ref Encoding, ref Visible, ref OpenAndRepair, ref DocumentDirection, ref NoEncodingDialog, ref XMLTransform);
-                    text4 = Conversions.ToString(FileName);
+                    sTempCopy = Conversions.ToString(FileName);
                 }
-                catch (Exception ex13)
+                catch (Exception ex)
                 {
-                    if (ex13.Message.IndexOf("corrupted", 0, StringComparison.CurrentCultureIgnoreCase) > -1)
+                    if (ex.Message.IndexOf("corrupted", 0, StringComparison.CurrentCultureIgnoreCase) > -1)
                     {
                         try
                         {
-                            object FileName = text4;
+                            object FileName = sTempCopy;
                             object ConfirmConversions = false;
                             object ReadOnly = false;
                             object AddToRecentFiles = Missing.Value;
@@ -617,22 +616,22 @@ namespace KHDocManager
                             object NoEncodingDialog = Missing.Value;
                             object XMLTransform = Missing.Value;
                             document = application.Documents.Open(ref FileName, ref ConfirmConversions, ref ReadOnly, ref AddToRecentFiles, ref PasswordDocument, ref PasswordTemplate, ref Revert, ref WritePasswordDocument, ref WritePasswordTemplate, ref Format, ref Encoding, ref Visible, ref OpenAndRepair, ref DocumentDirection, ref NoEncodingDialog, ref XMLTransform);
-                            text4 = Conversions.ToString(FileName);
+                            sTempCopy = Conversions.ToString(FileName);
                         }
                         catch (Exception)
                         {
                             docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                            docManagerResult.DocManagerException = ex13;
+                            docManagerResult.DocManagerException = ex;
                             return docManagerResult;
                         }
                     }
-                    else if (ex13.Message.IndexOf("Trust Center", 0, StringComparison.CurrentCultureIgnoreCase) > -1)
+                    else if (ex.Message.IndexOf("Trust Center", 0, StringComparison.CurrentCultureIgnoreCase) > -1)
                     {
                         try
                         {
-                            Pose.ConvertToDocX(text4, Path.GetDirectoryName(text4), Path.GetFileNameWithoutExtension(text4), true);
-                            text4 = Path.Combine(Path.GetDirectoryName(text4), Path.GetFileNameWithoutExtension(text4) + ".docx");
-                            object FileName = text4;
+                            Pose.ConvertToDocX(sTempCopy, Path.GetDirectoryName(sTempCopy), Path.GetFileNameWithoutExtension(sTempCopy), true);
+                            sTempCopy = Path.Combine(Path.GetDirectoryName(sTempCopy), Path.GetFileNameWithoutExtension(sTempCopy) + ".docx");
+                            object FileName = sTempCopy;
                             object ConfirmConversions = false;
                             object ReadOnly = false;
                             object AddToRecentFiles = Missing.Value;
@@ -649,19 +648,19 @@ namespace KHDocManager
                             object NoEncodingDialog = Missing.Value;
                             object XMLTransform = Missing.Value;
                             document = application.Documents.Open(ref FileName, ref ConfirmConversions, ref ReadOnly, ref AddToRecentFiles, ref PasswordDocument, ref PasswordTemplate, ref Revert, ref WritePasswordDocument, ref WritePasswordTemplate, ref Format, ref Encoding, ref Visible, ref OpenAndRepair, ref DocumentDirection, ref NoEncodingDialog, ref XMLTransform);
-                            text4 = Conversions.ToString(FileName);
+                            sTempCopy = Conversions.ToString(FileName);
                         }
                         catch (Exception)
                         {
                             docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                            docManagerResult.DocManagerException = ex13;
+                            docManagerResult.DocManagerException = ex;
                             return docManagerResult;
                         }
                     }
                     else
                     {
                         docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                        docManagerResult.DocManagerException = ex13;
+                        docManagerResult.DocManagerException = ex;
                         return docManagerResult;
                     }
                 }
@@ -669,7 +668,7 @@ namespace KHDocManager
                 // The original document and application settings are saved here and restored after
                 // the conversion.
                 docManagerResult.CurrentAction = "Unset problematic application settings";
-                bool flag4 = false;
+                bool bNoProofing = false;
                 bool showGrammaticalErrors = false;
                 bool showSpellingErrors = false;
                 bool checkGrammarAsYouType = false;
@@ -685,13 +684,13 @@ namespace KHDocManager
                     // as false.
                     if (document.Range(ref start, ref end).NoProofing == 9999999)
                     {
-                        flag4 = false;
+                        bNoProofing = false;
                     }
                     else
                     {
                         object start2 = Missing.Value;
                         object end2 = Missing.Value;
-                        flag4 = document.Range(ref start2, ref end2).NoProofing != 0;
+                        bNoProofing = document.Range(ref start2, ref end2).NoProofing != 0;
                     }
                     showGrammaticalErrors = document.ShowGrammaticalErrors;
                     showSpellingErrors = document.ShowSpellingErrors;
@@ -711,16 +710,16 @@ namespace KHDocManager
                     checkSpellingAsYouType = application.Options.CheckSpellingAsYouType;
                     application.Options.CheckSpellingAsYouType = false;
                 }
-                catch (Exception ex14)
+                catch (Exception ex)
                 {
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                    docManagerResult.DocManagerException = ex14;
+                    docManagerResult.DocManagerException = ex;
                     return docManagerResult;
                 }
                 docManagerResult.CurrentAction = "Save Temporary Docx";
                 try
                 {
-                    object FileName = path2;
+                    object FileName = sTempDocx;
                     object FileFormat = Word.WdSaveFormat.wdFormatDocumentDefault;
                     object LockComments = Missing.Value;
                     object Password = Missing.Value;
@@ -738,7 +737,7 @@ namespace KHDocManager
                     object AddBiDiMarks = Missing.Value;
                     object CompatibilityMode = Missing.Value;
                     document.SaveAs2(ref FileName, ref FileFormat, ref LockComments, ref Password, ref AddToRecentFiles, ref WritePassword, ref ReadOnlyRecommended, ref EmbedTrueTypeFonts, ref SaveNativePictureFormat, ref SaveFormsData, ref SaveAsAOCELetter, ref Encoding, ref InsertLineBreaks, ref AllowSubstitutions, ref LineEnding, ref AddBiDiMarks, ref CompatibilityMode);
-                    path2 = Conversions.ToString(FileName);
+                    sTempDocx = Conversions.ToString(FileName);
                     // After the first save the document is switched to the current compatibility
                     // mode and saved again, so the DOCX is written in that mode.
                     document.SetCompatibilityMode((int)Word.WdCompatibilityMode.wdCurrent);
@@ -810,10 +809,10 @@ namespace KHDocManager
                     object start4 = Missing.Value;
                     object end4 = Missing.Value;
                     // Word booleans are -1 for true and 0 for false, so this writes -1 or 0.
-                    document.Range(ref start4, ref end4).NoProofing = -(flag4 ? 1 : 0);
+                    document.Range(ref start4, ref end4).NoProofing = -(bNoProofing ? 1 : 0);
                     document.ShowSpellingErrors = showSpellingErrors;
                     document.ShowGrammaticalErrors = showGrammaticalErrors;
-                    object FileName2 = path2;
+                    object FileName2 = sTempDocx;
                     object FileFormat2 = Word.WdSaveFormat.wdFormatDocumentDefault;
                     object LockComments2 = Missing.Value;
                     object Password2 = Missing.Value;
@@ -831,12 +830,12 @@ namespace KHDocManager
                     object AddBiDiMarks2 = Missing.Value;
                     object CompatibilityMode2 = Missing.Value;
                     document.SaveAs2(ref FileName2, ref FileFormat2, ref LockComments2, ref Password2, ref AddToRecentFiles2, ref WritePassword2, ref ReadOnlyRecommended2, ref EmbedTrueTypeFonts2, ref SaveNativePictureFormat2, ref SaveFormsData2, ref SaveAsAOCELetter2, ref Encoding2, ref InsertLineBreaks2, ref AllowSubstitutions2, ref LineEnding2, ref AddBiDiMarks2, ref CompatibilityMode2);
-                    path2 = Conversions.ToString(FileName2);
+                    sTempDocx = Conversions.ToString(FileName2);
                 }
-                catch (Exception ex15)
+                catch (Exception ex)
                 {
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                    docManagerResult.DocManagerException = ex15;
+                    docManagerResult.DocManagerException = ex;
                     return docManagerResult;
                 }
                 docManagerResult.CurrentAction = "Close Temporary Docx";
@@ -847,10 +846,10 @@ namespace KHDocManager
                     object RouteDocument = Missing.Value;
                     ((Word._Document)document).Close(ref SaveChanges, ref OriginalFormat, ref RouteDocument);
                 }
-                catch (Exception ex16)
+                catch (Exception ex)
                 {
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                    docManagerResult.DocManagerException = ex16;
+                    docManagerResult.DocManagerException = ex;
                     return docManagerResult;
                 }
                 try
@@ -866,7 +865,7 @@ namespace KHDocManager
                 {
                 }
                 document = null;
-                if (flag)
+                if (bWordStarted)
                 {
                     try
                     {
@@ -907,11 +906,11 @@ namespace KHDocManager
                 {
                     // Exceptions thrown from here are swallowed, and only a returned exception
                     // stops the conversion.
-                    Exception ex17 = MergeDocXRuns(path2, text);
-                    if (ex17 != null)
+                    Exception oMergeError = MergeDocXRuns(sTempDocx, sTempFolder);
+                    if (oMergeError != null)
                     {
                         docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.ParseError;
-                        docManagerResult.DocManagerException = ex17;
+                        docManagerResult.DocManagerException = oMergeError;
                         return docManagerResult;
                     }
                 }
@@ -923,11 +922,11 @@ namespace KHDocManager
                     // Stamping comes after MergeDocXRuns because MergeDocXRuns saves the archive
                     // again. If the order were reversed, the stamp would no longer match the
                     // file's write time.
-                    Exception ex18 = SetEvlavelXML(path2, text);
-                    if (ex18 != null)
+                    Exception oStampError = SetEvlavelXML(sTempDocx, sTempFolder);
+                    if (oStampError != null)
                     {
                         docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.ArchiveHandlerError;
-                        docManagerResult.DocManagerException = ex18;
+                        docManagerResult.DocManagerException = oStampError;
                         return docManagerResult;
                     }
                 }
@@ -936,17 +935,17 @@ namespace KHDocManager
                 }
                 try
                 {
-                    NetworkSecurity.FileCopyWithError(path2, text3, true);
+                    NetworkSecurity.FileCopyWithError(sTempDocx, sTargetFile, true);
                 }
-                catch (Exception ex19)
+                catch (Exception ex)
                 {
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                    docManagerResult.DocManagerException = ex19;
+                    docManagerResult.DocManagerException = ex;
                     return docManagerResult;
                 }
                 docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.Info;
-                docManagerResult.DocManagerAdditionalOutput = "File saved as: " + text3;
-                docManagerResult.Output = text3;
+                docManagerResult.DocManagerAdditionalOutput = "File saved as: " + sTargetFile;
+                docManagerResult.Output = sTargetFile;
             }
             finally
             {
@@ -976,7 +975,7 @@ namespace KHDocManager
                 {
                 }
                 document = null;
-                if (flag)
+                if (bWordStarted)
                 {
                     try
                     {
@@ -1018,9 +1017,9 @@ namespace KHDocManager
                 application = null;
                 try
                 {
-                    if (NetworkSecurity.DirectoryExists(text))
+                    if (NetworkSecurity.DirectoryExists(sTempFolder))
                     {
-                        NetworkSecurity.DirectoryDelete(text, true);
+                        NetworkSecurity.DirectoryDelete(sTempFolder, true);
                     }
                 }
                 catch (Exception)
