@@ -1039,48 +1039,47 @@ namespace KHDocManager
             DocManagerResult docManagerResult = new DocManagerResult();
             Excel.Application application = null;
             Excel.Workbook workbook = null;
-            DocManagerResult docManagerResult2 = CreateTempPath();
-            if (docManagerResult2.DocManagerException != null)
+            DocManagerResult oTempPathResult = CreateTempPath();
+            if (oTempPathResult.DocManagerException != null)
             {
-                return docManagerResult2;
+                return oTempPathResult;
             }
-            string text = docManagerResult2.Output;
-            docManagerResult2 = null;
+            string sTempFolder = oTempPathResult.Output;
+            oTempPathResult = null;
             docManagerResult.CurrentAction = "Extract File Name";
-            string sTemp = string.Empty;
+            string sFileName = string.Empty;
             string sFilePath = string.Empty;
-            if (!ExtractFilePath(sOriginal, text, docManagerResult, ref sTemp, ref sFilePath))
+            if (!ExtractFilePath(sOriginal, sTempFolder, docManagerResult, ref sFileName, ref sFilePath))
             {
                 return docManagerResult;
             }
             docManagerResult.CurrentAction = "Check target path";
-            if (!CheckTargetPath(docManagerResult, text, sFilePath, ref sPath))
+            if (!CheckTargetPath(docManagerResult, sTempFolder, sFilePath, ref sPath))
             {
                 return docManagerResult;
             }
             docManagerResult.CurrentAction = "Check original file";
-            if (!CheckOriginalFile(sOriginal, docManagerResult, text))
+            if (!CheckOriginalFile(sOriginal, docManagerResult, sTempFolder))
             {
                 return docManagerResult;
             }
             docManagerResult.CurrentAction = "Extract File Extension";
             string sFileExtension = string.Empty;
-            if (!ExtractFileExtension(sOriginal, text, sTemp, docManagerResult, ref sFileExtension))
+            if (!ExtractFileExtension(sOriginal, sTempFolder, sFileName, docManagerResult, ref sFileExtension))
             {
                 return docManagerResult;
             }
-            string text2 = sFileExtension.ToUpper();
+            string sFileType = sFileExtension.ToUpper();
             docManagerResult.CurrentAction = "Check file type";
-            if (Operators.CompareString(text2, "CSV", TextCompare: false) != 0 && Operators.CompareString(text2, "XLS", TextCompare: false) != 0 && Operators.CompareString(text2, "XLSX", TextCompare: false) != 0 && Operators.CompareString(text2, "ODS", TextCompare: false) != 0)
+            if (Operators.CompareString(sFileType, "CSV", TextCompare: false) != 0 && Operators.CompareString(sFileType, "XLS", TextCompare: false) != 0 && Operators.CompareString(sFileType, "XLSX", TextCompare: false) != 0 && Operators.CompareString(sFileType, "ODS", TextCompare: false) != 0)
             {
-                Exception converted = new Exception("Cannot convert a document of type " + text2 + " to XLSX");
                 docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType;
-                docManagerResult.DocManagerException = converted;
+                docManagerResult.DocManagerException = new Exception("Cannot convert a document of type " + sFileType + " to XLSX");
                 try
                 {
-                    if (NetworkSecurity.DirectoryExists(text))
+                    if (NetworkSecurity.DirectoryExists(sTempFolder))
                     {
-                        NetworkSecurity.DirectoryDelete(text, true);
+                        NetworkSecurity.DirectoryDelete(sTempFolder, true);
                     }
                 }
                 catch (Exception)
@@ -1088,23 +1087,23 @@ namespace KHDocManager
                 }
                 return docManagerResult;
             }
-            string text3 = string.Empty;
+            string sTargetFile = string.Empty;
             docManagerResult.CurrentAction = "Check if already XLSX";
-            if (Operators.CompareString(text2, "XLSX", TextCompare: false) == 0)
+            if (Operators.CompareString(sFileType, "XLSX", TextCompare: false) == 0)
             {
-                text3 = Path.Combine(sPath, sTemp);
+                sTargetFile = Path.Combine(sPath, sFileName);
                 XmlDocument xmlDocument = null;
                 if (Conversions.ToBoolean(IsValidZip(sOriginal)))
                 {
-                    xmlDocument = GetEvlavelXML(sOriginal, text);
+                    xmlDocument = GetEvlavelXML(sOriginal, sTempFolder);
                     DateTime lastWriteTime = NetworkSecurity.FileGetLastWriteTime(sOriginal);
                     if (xmlDocument != null)
                     {
-                        XmlAttribute xmlAttribute = (XmlAttribute)((XmlElement)xmlDocument.SelectSingleNode("evlavel")).Attributes.GetNamedItem("lastevlavelsave");
-                        long num = Convert.ToInt64(lastWriteTime.ToString("yyyyMMddHHmmssfff"));
-                        long num2 = Convert.ToInt64(xmlAttribute.Value);
+                        XmlAttribute oLastSaveAttribute = (XmlAttribute)xmlDocument.SelectSingleNode("evlavel").Attributes.GetNamedItem("lastevlavelsave");
+                        long nStampWritten = Convert.ToInt64(lastWriteTime.ToString("yyyyMMddHHmmssfff"));
+                        long nStampSaved = Convert.ToInt64(oLastSaveAttribute.Value);
                         // The same digit-based five-second stamp check as in ConvertToDOCX.
-                        if (Math.Abs(checked(num - num2)) > 5000L)
+                        if (Math.Abs(checked(nStampWritten - nStampSaved)) > 5000L)
                         {
                             xmlDocument = null;
                         }
@@ -1114,27 +1113,27 @@ namespace KHDocManager
                         try
                         {
                             docManagerResult.CurrentAction = "Check if already XLSX - check whether target = original";
-                            if (Operators.CompareString(Path.GetDirectoryName(sOriginal), Path.GetDirectoryName(text3), TextCompare: false) == 0)
+                            if (Operators.CompareString(Path.GetDirectoryName(sOriginal), Path.GetDirectoryName(sTargetFile), TextCompare: false) == 0)
                             {
                                 docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.FileAlreadyConvertedSuccessfully;
                                 docManagerResult.DocManagerAdditionalOutput = "File has already been converted successfully";
                             }
                             else
                             {
-                                NetworkSecurity.FileCopy(sOriginal, text3, true);
+                                NetworkSecurity.FileCopy(sOriginal, sTargetFile, true);
                                 docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.SuccessfullyConvertedOriginalCopiedToNewLocation;
                                 docManagerResult.DocManagerAdditionalOutput = "Original file was converted successfully. Copied to new location.";
-                                docManagerResult.Output = text3;
+                                docManagerResult.Output = sTargetFile;
                             }
-                            NetworkSecurity.FileSetAttributes(text3, FileAttributes.Normal);
-                            NetworkSecurity.FileSetLastWriteTime(text3, lastWriteTime);
+                            NetworkSecurity.FileSetAttributes(sTargetFile, FileAttributes.Normal);
+                            NetworkSecurity.FileSetLastWriteTime(sTargetFile, lastWriteTime);
                             // This early return is outside the finally block, so the temp folder
                             // is deleted here.
                             try
                             {
-                                if (NetworkSecurity.DirectoryExists(text))
+                                if (NetworkSecurity.DirectoryExists(sTempFolder))
                                 {
-                                    NetworkSecurity.DirectoryDelete(text, true);
+                                    NetworkSecurity.DirectoryDelete(sTempFolder, true);
                                 }
                             }
                             catch (Exception)
@@ -1147,9 +1146,9 @@ namespace KHDocManager
                             docManagerResult.DocManagerException = ex;
                             try
                             {
-                                if (NetworkSecurity.DirectoryExists(text))
+                                if (NetworkSecurity.DirectoryExists(sTempFolder))
                                 {
-                                    NetworkSecurity.DirectoryDelete(text, true);
+                                    NetworkSecurity.DirectoryDelete(sTempFolder, true);
                                 }
                             }
                             catch (Exception)
@@ -1161,33 +1160,33 @@ namespace KHDocManager
                 }
             }
             docManagerResult.CurrentAction = "Copy Original file to Temporary location";
-            string text11 = string.Empty;
-            string path2 = string.Empty;
+            string sTempCopy = string.Empty;
+            string sTempXlsx = string.Empty;
             try
             {
-                text11 = Path.Combine(text, sTemp);
-                NetworkSecurity.FileCopy(sOriginal, text11, true);
-                int num10 = sTemp.LastIndexOf(".");
-                if (num10 < 0)
+                sTempCopy = Path.Combine(sTempFolder, sFileName);
+                NetworkSecurity.FileCopy(sOriginal, sTempCopy, true);
+                int nLastDot = sFileName.LastIndexOf(".");
+                if (nLastDot < 0)
                 {
-                    path2 = Path.Combine(text, sTemp + ".xlsx");
-                    text3 = Path.Combine(sPath, sTemp + ".xlsx");
+                    sTempXlsx = Path.Combine(sTempFolder, sFileName + ".xlsx");
+                    sTargetFile = Path.Combine(sPath, sFileName + ".xlsx");
                 }
                 else
                 {
-                    path2 = Path.Combine(text, sTemp.Substring(0, num10) + ".xlsx");
-                    text3 = Path.Combine(sPath, sTemp.Substring(0, num10) + ".xlsx");
+                    sTempXlsx = Path.Combine(sTempFolder, sFileName.Substring(0, nLastDot) + ".xlsx");
+                    sTargetFile = Path.Combine(sPath, sFileName.Substring(0, nLastDot) + ".xlsx");
                 }
             }
-            catch (Exception ex41)
+            catch (Exception ex)
             {
                 docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                docManagerResult.DocManagerException = ex41;
+                docManagerResult.DocManagerException = ex;
                 try
                 {
-                    if (NetworkSecurity.DirectoryExists(text))
+                    if (NetworkSecurity.DirectoryExists(sTempFolder))
                     {
-                        NetworkSecurity.DirectoryDelete(text, true);
+                        NetworkSecurity.DirectoryDelete(sTempFolder, true);
                     }
                 }
                 catch (Exception)
@@ -1198,17 +1197,17 @@ namespace KHDocManager
             docManagerResult.CurrentAction = "Make sure temporary copy is not read only";
             try
             {
-                NetworkSecurity.FileSetAttributes(text11, FileAttributes.Normal);
+                NetworkSecurity.FileSetAttributes(sTempCopy, FileAttributes.Normal);
             }
-            catch (Exception ex46)
+            catch (Exception ex)
             {
                 docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                docManagerResult.DocManagerException = ex46;
+                docManagerResult.DocManagerException = ex;
                 try
                 {
-                    if (NetworkSecurity.DirectoryExists(text))
+                    if (NetworkSecurity.DirectoryExists(sTempFolder))
                     {
-                        NetworkSecurity.DirectoryDelete(text, true);
+                        NetworkSecurity.DirectoryDelete(sTempFolder, true);
                     }
                 }
                 catch (Exception)
@@ -1221,15 +1220,15 @@ namespace KHDocManager
             {
                 application = (Excel.Application)Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("00024500-0000-0000-C000-000000000046")));
             }
-            catch (Exception ex51)
+            catch (Exception ex)
             {
                 docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                docManagerResult.DocManagerException = ex51;
+                docManagerResult.DocManagerException = ex;
                 try
                 {
-                    if (NetworkSecurity.DirectoryExists(text))
+                    if (NetworkSecurity.DirectoryExists(sTempFolder))
                     {
-                        NetworkSecurity.DirectoryDelete(text, true);
+                        NetworkSecurity.DirectoryDelete(sTempFolder, true);
                     }
                 }
                 catch (Exception)
@@ -1238,14 +1237,14 @@ namespace KHDocManager
                 return docManagerResult;
             }
             docManagerResult.CurrentAction = "Open temporary copy";
-            bool flag = false;
+            bool bRestoreAlerts = false;
             try
             {
                 try
                 {
-                    workbook = application.Workbooks.Open(text11, Missing.Value, false, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value);
+                    workbook = application.Workbooks.Open(sTempCopy, Missing.Value, false, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value);
                 }
-                catch (Exception ex56)
+                catch (Exception ex)
                 {
                     try
                     {
@@ -1254,19 +1253,19 @@ namespace KHDocManager
                         if (application.DisplayAlerts)
                         {
                             application.DisplayAlerts = false;
-                            flag = true;
+                            bRestoreAlerts = true;
                         }
-                        workbook = application.Workbooks.Open(text11, Missing.Value, false, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Excel.XlCorruptLoad.xlRepairFile);
-                        if (flag)
+                        workbook = application.Workbooks.Open(sTempCopy, Missing.Value, false, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Excel.XlCorruptLoad.xlRepairFile);
+                        if (bRestoreAlerts)
                         {
                             application.DisplayAlerts = true;
                         }
-                        flag = false;
+                        bRestoreAlerts = false;
                     }
                     catch (Exception)
                     {
                         docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                        docManagerResult.DocManagerException = ex56;
+                        docManagerResult.DocManagerException = ex;
                         return docManagerResult;
                     }
                 }
@@ -1278,18 +1277,18 @@ namespace KHDocManager
                     if (application.DisplayAlerts)
                     {
                         application.DisplayAlerts = false;
-                        flag = true;
+                        bRestoreAlerts = true;
                     }
-                    workbook.SaveAs(path2, Excel.XlFileFormat.xlOpenXMLWorkbook, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Excel.XlSaveAsAccessMode.xlNoChange, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value);
-                    if (flag)
+                    workbook.SaveAs(sTempXlsx, Excel.XlFileFormat.xlOpenXMLWorkbook, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Excel.XlSaveAsAccessMode.xlNoChange, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value);
+                    if (bRestoreAlerts)
                     {
                         application.DisplayAlerts = true;
                     }
                 }
-                catch (Exception ex62)
+                catch (Exception ex)
                 {
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                    docManagerResult.DocManagerException = ex62;
+                    docManagerResult.DocManagerException = ex;
                     return docManagerResult;
                 }
                 docManagerResult.CurrentAction = "Close Temporary Xlsx";
@@ -1297,10 +1296,10 @@ namespace KHDocManager
                 {
                     ((Excel._Workbook)workbook).Close(Excel.XlSaveAction.xlDoNotSaveChanges, Missing.Value, Missing.Value);
                 }
-                catch (Exception ex65)
+                catch (Exception ex)
                 {
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                    docManagerResult.DocManagerException = ex65;
+                    docManagerResult.DocManagerException = ex;
                     return docManagerResult;
                 }
                 try
@@ -1339,11 +1338,11 @@ namespace KHDocManager
                 {
                     // Here the stamp comes before MergeXlsXRuns, and MergeXlsXRuns saves the
                     // archive again afterwards.
-                    Exception ex80 = SetEvlavelXML(path2, text);
-                    if (ex80 != null)
+                    Exception oStampError = SetEvlavelXML(sTempXlsx, sTempFolder);
+                    if (oStampError != null)
                     {
                         docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.ArchiveHandlerError;
-                        docManagerResult.DocManagerException = ex80;
+                        docManagerResult.DocManagerException = oStampError;
                         return docManagerResult;
                     }
                 }
@@ -1352,11 +1351,11 @@ namespace KHDocManager
                 }
                 try
                 {
-                    Exception ex83 = MergeXlsXRuns(path2, text);
-                    if (ex83 != null)
+                    Exception oMergeError = MergeXlsXRuns(sTempXlsx, sTempFolder);
+                    if (oMergeError != null)
                     {
                         docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.ParseError;
-                        docManagerResult.DocManagerException = ex83;
+                        docManagerResult.DocManagerException = oMergeError;
                         return docManagerResult;
                     }
                 }
@@ -1365,17 +1364,17 @@ namespace KHDocManager
                 }
                 try
                 {
-                    NetworkSecurity.FileCopy(path2, text3, true);
+                    NetworkSecurity.FileCopy(sTempXlsx, sTargetFile, true);
                 }
-                catch (Exception ex86)
+                catch (Exception ex)
                 {
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                    docManagerResult.DocManagerException = ex86;
+                    docManagerResult.DocManagerException = ex;
                     return docManagerResult;
                 }
                 docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.Info;
-                docManagerResult.DocManagerAdditionalOutput = "File saved as: " + text3;
-                docManagerResult.Output = text3;
+                docManagerResult.DocManagerAdditionalOutput = "File saved as: " + sTargetFile;
+                docManagerResult.Output = sTargetFile;
             }
             finally
             {
@@ -1423,9 +1422,9 @@ namespace KHDocManager
                 application = null;
                 try
                 {
-                    if (NetworkSecurity.DirectoryExists(text))
+                    if (NetworkSecurity.DirectoryExists(sTempFolder))
                     {
-                        NetworkSecurity.DirectoryDelete(text, true);
+                        NetworkSecurity.DirectoryDelete(sTempFolder, true);
                     }
                 }
                 catch (Exception)
