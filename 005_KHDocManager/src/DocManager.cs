@@ -1458,16 +1458,16 @@ namespace KHDocManager
                     // Each part is extracted to the temp folder, merged on disk and written back
                     // into the archive under the same folder name.
                     zipFile.ExtractSelectedEntries("document.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                    string text = Path.Combine(sTempFolder, "word", "document.xml");
-                    if (NetworkSecurity.FileExists(text))
+                    string sDocumentFile = Path.Combine(sTempFolder, "word", "document.xml");
+                    if (NetworkSecurity.FileExists(sDocumentFile))
                     {
-                        result = MergeXMLRuns(text, sTempFolder, "", "", "docx");
+                        result = MergeXMLRuns(sDocumentFile, sTempFolder, "", "", "docx");
                         zipFile.UpdateFile(Path.Combine(sTempFolder, "word", "document.xml"), "word");
                     }
                 }
-                catch (Exception ex3)
+                catch (Exception ex)
                 {
-                    result = ex3;
+                    result = ex;
                 }
             }
             if (result == null)
@@ -1476,50 +1476,50 @@ namespace KHDocManager
                 {
                     // Headers are numbered from 1. The loop stops at the first missing number, so
                     // header1, header2 and header4 would leave header4 unmerged.
-                    int num = 1;
+                    int nHeader = 1;
                     while (true)
                     {
-                        string text2 = "header" + num.ToString() + ".xml";
-                        zipFile.ExtractSelectedEntries(text2, "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                        string text3 = Path.Combine(sTempFolder, "word", text2);
-                        if (!NetworkSecurity.FileExists(text3))
+                        string sHeaderName = "header" + nHeader.ToString() + ".xml";
+                        zipFile.ExtractSelectedEntries(sHeaderName, "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
+                        string sHeaderFile = Path.Combine(sTempFolder, "word", sHeaderName);
+                        if (!NetworkSecurity.FileExists(sHeaderFile))
                         {
                             break;
                         }
                         // A null result keeps the loop going. Any exception stops it and skips all
                         // later parts.
-                        result = MergeXMLRuns(text3, sTempFolder, "", "", "docx");
-                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word", text2), "word");
-                        num++;
+                        result = MergeXMLRuns(sHeaderFile, sTempFolder, "", "", "docx");
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word", sHeaderName), "word");
+                        nHeader++;
                     }
                 }
-                catch (Exception ex5)
+                catch (Exception ex)
                 {
-                    result = ex5;
+                    result = ex;
                 }
             }
             if (result == null)
             {
                 try
                 {
-                    int num2 = 1;
+                    int nFooter = 1;
                     while (true)
                     {
-                        string text4 = "footer" + num2.ToString() + ".xml";
-                        zipFile.ExtractSelectedEntries(text4, "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                        string text5 = Path.Combine(sTempFolder, "word", text4);
-                        if (!NetworkSecurity.FileExists(text5))
+                        string sFooterName = "footer" + nFooter.ToString() + ".xml";
+                        zipFile.ExtractSelectedEntries(sFooterName, "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
+                        string sFooterFile = Path.Combine(sTempFolder, "word", sFooterName);
+                        if (!NetworkSecurity.FileExists(sFooterFile))
                         {
                             break;
                         }
-                        result = MergeXMLRuns(text5, sTempFolder, "", "", "docx");
-                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word", text4), "word");
-                        num2++;
+                        result = MergeXMLRuns(sFooterFile, sTempFolder, "", "", "docx");
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word", sFooterName), "word");
+                        nFooter++;
                     }
                 }
-                catch (Exception ex7)
+                catch (Exception ex)
                 {
-                    result = ex7;
+                    result = ex;
                 }
             }
             if (result == null)
@@ -1527,16 +1527,16 @@ namespace KHDocManager
                 try
                 {
                     zipFile.ExtractSelectedEntries("footnotes.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                    string text6 = Path.Combine(sTempFolder, "word", "footnotes.xml");
-                    if (NetworkSecurity.FileExists(text6))
+                    string sFootnotesFile = Path.Combine(sTempFolder, "word", "footnotes.xml");
+                    if (NetworkSecurity.FileExists(sFootnotesFile))
                     {
-                        result = MergeXMLRuns(text6, sTempFolder, "", "", "docx");
+                        result = MergeXMLRuns(sFootnotesFile, sTempFolder, "", "", "docx");
                         zipFile.UpdateFile(Path.Combine(sTempFolder, "word", "footnotes.xml"), "word");
                     }
                 }
-                catch (Exception ex9)
+                catch (Exception ex)
                 {
-                    result = ex9;
+                    result = ex;
                 }
             }
             if (result == null)
@@ -1544,16 +1544,16 @@ namespace KHDocManager
                 try
                 {
                     zipFile.ExtractSelectedEntries("endnotes.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                    string text7 = Path.Combine(sTempFolder, "word", "endnotes.xml");
-                    if (NetworkSecurity.FileExists(text7))
+                    string sEndnotesFile = Path.Combine(sTempFolder, "word", "endnotes.xml");
+                    if (NetworkSecurity.FileExists(sEndnotesFile))
                     {
-                        result = MergeXMLRuns(text7, sTempFolder, "", "", "docx");
+                        result = MergeXMLRuns(sEndnotesFile, sTempFolder, "", "", "docx");
                         zipFile.UpdateFile(Path.Combine(sTempFolder, "word", "endnotes.xml"), "word");
                     }
                 }
-                catch (Exception ex11)
+                catch (Exception ex)
                 {
-                    result = ex11;
+                    result = ex;
                 }
             }
             if (result == null)
@@ -1561,16 +1561,16 @@ namespace KHDocManager
                 try
                 {
                     zipFile.ExtractSelectedEntries("comments.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                    string text8 = Path.Combine(sTempFolder, "word", "comments.xml");
-                    if (NetworkSecurity.FileExists(text8))
+                    string sCommentsFile = Path.Combine(sTempFolder, "word", "comments.xml");
+                    if (NetworkSecurity.FileExists(sCommentsFile))
                     {
-                        result = MergeXMLRuns(text8, sTempFolder, "", "", "docx");
+                        result = MergeXMLRuns(sCommentsFile, sTempFolder, "", "", "docx");
                         zipFile.UpdateFile(Path.Combine(sTempFolder, "word", "comments.xml"), "word");
                     }
                 }
-                catch (Exception ex13)
+                catch (Exception ex)
                 {
-                    result = ex13;
+                    result = ex;
                 }
             }
             if (result == null)
@@ -1578,16 +1578,16 @@ namespace KHDocManager
                 try
                 {
                     zipFile.ExtractSelectedEntries("commentsExtended.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                    string text9 = Path.Combine(sTempFolder, "word", "commentsExtended.xml");
-                    if (NetworkSecurity.FileExists(text9))
+                    string sCommentsExtendedFile = Path.Combine(sTempFolder, "word", "commentsExtended.xml");
+                    if (NetworkSecurity.FileExists(sCommentsExtendedFile))
                     {
-                        result = MergeXMLRuns(text9, sTempFolder, "", "", "docx");
+                        result = MergeXMLRuns(sCommentsExtendedFile, sTempFolder, "", "", "docx");
                         zipFile.UpdateFile(Path.Combine(sTempFolder, "word", "commentsExtended.xml"), "word");
                     }
                 }
-                catch (Exception ex15)
+                catch (Exception ex)
                 {
-                    result = ex15;
+                    result = ex;
                 }
             }
             if (result == null)
@@ -1596,9 +1596,9 @@ namespace KHDocManager
                 {
                     zipFile.Save();
                 }
-                catch (Exception ex17)
+                catch (Exception ex)
                 {
-                    result = ex17;
+                    result = ex;
                 }
             }
             // The archive is disposed only on success here. On failure it is disposed below and
@@ -1613,9 +1613,9 @@ namespace KHDocManager
                         zipFile = null;
                     }
                 }
-                catch (Exception ex19)
+                catch (Exception ex)
                 {
-                    result = ex19;
+                    result = ex;
                 }
             }
             try
@@ -1653,16 +1653,16 @@ namespace KHDocManager
                 try
                 {
                     zipFile.ExtractSelectedEntries("sharedStrings.xml", "xl", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                    string text = Path.Combine(sTempFolder, "xl", "sharedStrings.xml");
-                    if (NetworkSecurity.FileExists(text))
+                    string sSharedStringsFile = Path.Combine(sTempFolder, "xl", "sharedStrings.xml");
+                    if (NetworkSecurity.FileExists(sSharedStringsFile))
                     {
-                        result = MergeXMLRuns(text, sTempFolder, "", "", "xlsx");
+                        result = MergeXMLRuns(sSharedStringsFile, sTempFolder, "", "", "xlsx");
                         zipFile.UpdateFile(Path.Combine(sTempFolder, "xl", "sharedStrings.xml"), "xl");
                     }
                 }
-                catch (Exception ex3)
+                catch (Exception ex)
                 {
-                    result = ex3;
+                    result = ex;
                 }
             }
             if (result == null)
@@ -1671,9 +1671,9 @@ namespace KHDocManager
                 {
                     zipFile.Save();
                 }
-                catch (Exception ex5)
+                catch (Exception ex)
                 {
-                    result = ex5;
+                    result = ex;
                 }
             }
             if (result == null)
@@ -1686,9 +1686,9 @@ namespace KHDocManager
                         zipFile = null;
                     }
                 }
-                catch (Exception ex9)
+                catch (Exception ex)
                 {
-                    result = ex9;
+                    result = ex;
                 }
             }
             try
