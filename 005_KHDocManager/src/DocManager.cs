@@ -1722,151 +1722,150 @@ namespace KHDocManager
             {
                 xmlNamespaceManager.AddNamespace("s", "http://schemas.openxmlformats.org/spreadsheetml/2006/main");
             }
-            string[] array;
-            string[] array2;
+            string[] aOpenTokens;
+            string[] aCloseTokens;
             // Without a start token only the [ ] and { } pairs are searched. Every call in this
             // class passes an empty token.
             if (string.IsNullOrEmpty(sStartToken))
             {
-                array = new string[2] { "[", "{" };
-                array2 = new string[2] { "]", "}" };
+                aOpenTokens = new string[2] { "[", "{" };
+                aCloseTokens = new string[2] { "]", "}" };
             }
             else
             {
-                array = new string[3] { "[", "{", sStartToken };
-                array2 = new string[3] { "]", "}", sEndToken };
+                aOpenTokens = new string[3] { "[", "{", sStartToken };
+                aCloseTokens = new string[3] { "]", "}", sEndToken };
             }
             // One pass is made per token pair. A paragraph can therefore be merged several times,
             // and later passes see the runs merged by earlier ones.
-            int num = Enumerable.Count(array);
-            for (int i = 0; i < num; i++)
+            int nTokenPairs = Enumerable.Count(aOpenTokens);
+            for (int i = 0; i < nTokenPairs; i++)
             {
                 if (Operators.CompareString(sTypeOfDoc, "docx", TextCompare: false) == 0)
                 {
-                    string text = array[i];
-                    string text2 = array2[i];
-                    List<XmlElement> list = new List<XmlElement>();
+                    string sOpenToken = aOpenTokens[i];
+                    string sCloseToken = aCloseTokens[i];
+                    List<XmlElement> oParagraphs = new List<XmlElement>();
                     // Collects only paragraphs with a w:t that contains an opening or closing
                     // token. Each paragraph is collected once, and w:t elements that are not
                     // directly inside w:r inside w:p are skipped.
-                    foreach (XmlElement xmlElement in xmlDocument.SelectNodes(".//w:t[contains(text(), \"" + Strings.Replace(text, "\"", "\"\"") + "\") or contains(text(), \"" + Strings.Replace(text2, "\"", "\"\"") + "\")]", xmlNamespaceManager))
+                    foreach (XmlElement oTextElement in xmlDocument.SelectNodes(".//w:t[contains(text(), \"" + Strings.Replace(sOpenToken, "\"", "\"\"") + "\") or contains(text(), \"" + Strings.Replace(sCloseToken, "\"", "\"\"") + "\")]", xmlNamespaceManager))
                     {
-                        XmlElement xmlElement3 = null;
-                        if (xmlElement.ParentNode != null)
+                        XmlElement oParagraph = null;
+                        if (oTextElement.ParentNode != null)
                         {
-                            xmlElement3 = xmlElement.ParentNode as XmlElement;
+                            oParagraph = oTextElement.ParentNode as XmlElement;
                         }
-                        if (xmlElement3 != null && Operators.CompareString(xmlElement3.Name, "w:r", TextCompare: false) == 0)
+                        if (oParagraph != null && Operators.CompareString(oParagraph.Name, "w:r", TextCompare: false) == 0)
                         {
-                            xmlElement3 = ((xmlElement3.ParentNode == null) ? null : (xmlElement3.ParentNode as XmlElement));
+                            oParagraph = ((oParagraph.ParentNode == null) ? null : (oParagraph.ParentNode as XmlElement));
                         }
-                        if (xmlElement3 != null && Operators.CompareString(xmlElement3.Name, "w:p", TextCompare: false) != 0)
+                        if (oParagraph != null && Operators.CompareString(oParagraph.Name, "w:p", TextCompare: false) != 0)
                         {
-                            xmlElement3 = null;
+                            oParagraph = null;
                         }
-                        if (xmlElement3 != null && !list.Contains(xmlElement3))
+                        if (oParagraph != null && !oParagraphs.Contains(oParagraph))
                         {
-                            list.Add(xmlElement3);
+                            oParagraphs.Add(oParagraph);
                         }
                     }
-                    for (int num2 = 0; num2 < list.Count; num2++)
+                    for (int nParagraph = 0; nParagraph < oParagraphs.Count; nParagraph++)
                     {
-                        XmlElement xmlElement4 = list[num2];
-                        string text3 = string.Empty;
-                        int num5 = xmlElement4.SelectNodes("w:r", xmlNamespaceManager).Count;
-                        int num6 = 0;
-                        XmlText xmlText = null;
+                        XmlElement oParagraph = oParagraphs[nParagraph];
+                        string sGroupProperties = string.Empty;
+                        int nRunCount = oParagraph.SelectNodes("w:r", xmlNamespaceManager).Count;
+                        int nRun = 0;
+                        XmlText oGroupText = null;
                         // Walks the runs of one paragraph and merges each run into the run before
                         // it when the two have the same properties. Properties are compared as the
                         // run's XML with w:t removed and lastRenderedPageBreak ignored. Runs are
                         // looked up again by index on every pass because removing a run shifts the
                         // positions of the runs after it.
-                        while (num6 < num5)
+                        while (nRun < nRunCount)
                         {
-                            XmlElement xmlElement6 = (XmlElement)xmlElement4.SelectNodes("w:r", xmlNamespaceManager).Item(num6);
+                            XmlElement oRun = (XmlElement)oParagraph.SelectNodes("w:r", xmlNamespaceManager).Item(nRun);
                             // The comparison works on a clone so that removing w:t does not change
                             // the real document.
-                            XmlElement xmlElement7 = (XmlElement)xmlElement6.Clone();
-                            XmlElement xmlElement8 = null;
+                            XmlElement oRunClone = (XmlElement)oRun.Clone();
+                            XmlElement oCloneTextElement = null;
                             try
                             {
-                                xmlElement8 = (XmlElement)xmlElement7.SelectSingleNode("w:t", xmlNamespaceManager);
+                                oCloneTextElement = (XmlElement)oRunClone.SelectSingleNode("w:t", xmlNamespaceManager);
                             }
                             catch (Exception)
                             {
                             }
-                            if (xmlElement8 == null)
+                            if (oCloneTextElement == null)
                             {
                                 // A run without w:t, such as a tab or a field character, ends the
                                 // current group, so text is never merged across it.
-                                text3 = string.Empty;
-                                num6++;
+                                sGroupProperties = string.Empty;
+                                nRun++;
                                 continue;
                             }
-                            xmlElement7.RemoveChild(xmlElement7.SelectSingleNode("w:t", xmlNamespaceManager));
-                            string text4 = xmlElement7.OuterXml;
-                            text4 = text4.Replace("<w:lastRenderedPageBreak />", "");
+                            oRunClone.RemoveChild(oRunClone.SelectSingleNode("w:t", xmlNamespaceManager));
+                            string sRunProperties = oRunClone.OuterXml;
+                            sRunProperties = sRunProperties.Replace("<w:lastRenderedPageBreak />", "");
                             // A change in properties starts a new group. The first run of that
                             // group keeps the text node that later runs are appended to.
-                            if (Operators.CompareString(text4, text3, TextCompare: false) != 0)
+                            if (Operators.CompareString(sRunProperties, sGroupProperties, TextCompare: false) != 0)
                             {
-                                text3 = text4;
-                                XmlElement xmlElement5 = xmlElement6;
-                                XmlElement xmlElement9 = null;
+                                sGroupProperties = sRunProperties;
+                                XmlElement oRunTextElement = null;
                                 try
                                 {
-                                    xmlElement9 = (XmlElement)xmlElement5.SelectSingleNode("w:t", xmlNamespaceManager);
+                                    oRunTextElement = (XmlElement)oRun.SelectSingleNode("w:t", xmlNamespaceManager);
                                 }
                                 catch (Exception)
                                 {
                                 }
-                                xmlText = null;
-                                if (xmlElement9 != null)
+                                oGroupText = null;
+                                if (oRunTextElement != null)
                                 {
-                                    xmlText = xmlElement9.ChildNodes.Item(0) as XmlText;
+                                    oGroupText = oRunTextElement.ChildNodes.Item(0) as XmlText;
                                 }
-                                num6++;
+                                nRun++;
                                 continue;
                             }
-                            if (xmlText != null)
+                            if (oGroupText != null)
                             {
-                                XmlElement xmlElement10 = null;
+                                XmlElement oRunTextElement = null;
                                 try
                                 {
-                                    xmlElement10 = (XmlElement)xmlElement6.SelectSingleNode("w:t", xmlNamespaceManager);
+                                    oRunTextElement = (XmlElement)oRun.SelectSingleNode("w:t", xmlNamespaceManager);
                                 }
                                 catch (Exception)
                                 {
                                 }
-                                XmlText xmlText2 = null;
-                                if (xmlElement10 != null)
+                                XmlText oRunText = null;
+                                if (oRunTextElement != null)
                                 {
                                     try
                                     {
-                                        xmlText2 = xmlElement10.ChildNodes.Item(0) as XmlText;
+                                        oRunText = oRunTextElement.ChildNodes.Item(0) as XmlText;
                                     }
                                     catch (Exception)
                                     {
                                     }
                                 }
-                                if (xmlText2 != null)
+                                if (oRunText != null)
                                 {
                                     // The following text is appended to the first run of the
-                                    // group, and the absorbed run is removed. num6 is left as it
-                                    // is because the next run has moved into this index. num5 is
-                                    // reduced to keep the loop bound correct.
-                                    xmlText.InnerText += xmlText2.InnerText;
-                                    xmlElement4.RemoveChild(xmlElement6);
-                                    num5--;
+                                    // group, and the absorbed run is removed. nRun is left as it
+                                    // is because the next run has moved into this index.
+                                    // nRunCount is reduced to keep the loop bound correct.
+                                    oGroupText.InnerText += oRunText.InnerText;
+                                    oParagraph.RemoveChild(oRun);
+                                    nRunCount--;
                                 }
                                 else
                                 {
-                                    num6++;
+                                    nRun++;
                                 }
                             }
                             else
                             {
-                                num6++;
+                                nRun++;
                             }
                         }
                     }
@@ -1875,99 +1874,99 @@ namespace KHDocManager
                 {
                     // For XLSX, each shared string item with rich-text runs is merged from the run
                     // holding the start token up to the run holding the end token.
-                    foreach (XmlElement xmlElement13 in xmlDocument.SelectNodes("*/s:si", xmlNamespaceManager))
+                    foreach (XmlElement oStringItem in xmlDocument.SelectNodes("*/s:si", xmlNamespaceManager))
                     {
-                        bool flag = false;
-                        string text6 = array[i];
-                        string text7 = array2[i];
-                        if (xmlElement13.SelectNodes("*/s:t[contains(text(), \"" + Strings.Replace(text6, "\"", "\"\"") + "\")]", xmlNamespaceManager).Count > 0)
+                        bool bMergeToEnd = false;
+                        string sOpenToken = aOpenTokens[i];
+                        string sCloseToken = aCloseTokens[i];
+                        if (oStringItem.SelectNodes("*/s:t[contains(text(), \"" + Strings.Replace(sOpenToken, "\"", "\"\"") + "\")]", xmlNamespaceManager).Count > 0)
                         {
-                            int num7 = xmlElement13.SelectNodes("s:r", xmlNamespaceManager).Count;
-                            XmlElement xmlElement11 = null;
-                            XmlText xmlText5 = null;
-                            int num8;
-                            // If no run contains the start token, num8 ends equal to num7, and the
-                            // Item lookup below returns null.
-                            for (num8 = 0; num8 < num7; num8++)
+                            int nRunCount = oStringItem.SelectNodes("s:r", xmlNamespaceManager).Count;
+                            XmlElement oStartRun = null;
+                            XmlText oRunText = null;
+                            int nStartRun;
+                            // If no run contains the start token, nStartRun ends equal to
+                            // nRunCount, and the Item lookup below returns null.
+                            for (nStartRun = 0; nStartRun < nRunCount; nStartRun++)
                             {
-                                xmlElement11 = (XmlElement)xmlElement13.SelectNodes("s:r", xmlNamespaceManager).Item(num8);
-                                xmlText5 = xmlElement11.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
-                                if (xmlText5 != null && xmlText5.InnerText.IndexOf(text6) > -1)
+                                oStartRun = (XmlElement)oStringItem.SelectNodes("s:r", xmlNamespaceManager).Item(nStartRun);
+                                oRunText = oStartRun.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
+                                if (oRunText != null && oRunText.InnerText.IndexOf(sOpenToken) > -1)
                                 {
                                     break;
                                 }
                             }
-                            if (num7 > 0)
+                            if (nRunCount > 0)
                             {
-                                xmlElement11 = (XmlElement)xmlElement13.SelectNodes("s:r", xmlNamespaceManager).Item(num8);
-                                xmlText5 = xmlElement11.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
-                                int num10 = xmlText5.InnerText.IndexOf(text6);
-                                // A second start token in the same run sets flag. From then on
-                                // every following run up to the last one is merged into the
-                                // starting run.
-                                if (xmlText5.InnerText.IndexOf(text6, num10 + 1) > -1)
+                                oStartRun = (XmlElement)oStringItem.SelectNodes("s:r", xmlNamespaceManager).Item(nStartRun);
+                                oRunText = oStartRun.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
+                                int nStartTokenPos = oRunText.InnerText.IndexOf(sOpenToken);
+                                // A second start token in the same run sets bMergeToEnd. From
+                                // then on every following run up to the last one is merged into
+                                // the starting run.
+                                if (oRunText.InnerText.IndexOf(sOpenToken, nStartTokenPos + 1) > -1)
                                 {
-                                    flag = true;
+                                    bMergeToEnd = true;
                                 }
                             }
-                            while (num8 < num7)
+                            while (nStartRun < nRunCount)
                             {
-                                xmlElement11 = (XmlElement)xmlElement13.SelectNodes("s:r", xmlNamespaceManager).Item(num8);
-                                xmlText5 = xmlElement11.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
-                                if (xmlText5 != null && xmlText5.InnerText.IndexOf(text7) < 0)
+                                oStartRun = (XmlElement)oStringItem.SelectNodes("s:r", xmlNamespaceManager).Item(nStartRun);
+                                oRunText = oStartRun.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
+                                if (oRunText != null && oRunText.InnerText.IndexOf(sCloseToken) < 0)
                                 {
-                                    string text8 = string.Empty;
-                                    int num9 = num8;
-                                    while (num9 < num7)
+                                    string sMergedText = string.Empty;
+                                    int nRun = nStartRun;
+                                    while (nRun < nRunCount)
                                     {
-                                        XmlElement xmlElement12 = (XmlElement)xmlElement13.SelectNodes("s:r", xmlNamespaceManager).Item(num9);
-                                        xmlText5 = xmlElement12.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
-                                        text8 += xmlText5.InnerText;
-                                        if (flag)
+                                        XmlElement oRun = (XmlElement)oStringItem.SelectNodes("s:r", xmlNamespaceManager).Item(nRun);
+                                        oRunText = oRun.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
+                                        sMergedText += oRunText.InnerText;
+                                        if (bMergeToEnd)
                                         {
-                                            if (num9 == num7 - 1)
+                                            if (nRun == nRunCount - 1)
                                             {
-                                                xmlText5 = xmlElement11.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
-                                                xmlText5.InnerText = text8;
+                                                oRunText = oStartRun.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
+                                                oRunText.InnerText = sMergedText;
                                                 // The runs after the starting run are removed from
                                                 // the end backwards, so the indices still to be
                                                 // removed do not shift.
-                                                while (num9 > num8)
+                                                while (nRun > nStartRun)
                                                 {
-                                                    xmlElement12 = (XmlElement)xmlElement13.SelectNodes("s:r", xmlNamespaceManager).Item(num9);
-                                                    xmlElement12.ParentNode.RemoveChild(xmlElement12);
-                                                    num9--;
-                                                    num7--;
+                                                    oRun = (XmlElement)oStringItem.SelectNodes("s:r", xmlNamespaceManager).Item(nRun);
+                                                    oRun.ParentNode.RemoveChild(oRun);
+                                                    nRun--;
+                                                    nRunCount--;
                                                 }
                                                 break;
                                             }
-                                            num9++;
+                                            nRun++;
                                         }
-                                        else if (text8.IndexOf(text7) < 0)
+                                        else if (sMergedText.IndexOf(sCloseToken) < 0)
                                         {
-                                            num9++;
+                                            nRun++;
                                         }
-                                        else if (xmlText5.InnerText.IndexOf(text6) > -1)
+                                        else if (oRunText.InnerText.IndexOf(sOpenToken) > -1)
                                         {
-                                            flag = true;
-                                            num9++;
+                                            bMergeToEnd = true;
+                                            nRun++;
                                         }
                                         else
                                         {
-                                            xmlText5 = xmlElement11.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
-                                            xmlText5.InnerText = text8;
-                                            while (num9 > num8)
+                                            oRunText = oStartRun.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
+                                            oRunText.InnerText = sMergedText;
+                                            while (nRun > nStartRun)
                                             {
-                                                xmlElement12 = (XmlElement)xmlElement13.SelectNodes("s:r", xmlNamespaceManager).Item(num9);
-                                                xmlElement12.ParentNode.RemoveChild(xmlElement12);
-                                                num9--;
-                                                num7--;
+                                                oRun = (XmlElement)oStringItem.SelectNodes("s:r", xmlNamespaceManager).Item(nRun);
+                                                oRun.ParentNode.RemoveChild(oRun);
+                                                nRun--;
+                                                nRunCount--;
                                             }
                                             break;
                                         }
                                     }
                                 }
-                                num8++;
+                                nStartRun++;
                             }
                         }
                     }
