@@ -1985,11 +1985,11 @@ namespace KHDocManager
         private static DocManagerResult CreateTempPath()
         {
             DocManagerResult docManagerResult = new DocManagerResult();
-            string path = string.Empty;
+            string sTempPath = string.Empty;
             docManagerResult.CurrentAction = "Check Temporary Path Location";
             try
             {
-                path = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData);
+                sTempPath = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData);
             }
             catch (Exception ex)
             {
@@ -2000,91 +2000,91 @@ namespace KHDocManager
             docManagerResult.CurrentAction = "Check Temporary Path Location - Create app data path if it doesn't exist";
             try
             {
-                path = Path.Combine(path, "KHDocManager");
-                if (!NetworkSecurity.DirectoryExists(path))
+                sTempPath = Path.Combine(sTempPath, "KHDocManager");
+                if (!NetworkSecurity.DirectoryExists(sTempPath))
                 {
-                    NetworkSecurity.DirectoryCreate(path);
+                    NetworkSecurity.DirectoryCreate(sTempPath);
                 }
             }
-            catch (Exception ex4)
+            catch (Exception ex)
             {
                 docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                docManagerResult.DocManagerException = ex4;
+                docManagerResult.DocManagerException = ex;
                 return docManagerResult;
             }
             docManagerResult.CurrentAction = "Check Temporary Path Location - Create temp path if it doesn't exist";
             try
             {
-                path = Path.Combine(path, "Temp");
-                if (!NetworkSecurity.DirectoryExists(path))
+                sTempPath = Path.Combine(sTempPath, "Temp");
+                if (!NetworkSecurity.DirectoryExists(sTempPath))
                 {
-                    NetworkSecurity.DirectoryCreate(path);
+                    NetworkSecurity.DirectoryCreate(sTempPath);
                 }
             }
-            catch (Exception ex7)
+            catch (Exception ex)
             {
                 docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                docManagerResult.DocManagerException = ex7;
+                docManagerResult.DocManagerException = ex;
                 return docManagerResult;
             }
             try
             {
-                string path2 = string.Empty;
-                path2 = DateTime.Now.ToString("yyyyMMdd");
-                IEnumerable<string> source = NetworkSecurity.DirectoryEnumerateDirectories(path);
-                List<string> list = new List<string>();
-                int num2 = Enumerable.Count(source) - 1;
-                for (int i = 0; i <= num2; i++)
+                string sDayFolder = string.Empty;
+                sDayFolder = DateTime.Now.ToString("yyyyMMdd");
+                IEnumerable<string> oFoundFolders = NetworkSecurity.DirectoryEnumerateDirectories(sTempPath);
+                List<string> oDayFolders = new List<string>();
+                int nLastFound = Enumerable.Count(oFoundFolders) - 1;
+                for (int i = 0; i <= nLastFound; i++)
                 {
-                    list.Add(source.ElementAtOrDefault(i));
+                    oDayFolders.Add(oFoundFolders.ElementAtOrDefault(i));
                 }
-                int num4 = list.Count - 1;
-                for (int j = 0; j <= num4; j++)
+                int nLastDayFolder = oDayFolders.Count - 1;
+                for (int j = 0; j <= nLastDayFolder; j++)
                 {
                     try
                     {
                         // Folders are compared by exact full path, and any day folder that fails
                         // to delete is left for a later call.
-                        if (Operators.CompareString(list[j], Path.Combine(path, path2), TextCompare: false) != 0)
+                        if (Operators.CompareString(oDayFolders[j], Path.Combine(sTempPath, sDayFolder), TextCompare: false) != 0)
                         {
-                            NetworkSecurity.DirectoryDelete(list[j], true);
+                            NetworkSecurity.DirectoryDelete(oDayFolders[j], true);
                         }
                     }
                     catch (Exception)
                     {
                     }
                 }
-                path = Path.Combine(path, path2);
-                if (!NetworkSecurity.DirectoryExists(path))
+                sTempPath = Path.Combine(sTempPath, sDayFolder);
+                if (!NetworkSecurity.DirectoryExists(sTempPath))
                 {
-                    NetworkSecurity.DirectoryCreate(path);
+                    NetworkSecurity.DirectoryCreate(sTempPath);
                 }
             }
-            catch (Exception ex13)
+            catch (Exception ex)
             {
                 docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                docManagerResult.DocManagerException = ex13;
+                docManagerResult.DocManagerException = ex;
                 return docManagerResult;
             }
             try
             {
-                string path3 = string.Empty;
+                string sTimeFolder = string.Empty;
                 // Two calls within the same second share this folder. The folder is deleted in
                 // full at the end of each conversion.
-                path3 = DateTime.Now.ToString("HHmmss");
-                path = Path.Combine(path, path3);
-                if (!NetworkSecurity.DirectoryExists(path))
+                sTimeFolder = DateTime.Now.ToString("HHmmss");
+                sTempPath = Path.Combine(sTempPath, sTimeFolder);
+                if (!NetworkSecurity.DirectoryExists(sTempPath))
                 {
-                    NetworkSecurity.DirectoryCreate(path);
+                    NetworkSecurity.DirectoryCreate(sTempPath);
                 }
             }
-            catch (Exception ex16)
+            catch (Exception ex)
             {
                 docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                docManagerResult.DocManagerException = ex16;
+                docManagerResult.DocManagerException = ex;
                 return docManagerResult;
             }
-            docManagerResult.Output = path;
+            docManagerResult.Output = sTempPath;
             return docManagerResult;
         }
 
@@ -2133,11 +2133,11 @@ namespace KHDocManager
             {
                 zipFile = new ZipFile(sPath);
                 zipFile.ExtractSelectedEntries("evlavel.xml", "", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                string text = Path.Combine(sTempFolder, "evlavel.xml");
-                if (NetworkSecurity.FileExists(text))
+                string sEvlavelXmlFile = Path.Combine(sTempFolder, "evlavel.xml");
+                if (NetworkSecurity.FileExists(sEvlavelXmlFile))
                 {
                     result = new XmlDocument();
-                    result.Load(text);
+                    result.Load(sEvlavelXmlFile);
                 }
             }
             catch (Exception)
@@ -2169,16 +2169,16 @@ namespace KHDocManager
             {
                 zipFile = new ZipFile(sPath);
                 zipFile.ExtractSelectedEntries("evlavel.xml", "", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                string text = Path.Combine(sTempFolder, "evlavel.xml");
-                bool flag = false;
-                if (NetworkSecurity.FileExists(text))
+                string sEvlavelXmlFile = Path.Combine(sTempFolder, "evlavel.xml");
+                bool bEvlavelXmlExists = false;
+                if (NetworkSecurity.FileExists(sEvlavelXmlFile))
                 {
-                    flag = true;
+                    bEvlavelXmlExists = true;
                 }
                 XmlDocument xmlDocument = null;
                 XmlNamespaceManager xmlNamespaceManager;
                 XmlAttribute xmlAttribute;
-                if (!flag)
+                if (!bEvlavelXmlExists)
                 {
                     // The relationship is added only when evlavel.xml is new to the package and
                     // .rels has no entry targeting it.
@@ -2187,77 +2187,77 @@ namespace KHDocManager
                     xmlDocument.Load(Path.Combine(sTempFolder, "_rels", ".rels"));
                     xmlNamespaceManager = new XmlNamespaceManager(xmlDocument.NameTable);
                     xmlNamespaceManager.AddNamespace("w", "http://schemas.openxmlformats.org/package/2006/relationships");
-                    XmlElement xmlElement2 = (XmlElement)xmlDocument.SelectSingleNode("w:Relationships/w:Relationship[@Target=\"evlavel.xml\"]", xmlNamespaceManager);
-                    if (xmlElement2 == null)
+                    XmlElement oRelationship = (XmlElement)xmlDocument.SelectSingleNode("w:Relationships/w:Relationship[@Target=\"evlavel.xml\"]", xmlNamespaceManager);
+                    if (oRelationship == null)
                     {
-                        int num = 0;
-                        foreach (XmlElement xmlElement in xmlDocument.SelectNodes("w:Relationships/w:Relationship", xmlNamespaceManager))
+                        int nMaxRId = 0;
+                        foreach (XmlElement oExistingRelationship in xmlDocument.SelectNodes("w:Relationships/w:Relationship", xmlNamespaceManager))
                         {
-                            xmlAttribute = (XmlAttribute)xmlElement.Attributes.GetNamedItem("Id");
+                            xmlAttribute = (XmlAttribute)oExistingRelationship.Attributes.GetNamedItem("Id");
                             // The new Id is one more than the highest numeric rId. With rId1, rId3
                             // and rIdX present, rIdX is ignored and the new Id is rId4. With no
                             // numeric ids, it is rId1.
                             if (!string.IsNullOrEmpty(xmlAttribute.Value) && xmlAttribute.Value.IndexOf("rId") == 0)
                             {
-                                string text2 = xmlAttribute.Value.Substring(3);
-                                int num2 = 0;
+                                string sRIdNumber = xmlAttribute.Value.Substring(3);
+                                int nRId = 0;
                                 try
                                 {
-                                    num2 = Conversions.ToInteger(text2);
+                                    nRId = Conversions.ToInteger(sRIdNumber);
                                 }
                                 catch (Exception)
                                 {
                                 }
-                                if (num2 != 0 && num2 > num)
+                                if (nRId != 0 && nRId > nMaxRId)
                                 {
-                                    num = num2;
+                                    nMaxRId = nRId;
                                 }
                             }
                         }
-                        xmlElement2 = xmlDocument.CreateElement("Relationship", "http://schemas.openxmlformats.org/package/2006/relationships");
-                        xmlDocument.SelectSingleNode("w:Relationships", xmlNamespaceManager).AppendChild(xmlElement2);
+                        oRelationship = xmlDocument.CreateElement("Relationship", "http://schemas.openxmlformats.org/package/2006/relationships");
+                        xmlDocument.SelectSingleNode("w:Relationships", xmlNamespaceManager).AppendChild(oRelationship);
                         xmlAttribute = xmlDocument.CreateAttribute("Id");
-                        xmlAttribute.Value = "rId" + (num + 1).ToString();
-                        xmlElement2.Attributes.SetNamedItem(xmlAttribute);
+                        xmlAttribute.Value = "rId" + (nMaxRId + 1).ToString();
+                        oRelationship.Attributes.SetNamedItem(xmlAttribute);
                         xmlAttribute = xmlDocument.CreateAttribute("Type");
                         xmlAttribute.Value = "http://schemas.openxmlformats.org/officeDocument/2006/relationships/xml";
-                        xmlElement2.Attributes.SetNamedItem(xmlAttribute);
+                        oRelationship.Attributes.SetNamedItem(xmlAttribute);
                         xmlAttribute = xmlDocument.CreateAttribute("Target");
                         xmlAttribute.Value = "evlavel.xml";
-                        xmlElement2.Attributes.SetNamedItem(xmlAttribute);
+                        oRelationship.Attributes.SetNamedItem(xmlAttribute);
                         xmlDocument.Save(Path.Combine(sTempFolder, "_rels", ".rels"));
                         zipFile.UpdateFile(Path.Combine(sTempFolder, "_rels", ".rels"), "_rels");
                     }
                 }
                 xmlDocument = new XmlDocument();
-                XmlElement xmlElement3 = xmlDocument.CreateElement("evlavel");
-                xmlDocument.AppendChild(xmlElement3);
+                XmlElement oEvlavelElement = xmlDocument.CreateElement("evlavel");
+                xmlDocument.AppendChild(oEvlavelElement);
                 // The same instant goes into the lastevlavelsave attribute and, after
                 // zipFile.Save, into the file's last write time. The five-second check in the
                 // converters depends on these two values matching.
                 DateTime saveTime = DateTime.Now;
                 xmlAttribute = xmlDocument.CreateAttribute("lastevlavelsave");
                 xmlAttribute.Value = saveTime.ToString("yyyyMMddHHmmssfff");
-                xmlElement3.Attributes.SetNamedItem(xmlAttribute);
-                xmlDocument.Save(text);
-                if (flag)
+                oEvlavelElement.Attributes.SetNamedItem(xmlAttribute);
+                xmlDocument.Save(sEvlavelXmlFile);
+                if (bEvlavelXmlExists)
                 {
                     // An existing evlavel.xml entry is replaced and a missing one is added.
                     // AddFile would fail on an entry that already exists.
-                    zipFile.UpdateFile(text, "");
+                    zipFile.UpdateFile(sEvlavelXmlFile, "");
                 }
                 else
                 {
-                    zipFile.AddFile(text, "");
+                    zipFile.AddFile(sEvlavelXmlFile, "");
                 }
                 zipFile.Save();
                 // This must come after zipFile.Save, because saving the archive rewrites the file
                 // and moves its last write time.
                 NetworkSecurity.FileSetLastWriteTime(sPath, saveTime);
             }
-            catch (Exception ex3)
+            catch (Exception ex)
             {
-                result = ex3;
+                result = ex;
             }
             if (result == null)
             {
@@ -2269,9 +2269,9 @@ namespace KHDocManager
                         zipFile = null;
                     }
                 }
-                catch (Exception ex5)
+                catch (Exception ex)
                 {
-                    result = ex5;
+                    result = ex;
                 }
             }
             try
