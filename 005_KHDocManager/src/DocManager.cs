@@ -2297,120 +2297,120 @@ namespace KHDocManager
         {
             ZipFile zipFile = null;
             Exception docManagerException = null;
-            bool flag = false;
-            string text = Path.GetExtension(sPath);
-            if (string.IsNullOrEmpty(text))
+            bool bCustomPartExists = false;
+            string sFileExtension = Path.GetExtension(sPath);
+            if (string.IsNullOrEmpty(sFileExtension))
             {
-                DocManagerResult result = new DocManagerResult();
-                result.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType;
-                result.DocManagerException = new Exception("We cannot add evlavel properties to this type of document");
-                result.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo;
-                result.DocManagerAdditionalOutput = "Cannot convert document " + sPath + ". It contains no extension so we cannot establish its type";
-                return result;
+                DocManagerResult oErrorResult = new DocManagerResult();
+                oErrorResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType;
+                oErrorResult.DocManagerException = new Exception("We cannot add evlavel properties to this type of document");
+                oErrorResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo;
+                oErrorResult.DocManagerAdditionalOutput = "Cannot convert document " + sPath + ". It contains no extension so we cannot establish its type";
+                return oErrorResult;
             }
             // Path.GetExtension keeps the leading dot, so the dot is stripped before comparing.
-            if (Operators.CompareString(text.Substring(0, 1), ".", TextCompare: false) == 0)
+            if (Operators.CompareString(sFileExtension.Substring(0, 1), ".", TextCompare: false) == 0)
             {
-                text = text.Substring(1);
+                sFileExtension = sFileExtension.Substring(1);
             }
-            text = text.ToUpper();
-            if (Operators.CompareString(text, "DOCX", TextCompare: false) != 0 && Operators.CompareString(text, "XLSX", TextCompare: false) != 0)
+            sFileExtension = sFileExtension.ToUpper();
+            if (Operators.CompareString(sFileExtension, "DOCX", TextCompare: false) != 0 && Operators.CompareString(sFileExtension, "XLSX", TextCompare: false) != 0)
             {
-                DocManagerResult docManagerResult = new DocManagerResult();
-                docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType;
-                docManagerResult.DocManagerException = new Exception("We cannot add evlavel properties to this type of document");
-                docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo;
-                docManagerResult.DocManagerAdditionalOutput = "Cannot add evlavel properties to document " + sPath + " of type \"" + text + "\"";
-                return docManagerResult;
+                DocManagerResult oErrorResult = new DocManagerResult();
+                oErrorResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType;
+                oErrorResult.DocManagerException = new Exception("We cannot add evlavel properties to this type of document");
+                oErrorResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo;
+                oErrorResult.DocManagerAdditionalOutput = "Cannot add evlavel properties to document " + sPath + " of type \"" + sFileExtension + "\"";
+                return oErrorResult;
             }
             // The extension is taken again from the last dot of the path. The earlier checks
             // guarantee a dot is present here.
             if (sPath.LastIndexOf(".") < 0)
             {
-                text = string.Empty;
+                sFileExtension = string.Empty;
             }
             else
             {
-                text = sPath.Substring(sPath.LastIndexOf(".") + 1).ToUpper();
+                sFileExtension = sPath.Substring(sPath.LastIndexOf(".") + 1).ToUpper();
             }
-            DocManagerResult docManagerResult2 = CreateTempPath();
-            if (docManagerResult2.DocManagerException != null)
+            DocManagerResult oTempPathResult = CreateTempPath();
+            if (oTempPathResult.DocManagerException != null)
             {
-                return docManagerResult2;
+                return oTempPathResult;
             }
-            string sTempFolder = docManagerResult2.Output;
-            docManagerResult2 = null;
-            DocManagerResult docManagerResult3 = new DocManagerResult();
+            string sTempFolder = oTempPathResult.Output;
+            oTempPathResult = null;
+            DocManagerResult docManagerResult = new DocManagerResult();
             try
             {
                 zipFile = new ZipFile(sPath);
                 zipFile.ExtractSelectedEntries("custom.xml", "docProps", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                string text2 = Path.Combine(sTempFolder, "docProps", "custom.xml");
-                if (NetworkSecurity.FileExists(text2))
+                string sCustomXmlFile = Path.Combine(sTempFolder, "docProps", "custom.xml");
+                if (NetworkSecurity.FileExists(sCustomXmlFile))
                 {
-                    flag = true;
+                    bCustomPartExists = true;
                 }
                 XmlDocument xmlDocument = null;
                 XmlNamespaceManager xmlNamespaceManager;
                 XmlAttribute xmlAttribute;
-                if (!flag)
+                if (!bCustomPartExists)
                 {
                     zipFile.ExtractSelectedEntries(".rels", "_rels", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
                     xmlDocument = new XmlDocument();
                     xmlDocument.Load(Path.Combine(sTempFolder, "_rels", ".rels"));
                     xmlNamespaceManager = new XmlNamespaceManager(xmlDocument.NameTable);
                     xmlNamespaceManager.AddNamespace("w", "http://schemas.openxmlformats.org/package/2006/relationships");
-                    XmlElement xmlElement = (XmlElement)xmlDocument.SelectSingleNode("w:Relationships/w:Relationship[@Target=\"docProps/custom.xml\"]", xmlNamespaceManager);
-                    if (xmlElement == null)
+                    XmlElement oRelationship = (XmlElement)xmlDocument.SelectSingleNode("w:Relationships/w:Relationship[@Target=\"docProps/custom.xml\"]", xmlNamespaceManager);
+                    if (oRelationship == null)
                     {
-                        int num = 0;
-                        foreach (XmlElement xmlElement1 in xmlDocument.SelectNodes("w:Relationships/w:Relationship", xmlNamespaceManager))
+                        int nMaxRId = 0;
+                        foreach (XmlElement oExistingRelationship in xmlDocument.SelectNodes("w:Relationships/w:Relationship", xmlNamespaceManager))
                         {
-                            xmlAttribute = (XmlAttribute)xmlElement1.Attributes.GetNamedItem("Id");
+                            xmlAttribute = (XmlAttribute)oExistingRelationship.Attributes.GetNamedItem("Id");
                             if (!string.IsNullOrEmpty(xmlAttribute.Value) && xmlAttribute.Value.IndexOf("rId") == 0)
                             {
-                                string text3 = xmlAttribute.Value.Substring(3);
-                                int num2 = 0;
+                                string sRIdNumber = xmlAttribute.Value.Substring(3);
+                                int nRId = 0;
                                 try
                                 {
-                                    num2 = Conversions.ToInteger(text3);
+                                    nRId = Conversions.ToInteger(sRIdNumber);
                                 }
                                 catch (Exception)
                                 {
                                 }
-                                if (num2 != 0 && num2 > num)
+                                if (nRId != 0 && nRId > nMaxRId)
                                 {
-                                    num = num2;
+                                    nMaxRId = nRId;
                                 }
                             }
                         }
-                        xmlElement = xmlDocument.CreateElement("Relationship", "http://schemas.openxmlformats.org/package/2006/relationships");
-                        xmlDocument.SelectSingleNode("w:Relationships", xmlNamespaceManager).AppendChild(xmlElement);
+                        oRelationship = xmlDocument.CreateElement("Relationship", "http://schemas.openxmlformats.org/package/2006/relationships");
+                        xmlDocument.SelectSingleNode("w:Relationships", xmlNamespaceManager).AppendChild(oRelationship);
                         xmlAttribute = xmlDocument.CreateAttribute("Id");
-                        xmlAttribute.Value = "rId" + (num + 1).ToString();
-                        xmlElement.Attributes.SetNamedItem(xmlAttribute);
+                        xmlAttribute.Value = "rId" + (nMaxRId + 1).ToString();
+                        oRelationship.Attributes.SetNamedItem(xmlAttribute);
                         xmlAttribute = xmlDocument.CreateAttribute("Type");
                         xmlAttribute.Value = "http://schemas.openxmlformats.org/officeDocument/2006/relationships/custom-properties";
-                        xmlElement.Attributes.SetNamedItem(xmlAttribute);
+                        oRelationship.Attributes.SetNamedItem(xmlAttribute);
                         xmlAttribute = xmlDocument.CreateAttribute("Target");
                         xmlAttribute.Value = "docProps/custom.xml";
-                        xmlElement.Attributes.SetNamedItem(xmlAttribute);
+                        oRelationship.Attributes.SetNamedItem(xmlAttribute);
                         xmlDocument.Save(Path.Combine(sTempFolder, "_rels", ".rels"));
                         zipFile.UpdateFile(Path.Combine(sTempFolder, "_rels", ".rels"), "_rels");
                         // The new part also needs its content type, or Office ignores it.
                         zipFile["[Content_Types].xml"].Extract(sTempFolder, ExtractExistingFileAction.OverwriteSilently);
                         xmlDocument = new XmlDocument();
                         xmlDocument.Load(Path.Combine(sTempFolder, "[Content_Types].xml"));
-                        xmlElement = xmlDocument.CreateElement("Override", "http://schemas.openxmlformats.org/package/2006/content-types");
-                        xmlElement.SetAttribute("PartName", "/docProps/custom.xml");
-                        xmlElement.SetAttribute("ContentType", "application/vnd.openxmlformats-officedocument.custom-properties+xml");
-                        xmlDocument.DocumentElement.AppendChild(xmlElement);
+                        XmlElement oOverride = xmlDocument.CreateElement("Override", "http://schemas.openxmlformats.org/package/2006/content-types");
+                        oOverride.SetAttribute("PartName", "/docProps/custom.xml");
+                        oOverride.SetAttribute("ContentType", "application/vnd.openxmlformats-officedocument.custom-properties+xml");
+                        xmlDocument.DocumentElement.AppendChild(oOverride);
                         xmlDocument.Save(Path.Combine(sTempFolder, "[Content_Types].xml"));
                         zipFile.UpdateFile(Path.Combine(sTempFolder, "[Content_Types].xml"), "");
                     }
                 }
                 xmlDocument = new XmlDocument();
-                if (!flag)
+                if (!bCustomPartExists)
                 {
                     if (!NetworkSecurity.DirectoryExists(Path.Combine(sTempFolder, "docProps")))
                     {
@@ -2418,145 +2418,145 @@ namespace KHDocManager
                     }
                     // A missing custom.xml is created as an empty Properties element with the two
                     // namespaces used by the lookups below.
-                    NetworkSecurity.FileWriteAllText(text2, "<?xml version=\"1.0\" encoding=\"UTF-8\" standalone=\"yes\"?>\r\n<Properties xmlns=\"http://schemas.openxmlformats.org/officeDocument/2006/custom-properties\" xmlns:vt=\"http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes\"></Properties>");
+                    NetworkSecurity.FileWriteAllText(sCustomXmlFile, "<?xml version=\"1.0\" encoding=\"UTF-8\" standalone=\"yes\"?>\r\n<Properties xmlns=\"http://schemas.openxmlformats.org/officeDocument/2006/custom-properties\" xmlns:vt=\"http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes\"></Properties>");
                 }
-                xmlDocument.Load(text2);
+                xmlDocument.Load(sCustomXmlFile);
                 xmlNamespaceManager = new XmlNamespaceManager(xmlDocument.NameTable);
                 xmlNamespaceManager.AddNamespace("x", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
                 xmlNamespaceManager.AddNamespace("vt", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
-                XmlElement xmlElement2 = (XmlElement)xmlDocument.SelectSingleNode("x:Properties", xmlNamespaceManager);
+                XmlElement oProperties = (XmlElement)xmlDocument.SelectSingleNode("x:Properties", xmlNamespaceManager);
                 // pid numbering starts above the highest existing pid and never below 3. With no
                 // properties the first new pid is 3. With pids 2 and 5 present, new pids are 6, 7
                 // and so on.
-                int num3 = 2;
-                XmlElement xmlElement4;
-                foreach (XmlElement xmlElement3 in xmlElement2.SelectNodes("x:property", xmlNamespaceManager))
+                int nNextPid = 2;
+                XmlElement oProperty;
+                foreach (XmlElement oExistingProperty in oProperties.SelectNodes("x:property", xmlNamespaceManager))
                 {
-                    xmlAttribute = (XmlAttribute)xmlElement3.Attributes.GetNamedItem("pid");
+                    xmlAttribute = (XmlAttribute)oExistingProperty.Attributes.GetNamedItem("pid");
                     if (xmlAttribute != null)
                     {
-                        int num4 = 0;
+                        int nPid = 0;
                         try
                         {
-                            num4 = Conversions.ToInteger(xmlAttribute.Value);
+                            nPid = Conversions.ToInteger(xmlAttribute.Value);
                         }
                         catch (Exception)
                         {
                         }
-                        if (num4 > 0 && num3 < num4)
+                        if (nPid > 0 && nNextPid < nPid)
                         {
-                            num3 = num4;
+                            nNextPid = nPid;
                         }
                     }
                 }
-                num3++;
+                nNextPid++;
                 // Existing properties keep their pid and only their lpwstr value is replaced. A
                 // property written twice therefore stays a single entry.
-                xmlElement4 = (XmlElement)xmlElement2.SelectSingleNode("x:property[@name=\"EvlavelSiteID\"]", xmlNamespaceManager);
-                if (xmlElement4 == null)
+                oProperty = (XmlElement)oProperties.SelectSingleNode("x:property[@name=\"EvlavelSiteID\"]", xmlNamespaceManager);
+                if (oProperty == null)
                 {
-                    xmlElement4 = xmlDocument.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
-                    xmlElement2.AppendChild(xmlElement4);
+                    oProperty = xmlDocument.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
+                    oProperties.AppendChild(oProperty);
                     xmlAttribute = xmlDocument.CreateAttribute("fmtid");
                     xmlAttribute.Value = "{D5CDD505-2E9C-101B-9397-08002B2CF9AE}";
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
                     xmlAttribute = xmlDocument.CreateAttribute("pid");
-                    xmlAttribute.Value = num3.ToString();
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
-                    num3++;
+                    xmlAttribute.Value = nNextPid.ToString();
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
+                    nNextPid++;
                     xmlAttribute = xmlDocument.CreateAttribute("name");
                     xmlAttribute.Value = "EvlavelSiteID";
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
                 }
-                XmlElement xmlElement5 = (XmlElement)xmlElement4.SelectSingleNode("vt:lpwstr", xmlNamespaceManager);
-                if (xmlElement5 == null)
+                XmlElement oPropertyValue = (XmlElement)oProperty.SelectSingleNode("vt:lpwstr", xmlNamespaceManager);
+                if (oPropertyValue == null)
                 {
-                    xmlElement5 = xmlDocument.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
-                    xmlElement4.AppendChild(xmlElement5);
+                    oPropertyValue = xmlDocument.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
+                    oProperty.AppendChild(oPropertyValue);
                 }
-                xmlElement5.InnerText = sEvlavelSiteID;
-                xmlElement4 = (XmlElement)xmlElement2.SelectSingleNode("x:property[@name=\"EvlavelTrackReference\"]", xmlNamespaceManager);
-                if (xmlElement4 == null)
+                oPropertyValue.InnerText = sEvlavelSiteID;
+                oProperty = (XmlElement)oProperties.SelectSingleNode("x:property[@name=\"EvlavelTrackReference\"]", xmlNamespaceManager);
+                if (oProperty == null)
                 {
-                    xmlElement4 = xmlDocument.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
-                    xmlElement2.AppendChild(xmlElement4);
+                    oProperty = xmlDocument.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
+                    oProperties.AppendChild(oProperty);
                     xmlAttribute = xmlDocument.CreateAttribute("fmtid");
                     xmlAttribute.Value = "{D5CDD505-2E9C-101B-9397-08002B2CF9AE}";
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
                     xmlAttribute = xmlDocument.CreateAttribute("pid");
-                    xmlAttribute.Value = num3.ToString();
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
-                    num3++;
+                    xmlAttribute.Value = nNextPid.ToString();
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
+                    nNextPid++;
                     xmlAttribute = xmlDocument.CreateAttribute("name");
                     xmlAttribute.Value = "EvlavelTrackReference";
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
                 }
-                xmlElement5 = (XmlElement)xmlElement4.SelectSingleNode("vt:lpwstr", xmlNamespaceManager);
-                if (xmlElement5 == null)
+                oPropertyValue = (XmlElement)oProperty.SelectSingleNode("vt:lpwstr", xmlNamespaceManager);
+                if (oPropertyValue == null)
                 {
-                    xmlElement5 = xmlDocument.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
-                    xmlElement4.AppendChild(xmlElement5);
+                    oPropertyValue = xmlDocument.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
+                    oProperty.AppendChild(oPropertyValue);
                 }
-                xmlElement5.InnerText = sEvlavelTrackReference;
-                xmlElement4 = (XmlElement)xmlElement2.SelectSingleNode("x:property[@name=\"EvlavelMatterReference\"]", xmlNamespaceManager);
-                if (xmlElement4 == null)
+                oPropertyValue.InnerText = sEvlavelTrackReference;
+                oProperty = (XmlElement)oProperties.SelectSingleNode("x:property[@name=\"EvlavelMatterReference\"]", xmlNamespaceManager);
+                if (oProperty == null)
                 {
-                    xmlElement4 = xmlDocument.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
-                    xmlElement2.AppendChild(xmlElement4);
+                    oProperty = xmlDocument.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
+                    oProperties.AppendChild(oProperty);
                     xmlAttribute = xmlDocument.CreateAttribute("fmtid");
                     xmlAttribute.Value = "{D5CDD505-2E9C-101B-9397-08002B2CF9AE}";
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
                     xmlAttribute = xmlDocument.CreateAttribute("pid");
-                    xmlAttribute.Value = num3.ToString();
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
-                    num3++;
+                    xmlAttribute.Value = nNextPid.ToString();
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
+                    nNextPid++;
                     xmlAttribute = xmlDocument.CreateAttribute("name");
                     xmlAttribute.Value = "EvlavelMatterReference";
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
                 }
-                xmlElement5 = (XmlElement)xmlElement4.SelectSingleNode("vt:lpwstr", xmlNamespaceManager);
-                if (xmlElement5 == null)
+                oPropertyValue = (XmlElement)oProperty.SelectSingleNode("vt:lpwstr", xmlNamespaceManager);
+                if (oPropertyValue == null)
                 {
-                    xmlElement5 = xmlDocument.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
-                    xmlElement4.AppendChild(xmlElement5);
+                    oPropertyValue = xmlDocument.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
+                    oProperty.AppendChild(oPropertyValue);
                 }
-                xmlElement5.InnerText = sEvlavelMatterReference;
-                xmlElement4 = (XmlElement)xmlElement2.SelectSingleNode("x:property[@name=\"EvlavelVersionNumber\"]", xmlNamespaceManager);
-                if (xmlElement4 == null)
+                oPropertyValue.InnerText = sEvlavelMatterReference;
+                oProperty = (XmlElement)oProperties.SelectSingleNode("x:property[@name=\"EvlavelVersionNumber\"]", xmlNamespaceManager);
+                if (oProperty == null)
                 {
-                    xmlElement4 = xmlDocument.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
-                    xmlElement2.AppendChild(xmlElement4);
+                    oProperty = xmlDocument.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
+                    oProperties.AppendChild(oProperty);
                     xmlAttribute = xmlDocument.CreateAttribute("fmtid");
                     xmlAttribute.Value = "{D5CDD505-2E9C-101B-9397-08002B2CF9AE}";
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
                     xmlAttribute = xmlDocument.CreateAttribute("pid");
-                    xmlAttribute.Value = num3.ToString();
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
-                    num3++;
+                    xmlAttribute.Value = nNextPid.ToString();
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
+                    nNextPid++;
                     xmlAttribute = xmlDocument.CreateAttribute("name");
                     xmlAttribute.Value = "EvlavelVersionNumber";
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
                 }
-                xmlElement5 = (XmlElement)xmlElement4.SelectSingleNode("vt:lpwstr", xmlNamespaceManager);
-                if (xmlElement5 == null)
+                oPropertyValue = (XmlElement)oProperty.SelectSingleNode("vt:lpwstr", xmlNamespaceManager);
+                if (oPropertyValue == null)
                 {
-                    xmlElement5 = xmlDocument.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
-                    xmlElement4.AppendChild(xmlElement5);
+                    oPropertyValue = xmlDocument.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
+                    oProperty.AppendChild(oPropertyValue);
                 }
-                xmlElement5.InnerText = sEvlavelVersionNumber;
-                xmlDocument.Save(text2);
-                if (flag)
+                oPropertyValue.InnerText = sEvlavelVersionNumber;
+                xmlDocument.Save(sCustomXmlFile);
+                if (bCustomPartExists)
                 {
-                    zipFile.UpdateFile(text2, "docProps");
+                    zipFile.UpdateFile(sCustomXmlFile, "docProps");
                 }
                 else
                 {
-                    zipFile.AddFile(text2, "docProps");
+                    zipFile.AddFile(sCustomXmlFile, "docProps");
                 }
             }
-            catch (Exception ex5)
+            catch (Exception ex)
             {
-                docManagerException = ex5;
+                docManagerException = ex;
             }
             if (docManagerException == null)
             {
@@ -2565,127 +2565,127 @@ namespace KHDocManager
                     // For XLSX there is no word/document.xml, so the FileExists check skips field
                     // updating.
                     zipFile.ExtractSelectedEntries("document.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                    string text4 = Path.Combine(sTempFolder, "word", "document.xml");
-                    if (NetworkSecurity.FileExists(text4))
+                    string sDocumentXmlFile = Path.Combine(sTempFolder, "word", "document.xml");
+                    if (NetworkSecurity.FileExists(sDocumentXmlFile))
                     {
-                        XmlDocument xmlDocument2 = new XmlDocument();
-                        xmlDocument2.Load(text4);
-                        XmlNamespaceManager xmlNamespaceManager2 = new XmlNamespaceManager(xmlDocument2.NameTable);
-                        if (Operators.CompareString(text, "DOCX", TextCompare: false) == 0)
+                        XmlDocument oDocumentXml = new XmlDocument();
+                        oDocumentXml.Load(sDocumentXmlFile);
+                        XmlNamespaceManager oDocumentNsManager = new XmlNamespaceManager(oDocumentXml.NameTable);
+                        if (Operators.CompareString(sFileExtension, "DOCX", TextCompare: false) == 0)
                         {
-                            xmlNamespaceManager2.AddNamespace("w", "http://schemas.openxmlformats.org/wordprocessingml/2006/main");
+                            oDocumentNsManager.AddNamespace("w", "http://schemas.openxmlformats.org/wordprocessingml/2006/main");
                         }
-                        else if (Operators.CompareString(text, "XLSX", TextCompare: false) == 0)
+                        else if (Operators.CompareString(sFileExtension, "XLSX", TextCompare: false) == 0)
                         {
-                            xmlNamespaceManager2.AddNamespace("s", "http://schemas.openxmlformats.org/spreadsheetml/2006/main");
+                            oDocumentNsManager.AddNamespace("s", "http://schemas.openxmlformats.org/spreadsheetml/2006/main");
                         }
-                        string text5;
+                        string sInstruction;
                         // A DOCPROPERTY field is stored as a run holding instrText. The next run
                         // holds a fldChar of type separate, and the run after that holds the
                         // displayed text in w:t. Both the instruction and the displayed text get
                         // the new value.
-                        foreach (XmlElement xmlElement6 in xmlDocument2.SelectNodes("*//w:instrText[contains(., \" DOCPROPERTY EvlavelSiteID \")]", xmlNamespaceManager2))
+                        foreach (XmlElement oInstrText in oDocumentXml.SelectNodes("*//w:instrText[contains(., \" DOCPROPERTY EvlavelSiteID \")]", oDocumentNsManager))
                         {
-                            text5 = " DOCPROPERTY EvlavelSiteID " + sEvlavelSiteID + " \\* MERGEFORMAT ";
-                            xmlElement6.InnerText = text5;
-                            XmlElement xmlElement7 = (XmlElement)xmlElement6.ParentNode;
-                            bool flag2 = false;
-                            if (xmlElement7 != null)
+                            sInstruction = " DOCPROPERTY EvlavelSiteID " + sEvlavelSiteID + " \\* MERGEFORMAT ";
+                            oInstrText.InnerText = sInstruction;
+                            XmlElement oFieldElement = (XmlElement)oInstrText.ParentNode;
+                            bool bSeparateFollows = false;
+                            if (oFieldElement != null)
                             {
-                                xmlElement7 = (XmlElement)xmlElement7.NextSibling;
-                                if (xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2) != null && xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2).Attributes.GetNamedItem("w:fldCharType") != null && Operators.CompareString(xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2).Attributes.GetNamedItem("w:fldCharType").Value, "separate", TextCompare: false) == 0)
+                                oFieldElement = (XmlElement)oFieldElement.NextSibling;
+                                if (oFieldElement.SelectSingleNode("w:fldChar", oDocumentNsManager) != null && oFieldElement.SelectSingleNode("w:fldChar", oDocumentNsManager).Attributes.GetNamedItem("w:fldCharType") != null && Operators.CompareString(oFieldElement.SelectSingleNode("w:fldChar", oDocumentNsManager).Attributes.GetNamedItem("w:fldCharType").Value, "separate", TextCompare: false) == 0)
                                 {
-                                    flag2 = true;
+                                    bSeparateFollows = true;
                                 }
                             }
                             // When the next run is not a separate marker, only the instruction
                             // text is changed.
-                            if (!flag2)
+                            if (!bSeparateFollows)
                             {
-                                xmlElement7 = null;
+                                oFieldElement = null;
                             }
-                            if (xmlElement7 != null)
+                            if (oFieldElement != null)
                             {
-                                xmlElement7 = (XmlElement)xmlElement7.NextSibling;
-                                if (xmlElement7 != null)
+                                oFieldElement = (XmlElement)oFieldElement.NextSibling;
+                                if (oFieldElement != null)
                                 {
-                                    xmlElement7 = (XmlElement)xmlElement7.SelectSingleNode("w:t", xmlNamespaceManager2);
-                                    if (xmlElement7 != null)
+                                    oFieldElement = (XmlElement)oFieldElement.SelectSingleNode("w:t", oDocumentNsManager);
+                                    if (oFieldElement != null)
                                     {
-                                        xmlElement7.InnerText = sEvlavelSiteID;
+                                        oFieldElement.InnerText = sEvlavelSiteID;
                                     }
                                 }
                             }
                         }
-                        foreach (XmlElement xmlElement8 in xmlDocument2.SelectNodes("*//w:instrText[contains(., \" DOCPROPERTY EvlavelTrackReference \")]", xmlNamespaceManager2))
+                        foreach (XmlElement oInstrText in oDocumentXml.SelectNodes("*//w:instrText[contains(., \" DOCPROPERTY EvlavelTrackReference \")]", oDocumentNsManager))
                         {
-                            text5 = " DOCPROPERTY EvlavelTrackReference " + sEvlavelTrackReference + " \\* MERGEFORMAT ";
-                            xmlElement8.InnerText = text5;
-                            XmlElement xmlElement7 = (XmlElement)xmlElement8.ParentNode;
-                            bool flag2 = false;
-                            if (xmlElement7 != null)
+                            sInstruction = " DOCPROPERTY EvlavelTrackReference " + sEvlavelTrackReference + " \\* MERGEFORMAT ";
+                            oInstrText.InnerText = sInstruction;
+                            XmlElement oFieldElement = (XmlElement)oInstrText.ParentNode;
+                            bool bSeparateFollows = false;
+                            if (oFieldElement != null)
                             {
-                                xmlElement7 = (XmlElement)xmlElement7.NextSibling;
-                                if (xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2) != null && xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2).Attributes.GetNamedItem("w:fldCharType") != null && Operators.CompareString(xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2).Attributes.GetNamedItem("w:fldCharType").Value, "separate", TextCompare: false) == 0)
+                                oFieldElement = (XmlElement)oFieldElement.NextSibling;
+                                if (oFieldElement.SelectSingleNode("w:fldChar", oDocumentNsManager) != null && oFieldElement.SelectSingleNode("w:fldChar", oDocumentNsManager).Attributes.GetNamedItem("w:fldCharType") != null && Operators.CompareString(oFieldElement.SelectSingleNode("w:fldChar", oDocumentNsManager).Attributes.GetNamedItem("w:fldCharType").Value, "separate", TextCompare: false) == 0)
                                 {
-                                    flag2 = true;
+                                    bSeparateFollows = true;
                                 }
                             }
-                            if (!flag2)
+                            if (!bSeparateFollows)
                             {
-                                xmlElement7 = null;
+                                oFieldElement = null;
                             }
-                            if (xmlElement7 != null)
+                            if (oFieldElement != null)
                             {
-                                xmlElement7 = (XmlElement)xmlElement7.NextSibling;
-                                if (xmlElement7 != null)
+                                oFieldElement = (XmlElement)oFieldElement.NextSibling;
+                                if (oFieldElement != null)
                                 {
-                                    xmlElement7 = (XmlElement)xmlElement7.SelectSingleNode("w:t", xmlNamespaceManager2);
-                                    if (xmlElement7 != null)
+                                    oFieldElement = (XmlElement)oFieldElement.SelectSingleNode("w:t", oDocumentNsManager);
+                                    if (oFieldElement != null)
                                     {
-                                        xmlElement7.InnerText = sEvlavelTrackReference;
+                                        oFieldElement.InnerText = sEvlavelTrackReference;
                                     }
                                 }
                             }
                         }
-                        foreach (XmlElement xmlElement9 in xmlDocument2.SelectNodes("*//w:instrText[contains(., \" DOCPROPERTY EvlavelVersionNumber \")]", xmlNamespaceManager2))
+                        foreach (XmlElement oInstrText in oDocumentXml.SelectNodes("*//w:instrText[contains(., \" DOCPROPERTY EvlavelVersionNumber \")]", oDocumentNsManager))
                         {
-                            text5 = " DOCPROPERTY EvlavelVersionNumber " + sEvlavelVersionNumber + " \\* MERGEFORMAT ";
-                            xmlElement9.InnerText = text5;
-                            XmlElement xmlElement7 = (XmlElement)xmlElement9.ParentNode;
-                            bool flag2 = false;
-                            if (xmlElement7 != null)
+                            sInstruction = " DOCPROPERTY EvlavelVersionNumber " + sEvlavelVersionNumber + " \\* MERGEFORMAT ";
+                            oInstrText.InnerText = sInstruction;
+                            XmlElement oFieldElement = (XmlElement)oInstrText.ParentNode;
+                            bool bSeparateFollows = false;
+                            if (oFieldElement != null)
                             {
-                                xmlElement7 = (XmlElement)xmlElement7.NextSibling;
-                                if (xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2) != null && xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2).Attributes.GetNamedItem("w:fldCharType") != null && Operators.CompareString(xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2).Attributes.GetNamedItem("w:fldCharType").Value, "separate", TextCompare: false) == 0)
+                                oFieldElement = (XmlElement)oFieldElement.NextSibling;
+                                if (oFieldElement.SelectSingleNode("w:fldChar", oDocumentNsManager) != null && oFieldElement.SelectSingleNode("w:fldChar", oDocumentNsManager).Attributes.GetNamedItem("w:fldCharType") != null && Operators.CompareString(oFieldElement.SelectSingleNode("w:fldChar", oDocumentNsManager).Attributes.GetNamedItem("w:fldCharType").Value, "separate", TextCompare: false) == 0)
                                 {
-                                    flag2 = true;
+                                    bSeparateFollows = true;
                                 }
                             }
-                            if (!flag2)
+                            if (!bSeparateFollows)
                             {
-                                xmlElement7 = null;
+                                oFieldElement = null;
                             }
-                            if (xmlElement7 != null)
+                            if (oFieldElement != null)
                             {
-                                xmlElement7 = (XmlElement)xmlElement7.NextSibling;
-                                if (xmlElement7 != null)
+                                oFieldElement = (XmlElement)oFieldElement.NextSibling;
+                                if (oFieldElement != null)
                                 {
-                                    xmlElement7 = (XmlElement)xmlElement7.SelectSingleNode("w:t", xmlNamespaceManager2);
-                                    if (xmlElement7 != null)
+                                    oFieldElement = (XmlElement)oFieldElement.SelectSingleNode("w:t", oDocumentNsManager);
+                                    if (oFieldElement != null)
                                     {
-                                        xmlElement7.InnerText = sEvlavelVersionNumber;
+                                        oFieldElement.InnerText = sEvlavelVersionNumber;
                                     }
                                 }
                             }
                         }
-                        xmlDocument2.Save(Path.Combine(sTempFolder, "word", "document.xml"));
+                        oDocumentXml.Save(Path.Combine(sTempFolder, "word", "document.xml"));
                         zipFile.UpdateFile(Path.Combine(sTempFolder, "word", "document.xml"), "word");
                     }
                 }
-                catch (Exception ex8)
+                catch (Exception ex)
                 {
-                    docManagerException = ex8;
+                    docManagerException = ex;
                 }
             }
             if (docManagerException == null)
@@ -2696,7 +2696,7 @@ namespace KHDocManager
                     // the one reported.
                     zipFile.Save();
                 }
-                catch (Exception ex11)
+                catch (Exception ex)
                 {
                     try
                     {
@@ -2709,7 +2709,7 @@ namespace KHDocManager
                     catch (Exception)
                     {
                     }
-                    docManagerException = ex11;
+                    docManagerException = ex;
                 }
             }
             if (docManagerException == null)
@@ -2722,9 +2722,9 @@ namespace KHDocManager
                         zipFile = null;
                     }
                 }
-                catch (Exception ex17)
+                catch (Exception ex)
                 {
-                    docManagerException = ex17;
+                    docManagerException = ex;
                 }
             }
             try
@@ -2740,8 +2740,8 @@ namespace KHDocManager
             }
             // On success the result carries no output code or message. Only the exception field is
             // set.
-            docManagerResult3.DocManagerException = docManagerException;
-            return docManagerResult3;
+            docManagerResult.DocManagerException = docManagerException;
+            return docManagerResult;
         }
 
         /// <summary>
