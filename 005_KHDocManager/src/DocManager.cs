@@ -2749,12 +2749,12 @@ namespace KHDocManager
         /// without one is resolved against the current directory. The reassignment of sOriginal
         /// does not reach the caller.
         /// </summary>
-        private static bool ExtractFilePath(string sOriginal, string sTemp, DocManagerResult oRes, ref string sFileName, ref string sFilePath)
+        private static bool ExtractFilePath(string sOriginal, string sTempFolder, DocManagerResult oRes, ref string sFileName, ref string sFilePath)
         {
             try
             {
-                int num = sOriginal.LastIndexOf(Path.DirectorySeparatorChar);
-                if (num < 0)
+                int nLastSeparator = sOriginal.LastIndexOf(Path.DirectorySeparatorChar);
+                if (nLastSeparator < 0)
                 {
                     sFileName = sOriginal;
                     sFilePath = Directory.GetCurrentDirectory();
@@ -2765,8 +2765,8 @@ namespace KHDocManager
                 }
                 else
                 {
-                    sFileName = sOriginal.Substring(num + 1);
-                    sFilePath = sOriginal.Substring(0, num);
+                    sFileName = sOriginal.Substring(nLastSeparator + 1);
+                    sFilePath = sOriginal.Substring(0, nLastSeparator);
                 }
                 return true;
             }
@@ -2778,9 +2778,9 @@ namespace KHDocManager
                 oRes.DocManagerException = ex;
                 try
                 {
-                    if (NetworkSecurity.DirectoryExists(sTemp))
+                    if (NetworkSecurity.DirectoryExists(sTempFolder))
                     {
-                        NetworkSecurity.DirectoryDelete(sTemp, true);
+                        NetworkSecurity.DirectoryDelete(sTempFolder, true);
                     }
                 }
                 catch (Exception)
@@ -2794,12 +2794,12 @@ namespace KHDocManager
         /// The extension comes from the last dot anywhere in sOriginal, so a dot in a folder name
         /// with none in the file name returns the folder-name remainder.
         /// </summary>
-        private static bool ExtractFileExtension(string sOriginal, string sTemp, string sFileName, DocManagerResult oRes, ref string sFileExtension)
+        private static bool ExtractFileExtension(string sOriginal, string sTempFolder, string sFileName, DocManagerResult oRes, ref string sFileExtension)
         {
             try
             {
-                int num = sOriginal.LastIndexOf(".");
-                sFileExtension = ((num >= 0) ? sOriginal.Substring(num + 1) : string.Empty);
+                int nLastDot = sOriginal.LastIndexOf(".");
+                sFileExtension = ((nLastDot >= 0) ? sOriginal.Substring(nLastDot + 1) : string.Empty);
                 return true;
             }
             catch (Exception ex)
@@ -2810,9 +2810,9 @@ namespace KHDocManager
                 oRes.DocManagerException = ex;
                 try
                 {
-                    if (NetworkSecurity.DirectoryExists(sTemp))
+                    if (NetworkSecurity.DirectoryExists(sTempFolder))
                     {
-                        NetworkSecurity.DirectoryDelete(sTemp, true);
+                        NetworkSecurity.DirectoryDelete(sTempFolder, true);
                     }
                 }
                 catch (Exception)
@@ -2826,7 +2826,7 @@ namespace KHDocManager
         /// An empty target path falls back to the original file's folder, and that folder is
         /// written back through sPath.
         /// </summary>
-        private static bool CheckTargetPath(DocManagerResult oRes, string sTemp, string sFilePath, ref string sPath)
+        private static bool CheckTargetPath(DocManagerResult oRes, string sTempFolder, string sFilePath, ref string sPath)
         {
             if (string.IsNullOrEmpty(sPath))
             {
@@ -2848,9 +2848,9 @@ namespace KHDocManager
                 oRes.DocManagerException = ex;
                 try
                 {
-                    if (NetworkSecurity.DirectoryExists(sTemp))
+                    if (NetworkSecurity.DirectoryExists(sTempFolder))
                     {
-                        NetworkSecurity.DirectoryDelete(sTemp, true);
+                        NetworkSecurity.DirectoryDelete(sTempFolder, true);
                     }
                 }
                 catch (Exception)
@@ -2864,7 +2864,7 @@ namespace KHDocManager
         /// Reading the file's attributes is used only as an existence and access check. Any failure
         /// is reported as a file access error.
         /// </summary>
-        private static bool CheckOriginalFile(string sOriginal, DocManagerResult oRes, string sTemp)
+        private static bool CheckOriginalFile(string sOriginal, DocManagerResult oRes, string sTempFolder)
         {
             try
             {
@@ -2879,9 +2879,9 @@ namespace KHDocManager
                 oRes.DocManagerException = ex;
                 try
                 {
-                    if (NetworkSecurity.DirectoryExists(sTemp))
+                    if (NetworkSecurity.DirectoryExists(sTempFolder))
                     {
-                        NetworkSecurity.DirectoryDelete(sTemp, true);
+                        NetworkSecurity.DirectoryDelete(sTempFolder, true);
                     }
                 }
                 catch (Exception)
