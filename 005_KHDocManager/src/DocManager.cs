@@ -52,8 +52,8 @@ namespace KHDocManager
         /// </summary>
         public static DocManagerResult ConvertDocument(string sOriginal, string sPath)
         {
-            string text = ((sOriginal.LastIndexOf(".") >= 0) ? sOriginal.Substring(sOriginal.LastIndexOf(".") + 1).ToUpper() : string.Empty);
-            switch (text)
+            string sFileType = ((sOriginal.LastIndexOf(".") >= 0) ? sOriginal.Substring(sOriginal.LastIndexOf(".") + 1).ToUpper() : string.Empty);
+            switch (sFileType)
             {
                 case "HTM":
                 case "HTML":
@@ -70,12 +70,12 @@ namespace KHDocManager
                 case "ODS":
                     return ConvertToXLSX(sOriginal, sPath);
             }
-            DocManagerResult obj = new DocManagerResult();
-            obj.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType;
-            obj.DocManagerException = new Exception("There is no converter for this type of document");
-            obj.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo;
-            obj.DocManagerAdditionalOutput = ((Operators.CompareString(text, string.Empty, TextCompare: false) != 0) ? ("Cannot convert document " + sOriginal + " of type \"" + text + "\"") : ("Cannot convert document " + sOriginal + ". It contains no extension so we cannot establish its type"));
-            return obj;
+            DocManagerResult docManagerResult = new DocManagerResult();
+            docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType;
+            docManagerResult.DocManagerException = new Exception("There is no converter for this type of document");
+            docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo;
+            docManagerResult.DocManagerAdditionalOutput = ((Operators.CompareString(sFileType, string.Empty, TextCompare: false) != 0) ? ("Cannot convert document " + sOriginal + " of type \"" + sFileType + "\"") : ("Cannot convert document " + sOriginal + ". It contains no extension so we cannot establish its type"));
+            return docManagerResult;
         }
 
         /// <summary>
@@ -85,45 +85,45 @@ namespace KHDocManager
         /// </summary>
         public static DocManagerResult ConvertToDOCX(string sOriginal, string sPath)
         {
-            bool flag = false;
-            bool flag2 = false;
+            bool bWordStarted = false;
+            bool bResaveWordStarted = false;
             DocManagerResult docManagerResult = new DocManagerResult();
             Word.Application application = null;
             Word.Document document = null;
             // The temp folder is created first so that each early failure below can delete it.
-            DocManagerResult docManagerResult2 = CreateTempPath();
-            if (docManagerResult2.DocManagerException != null)
+            DocManagerResult oTempPathResult = CreateTempPath();
+            if (oTempPathResult.DocManagerException != null)
             {
-                return docManagerResult2;
+                return oTempPathResult;
             }
-            string text = docManagerResult2.Output;
-            docManagerResult2 = null;
+            string sTempFolder = oTempPathResult.Output;
+            oTempPathResult = null;
             docManagerResult.CurrentAction = "Extract File Name";
-            string sTemp = string.Empty;
+            string sFileName = string.Empty;
             string sFilePath = string.Empty;
-            if (!ExtractFilePath(sOriginal, text, docManagerResult, ref sTemp, ref sFilePath))
+            if (!ExtractFilePath(sOriginal, sTempFolder, docManagerResult, ref sFileName, ref sFilePath))
             {
                 return docManagerResult;
             }
             docManagerResult.CurrentAction = "Check target path";
-            if (!CheckTargetPath(docManagerResult, text, sFilePath, ref sPath))
+            if (!CheckTargetPath(docManagerResult, sTempFolder, sFilePath, ref sPath))
             {
                 return docManagerResult;
             }
             docManagerResult.CurrentAction = "Check original file";
-            if (!CheckOriginalFile(sOriginal, docManagerResult, text))
+            if (!CheckOriginalFile(sOriginal, docManagerResult, sTempFolder))
             {
                 return docManagerResult;
             }
             docManagerResult.CurrentAction = "Extract File Extension";
             string sFileExtension = string.Empty;
-            if (!ExtractFileExtension(sOriginal, text, sTemp, docManagerResult, ref sFileExtension))
+            if (!ExtractFileExtension(sOriginal, sTempFolder, sFileName, docManagerResult, ref sFileExtension))
             {
                 return docManagerResult;
             }
-            string text2 = sFileExtension.ToUpper();
+            string sFileType = sFileExtension.ToUpper();
             docManagerResult.CurrentAction = "Check file type";
-            switch (text2)
+            switch (sFileType)
             {
                 case "HTM":
                 case "HTML":
@@ -135,14 +135,13 @@ namespace KHDocManager
                 case "ODT":
                     break;
                 default:
-                    Exception converted = new Exception("Cannot convert a document of type " + text2 + " to DOCX");
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType;
-                    docManagerResult.DocManagerException = converted;
+                    docManagerResult.DocManagerException = new Exception("Cannot convert a document of type " + sFileType + " to DOCX");
                     try
                     {
-                        if (NetworkSecurity.DirectoryExists(text))
+                        if (NetworkSecurity.DirectoryExists(sTempFolder))
                         {
-                            NetworkSecurity.DirectoryDelete(text, true);
+                            NetworkSecurity.DirectoryDelete(sTempFolder, true);
                         }
                     }
                     catch (Exception)
@@ -150,34 +149,34 @@ namespace KHDocManager
                     }
                     return docManagerResult;
             }
-            string text3 = string.Empty;
+            string sTargetFile = string.Empty;
             docManagerResult.CurrentAction = "Check if already DOCX";
             try
             {
                 // A DOCX that is not a valid archive is first opened in Word and saved over itself
                 // in the default format, so the stamp check below can read it.
-                if (Operators.CompareString(text2, "DOCX", TextCompare: false) == 0)
+                if (Operators.CompareString(sFileType, "DOCX", TextCompare: false) == 0)
                 {
-                    text3 = Path.Combine(sPath, sTemp);
+                    sTargetFile = Path.Combine(sPath, sFileName);
                     if (!Conversions.ToBoolean(IsValidZip(sOriginal)))
                     {
-                        Exception ex = null;
+                        Exception oResaveWordError = null;
                         try
                         {
                             // Word is found by trying a running instance, then GetObject, then a
-                            // new instance. flag2 is set only for a new instance, so Quit is
-                            // called only on an instance this code started. A shared instance is
-                            // only released.
+                            // new instance. bResaveWordStarted is set only for a new instance, so
+                            // Quit is called only on an instance this code started. A shared
+                            // instance is only released.
                             application = Marshal.GetActiveObject("Word.Application") as Word.Application;
                             if (application != null)
                             {
-                                ex = null;
+                                oResaveWordError = null;
                             }
                         }
-                        catch (Exception ex2)
+                        catch (Exception ex)
                         {
                             application = null;
-                            ex = ex2;
+                            oResaveWordError = ex;
                         }
                         if (application == null)
                         {
@@ -188,14 +187,14 @@ namespace KHDocManager
                                 application = Interaction.GetObject("", "Word.Application") as Word.Application;
                                 if (application != null)
                                 {
-                                    ex = null;
+                                    oResaveWordError = null;
                                 }
                             }
-                            catch (Exception ex3)
+                            catch (Exception ex)
                             {
-                                if (ex == null)
+                                if (oResaveWordError == null)
                                 {
-                                    ex = ex3;
+                                    oResaveWordError = ex;
                                 }
                                 application = null;
                             }
@@ -207,20 +206,20 @@ namespace KHDocManager
                                 application = (Word.Application)Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("000209FF-0000-0000-C000-000000000046")));
                                 if (application != null)
                                 {
-                                    ex = null;
-                                    flag2 = true;
+                                    oResaveWordError = null;
+                                    bResaveWordStarted = true;
                                 }
                             }
-                            catch (Exception ex4)
+                            catch (Exception ex)
                             {
-                                ex = ex4;
+                                oResaveWordError = ex;
                             }
                         }
-                        if (ex != null)
+                        if (oResaveWordError != null)
                         {
                             if (application != null)
                             {
-                                if (flag2)
+                                if (bResaveWordStarted)
                                 {
                                     try
                                     {
@@ -243,7 +242,7 @@ namespace KHDocManager
                                 application = null;
                             }
                             docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                            docManagerResult.DocManagerException = ex;
+                            docManagerResult.DocManagerException = oResaveWordError;
                             return docManagerResult;
                         }
                         docManagerResult.CurrentAction = "Open temporary copy";
@@ -270,11 +269,11 @@ namespace KHDocManager
                             // is read back in case Word changed it.
                             sOriginal = Conversions.ToString(FileName);
                         }
-                        catch (Exception ex5)
+                        catch (Exception ex)
                         {
                             // Only errors whose message mentions corruption are retried, with
                             // OpenAndRepair set.
-                            if (ex5.Message.IndexOf("corrupted", 0, StringComparison.CurrentCultureIgnoreCase) > -1)
+                            if (ex.Message.IndexOf("corrupted", 0, StringComparison.CurrentCultureIgnoreCase) > -1)
                             {
                                 try
                                 {
@@ -300,14 +299,14 @@ namespace KHDocManager
                                 catch (Exception)
                                 {
                                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                                    docManagerResult.DocManagerException = ex5;
+                                    docManagerResult.DocManagerException = ex;
                                     return docManagerResult;
                                 }
                             }
                             else
                             {
                                 docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                                docManagerResult.DocManagerException = ex5;
+                                docManagerResult.DocManagerException = ex;
                                 return docManagerResult;
                             }
                         }
@@ -354,7 +353,7 @@ namespace KHDocManager
                         {
                         }
                         document = null;
-                        if (flag2)
+                        if (bResaveWordStarted)
                         {
                             try
                             {
@@ -397,22 +396,22 @@ namespace KHDocManager
                     // the target when the target is a different folder.
                     if (Conversions.ToBoolean(IsValidZip(sOriginal)))
                     {
-                        xmlDocument = GetEvlavelXML(sOriginal, text);
+                        xmlDocument = GetEvlavelXML(sOriginal, sTempFolder);
                         DateTime lastWriteTime = NetworkSecurity.FileGetLastWriteTime(sOriginal);
                         if (xmlDocument != null)
                         {
-                            XmlAttribute xmlAttribute = (XmlAttribute)((XmlElement)xmlDocument.SelectSingleNode("evlavel")).Attributes.GetNamedItem("lastevlavelsave");
+                            XmlAttribute oLastSaveAttribute = (XmlAttribute)xmlDocument.SelectSingleNode("evlavel").Attributes.GetNamedItem("lastevlavelsave");
                             // Both sides are yyyyMMddHHmmssfff timestamps read as plain numbers,
                             // so the 5000 limit is in digit units, not milliseconds. Only within
                             // one minute does it equal five seconds: ...120000000 against
                             // ...120004999 differs by 4999 and counts as a match. Across a minute
                             // boundary, ...120059999 against ...120100000 differs by 40001, so the
                             // file is treated as not stamped.
-                            long num = Convert.ToInt64(lastWriteTime.ToString("yyyyMMddHHmmssfff"));
-                            long num2 = Convert.ToInt64(xmlAttribute.Value);
+                            long nStampWritten = Convert.ToInt64(lastWriteTime.ToString("yyyyMMddHHmmssfff"));
+                            long nStampSaved = Convert.ToInt64(oLastSaveAttribute.Value);
                             // Any larger gap means the file was written after the last stamp, so
                             // the stamp is dropped and the file is converted again.
-                            if (Math.Abs(checked(num - num2)) > 5000L)
+                            if (Math.Abs(checked(nStampWritten - nStampSaved)) > 5000L)
                             {
                                 xmlDocument = null;
                             }
@@ -425,87 +424,87 @@ namespace KHDocManager
                                 // Folders are compared as strings with exact case. The same folder
                                 // written differently is treated as a different folder, and the
                                 // file is copied over itself.
-                                if (Operators.CompareString(Path.GetDirectoryName(sOriginal), Path.GetDirectoryName(text3), TextCompare: false) == 0)
+                                if (Operators.CompareString(Path.GetDirectoryName(sOriginal), Path.GetDirectoryName(sTargetFile), TextCompare: false) == 0)
                                 {
                                     docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.FileAlreadyConvertedSuccessfully;
                                     docManagerResult.DocManagerAdditionalOutput = "File has already been converted successfully";
                                 }
                                 else
                                 {
-                                    NetworkSecurity.FileCopy(sOriginal, text3, true);
+                                    NetworkSecurity.FileCopy(sOriginal, sTargetFile, true);
                                     docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.SuccessfullyConvertedOriginalCopiedToNewLocation;
                                     docManagerResult.DocManagerAdditionalOutput = "Original file was converted successfully. Copied to new location.";
-                                    docManagerResult.Output = text3;
+                                    docManagerResult.Output = sTargetFile;
                                 }
                                 // The target gets normal attributes and keeps the original write
                                 // time, so its stamp still matches.
-                                NetworkSecurity.FileSetAttributes(text3, FileAttributes.Normal);
-                                NetworkSecurity.FileSetLastWriteTime(text3, lastWriteTime);
+                                NetworkSecurity.FileSetAttributes(sTargetFile, FileAttributes.Normal);
+                                NetworkSecurity.FileSetLastWriteTime(sTargetFile, lastWriteTime);
                             }
-                            catch (Exception ex6)
+                            catch (Exception ex)
                             {
                                 docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                                docManagerResult.DocManagerException = ex6;
+                                docManagerResult.DocManagerException = ex;
                             }
                             return docManagerResult;
                         }
                     }
                 }
                 docManagerResult.CurrentAction = "Copy Original file to Temporary location";
-                string text4 = string.Empty;
-                string path2 = string.Empty;
+                string sTempCopy = string.Empty;
+                string sTempDocx = string.Empty;
                 try
                 {
-                    text4 = Path.Combine(text, sTemp);
-                    NetworkSecurity.FileCopy(sOriginal, text4, true);
+                    sTempCopy = Path.Combine(sTempFolder, sFileName);
+                    NetworkSecurity.FileCopy(sOriginal, sTempCopy, true);
                     // The target name replaces the last extension with .docx. A name without an
                     // extension gets .docx appended.
-                    int num3 = sTemp.LastIndexOf(".");
-                    if (num3 < 0)
+                    int nLastDot = sFileName.LastIndexOf(".");
+                    if (nLastDot < 0)
                     {
-                        path2 = Path.Combine(text, sTemp + ".docx");
-                        text3 = Path.Combine(sPath, sTemp + ".docx");
+                        sTempDocx = Path.Combine(sTempFolder, sFileName + ".docx");
+                        sTargetFile = Path.Combine(sPath, sFileName + ".docx");
                     }
                     else
                     {
-                        path2 = Path.Combine(text, sTemp.Substring(0, num3) + ".docx");
-                        text3 = Path.Combine(sPath, sTemp.Substring(0, num3) + ".docx");
+                        sTempDocx = Path.Combine(sTempFolder, sFileName.Substring(0, nLastDot) + ".docx");
+                        sTargetFile = Path.Combine(sPath, sFileName.Substring(0, nLastDot) + ".docx");
                     }
                 }
-                catch (Exception ex7)
+                catch (Exception ex)
                 {
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                    docManagerResult.DocManagerException = ex7;
+                    docManagerResult.DocManagerException = ex;
                     return docManagerResult;
                 }
                 docManagerResult.CurrentAction = "Make sure temporary copy is not read only";
                 try
                 {
-                    NetworkSecurity.FileSetAttributes(text4, FileAttributes.Normal);
+                    NetworkSecurity.FileSetAttributes(sTempCopy, FileAttributes.Normal);
                 }
-                catch (Exception ex8)
+                catch (Exception ex)
                 {
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                    docManagerResult.DocManagerException = ex8;
+                    docManagerResult.DocManagerException = ex;
                     return docManagerResult;
                 }
-                // flag is true only when Word is started below. It decides whether the finally
-                // block quits Word.
-                flag = false;
+                // bWordStarted is true only when Word is started below. It decides whether the
+                // finally block quits Word.
+                bWordStarted = false;
                 docManagerResult.CurrentAction = "Create Word Application Object";
-                Exception ex9 = null;
+                Exception oWordError = null;
                 try
                 {
                     application = Marshal.GetActiveObject("Word.Application") as Word.Application;
                     if (application != null)
                     {
-                        ex9 = null;
+                        oWordError = null;
                     }
                 }
-                catch (Exception ex10)
+                catch (Exception ex)
                 {
                     application = null;
-                    ex9 = ex10;
+                    oWordError = ex;
                 }
                 if (application == null)
                 {
@@ -514,14 +513,14 @@ namespace KHDocManager
                         application = Interaction.GetObject("", "Word.Application") as Word.Application;
                         if (application != null)
                         {
-                            ex9 = null;
+                            oWordError = null;
                         }
                     }
-                    catch (Exception ex11)
+                    catch (Exception ex)
                     {
-                        if (ex9 == null)
+                        if (oWordError == null)
                         {
-                            ex9 = ex11;
+                            oWordError = ex;
                         }
                         application = null;
                     }
@@ -533,20 +532,20 @@ namespace KHDocManager
                         application = (Word.Application)Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("000209FF-0000-0000-C000-000000000046")));
                         if (application != null)
                         {
-                            ex9 = null;
-                            flag = true;
+                            oWordError = null;
+                            bWordStarted = true;
                         }
                     }
-                    catch (Exception ex12)
+                    catch (Exception ex)
                     {
-                        ex9 = ex12;
+                        oWordError = ex;
                     }
                 }
-                if (ex9 != null)
+                if (oWordError != null)
                 {
                     if (application != null)
                     {
-                        if (flag)
+                        if (bWordStarted)
                         {
                             try
                             {
@@ -569,13 +568,13 @@ namespace KHDocManager
                         application = null;
                     }
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                    docManagerResult.DocManagerException = ex9;
+                    docManagerResult.DocManagerException = oWordError;
                     return docManagerResult;
                 }
                 docManagerResult.CurrentAction = "Open temporary copy";
                 try
                 {
-                    object FileName = text4;
+                    object FileName = sTempCopy;
                     object ConfirmConversions = false;
                     object ReadOnly = false;
                     object AddToRecentFiles = Missing.Value;
@@ -592,15 +591,15 @@ namespace KHDocManager
                     object NoEncodingDialog = Missing.Value;
                     object XMLTransform = Missing.Value;
                     document = application.Documents.Open(ref FileName, ref ConfirmConversions, ref ReadOnly, ref AddToRecentFiles, ref PasswordDocument, ref PasswordTemplate, ref Revert, ref WritePasswordDocument, ref WritePasswordTemplate, ref Format, ref Encoding, ref Visible, ref OpenAndRepair, ref DocumentDirection, ref NoEncodingDialog, ref XMLTransform);
-                    text4 = Conversions.ToString(FileName);
+                    sTempCopy = Conversions.ToString(FileName);
                 }
-                catch (Exception ex13)
+                catch (Exception ex)
                 {
-                    if (ex13.Message.IndexOf("corrupted", 0, StringComparison.CurrentCultureIgnoreCase) > -1)
+                    if (ex.Message.IndexOf("corrupted", 0, StringComparison.CurrentCultureIgnoreCase) > -1)
                     {
                         try
                         {
-                            object FileName = text4;
+                            object FileName = sTempCopy;
                             object ConfirmConversions = false;
                             object ReadOnly = false;
                             object AddToRecentFiles = Missing.Value;
@@ -617,22 +616,22 @@ namespace KHDocManager
                             object NoEncodingDialog = Missing.Value;
                             object XMLTransform = Missing.Value;
                             document = application.Documents.Open(ref FileName, ref ConfirmConversions, ref ReadOnly, ref AddToRecentFiles, ref PasswordDocument, ref PasswordTemplate, ref Revert, ref WritePasswordDocument, ref WritePasswordTemplate, ref Format, ref Encoding, ref Visible, ref OpenAndRepair, ref DocumentDirection, ref NoEncodingDialog, ref XMLTransform);
-                            text4 = Conversions.ToString(FileName);
+                            sTempCopy = Conversions.ToString(FileName);
                         }
                         catch (Exception)
                         {
                             docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                            docManagerResult.DocManagerException = ex13;
+                            docManagerResult.DocManagerException = ex;
                             return docManagerResult;
                         }
                     }
-                    else if (ex13.Message.IndexOf("Trust Center", 0, StringComparison.CurrentCultureIgnoreCase) > -1)
+                    else if (ex.Message.IndexOf("Trust Center", 0, StringComparison.CurrentCultureIgnoreCase) > -1)
                     {
                         try
                         {
-                            Pose.ConvertToDocX(text4, Path.GetDirectoryName(text4), Path.GetFileNameWithoutExtension(text4), true);
-                            text4 = Path.Combine(Path.GetDirectoryName(text4), Path.GetFileNameWithoutExtension(text4) + ".docx");
-                            object FileName = text4;
+                            Pose.ConvertToDocX(sTempCopy, Path.GetDirectoryName(sTempCopy), Path.GetFileNameWithoutExtension(sTempCopy), true);
+                            sTempCopy = Path.Combine(Path.GetDirectoryName(sTempCopy), Path.GetFileNameWithoutExtension(sTempCopy) + ".docx");
+                            object FileName = sTempCopy;
                             object ConfirmConversions = false;
                             object ReadOnly = false;
                             object AddToRecentFiles = Missing.Value;
@@ -649,19 +648,19 @@ namespace KHDocManager
                             object NoEncodingDialog = Missing.Value;
                             object XMLTransform = Missing.Value;
                             document = application.Documents.Open(ref FileName, ref ConfirmConversions, ref ReadOnly, ref AddToRecentFiles, ref PasswordDocument, ref PasswordTemplate, ref Revert, ref WritePasswordDocument, ref WritePasswordTemplate, ref Format, ref Encoding, ref Visible, ref OpenAndRepair, ref DocumentDirection, ref NoEncodingDialog, ref XMLTransform);
-                            text4 = Conversions.ToString(FileName);
+                            sTempCopy = Conversions.ToString(FileName);
                         }
                         catch (Exception)
                         {
                             docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                            docManagerResult.DocManagerException = ex13;
+                            docManagerResult.DocManagerException = ex;
                             return docManagerResult;
                         }
                     }
                     else
                     {
                         docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                        docManagerResult.DocManagerException = ex13;
+                        docManagerResult.DocManagerException = ex;
                         return docManagerResult;
                     }
                 }
@@ -669,7 +668,7 @@ namespace KHDocManager
                 // The original document and application settings are saved here and restored after
                 // the conversion.
                 docManagerResult.CurrentAction = "Unset problematic application settings";
-                bool flag4 = false;
+                bool bNoProofing = false;
                 bool showGrammaticalErrors = false;
                 bool showSpellingErrors = false;
                 bool checkGrammarAsYouType = false;
@@ -685,13 +684,13 @@ namespace KHDocManager
                     // as false.
                     if (document.Range(ref start, ref end).NoProofing == 9999999)
                     {
-                        flag4 = false;
+                        bNoProofing = false;
                     }
                     else
                     {
                         object start2 = Missing.Value;
                         object end2 = Missing.Value;
-                        flag4 = document.Range(ref start2, ref end2).NoProofing != 0;
+                        bNoProofing = document.Range(ref start2, ref end2).NoProofing != 0;
                     }
                     showGrammaticalErrors = document.ShowGrammaticalErrors;
                     showSpellingErrors = document.ShowSpellingErrors;
@@ -711,16 +710,16 @@ namespace KHDocManager
                     checkSpellingAsYouType = application.Options.CheckSpellingAsYouType;
                     application.Options.CheckSpellingAsYouType = false;
                 }
-                catch (Exception ex14)
+                catch (Exception ex)
                 {
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                    docManagerResult.DocManagerException = ex14;
+                    docManagerResult.DocManagerException = ex;
                     return docManagerResult;
                 }
                 docManagerResult.CurrentAction = "Save Temporary Docx";
                 try
                 {
-                    object FileName = path2;
+                    object FileName = sTempDocx;
                     object FileFormat = Word.WdSaveFormat.wdFormatDocumentDefault;
                     object LockComments = Missing.Value;
                     object Password = Missing.Value;
@@ -738,7 +737,7 @@ namespace KHDocManager
                     object AddBiDiMarks = Missing.Value;
                     object CompatibilityMode = Missing.Value;
                     document.SaveAs2(ref FileName, ref FileFormat, ref LockComments, ref Password, ref AddToRecentFiles, ref WritePassword, ref ReadOnlyRecommended, ref EmbedTrueTypeFonts, ref SaveNativePictureFormat, ref SaveFormsData, ref SaveAsAOCELetter, ref Encoding, ref InsertLineBreaks, ref AllowSubstitutions, ref LineEnding, ref AddBiDiMarks, ref CompatibilityMode);
-                    path2 = Conversions.ToString(FileName);
+                    sTempDocx = Conversions.ToString(FileName);
                     // After the first save the document is switched to the current compatibility
                     // mode and saved again, so the DOCX is written in that mode.
                     document.SetCompatibilityMode((int)Word.WdCompatibilityMode.wdCurrent);
@@ -810,10 +809,10 @@ namespace KHDocManager
                     object start4 = Missing.Value;
                     object end4 = Missing.Value;
                     // Word booleans are -1 for true and 0 for false, so this writes -1 or 0.
-                    document.Range(ref start4, ref end4).NoProofing = -(flag4 ? 1 : 0);
+                    document.Range(ref start4, ref end4).NoProofing = -(bNoProofing ? 1 : 0);
                     document.ShowSpellingErrors = showSpellingErrors;
                     document.ShowGrammaticalErrors = showGrammaticalErrors;
-                    object FileName2 = path2;
+                    object FileName2 = sTempDocx;
                     object FileFormat2 = Word.WdSaveFormat.wdFormatDocumentDefault;
                     object LockComments2 = Missing.Value;
                     object Password2 = Missing.Value;
@@ -831,12 +830,12 @@ namespace KHDocManager
                     object AddBiDiMarks2 = Missing.Value;
                     object CompatibilityMode2 = Missing.Value;
                     document.SaveAs2(ref FileName2, ref FileFormat2, ref LockComments2, ref Password2, ref AddToRecentFiles2, ref WritePassword2, ref ReadOnlyRecommended2, ref EmbedTrueTypeFonts2, ref SaveNativePictureFormat2, ref SaveFormsData2, ref SaveAsAOCELetter2, ref Encoding2, ref InsertLineBreaks2, ref AllowSubstitutions2, ref LineEnding2, ref AddBiDiMarks2, ref CompatibilityMode2);
-                    path2 = Conversions.ToString(FileName2);
+                    sTempDocx = Conversions.ToString(FileName2);
                 }
-                catch (Exception ex15)
+                catch (Exception ex)
                 {
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                    docManagerResult.DocManagerException = ex15;
+                    docManagerResult.DocManagerException = ex;
                     return docManagerResult;
                 }
                 docManagerResult.CurrentAction = "Close Temporary Docx";
@@ -847,10 +846,10 @@ namespace KHDocManager
                     object RouteDocument = Missing.Value;
                     ((Word._Document)document).Close(ref SaveChanges, ref OriginalFormat, ref RouteDocument);
                 }
-                catch (Exception ex16)
+                catch (Exception ex)
                 {
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                    docManagerResult.DocManagerException = ex16;
+                    docManagerResult.DocManagerException = ex;
                     return docManagerResult;
                 }
                 try
@@ -866,7 +865,7 @@ namespace KHDocManager
                 {
                 }
                 document = null;
-                if (flag)
+                if (bWordStarted)
                 {
                     try
                     {
@@ -907,11 +906,11 @@ namespace KHDocManager
                 {
                     // Exceptions thrown from here are swallowed, and only a returned exception
                     // stops the conversion.
-                    Exception ex17 = MergeDocXRuns(path2, text);
-                    if (ex17 != null)
+                    Exception oMergeError = MergeDocXRuns(sTempDocx, sTempFolder);
+                    if (oMergeError != null)
                     {
                         docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.ParseError;
-                        docManagerResult.DocManagerException = ex17;
+                        docManagerResult.DocManagerException = oMergeError;
                         return docManagerResult;
                     }
                 }
@@ -923,11 +922,11 @@ namespace KHDocManager
                     // Stamping comes after MergeDocXRuns because MergeDocXRuns saves the archive
                     // again. If the order were reversed, the stamp would no longer match the
                     // file's write time.
-                    Exception ex18 = SetEvlavelXML(path2, text);
-                    if (ex18 != null)
+                    Exception oStampError = SetEvlavelXML(sTempDocx, sTempFolder);
+                    if (oStampError != null)
                     {
                         docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.ArchiveHandlerError;
-                        docManagerResult.DocManagerException = ex18;
+                        docManagerResult.DocManagerException = oStampError;
                         return docManagerResult;
                     }
                 }
@@ -936,17 +935,17 @@ namespace KHDocManager
                 }
                 try
                 {
-                    NetworkSecurity.FileCopyWithError(path2, text3, true);
+                    NetworkSecurity.FileCopyWithError(sTempDocx, sTargetFile, true);
                 }
-                catch (Exception ex19)
+                catch (Exception ex)
                 {
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                    docManagerResult.DocManagerException = ex19;
+                    docManagerResult.DocManagerException = ex;
                     return docManagerResult;
                 }
                 docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.Info;
-                docManagerResult.DocManagerAdditionalOutput = "File saved as: " + text3;
-                docManagerResult.Output = text3;
+                docManagerResult.DocManagerAdditionalOutput = "File saved as: " + sTargetFile;
+                docManagerResult.Output = sTargetFile;
             }
             finally
             {
@@ -976,7 +975,7 @@ namespace KHDocManager
                 {
                 }
                 document = null;
-                if (flag)
+                if (bWordStarted)
                 {
                     try
                     {
@@ -1018,9 +1017,9 @@ namespace KHDocManager
                 application = null;
                 try
                 {
-                    if (NetworkSecurity.DirectoryExists(text))
+                    if (NetworkSecurity.DirectoryExists(sTempFolder))
                     {
-                        NetworkSecurity.DirectoryDelete(text, true);
+                        NetworkSecurity.DirectoryDelete(sTempFolder, true);
                     }
                 }
                 catch (Exception)
@@ -1040,48 +1039,47 @@ namespace KHDocManager
             DocManagerResult docManagerResult = new DocManagerResult();
             Excel.Application application = null;
             Excel.Workbook workbook = null;
-            DocManagerResult docManagerResult2 = CreateTempPath();
-            if (docManagerResult2.DocManagerException != null)
+            DocManagerResult oTempPathResult = CreateTempPath();
+            if (oTempPathResult.DocManagerException != null)
             {
-                return docManagerResult2;
+                return oTempPathResult;
             }
-            string text = docManagerResult2.Output;
-            docManagerResult2 = null;
+            string sTempFolder = oTempPathResult.Output;
+            oTempPathResult = null;
             docManagerResult.CurrentAction = "Extract File Name";
-            string sTemp = string.Empty;
+            string sFileName = string.Empty;
             string sFilePath = string.Empty;
-            if (!ExtractFilePath(sOriginal, text, docManagerResult, ref sTemp, ref sFilePath))
+            if (!ExtractFilePath(sOriginal, sTempFolder, docManagerResult, ref sFileName, ref sFilePath))
             {
                 return docManagerResult;
             }
             docManagerResult.CurrentAction = "Check target path";
-            if (!CheckTargetPath(docManagerResult, text, sFilePath, ref sPath))
+            if (!CheckTargetPath(docManagerResult, sTempFolder, sFilePath, ref sPath))
             {
                 return docManagerResult;
             }
             docManagerResult.CurrentAction = "Check original file";
-            if (!CheckOriginalFile(sOriginal, docManagerResult, text))
+            if (!CheckOriginalFile(sOriginal, docManagerResult, sTempFolder))
             {
                 return docManagerResult;
             }
             docManagerResult.CurrentAction = "Extract File Extension";
             string sFileExtension = string.Empty;
-            if (!ExtractFileExtension(sOriginal, text, sTemp, docManagerResult, ref sFileExtension))
+            if (!ExtractFileExtension(sOriginal, sTempFolder, sFileName, docManagerResult, ref sFileExtension))
             {
                 return docManagerResult;
             }
-            string text2 = sFileExtension.ToUpper();
+            string sFileType = sFileExtension.ToUpper();
             docManagerResult.CurrentAction = "Check file type";
-            if (Operators.CompareString(text2, "CSV", TextCompare: false) != 0 && Operators.CompareString(text2, "XLS", TextCompare: false) != 0 && Operators.CompareString(text2, "XLSX", TextCompare: false) != 0 && Operators.CompareString(text2, "ODS", TextCompare: false) != 0)
+            if (Operators.CompareString(sFileType, "CSV", TextCompare: false) != 0 && Operators.CompareString(sFileType, "XLS", TextCompare: false) != 0 && Operators.CompareString(sFileType, "XLSX", TextCompare: false) != 0 && Operators.CompareString(sFileType, "ODS", TextCompare: false) != 0)
             {
-                Exception converted = new Exception("Cannot convert a document of type " + text2 + " to XLSX");
                 docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType;
-                docManagerResult.DocManagerException = converted;
+                docManagerResult.DocManagerException = new Exception("Cannot convert a document of type " + sFileType + " to XLSX");
                 try
                 {
-                    if (NetworkSecurity.DirectoryExists(text))
+                    if (NetworkSecurity.DirectoryExists(sTempFolder))
                     {
-                        NetworkSecurity.DirectoryDelete(text, true);
+                        NetworkSecurity.DirectoryDelete(sTempFolder, true);
                     }
                 }
                 catch (Exception)
@@ -1089,23 +1087,23 @@ namespace KHDocManager
                 }
                 return docManagerResult;
             }
-            string text3 = string.Empty;
+            string sTargetFile = string.Empty;
             docManagerResult.CurrentAction = "Check if already XLSX";
-            if (Operators.CompareString(text2, "XLSX", TextCompare: false) == 0)
+            if (Operators.CompareString(sFileType, "XLSX", TextCompare: false) == 0)
             {
-                text3 = Path.Combine(sPath, sTemp);
+                sTargetFile = Path.Combine(sPath, sFileName);
                 XmlDocument xmlDocument = null;
                 if (Conversions.ToBoolean(IsValidZip(sOriginal)))
                 {
-                    xmlDocument = GetEvlavelXML(sOriginal, text);
+                    xmlDocument = GetEvlavelXML(sOriginal, sTempFolder);
                     DateTime lastWriteTime = NetworkSecurity.FileGetLastWriteTime(sOriginal);
                     if (xmlDocument != null)
                     {
-                        XmlAttribute xmlAttribute = (XmlAttribute)((XmlElement)xmlDocument.SelectSingleNode("evlavel")).Attributes.GetNamedItem("lastevlavelsave");
-                        long num = Convert.ToInt64(lastWriteTime.ToString("yyyyMMddHHmmssfff"));
-                        long num2 = Convert.ToInt64(xmlAttribute.Value);
+                        XmlAttribute oLastSaveAttribute = (XmlAttribute)xmlDocument.SelectSingleNode("evlavel").Attributes.GetNamedItem("lastevlavelsave");
+                        long nStampWritten = Convert.ToInt64(lastWriteTime.ToString("yyyyMMddHHmmssfff"));
+                        long nStampSaved = Convert.ToInt64(oLastSaveAttribute.Value);
                         // The same digit-based five-second stamp check as in ConvertToDOCX.
-                        if (Math.Abs(checked(num - num2)) > 5000L)
+                        if (Math.Abs(checked(nStampWritten - nStampSaved)) > 5000L)
                         {
                             xmlDocument = null;
                         }
@@ -1115,27 +1113,27 @@ namespace KHDocManager
                         try
                         {
                             docManagerResult.CurrentAction = "Check if already XLSX - check whether target = original";
-                            if (Operators.CompareString(Path.GetDirectoryName(sOriginal), Path.GetDirectoryName(text3), TextCompare: false) == 0)
+                            if (Operators.CompareString(Path.GetDirectoryName(sOriginal), Path.GetDirectoryName(sTargetFile), TextCompare: false) == 0)
                             {
                                 docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.FileAlreadyConvertedSuccessfully;
                                 docManagerResult.DocManagerAdditionalOutput = "File has already been converted successfully";
                             }
                             else
                             {
-                                NetworkSecurity.FileCopy(sOriginal, text3, true);
+                                NetworkSecurity.FileCopy(sOriginal, sTargetFile, true);
                                 docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.SuccessfullyConvertedOriginalCopiedToNewLocation;
                                 docManagerResult.DocManagerAdditionalOutput = "Original file was converted successfully. Copied to new location.";
-                                docManagerResult.Output = text3;
+                                docManagerResult.Output = sTargetFile;
                             }
-                            NetworkSecurity.FileSetAttributes(text3, FileAttributes.Normal);
-                            NetworkSecurity.FileSetLastWriteTime(text3, lastWriteTime);
+                            NetworkSecurity.FileSetAttributes(sTargetFile, FileAttributes.Normal);
+                            NetworkSecurity.FileSetLastWriteTime(sTargetFile, lastWriteTime);
                             // This early return is outside the finally block, so the temp folder
                             // is deleted here.
                             try
                             {
-                                if (NetworkSecurity.DirectoryExists(text))
+                                if (NetworkSecurity.DirectoryExists(sTempFolder))
                                 {
-                                    NetworkSecurity.DirectoryDelete(text, true);
+                                    NetworkSecurity.DirectoryDelete(sTempFolder, true);
                                 }
                             }
                             catch (Exception)
@@ -1148,9 +1146,9 @@ namespace KHDocManager
                             docManagerResult.DocManagerException = ex;
                             try
                             {
-                                if (NetworkSecurity.DirectoryExists(text))
+                                if (NetworkSecurity.DirectoryExists(sTempFolder))
                                 {
-                                    NetworkSecurity.DirectoryDelete(text, true);
+                                    NetworkSecurity.DirectoryDelete(sTempFolder, true);
                                 }
                             }
                             catch (Exception)
@@ -1162,33 +1160,33 @@ namespace KHDocManager
                 }
             }
             docManagerResult.CurrentAction = "Copy Original file to Temporary location";
-            string text11 = string.Empty;
-            string path2 = string.Empty;
+            string sTempCopy = string.Empty;
+            string sTempXlsx = string.Empty;
             try
             {
-                text11 = Path.Combine(text, sTemp);
-                NetworkSecurity.FileCopy(sOriginal, text11, true);
-                int num10 = sTemp.LastIndexOf(".");
-                if (num10 < 0)
+                sTempCopy = Path.Combine(sTempFolder, sFileName);
+                NetworkSecurity.FileCopy(sOriginal, sTempCopy, true);
+                int nLastDot = sFileName.LastIndexOf(".");
+                if (nLastDot < 0)
                 {
-                    path2 = Path.Combine(text, sTemp + ".xlsx");
-                    text3 = Path.Combine(sPath, sTemp + ".xlsx");
+                    sTempXlsx = Path.Combine(sTempFolder, sFileName + ".xlsx");
+                    sTargetFile = Path.Combine(sPath, sFileName + ".xlsx");
                 }
                 else
                 {
-                    path2 = Path.Combine(text, sTemp.Substring(0, num10) + ".xlsx");
-                    text3 = Path.Combine(sPath, sTemp.Substring(0, num10) + ".xlsx");
+                    sTempXlsx = Path.Combine(sTempFolder, sFileName.Substring(0, nLastDot) + ".xlsx");
+                    sTargetFile = Path.Combine(sPath, sFileName.Substring(0, nLastDot) + ".xlsx");
                 }
             }
-            catch (Exception ex41)
+            catch (Exception ex)
             {
                 docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                docManagerResult.DocManagerException = ex41;
+                docManagerResult.DocManagerException = ex;
                 try
                 {
-                    if (NetworkSecurity.DirectoryExists(text))
+                    if (NetworkSecurity.DirectoryExists(sTempFolder))
                     {
-                        NetworkSecurity.DirectoryDelete(text, true);
+                        NetworkSecurity.DirectoryDelete(sTempFolder, true);
                     }
                 }
                 catch (Exception)
@@ -1199,17 +1197,17 @@ namespace KHDocManager
             docManagerResult.CurrentAction = "Make sure temporary copy is not read only";
             try
             {
-                NetworkSecurity.FileSetAttributes(text11, FileAttributes.Normal);
+                NetworkSecurity.FileSetAttributes(sTempCopy, FileAttributes.Normal);
             }
-            catch (Exception ex46)
+            catch (Exception ex)
             {
                 docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                docManagerResult.DocManagerException = ex46;
+                docManagerResult.DocManagerException = ex;
                 try
                 {
-                    if (NetworkSecurity.DirectoryExists(text))
+                    if (NetworkSecurity.DirectoryExists(sTempFolder))
                     {
-                        NetworkSecurity.DirectoryDelete(text, true);
+                        NetworkSecurity.DirectoryDelete(sTempFolder, true);
                     }
                 }
                 catch (Exception)
@@ -1222,15 +1220,15 @@ namespace KHDocManager
             {
                 application = (Excel.Application)Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("00024500-0000-0000-C000-000000000046")));
             }
-            catch (Exception ex51)
+            catch (Exception ex)
             {
                 docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                docManagerResult.DocManagerException = ex51;
+                docManagerResult.DocManagerException = ex;
                 try
                 {
-                    if (NetworkSecurity.DirectoryExists(text))
+                    if (NetworkSecurity.DirectoryExists(sTempFolder))
                     {
-                        NetworkSecurity.DirectoryDelete(text, true);
+                        NetworkSecurity.DirectoryDelete(sTempFolder, true);
                     }
                 }
                 catch (Exception)
@@ -1239,14 +1237,14 @@ namespace KHDocManager
                 return docManagerResult;
             }
             docManagerResult.CurrentAction = "Open temporary copy";
-            bool flag = false;
+            bool bRestoreAlerts = false;
             try
             {
                 try
                 {
-                    workbook = application.Workbooks.Open(text11, Missing.Value, false, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value);
+                    workbook = application.Workbooks.Open(sTempCopy, Missing.Value, false, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value);
                 }
-                catch (Exception ex56)
+                catch (Exception ex)
                 {
                     try
                     {
@@ -1255,19 +1253,19 @@ namespace KHDocManager
                         if (application.DisplayAlerts)
                         {
                             application.DisplayAlerts = false;
-                            flag = true;
+                            bRestoreAlerts = true;
                         }
-                        workbook = application.Workbooks.Open(text11, Missing.Value, false, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Excel.XlCorruptLoad.xlRepairFile);
-                        if (flag)
+                        workbook = application.Workbooks.Open(sTempCopy, Missing.Value, false, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Excel.XlCorruptLoad.xlRepairFile);
+                        if (bRestoreAlerts)
                         {
                             application.DisplayAlerts = true;
                         }
-                        flag = false;
+                        bRestoreAlerts = false;
                     }
                     catch (Exception)
                     {
                         docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                        docManagerResult.DocManagerException = ex56;
+                        docManagerResult.DocManagerException = ex;
                         return docManagerResult;
                     }
                 }
@@ -1279,18 +1277,18 @@ namespace KHDocManager
                     if (application.DisplayAlerts)
                     {
                         application.DisplayAlerts = false;
-                        flag = true;
+                        bRestoreAlerts = true;
                     }
-                    workbook.SaveAs(path2, Excel.XlFileFormat.xlOpenXMLWorkbook, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Excel.XlSaveAsAccessMode.xlNoChange, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value);
-                    if (flag)
+                    workbook.SaveAs(sTempXlsx, Excel.XlFileFormat.xlOpenXMLWorkbook, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Excel.XlSaveAsAccessMode.xlNoChange, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value);
+                    if (bRestoreAlerts)
                     {
                         application.DisplayAlerts = true;
                     }
                 }
-                catch (Exception ex62)
+                catch (Exception ex)
                 {
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                    docManagerResult.DocManagerException = ex62;
+                    docManagerResult.DocManagerException = ex;
                     return docManagerResult;
                 }
                 docManagerResult.CurrentAction = "Close Temporary Xlsx";
@@ -1298,10 +1296,10 @@ namespace KHDocManager
                 {
                     ((Excel._Workbook)workbook).Close(Excel.XlSaveAction.xlDoNotSaveChanges, Missing.Value, Missing.Value);
                 }
-                catch (Exception ex65)
+                catch (Exception ex)
                 {
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError;
-                    docManagerResult.DocManagerException = ex65;
+                    docManagerResult.DocManagerException = ex;
                     return docManagerResult;
                 }
                 try
@@ -1340,11 +1338,11 @@ namespace KHDocManager
                 {
                     // Here the stamp comes before MergeXlsXRuns, and MergeXlsXRuns saves the
                     // archive again afterwards.
-                    Exception ex80 = SetEvlavelXML(path2, text);
-                    if (ex80 != null)
+                    Exception oStampError = SetEvlavelXML(sTempXlsx, sTempFolder);
+                    if (oStampError != null)
                     {
                         docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.ArchiveHandlerError;
-                        docManagerResult.DocManagerException = ex80;
+                        docManagerResult.DocManagerException = oStampError;
                         return docManagerResult;
                     }
                 }
@@ -1353,11 +1351,11 @@ namespace KHDocManager
                 }
                 try
                 {
-                    Exception ex83 = MergeXlsXRuns(path2, text);
-                    if (ex83 != null)
+                    Exception oMergeError = MergeXlsXRuns(sTempXlsx, sTempFolder);
+                    if (oMergeError != null)
                     {
                         docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.ParseError;
-                        docManagerResult.DocManagerException = ex83;
+                        docManagerResult.DocManagerException = oMergeError;
                         return docManagerResult;
                     }
                 }
@@ -1366,17 +1364,17 @@ namespace KHDocManager
                 }
                 try
                 {
-                    NetworkSecurity.FileCopy(path2, text3, true);
+                    NetworkSecurity.FileCopy(sTempXlsx, sTargetFile, true);
                 }
-                catch (Exception ex86)
+                catch (Exception ex)
                 {
                     docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                    docManagerResult.DocManagerException = ex86;
+                    docManagerResult.DocManagerException = ex;
                     return docManagerResult;
                 }
                 docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.Info;
-                docManagerResult.DocManagerAdditionalOutput = "File saved as: " + text3;
-                docManagerResult.Output = text3;
+                docManagerResult.DocManagerAdditionalOutput = "File saved as: " + sTargetFile;
+                docManagerResult.Output = sTargetFile;
             }
             finally
             {
@@ -1424,9 +1422,9 @@ namespace KHDocManager
                 application = null;
                 try
                 {
-                    if (NetworkSecurity.DirectoryExists(text))
+                    if (NetworkSecurity.DirectoryExists(sTempFolder))
                     {
-                        NetworkSecurity.DirectoryDelete(text, true);
+                        NetworkSecurity.DirectoryDelete(sTempFolder, true);
                     }
                 }
                 catch (Exception)
@@ -1460,16 +1458,16 @@ namespace KHDocManager
                     // Each part is extracted to the temp folder, merged on disk and written back
                     // into the archive under the same folder name.
                     zipFile.ExtractSelectedEntries("document.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                    string text = Path.Combine(sTempFolder, "word", "document.xml");
-                    if (NetworkSecurity.FileExists(text))
+                    string sDocumentFile = Path.Combine(sTempFolder, "word", "document.xml");
+                    if (NetworkSecurity.FileExists(sDocumentFile))
                     {
-                        result = MergeXMLRuns(text, sTempFolder, "", "", "docx");
+                        result = MergeXMLRuns(sDocumentFile, sTempFolder, "", "", "docx");
                         zipFile.UpdateFile(Path.Combine(sTempFolder, "word", "document.xml"), "word");
                     }
                 }
-                catch (Exception ex3)
+                catch (Exception ex)
                 {
-                    result = ex3;
+                    result = ex;
                 }
             }
             if (result == null)
@@ -1478,50 +1476,50 @@ namespace KHDocManager
                 {
                     // Headers are numbered from 1. The loop stops at the first missing number, so
                     // header1, header2 and header4 would leave header4 unmerged.
-                    int num = 1;
+                    int nHeader = 1;
                     while (true)
                     {
-                        string text2 = "header" + num.ToString() + ".xml";
-                        zipFile.ExtractSelectedEntries(text2, "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                        string text3 = Path.Combine(sTempFolder, "word", text2);
-                        if (!NetworkSecurity.FileExists(text3))
+                        string sHeaderName = "header" + nHeader.ToString() + ".xml";
+                        zipFile.ExtractSelectedEntries(sHeaderName, "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
+                        string sHeaderFile = Path.Combine(sTempFolder, "word", sHeaderName);
+                        if (!NetworkSecurity.FileExists(sHeaderFile))
                         {
                             break;
                         }
                         // A null result keeps the loop going. Any exception stops it and skips all
                         // later parts.
-                        result = MergeXMLRuns(text3, sTempFolder, "", "", "docx");
-                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word", text2), "word");
-                        num++;
+                        result = MergeXMLRuns(sHeaderFile, sTempFolder, "", "", "docx");
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word", sHeaderName), "word");
+                        nHeader++;
                     }
                 }
-                catch (Exception ex5)
+                catch (Exception ex)
                 {
-                    result = ex5;
+                    result = ex;
                 }
             }
             if (result == null)
             {
                 try
                 {
-                    int num2 = 1;
+                    int nFooter = 1;
                     while (true)
                     {
-                        string text4 = "footer" + num2.ToString() + ".xml";
-                        zipFile.ExtractSelectedEntries(text4, "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                        string text5 = Path.Combine(sTempFolder, "word", text4);
-                        if (!NetworkSecurity.FileExists(text5))
+                        string sFooterName = "footer" + nFooter.ToString() + ".xml";
+                        zipFile.ExtractSelectedEntries(sFooterName, "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
+                        string sFooterFile = Path.Combine(sTempFolder, "word", sFooterName);
+                        if (!NetworkSecurity.FileExists(sFooterFile))
                         {
                             break;
                         }
-                        result = MergeXMLRuns(text5, sTempFolder, "", "", "docx");
-                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word", text4), "word");
-                        num2++;
+                        result = MergeXMLRuns(sFooterFile, sTempFolder, "", "", "docx");
+                        zipFile.UpdateFile(Path.Combine(sTempFolder, "word", sFooterName), "word");
+                        nFooter++;
                     }
                 }
-                catch (Exception ex7)
+                catch (Exception ex)
                 {
-                    result = ex7;
+                    result = ex;
                 }
             }
             if (result == null)
@@ -1529,16 +1527,16 @@ namespace KHDocManager
                 try
                 {
                     zipFile.ExtractSelectedEntries("footnotes.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                    string text6 = Path.Combine(sTempFolder, "word", "footnotes.xml");
-                    if (NetworkSecurity.FileExists(text6))
+                    string sFootnotesFile = Path.Combine(sTempFolder, "word", "footnotes.xml");
+                    if (NetworkSecurity.FileExists(sFootnotesFile))
                     {
-                        result = MergeXMLRuns(text6, sTempFolder, "", "", "docx");
+                        result = MergeXMLRuns(sFootnotesFile, sTempFolder, "", "", "docx");
                         zipFile.UpdateFile(Path.Combine(sTempFolder, "word", "footnotes.xml"), "word");
                     }
                 }
-                catch (Exception ex9)
+                catch (Exception ex)
                 {
-                    result = ex9;
+                    result = ex;
                 }
             }
             if (result == null)
@@ -1546,16 +1544,16 @@ namespace KHDocManager
                 try
                 {
                     zipFile.ExtractSelectedEntries("endnotes.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                    string text7 = Path.Combine(sTempFolder, "word", "endnotes.xml");
-                    if (NetworkSecurity.FileExists(text7))
+                    string sEndnotesFile = Path.Combine(sTempFolder, "word", "endnotes.xml");
+                    if (NetworkSecurity.FileExists(sEndnotesFile))
                     {
-                        result = MergeXMLRuns(text7, sTempFolder, "", "", "docx");
+                        result = MergeXMLRuns(sEndnotesFile, sTempFolder, "", "", "docx");
                         zipFile.UpdateFile(Path.Combine(sTempFolder, "word", "endnotes.xml"), "word");
                     }
                 }
-                catch (Exception ex11)
+                catch (Exception ex)
                 {
-                    result = ex11;
+                    result = ex;
                 }
             }
             if (result == null)
@@ -1563,16 +1561,16 @@ namespace KHDocManager
                 try
                 {
                     zipFile.ExtractSelectedEntries("comments.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                    string text8 = Path.Combine(sTempFolder, "word", "comments.xml");
-                    if (NetworkSecurity.FileExists(text8))
+                    string sCommentsFile = Path.Combine(sTempFolder, "word", "comments.xml");
+                    if (NetworkSecurity.FileExists(sCommentsFile))
                     {
-                        result = MergeXMLRuns(text8, sTempFolder, "", "", "docx");
+                        result = MergeXMLRuns(sCommentsFile, sTempFolder, "", "", "docx");
                         zipFile.UpdateFile(Path.Combine(sTempFolder, "word", "comments.xml"), "word");
                     }
                 }
-                catch (Exception ex13)
+                catch (Exception ex)
                 {
-                    result = ex13;
+                    result = ex;
                 }
             }
             if (result == null)
@@ -1580,16 +1578,16 @@ namespace KHDocManager
                 try
                 {
                     zipFile.ExtractSelectedEntries("commentsExtended.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                    string text9 = Path.Combine(sTempFolder, "word", "commentsExtended.xml");
-                    if (NetworkSecurity.FileExists(text9))
+                    string sCommentsExtendedFile = Path.Combine(sTempFolder, "word", "commentsExtended.xml");
+                    if (NetworkSecurity.FileExists(sCommentsExtendedFile))
                     {
-                        result = MergeXMLRuns(text9, sTempFolder, "", "", "docx");
+                        result = MergeXMLRuns(sCommentsExtendedFile, sTempFolder, "", "", "docx");
                         zipFile.UpdateFile(Path.Combine(sTempFolder, "word", "commentsExtended.xml"), "word");
                     }
                 }
-                catch (Exception ex15)
+                catch (Exception ex)
                 {
-                    result = ex15;
+                    result = ex;
                 }
             }
             if (result == null)
@@ -1598,9 +1596,9 @@ namespace KHDocManager
                 {
                     zipFile.Save();
                 }
-                catch (Exception ex17)
+                catch (Exception ex)
                 {
-                    result = ex17;
+                    result = ex;
                 }
             }
             // The archive is disposed only on success here. On failure it is disposed below and
@@ -1615,9 +1613,9 @@ namespace KHDocManager
                         zipFile = null;
                     }
                 }
-                catch (Exception ex19)
+                catch (Exception ex)
                 {
-                    result = ex19;
+                    result = ex;
                 }
             }
             try
@@ -1655,16 +1653,16 @@ namespace KHDocManager
                 try
                 {
                     zipFile.ExtractSelectedEntries("sharedStrings.xml", "xl", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                    string text = Path.Combine(sTempFolder, "xl", "sharedStrings.xml");
-                    if (NetworkSecurity.FileExists(text))
+                    string sSharedStringsFile = Path.Combine(sTempFolder, "xl", "sharedStrings.xml");
+                    if (NetworkSecurity.FileExists(sSharedStringsFile))
                     {
-                        result = MergeXMLRuns(text, sTempFolder, "", "", "xlsx");
+                        result = MergeXMLRuns(sSharedStringsFile, sTempFolder, "", "", "xlsx");
                         zipFile.UpdateFile(Path.Combine(sTempFolder, "xl", "sharedStrings.xml"), "xl");
                     }
                 }
-                catch (Exception ex3)
+                catch (Exception ex)
                 {
-                    result = ex3;
+                    result = ex;
                 }
             }
             if (result == null)
@@ -1673,9 +1671,9 @@ namespace KHDocManager
                 {
                     zipFile.Save();
                 }
-                catch (Exception ex5)
+                catch (Exception ex)
                 {
-                    result = ex5;
+                    result = ex;
                 }
             }
             if (result == null)
@@ -1688,9 +1686,9 @@ namespace KHDocManager
                         zipFile = null;
                     }
                 }
-                catch (Exception ex9)
+                catch (Exception ex)
                 {
-                    result = ex9;
+                    result = ex;
                 }
             }
             try
@@ -1724,151 +1722,150 @@ namespace KHDocManager
             {
                 xmlNamespaceManager.AddNamespace("s", "http://schemas.openxmlformats.org/spreadsheetml/2006/main");
             }
-            string[] array;
-            string[] array2;
+            string[] aOpenTokens;
+            string[] aCloseTokens;
             // Without a start token only the [ ] and { } pairs are searched. Every call in this
             // class passes an empty token.
             if (string.IsNullOrEmpty(sStartToken))
             {
-                array = new string[2] { "[", "{" };
-                array2 = new string[2] { "]", "}" };
+                aOpenTokens = new string[2] { "[", "{" };
+                aCloseTokens = new string[2] { "]", "}" };
             }
             else
             {
-                array = new string[3] { "[", "{", sStartToken };
-                array2 = new string[3] { "]", "}", sEndToken };
+                aOpenTokens = new string[3] { "[", "{", sStartToken };
+                aCloseTokens = new string[3] { "]", "}", sEndToken };
             }
             // One pass is made per token pair. A paragraph can therefore be merged several times,
             // and later passes see the runs merged by earlier ones.
-            int num = Enumerable.Count(array);
-            for (int i = 0; i < num; i++)
+            int nTokenPairs = Enumerable.Count(aOpenTokens);
+            for (int i = 0; i < nTokenPairs; i++)
             {
                 if (Operators.CompareString(sTypeOfDoc, "docx", TextCompare: false) == 0)
                 {
-                    string text = array[i];
-                    string text2 = array2[i];
-                    List<XmlElement> list = new List<XmlElement>();
+                    string sOpenToken = aOpenTokens[i];
+                    string sCloseToken = aCloseTokens[i];
+                    List<XmlElement> oParagraphs = new List<XmlElement>();
                     // Collects only paragraphs with a w:t that contains an opening or closing
                     // token. Each paragraph is collected once, and w:t elements that are not
                     // directly inside w:r inside w:p are skipped.
-                    foreach (XmlElement xmlElement in xmlDocument.SelectNodes(".//w:t[contains(text(), \"" + Strings.Replace(text, "\"", "\"\"") + "\") or contains(text(), \"" + Strings.Replace(text2, "\"", "\"\"") + "\")]", xmlNamespaceManager))
+                    foreach (XmlElement oTextElement in xmlDocument.SelectNodes(".//w:t[contains(text(), \"" + Strings.Replace(sOpenToken, "\"", "\"\"") + "\") or contains(text(), \"" + Strings.Replace(sCloseToken, "\"", "\"\"") + "\")]", xmlNamespaceManager))
                     {
-                        XmlElement xmlElement3 = null;
-                        if (xmlElement.ParentNode != null)
+                        XmlElement oParagraph = null;
+                        if (oTextElement.ParentNode != null)
                         {
-                            xmlElement3 = xmlElement.ParentNode as XmlElement;
+                            oParagraph = oTextElement.ParentNode as XmlElement;
                         }
-                        if (xmlElement3 != null && Operators.CompareString(xmlElement3.Name, "w:r", TextCompare: false) == 0)
+                        if (oParagraph != null && Operators.CompareString(oParagraph.Name, "w:r", TextCompare: false) == 0)
                         {
-                            xmlElement3 = ((xmlElement3.ParentNode == null) ? null : (xmlElement3.ParentNode as XmlElement));
+                            oParagraph = ((oParagraph.ParentNode == null) ? null : (oParagraph.ParentNode as XmlElement));
                         }
-                        if (xmlElement3 != null && Operators.CompareString(xmlElement3.Name, "w:p", TextCompare: false) != 0)
+                        if (oParagraph != null && Operators.CompareString(oParagraph.Name, "w:p", TextCompare: false) != 0)
                         {
-                            xmlElement3 = null;
+                            oParagraph = null;
                         }
-                        if (xmlElement3 != null && !list.Contains(xmlElement3))
+                        if (oParagraph != null && !oParagraphs.Contains(oParagraph))
                         {
-                            list.Add(xmlElement3);
+                            oParagraphs.Add(oParagraph);
                         }
                     }
-                    for (int num2 = 0; num2 < list.Count; num2++)
+                    for (int nParagraph = 0; nParagraph < oParagraphs.Count; nParagraph++)
                     {
-                        XmlElement xmlElement4 = list[num2];
-                        string text3 = string.Empty;
-                        int num5 = xmlElement4.SelectNodes("w:r", xmlNamespaceManager).Count;
-                        int num6 = 0;
-                        XmlText xmlText = null;
+                        XmlElement oParagraph = oParagraphs[nParagraph];
+                        string sGroupProperties = string.Empty;
+                        int nRunCount = oParagraph.SelectNodes("w:r", xmlNamespaceManager).Count;
+                        int nRun = 0;
+                        XmlText oGroupText = null;
                         // Walks the runs of one paragraph and merges each run into the run before
                         // it when the two have the same properties. Properties are compared as the
                         // run's XML with w:t removed and lastRenderedPageBreak ignored. Runs are
                         // looked up again by index on every pass because removing a run shifts the
                         // positions of the runs after it.
-                        while (num6 < num5)
+                        while (nRun < nRunCount)
                         {
-                            XmlElement xmlElement6 = (XmlElement)xmlElement4.SelectNodes("w:r", xmlNamespaceManager).Item(num6);
+                            XmlElement oRun = (XmlElement)oParagraph.SelectNodes("w:r", xmlNamespaceManager).Item(nRun);
                             // The comparison works on a clone so that removing w:t does not change
                             // the real document.
-                            XmlElement xmlElement7 = (XmlElement)xmlElement6.Clone();
-                            XmlElement xmlElement8 = null;
+                            XmlElement oRunClone = (XmlElement)oRun.Clone();
+                            XmlElement oCloneTextElement = null;
                             try
                             {
-                                xmlElement8 = (XmlElement)xmlElement7.SelectSingleNode("w:t", xmlNamespaceManager);
+                                oCloneTextElement = (XmlElement)oRunClone.SelectSingleNode("w:t", xmlNamespaceManager);
                             }
                             catch (Exception)
                             {
                             }
-                            if (xmlElement8 == null)
+                            if (oCloneTextElement == null)
                             {
                                 // A run without w:t, such as a tab or a field character, ends the
                                 // current group, so text is never merged across it.
-                                text3 = string.Empty;
-                                num6++;
+                                sGroupProperties = string.Empty;
+                                nRun++;
                                 continue;
                             }
-                            xmlElement7.RemoveChild(xmlElement7.SelectSingleNode("w:t", xmlNamespaceManager));
-                            string text4 = xmlElement7.OuterXml;
-                            text4 = text4.Replace("<w:lastRenderedPageBreak />", "");
+                            oRunClone.RemoveChild(oRunClone.SelectSingleNode("w:t", xmlNamespaceManager));
+                            string sRunProperties = oRunClone.OuterXml;
+                            sRunProperties = sRunProperties.Replace("<w:lastRenderedPageBreak />", "");
                             // A change in properties starts a new group. The first run of that
                             // group keeps the text node that later runs are appended to.
-                            if (Operators.CompareString(text4, text3, TextCompare: false) != 0)
+                            if (Operators.CompareString(sRunProperties, sGroupProperties, TextCompare: false) != 0)
                             {
-                                text3 = text4;
-                                XmlElement xmlElement5 = xmlElement6;
-                                XmlElement xmlElement9 = null;
+                                sGroupProperties = sRunProperties;
+                                XmlElement oRunTextElement = null;
                                 try
                                 {
-                                    xmlElement9 = (XmlElement)xmlElement5.SelectSingleNode("w:t", xmlNamespaceManager);
+                                    oRunTextElement = (XmlElement)oRun.SelectSingleNode("w:t", xmlNamespaceManager);
                                 }
                                 catch (Exception)
                                 {
                                 }
-                                xmlText = null;
-                                if (xmlElement9 != null)
+                                oGroupText = null;
+                                if (oRunTextElement != null)
                                 {
-                                    xmlText = xmlElement9.ChildNodes.Item(0) as XmlText;
+                                    oGroupText = oRunTextElement.ChildNodes.Item(0) as XmlText;
                                 }
-                                num6++;
+                                nRun++;
                                 continue;
                             }
-                            if (xmlText != null)
+                            if (oGroupText != null)
                             {
-                                XmlElement xmlElement10 = null;
+                                XmlElement oRunTextElement = null;
                                 try
                                 {
-                                    xmlElement10 = (XmlElement)xmlElement6.SelectSingleNode("w:t", xmlNamespaceManager);
+                                    oRunTextElement = (XmlElement)oRun.SelectSingleNode("w:t", xmlNamespaceManager);
                                 }
                                 catch (Exception)
                                 {
                                 }
-                                XmlText xmlText2 = null;
-                                if (xmlElement10 != null)
+                                XmlText oRunText = null;
+                                if (oRunTextElement != null)
                                 {
                                     try
                                     {
-                                        xmlText2 = xmlElement10.ChildNodes.Item(0) as XmlText;
+                                        oRunText = oRunTextElement.ChildNodes.Item(0) as XmlText;
                                     }
                                     catch (Exception)
                                     {
                                     }
                                 }
-                                if (xmlText2 != null)
+                                if (oRunText != null)
                                 {
                                     // The following text is appended to the first run of the
-                                    // group, and the absorbed run is removed. num6 is left as it
-                                    // is because the next run has moved into this index. num5 is
-                                    // reduced to keep the loop bound correct.
-                                    xmlText.InnerText += xmlText2.InnerText;
-                                    xmlElement4.RemoveChild(xmlElement6);
-                                    num5--;
+                                    // group, and the absorbed run is removed. nRun is left as it
+                                    // is because the next run has moved into this index.
+                                    // nRunCount is reduced to keep the loop bound correct.
+                                    oGroupText.InnerText += oRunText.InnerText;
+                                    oParagraph.RemoveChild(oRun);
+                                    nRunCount--;
                                 }
                                 else
                                 {
-                                    num6++;
+                                    nRun++;
                                 }
                             }
                             else
                             {
-                                num6++;
+                                nRun++;
                             }
                         }
                     }
@@ -1877,99 +1874,99 @@ namespace KHDocManager
                 {
                     // For XLSX, each shared string item with rich-text runs is merged from the run
                     // holding the start token up to the run holding the end token.
-                    foreach (XmlElement xmlElement13 in xmlDocument.SelectNodes("*/s:si", xmlNamespaceManager))
+                    foreach (XmlElement oStringItem in xmlDocument.SelectNodes("*/s:si", xmlNamespaceManager))
                     {
-                        bool flag = false;
-                        string text6 = array[i];
-                        string text7 = array2[i];
-                        if (xmlElement13.SelectNodes("*/s:t[contains(text(), \"" + Strings.Replace(text6, "\"", "\"\"") + "\")]", xmlNamespaceManager).Count > 0)
+                        bool bMergeToEnd = false;
+                        string sOpenToken = aOpenTokens[i];
+                        string sCloseToken = aCloseTokens[i];
+                        if (oStringItem.SelectNodes("*/s:t[contains(text(), \"" + Strings.Replace(sOpenToken, "\"", "\"\"") + "\")]", xmlNamespaceManager).Count > 0)
                         {
-                            int num7 = xmlElement13.SelectNodes("s:r", xmlNamespaceManager).Count;
-                            XmlElement xmlElement11 = null;
-                            XmlText xmlText5 = null;
-                            int num8;
-                            // If no run contains the start token, num8 ends equal to num7, and the
-                            // Item lookup below returns null.
-                            for (num8 = 0; num8 < num7; num8++)
+                            int nRunCount = oStringItem.SelectNodes("s:r", xmlNamespaceManager).Count;
+                            XmlElement oStartRun = null;
+                            XmlText oRunText = null;
+                            int nStartRun;
+                            // If no run contains the start token, nStartRun ends equal to
+                            // nRunCount, and the Item lookup below returns null.
+                            for (nStartRun = 0; nStartRun < nRunCount; nStartRun++)
                             {
-                                xmlElement11 = (XmlElement)xmlElement13.SelectNodes("s:r", xmlNamespaceManager).Item(num8);
-                                xmlText5 = xmlElement11.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
-                                if (xmlText5 != null && xmlText5.InnerText.IndexOf(text6) > -1)
+                                oStartRun = (XmlElement)oStringItem.SelectNodes("s:r", xmlNamespaceManager).Item(nStartRun);
+                                oRunText = oStartRun.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
+                                if (oRunText != null && oRunText.InnerText.IndexOf(sOpenToken) > -1)
                                 {
                                     break;
                                 }
                             }
-                            if (num7 > 0)
+                            if (nRunCount > 0)
                             {
-                                xmlElement11 = (XmlElement)xmlElement13.SelectNodes("s:r", xmlNamespaceManager).Item(num8);
-                                xmlText5 = xmlElement11.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
-                                int num10 = xmlText5.InnerText.IndexOf(text6);
-                                // A second start token in the same run sets flag. From then on
-                                // every following run up to the last one is merged into the
-                                // starting run.
-                                if (xmlText5.InnerText.IndexOf(text6, num10 + 1) > -1)
+                                oStartRun = (XmlElement)oStringItem.SelectNodes("s:r", xmlNamespaceManager).Item(nStartRun);
+                                oRunText = oStartRun.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
+                                int nStartTokenPos = oRunText.InnerText.IndexOf(sOpenToken);
+                                // A second start token in the same run sets bMergeToEnd. From
+                                // then on every following run up to the last one is merged into
+                                // the starting run.
+                                if (oRunText.InnerText.IndexOf(sOpenToken, nStartTokenPos + 1) > -1)
                                 {
-                                    flag = true;
+                                    bMergeToEnd = true;
                                 }
                             }
-                            while (num8 < num7)
+                            while (nStartRun < nRunCount)
                             {
-                                xmlElement11 = (XmlElement)xmlElement13.SelectNodes("s:r", xmlNamespaceManager).Item(num8);
-                                xmlText5 = xmlElement11.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
-                                if (xmlText5 != null && xmlText5.InnerText.IndexOf(text7) < 0)
+                                oStartRun = (XmlElement)oStringItem.SelectNodes("s:r", xmlNamespaceManager).Item(nStartRun);
+                                oRunText = oStartRun.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
+                                if (oRunText != null && oRunText.InnerText.IndexOf(sCloseToken) < 0)
                                 {
-                                    string text8 = string.Empty;
-                                    int num9 = num8;
-                                    while (num9 < num7)
+                                    string sMergedText = string.Empty;
+                                    int nRun = nStartRun;
+                                    while (nRun < nRunCount)
                                     {
-                                        XmlElement xmlElement12 = (XmlElement)xmlElement13.SelectNodes("s:r", xmlNamespaceManager).Item(num9);
-                                        xmlText5 = xmlElement12.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
-                                        text8 += xmlText5.InnerText;
-                                        if (flag)
+                                        XmlElement oRun = (XmlElement)oStringItem.SelectNodes("s:r", xmlNamespaceManager).Item(nRun);
+                                        oRunText = oRun.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
+                                        sMergedText += oRunText.InnerText;
+                                        if (bMergeToEnd)
                                         {
-                                            if (num9 == num7 - 1)
+                                            if (nRun == nRunCount - 1)
                                             {
-                                                xmlText5 = xmlElement11.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
-                                                xmlText5.InnerText = text8;
+                                                oRunText = oStartRun.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
+                                                oRunText.InnerText = sMergedText;
                                                 // The runs after the starting run are removed from
                                                 // the end backwards, so the indices still to be
                                                 // removed do not shift.
-                                                while (num9 > num8)
+                                                while (nRun > nStartRun)
                                                 {
-                                                    xmlElement12 = (XmlElement)xmlElement13.SelectNodes("s:r", xmlNamespaceManager).Item(num9);
-                                                    xmlElement12.ParentNode.RemoveChild(xmlElement12);
-                                                    num9--;
-                                                    num7--;
+                                                    oRun = (XmlElement)oStringItem.SelectNodes("s:r", xmlNamespaceManager).Item(nRun);
+                                                    oRun.ParentNode.RemoveChild(oRun);
+                                                    nRun--;
+                                                    nRunCount--;
                                                 }
                                                 break;
                                             }
-                                            num9++;
+                                            nRun++;
                                         }
-                                        else if (text8.IndexOf(text7) < 0)
+                                        else if (sMergedText.IndexOf(sCloseToken) < 0)
                                         {
-                                            num9++;
+                                            nRun++;
                                         }
-                                        else if (xmlText5.InnerText.IndexOf(text6) > -1)
+                                        else if (oRunText.InnerText.IndexOf(sOpenToken) > -1)
                                         {
-                                            flag = true;
-                                            num9++;
+                                            bMergeToEnd = true;
+                                            nRun++;
                                         }
                                         else
                                         {
-                                            xmlText5 = xmlElement11.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
-                                            xmlText5.InnerText = text8;
-                                            while (num9 > num8)
+                                            oRunText = oStartRun.SelectSingleNode("s:t", xmlNamespaceManager).ChildNodes.Item(0) as XmlText;
+                                            oRunText.InnerText = sMergedText;
+                                            while (nRun > nStartRun)
                                             {
-                                                xmlElement12 = (XmlElement)xmlElement13.SelectNodes("s:r", xmlNamespaceManager).Item(num9);
-                                                xmlElement12.ParentNode.RemoveChild(xmlElement12);
-                                                num9--;
-                                                num7--;
+                                                oRun = (XmlElement)oStringItem.SelectNodes("s:r", xmlNamespaceManager).Item(nRun);
+                                                oRun.ParentNode.RemoveChild(oRun);
+                                                nRun--;
+                                                nRunCount--;
                                             }
                                             break;
                                         }
                                     }
                                 }
-                                num8++;
+                                nStartRun++;
                             }
                         }
                     }
@@ -1988,11 +1985,11 @@ namespace KHDocManager
         private static DocManagerResult CreateTempPath()
         {
             DocManagerResult docManagerResult = new DocManagerResult();
-            string path = string.Empty;
+            string sTempPath = string.Empty;
             docManagerResult.CurrentAction = "Check Temporary Path Location";
             try
             {
-                path = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData);
+                sTempPath = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData);
             }
             catch (Exception ex)
             {
@@ -2003,91 +2000,91 @@ namespace KHDocManager
             docManagerResult.CurrentAction = "Check Temporary Path Location - Create app data path if it doesn't exist";
             try
             {
-                path = Path.Combine(path, "KHDocManager");
-                if (!NetworkSecurity.DirectoryExists(path))
+                sTempPath = Path.Combine(sTempPath, "KHDocManager");
+                if (!NetworkSecurity.DirectoryExists(sTempPath))
                 {
-                    NetworkSecurity.DirectoryCreate(path);
+                    NetworkSecurity.DirectoryCreate(sTempPath);
                 }
             }
-            catch (Exception ex4)
+            catch (Exception ex)
             {
                 docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                docManagerResult.DocManagerException = ex4;
+                docManagerResult.DocManagerException = ex;
                 return docManagerResult;
             }
             docManagerResult.CurrentAction = "Check Temporary Path Location - Create temp path if it doesn't exist";
             try
             {
-                path = Path.Combine(path, "Temp");
-                if (!NetworkSecurity.DirectoryExists(path))
+                sTempPath = Path.Combine(sTempPath, "Temp");
+                if (!NetworkSecurity.DirectoryExists(sTempPath))
                 {
-                    NetworkSecurity.DirectoryCreate(path);
+                    NetworkSecurity.DirectoryCreate(sTempPath);
                 }
             }
-            catch (Exception ex7)
+            catch (Exception ex)
             {
                 docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                docManagerResult.DocManagerException = ex7;
+                docManagerResult.DocManagerException = ex;
                 return docManagerResult;
             }
             try
             {
-                string path2 = string.Empty;
-                path2 = DateTime.Now.ToString("yyyyMMdd");
-                IEnumerable<string> source = NetworkSecurity.DirectoryEnumerateDirectories(path);
-                List<string> list = new List<string>();
-                int num2 = Enumerable.Count(source) - 1;
-                for (int i = 0; i <= num2; i++)
+                string sDayFolder = string.Empty;
+                sDayFolder = DateTime.Now.ToString("yyyyMMdd");
+                IEnumerable<string> oFoundFolders = NetworkSecurity.DirectoryEnumerateDirectories(sTempPath);
+                List<string> oDayFolders = new List<string>();
+                int nLastFound = Enumerable.Count(oFoundFolders) - 1;
+                for (int i = 0; i <= nLastFound; i++)
                 {
-                    list.Add(source.ElementAtOrDefault(i));
+                    oDayFolders.Add(oFoundFolders.ElementAtOrDefault(i));
                 }
-                int num4 = list.Count - 1;
-                for (int j = 0; j <= num4; j++)
+                int nLastDayFolder = oDayFolders.Count - 1;
+                for (int j = 0; j <= nLastDayFolder; j++)
                 {
                     try
                     {
                         // Folders are compared by exact full path, and any day folder that fails
                         // to delete is left for a later call.
-                        if (Operators.CompareString(list[j], Path.Combine(path, path2), TextCompare: false) != 0)
+                        if (Operators.CompareString(oDayFolders[j], Path.Combine(sTempPath, sDayFolder), TextCompare: false) != 0)
                         {
-                            NetworkSecurity.DirectoryDelete(list[j], true);
+                            NetworkSecurity.DirectoryDelete(oDayFolders[j], true);
                         }
                     }
                     catch (Exception)
                     {
                     }
                 }
-                path = Path.Combine(path, path2);
-                if (!NetworkSecurity.DirectoryExists(path))
+                sTempPath = Path.Combine(sTempPath, sDayFolder);
+                if (!NetworkSecurity.DirectoryExists(sTempPath))
                 {
-                    NetworkSecurity.DirectoryCreate(path);
+                    NetworkSecurity.DirectoryCreate(sTempPath);
                 }
             }
-            catch (Exception ex13)
+            catch (Exception ex)
             {
                 docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                docManagerResult.DocManagerException = ex13;
+                docManagerResult.DocManagerException = ex;
                 return docManagerResult;
             }
             try
             {
-                string path3 = string.Empty;
+                string sTimeFolder = string.Empty;
                 // Two calls within the same second share this folder. The folder is deleted in
                 // full at the end of each conversion.
-                path3 = DateTime.Now.ToString("HHmmss");
-                path = Path.Combine(path, path3);
-                if (!NetworkSecurity.DirectoryExists(path))
+                sTimeFolder = DateTime.Now.ToString("HHmmss");
+                sTempPath = Path.Combine(sTempPath, sTimeFolder);
+                if (!NetworkSecurity.DirectoryExists(sTempPath))
                 {
-                    NetworkSecurity.DirectoryCreate(path);
+                    NetworkSecurity.DirectoryCreate(sTempPath);
                 }
             }
-            catch (Exception ex16)
+            catch (Exception ex)
             {
                 docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError;
-                docManagerResult.DocManagerException = ex16;
+                docManagerResult.DocManagerException = ex;
                 return docManagerResult;
             }
-            docManagerResult.Output = path;
+            docManagerResult.Output = sTempPath;
             return docManagerResult;
         }
 
@@ -2136,11 +2133,11 @@ namespace KHDocManager
             {
                 zipFile = new ZipFile(sPath);
                 zipFile.ExtractSelectedEntries("evlavel.xml", "", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                string text = Path.Combine(sTempFolder, "evlavel.xml");
-                if (NetworkSecurity.FileExists(text))
+                string sEvlavelXmlFile = Path.Combine(sTempFolder, "evlavel.xml");
+                if (NetworkSecurity.FileExists(sEvlavelXmlFile))
                 {
                     result = new XmlDocument();
-                    result.Load(text);
+                    result.Load(sEvlavelXmlFile);
                 }
             }
             catch (Exception)
@@ -2172,16 +2169,16 @@ namespace KHDocManager
             {
                 zipFile = new ZipFile(sPath);
                 zipFile.ExtractSelectedEntries("evlavel.xml", "", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                string text = Path.Combine(sTempFolder, "evlavel.xml");
-                bool flag = false;
-                if (NetworkSecurity.FileExists(text))
+                string sEvlavelXmlFile = Path.Combine(sTempFolder, "evlavel.xml");
+                bool bEvlavelXmlExists = false;
+                if (NetworkSecurity.FileExists(sEvlavelXmlFile))
                 {
-                    flag = true;
+                    bEvlavelXmlExists = true;
                 }
                 XmlDocument xmlDocument = null;
                 XmlNamespaceManager xmlNamespaceManager;
                 XmlAttribute xmlAttribute;
-                if (!flag)
+                if (!bEvlavelXmlExists)
                 {
                     // The relationship is added only when evlavel.xml is new to the package and
                     // .rels has no entry targeting it.
@@ -2190,77 +2187,77 @@ namespace KHDocManager
                     xmlDocument.Load(Path.Combine(sTempFolder, "_rels", ".rels"));
                     xmlNamespaceManager = new XmlNamespaceManager(xmlDocument.NameTable);
                     xmlNamespaceManager.AddNamespace("w", "http://schemas.openxmlformats.org/package/2006/relationships");
-                    XmlElement xmlElement2 = (XmlElement)xmlDocument.SelectSingleNode("w:Relationships/w:Relationship[@Target=\"evlavel.xml\"]", xmlNamespaceManager);
-                    if (xmlElement2 == null)
+                    XmlElement oRelationship = (XmlElement)xmlDocument.SelectSingleNode("w:Relationships/w:Relationship[@Target=\"evlavel.xml\"]", xmlNamespaceManager);
+                    if (oRelationship == null)
                     {
-                        int num = 0;
-                        foreach (XmlElement xmlElement in xmlDocument.SelectNodes("w:Relationships/w:Relationship", xmlNamespaceManager))
+                        int nMaxRId = 0;
+                        foreach (XmlElement oExistingRelationship in xmlDocument.SelectNodes("w:Relationships/w:Relationship", xmlNamespaceManager))
                         {
-                            xmlAttribute = (XmlAttribute)xmlElement.Attributes.GetNamedItem("Id");
+                            xmlAttribute = (XmlAttribute)oExistingRelationship.Attributes.GetNamedItem("Id");
                             // The new Id is one more than the highest numeric rId. With rId1, rId3
                             // and rIdX present, rIdX is ignored and the new Id is rId4. With no
                             // numeric ids, it is rId1.
                             if (!string.IsNullOrEmpty(xmlAttribute.Value) && xmlAttribute.Value.IndexOf("rId") == 0)
                             {
-                                string text2 = xmlAttribute.Value.Substring(3);
-                                int num2 = 0;
+                                string sRIdNumber = xmlAttribute.Value.Substring(3);
+                                int nRId = 0;
                                 try
                                 {
-                                    num2 = Conversions.ToInteger(text2);
+                                    nRId = Conversions.ToInteger(sRIdNumber);
                                 }
                                 catch (Exception)
                                 {
                                 }
-                                if (num2 != 0 && num2 > num)
+                                if (nRId != 0 && nRId > nMaxRId)
                                 {
-                                    num = num2;
+                                    nMaxRId = nRId;
                                 }
                             }
                         }
-                        xmlElement2 = xmlDocument.CreateElement("Relationship", "http://schemas.openxmlformats.org/package/2006/relationships");
-                        xmlDocument.SelectSingleNode("w:Relationships", xmlNamespaceManager).AppendChild(xmlElement2);
+                        oRelationship = xmlDocument.CreateElement("Relationship", "http://schemas.openxmlformats.org/package/2006/relationships");
+                        xmlDocument.SelectSingleNode("w:Relationships", xmlNamespaceManager).AppendChild(oRelationship);
                         xmlAttribute = xmlDocument.CreateAttribute("Id");
-                        xmlAttribute.Value = "rId" + (num + 1).ToString();
-                        xmlElement2.Attributes.SetNamedItem(xmlAttribute);
+                        xmlAttribute.Value = "rId" + (nMaxRId + 1).ToString();
+                        oRelationship.Attributes.SetNamedItem(xmlAttribute);
                         xmlAttribute = xmlDocument.CreateAttribute("Type");
                         xmlAttribute.Value = "http://schemas.openxmlformats.org/officeDocument/2006/relationships/xml";
-                        xmlElement2.Attributes.SetNamedItem(xmlAttribute);
+                        oRelationship.Attributes.SetNamedItem(xmlAttribute);
                         xmlAttribute = xmlDocument.CreateAttribute("Target");
                         xmlAttribute.Value = "evlavel.xml";
-                        xmlElement2.Attributes.SetNamedItem(xmlAttribute);
+                        oRelationship.Attributes.SetNamedItem(xmlAttribute);
                         xmlDocument.Save(Path.Combine(sTempFolder, "_rels", ".rels"));
                         zipFile.UpdateFile(Path.Combine(sTempFolder, "_rels", ".rels"), "_rels");
                     }
                 }
                 xmlDocument = new XmlDocument();
-                XmlElement xmlElement3 = xmlDocument.CreateElement("evlavel");
-                xmlDocument.AppendChild(xmlElement3);
+                XmlElement oEvlavelElement = xmlDocument.CreateElement("evlavel");
+                xmlDocument.AppendChild(oEvlavelElement);
                 // The same instant goes into the lastevlavelsave attribute and, after
                 // zipFile.Save, into the file's last write time. The five-second check in the
                 // converters depends on these two values matching.
                 DateTime saveTime = DateTime.Now;
                 xmlAttribute = xmlDocument.CreateAttribute("lastevlavelsave");
                 xmlAttribute.Value = saveTime.ToString("yyyyMMddHHmmssfff");
-                xmlElement3.Attributes.SetNamedItem(xmlAttribute);
-                xmlDocument.Save(text);
-                if (flag)
+                oEvlavelElement.Attributes.SetNamedItem(xmlAttribute);
+                xmlDocument.Save(sEvlavelXmlFile);
+                if (bEvlavelXmlExists)
                 {
                     // An existing evlavel.xml entry is replaced and a missing one is added.
                     // AddFile would fail on an entry that already exists.
-                    zipFile.UpdateFile(text, "");
+                    zipFile.UpdateFile(sEvlavelXmlFile, "");
                 }
                 else
                 {
-                    zipFile.AddFile(text, "");
+                    zipFile.AddFile(sEvlavelXmlFile, "");
                 }
                 zipFile.Save();
                 // This must come after zipFile.Save, because saving the archive rewrites the file
                 // and moves its last write time.
                 NetworkSecurity.FileSetLastWriteTime(sPath, saveTime);
             }
-            catch (Exception ex3)
+            catch (Exception ex)
             {
-                result = ex3;
+                result = ex;
             }
             if (result == null)
             {
@@ -2272,9 +2269,9 @@ namespace KHDocManager
                         zipFile = null;
                     }
                 }
-                catch (Exception ex5)
+                catch (Exception ex)
                 {
-                    result = ex5;
+                    result = ex;
                 }
             }
             try
@@ -2300,120 +2297,120 @@ namespace KHDocManager
         {
             ZipFile zipFile = null;
             Exception docManagerException = null;
-            bool flag = false;
-            string text = Path.GetExtension(sPath);
-            if (string.IsNullOrEmpty(text))
+            bool bCustomPartExists = false;
+            string sFileExtension = Path.GetExtension(sPath);
+            if (string.IsNullOrEmpty(sFileExtension))
             {
-                DocManagerResult result = new DocManagerResult();
-                result.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType;
-                result.DocManagerException = new Exception("We cannot add evlavel properties to this type of document");
-                result.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo;
-                result.DocManagerAdditionalOutput = "Cannot convert document " + sPath + ". It contains no extension so we cannot establish its type";
-                return result;
+                DocManagerResult oErrorResult = new DocManagerResult();
+                oErrorResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType;
+                oErrorResult.DocManagerException = new Exception("We cannot add evlavel properties to this type of document");
+                oErrorResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo;
+                oErrorResult.DocManagerAdditionalOutput = "Cannot convert document " + sPath + ". It contains no extension so we cannot establish its type";
+                return oErrorResult;
             }
             // Path.GetExtension keeps the leading dot, so the dot is stripped before comparing.
-            if (Operators.CompareString(text.Substring(0, 1), ".", TextCompare: false) == 0)
+            if (Operators.CompareString(sFileExtension.Substring(0, 1), ".", TextCompare: false) == 0)
             {
-                text = text.Substring(1);
+                sFileExtension = sFileExtension.Substring(1);
             }
-            text = text.ToUpper();
-            if (Operators.CompareString(text, "DOCX", TextCompare: false) != 0 && Operators.CompareString(text, "XLSX", TextCompare: false) != 0)
+            sFileExtension = sFileExtension.ToUpper();
+            if (Operators.CompareString(sFileExtension, "DOCX", TextCompare: false) != 0 && Operators.CompareString(sFileExtension, "XLSX", TextCompare: false) != 0)
             {
-                DocManagerResult docManagerResult = new DocManagerResult();
-                docManagerResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType;
-                docManagerResult.DocManagerException = new Exception("We cannot add evlavel properties to this type of document");
-                docManagerResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo;
-                docManagerResult.DocManagerAdditionalOutput = "Cannot add evlavel properties to document " + sPath + " of type \"" + text + "\"";
-                return docManagerResult;
+                DocManagerResult oErrorResult = new DocManagerResult();
+                oErrorResult.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType;
+                oErrorResult.DocManagerException = new Exception("We cannot add evlavel properties to this type of document");
+                oErrorResult.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo;
+                oErrorResult.DocManagerAdditionalOutput = "Cannot add evlavel properties to document " + sPath + " of type \"" + sFileExtension + "\"";
+                return oErrorResult;
             }
             // The extension is taken again from the last dot of the path. The earlier checks
             // guarantee a dot is present here.
             if (sPath.LastIndexOf(".") < 0)
             {
-                text = string.Empty;
+                sFileExtension = string.Empty;
             }
             else
             {
-                text = sPath.Substring(sPath.LastIndexOf(".") + 1).ToUpper();
+                sFileExtension = sPath.Substring(sPath.LastIndexOf(".") + 1).ToUpper();
             }
-            DocManagerResult docManagerResult2 = CreateTempPath();
-            if (docManagerResult2.DocManagerException != null)
+            DocManagerResult oTempPathResult = CreateTempPath();
+            if (oTempPathResult.DocManagerException != null)
             {
-                return docManagerResult2;
+                return oTempPathResult;
             }
-            string sTempFolder = docManagerResult2.Output;
-            docManagerResult2 = null;
-            DocManagerResult docManagerResult3 = new DocManagerResult();
+            string sTempFolder = oTempPathResult.Output;
+            oTempPathResult = null;
+            DocManagerResult docManagerResult = new DocManagerResult();
             try
             {
                 zipFile = new ZipFile(sPath);
                 zipFile.ExtractSelectedEntries("custom.xml", "docProps", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                string text2 = Path.Combine(sTempFolder, "docProps", "custom.xml");
-                if (NetworkSecurity.FileExists(text2))
+                string sCustomXmlFile = Path.Combine(sTempFolder, "docProps", "custom.xml");
+                if (NetworkSecurity.FileExists(sCustomXmlFile))
                 {
-                    flag = true;
+                    bCustomPartExists = true;
                 }
                 XmlDocument xmlDocument = null;
                 XmlNamespaceManager xmlNamespaceManager;
                 XmlAttribute xmlAttribute;
-                if (!flag)
+                if (!bCustomPartExists)
                 {
                     zipFile.ExtractSelectedEntries(".rels", "_rels", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
                     xmlDocument = new XmlDocument();
                     xmlDocument.Load(Path.Combine(sTempFolder, "_rels", ".rels"));
                     xmlNamespaceManager = new XmlNamespaceManager(xmlDocument.NameTable);
                     xmlNamespaceManager.AddNamespace("w", "http://schemas.openxmlformats.org/package/2006/relationships");
-                    XmlElement xmlElement = (XmlElement)xmlDocument.SelectSingleNode("w:Relationships/w:Relationship[@Target=\"docProps/custom.xml\"]", xmlNamespaceManager);
-                    if (xmlElement == null)
+                    XmlElement oRelationship = (XmlElement)xmlDocument.SelectSingleNode("w:Relationships/w:Relationship[@Target=\"docProps/custom.xml\"]", xmlNamespaceManager);
+                    if (oRelationship == null)
                     {
-                        int num = 0;
-                        foreach (XmlElement xmlElement1 in xmlDocument.SelectNodes("w:Relationships/w:Relationship", xmlNamespaceManager))
+                        int nMaxRId = 0;
+                        foreach (XmlElement oExistingRelationship in xmlDocument.SelectNodes("w:Relationships/w:Relationship", xmlNamespaceManager))
                         {
-                            xmlAttribute = (XmlAttribute)xmlElement1.Attributes.GetNamedItem("Id");
+                            xmlAttribute = (XmlAttribute)oExistingRelationship.Attributes.GetNamedItem("Id");
                             if (!string.IsNullOrEmpty(xmlAttribute.Value) && xmlAttribute.Value.IndexOf("rId") == 0)
                             {
-                                string text3 = xmlAttribute.Value.Substring(3);
-                                int num2 = 0;
+                                string sRIdNumber = xmlAttribute.Value.Substring(3);
+                                int nRId = 0;
                                 try
                                 {
-                                    num2 = Conversions.ToInteger(text3);
+                                    nRId = Conversions.ToInteger(sRIdNumber);
                                 }
                                 catch (Exception)
                                 {
                                 }
-                                if (num2 != 0 && num2 > num)
+                                if (nRId != 0 && nRId > nMaxRId)
                                 {
-                                    num = num2;
+                                    nMaxRId = nRId;
                                 }
                             }
                         }
-                        xmlElement = xmlDocument.CreateElement("Relationship", "http://schemas.openxmlformats.org/package/2006/relationships");
-                        xmlDocument.SelectSingleNode("w:Relationships", xmlNamespaceManager).AppendChild(xmlElement);
+                        oRelationship = xmlDocument.CreateElement("Relationship", "http://schemas.openxmlformats.org/package/2006/relationships");
+                        xmlDocument.SelectSingleNode("w:Relationships", xmlNamespaceManager).AppendChild(oRelationship);
                         xmlAttribute = xmlDocument.CreateAttribute("Id");
-                        xmlAttribute.Value = "rId" + (num + 1).ToString();
-                        xmlElement.Attributes.SetNamedItem(xmlAttribute);
+                        xmlAttribute.Value = "rId" + (nMaxRId + 1).ToString();
+                        oRelationship.Attributes.SetNamedItem(xmlAttribute);
                         xmlAttribute = xmlDocument.CreateAttribute("Type");
                         xmlAttribute.Value = "http://schemas.openxmlformats.org/officeDocument/2006/relationships/custom-properties";
-                        xmlElement.Attributes.SetNamedItem(xmlAttribute);
+                        oRelationship.Attributes.SetNamedItem(xmlAttribute);
                         xmlAttribute = xmlDocument.CreateAttribute("Target");
                         xmlAttribute.Value = "docProps/custom.xml";
-                        xmlElement.Attributes.SetNamedItem(xmlAttribute);
+                        oRelationship.Attributes.SetNamedItem(xmlAttribute);
                         xmlDocument.Save(Path.Combine(sTempFolder, "_rels", ".rels"));
                         zipFile.UpdateFile(Path.Combine(sTempFolder, "_rels", ".rels"), "_rels");
                         // The new part also needs its content type, or Office ignores it.
                         zipFile["[Content_Types].xml"].Extract(sTempFolder, ExtractExistingFileAction.OverwriteSilently);
                         xmlDocument = new XmlDocument();
                         xmlDocument.Load(Path.Combine(sTempFolder, "[Content_Types].xml"));
-                        xmlElement = xmlDocument.CreateElement("Override", "http://schemas.openxmlformats.org/package/2006/content-types");
-                        xmlElement.SetAttribute("PartName", "/docProps/custom.xml");
-                        xmlElement.SetAttribute("ContentType", "application/vnd.openxmlformats-officedocument.custom-properties+xml");
-                        xmlDocument.DocumentElement.AppendChild(xmlElement);
+                        XmlElement oOverride = xmlDocument.CreateElement("Override", "http://schemas.openxmlformats.org/package/2006/content-types");
+                        oOverride.SetAttribute("PartName", "/docProps/custom.xml");
+                        oOverride.SetAttribute("ContentType", "application/vnd.openxmlformats-officedocument.custom-properties+xml");
+                        xmlDocument.DocumentElement.AppendChild(oOverride);
                         xmlDocument.Save(Path.Combine(sTempFolder, "[Content_Types].xml"));
                         zipFile.UpdateFile(Path.Combine(sTempFolder, "[Content_Types].xml"), "");
                     }
                 }
                 xmlDocument = new XmlDocument();
-                if (!flag)
+                if (!bCustomPartExists)
                 {
                     if (!NetworkSecurity.DirectoryExists(Path.Combine(sTempFolder, "docProps")))
                     {
@@ -2421,145 +2418,145 @@ namespace KHDocManager
                     }
                     // A missing custom.xml is created as an empty Properties element with the two
                     // namespaces used by the lookups below.
-                    NetworkSecurity.FileWriteAllText(text2, "<?xml version=\"1.0\" encoding=\"UTF-8\" standalone=\"yes\"?>\r\n<Properties xmlns=\"http://schemas.openxmlformats.org/officeDocument/2006/custom-properties\" xmlns:vt=\"http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes\"></Properties>");
+                    NetworkSecurity.FileWriteAllText(sCustomXmlFile, "<?xml version=\"1.0\" encoding=\"UTF-8\" standalone=\"yes\"?>\r\n<Properties xmlns=\"http://schemas.openxmlformats.org/officeDocument/2006/custom-properties\" xmlns:vt=\"http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes\"></Properties>");
                 }
-                xmlDocument.Load(text2);
+                xmlDocument.Load(sCustomXmlFile);
                 xmlNamespaceManager = new XmlNamespaceManager(xmlDocument.NameTable);
                 xmlNamespaceManager.AddNamespace("x", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
                 xmlNamespaceManager.AddNamespace("vt", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
-                XmlElement xmlElement2 = (XmlElement)xmlDocument.SelectSingleNode("x:Properties", xmlNamespaceManager);
+                XmlElement oProperties = (XmlElement)xmlDocument.SelectSingleNode("x:Properties", xmlNamespaceManager);
                 // pid numbering starts above the highest existing pid and never below 3. With no
                 // properties the first new pid is 3. With pids 2 and 5 present, new pids are 6, 7
                 // and so on.
-                int num3 = 2;
-                XmlElement xmlElement4;
-                foreach (XmlElement xmlElement3 in xmlElement2.SelectNodes("x:property", xmlNamespaceManager))
+                int nNextPid = 2;
+                XmlElement oProperty;
+                foreach (XmlElement oExistingProperty in oProperties.SelectNodes("x:property", xmlNamespaceManager))
                 {
-                    xmlAttribute = (XmlAttribute)xmlElement3.Attributes.GetNamedItem("pid");
+                    xmlAttribute = (XmlAttribute)oExistingProperty.Attributes.GetNamedItem("pid");
                     if (xmlAttribute != null)
                     {
-                        int num4 = 0;
+                        int nPid = 0;
                         try
                         {
-                            num4 = Conversions.ToInteger(xmlAttribute.Value);
+                            nPid = Conversions.ToInteger(xmlAttribute.Value);
                         }
                         catch (Exception)
                         {
                         }
-                        if (num4 > 0 && num3 < num4)
+                        if (nPid > 0 && nNextPid < nPid)
                         {
-                            num3 = num4;
+                            nNextPid = nPid;
                         }
                     }
                 }
-                num3++;
+                nNextPid++;
                 // Existing properties keep their pid and only their lpwstr value is replaced. A
                 // property written twice therefore stays a single entry.
-                xmlElement4 = (XmlElement)xmlElement2.SelectSingleNode("x:property[@name=\"EvlavelSiteID\"]", xmlNamespaceManager);
-                if (xmlElement4 == null)
+                oProperty = (XmlElement)oProperties.SelectSingleNode("x:property[@name=\"EvlavelSiteID\"]", xmlNamespaceManager);
+                if (oProperty == null)
                 {
-                    xmlElement4 = xmlDocument.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
-                    xmlElement2.AppendChild(xmlElement4);
+                    oProperty = xmlDocument.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
+                    oProperties.AppendChild(oProperty);
                     xmlAttribute = xmlDocument.CreateAttribute("fmtid");
                     xmlAttribute.Value = "{D5CDD505-2E9C-101B-9397-08002B2CF9AE}";
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
                     xmlAttribute = xmlDocument.CreateAttribute("pid");
-                    xmlAttribute.Value = num3.ToString();
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
-                    num3++;
+                    xmlAttribute.Value = nNextPid.ToString();
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
+                    nNextPid++;
                     xmlAttribute = xmlDocument.CreateAttribute("name");
                     xmlAttribute.Value = "EvlavelSiteID";
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
                 }
-                XmlElement xmlElement5 = (XmlElement)xmlElement4.SelectSingleNode("vt:lpwstr", xmlNamespaceManager);
-                if (xmlElement5 == null)
+                XmlElement oPropertyValue = (XmlElement)oProperty.SelectSingleNode("vt:lpwstr", xmlNamespaceManager);
+                if (oPropertyValue == null)
                 {
-                    xmlElement5 = xmlDocument.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
-                    xmlElement4.AppendChild(xmlElement5);
+                    oPropertyValue = xmlDocument.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
+                    oProperty.AppendChild(oPropertyValue);
                 }
-                xmlElement5.InnerText = sEvlavelSiteID;
-                xmlElement4 = (XmlElement)xmlElement2.SelectSingleNode("x:property[@name=\"EvlavelTrackReference\"]", xmlNamespaceManager);
-                if (xmlElement4 == null)
+                oPropertyValue.InnerText = sEvlavelSiteID;
+                oProperty = (XmlElement)oProperties.SelectSingleNode("x:property[@name=\"EvlavelTrackReference\"]", xmlNamespaceManager);
+                if (oProperty == null)
                 {
-                    xmlElement4 = xmlDocument.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
-                    xmlElement2.AppendChild(xmlElement4);
+                    oProperty = xmlDocument.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
+                    oProperties.AppendChild(oProperty);
                     xmlAttribute = xmlDocument.CreateAttribute("fmtid");
                     xmlAttribute.Value = "{D5CDD505-2E9C-101B-9397-08002B2CF9AE}";
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
                     xmlAttribute = xmlDocument.CreateAttribute("pid");
-                    xmlAttribute.Value = num3.ToString();
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
-                    num3++;
+                    xmlAttribute.Value = nNextPid.ToString();
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
+                    nNextPid++;
                     xmlAttribute = xmlDocument.CreateAttribute("name");
                     xmlAttribute.Value = "EvlavelTrackReference";
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
                 }
-                xmlElement5 = (XmlElement)xmlElement4.SelectSingleNode("vt:lpwstr", xmlNamespaceManager);
-                if (xmlElement5 == null)
+                oPropertyValue = (XmlElement)oProperty.SelectSingleNode("vt:lpwstr", xmlNamespaceManager);
+                if (oPropertyValue == null)
                 {
-                    xmlElement5 = xmlDocument.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
-                    xmlElement4.AppendChild(xmlElement5);
+                    oPropertyValue = xmlDocument.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
+                    oProperty.AppendChild(oPropertyValue);
                 }
-                xmlElement5.InnerText = sEvlavelTrackReference;
-                xmlElement4 = (XmlElement)xmlElement2.SelectSingleNode("x:property[@name=\"EvlavelMatterReference\"]", xmlNamespaceManager);
-                if (xmlElement4 == null)
+                oPropertyValue.InnerText = sEvlavelTrackReference;
+                oProperty = (XmlElement)oProperties.SelectSingleNode("x:property[@name=\"EvlavelMatterReference\"]", xmlNamespaceManager);
+                if (oProperty == null)
                 {
-                    xmlElement4 = xmlDocument.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
-                    xmlElement2.AppendChild(xmlElement4);
+                    oProperty = xmlDocument.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
+                    oProperties.AppendChild(oProperty);
                     xmlAttribute = xmlDocument.CreateAttribute("fmtid");
                     xmlAttribute.Value = "{D5CDD505-2E9C-101B-9397-08002B2CF9AE}";
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
                     xmlAttribute = xmlDocument.CreateAttribute("pid");
-                    xmlAttribute.Value = num3.ToString();
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
-                    num3++;
+                    xmlAttribute.Value = nNextPid.ToString();
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
+                    nNextPid++;
                     xmlAttribute = xmlDocument.CreateAttribute("name");
                     xmlAttribute.Value = "EvlavelMatterReference";
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
                 }
-                xmlElement5 = (XmlElement)xmlElement4.SelectSingleNode("vt:lpwstr", xmlNamespaceManager);
-                if (xmlElement5 == null)
+                oPropertyValue = (XmlElement)oProperty.SelectSingleNode("vt:lpwstr", xmlNamespaceManager);
+                if (oPropertyValue == null)
                 {
-                    xmlElement5 = xmlDocument.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
-                    xmlElement4.AppendChild(xmlElement5);
+                    oPropertyValue = xmlDocument.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
+                    oProperty.AppendChild(oPropertyValue);
                 }
-                xmlElement5.InnerText = sEvlavelMatterReference;
-                xmlElement4 = (XmlElement)xmlElement2.SelectSingleNode("x:property[@name=\"EvlavelVersionNumber\"]", xmlNamespaceManager);
-                if (xmlElement4 == null)
+                oPropertyValue.InnerText = sEvlavelMatterReference;
+                oProperty = (XmlElement)oProperties.SelectSingleNode("x:property[@name=\"EvlavelVersionNumber\"]", xmlNamespaceManager);
+                if (oProperty == null)
                 {
-                    xmlElement4 = xmlDocument.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
-                    xmlElement2.AppendChild(xmlElement4);
+                    oProperty = xmlDocument.CreateElement("property", "http://schemas.openxmlformats.org/officeDocument/2006/custom-properties");
+                    oProperties.AppendChild(oProperty);
                     xmlAttribute = xmlDocument.CreateAttribute("fmtid");
                     xmlAttribute.Value = "{D5CDD505-2E9C-101B-9397-08002B2CF9AE}";
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
                     xmlAttribute = xmlDocument.CreateAttribute("pid");
-                    xmlAttribute.Value = num3.ToString();
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
-                    num3++;
+                    xmlAttribute.Value = nNextPid.ToString();
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
+                    nNextPid++;
                     xmlAttribute = xmlDocument.CreateAttribute("name");
                     xmlAttribute.Value = "EvlavelVersionNumber";
-                    xmlElement4.Attributes.SetNamedItem(xmlAttribute);
+                    oProperty.Attributes.SetNamedItem(xmlAttribute);
                 }
-                xmlElement5 = (XmlElement)xmlElement4.SelectSingleNode("vt:lpwstr", xmlNamespaceManager);
-                if (xmlElement5 == null)
+                oPropertyValue = (XmlElement)oProperty.SelectSingleNode("vt:lpwstr", xmlNamespaceManager);
+                if (oPropertyValue == null)
                 {
-                    xmlElement5 = xmlDocument.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
-                    xmlElement4.AppendChild(xmlElement5);
+                    oPropertyValue = xmlDocument.CreateElement("vt:lpwstr", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");
+                    oProperty.AppendChild(oPropertyValue);
                 }
-                xmlElement5.InnerText = sEvlavelVersionNumber;
-                xmlDocument.Save(text2);
-                if (flag)
+                oPropertyValue.InnerText = sEvlavelVersionNumber;
+                xmlDocument.Save(sCustomXmlFile);
+                if (bCustomPartExists)
                 {
-                    zipFile.UpdateFile(text2, "docProps");
+                    zipFile.UpdateFile(sCustomXmlFile, "docProps");
                 }
                 else
                 {
-                    zipFile.AddFile(text2, "docProps");
+                    zipFile.AddFile(sCustomXmlFile, "docProps");
                 }
             }
-            catch (Exception ex5)
+            catch (Exception ex)
             {
-                docManagerException = ex5;
+                docManagerException = ex;
             }
             if (docManagerException == null)
             {
@@ -2568,127 +2565,127 @@ namespace KHDocManager
                     // For XLSX there is no word/document.xml, so the FileExists check skips field
                     // updating.
                     zipFile.ExtractSelectedEntries("document.xml", "word", sTempFolder, ExtractExistingFileAction.OverwriteSilently);
-                    string text4 = Path.Combine(sTempFolder, "word", "document.xml");
-                    if (NetworkSecurity.FileExists(text4))
+                    string sDocumentXmlFile = Path.Combine(sTempFolder, "word", "document.xml");
+                    if (NetworkSecurity.FileExists(sDocumentXmlFile))
                     {
-                        XmlDocument xmlDocument2 = new XmlDocument();
-                        xmlDocument2.Load(text4);
-                        XmlNamespaceManager xmlNamespaceManager2 = new XmlNamespaceManager(xmlDocument2.NameTable);
-                        if (Operators.CompareString(text, "DOCX", TextCompare: false) == 0)
+                        XmlDocument oDocumentXml = new XmlDocument();
+                        oDocumentXml.Load(sDocumentXmlFile);
+                        XmlNamespaceManager oDocumentNsManager = new XmlNamespaceManager(oDocumentXml.NameTable);
+                        if (Operators.CompareString(sFileExtension, "DOCX", TextCompare: false) == 0)
                         {
-                            xmlNamespaceManager2.AddNamespace("w", "http://schemas.openxmlformats.org/wordprocessingml/2006/main");
+                            oDocumentNsManager.AddNamespace("w", "http://schemas.openxmlformats.org/wordprocessingml/2006/main");
                         }
-                        else if (Operators.CompareString(text, "XLSX", TextCompare: false) == 0)
+                        else if (Operators.CompareString(sFileExtension, "XLSX", TextCompare: false) == 0)
                         {
-                            xmlNamespaceManager2.AddNamespace("s", "http://schemas.openxmlformats.org/spreadsheetml/2006/main");
+                            oDocumentNsManager.AddNamespace("s", "http://schemas.openxmlformats.org/spreadsheetml/2006/main");
                         }
-                        string text5;
+                        string sInstruction;
                         // A DOCPROPERTY field is stored as a run holding instrText. The next run
                         // holds a fldChar of type separate, and the run after that holds the
                         // displayed text in w:t. Both the instruction and the displayed text get
                         // the new value.
-                        foreach (XmlElement xmlElement6 in xmlDocument2.SelectNodes("*//w:instrText[contains(., \" DOCPROPERTY EvlavelSiteID \")]", xmlNamespaceManager2))
+                        foreach (XmlElement oInstrText in oDocumentXml.SelectNodes("*//w:instrText[contains(., \" DOCPROPERTY EvlavelSiteID \")]", oDocumentNsManager))
                         {
-                            text5 = " DOCPROPERTY EvlavelSiteID " + sEvlavelSiteID + " \\* MERGEFORMAT ";
-                            xmlElement6.InnerText = text5;
-                            XmlElement xmlElement7 = (XmlElement)xmlElement6.ParentNode;
-                            bool flag2 = false;
-                            if (xmlElement7 != null)
+                            sInstruction = " DOCPROPERTY EvlavelSiteID " + sEvlavelSiteID + " \\* MERGEFORMAT ";
+                            oInstrText.InnerText = sInstruction;
+                            XmlElement oFieldElement = (XmlElement)oInstrText.ParentNode;
+                            bool bSeparateFollows = false;
+                            if (oFieldElement != null)
                             {
-                                xmlElement7 = (XmlElement)xmlElement7.NextSibling;
-                                if (xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2) != null && xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2).Attributes.GetNamedItem("w:fldCharType") != null && Operators.CompareString(xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2).Attributes.GetNamedItem("w:fldCharType").Value, "separate", TextCompare: false) == 0)
+                                oFieldElement = (XmlElement)oFieldElement.NextSibling;
+                                if (oFieldElement.SelectSingleNode("w:fldChar", oDocumentNsManager) != null && oFieldElement.SelectSingleNode("w:fldChar", oDocumentNsManager).Attributes.GetNamedItem("w:fldCharType") != null && Operators.CompareString(oFieldElement.SelectSingleNode("w:fldChar", oDocumentNsManager).Attributes.GetNamedItem("w:fldCharType").Value, "separate", TextCompare: false) == 0)
                                 {
-                                    flag2 = true;
+                                    bSeparateFollows = true;
                                 }
                             }
                             // When the next run is not a separate marker, only the instruction
                             // text is changed.
-                            if (!flag2)
+                            if (!bSeparateFollows)
                             {
-                                xmlElement7 = null;
+                                oFieldElement = null;
                             }
-                            if (xmlElement7 != null)
+                            if (oFieldElement != null)
                             {
-                                xmlElement7 = (XmlElement)xmlElement7.NextSibling;
-                                if (xmlElement7 != null)
+                                oFieldElement = (XmlElement)oFieldElement.NextSibling;
+                                if (oFieldElement != null)
                                 {
-                                    xmlElement7 = (XmlElement)xmlElement7.SelectSingleNode("w:t", xmlNamespaceManager2);
-                                    if (xmlElement7 != null)
+                                    oFieldElement = (XmlElement)oFieldElement.SelectSingleNode("w:t", oDocumentNsManager);
+                                    if (oFieldElement != null)
                                     {
-                                        xmlElement7.InnerText = sEvlavelSiteID;
+                                        oFieldElement.InnerText = sEvlavelSiteID;
                                     }
                                 }
                             }
                         }
-                        foreach (XmlElement xmlElement8 in xmlDocument2.SelectNodes("*//w:instrText[contains(., \" DOCPROPERTY EvlavelTrackReference \")]", xmlNamespaceManager2))
+                        foreach (XmlElement oInstrText in oDocumentXml.SelectNodes("*//w:instrText[contains(., \" DOCPROPERTY EvlavelTrackReference \")]", oDocumentNsManager))
                         {
-                            text5 = " DOCPROPERTY EvlavelTrackReference " + sEvlavelTrackReference + " \\* MERGEFORMAT ";
-                            xmlElement8.InnerText = text5;
-                            XmlElement xmlElement7 = (XmlElement)xmlElement8.ParentNode;
-                            bool flag2 = false;
-                            if (xmlElement7 != null)
+                            sInstruction = " DOCPROPERTY EvlavelTrackReference " + sEvlavelTrackReference + " \\* MERGEFORMAT ";
+                            oInstrText.InnerText = sInstruction;
+                            XmlElement oFieldElement = (XmlElement)oInstrText.ParentNode;
+                            bool bSeparateFollows = false;
+                            if (oFieldElement != null)
                             {
-                                xmlElement7 = (XmlElement)xmlElement7.NextSibling;
-                                if (xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2) != null && xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2).Attributes.GetNamedItem("w:fldCharType") != null && Operators.CompareString(xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2).Attributes.GetNamedItem("w:fldCharType").Value, "separate", TextCompare: false) == 0)
+                                oFieldElement = (XmlElement)oFieldElement.NextSibling;
+                                if (oFieldElement.SelectSingleNode("w:fldChar", oDocumentNsManager) != null && oFieldElement.SelectSingleNode("w:fldChar", oDocumentNsManager).Attributes.GetNamedItem("w:fldCharType") != null && Operators.CompareString(oFieldElement.SelectSingleNode("w:fldChar", oDocumentNsManager).Attributes.GetNamedItem("w:fldCharType").Value, "separate", TextCompare: false) == 0)
                                 {
-                                    flag2 = true;
+                                    bSeparateFollows = true;
                                 }
                             }
-                            if (!flag2)
+                            if (!bSeparateFollows)
                             {
-                                xmlElement7 = null;
+                                oFieldElement = null;
                             }
-                            if (xmlElement7 != null)
+                            if (oFieldElement != null)
                             {
-                                xmlElement7 = (XmlElement)xmlElement7.NextSibling;
-                                if (xmlElement7 != null)
+                                oFieldElement = (XmlElement)oFieldElement.NextSibling;
+                                if (oFieldElement != null)
                                 {
-                                    xmlElement7 = (XmlElement)xmlElement7.SelectSingleNode("w:t", xmlNamespaceManager2);
-                                    if (xmlElement7 != null)
+                                    oFieldElement = (XmlElement)oFieldElement.SelectSingleNode("w:t", oDocumentNsManager);
+                                    if (oFieldElement != null)
                                     {
-                                        xmlElement7.InnerText = sEvlavelTrackReference;
+                                        oFieldElement.InnerText = sEvlavelTrackReference;
                                     }
                                 }
                             }
                         }
-                        foreach (XmlElement xmlElement9 in xmlDocument2.SelectNodes("*//w:instrText[contains(., \" DOCPROPERTY EvlavelVersionNumber \")]", xmlNamespaceManager2))
+                        foreach (XmlElement oInstrText in oDocumentXml.SelectNodes("*//w:instrText[contains(., \" DOCPROPERTY EvlavelVersionNumber \")]", oDocumentNsManager))
                         {
-                            text5 = " DOCPROPERTY EvlavelVersionNumber " + sEvlavelVersionNumber + " \\* MERGEFORMAT ";
-                            xmlElement9.InnerText = text5;
-                            XmlElement xmlElement7 = (XmlElement)xmlElement9.ParentNode;
-                            bool flag2 = false;
-                            if (xmlElement7 != null)
+                            sInstruction = " DOCPROPERTY EvlavelVersionNumber " + sEvlavelVersionNumber + " \\* MERGEFORMAT ";
+                            oInstrText.InnerText = sInstruction;
+                            XmlElement oFieldElement = (XmlElement)oInstrText.ParentNode;
+                            bool bSeparateFollows = false;
+                            if (oFieldElement != null)
                             {
-                                xmlElement7 = (XmlElement)xmlElement7.NextSibling;
-                                if (xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2) != null && xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2).Attributes.GetNamedItem("w:fldCharType") != null && Operators.CompareString(xmlElement7.SelectSingleNode("w:fldChar", xmlNamespaceManager2).Attributes.GetNamedItem("w:fldCharType").Value, "separate", TextCompare: false) == 0)
+                                oFieldElement = (XmlElement)oFieldElement.NextSibling;
+                                if (oFieldElement.SelectSingleNode("w:fldChar", oDocumentNsManager) != null && oFieldElement.SelectSingleNode("w:fldChar", oDocumentNsManager).Attributes.GetNamedItem("w:fldCharType") != null && Operators.CompareString(oFieldElement.SelectSingleNode("w:fldChar", oDocumentNsManager).Attributes.GetNamedItem("w:fldCharType").Value, "separate", TextCompare: false) == 0)
                                 {
-                                    flag2 = true;
+                                    bSeparateFollows = true;
                                 }
                             }
-                            if (!flag2)
+                            if (!bSeparateFollows)
                             {
-                                xmlElement7 = null;
+                                oFieldElement = null;
                             }
-                            if (xmlElement7 != null)
+                            if (oFieldElement != null)
                             {
-                                xmlElement7 = (XmlElement)xmlElement7.NextSibling;
-                                if (xmlElement7 != null)
+                                oFieldElement = (XmlElement)oFieldElement.NextSibling;
+                                if (oFieldElement != null)
                                 {
-                                    xmlElement7 = (XmlElement)xmlElement7.SelectSingleNode("w:t", xmlNamespaceManager2);
-                                    if (xmlElement7 != null)
+                                    oFieldElement = (XmlElement)oFieldElement.SelectSingleNode("w:t", oDocumentNsManager);
+                                    if (oFieldElement != null)
                                     {
-                                        xmlElement7.InnerText = sEvlavelVersionNumber;
+                                        oFieldElement.InnerText = sEvlavelVersionNumber;
                                     }
                                 }
                             }
                         }
-                        xmlDocument2.Save(Path.Combine(sTempFolder, "word", "document.xml"));
+                        oDocumentXml.Save(Path.Combine(sTempFolder, "word", "document.xml"));
                         zipFile.UpdateFile(Path.Combine(sTempFolder, "word", "document.xml"), "word");
                     }
                 }
-                catch (Exception ex8)
+                catch (Exception ex)
                 {
-                    docManagerException = ex8;
+                    docManagerException = ex;
                 }
             }
             if (docManagerException == null)
@@ -2699,7 +2696,7 @@ namespace KHDocManager
                     // the one reported.
                     zipFile.Save();
                 }
-                catch (Exception ex11)
+                catch (Exception ex)
                 {
                     try
                     {
@@ -2712,7 +2709,7 @@ namespace KHDocManager
                     catch (Exception)
                     {
                     }
-                    docManagerException = ex11;
+                    docManagerException = ex;
                 }
             }
             if (docManagerException == null)
@@ -2725,9 +2722,9 @@ namespace KHDocManager
                         zipFile = null;
                     }
                 }
-                catch (Exception ex17)
+                catch (Exception ex)
                 {
-                    docManagerException = ex17;
+                    docManagerException = ex;
                 }
             }
             try
@@ -2743,8 +2740,8 @@ namespace KHDocManager
             }
             // On success the result carries no output code or message. Only the exception field is
             // set.
-            docManagerResult3.DocManagerException = docManagerException;
-            return docManagerResult3;
+            docManagerResult.DocManagerException = docManagerException;
+            return docManagerResult;
         }
 
         /// <summary>
@@ -2752,12 +2749,12 @@ namespace KHDocManager
         /// without one is resolved against the current directory. The reassignment of sOriginal
         /// does not reach the caller.
         /// </summary>
-        private static bool ExtractFilePath(string sOriginal, string sTemp, DocManagerResult oRes, ref string sFileName, ref string sFilePath)
+        private static bool ExtractFilePath(string sOriginal, string sTempFolder, DocManagerResult oRes, ref string sFileName, ref string sFilePath)
         {
             try
             {
-                int num = sOriginal.LastIndexOf(Path.DirectorySeparatorChar);
-                if (num < 0)
+                int nLastSeparator = sOriginal.LastIndexOf(Path.DirectorySeparatorChar);
+                if (nLastSeparator < 0)
                 {
                     sFileName = sOriginal;
                     sFilePath = Directory.GetCurrentDirectory();
@@ -2768,8 +2765,8 @@ namespace KHDocManager
                 }
                 else
                 {
-                    sFileName = sOriginal.Substring(num + 1);
-                    sFilePath = sOriginal.Substring(0, num);
+                    sFileName = sOriginal.Substring(nLastSeparator + 1);
+                    sFilePath = sOriginal.Substring(0, nLastSeparator);
                 }
                 return true;
             }
@@ -2781,9 +2778,9 @@ namespace KHDocManager
                 oRes.DocManagerException = ex;
                 try
                 {
-                    if (NetworkSecurity.DirectoryExists(sTemp))
+                    if (NetworkSecurity.DirectoryExists(sTempFolder))
                     {
-                        NetworkSecurity.DirectoryDelete(sTemp, true);
+                        NetworkSecurity.DirectoryDelete(sTempFolder, true);
                     }
                 }
                 catch (Exception)
@@ -2797,12 +2794,12 @@ namespace KHDocManager
         /// The extension comes from the last dot anywhere in sOriginal, so a dot in a folder name
         /// with none in the file name returns the folder-name remainder.
         /// </summary>
-        private static bool ExtractFileExtension(string sOriginal, string sTemp, string sFileName, DocManagerResult oRes, ref string sFileExtension)
+        private static bool ExtractFileExtension(string sOriginal, string sTempFolder, string sFileName, DocManagerResult oRes, ref string sFileExtension)
         {
             try
             {
-                int num = sOriginal.LastIndexOf(".");
-                sFileExtension = ((num >= 0) ? sOriginal.Substring(num + 1) : string.Empty);
+                int nLastDot = sOriginal.LastIndexOf(".");
+                sFileExtension = ((nLastDot >= 0) ? sOriginal.Substring(nLastDot + 1) : string.Empty);
                 return true;
             }
             catch (Exception ex)
@@ -2813,9 +2810,9 @@ namespace KHDocManager
                 oRes.DocManagerException = ex;
                 try
                 {
-                    if (NetworkSecurity.DirectoryExists(sTemp))
+                    if (NetworkSecurity.DirectoryExists(sTempFolder))
                     {
-                        NetworkSecurity.DirectoryDelete(sTemp, true);
+                        NetworkSecurity.DirectoryDelete(sTempFolder, true);
                     }
                 }
                 catch (Exception)
@@ -2829,7 +2826,7 @@ namespace KHDocManager
         /// An empty target path falls back to the original file's folder, and that folder is
         /// written back through sPath.
         /// </summary>
-        private static bool CheckTargetPath(DocManagerResult oRes, string sTemp, string sFilePath, ref string sPath)
+        private static bool CheckTargetPath(DocManagerResult oRes, string sTempFolder, string sFilePath, ref string sPath)
         {
             if (string.IsNullOrEmpty(sPath))
             {
@@ -2851,9 +2848,9 @@ namespace KHDocManager
                 oRes.DocManagerException = ex;
                 try
                 {
-                    if (NetworkSecurity.DirectoryExists(sTemp))
+                    if (NetworkSecurity.DirectoryExists(sTempFolder))
                     {
-                        NetworkSecurity.DirectoryDelete(sTemp, true);
+                        NetworkSecurity.DirectoryDelete(sTempFolder, true);
                     }
                 }
                 catch (Exception)
@@ -2867,7 +2864,7 @@ namespace KHDocManager
         /// Reading the file's attributes is used only as an existence and access check. Any failure
         /// is reported as a file access error.
         /// </summary>
-        private static bool CheckOriginalFile(string sOriginal, DocManagerResult oRes, string sTemp)
+        private static bool CheckOriginalFile(string sOriginal, DocManagerResult oRes, string sTempFolder)
         {
             try
             {
@@ -2882,9 +2879,9 @@ namespace KHDocManager
                 oRes.DocManagerException = ex;
                 try
                 {
-                    if (NetworkSecurity.DirectoryExists(sTemp))
+                    if (NetworkSecurity.DirectoryExists(sTempFolder))
                     {
-                        NetworkSecurity.DirectoryDelete(sTemp, true);
+                        NetworkSecurity.DirectoryDelete(sTempFolder, true);
                     }
                 }
                 catch (Exception)
