@@ -126,9 +126,9 @@ Public Class DocumentAssistWindow : Implements IDialog
                 sValue = .GetCellValue(CInt(nrow.ToString.Trim), "FIELDNAME")
                 ' The first argument is "True" when adding and "False" when changing, the same
                 ' convention ImportValidRows uses for @STATUS.
-                Dim mgr11 As New AddDocumentAssistDialog("True", "", "", "") With {.Owner = Window.GetWindow(Me)}
-                Dim result11 As Boolean? = mgr11.ShowDialog()
-                If result11 = True Then
+                Dim oDialog As New AddDocumentAssistDialog("True", "", "", "") With {.Owner = Window.GetWindow(Me)}
+                Dim bResult As Boolean? = oDialog.ShowDialog()
+                If bResult = True Then
                     If chkcommon.IsChecked = True Then
                         LoadTree(0)
                     Else
@@ -148,9 +148,9 @@ Public Class DocumentAssistWindow : Implements IDialog
                 Dim sValue As Object
                 Dim nrow As Integer = DocumentAssistGridView.FocusedRowHandle
                 sValue = .GetCellValue(CInt(nrow.ToString.Trim), "FIELDNAME")
-                Dim mgr11 As New AddDocumentAssistDialog("True", "", "", "") With {.Owner = Window.GetWindow(Me)}
-                Dim result11 As Boolean? = mgr11.ShowDialog()
-                If result11 = True Then
+                Dim oDialog As New AddDocumentAssistDialog("True", "", "", "") With {.Owner = Window.GetWindow(Me)}
+                Dim bResult As Boolean? = oDialog.ShowDialog()
+                If bResult = True Then
                     If chkcommon.IsChecked = True Then
                         LoadTree(0)
                     Else
@@ -170,10 +170,10 @@ Public Class DocumentAssistWindow : Implements IDialog
             If Not String.IsNullOrEmpty(FIELDNAME) Then
                 ' Only rows with a field name can be modified. Hot key and field name are passed
                 ' from items 3 and 4 of the focused row.
-                Dim mgr11 As New AddDocumentAssistDialog("False", "", CType(DocumentAssistGridView.FocusedNode.Content, DataRowView).Row.ItemArray(3), CType(DocumentAssistGridView.FocusedNode.Content, DataRowView).Row.ItemArray(4)) With {.Owner = Window.GetWindow(Me)}
-                mgr11.Title = "Change User Defined Field"
-                Dim result11 As Boolean? = mgr11.ShowDialog()
-                If result11 = True Then
+                Dim oDialog As New AddDocumentAssistDialog("False", "", CType(DocumentAssistGridView.FocusedNode.Content, DataRowView).Row.ItemArray(3), CType(DocumentAssistGridView.FocusedNode.Content, DataRowView).Row.ItemArray(4)) With {.Owner = Window.GetWindow(Me)}
+                oDialog.Title = "Change User Defined Field"
+                Dim bResult As Boolean? = oDialog.ShowDialog()
+                If bResult = True Then
                     If chkcommon.IsChecked = True Then
                         LoadTree(0)
                     Else
@@ -198,10 +198,10 @@ Public Class DocumentAssistWindow : Implements IDialog
             Dim nrow As Integer = CInt(DocumentAssistGridView.FocusedRowHandle.ToString.Trim)
             Dim FIELDNAME = Me.DocumentAssistGrid.GetCellValue(nrow, "FIELDNAME")
             If Not String.IsNullOrEmpty(FIELDNAME) Then
-                Dim mgr11 As New AddDocumentAssistDialog("False", "", CType(DocumentAssistGridView.FocusedNode.Content, DataRowView).Row.ItemArray(3), CType(DocumentAssistGridView.FocusedNode.Content, DataRowView).Row.ItemArray(4)) With {.Owner = Window.GetWindow(Me)}
-                mgr11.Title = "Change User Defined Field"
-                Dim result11 As Boolean? = mgr11.ShowDialog()
-                If result11 = True Then
+                Dim oDialog As New AddDocumentAssistDialog("False", "", CType(DocumentAssistGridView.FocusedNode.Content, DataRowView).Row.ItemArray(3), CType(DocumentAssistGridView.FocusedNode.Content, DataRowView).Row.ItemArray(4)) With {.Owner = Window.GetWindow(Me)}
+                oDialog.Title = "Change User Defined Field"
+                Dim bResult As Boolean? = oDialog.ShowDialog()
+                If bResult = True Then
                     If chkcommon.IsChecked = True Then
                         LoadTree(0)
                     Else
@@ -351,9 +351,9 @@ Public Class DocumentAssistWindow : Implements IDialog
         saveFileDialog1.FileName = ""
         saveFileDialog1.DefaultExt = ".xml"
         saveFileDialog1.Filter = "XML documents (.xml)|*.xml"
-        Dim result3 As Boolean? = saveFileDialog1.ShowDialog(Window.GetWindow(Me))
+        Dim bResult As Boolean? = saveFileDialog1.ShowDialog(Window.GetWindow(Me))
         Dim dtData As New DataTable
-        If result3 = True Then
+        If bResult = True Then
             Dim sFilename As String = saveFileDialog1.FileName
             ' When no node is checked, the whole tree is re-queried with @Common = 0, the same
             ' argument LoadTree gets while Common is ticked. Otherwise only the checked rows
@@ -381,8 +381,8 @@ Public Class DocumentAssistWindow : Implements IDialog
             openFileDialog1.FileName = ""
             openFileDialog1.DefaultExt = ".xml"
             openFileDialog1.Filter = "XML documents (.xml)|*.xml"
-            Dim result3 As Boolean? = openFileDialog1.ShowDialog(Window.GetWindow(Me))
-            If result3 = True Then
+            Dim bResult As Boolean? = openFileDialog1.ShowDialog(Window.GetWindow(Me))
+            If bResult = True Then
                 Dim sFilename As String = openFileDialog1.FileName
                 Dim dtDataImport As New DataTable
                 ' Cloning the loaded tree's schema lets ReadXml fill typed, known columns. This
