@@ -97,12 +97,12 @@ Partial Public Class main_windows
                     main_windows.Dispose()
                 Case Else
                     Dim ksh As New KHData
-                    Dim para19 = {New OleDb.OleDbParameter("@Handler", KHFUsercode),
+                    Dim para = {New OleDb.OleDbParameter("@Handler", KHFUsercode),
                                       New OleDb.OleDbParameter("@key", "ReportMenuIsDocked")}
 
                     ' The lookup uses KHFUsercode, so it must run after the assignment above. A
                     ' Nothing or DBNull result converts to "", which leaves the menu auto-hidden.
-                    Dim ReportMenuIsDocked = Convert.ToString(ksh.ExecuteScalar("Ky_NETGetUserSettings", para19, True))
+                    Dim ReportMenuIsDocked = Convert.ToString(ksh.ExecuteScalar("Ky_NETGetUserSettings", para, True))
                     ' The menu docks only on the exact string "True", the value written when the
                     ' menu is docked.
                     If ReportMenuIsDocked = "True" Then
