@@ -85,29 +85,29 @@ Public Class LedgerPaymentDetailDialog
             dt = moKHD.FillDataTableWithoutTransaction(GetSQLStatement("GetBillingDetails"), objParams)
             ' Negatives show in brackets with no minus sign, so -12.5 shows as "(12.50)" and 0
             ' shows as "0.00".
-            Dim strFormat04 As String = "########0.00;(########0.00)"
+            Dim strFormat As String = "########0.00;(########0.00)"
 
             ' If the matter has no billing row, all balance labels keep their designed text.
             If dt.Rows.Count > 0 Then
 
-                Me.lblbill1.Text = Convert.ToDouble(dt.Rows(0).Item("BillingAc")).ToString(strFormat04)
-                Me.lbloutlay1.Text = Convert.ToDouble(dt.Rows(0).Item("OutlayAc")).ToString(strFormat04)
-                Me.lblcurrent1.Text = Convert.ToDouble(dt.Rows(0).Item("ClientAc")).ToString(strFormat04)
-                Me.lblDeposit1.Text = Convert.ToDouble(dt.Rows(0).Item("ClientDepBal")).ToString(strFormat04)
+                Me.lblbill1.Text = Convert.ToDouble(dt.Rows(0).Item("BillingAc")).ToString(strFormat)
+                Me.lbloutlay1.Text = Convert.ToDouble(dt.Rows(0).Item("OutlayAc")).ToString(strFormat)
+                Me.lblcurrent1.Text = Convert.ToDouble(dt.Rows(0).Item("ClientAc")).ToString(strFormat)
+                Me.lblDeposit1.Text = Convert.ToDouble(dt.Rows(0).Item("ClientDepBal")).ToString(strFormat)
                 ' Type "N" shows the current balances only, with no new balance.
                 If strType <> "N" Then
                     If strType = "C" Then
                         ' An empty or non-numeric gross value, or a null balance column,
                         ' throws here and is logged by the catch.
-                        lblcurrent2.Text = (Convert.ToDouble(dt.Rows(0).Item("ClientAc").ToString()) + Convert.ToDouble(strGrossValue)).ToString(strFormat04)
+                        lblcurrent2.Text = (Convert.ToDouble(dt.Rows(0).Item("ClientAc").ToString()) + Convert.ToDouble(strGrossValue)).ToString(strFormat)
                     Else
                         If strType = "O" Then
-                            Me.lbloutlay2.Text = (Convert.ToDouble(dt.Rows(0).Item("OutlayAc").ToString()) + Convert.ToDouble(strGrossValue)).ToString(strFormat04)
+                            Me.lbloutlay2.Text = (Convert.ToDouble(dt.Rows(0).Item("OutlayAc").ToString()) + Convert.ToDouble(strGrossValue)).ToString(strFormat)
                         Else
                             If strType = "D" Or strType = "B" Then
-                                Me.lblbill2.Text = (Convert.ToDouble(dt.Rows(0).Item("ClientDepBal").ToString()) + Convert.ToDouble(strGrossValue)).ToString(strFormat04)
+                                Me.lblbill2.Text = (Convert.ToDouble(dt.Rows(0).Item("ClientDepBal").ToString()) + Convert.ToDouble(strGrossValue)).ToString(strFormat)
                             Else
-                                Me.lblDeposit2.Text = (Convert.ToDouble(dt.Rows(0).Item("BillingAc").ToString()) + Convert.ToDouble(strGrossValue)).ToString(strFormat04)
+                                Me.lblDeposit2.Text = (Convert.ToDouble(dt.Rows(0).Item("BillingAc").ToString()) + Convert.ToDouble(strGrossValue)).ToString(strFormat)
 
                             End If
                         End If
