@@ -33,23 +33,23 @@ Public Class BankTransferDetailDialog
             lNarrative.Text = strNarrative
             ' Negatives show in parentheses without a minus sign and there is no thousands
             ' separator, e.g. -1234.5 gives "(1234.50)" and 1234.5 gives "1234.50".
-            Dim str2 As String = "########0.00;(########0.00)"
+            Dim strFormat As String = "########0.00;(########0.00)"
 
             ' An empty or non-numeric value throws here, so the balance lookup is skipped; the
             ' text fields above are already filled.
-            lblValue.Text = Convert.ToDouble(strGrossValue).ToString(str2)
+            lblValue.Text = Convert.ToDouble(strGrossValue).ToString(strFormat)
 
             Dim dtBill As New DataTable
-            Dim oleTP263(0) As OleDbParameter
-            oleTP263(0) = New OleDbParameter("@MatterCode", strMatter)
-            dtBill = moKHD.FillDataTableWithoutTransaction(GetSQLStatement("GetBillingDetails"), oleTP263)
+            Dim oParams(0) As OleDbParameter
+            oParams(0) = New OleDbParameter("@MatterCode", strMatter)
+            dtBill = moKHD.FillDataTableWithoutTransaction(GetSQLStatement("GetBillingDetails"), oParams)
             ' With no row, the balance labels stay blank; only the first row is used.
             If dtBill.Rows.Count > 0 Then
                 ' A null column throws, leaving this and later balance labels blank.
-                lblbill1.Content = Convert.ToDouble(dtBill.Rows(0).Item("BillingAc")).ToString(str2)
-                lbloutlay1.Content = Convert.ToDouble(dtBill.Rows(0).Item("OutlayAc")).ToString(str2)
-                lblcurrent1.Content = Convert.ToDouble(dtBill.Rows(0).Item("ClientAc")).ToString(str2)
-                lblDeposit1.Content = Convert.ToDouble(dtBill.Rows(0).Item("ClientDepBal")).ToString(str2)
+                lblbill1.Content = Convert.ToDouble(dtBill.Rows(0).Item("BillingAc")).ToString(strFormat)
+                lbloutlay1.Content = Convert.ToDouble(dtBill.Rows(0).Item("OutlayAc")).ToString(strFormat)
+                lblcurrent1.Content = Convert.ToDouble(dtBill.Rows(0).Item("ClientAc")).ToString(strFormat)
+                lblDeposit1.Content = Convert.ToDouble(dtBill.Rows(0).Item("ClientDepBal")).ToString(strFormat)
             End If
 
         Catch ex As Exception
