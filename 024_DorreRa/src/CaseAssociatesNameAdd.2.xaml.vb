@@ -114,7 +114,7 @@ Partial Public Class CaseAssociatesNameAdd
 
                 If lnCheck = 1 Then
                     Dim lnResultF As New System.Data.OleDb.OleDbParameter("@Result", 0)
-                    Dim params42 As New List(Of System.Data.OleDb.OleDbParameter)({
+                    Dim paramsCheck As New List(Of System.Data.OleDb.OleDbParameter)({
                                            New System.Data.OleDb.OleDbParameter("@CaseCode", CaseCode),
                                            New System.Data.OleDb.OleDbParameter("@Contype", cmbType.EditValue),
                                            New System.Data.OleDb.OleDbParameter("@Connum", If(txtSeq.Text.ToString.Trim = String.Empty, "-1", txtSeq.Text)),
@@ -124,7 +124,7 @@ Partial Public Class CaseAssociatesNameAdd
                     ' Setting Direction after the list is built still applies, because the list
                     ' holds this same parameter object and the call reads it afterwards.
                     lnResultF.Direction = ParameterDirection.Output
-                    DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("CheckCaseAssociate"), params42.ToArray, True)
+                    DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("CheckCaseAssociate"), paramsCheck.ToArray, True)
                     ' An output of 0 stops the save before any associate data is written.
                     If lnResultF.Value = 0 Then
                         Dim msg As New List(Of String)
