@@ -202,8 +202,8 @@ Public Class OtherCaseDialog
                     txtValue.Visibility = Visibility.Hidden
                     Dim asparam2() As OleDbParameter = {
                     New OleDbParameter("@FIELDNAME", FIELDNAME)}
-                    Dim oData11 As DataTable = DBCode.moKHD.FillDataTableWithoutTransaction(ResCode.GetSQLStatement("OtherCaseDetailsFetchListOnly"), asparam2)
-                    cmbValue.ItemsSource = oData11.DefaultView
+                    Dim oListData As DataTable = DBCode.moKHD.FillDataTableWithoutTransaction(ResCode.GetSQLStatement("OtherCaseDetailsFetchListOnly"), asparam2)
+                    cmbValue.ItemsSource = oListData.DefaultView
                     txtValue.Visibility = Visibility.Hidden
                     dteValue.Visibility = Visibility.Hidden
                     cmbValue.Visibility = Visibility.Visible
