@@ -372,7 +372,7 @@ Partial Public Class KnowYourClientTab
                 If Not spDocumentSource(1) Is Nothing Then
                     sFieldName = spDocumentSource(1)
                 End If
-            Catch ex11 As Exception
+            Catch ex As Exception
             End Try
 
             ' ShowDialog blocks until the window closes, and the reference is cleared afterwards.
