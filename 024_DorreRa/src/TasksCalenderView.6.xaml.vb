@@ -332,7 +332,7 @@ Partial Public Class TasksCalenderView
     End Sub
     Private Sub pvPreview_Refocus() Handles pvPreview.Refocus
         If Not scTasks.IsFocused Then
-            Dim count1111 As Integer = scTasks.SelectedAppointments.Count
+            Dim nSelectedCount As Integer = scTasks.SelectedAppointments.Count
         End If
 
     End Sub
