@@ -406,7 +406,7 @@ Partial Public Class Globals
                 If IsDBNull(msSheriffEFTBankName) Then
                     Return ""
                 Else
-                    Return CType(msSheriffEFTBankName, String)
+                    Return msSheriffEFTBankName
                 End If
             Else
                 ' When the cache is empty, this returns whatever the fetch stored, which can still
@@ -430,7 +430,7 @@ Partial Public Class Globals
                 If IsDBNull(msSheriffEFTSortCode) Then
                     Return ""
                 Else
-                    Return CType(msSheriffEFTSortCode, String)
+                    Return msSheriffEFTSortCode
                 End If
             Else
                 FetchSheriffProperties()
@@ -451,7 +451,7 @@ Partial Public Class Globals
                 If IsDBNull(msSheriffEFTAccountNumber) Then
                     Return ""
                 Else
-                    Return CType(msSheriffEFTAccountNumber, String)
+                    Return msSheriffEFTAccountNumber
                 End If
             Else
                 FetchSheriffProperties()
@@ -472,7 +472,7 @@ Partial Public Class Globals
                 If IsDBNull(msSheriffEFTIBAN) Then
                     Return ""
                 Else
-                    Return CType(msSheriffEFTIBAN, String)
+                    Return msSheriffEFTIBAN
                 End If
             Else
                 FetchSheriffProperties()
@@ -493,7 +493,7 @@ Partial Public Class Globals
                 If IsDBNull(msSheriffEFTBIC) Then
                     Return ""
                 Else
-                    Return CType(msSheriffEFTBIC, String)
+                    Return msSheriffEFTBIC
                 End If
             Else
                 FetchSheriffProperties()
@@ -514,7 +514,7 @@ Partial Public Class Globals
                 If IsDBNull(msSheriffEFTOriginalIDNumber) Then
                     Return ""
                 Else
-                    Return CType(msSheriffEFTOriginalIDNumber, String)
+                    Return msSheriffEFTOriginalIDNumber
                 End If
             Else
                 FetchSheriffProperties()
@@ -534,7 +534,7 @@ Partial Public Class Globals
                 If IsDBNull(msPayeeEFTBankName) Then
                     Return ""
                 Else
-                    Return CType(msPayeeEFTBankName, String)
+                    Return msPayeeEFTBankName
                 End If
             Else
                 FetchSheriffProperties()
@@ -555,7 +555,7 @@ Partial Public Class Globals
                 If IsDBNull(msPayeeEFTSortCode) Then
                     Return ""
                 Else
-                    Return CType(msPayeeEFTSortCode, String)
+                    Return msPayeeEFTSortCode
                 End If
             Else
                 FetchSheriffProperties()
@@ -576,7 +576,7 @@ Partial Public Class Globals
                 If IsDBNull(msPayeeEFTAccountNumber) Then
                     Return ""
                 Else
-                    Return CType(msPayeeEFTAccountNumber, String)
+                    Return msPayeeEFTAccountNumber
                 End If
             Else
                 FetchSheriffProperties()
@@ -597,7 +597,7 @@ Partial Public Class Globals
                 If IsDBNull(msPayeeEFTIBAN) Then
                     Return ""
                 Else
-                    Return CType(msPayeeEFTIBAN, String)
+                    Return msPayeeEFTIBAN
                 End If
             Else
                 FetchSheriffProperties()
@@ -618,7 +618,7 @@ Partial Public Class Globals
                 If IsDBNull(msPayeeEFTBIC) Then
                     Return ""
                 Else
-                    Return CType(msPayeeEFTBIC, String)
+                    Return msPayeeEFTBIC
                 End If
             Else
                 FetchSheriffProperties()
