@@ -179,7 +179,7 @@ Public Class DocumentSync
             End If
             If oDocProp IsNot Nothing Then
                 sTemp = "trying to set EvlavelVersionNumber"
-                oDocProp.value = (nVersion + 1).ToString.ToString()
+                oDocProp.value = (nVersion + 1).ToString()
             End If
         Catch ex As Exception
             Application.LogDebugError(ex, "SaveEvlavelProperties", "Unexpected error " & sTemp)

@@ -558,7 +558,7 @@ Partial Public Class MoveCaseWizard
         aParams(13) = oResultParam
 
         DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("WizInsertNewContact"), aParams, True)
-        iResult = CType(oResultParam.Value.ToString(), String)
+        iResult = oResultParam.Value.ToString()
         ' Under client auto-numbering, answering Yes (1) fetches a fresh code. Otherwise the user
         ' is only told to change it. Either way 2 is returned and no move happens.
         If iResult = 2 Then
