@@ -288,8 +288,7 @@ Public Class MaintainOfficersEntry
     Public Function ValidateCaseCode() As String
         If txtOfficersCode.Text.Trim <> Nothing Then
             Dim Params = {New OleDbParameter("@Code", txtOfficersCode.Text)}
-            Dim strResult As String = DBCode.moKHD.ExecuteScalar(ResCode.GetSQLStatement("ValidateContactsCode"), Params, True)
-            Return strResult
+            Return DBCode.moKHD.ExecuteScalar(ResCode.GetSQLStatement("ValidateContactsCode"), Params, True)
         End If
         Return Nothing
     End Function

@@ -340,8 +340,7 @@ Partial Public Class SystemConfigurationDialog
     End Sub
     Public Function LoadCaseActions(ByVal casetype As String) As DataTable
         Dim params = New OleDbParameter() {New OleDbParameter("@CaseType", casetype)}
-        Dim dt = moKHD.FillDataTableWithoutTransaction(GetSQLStatement("GetCaseActionsForCaseType"), params)
-        Return dt
+        Return moKHD.FillDataTableWithoutTransaction(GetSQLStatement("GetCaseActionsForCaseType"), params)
     End Function
 
     Private Sub txtToEmailId_KeyDown(sender As Object, e As KeyEventArgs) Handles txtToEmailId.KeyDown
