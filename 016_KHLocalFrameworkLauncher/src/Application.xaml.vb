@@ -970,8 +970,7 @@ Public Class Application
             IO.File.WriteAllText(sLocalSAM, "")
         End If
 
-        Dim bAns As Boolean = WritePrivateProfileString(sSection, sValue, sContent, sLocalSAM)
-        Return bAns
+        Return WritePrivateProfileString(sSection, sValue, sContent, sLocalSAM)
     End Function
 
     ''' <summary>
