@@ -17,7 +17,7 @@ Public Class Globals
     End Sub
 
 
-    ' Moved down from DorreRa's Globals (Globals.14.vb), so that the parts below it (TelleVia) reach them.
+    ' Moved down from DorreRa's Globals (Globals.UserSettings.vb), so that the parts below it (TelleVia) reach them.
     Shared mnUseAzureBlobStorage As Integer
     Public Shared Property UseAzureBlobStorage() As Boolean
         Get
