@@ -1,4 +1,4 @@
-' Members of Globals that area 04 (tasks, calendar, time, reminders, overview) calls and no file holds.
+' Members of Globals that the tasks, calendar, time, reminders and overview screens call and no file holds.
 Partial Public Class Globals
 
     ''' <summary>The weekdays (Monday to Friday) from dFrom to dTo, both days counted (MyOverviewLink's targets).</summary>
