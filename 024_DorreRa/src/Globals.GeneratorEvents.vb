@@ -2,7 +2,7 @@
 ''' The document generator (025) asks the program, through its shared events, for what only the
 ''' program can do during a generation: missing fields, associates, client contacts, popup
 ''' paragraphs, precedents, Document Assist and system functions. The main window joins them once
-''' when it loads (DatabaseWindow.Area05.vb).
+''' when it loads (DatabaseWindow.DocumentGenerator.vb).
 ''' </summary>
 Partial Public Class Globals
 
