@@ -1,5 +1,5 @@
 ''' <summary>
-''' Area 09 (clients): the code of the client that the new-client dialog (MaintainNewClientDialog) has
+''' The code of the client that the new-client dialog (MaintainNewClientDialog) has
 ''' just saved, kept for the screens that go on with that client.
 ''' </summary>
 Partial Public Class ContactSelectionDialog

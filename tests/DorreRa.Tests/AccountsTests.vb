@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary>
-''' The draft bill's rules that need neither WPF nor a database (area 07): the fee, outlay and
+''' The draft bill's rules that need neither WPF nor a database: the fee, outlay and
 ''' miscellaneous totals that the bill lists and the bill window show, and the copy that a bill's
 ''' Save works on.
 ''' </summary>

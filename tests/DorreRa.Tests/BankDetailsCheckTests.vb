@@ -1,8 +1,8 @@
 Imports Xunit
 
 ''' <summary>
-''' The bank-detail rules the client and case-associate windows apply before saving EFT details
-''' (area 09): BIC and IBAN formats, the IBAN check digits, and the log of changed details.
+''' The bank-detail rules the client and case-associate windows apply before saving EFT details:
+''' BIC and IBAN formats, the IBAN check digits, and the log of changed details.
 ''' </summary>
 Public Class BankDetailsCheckTests
 

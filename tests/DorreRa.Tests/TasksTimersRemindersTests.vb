@@ -3,7 +3,7 @@ Imports System.Xml
 Imports DorreRa
 Imports Xunit
 
-' Area 04 of the program: the task list's query parameters, the timer popup's day book entries and the
+' Tasks, timers and reminders: the task list's query parameters, the timer popup's day book entries and the
 ' reminder alarms' status lists (the rules that load without WPF).
 Public Class TasksTimersRemindersTests
 
