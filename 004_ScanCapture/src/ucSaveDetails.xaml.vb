@@ -173,7 +173,6 @@ Public Class ucSaveDetails
             End If
 
             lblCaseDetails.Text = objMainMatterSearchListSelected.Name + " / " + PlainDescription
-            'Trac 5689
             clientCode = objMainMatterSearchListSelected.ClientCode
             Me.matterCode = objMainMatterSearchListSelected.Matter
             ProcessMatterChange()
