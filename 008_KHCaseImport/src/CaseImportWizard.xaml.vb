@@ -167,7 +167,7 @@ Partial Public Class CaseImportWizard
             Exit Sub
         End If
         'InitializeComponent() method must be called first to initialise components
-        'For KHIT821 we allow user to have access to import case without AUTHMATER priviledge
+        'We allow user to have access to import case without AUTHMATER priviledge
         If Globals.CanDoAMLApproval = False Then
             chkIsMoneyLaundering.IsEnabled = False
         End If
@@ -492,12 +492,12 @@ Partial Public Class CaseImportWizard
             '------------------------------------------------------------------------
             'For Select Default
             '------------------------------------------------------------------------
-            'FN004834:08/02/2017 - validate Fee Earner
+            '08/02/2017 - validate Fee Earner
             If cmbFeeEarner.EditValue Is Nothing Then
                 'No Fee earnwer has been selected
                 bValid = False
                 lblError.Text = "Please select " + SharedProc.FeeEarnerLabel
-                'FN004834 : end
+                'validate Fee Earner: end
             ElseIf cmbPartner.EditValue Is Nothing Then
                 'No Partner has been selected
                 bValid = False

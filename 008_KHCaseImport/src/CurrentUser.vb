@@ -20,7 +20,6 @@ Public Class CurrentUser
 
 #End Region
 
-    ' TTS#2857
 #Region "Security / UI Hash"
     Private Shared moControlSettings As XmlDocument
 
