@@ -6,7 +6,7 @@ Public Class CACommon
 	Public Shared dtCaseAssociateContacts As DataTable = Nothing
 	Public Shared dtCaseAssociateContactsPro As DataTable = Nothing
 	Public Shared _NextActionXML As DataTable = Nothing
-	Public Shared _DebtDetails As DataTable = Nothing	'#12508
+	Public Shared _DebtDetails As DataTable = Nothing
 	Public Shared dtAttachment As DataRow = Nothing
 	Public Shared dtCaseAttchment As DataTable = Nothing
 	Public Shared _CopyOrCut As String = ""
@@ -44,7 +44,7 @@ Public Class CACommon
 		Dim bReadonlyWhenComplete As Boolean = False
 
 
-		'#5525 setting to make file readonly will be stored in the xml file
+		'setting to make file readonly will be stored in the xml file
 		Dim params() As System.Data.OleDb.OleDbParameter = {New System.Data.OleDb.OleDbParameter("@ACTIONID", actionid)}
 
 
@@ -62,7 +62,7 @@ Public Class CACommon
 					If dt.Rows(0).Item("STATUS") = 1 Then
 						'Case Complete 
 
-						'5660 return setting that makes document readonly when case completed from xml file
+						'return setting that makes document readonly when case completed from xml file
 						bReadonlyWhenComplete = CommonMethods.GetSystemSettingsBool("MakeFileReadonlyWhenComplete", False)
 
 					End If
@@ -98,7 +98,6 @@ Public Class CACommon
 
 			If row.Item("TYPE").ToString <> "FOL" AndAlso Not KHNetworkSecurity.NetworkSecurity.FileExists(CType(row.Item("TRACKREFERENCE"), Integer), 0, oDocumentItem.FilePath) Then
 
-				'5415
 				Dim oButtons As New List(Of String)
 				oButtons.Add(KHSkin.GetResourceString("OkButton"))
 				Globals.ShowMessage(o_ME, ResCode.GetResourceString("AttachmentNotFound", oDocumentItem.FilePath), ResCode.GetResourceString("ErrorHeader"), MessageDialog.IconType.Critical, oButtons, Nothing, 1)
@@ -127,7 +126,6 @@ Public Class CACommon
 				sTemp = oDocumentItem.FilePath
 
 			Else
-				'5278
 				sTemp = NSDocItem.GetEvlavelLocation(sMatter, oDocumentItem.DocumentName, oDocumentItem.TrackReference)
 			End If
 
@@ -141,8 +139,7 @@ Public Class CACommon
 			End If
 
 			If row.Item("TYPE").ToString <> "FOL" Then
-				'9773 #bugfix/add .pdf to file to be stored in dictation courts case
-				'5278
+				'add .pdf to file to be stored in dictation courts case
 				Dim nIndex As Integer = 0
 				nIndex = oDocumentItem.FilePath.LastIndexOf("\")
 
@@ -154,7 +151,6 @@ Public Class CACommon
 				End If
 
 
-				'Case 642 
 				'the problem exists if the original document did not have an extension, i.e. was saved with only doc title or file name???
 				'Check if doc has an extension
 				nIndex = sDummy.LastIndexOf(".")
@@ -170,7 +166,6 @@ Public Class CACommon
 				'if file doc located in copied folder has extension then it must be added to sTemp to avoid locating
 				'~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~
 				If sExt <> "" Then
-					'#5277
 					nIndex = sDummy.LastIndexOf(".")
 					If nIndex > -1 Then
 						sTemp = sTemp & sDummy.Substring(nIndex)
@@ -307,7 +302,6 @@ Public Class CACommon
 
 
 				If bAddActionCopiedDocumentsPTA = True Then
-					' Case 1099
 					Dim _Target As String = String.Empty
 
 					Try
@@ -319,7 +313,6 @@ Public Class CACommon
 					Return True
 				Else
 					Dim oButtons As New List(Of String)
-					'  Case 1099 
 					oButtons.Add(ResCode.GetResourceString("PasteDocumentsAction"))
 					oButtons.Add(KHSkin.GetResourceString("CancelButton"))
 
@@ -378,7 +371,7 @@ Public Class CACommon
 				If oEditDoc.Cancelled = False Then
 
 
-					'BPD-229 vs 5.8.0.0 we need to update the ORIGINAL document from kh_documents table
+					'vs 5.8.0.0 we need to update the ORIGINAL document from kh_documents table
 					oDoc = DocumentListItem.GetDocument(nTrackReference)
 
 					If String.IsNullOrEmpty(oDoc.DocumentName) = False Then

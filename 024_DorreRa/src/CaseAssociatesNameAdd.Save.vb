@@ -21,7 +21,6 @@ Partial Public Class CaseAssociatesNameAdd
             ' check and full XML save.
             Dim lnAction As Integer = 2
 
-            'begin - TFS55295
             If (OnEdit = 0) Then
                 ' A whitespace-only address passes this test and is searched as an empty string
                 ' after Trim.
@@ -90,7 +89,6 @@ Partial Public Class CaseAssociatesNameAdd
                 End If
             End If
 
-            'end - TFS55295
             If lnAction = 1 Then
                 Dim params2 As New List(Of System.Data.OleDb.OleDbParameter)({
                                       New System.Data.OleDb.OleDbParameter("@CASECODE", CaseCode),
@@ -322,17 +320,14 @@ Partial Public Class CaseAssociatesNameAdd
                 ele.InnerText = ""
                 eleStart.AppendChild(ele)
 
-                ' KD 057
                 ele = dom.CreateElement("CompanyRegNo")
                 ele.InnerText = txtCompanyRegNo.Text.Trim
                 eleStart.AppendChild(ele)
 
-                ' KD 043
                 ele = dom.CreateElement("VATno")
                 ele.InnerText = txtVatNo.Text.Trim
                 eleStart.AppendChild(ele)
 
-                'TASK-073
                 ele = dom.CreateElement("CaseCode")
                 ele.InnerText = CaseCode
                 eleStart.AppendChild(ele)
@@ -455,12 +450,10 @@ Partial Public Class CaseAssociatesNameAdd
                 ele.InnerText = txtSurName.Text.Trim
                 eleStart.AppendChild(ele)
 
-                'TFS890
                 ele = dom.CreateElement("County")
                 ele.InnerText = txtCounty.Text.Trim
                 eleStart.AppendChild(ele)
 
-                'TFS942
                 ele = dom.CreateElement("PostalCode")
                 ele.InnerText = txtPostalCode.Text.Trim
                 eleStart.AppendChild(ele)
@@ -481,17 +474,14 @@ Partial Public Class CaseAssociatesNameAdd
                 ele.InnerText = txtBankAccNo.Text.Trim
                 eleStart.AppendChild(ele)
 
-                'TFS20307
                 ele = dom.CreateElement("IBan")
                 ele.InnerText = txtIBan.Text.Trim
                 eleStart.AppendChild(ele)
 
-                'TFS20307
                 ele = dom.CreateElement("Bic")
                 ele.InnerText = txtBic.Text.Trim
                 eleStart.AppendChild(ele)
 
-                '41753
                 If Not txtEFTEmailAddress.Text.Trim = String.Empty Then
                     ele = dom.CreateElement("EFTEmailAddress")
                     ele.InnerText = txtEFTEmailAddress.Text.Trim
@@ -499,7 +489,7 @@ Partial Public Class CaseAssociatesNameAdd
                 End If
 
 
-                'TFS2103 - Associate for other side
+                'Associate for other side
                 ele = dom.CreateElement("AssociateForOtherSide")
                 ele.InnerText = If(chkAssociateForOtherSide.IsChecked, "1", "0")
                 eleStart.AppendChild(ele)

@@ -34,7 +34,7 @@ Partial Public Class CaseDiaryPage
     Implements ICenterForm, IDisposable, ICanGoBack
 
 
-    Private Sub bAttachmentCut_Click(sender As Object, e As RoutedEventArgs) Handles bAttachmentCut.Click 'DT5430
+    Private Sub bAttachmentCut_Click(sender As Object, e As RoutedEventArgs) Handles bAttachmentCut.Click
         DiaryItem.LogDiary(MethodInfo.GetCurrentMethod().Name)
 
         ' Any earlier cut or copy is dropped first, so a failed check below leaves nothing pending
@@ -78,7 +78,7 @@ Partial Public Class CaseDiaryPage
             Next
         Next
         ' "Cut" makes the paste delete the originals after they are saved to the target entry.
-        CACommon._CopyOrCut = "Cut" ' DT5995
+        CACommon._CopyOrCut = "Cut"
 
         ' Cut1 marks a pending cut. A paste puts Cut.png back.
         Dim uriImageCut As New Uri("pack://application:,,,/Images/Cut1.png", UriKind.Absolute)
@@ -109,7 +109,7 @@ Partial Public Class CaseDiaryPage
             End If
 
             ' A file drop on the clipboard wins over pending attachments, and those are discarded.
-            If oDO IsNot Nothing AndAlso oDO.GetDataPresent(DataFormats.FileDrop) Then 'DT3239 from Enterprise file browser DT5430
+            If oDO IsNot Nothing AndAlso oDO.GetDataPresent(DataFormats.FileDrop) Then 'from Enterprise file browser
                 CACommon.dtCaseAttchment = Nothing
                 If CACommon.DoPasteDocsToAction(oDO, oSelectedDiaryItem.ACTIONID, oSelectedDiaryItem.SUBJECT, Window.GetWindow(Me)) Then
 
@@ -142,7 +142,7 @@ Partial Public Class CaseDiaryPage
                     If nNewID > 0 Then
                         ' On a cut the original attachment is deleted only after its copy saved
                         ' with a new ID above zero, so a failed save leaves the original in place.
-                        If CACommon._CopyOrCut = "Cut" Then 'DT5995
+                        If CACommon._CopyOrCut = "Cut" Then
                             Dim nOldID As Integer = dr("TRACKREFERENCE").ToString.Trim
                             Dim sOldFilePath As String = dr("FILEPATH").ToString.Trim
                             DiaryItemAtt.DeleteAttachment(nOldID, sOldFilePath, Window.GetWindow(Me))
@@ -180,7 +180,7 @@ Partial Public Class CaseDiaryPage
         DoPasteDocsToAction(oDO)
     End Sub
 
-    Private Sub cmPasteDocsToAction_Click(sender As Object, e As RoutedEventArgs) Handles cmPasteDocsToAction.Click 'DT5916
+    Private Sub cmPasteDocsToAction_Click(sender As Object, e As RoutedEventArgs) Handles cmPasteDocsToAction.Click
         DiaryItem.LogDiary(MethodInfo.GetCurrentMethod().Name)
         Dim oDO As IDataObject = Clipboard.GetDataObject
         DoPasteDocsToAction(oDO)
@@ -191,7 +191,7 @@ Partial Public Class CaseDiaryPage
     ''' when no saved class row exists. A failing settings read, or one that returns no tables, ends
     ''' the paste without a message.
     ''' </summary>
-    Private Sub cmPasteDocsToCase_Click(sender As Object, e As RoutedEventArgs) Handles cmPasteDocsToCase.Click 'DT5911
+    Private Sub cmPasteDocsToCase_Click(sender As Object, e As RoutedEventArgs) Handles cmPasteDocsToCase.Click
         Dim oDO As IDataObject = Nothing
         Try
             ' Clipboard access can throw while another process holds the clipboard. A failure is
@@ -346,7 +346,7 @@ Partial Public Class CaseDiaryPage
     ''' Handles the add-entry dialog result for the entry types listed below. Other sources are
     ''' ignored.
     ''' </summary>
-    Private Sub oTasksAddActionResult_ResultReturned(oResult As TaskAddActionData) Handles oTasksAddActionResult.ResultReturned 'DT3400
+    Private Sub oTasksAddActionResult_ResultReturned(oResult As TaskAddActionData) Handles oTasksAddActionResult.ResultReturned
         ' Values from an earlier result are cleared first, so a cancelled or unrelated result
         ' never leaves stale ones.
         TaskAddActionOriginalActionID = Nothing
@@ -417,7 +417,7 @@ Partial Public Class CaseDiaryPage
 
         End Try
 
-        If oSelectedDiaryItem IsNot Nothing Then 'DT5382
+        If oSelectedDiaryItem IsNot Nothing Then
             ' Undertaking entries ("U") can't have attachments changed without the undertaking
             ' permission. The items are disabled, not hidden.
             If oSelectedDiaryItem.ACTIONTYPE = "U" And CanMaintainUndertakings = False Then
@@ -472,7 +472,7 @@ Partial Public Class CaseDiaryPage
                     bAttachmentPaste.IsEnabled = False
                 Else
                     Try
-                        If oSelectedDiaryItem IsNot Nothing Then 'DT5382
+                        If oSelectedDiaryItem IsNot Nothing Then
                             bAttachmentPaste.IsEnabled = True
                         Else
                             bAttachmentPaste.IsEnabled = False
@@ -485,7 +485,7 @@ Partial Public Class CaseDiaryPage
             Else
                 bAttachmentPaste.IsEnabled = False
             End If
-            If CACommon._CopyOrCut = "Cut" Then 'DT5995
+            If CACommon._CopyOrCut = "Cut" Then
                 Dim uriImageCut As New Uri("pack://application:,,,/Images/Cut1.png", UriKind.Absolute)
                 Dim bitmapLogoCut As New BitmapImage(uriImageCut)
 
@@ -538,7 +538,7 @@ Partial Public Class CaseDiaryPage
                     bAttachmentPaste.IsEnabled = False
                 Else
                     Try
-                        If oSelectedDiaryItem IsNot Nothing Then 'DT5382
+                        If oSelectedDiaryItem IsNot Nothing Then
                             bAttachmentPaste.IsEnabled = True
                         Else
                             bAttachmentPaste.IsEnabled = False
@@ -551,7 +551,7 @@ Partial Public Class CaseDiaryPage
             Else
                 bAttachmentPaste.IsEnabled = False
             End If
-            If CACommon._CopyOrCut = "Cut" Then 'DT5995
+            If CACommon._CopyOrCut = "Cut" Then
                 Dim uriImageCut As New Uri("pack://application:,,,/Images/Cut1.png", UriKind.Absolute)
                 Dim bitmapLogoCut As New BitmapImage(uriImageCut)
 
@@ -590,7 +590,7 @@ Partial Public Class CaseDiaryPage
                 End If
                 Try
 
-                    If oSelectedDiaryItem IsNot Nothing Then 'DT5382
+                    If oSelectedDiaryItem IsNot Nothing Then
                         bAttachmentPaste.IsEnabled = True
                     Else
                         bAttachmentPaste.IsEnabled = False
@@ -624,7 +624,7 @@ Partial Public Class CaseDiaryPage
         If oSelectedDiaryItem IsNot Nothing Then
             Dim sError As String = String.Empty
 
-            'DT5646 moved the undertakings check to here
+            'moved the undertakings check to here
             If oSelectedDiaryItem.ACTIONTYPE = "U" And CanMaintainUndertakings = False Then
                 Dim asOptions As New List(Of String) From {(GetResourceString("OkButton"))}
                 ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("NotAuthorisedToMaintainUndertakings"), ResCode.GetResourceString("CaseDiary", Globals.CaseLabel), nIcon:=MessageDialog.IconType.Information, sButtons:=asOptions)

@@ -63,7 +63,7 @@ Partial Public Class CaseDiaryPage
         End If
 
 
-        '20721 showing first document before the fit to width flag is loaded from registry 
+        'showing first document before the fit to width flag is loaded from registry 
         Dim bFit As Boolean = True
         ' Fit-to-width is the default whenever the flag is missing, unparseable or unreadable.
         Dim oReg As Microsoft.Win32.RegistryKey = RegCode.GetAppRegistryKey()

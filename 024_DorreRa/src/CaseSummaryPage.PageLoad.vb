@@ -1573,7 +1573,7 @@ Partial Public Class CaseSummaryPage
 
 
                         '*****************
-                        'OUTLAY (BUG - 23464)
+                        'OUTLAY
                         '*****************
 
                         If dtOutlay.Rows.Count <> 0 Then

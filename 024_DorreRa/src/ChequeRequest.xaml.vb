@@ -825,7 +825,7 @@ Public Class ChequeRequestWindow
                     If sPrefix.Length > mtxtNarr.MaxLength Then sPrefix = sPrefix.Substring(0, mtxtNarr.MaxLength).Trim
                 End If
                 m_oCheque.Narrative = sPrefix
-                'BS-440 - If narrative is selected, set text of the field textbox of narrative
+                'If narrative is selected, set text of the field textbox of narrative
                 Me.mtxtNarr.Text = m_oCheque.Narrative
             ElseIf btnNarrSuffix.IsChecked Then
                 sSuffix = (sCurNarr & " " & oNarr.Narrative).Trim
@@ -833,7 +833,7 @@ Public Class ChequeRequestWindow
                     If sSuffix.Length > mtxtNarr.MaxLength Then sSuffix = sSuffix.Substring(0, mtxtNarr.MaxLength).Trim
                 End If
                 m_oCheque.Narrative = sSuffix
-                'BS-440 - If narrative is selected, set text of the field textbox of narrative
+                'If narrative is selected, set text of the field textbox of narrative
                 Me.mtxtNarr.Text = m_oCheque.Narrative
             Else
                 ' An empty narrative always takes the picked text, because IndexOf("") returns 0.
@@ -941,7 +941,7 @@ Public Class ChequeRequestWindow
     ''' Choosing a new matter rebuilds the bank list, balances, fee earner, associates and, for
     ''' client payments, the client code, payee and narratives.
     ''' </summary>
-    Private Sub msCase_NewMatterSelected(ByVal sMatterCode As String) Handles msCase.NewMatterSelected 'BS-437 - Changed "System.String" to "String"
+    Private Sub msCase_NewMatterSelected(ByVal sMatterCode As String) Handles msCase.NewMatterSelected 'Changed "System.String" to "String"
         NewMatterSelected()
         Try
             m_oCheque.MatterCode = msCase.CurrentMatter
@@ -1588,7 +1588,7 @@ Public Class ChequeRequestWindow
         End Try
     End Sub
 
-    Private Sub btn_AddProfessional_Click(sender As Object, e As RoutedEventArgs) 'BS-595
+    Private Sub btn_AddProfessional_Click(sender As Object, e As RoutedEventArgs)
         ' Adding an associate is offered only when a matter is known from either msCase or
         ' txtMatterCode.
         If Not (String.IsNullOrEmpty(msCase.CurrentMatter) And String.IsNullOrEmpty(txtMatterCode.EditValue)) Then

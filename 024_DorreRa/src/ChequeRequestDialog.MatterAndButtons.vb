@@ -49,7 +49,6 @@ Partial Public Class ChequeRequestDialog
                     ' value, and the next lookup uses that.
                     oBanksSet = DBCode.FillDataSetWithoutTransactionStayConnected("GetDefaultBankAccountSAM4", oMainWindow.moCurrentMatter.MatterCode, m_oCheque.ClientOrOfficeAccount)
                 Catch
-                    '40874
                 End Try
                 If oBanksSet IsNot Nothing Then
                     If oBanksSet.Tables IsNot Nothing AndAlso _

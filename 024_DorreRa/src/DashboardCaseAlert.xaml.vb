@@ -67,7 +67,7 @@ Partial Public Class CaseAlertDialog
                 End If
             End If
 
-            ''#3105 - open created cases          
+            ''open created cases          
             Dim oCaseDiary As CaseDiaryPage = Nothing
             Dim currentRows As Object = Nothing
             ' Only the first CaseDiaryPage among the centre page's children is kept.
@@ -95,7 +95,7 @@ Partial Public Class CaseAlertDialog
                     End If
                     Globals.oMainWindow.MainCenterForm.GetCaseDiaryPage()
                 Else
-                    ''end #3105
+                    ''end of open created cases
                     Globals.DoOpenCase(CaseGrid.GetCellValue(CaseGrid.View.FocusedRowHandle, "Code"))
                 End If
             Else

@@ -214,7 +214,6 @@ Public Class DebtLedgerPage
             CostingLedgerGrid_Search.oOwner = Me
 
             AddHandler Globals.oMainWindow.moCurrentMatter.CurrentMatterChanged, AddressOf CurrentMatterChanged
-            'ISMS-291
             AddHandler lbl_OriginalDebtAmount.PreviewMouseLeftButtonUp, AddressOf txtedit_PreviewMouseLeftButtonUp
 
             ' Custom summaries get their values from CostingLedgerGrid_CustomSummary. The format

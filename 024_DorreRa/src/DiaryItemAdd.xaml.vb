@@ -208,7 +208,7 @@ Partial Public Class DiaryAttachmentWindow
                         If KHNetworkSecurity.NetworkSecurity.FileExists(TrackReference, 0, sName.ToString.Trim) Then
 
 
-                            'Bug 14010 - If document is not found then do not let it open
+                            'If document is not found then do not let it open
 
                             Dim oDocItemList As New List(Of NSDocItem)
 

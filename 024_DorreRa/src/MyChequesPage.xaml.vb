@@ -154,8 +154,7 @@ Public Class MyChequesPage
     End Sub
 
     Private Sub gCheques_Loaded(sender As Object, e As RoutedEventArgs) Handles gCheques.Loaded
-        'KPOP-1407
-        'May 2023 KPOP-1407: When changes are made to teams, the view records settings causes the filter built from teams fails. 
+        'May 2023: When changes are made to teams, the view records settings causes the filter built from teams fails. 
         'Fix: If the user viewing the Search Results from a different team, then dont apply the filter.
         'If the user viewing the Search Results from the same team, then apply the teams filter and search filter from user settings.
         If msLastHandlerViewed <> oMainWindow.ctrTopBar.ctrTopBarAccounts.leHandler.EditValue() Then
@@ -277,7 +276,7 @@ Public Class MyChequesPage
                     Exit Sub
                 End If
             End If
-        Else 'KPOP-1188
+        Else
             Dim oW As New ChequeRequestWindow(False) With {
                 .Owner = Window.GetWindow(Me)
             }
@@ -334,7 +333,7 @@ Public Class MyChequesPage
                             Try
                                 oProc = New System.Diagnostics.Process()
                                 oProc.StartInfo.FileName = SAM4AccFunctionsLocation
-                                oProc.StartInfo.UseShellExecute = False 'KPOP-1345 - do not start the process through the shell
+                                oProc.StartInfo.UseShellExecute = False 'do not start the process through the shell
                                 oProc.StartInfo.RedirectStandardOutput = False
                                 oProc.StartInfo.WorkingDirectory = SAM4AccFunctionsLocation.Substring(0, SAM4AccFunctionsLocation.LastIndexOf("\"))
                                 oProc.StartInfo.Arguments = "Matter=" & ControlChars.Quote & oMainWindow.moCurrentMatter.MatterCode & ControlChars.Quote & " action=CHEQUEREQ actionID=" & oChReq.ID.ToString & " user=" & msCurrentHandler
@@ -397,7 +396,7 @@ Public Class MyChequesPage
                         gCheques.SelectItem(oRow)
                         gCheques.View.Focus()
                         gCheques.View.FocusedRowHandle = oRow
-                    Else 'KPOP-1188
+                    Else
                         Dim oW As New ChequeRequestWindow(oChReq)
                         oW.Owner = Window.GetWindow(Me)
                         ' On this path, the list is reloaded and the row reselected only when

@@ -606,12 +606,12 @@ SkipWriteValue:
 
     Private Sub LoadCasePlan()
         Try
-            'Issue 3799 Loads the UDF record according to the selected case user selects 
+            'Loads the UDF record according to the selected case user selects 
             lUDFs = UserDefinedField.GetCasePlanFields(lueCasePlan.EditValue)
             gvCasePlan.ItemsSource = lUDFs
             ' The Value column becomes editable only once the plan has fields.
             If lUDFs.Count > 0 Then
-                'Issue 3799 If user clicks on the value column of the grid then it is enable
+                'If user clicks on the value column of the grid then it is enable
                 gvCasePlan.Columns("Value").ReadOnly = False
             End If
 

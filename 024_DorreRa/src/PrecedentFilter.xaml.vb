@@ -142,7 +142,7 @@ Public Class PrecedentFilterDialog : Implements IDialog
             moPrecedents.Add(pf)
         Next
 
-        'CAP-18 Set itemsSource
+        'Set itemsSource
         lvItems.ItemsSource = moPrecedents
 
         dcLoad.DoLoaded(Me)

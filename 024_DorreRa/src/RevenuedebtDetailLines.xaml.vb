@@ -83,7 +83,7 @@ Partial Public Class RevenueDebtDetailLinesWindow
             Try
                 ' Any failure here is swallowed. The dataset then stays Nothing, the grid is
                 ' emptied and the totals show zero.
-                ods = DBCode.moKHD.FillDataSetWithoutTransaction(ResCode.GetSQLStatement("GetDebtBreakDown"), oParams, True) 'Redmine #54809
+                ods = DBCode.moKHD.FillDataSetWithoutTransaction(ResCode.GetSQLStatement("GetDebtBreakDown"), oParams, True)
             Catch
             End Try
 

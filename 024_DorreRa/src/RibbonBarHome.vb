@@ -38,7 +38,7 @@ Partial Public Class RibbonBarHome
 
 #Region "Actions"
     Public Sub AddNewAction()
-        'TASK-0016 - Add new action
+        'Add new action
         'If tasks/case diary open
         Dim oTasksMain As TasksMain = Nothing
         ' Each of the three scans keeps the first matching child of gCenterPage, so if there are

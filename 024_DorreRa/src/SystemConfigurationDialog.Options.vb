@@ -76,7 +76,6 @@ Partial Public Class SystemConfigurationDialog
 
     ' Added on Feb 23, 2016
     ' Set Approved for Money Laundering to true for all clients.
-    ' JIRA ISSUE IK-854
 #Region "Approved for Money Laundering"
     Private Sub SetApprovedMoneyLaundering()
         Try

@@ -77,8 +77,7 @@ Partial Public Class DiaryActionWindow
     Private _retired As String
     Private _Code As String
 
-#Region "NDM-287 Diary values"
-    ' AC-281
+#Region "Diary values"
     ''' <summary>
     ''' Date and DateTime are the same type in VB.NET, so DiaryDate and DueDate both carry a time of
     ''' day as well as a date.

@@ -174,7 +174,7 @@ Partial Public Class TasksCalenderView
             Else
                 actionid = Convert.ToInt64(ActionId)
             End If
-            Dim stAgeLimit As String '25227
+            Dim stAgeLimit As String
             ' Requires a selected appointment; with none, indexing throws and the error is only
             ' logged.
             stAgeLimit = Me.scTasks.SelectedAppointments(0).Location.Split("|"c)(7)

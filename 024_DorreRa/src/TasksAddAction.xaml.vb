@@ -288,7 +288,7 @@ Partial Public Class DiaryActionWindow
         Dim sCurrentFolderPath As String = ""
         sCurrentFolderPath = sCurrentFilePath
 
-        Dim sNewFileName As String = ""             ' added for log#24276
+        Dim sNewFileName As String = ""
         sNewFileName = sFileName
 
         ' The file name must contain a dot, or Substring(0, -1) throws.

@@ -409,7 +409,6 @@ Partial Public Class TasksCalenderView
 
     End Sub
 
-    '16160
     Private Sub ChkAction_PopupClosed(ByVal sender As Object, ByVal e As DevExpress.Xpf.Editors.ClosePopupEventArgs) Handles ChkAction.PopupClosed
         ' Only a normal close applies the new action filter. Any other close mode keeps the
         ' current view.
@@ -544,7 +543,6 @@ Partial Public Class TasksCalenderView
         ' day with different times take the final Else and push with @Delegated = 0. A field that
         ' the current culture cannot parse throws out to the caller's Catch.
         Dim Params() As OleDb.OleDbParameter = Nothing
-        'Branch #10704
         If Convert.ToDateTime(scTasks.SelectedAppointments(0).Location.Split("|")(4)).Date <> Convert.ToDateTime(scTasks.SelectedAppointments(0).Location.Split("|")(8)).Date Then
             'If send date and due date not changed and updated due date condition checked in previous task updated due date received by current assignee change.
             If Convert.ToDateTime(Me.PushToDate.DateTime).Date >= Convert.ToDateTime(scTasks.SelectedAppointments(0).Location.Split("|")(8)).Date Then
@@ -573,7 +571,7 @@ Partial Public Class TasksCalenderView
                     'No =>Cancel -> do not change the parent due date
                     'pushed back to the assigner with the new date =new due date, 
                     'assign due date and send date will remain the original ones =The parent ¿second to last action≈⁄¿CPL action≈
-                    '18766 - Unable to push the received reminder
+                    'Unable to push the received reminder
                 End If
             Else
                 Days.Value = 0

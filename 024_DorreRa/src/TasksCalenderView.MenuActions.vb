@@ -13,7 +13,6 @@ Partial Public Class TasksCalenderView
 #Region "Properties"
 
     'Global status for add/modify/delete appointment
-    '#FIX-JIRA-146
 #End Region
 
 #Region "Tick Events"
@@ -35,7 +34,6 @@ Partial Public Class TasksCalenderView
                         'check that file is present
                         If NetworkSecurity.FileExists(oRow("FILEPATH")) = True Then
                             Dim MyFileToPrint As System.Drawing.Printing.PrintDocument = New System.Drawing.Printing.PrintDocument
-                            '#FIX-JIRA-146
 
                             Dim dotIndex As Integer = _PrintFilePath.LastIndexOf("\")
                             Dim filename As String

@@ -114,7 +114,6 @@ Partial Public Class TasksMain
         End Try
     End Sub
 #End Region
-    ' #3452;
     '   - Add behaviour to be more like the details screen;
 
 #Region "dtModifyAction_Tick"

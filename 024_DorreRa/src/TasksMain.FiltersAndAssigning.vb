@@ -287,7 +287,7 @@ Partial Public Class TasksMain
     ''' assigned as the focused row handle, so it must convert to an integer.
     ''' </summary>
     Private Sub MultipleSelection(_ACTIONID As String)
-        If TasksInsertActionAssignmentsDialog.ReleaseAction = ReleaseOption.AFTER Then   'Implemnted for AA-11703
+        If TasksInsertActionAssignmentsDialog.ReleaseAction = ReleaseOption.AFTER Then
             If dxgDiary.SelectedItems.Count <= 0 Then
                 dxgDiary.SelectItem(_ACTIONID)
                 dxgDiary.View.Focus()

@@ -608,7 +608,6 @@ Public Class UndertakingsPage
                     End If
                     pvPreview.PreviewFile(dtPreviewAttachment.Rows(0).Item("DOCUMENT").ToString.Trim, dtPreviewAttachment.Rows(0).Item("FILEPATH").ToString.Trim, dtPreviewAttachment.Rows(0).Item("TYPE").ToString.Trim.ToUpper, dtPreviewAttachment.Rows(0).Item("IMDOCID").ToString.Trim, CInt(dtPreviewAttachment.Rows(0).Item("TRACKREFERENCE")))
                     'This code fragment is for forcing the focus back to the grid so that user can use keyboard navigation. 
-                    'See bug 24350
                     If Not pvPreview.IsEnabled Then
                         mnRefocusCounter = 20
                         mdtRefocusTimer = New System.Windows.Forms.Timer
