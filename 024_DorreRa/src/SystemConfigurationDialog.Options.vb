@@ -76,7 +76,6 @@ Partial Public Class SystemConfigurationDialog
 
     ' Added on Feb 23, 2016
     ' Set Approved for Money Laundering to true for all clients.
-    ' JIRA ISSUE IK-854
 #Region "Approved for Money Laundering"
     Private Sub SetApprovedMoneyLaundering()
         Try
@@ -340,8 +339,7 @@ Partial Public Class SystemConfigurationDialog
     End Sub
     Public Function LoadCaseActions(ByVal casetype As String) As DataTable
         Dim params = New OleDbParameter() {New OleDbParameter("@CaseType", casetype)}
-        Dim dt = moKHD.FillDataTableWithoutTransaction(GetSQLStatement("GetCaseActionsForCaseType"), params)
-        Return dt
+        Return moKHD.FillDataTableWithoutTransaction(GetSQLStatement("GetCaseActionsForCaseType"), params)
     End Function
 
     Private Sub txtToEmailId_KeyDown(sender As Object, e As KeyEventArgs) Handles txtToEmailId.KeyDown
