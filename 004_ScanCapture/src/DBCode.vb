@@ -66,6 +66,8 @@ Class DBCode
             End If
             Return Nothing
         Catch ex As Exception
+            mnLastErrorCode = System.Runtime.InteropServices.Marshal.GetHRForException(ex)
+            msLastError = ex.Message
             Return Nothing
         End Try
     End Function
@@ -92,6 +94,8 @@ Class DBCode
             End If
             Return Nothing
         Catch ex As Exception
+            mnLastErrorCode = System.Runtime.InteropServices.Marshal.GetHRForException(ex)
+            msLastError = ex.Message
             Return Nothing
         End Try
     End Function
@@ -118,6 +122,8 @@ Class DBCode
             End If
             Return Nothing
         Catch ex As Exception
+            mnLastErrorCode = System.Runtime.InteropServices.Marshal.GetHRForException(ex)
+            msLastError = ex.Message
             Return Nothing
         End Try
     End Function
@@ -154,6 +160,8 @@ Class DBCode
             End If
 
         Catch ex As Exception
+            mnLastErrorCode = System.Runtime.InteropServices.Marshal.GetHRForException(ex)
+            msLastError = ex.Message
             Try
                 If Not trn Is Nothing Then
                     Try
@@ -202,6 +210,8 @@ Class DBCode
                 Return Nothing
             End If
         Catch ex As Exception
+            mnLastErrorCode = System.Runtime.InteropServices.Marshal.GetHRForException(ex)
+            msLastError = ex.Message
             Try
                 If Not trn Is Nothing Then
                     Try
@@ -241,6 +251,8 @@ Class DBCode
             End If
             Return 0
         Catch ex As Exception
+            mnLastErrorCode = System.Runtime.InteropServices.Marshal.GetHRForException(ex)
+            msLastError = ex.Message
             Return 0
         End Try
     End Function
@@ -269,6 +281,8 @@ Class DBCode
             End If
             Return 0
         Catch ex As Exception
+            mnLastErrorCode = System.Runtime.InteropServices.Marshal.GetHRForException(ex)
+            msLastError = ex.Message
             Return 0
         End Try
     End Function
