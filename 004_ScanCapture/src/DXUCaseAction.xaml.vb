@@ -102,6 +102,9 @@ Partial Public Class DXUCaseAction
 
     Private Sub dxlookupCaseTypes_SelectedIndexChanged(sender As Object, e As RoutedEventArgs) Handles dxlookupCaseTypes.SelectedIndexChanged
 
+        If dxlookupCaseTypes.EditValue Is Nothing Then
+            Return
+        End If
         Dim casetype As String = dxlookupCaseTypes.EditValue.ToString
         Dim dt As DataTable = LoadCaseActions(casetype)
         Me.dxgCaseActions.ItemsSource = dt
