@@ -96,6 +96,8 @@ Friend NotInheritable Class Encryption
         Try
             decryptedByteCount = cryptoStream.Read(plainTextBytes, 0, plainTextBytes.Length)
         Catch
+            memoryStream.Dispose()
+            Throw
         End Try
         Try
             memoryStream.Close()
