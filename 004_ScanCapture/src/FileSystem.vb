@@ -30,7 +30,7 @@ Public Class FolderSystemItemModel
             ' An exception while listing, or from a child constructor, ends both loops; this
             ' folder keeps the children collected up to that point.
             For Each f In NetworkSecurity.GetDirectories(folderPath)
-                If (bTimeout = False) Then
+                If (dTimeoutStart <> DateTime.MinValue) Then
                     If dTimeoutStart <> DateTime.MinValue Then
 
                         ' DateDiff by seconds counts whole second boundaries. With a start at
@@ -38,8 +38,8 @@ Public Class FolderSystemItemModel
                         If DateDiff(DateInterval.Second, dTimeoutStart, Date.Now) > 19 Then
 
                             ' Returning here leaves this folder's Items and dates unset.
-                            ' Folders higher up keep building, because once bTimeout is True
-                            ' these checks are skipped.
+                            ' Folders higher up stop at their next check as well, because the
+                            ' elapsed time stays past the limit.
                             bTimeout = True
                             n.Clear()
                             Return
@@ -50,7 +50,7 @@ Public Class FolderSystemItemModel
                 n.Add(New FolderSystemItemModel(f))
             Next
             For Each f In NetworkSecurity.GetFiles(folderPath)
-                If (bTimeout = False) Then
+                If (dTimeoutStart <> DateTime.MinValue) Then
                     If dTimeoutStart <> DateTime.MinValue Then
 
                         If DateDiff(DateInterval.Second, dTimeoutStart, Date.Now) > 19 Then
