@@ -203,7 +203,9 @@ Public Class Globals
     Friend Shared Function GetAdobeViewer() As String
         ' The stored value may be a Boolean: "False" maps to "Moon" and "True" maps to "Adobe".
         ' Any other text, including the default "GhostScript", is returned as stored.
-        Dim sAnswer As String = GetFrameworkRegistryKey().GetValue("UseAdobeForPreview", "GhostScript")
+        Dim rkFramework As Microsoft.Win32.RegistryKey = GetFrameworkRegistryKey()
+        Dim sAnswer As String = rkFramework.GetValue("UseAdobeForPreview", "GhostScript")
+        rkFramework.Close()
         If sAnswer = "False" Then sAnswer = "Moon"
         If sAnswer = "True" Then sAnswer = "Adobe"
         Return sAnswer
@@ -242,9 +244,11 @@ Public Class Globals
             Try
                 rkMachine = rkSoftware.CreateSubKey("Evlavel", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
+                rkSoftware.Close()
                 Return Nothing
             End Try
         End If
+        rkSoftware.Close()
         If rkMachine Is Nothing Then Return Nothing
         rkApp = Nothing
         Try
@@ -255,9 +259,11 @@ Public Class Globals
             Try
                 rkApp = rkMachine.CreateSubKey(slevelName, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
+                rkMachine.Close()
                 Return Nothing
             End Try
         End If
+        rkMachine.Close()
         If rkApp Is Nothing Then Return Nothing
         Return rkApp
     End Function
@@ -393,14 +399,16 @@ Public Class Globals
             ElseIf mnUseDocFolders = 2 Then
                 Return False
             Else
+                Dim myKHData As EvlavelData.KHData = Nothing
                 Try
                     Dim dt As DataTable
-                    Dim myKHData As New EvlavelData.KHData
+                    myKHData = New EvlavelData.KHData
                     Dim oParams(0) As System.Data.OleDb.OleDbParameter
                     oParams(0) = New System.Data.OleDb.OleDbParameter("@keyname", "UseDocFolders")
                     dt = myKHData.FillDataTable("[dbo].[ky_NETGetSettings]", oParams, True)
                     If dt.Rows(0)("KeyValue") = "True" Then
                         mnUseDocFolders = 1
+                        dt.Dispose()
                         Return True
                     End If
                     dt.Dispose()
@@ -410,6 +418,8 @@ Public Class Globals
                 Catch
                     mnUseDocFolders = 2
                     Return False
+                Finally
+                    If myKHData IsNot Nothing Then myKHData.Dispose()
                 End Try
             End If
         End Get
@@ -421,9 +431,10 @@ Public Class Globals
             If String.IsNullOrEmpty(msDocFolderDefaultRootName) = False Then
                 Return msDocFolderDefaultRootName
             Else
+                Dim myKHData As EvlavelData.KHData = Nothing
                 Try
                     Dim dt As DataTable
-                    Dim myKHData As New EvlavelData.KHData
+                    myKHData = New EvlavelData.KHData
                     Dim oParams(0) As System.Data.OleDb.OleDbParameter
                     oParams(0) = New System.Data.OleDb.OleDbParameter("@keyname", "DocFolderDefaultRootName")
                     dt = myKHData.FillDataTable("[dbo].[ky_NETGetSettings]", oParams, True)
@@ -436,8 +447,9 @@ Public Class Globals
                     dt.Dispose()
                     Return msDocFolderDefaultRootName
                 Catch
-                    mnUseDocFolders = 2
-                    Return False
+                    Return "Documents"
+                Finally
+                    If myKHData IsNot Nothing Then myKHData.Dispose()
                 End Try
             End If
         End Get
@@ -831,6 +843,7 @@ Public Class Globals
     ''' </summary>
     Public Shared Sub ShowContextPopup(oPopup As System.Windows.Controls.Primitives.Popup)
         moPopup = oPopup
+        If mdtShowPopup IsNot Nothing Then mdtShowPopup.Dispose()
         mdtShowPopup = New System.Windows.Forms.Timer()
         mdtShowPopup.Interval = 100
         mdtShowPopup.Enabled = True
@@ -839,6 +852,7 @@ Public Class Globals
     Private Shared Sub mdtShowPopup_Tick(sender As Object, e As EventArgs) Handles mdtShowPopup.Tick
         ' The timer is one-shot: it is stopped and released before the popup opens.
         mdtShowPopup.Enabled = False
+        mdtShowPopup.Dispose()
         mdtShowPopup = Nothing
         Try
             If moPopup IsNot Nothing Then
@@ -1249,7 +1263,7 @@ Public Class Globals
 
         rkAdvancedMatterSearch = Nothing
         Try
-            rkAdvancedMatterSearch = rkUserinfo.OpenSubKey("AdvancedMatterSearch", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+            rkAdvancedMatterSearch = rkEvlavelMS.OpenSubKey("AdvancedMatterSearch", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
             rkAdvancedMatterSearch = Nothing
         End Try
@@ -1513,6 +1527,7 @@ Public Class Globals
                     End If
                 Catch ex As Exception
                     Try
+                        If oWordApp IsNot Nothing Then oWordApp.Quit(0)
                         oWordApp = Nothing
                     Catch
                     End Try
@@ -1564,6 +1579,7 @@ Public Class Globals
                     End If
                 Catch ex As Exception
                     Try
+                        If oWordApp IsNot Nothing Then oWordApp.Quit(0)
                         oWordApp = Nothing
                     Catch
                     End Try
@@ -1659,9 +1675,11 @@ Public Class Globals
                     Return ""
                 End If
             Case "XLS", "XLSX", "CSV", "ODC", "ODS"
+                Dim appXL As Excel.Application = Nothing
+                Dim wbXL As Excel._Workbook = Nothing
                 Try
-                    Dim appXL As New Excel.Application
-                    Dim wbXL As Excel._Workbook = appXL.Workbooks.Open(strOriginalFileDoc)
+                    appXL = New Excel.Application
+                    wbXL = appXL.Workbooks.Open(strOriginalFileDoc)
                     ' The third argument, 0, is standard quality.
                     wbXL.ExportAsFixedFormat(Excel.XlFixedFormatType.xlTypePDF, strOriginalFileDoc.Substring(0, strOriginalFileDoc.LastIndexOf(".")) + ".PDF", 0)
                     ' Close(False) discards any changes to the workbook.
@@ -1686,9 +1704,11 @@ Public Class Globals
                     End If
                 Catch ex As Exception
                     Try
+                        If wbXL IsNot Nothing Then wbXL.Close(False)
                     Catch
                     End Try
                     Try
+                        If appXL IsNot Nothing Then appXL.Quit()
                     Catch
                     End Try
 
