@@ -41,6 +41,7 @@ Public Class MainWindow
 
         If Not LogonHandler.LogonToEvlavel("DorreRa") Then
             System.Windows.MessageBox.Show("Connection to Evlavel failed." & Environment.NewLine & Environment.NewLine & "Try logging in to Evlavel by re-entering your Handler Code and Password and linking these to your Windows Login again." & Environment.NewLine & Environment.NewLine & "If your network infrastructure has changed you may need to review the configuration settings for Evlavel on your PC.", "Evlavel - Scan capture", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Warning)
+            mbLogonFailed = True
             Me.Close()
         End If
 
@@ -54,6 +55,7 @@ Public Class MainWindow
         If Not ucPreviewControl.PDFZoomFactor = 0 Then
             regKey.SetValue("ScanCaptureZoomFactor", ucPreviewControl.PDFZoomFactor.ToString())
         End If
+        regKey.Close()
 
     End Sub
     Private Sub CreateNewPreviewControl()
@@ -89,6 +91,7 @@ Public Class MainWindow
                 ucPreviewControl.PDFFitToWidth = True
             End Try
         End If
+        If regKey IsNot Nothing Then regKey.Close()
         ' Attached only after the stored values are applied, so restoring them cannot write
         ' back to the registry through this handler.
         AddHandler ucPreviewControl.PDFZoomSettingChanged, AddressOf PDFZoomSettingChanged
@@ -762,6 +765,7 @@ Public Class MainWindow
                             If Not treeList.View.GetNodeValue(nodeIterator.Current, "FileName") Is Nothing Then
                                 sFileName = treeList.View.GetNodeValue(nodeIterator.Current, "FileName").ToString
                             Else
+                                treeList.ShowLoadingPanel = False
                                 MessageBox.Show("Please enter name for the selected document.", "Evlavel - Warning", MessageBoxButton.OK, MessageBoxImage.Warning)
                                 Exit Sub
                             End If
@@ -843,6 +847,7 @@ Public Class MainWindow
                 MessageBox.Show("Please select documents to capture.", "Evlavel - Warning", MessageBoxButton.OK, MessageBoxImage.Warning)
             End If
         Catch ex As Exception
+            treeList.ShowLoadingPanel = False
             MessageBox.Show("Sorry, unable to process the selected documents.", "Evlavel - Error", MessageBoxButton.OK, MessageBoxImage.Error)
             Dim objErrorLog = New ErrorLog
             objErrorLog.LogError(ex)
@@ -858,6 +863,7 @@ Public Class MainWindow
         treeList.ShowLoadingPanel = True
         Try
             Me.spPreviewPanel.Children.Clear()
+            Dim nodesToDelete As New List(Of TreeListNode)
             Dim nodeIterator = New TreeListNodeIterator(view.Nodes, True)
             While nodeIterator.MoveNext()
                 If nodeIterator.Current.IsChecked = True Then
@@ -866,9 +872,7 @@ Public Class MainWindow
                             If Not treeList.View.GetNodeValue(nodeIterator.Current, "FileName") Is Nothing Then
                                 If Not nodeIterator.Current Is Nothing Then
 
-                                    treeList.BeginDataUpdate()
-                                    treeList.View.DeleteNode(nodeIterator.Current, True)
-                                    treeList.EndDataUpdate()
+                                    nodesToDelete.Add(nodeIterator.Current)
 
                                 End If
                             End If
@@ -876,6 +880,11 @@ Public Class MainWindow
                     End If
                 End If
             End While
+            For Each nodeToDelete As TreeListNode In nodesToDelete
+                treeList.BeginDataUpdate()
+                treeList.View.DeleteNode(nodeToDelete, True)
+                treeList.EndDataUpdate()
+            Next
         Catch ex As Exception
             Dim objErrorLog = New ErrorLog
             objErrorLog.LogError(ex)
@@ -1002,6 +1011,10 @@ Public Class MainWindow
         BusyOrNot.SetBusy()
         mbLoading = True
         EvlavelLogon()
+        If mbLogonFailed Then
+            mbLoading = False
+            Exit Sub
+        End If
         LoadLastSettings()
 
         If isDirectUpload = True Then
@@ -1056,6 +1069,7 @@ Public Class MainWindow
     Public Event RaiseOnScanCaptureWindowCloseEvent(ByVal oMe As MainWindow)
 
     Private mbInitialLoad As Boolean
+    Private mbLogonFailed As Boolean
     ''' <summary>
     ''' A 1 ms timer lets Loaded return before the long load starts. A repeated Loaded replaces
     ''' any pending timer.
@@ -1084,9 +1098,9 @@ Public Class MainWindow
             shortcut.TargetPath = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) + "//ScanCaptureApp.exe"
 
             Dim strIconLocation As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) + "//ScanCaptureApp.exe"
-            ' Cuts at the last backslash, back to the assembly folder, e.g.
+            ' Cuts at the last "//", back to the assembly folder, e.g.
             ' "C:\App//ScanCaptureApp.exe" gives "C:\App".
-            strIconLocation = strIconLocation.Substring(0, strIconLocation.LastIndexOf("\"))
+            strIconLocation = strIconLocation.Substring(0, strIconLocation.LastIndexOf("//"))
             shortcut.IconLocation = strIconLocation + "\Images\Icons\KHLogoSC.ico"
             shortcut.Description = "Evlavel - Capture Documents"
 
@@ -1137,6 +1151,7 @@ Public Class MainWindow
     End Sub
 
     Private Sub MainWindow_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+        RemoveHandler AppDomain.CurrentDomain.UnhandledException, AddressOf MyHandler
         RaiseEvent RaiseOnScanCaptureWindowCloseEvent(Me)
     End Sub
 
