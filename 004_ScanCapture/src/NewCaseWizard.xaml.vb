@@ -23,6 +23,7 @@ Public Class NewCaseWizard
     Dim AutoNumberIfBlank As Boolean = False
     Public Property Cancelled As Boolean
     Dim Result As String = ""
+    Dim SavedContactCode As String = Nothing
     Dim IsControlGenerated As Boolean = False
     Dim dtOtherCase As New DataTable()
     Dim dtFetchUserVariable As New DataTable
@@ -320,6 +321,7 @@ Public Class NewCaseWizard
                     pviWizardEstimateFee.IsEnabled = False
                     pviWizardFinalStep.IsEnabled = True
                     pvWizard.SelectedIndex = 6
+                    pvWizard.Header = "Completing Add " & Globals.ClientLabel & " / " & Globals.MatterLabel & " Wizard"
                 End If
             End If
 
@@ -710,8 +712,10 @@ Public Class NewCaseWizard
                 End If
             Else
                 ' AndAlso keeps this order: the contact is written only after both validations
-                ' pass. SaveMatter runs only when ky_NETWizInsertNewContact reports 1.
-                If ValidateContact() = True AndAlso ValidateMatter() AndAlso CStr(SaveContact()) = 1 Then
+                ' pass. SaveMatter runs only when ky_NETWizInsertNewContact reports 1, or when the
+                ' contact with this code was already written by an earlier Finish click.
+                If ValidateContact() = True AndAlso ValidateMatter() AndAlso (txtClientCode.Text = SavedContactCode OrElse CStr(SaveContact()) = 1) Then
+                    SavedContactCode = txtClientCode.Text
                     If CBool(SaveMatter()) Then
                         System.Windows.Forms.Application.DoEvents()
                         BusyOrNot.SetBusy()
