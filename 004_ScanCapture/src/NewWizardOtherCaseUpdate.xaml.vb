@@ -71,6 +71,7 @@ Partial Public Class NewWizardOtherCaseUpdate
         End Set
     End Property
     Private _Cancelled As Boolean
+    Private _SaveFailed As Boolean
     ''' <summary>
     ''' Initialise Other case parameters.
     ''' </summary>
@@ -112,6 +113,7 @@ Partial Public Class NewWizardOtherCaseUpdate
     ''' </summary>
     Private Sub btn_Insert_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
         SaveOtherCaseDetails()
+        If _SaveFailed Then Exit Sub
         ' Setting DialogResult is only allowed when the window was shown with ShowDialog.
         ' Otherwise WPF throws InvalidOperationException.
         DialogResult = True
@@ -121,6 +123,7 @@ Partial Public Class NewWizardOtherCaseUpdate
     ''' Save other case details to the global variables which will be used on the other window
     ''' </summary>
     Private Sub SaveOtherCaseDetails()
+        _SaveFailed = False
         Try
             Dim sTextValue As String = Nothing
             Dim iNumericValue As Integer
@@ -167,8 +170,8 @@ Partial Public Class NewWizardOtherCaseUpdate
 
                 ' Empty text is stored as 0, and text and date are blanked so only the numeric
                 ' slot carries the value.
-                iNumericValue = Integer.Parse(If(CStr(txtValue.Text).Trim = "", 0, CStr(txtValue.Text).Trim))
-                _SetValue = CStr(Integer.Parse(If(CStr(txtValue.Text).Trim = "", 0, CStr(txtValue.Text).Trim)))
+                iNumericValue = CInt(If(CStr(txtValue.Text).Trim = "", 0D, Decimal.Parse(CStr(txtValue.Text).Trim, Globalization.NumberStyles.Number)))
+                _SetValue = CStr(iNumericValue)
 
                 sDateValue = ""
                 sTextValue = ""
@@ -176,8 +179,9 @@ Partial Public Class NewWizardOtherCaseUpdate
 
             ElseIf lbFieldType.Content.ToString.Trim = "Date" Then
 
-                ' With no date picked, _SetValue is not assigned here and _DateValue ends up
+                ' With no date picked, _SetValue is stored empty and _DateValue ends up
                 ' Nothing.
+                _SetValue = ""
                 If dteValue.EditValue IsNot Nothing Then
                     _SetValue = dteValue.EditValue.ToString
 
@@ -203,6 +207,7 @@ Partial Public Class NewWizardOtherCaseUpdate
             _DateValue = sDateValue
 
         Catch ex As Exception
+            _SaveFailed = True
             MessageBox.Show("Error during saving other " & CaseLabel & " details", "Evlavel - Error", MessageBoxButton.OK, MessageBoxImage.Error)
             Dim el As New ErrorLog
             el.LogError(ex)
@@ -338,7 +343,7 @@ Partial Public Class NewWizardOtherCaseUpdate
                 lbFormat.Content = dt.Rows(0)("Format")
                 lbPrompt.Content = dt.Rows(0)("Detail")
                 lbSize.Content = dt.Rows(0)("Size")
-                txtValue.MaxLength = dt.Rows(0)("Size")
+                txtValue.MaxLength = If(dt.Rows(0)("Size").ToString.Trim = "", 0, Integer.Parse(dt.Rows(0)("Size").ToString.Trim))
                 ' SaveOtherCaseDetails reads this label and lbFieldType to decide which editor
                 ' holds the value.
                 lbValidationType.Content = dt.Rows(0)("VALIDATION")
