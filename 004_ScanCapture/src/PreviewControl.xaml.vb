@@ -449,10 +449,11 @@ Public Class PreviewControl
 
                         End Try
                         If bFileExists = True Then
+                            Dim oConverter As KHDTSearch.Converter = Nothing
                             Try
 
 
-                                Dim oConverter As New KHDTSearch.Converter()
+                                oConverter = New KHDTSearch.Converter()
 
                                 oConverter.BeforeHit = "<a HREF=#Hit%%PrevHit%%>&lt;&lt;</a><a NAME=Hit%%ThisHit%%><Font Color=red><b>"
                                 oConverter.AfterHit = "</b></Font></a><a HREF=#Hit%%NextHit%%>&gt;&gt;</a>"
@@ -521,6 +522,13 @@ Public Class PreviewControl
                                 oConverter = Nothing
                                 GetFileHits(newDoc & ".html")
                             Catch ex As Exception
+                                If oConverter IsNot Nothing Then
+                                    Try
+                                        oConverter.Dispose()
+                                    Catch exx As Exception
+
+                                    End Try
+                                End If
                                 Try
                                     Return New System.Uri("about:blank")
                                 Catch exx As Exception
@@ -754,6 +762,7 @@ Public Class PreviewControl
 
         nLastEnd = -1
         nStartOfTag = sNewFileContents.IndexOf("<", nLastEnd + 1)
+        If (nStartOfTag = -1) Then nStartOfTag = sNewFileContents.Length
         Dim sStringSection As String
         Dim sTagSection As String
         While (nStartOfTag > nLastEnd)
