@@ -27,6 +27,7 @@ Public Class ucSaveDetails
     Public Event NewMatterSelected()
     Private mbNewMatterForDocfolders As Boolean = True
     Private mbPinDocFolders As Boolean = False
+    Private mbSettingsSaved As Boolean = False
 
     Public Property SelectedActionCode As String
     Private dtSelectedFiles As DataTable
@@ -37,13 +38,6 @@ Public Class ucSaveDetails
         selectedPathorFilePath = selPathorFilePath
         directSelectedPath = dirSelPath
         matterCode = matCode
-        ProcessMatterChange()
-        ' Add any initialization after the InitializeComponent() call.
-        dtSelectedFiles = dtSelectedFilesList
-        ' Settings are loaded after ProcessMatterChange and after the file table is set. The pin
-        ' state below is read last, so the ProcessMatterChange calls made so far see the initial
-        ' False.
-        LoadLastSettings()
 
         Dim regKey As Microsoft.Win32.RegistryKey = Globals.GetAdvancedMatterSearchRegistryKey()
         If regKey IsNot Nothing Then
@@ -54,6 +48,13 @@ Public Class ucSaveDetails
                 mbPinDocFolders = False
             End If
         End If
+
+        ProcessMatterChange()
+        ' Add any initialization after the InitializeComponent() call.
+        dtSelectedFiles = dtSelectedFilesList
+        ' Settings are loaded after ProcessMatterChange and after the file table is set. The pin
+        ' state above is read first, so every ProcessMatterChange call sees the saved preference.
+        LoadLastSettings()
 
     End Sub
     ''' <summary>
@@ -477,15 +478,15 @@ Public Class ucSaveDetails
                                                 & Globals.MakeFilePathEvenSafer(DocumentCreateFilePath)
                             ' Paths over 200 characters are cut so that everything from the
                             ' "____NTR___" marker onward survives. For example, a 230-character
-                            ' path with the marker at index 220 becomes its first 200 characters
-                            ' plus the last 10, 210 in all. If the marker is not found, the path
+                            ' path with the marker at index 220 becomes its first 190 characters
+                            ' plus the last 10, 200 in all. If the marker is not found, the path
                             ' is left longer than 200.
                             If DocumentCreateFilePath.Length > 200 Then
                                 Dim p = DocumentCreateFilePath.IndexOf("____NTR___")
                                 Dim suffix = ""
                                 If p > -1 Then
                                     suffix = DocumentCreateFilePath.Substring(p)
-                                    DocumentCreateFilePath = DocumentCreateFilePath.Substring(0, 200) & suffix
+                                    DocumentCreateFilePath = DocumentCreateFilePath.Substring(0, 200 - suffix.Length) & suffix
                                     DocumentFilePath = Path.Combine(Path.GetDirectoryName(DocumentFilePath), Path.GetFileName(DocumentCreateFilePath))
                                 End If
                             End If
@@ -524,7 +525,7 @@ Public Class ucSaveDetails
                                 If dateSelector.EditValue Is Nothing Then
                                     actionDueDate = Globals.GetUTCTime(DateTime.Now)
                                 Else
-                                    actionDueDate = dateSelector.DateTime
+                                    actionDueDate = Globals.GetUTCTime(dateSelector.DateTime)
                                 End If
 
                                 If chkUseFileDateAsDocDate.IsChecked Then
@@ -864,9 +865,10 @@ Public Class ucSaveDetails
     ''' <summary>
     ''' Builds &lt;ScanCaptureUserSettings handler="…"&gt; with one &lt;Setting Key="…"
     ''' Value="…"/&gt; per option. The keys must match those read in LoadLastSettings. Any failure
-    ''' is swallowed, so callers cannot tell whether the settings were stored.
+    ''' is logged, and mbSettingsSaved tells callers whether the settings were stored.
     ''' </summary>
     Private Sub SaveUserSettings()
+        mbSettingsSaved = False
         Try
             Dim objKhData As New KHData
 
@@ -1066,8 +1068,10 @@ Public Class ucSaveDetails
             oDocXMLParam.Value = xDoc.OuterXml
             e(0) = oDocXMLParam
             objKhData.ExecuteNonQuery("ky_NETSPSaveScanCaptureUserSettings", e, True)
+            mbSettingsSaved = True
         Catch ex As Exception
-
+            Dim objErrorLog As New ErrorLog()
+            objErrorLog.LogError(ex)
         End Try
     End Sub
 
@@ -1095,8 +1099,13 @@ Public Class ucSaveDetails
 
     Private Sub btnSaveSettings_Click(sender As Object, e As RoutedEventArgs) Handles btnSaveSettings.Click
         SaveUserSettings()
-        MessageBox.Show("The settings has been saved.",
+        If mbSettingsSaved Then
+            MessageBox.Show("The settings has been saved.",
                                        "Evlavel - Capture Documents", MessageBoxButton.OK, System.Windows.MessageBoxImage.Information)
+        Else
+            MessageBox.Show("The settings could not be saved.",
+                                       "Evlavel - Error", MessageBoxButton.OK, MessageBoxImage.Error)
+        End If
     End Sub
 
     ''' <summary>
