@@ -84,15 +84,15 @@ Partial Public Class AddDocumentAssistDialog
     End Sub
 
     Private Sub btnOk_Click(sender As Object, e As RoutedEventArgs) Handles btnOk.Click
-        ' Any exception during checking or saving is swallowed, and the dialog stays open.
+        ' Any exception during checking or saving is shown as a warning, and the dialog stays open.
         Try
             ' Field name is checked first, then screen prompt. Only the first missing one is
             ' reported.
-            If String.IsNullOrEmpty(txtName.Text) Then
+            If String.IsNullOrWhiteSpace(txtName.Text) Then
                 Dim oButtons = New List(Of String)()
                 oButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
                 Globals.ShowMessage(Windows.Window.GetWindow(Me), ResCode.GetResourceString("FieldName"), ResCode.GetResourceString("DocumentAssists"), MessageDialogHelper.IconType.Warning, oButtons, Nothing, 1)
-            ElseIf String.IsNullOrEmpty(txtScreenPrompt.Text) Then
+            ElseIf String.IsNullOrWhiteSpace(txtScreenPrompt.Text) Then
                 Dim oButtons = New List(Of String)()
                 oButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
                 Globals.ShowMessage(Windows.Window.GetWindow(Me), ResCode.GetResourceString("ScreenPrompt"), ResCode.GetResourceString("DocumentAssists"), MessageDialogHelper.IconType.Warning, oButtons, Nothing, 1)
@@ -247,7 +247,9 @@ Partial Public Class AddDocumentAssistDialog
                 End If
             End If
         Catch ex As Exception
-
+            Dim oButtons = New List(Of String)()
+            oButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+            Globals.ShowMessage(Windows.Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("DocumentAssists"), MessageDialogHelper.IconType.Warning, oButtons, Nothing, 1)
         End Try
     End Sub
 
@@ -377,7 +379,7 @@ Partial Public Class AddDocumentAssistDialog
     ''' "True" and an empty OldCode.
     ''' </summary>
     Private Sub barSelectAction_Click(sender As Object, e As RoutedEventArgs) Handles barSelectAction.Click
-        If String.IsNullOrEmpty(txtName.Text) Then
+        If String.IsNullOrWhiteSpace(txtName.Text) Then
             Dim oButtons = New List(Of String)()
             oButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
             Globals.ShowMessage(Windows.Window.GetWindow(Me), ResCode.GetResourceString("FieldName"), ResCode.GetResourceString("DocumentAssists"), MessageDialogHelper.IconType.Warning, oButtons, Nothing, 1)
@@ -425,7 +427,7 @@ Partial Public Class AddDocumentAssistDialog
     End Sub
 
     Private Sub add_ItemClick(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs) Handles add.ItemClick
-        If String.IsNullOrEmpty(txtName.Text) Then
+        If String.IsNullOrWhiteSpace(txtName.Text) Then
             Dim oButtons = New List(Of String)()
             oButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
             Globals.ShowMessage(Windows.Window.GetWindow(Me), ResCode.GetResourceString("FieldName"), ResCode.GetResourceString("DocumentAssists"), MessageDialogHelper.IconType.Warning, oButtons, Nothing, 1)
