@@ -297,9 +297,12 @@ Public Class DocumentAssistWindow : Implements IDialog
         ' The selected row's CID is remembered, falling back to PID when CID is 0, so the same
         ' node can be reselected after the reload. The view state is saved and restored around the
         ' reload so expansion is kept.
-        Dim nActionID = Me.DocumentAssistGrid.GetCellValue(Me.DocumentAssistGrid.GetSelectedRowHandles()(0), "CID")
-        If nActionID = 0 Then
-            nActionID = Me.DocumentAssistGrid.GetCellValue(Me.DocumentAssistGrid.GetSelectedRowHandles()(0), "PID")
+        Dim nActionID As Object = Nothing
+        If Me.DocumentAssistGrid.GetSelectedRowHandles().Length > 0 Then
+            nActionID = Me.DocumentAssistGrid.GetCellValue(Me.DocumentAssistGrid.GetSelectedRowHandles()(0), "CID")
+            If nActionID = 0 Then
+                nActionID = Me.DocumentAssistGrid.GetCellValue(Me.DocumentAssistGrid.GetSelectedRowHandles()(0), "PID")
+            End If
         End If
         Dim state As New TreeListViewState(DocumentAssistGridView)
         state.SaveState()
@@ -309,13 +312,18 @@ Public Class DocumentAssistWindow : Implements IDialog
             LoadTree(1)
         End If
         state.LoadState()
-        SelectDocumentAssists1(nActionID.ToString.Trim)
+        If nActionID IsNot Nothing Then
+            SelectDocumentAssists1(nActionID.ToString.Trim)
+        End If
     End Sub
 
     Private Sub chkcommon_Unchecked(sender As Object, e As RoutedEventArgs) Handles chkcommon.Unchecked
-        Dim nActionID = Me.DocumentAssistGrid.GetCellValue(Me.DocumentAssistGrid.GetSelectedRowHandles()(0), "CID")
-        If nActionID = 0 Then
-            nActionID = Me.DocumentAssistGrid.GetCellValue(Me.DocumentAssistGrid.GetSelectedRowHandles()(0), "PID")
+        Dim nActionID As Object = Nothing
+        If Me.DocumentAssistGrid.GetSelectedRowHandles().Length > 0 Then
+            nActionID = Me.DocumentAssistGrid.GetCellValue(Me.DocumentAssistGrid.GetSelectedRowHandles()(0), "CID")
+            If nActionID = 0 Then
+                nActionID = Me.DocumentAssistGrid.GetCellValue(Me.DocumentAssistGrid.GetSelectedRowHandles()(0), "PID")
+            End If
         End If
         Dim state As New TreeListViewState(DocumentAssistGridView)
         state.SaveState()
@@ -325,7 +333,9 @@ Public Class DocumentAssistWindow : Implements IDialog
             LoadTree(1)
         End If
         state.LoadState()
-        SelectDocumentAssists1(nActionID.ToString.Trim)
+        If nActionID IsNot Nothing Then
+            SelectDocumentAssists1(nActionID.ToString.Trim)
+        End If
     End Sub
 
     Private Sub DocumentAssistGrid_FilterChanged(sender As Object, e As RoutedEventArgs) Handles DocumentAssistGrid.FilterChanged
@@ -405,6 +415,9 @@ Public Class DocumentAssistWindow : Implements IDialog
                 End If
             End If
         Catch ex As Exception
+            Dim sButtons As List(Of String) = New List(Of String)()
+            sButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+            Globals.ShowMessage(Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("DocumentAssists"), MessageDialogHelper.IconType.Warning, sButtons, Nothing, 1)
         End Try
     End Sub
     Private Sub bExpand_ItemClick(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs) Handles bExpand.ItemClick
@@ -462,6 +475,8 @@ Public Class DocumentAssistWindow : Implements IDialog
         End If
         ' Cancel discards the import table without writing anything and restores the tree view.
         Me.StImport.Visibility = System.Windows.Visibility.Collapsed
+        Me.barDelete.IsEnabled = True
+        Me.barPrint.IsEnabled = True
         Me.btnAdd.IsEnabled = True
         Me.barModify.IsEnabled = True
         Me.barExport.IsEnabled = True
@@ -546,6 +561,8 @@ Public Class DocumentAssistWindow : Implements IDialog
             LoadTree(1)
         End If
         Me.StImport.Visibility = System.Windows.Visibility.Collapsed
+        Me.barDelete.IsEnabled = True
+        Me.barPrint.IsEnabled = True
         Me.btnAdd.IsEnabled = True
         Me.barModify.IsEnabled = True
         Me.barExport.IsEnabled = True
@@ -599,6 +616,10 @@ Public Class DocumentAssistWindow : Implements IDialog
             ' checked nodes are forgotten after any LoadTree.
             dtIEDocument = dtDocument.Clone
         Catch ex As Exception
+            dtIEDocument = New DataTable
+            Dim sButtons As List(Of String) = New List(Of String)()
+            sButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+            Globals.ShowMessage(Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("DocumentAssists"), MessageDialogHelper.IconType.Warning, sButtons, Nothing, 1)
         End Try
 
     End Sub
