@@ -33,7 +33,8 @@ Public Class DocumentAssistView
     Public Sub SaveWindowState() Implements IDialog.SaveWindowState
     End Sub
     Private Sub btnCancel_Click(sender As Object, e As RoutedEventArgs) Handles btnCancel.Click
-        Me.DialogResult = True
+        Cancelled = True
+        Me.DialogResult = False
         Me.Close()
     End Sub
 
