@@ -307,7 +307,7 @@ Partial Public Class CaseImportWizard
                     ElseIf String.IsNullOrEmpty(CStr(cmbDiffFields.EditValue)) Then
                         bAddError = True
                         AddErrorMsg = "CaseImport_CheckDiff_NeedField_Msg"
-                        cmbFields.Focus()
+                        cmbDiffFields.Focus()
                     ElseIf String.IsNullOrEmpty(CStr(lkActionHandler.EditValue)) Then
                         bAddError = True
                         AddErrorMsg = "CaseImport_CheckDiff_NeedHandler_Msg"
@@ -1413,7 +1413,7 @@ Partial Public Class CaseImportWizard
                         ' triggers the check, and only for an existing case. A case created in
                         ' this pass has nothing to compare. The action field's type is looked up
                         ' so that CheckDataForDiff can reformat dates.
-                        If Not bJustCreatedMatter And sColumnName = txtDiffExcelColumn.EditValue Then
+                        If Not bJustCreatedMatter And chkCreateNewAction.IsChecked.GetValueOrDefault() And sColumnName = txtDiffExcelColumn.EditValue Then
                             Dim sDiffFieldType As String = String.Empty
                             If cmbDiffTables.EditValue = "Matters" Then
                                 For Each dtRow As DataRow In dtMatterField.Rows
@@ -1423,7 +1423,7 @@ Partial Public Class CaseImportWizard
                                     End If
                                 Next
                             ElseIf cmbDiffTables.EditValue = "User Defined" Then
-                                For Each dtRow As DataRow In dtCaseAssociateField.Rows
+                                For Each dtRow As DataRow In dtUserDefinedField.Rows
                                     If dtRow("Field") = cmbDiffFields.EditValue Then
                                         sDiffFieldType = dtRow("Type")
                                         Exit For
@@ -2110,6 +2110,7 @@ Partial Public Class CaseImportWizard
         '-----------------------------------------------------------
         'Purpose: Reset validated rows
         '-----------------------------------------------------------
+        bValidateMattersToUpdate = False
         For iRows As Integer = 0 To dxgSourcePreview.VisibleRowCount - 1
             ' Codes are blanked with a single space. ImportCaseProcess reads MatterCode only while
             ' Update existing is ticked.
@@ -2189,7 +2190,7 @@ Partial Public Class CaseImportWizard
                             listButtons = New List(Of String)
                             listButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
 
-                            Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("TruncatedError", sColumnName, cmbFields.EditValue, sDataLength.ToString), ResCode.GetResourceString("Warning"), IconType.Warning, listButtons, Nothing, 1)
+                            Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("TruncatedError", sColumnName, sfields, sDataLength.ToString), ResCode.GetResourceString("Warning"), IconType.Warning, listButtons, Nothing, 1)
                             Exit For
                         End If
                     Catch ex As Exception
