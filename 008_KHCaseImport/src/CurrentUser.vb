@@ -25,9 +25,9 @@ Public Class CurrentUser
 
     ''' <summary>
     ''' Builds the per-handler cache as &lt;User Handler&gt;&lt;Form name&gt;&lt;Control name
-    ''' DisableMode/&gt;&lt;/Form&gt;&lt;/User&gt;. If the query fails or returns no rows, the cache
-    ''' keeps only the root, so every screen stays unrestricted and the load is not repeated until
-    ''' the handler changes.
+    ''' DisableMode/&gt;&lt;/Form&gt;&lt;/User&gt;. If the query fails, the cache is cleared so the
+    ''' next lookup loads again. If it returns no rows, the cache keeps only the root, so every
+    ''' screen stays unrestricted and the load is not repeated until the handler changes.
     ''' </summary>
     Private Shared Sub LoadControlSettings()
 
@@ -45,6 +45,7 @@ Public Class CurrentUser
         Try
             oDT = DBCode.FillDataSetStayConnected("GetControlSettings", New String() {msCurrentHandler}).Tables(0)
         Catch
+            moControlSettings = Nothing
             Exit Sub
         End Try
 
@@ -126,7 +127,8 @@ Public Class CurrentUser
 
         ' Changing msCurrentHandler is enough to switch users: the next lookup finds the cached
         ' Handler attribute no longer matches and reloads. Each recursive call ends because
-        ' LoadControlSettings always writes a root with the current handler before it can exit.
+        ' LoadControlSettings either writes a root with the current handler or leaves the cache
+        ' empty, in which case the lookup returns Nothing.
         If aHandler.Value <> msCurrentHandler Then
             LoadControlSettings()
             Return ControlSettings(FormName, FullName)
