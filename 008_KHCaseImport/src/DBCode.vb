@@ -29,15 +29,18 @@ Friend Class DBCode
 		Get
 			Dim nKey As Integer
 			nKey = System.Threading.Thread.CurrentThread.ManagedThreadId
+			SyncLock moKHDs
 			If moKHDs.ContainsKey(nKey) Then
 				Return moKHDs(nKey)
 			Else
 				Return Nothing
 			End If
+			End SyncLock
 		End Get
 		Set(ByVal value As KHData)
 			Dim nKey As Integer
 			nKey = System.Threading.Thread.CurrentThread.ManagedThreadId
+			SyncLock moKHDs
 			If moKHDs.ContainsKey(nKey) Then
 				' Assigning the instance already held must not close its connection.
 				If moKHDs(nKey) Is value Then
@@ -58,6 +61,7 @@ Friend Class DBCode
 			If value Is Nothing = False Then
 				moKHDs.Add(nKey, value)
 			End If
+			End SyncLock
 		End Set
 	End Property
 
