@@ -9,8 +9,8 @@ Friend Class FastChecks
     ''' </summary>
     Public Shared Timeout As Integer = 10000
     ''' <summary>
-    ''' The worker thread writes the answer here. The caller reads it only after Join reports that
-    ''' the worker finished.
+    ''' The worker thread writes the answer here. The caller takes its answer from the worker's own
+    ''' result, after Join reports that the worker finished.
     ''' </summary>
     Public Shared mbExists As Boolean
 
@@ -19,10 +19,11 @@ Friend Class FastChecks
         mbExists = False
         Dim boolResult As Boolean = False
         Dim objThread As Threading.Thread = Nothing
+        Dim bExists As Boolean = False
         Try
-            ' The lambda captures path for the worker. The worker's return value is discarded, and
-            ' the answer comes back through mbExists.
-            objThread = New Threading.Thread(Sub() CheckFileFunction(path))
+            ' The lambda captures path for the worker, and the worker's return value comes back
+            ' through bExists, which belongs to this call only.
+            objThread = New Threading.Thread(Sub() bExists = CheckFileFunction(path))
         Catch
         End Try
 
@@ -47,7 +48,7 @@ Friend Class FastChecks
             Dim tryJoin As Boolean = True
             Try
                 ' Join returns False if the worker is still running after Timeout. If Join throws,
-                ' tryJoin stays True and mbExists is returned as it stands.
+                ' tryJoin stays True and bExists is returned as it stands.
                 tryJoin = objThread.Join(Timeout)
             Catch
             End Try
@@ -61,7 +62,7 @@ Friend Class FastChecks
                     Exit Function
                 End Try
             Else
-                Return mbExists
+                Return bExists
             End If
 
             boolResult = False
@@ -78,15 +79,16 @@ Friend Class FastChecks
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Shared Function CheckFileFunction(ByVal path As String) As Boolean
-        ' Reset first so that an exception leaves False in place.
-        mbExists = False
+        ' Start from False so that an exception leaves False in place.
+        Dim bResult As Boolean = False
         Try
             ' File.Exists returns False for a directory, for a null or invalid path and when
             ' access is denied, rather than throwing.
-            mbExists = IO.File.Exists(path)
+            bResult = IO.File.Exists(path)
         Catch
         End Try
-        Return mbExists
+        mbExists = bResult
+        Return bResult
     End Function
 
     Public Shared Function FastDirectoryExists(ByVal path As String) As Boolean
@@ -94,8 +96,9 @@ Friend Class FastChecks
         mbExists = False
         Dim boolResult As Boolean = False
         Dim objThread As Threading.Thread = Nothing
+        Dim bExists As Boolean = False
         Try
-            objThread = New Threading.Thread(Sub() CheckDirectoryFunction(path))
+            objThread = New Threading.Thread(Sub() bExists = CheckDirectoryFunction(path))
         Catch
         End Try
 
@@ -127,7 +130,7 @@ Friend Class FastChecks
                     Exit Function
                 End Try
             Else
-                Return mbExists
+                Return bExists
             End If
 
             boolResult = False
@@ -144,13 +147,14 @@ Friend Class FastChecks
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Shared Function CheckDirectoryFunction(ByVal path As String) As Boolean
-        mbExists = False
+        Dim bResult As Boolean = False
         Try
             ' Directory.Exists returns False when the path names a file.
-            mbExists = IO.Directory.Exists(path)
+            bResult = IO.Directory.Exists(path)
         Catch
         End Try
-        Return mbExists
+        mbExists = bResult
+        Return bResult
     End Function
 
 End Class
