@@ -374,9 +374,8 @@ Public Class FormHandler
         If Not SizeButton Is Nothing Then
             If SizeButton.Visibility = Windows.Visibility.Visible Then
                 If mMyWindowState = Windows.WindowState.Maximized Then
-                    ' Restore always uses CanResizeWithGrip, not the mode captured at
-                    ' construction.
-                    m_oME.ResizeMode = System.Windows.ResizeMode.CanResizeWithGrip
+                    ' Restore returns to the resize mode captured at construction.
+                    m_oME.ResizeMode = moDefaultResizeMode
                     m_oME.WindowStyle = System.Windows.WindowStyle.None
                     Me.mMyWindowState = Windows.WindowState.Normal
                     mbProgrammaticalSizeChange = True
@@ -524,15 +523,18 @@ Public Class FormHandler
                 m_oME.MaxHeight = oScreen.WorkingArea.Bottom - oScreen.WorkingArea.Top
 
                 ' VB's And binds tighter than Or, so this reads as (window exactly fills the
-                ' working area) Or (a programmatic change is in progress). Either case leaves the
-                ' maximised state alone.
+                ' working area) Or (a programmatic change is in progress). The first case keeps the
+                ' window marked maximised and the second leaves the state alone.
                 If m_oME.Left = oScreen.WorkingArea.Left And _
                     m_oME.Top = oScreen.WorkingArea.Top And _
                     m_oME.Height = oScreen.WorkingArea.Height And _
                     m_oME.Width = oScreen.WorkingArea.Width _
                 Or Me.mbProgrammaticalSizeChange Then
-                    'Do Nothing in the case of maximized screen
+                    'Keep the maximized state in the case of maximized screen
                     'Do nothing for programmical size change (maximized screen)
+                    If Not Me.mbProgrammaticalSizeChange Then
+                        Me.mMyWindowState = Windows.WindowState.Maximized
+                    End If
                 Else
                     ' A user move away from the filled working area counts as leaving maximised,
                     ' so the captured resize mode comes back. The max image returns only when that
