@@ -140,7 +140,7 @@ Public Class Messagebox
 			End If
 
 		Else
-			Button1.Visibility = Visibility.Visible
+			gGrid1.Visibility = Visibility.Visible
 			Button1Caption.Content = "Ok"
 		End If
 
