@@ -376,7 +376,9 @@ Partial Public Class DestroyMatterWindow
     ''' fetch builds a new one.
     ''' </summary>
     Private Sub FetchMatters_End()
-        gcMatters.ItemsSource = dsMatters.Tables(0)
+        If dsMatters IsNot Nothing Then
+            gcMatters.ItemsSource = dsMatters.Tables(0)
+        End If
         ' Column 0 is the Checked column, the first one declared in the grid, so the user can
         ' change the tags.
         gcMatters.Columns(0).ReadOnly = False
