@@ -36,19 +36,20 @@ Public Class AzureFunctions
     End Function
 
     ''' <summary>
-    ''' Any exception, such as a network or authorization failure, is reported as False. Callers
-    ''' cannot tell "container missing" from "check failed".
+    ''' Any exception, such as a network or authorization failure, is passed on to the caller, so
+    ''' "container missing" stays distinct from "check failed".
     ''' </summary>
     Private Shared Function CloudBlobContainerExists(oC As CloudBlobContainer) As Boolean
         Try
             Return oC.Exists()
         Catch
+            Throw
         End Try
         Return False
     End Function
 
     ''' <summary>
-    ''' Same rule for blobs: a failed check reads as "not found" and sends callers into the
+    ''' For blobs, a failed check reads as "not found" and sends callers into the
     ''' alternate-case lookup.
     ''' </summary>
     Private Shared Function blockBlobExists(oB As CloudBlockBlob) As Boolean
@@ -137,7 +138,7 @@ Public Class AzureFunctions
             Try
                 ' This is the first request that reaches the service; the account, client and
                 ' reference above are built locally. A wrong key or an unreachable service is
-                ' therefore reported here as BlobContainerExistenceFailure, with no Ex.
+                ' therefore reported here as BlobContainerExistenceFailure, with the exception in Ex.
                 If Not CloudBlobContainerExists(oC) Then
                     oResult.ErrorCode = AzureResult.AzureResultCode.BlobContainerExistenceFailure
                     Return oResult
@@ -587,14 +588,14 @@ Public Class AzureFunctions
             Try
                 ' A missing LastModified makes .Value throw. The empty Catch keeps
                 ' DateTime.MinValue, which the checks below treat as "time unknown".
-                dtLastModified = oBlockBlob.Properties.LastModified.Value.DateTime
+                dtLastModified = oBlockBlob.Properties.LastModified.Value.LocalDateTime
             Catch
             End Try
 
             Try
                 ' Created may be absent; the file's creation time is then left as the download set
                 ' it.
-                dtCreationTime = oBlockBlob.Properties.Created.Value.DateTime
+                dtCreationTime = oBlockBlob.Properties.Created.Value.LocalDateTime
             Catch
             End Try
 
@@ -749,7 +750,10 @@ Public Class AzureFunctions
         Finally
             ' Finally runs on every Return inside the Try, so the previous cursor is put back on
             ' all exit paths.
-            Mouse.OverrideCursor = cur
+            Try
+                Mouse.OverrideCursor = cur
+            Catch
+            End Try
         End Try
 
         Return oResult
@@ -927,12 +931,12 @@ Public Class AzureFunctions
             Dim dtCreationTime As DateTime = DateTime.MinValue
             Dim bOkayToDownload As Boolean = False
             Try
-                dtLastModified = oBlockBlob.Properties.LastModified.Value.DateTime
+                dtLastModified = oBlockBlob.Properties.LastModified.Value.LocalDateTime
             Catch
             End Try
 
             Try
-                dtCreationTime = oBlockBlob.Properties.Created.Value.DateTime
+                dtCreationTime = oBlockBlob.Properties.Created.Value.LocalDateTime
             Catch
             End Try
 
@@ -1090,7 +1094,10 @@ Public Class AzureFunctions
             oResult.Ex = ex
             Return oResult
         Finally
-            Mouse.OverrideCursor = cur
+            Try
+                Mouse.OverrideCursor = cur
+            Catch
+            End Try
         End Try
 
         Return oResult
@@ -1260,7 +1267,7 @@ Public Class AzureFunctions
             Dim oMS As IO.MemoryStream = Nothing
             Dim dtLastModified As DateTime = DateTime.MinValue
             Try
-                dtLastModified = oBlockBlob.Properties.LastModified.Value.DateTime
+                dtLastModified = oBlockBlob.Properties.LastModified.Value.LocalDateTime
             Catch
             End Try
 
@@ -1508,10 +1515,10 @@ Public Class AzureFunctions
             Try
                 If Not CloudBlobContainerExists(oC) Then
                     Try
-                        ' Containers created here use BlobContainerPublicAccessType.Blob, so their
-                        ' blobs can be read by URL without the account key.
+                        ' Containers created here use BlobContainerPublicAccessType.Off, so their
+                        ' blobs cannot be read by URL without the account key.
                         ' GetOrCreateAzureContainer creates containers with no public access.
-                        oC.CreateIfNotExists(BlobContainerPublicAccessType.Blob)
+                        oC.CreateIfNotExists(BlobContainerPublicAccessType.Off)
                     Catch ex As Exception
                         oResult.ErrorCode = AzureResult.AzureResultCode.BlobContainerExistenceFailure
                         oResult.Ex = ex
@@ -1681,7 +1688,7 @@ Public Class AzureFunctions
 
     ''' <summary>
     ''' Rewrites a stored blob's metadata without uploading content. When the container is missing,
-    ''' it is created with public blob access, as in UploadDocumentToAzure.
+    ''' it is created with no public access, as in UploadDocumentToAzure.
     ''' </summary>
     Public Shared Function UpdateDocumentMetadataToAzure(ByVal Destination As String,
                                                          ByVal AzureContainerName As String,
@@ -1751,7 +1758,7 @@ Public Class AzureFunctions
             Try
                 If Not CloudBlobContainerExists(oC) Then
                     Try
-                        oC.CreateIfNotExists(BlobContainerPublicAccessType.Blob)
+                        oC.CreateIfNotExists(BlobContainerPublicAccessType.Off)
                     Catch ex As Exception
                         oResult.ErrorCode = AzureResult.AzureResultCode.BlobContainerExistenceFailure
                         oResult.Ex = ex
@@ -1834,7 +1841,9 @@ Public Class AzureFunctions
                     oBlockBlob.SetMetadata()
                 End If
 
-            Catch
+            Catch ex As Exception
+                oResult.ErrorCode = AzureResult.AzureResultCode.BlockBlobFailure
+                oResult.Ex = ex
             End Try
 
         Catch ex As Exception
@@ -1849,8 +1858,8 @@ Public Class AzureFunctions
 #Region "Save File Routine"
 
     ''' <summary>
-    ''' Writes a downloaded buffer to disk, creating the folder first. Exceptions raised inside are
-    ''' absorbed here and do not reach the caller's Catch.
+    ''' Writes a downloaded buffer to disk, creating the folder first. Failures to create the folder
+    ''' or the file reach the caller's Catch; later write errors are absorbed here.
     ''' </summary>
     Private Shared Sub SaveMemoryStream(ms As IO.MemoryStream, FileName As String)
         Dim oFile As System.IO.FileStream
@@ -1858,13 +1867,13 @@ Public Class AzureFunctions
         If (Not ms Is Nothing) Then
             Try
                 ' FileName needs a directory part. For a bare name GetDirectoryName gives an empty
-                ' string and CreateDirectory throws, so the sub returns without writing. An empty
+                ' string and CreateDirectory throws, so the sub throws without writing. An empty
                 ' DownloadFilePath in the callers' Path.Combine produces such a bare name.
                 If (System.IO.Directory.Exists(System.IO.Path.GetDirectoryName(FileName)) = False) Then
                     System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(FileName))
                 End If
             Catch ex As Exception
-                Exit Sub
+                Throw
             End Try
 
             oFile = Nothing
@@ -1873,6 +1882,7 @@ Public Class AzureFunctions
                 ' full rather than partly overwritten.
                 oFile = System.IO.File.Create(FileName)
             Catch
+                Throw
             End Try
 
             If (oFile IsNot Nothing) Then
@@ -1949,6 +1959,7 @@ Public Class AzureFunctions
                 Catch exAccount As Exception
                     oResult.ErrorCode = AzureResult.AzureResultCode.AccountCreationFailure
                     oResult.Ex = exAccount
+                    oAzureResult = oResult
                     Return DateTime.MinValue
                 End Try
             End While
