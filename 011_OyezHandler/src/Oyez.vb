@@ -31,7 +31,7 @@ Public Class Oyez
                     Catch
                     End Try
                     File.Delete(sSaveTo)
-                    ' A stale file must not survive, because success is finally judged only by
+                    ' A stale file must not survive, because success is finally judged also by
                     ' whether the save path exists.
                     If File.Exists(sSaveTo) Then
                         'we could not remove a file
@@ -88,6 +88,10 @@ Public Class Oyez
         Catch
             Try
                 Try
+                    oOyez.exit()
+                Catch
+                End Try
+                Try
                     Marshal.FinalReleaseComObject(oOyez)
                 Catch
                 End Try
@@ -108,6 +112,10 @@ Public Class Oyez
         End Try
 
         If nPages = 0 Then
+            Try
+                oOyez.exit()
+            Catch
+            End Try
             Try
                 Marshal.FinalReleaseComObject(oOyez)
             Catch
@@ -160,9 +168,11 @@ Public Class Oyez
 
         ' Store, exit and release run in this order, each with its errors swallowed, so a failed
         ' store still closes the application.
+        Dim bStored As Boolean = False
         Try
             If Not oOyez Is Nothing Then
                 oOyez.store(sSaveTo)
+                bStored = True
             End If
         Catch
         End Try
@@ -181,9 +191,9 @@ Public Class Oyez
         oOyez = Nothing
 
 
-        ' Store errors are swallowed, so the file's existence is the only evidence of success.
+        ' Store errors are swallowed, so a completed store call and the file's existence are the evidence of success.
         Try
-            If Not File.Exists(sSaveTo) Then
+            If Not bStored OrElse Not File.Exists(sSaveTo) Then
 
                 Return False
             End If
@@ -210,6 +220,10 @@ Public Class Oyez
         Catch
             Try
                 Try
+                    oOyez.exit()
+                Catch
+                End Try
+                Try
                     Marshal.FinalReleaseComObject(oOyez)
                 Catch
                 End Try
@@ -228,6 +242,10 @@ Public Class Oyez
         End Try
 
         If nPages = 0 Then
+            Try
+                oOyez.exit()
+            Catch
+            End Try
             Try
                 Marshal.FinalReleaseComObject(oOyez)
             Catch
