@@ -1106,11 +1106,14 @@ Class Application
                             sFromAddress = oDoc.Custom13.ToString
                             ' Custom14 and Custom15 are joined with "; ", so "x" and "y" give "x;
                             ' y". If either is empty, the other is used alone.
-                            If oDoc.Custom14.ToString <> "" Then
-                                sToAddress = oDoc.Custom14.ToString
-                            Else
-                                sToAddress = ""
-                            End If
+                            Try
+                                If oDoc.Custom14.ToString <> "" Then
+                                    sToAddress = oDoc.Custom14.ToString
+                                Else
+                                    sToAddress = ""
+                                End If
+                            Catch x As Exception
+                            End Try
                             If sToAddress = "" Then
                                 sToAddress = ""
                             End If
@@ -1264,6 +1267,11 @@ Class Application
         Catch ex As Exception
             Return String.Empty
         End Try
+        Try
+            worksiteAdapter.Disconnect()
+        Catch ex As Exception
+        End Try
+        worksiteAdapter = Nothing
 
         Return "ok"
 
