@@ -599,7 +599,7 @@ Public Class Application
                     SetSAMValue(sLocalSAM, "database", "database", oSelDB.Name)
                     ' An entry is added only when no existing entry has the same displayname. The
                     ' new entry becomes the only default.
-                    If oDatabases.SelectNodes("database[@displayname=" & Chr(34) & sNewDB.Replace(Chr(34), Chr(34) & Chr(34)) & Chr(34) & "]").Count = 0 Then
+                    If oDatabases.SelectNodes("database[@displayname=" & XPathLiteral(sNewDB) & "]").Count = 0 Then
                         'add this database to the list and save it
                         Dim oAttrib As Xml.XmlAttribute
                         ' The previous default is cleared first, so at most one entry carries
@@ -889,6 +889,12 @@ Public Class Application
     Public Shared Sub DummySub()
 
     End Sub
+
+    Private Shared Function XPathLiteral(ByVal sValue As String) As String
+        If Not sValue.Contains(ControlChars.Quote) Then Return ControlChars.Quote & sValue & ControlChars.Quote
+        If Not sValue.Contains("'") Then Return "'" & sValue & "'"
+        Return "concat(" & ControlChars.Quote & sValue.Replace(ControlChars.Quote, ControlChars.Quote & ", '" & ControlChars.Quote & "', " & ControlChars.Quote) & ControlChars.Quote & ")"
+    End Function
 
     Public Shared Sub DisableMinimizeButton(ByVal oWin As Window)
         Dim oHelper As Interop.WindowInteropHelper = New Interop.WindowInteropHelper(oWin)
