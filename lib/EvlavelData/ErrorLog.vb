@@ -33,7 +33,7 @@ Public Class ErrorLog
         Catch ex As Exception
             ' Errors thrown while writing the file are not caught and reach the caller. Date parts
             ' are joined unpadded, so minute 7 and millisecond 45 give "745".
-            Dim filename As String = "LOGUserID" & intUserId & "Date" & DateTime.Now.Year.ToString() & DateTime.Now.Month.ToString() & DateTime.Now.Day.ToString & DateTime.Now.Minute.ToString & DateTime.Now.Millisecond.ToString() & ".txt"
+            Dim filename As String = "LOGUserID" & intUserId & "Date" & DateTime.Now.Year.ToString() & DateTime.Now.Month.ToString() & DateTime.Now.Day.ToString & DateTime.Now.Hour.ToString & DateTime.Now.Minute.ToString & DateTime.Now.Millisecond.ToString() & ".txt"
             filename = (New EvlavelData.KHData()).EvlavelExePath() + "\" + filename
             ' StreamWriter(path) overwrites an existing file, so each file holds only this one
             ' error.
