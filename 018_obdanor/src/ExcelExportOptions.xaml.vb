@@ -75,8 +75,12 @@ Partial Public Class ExcelExportOptions
                         MsgBox("Please enter the column width")
                         Return
                     End If
-                    ' CDbl uses the current culture and throws on non-numeric text. The empty
-                    ' Catch then skips DialogResult, so the dialog stays open with no message.
+                    If Not IsNumeric(txtconstantwidth.Text) Then
+                        MsgBox("Please enter a numeric column width")
+                        Return
+                    End If
+                    ' CDbl uses the current culture; non-numeric text is rejected above with a
+                    ' message and the dialog stays open.
                     kh_report.ColumnWidth = CDbl(txtconstantwidth.Text)
                 End If
 
