@@ -81,9 +81,10 @@ Public Class ExportReport
             Exit Sub
         End If
 
-        ' Errors from Load, the parameters and the logon happen outside the Try, so they reach the
-        ' caller and Close is skipped.
+        ' Errors from Load, the parameters and the logon happen outside the inner Try, so they reach
+        ' the caller; the document is still closed in the Finally block.
         Dim rpt As New ReportDocument
+        Try
         rpt.Load(RPTFile)
 
         'setting the parameters
@@ -131,9 +132,11 @@ Public Class ExportReport
         End Try
 
 
+        Finally
         rpt.Close()
         rpt.Dispose()
         rpt = Nothing
+        End Try
     End Sub
 
 
