@@ -49,8 +49,7 @@ Friend Class ReportModule
         Dim sVal As String = String.Empty
         For Each sServProp As String In aryServProps
             sVal = String.Empty
-            ' A key must start its segment. After "; " the key sits at index 1 and is skipped.
-            If sServProp.ToLower.IndexOf("server") = 0 Then
+            If sServProp.ToLower.TrimStart.IndexOf("server") = 0 Then
                 Try
                     ' With no "=", IndexOf gives -1, so the whole segment becomes the value.
                     sVal = sServProp.Substring(sServProp.IndexOf("=") + 1).Trim
@@ -68,13 +67,13 @@ Friend Class ReportModule
                         AzureServer = sVal
                     End If
                 End If
-            ElseIf sServProp.ToLower.IndexOf("initial catalog") = 0 Or sServProp.ToLower.IndexOf("database") = 0 Then
+            ElseIf sServProp.ToLower.TrimStart.IndexOf("initial catalog") = 0 Or sServProp.ToLower.TrimStart.IndexOf("database") = 0 Then
                 Try
                     sVal = sServProp.Substring(sServProp.IndexOf("=") + 1).Trim
                 Catch
                 End Try
                 If sVal IsNot Nothing AndAlso sVal <> String.Empty Then AzureDatabase = sVal
-            ElseIf sServProp.ToLower.IndexOf("user") = 0 Then
+            ElseIf sServProp.ToLower.TrimStart.IndexOf("user") = 0 Then
                 Try
                     sVal = sServProp.Substring(sServProp.IndexOf("=") + 1).Trim
                 Catch
