@@ -75,6 +75,10 @@ Public Class group_add
             If Me.group_grid.VisibleRowCount = 0 Then
                 Exit Sub
             End If
+            If txt_group_name.Text.Trim = "" Then
+                lbl_error.Content = "Please enter group name "
+                Exit Sub
+            End If
             ' The focused row is compared too, so a rename that changes only letter case or
             ' spacing is refused as a duplicate.
             For i = 0 To Me.group_grid.VisibleRowCount - 1
