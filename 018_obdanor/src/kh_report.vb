@@ -35,15 +35,17 @@ Public Class kh_report
             Dim errwrite As New StreamWriter(errfile)
             errwrite.Close()
             errfile.Close()
-            Dim errfile1 As New FileStream("Error.txt", FileMode.Append, FileAccess.Write)
-            Dim errwrite1 As New StreamWriter(errfile1)
-            errwrite1.WriteLine(Now)
-            errwrite1.WriteLine(Environment.NewLine)
-            ' A Nothing stack trace throws here, and the catch below swallows it.
-            errwrite1.WriteLine(ex.StackTrace.ToString())
-            errwrite1.WriteLine(Environment.NewLine)
-            errwrite1.Close()
-            errfile1.Close()
+            Using errfile1 As New FileStream("Error.txt", FileMode.Append, FileAccess.Write)
+                Using errwrite1 As New StreamWriter(errfile1)
+                    errwrite1.WriteLine(Now)
+                    errwrite1.WriteLine(Environment.NewLine)
+                    ' A Nothing stack trace throws here, and the catch below swallows it.
+                    errwrite1.WriteLine(ex.StackTrace.ToString())
+                    errwrite1.WriteLine(Environment.NewLine)
+                    errwrite1.Close()
+                End Using
+                errfile1.Close()
+            End Using
         Catch exx As Exception
 
         End Try
