@@ -65,7 +65,7 @@ Public Class parameter_add
             End If
             param = New OleDbParameter() {
                     New OleDbParameter("@id", Me.txt_reportid.Text),
-                    New OleDbParameter("@report_type", "'S','B','U',P'"),
+                    New OleDbParameter("@report_type", "'S','B','U','P'"),
                     New OleDbParameter("@UserCode", ReportModule.GetUserCode),
                     New OleDbParameter("@Supervisor", "No")
                     }
@@ -582,10 +582,6 @@ Public Class parameter_add
 
                 Dim cnt As Integer = 0
 
-                ' cnt is both the next SeqNo and, less one, the index of the row about to be
-                ' added. This holds only while the grid's table has exactly VisibleRowCount rows.
-                ' With 3 rows, the first new row goes to index 3 with SeqNo 4.
-                cnt = Me.grid_param.VisibleRowCount + 1
                 ' The columns built above are discarded in this branch. The grid's own table is
                 ' reused, so existing rows and edits stay and new rows are appended to them.
                 tn1 = Me.grid_param.ItemsSource
@@ -593,6 +589,10 @@ Public Class parameter_add
                 ' the appended rows are the only ones marked as added.
                 tn1.PrimaryKey = Nothing
                 tn1.AcceptChanges()
+                ' cnt is both the next SeqNo and, less one, the index of the row about to be
+                ' added, taken from the table whatever the grid shows. With 3 rows, the first new
+                ' row goes to index 3 with SeqNo 4.
+                cnt = tn1.Rows.Count + 1
 
                 For i As Integer = 0 To report.ParameterFields.Count - 1
 
@@ -637,6 +637,8 @@ Public Class parameter_add
                     tn1.Rows(cnt - 1).Item("List Option") = ""
                     cnt = cnt + 1
                 Next
+                report.Close()
+                report.Dispose()
 
             Else
 
@@ -670,6 +672,8 @@ Public Class parameter_add
                     tn1.Rows(i).Item("List Option") = ""
 
                 Next
+                report.Close()
+                report.Dispose()
 
 
             End If
@@ -689,7 +693,7 @@ Public Class parameter_add
         Try
             ' Only Insert enforces the 15-row limit. Rows loaded from a report file are not
             ' checked against it.
-            If Me.grid_param.VisibleRowCount = 15 Then
+            If Me.grid_param.VisibleRowCount >= 15 Then
                 MsgBox("You attain the limit", MsgBoxStyle.Information)
                 Exit Sub
             End If
@@ -809,7 +813,7 @@ Public Class parameter_add
 
 
                 Dim cnt As Integer = 0
-                cnt = Me.grid_param.VisibleRowCount + 1
+                cnt = tn1.Rows.Count + 1
 
                 For i As Integer = 0 To _rdoc.ParameterFields.Count - 1
 
@@ -860,6 +864,8 @@ Public Class parameter_add
             Else
                 MsgBox("File doesn't exists in the path")
             End If
+            _rdoc.Close()
+            _rdoc.Dispose()
             Me.grid_param.ShowLoadingPanel = False
 
         Catch ex As Exception
