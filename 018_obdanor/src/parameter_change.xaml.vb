@@ -47,13 +47,14 @@ Public Class parameter_change
                 ' is Nothing, ToString throws and the fields below stay unloaded; the error is
                 ' logged.
                 If (button.grid_param.GetFocusedRowCellValue("Required Field")).ToString().Trim() = "Yes" Then
-                    ' Boxes are only ever ticked here. clear() does not untick them.
+                    ' Boxes are only ticked here. clear() unticks them first.
                     chk_required.IsChecked = True
                 End If
                 If (button.grid_param.GetFocusedRowCellValue("Allow User")).ToString().Trim() = "Yes" Then
                     chk_user_allow.IsChecked = True
                 End If
                 com_control_type.SelectedItem = IIf(IsDBNull(button.grid_param.GetFocusedRowCellValue("Control Type")), "", button.grid_param.GetFocusedRowCellValue("Control Type"))
+                FirstLoad = False
                 ' The empty first entry in In File lets a blank cell select a real item.
                 com_in_file.SelectedItem = IIf(IsDBNull(button.grid_param.GetFocusedRowCellValue("In File")), "", button.grid_param.GetFocusedRowCellValue("In File"))
                 txt_list_option.Text = IIf(IsDBNull(button.grid_param.GetFocusedRowCellValue("List Option")), "", button.grid_param.GetFocusedRowCellValue("List Option"))
@@ -170,10 +171,13 @@ Public Class parameter_change
     End Sub
 
     ''' <summary>
-    ''' Items are added, not replaced, each time this runs.
+    ''' The lists are emptied and refilled each time this runs.
     ''' </summary>
     Private Sub load_combo()
         Try
+            com_param_type.Items.Clear()
+            com_control_type.Items.Clear()
+            com_in_file.Items.Clear()
             com_param_type.Items.Add("Text")
             com_param_type.Items.Add("Date")
             com_param_type.Items.Add("Number")
@@ -207,7 +211,7 @@ Public Class parameter_change
     End Sub
 
     ''' <summary>
-    ''' Resets text, combos and length. The check boxes are left as they are.
+    ''' Resets text, combos, length and check boxes.
     ''' </summary>
     Private Sub clear()
         Try
@@ -221,6 +225,8 @@ Public Class parameter_change
             com_in_file.SelectedIndex = -1
             com_param_type.SelectedIndex = -1
             spin_param_length.Value = 0
+            chk_required.IsChecked = False
+            chk_user_allow.IsChecked = False
         Catch ex As Exception
             err.LogError(ex)
         End Try
