@@ -87,9 +87,9 @@ Public Class parameter_insert
             If Not parameter.Visibility = Windows.Visibility.Visible Then
                 parameter.Visibility = Windows.Visibility.Visible
             End If
-            ' An empty grid gets a fresh one-row table, replacing whatever ItemsSource held
-            ' before.
-            If parameter.grid_param.VisibleRowCount = 0 Then
+            ' A grid with no table rows gets a fresh one-row table, replacing whatever
+            ' ItemsSource held before.
+            If TryCast(parameter.grid_param.ItemsSource, System.Data.DataTable) Is Nothing OrElse CType(parameter.grid_param.ItemsSource, System.Data.DataTable).Rows.Count = 0 Then
                 Dim dt As New System.Data.DataTable
                 dt.Columns.Add("SeqNo")
                 dt.Columns.Add("User Prompt")
@@ -156,18 +156,17 @@ Public Class parameter_insert
                 dt.PrimaryKey = Nothing
 
                 Dim matchVal As Integer = 0
-                ' The new row's index is taken from the grid's visible row count. This only
-                ' matches the table's row count when the grid shows every row. Example: 3 visible
-                ' rows, so the new row is at index 3.
-                matchVal = parameter.grid_param.VisibleRowCount
+                ' The new row's index is taken from the table's row count, whatever the grid
+                ' shows. Example: 3 rows, so the new row is at index 3.
 
                 ' Commits pending changes and removes rows marked as deleted, so the row indexes
-                ' line up with the count read above.
+                ' line up with the count read below.
                 dt.AcceptChanges()
+                matchVal = dt.Rows.Count
                 dt.Rows.Add()
 
-                ' Numbering continues from the visible count. Example: 3 existing rows, so the new
-                ' row gets SeqNo 4.
+                ' Numbering continues from the table's row count. Example: 3 existing rows, so
+                ' the new row gets SeqNo 4.
                 dt.Rows(matchVal)("SeqNo") = matchVal + 1
                 dt.Rows(matchVal)("User Prompt") = txt_user_prompt.Text
                 dt.Rows(matchVal)("Name") = txt_param_name.Text
