@@ -350,8 +350,8 @@ Partial Public Class report_tree
     End Function 'GetTreeImage
 
     ''' <summary>
-    ''' The chosen folder is saved only after the user confirms it. Errors here are swallowed
-    ''' without logging.
+    ''' The chosen folder is saved only after the user confirms it. Errors here are logged and
+    ''' reported to the user.
     ''' </summary>
     Private Sub btnPath_Click(sender As Object, e As RoutedEventArgs) Handles btnPath.Click
         Try
@@ -367,7 +367,8 @@ Partial Public Class report_tree
             End If
             tmp_path = Nothing
         Catch ex As Exception
-
+            err.LogError(ex)
+            MsgBox("The default report path could not be saved.", MsgBoxStyle.Exclamation)
         End Try
     End Sub
 
