@@ -44,7 +44,7 @@ Partial Public Class user_parameter
                             ' other source becomes a lookup filled from load_infiles.
                             If d1.Rows(o)(10) <> "Matters" Then
                                 Dim lookup As New LookUpEdit()
-                                lookup.Name = d1.Rows(o)(2)
+                                lookup.Name = Replace(d1.Rows(o)(2), " ", "")
                                 lookup.Height = 20
                                 lookup.Width = 150
                                 lookup.NullText = "Please Select..."
@@ -77,13 +77,11 @@ Partial Public Class user_parameter
                                 lay_group.Children.Add(l)
                             Else
                                 Dim khtextbox As New TextBox
-                                khtextbox.Name = d1.Rows(o)(2)
-                                ' Only the most recent Matters box name is kept, so search results
-                                ' always go to the last Matters box built.
+                                khtextbox.Name = Replace(d1.Rows(o)(2), " ", "")
+                                ' Only the most recent Matters box name is kept.
                                 textbox_name = d1.Rows(o)(2)
-                                ' Registered so FindName in AdvanceMatterSearch can locate this
-                                ' box by name later.
-                                Me.RegisterName(d1.Rows(o)(2), khtextbox)
+                                ' Registered so this box can be located by name later.
+                                Me.RegisterName(khtextbox.Name, khtextbox)
                                 khtextbox.Height = 20
                                 khtextbox.Width = 150
                                 ' Focus and a mouse press both open the matter search, so clicking
@@ -113,7 +111,7 @@ Partial Public Class user_parameter
 
                         ElseIf d1.Rows(o)(11) = "List" Then
                             Dim combo As New ComboBox
-                            combo.Name = d1.Rows(o)(2)
+                            combo.Name = Replace(d1.Rows(o)(2), " ", "")
                             combo.Height = 20
                             combo.Width = 150
                             If d1.Rows(o)(12) <> "" Then
@@ -145,7 +143,7 @@ Partial Public Class user_parameter
                             lay_group.Children.Add(l)
                         ElseIf d1.Rows(o)(11) = "Check Box" Then
                             Dim check As New CheckBox
-                            check.Name = d1.Rows(o)(2)
+                            check.Name = Replace(d1.Rows(o)(2), " ", "")
                             check.Height = 20
                             check.Width = 150
                             If IsDBNull(d1.Rows(o)(3)) Then
@@ -169,7 +167,7 @@ Partial Public Class user_parameter
                             lay_group.Children.Add(l)
                         Else
                             Dim txt As New TextBox
-                            txt.Name = d1.Rows(o)(2)
+                            txt.Name = Replace(d1.Rows(o)(2), " ", "")
                             txt.Height = 20
                             txt.Width = 150
 
@@ -199,7 +197,7 @@ Partial Public Class user_parameter
                         Dim datechk As New DatePicker
 
                         ' Spaces are removed because a WPF element Name must be a valid
-                        ' identifier. Other rows use column 2 as it is.
+                        ' identifier.
                         datechk.Name = Replace(d1.Rows(o)(2), " ", "")
 
                         datechk.Height = 30
@@ -267,9 +265,10 @@ Partial Public Class user_parameter
     Private Sub on_keypress(sender As Object, e As KeyEventArgs)
         Dim keyValue As Integer = e.Key
 
-        ' Key values 34 to 43 are the top-row digit keys D0 to D9. Every other key is swallowed,
-        ' including Backspace, Delete, arrows, Tab, the number pad and the decimal point.
-        If keyValue < 34 Or keyValue > 43 Then
+        ' Key values 34 to 43 are the top-row digit keys D0 to D9. Backspace and Delete are also
+        ' allowed. Every other key is swallowed, including arrows, Tab, the number pad and the
+        ' decimal point.
+        If (keyValue < 34 Or keyValue > 43) And e.Key <> Key.Back And e.Key <> Key.Delete Then
             e.Handled = True
             Exit Sub
         End If
@@ -420,10 +419,12 @@ Partial Public Class user_parameter
 
     Private Sub AdvanceMatterSearch(sender As Object, e As RoutedEventArgs)
         Dim result As String = ""
+        ' A press on a box without focus is left to GotFocus, so the search opens once.
+        If e.RoutedEvent Is UIElement.PreviewMouseDownEvent AndAlso Not CType(sender, TextBox).IsFocused Then Exit Sub
         Globals.EventOwner.RaiseDoMatterSearch(Window.GetWindow(Me), result)
         ' An empty or null result leaves the box unchanged.
         If Not String.IsNullOrEmpty(result) Then
-            Dim khtextbox = TryCast(Me.FindName(textbox_name), TextBox)
+            Dim khtextbox = TryCast(sender, TextBox)
             If khtextbox IsNot Nothing Then
                 khtextbox.Text = result
             End If
