@@ -312,21 +312,21 @@ Public Class MainWindow
                 End If
 
                 'Fetch Scripts
-                If ds.Tables.Count > 0 Then
+                If ds.Tables.Count > 1 Then
                     If Not ds.Tables(1).Rows()(0)(0).ToString = "" Then
                         For ScriptCount = 0 To ds.Tables(1).Rows.Count - 1
                             ScriptList.Add(ds.Tables(1).Rows(ScriptCount).Item("Scripts").ToString)
                         Next
-                        If ScriptList(0) = String.Empty Then
-                            SkipDBBackupAndScript()
-                            dxgUpdateStatus.ItemsSource = Nothing
-                            dxgUpdateStatus.ItemsSource = dtCurrentStatus
-                        End If
                     End If
+                End If
+                If (ScriptList.Count = 0 OrElse CStr(ScriptList(0)) = String.Empty) AndAlso dtCurrentStatus.Select("Id = 5").Length > 0 Then
+                    SkipDBBackupAndScript()
+                    dxgUpdateStatus.ItemsSource = Nothing
+                    dxgUpdateStatus.ItemsSource = dtCurrentStatus
                 End If
 
                 'Fetch Documents (ReadMe) For Current Build
-                If ds.Tables.Count > 0 Then
+                If ds.Tables.Count > 2 Then
                     If Not ds.Tables(2).Rows()(0)(0).ToString = "" Then
                         ReadMeFilePath = ds.Tables(2).Rows()(0)(0).ToString
                     End If
@@ -588,7 +588,8 @@ Public Class MainWindow
                 Dim currentEntry As ZipEntry
                 For Each currentEntry In zip1
                     currentEntry.Extract(FilePath, ExtractExistingFileAction.OverwriteSilently)
-                    Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateCurrentProgress("Extracting ->", currentEntry.FileName)))
+                    Dim entryName As String = currentEntry.FileName
+                    Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateCurrentProgress("Extracting ->", entryName)))
                 Next
             End Using
             Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("3", "Success")))
@@ -612,12 +613,12 @@ Public Class MainWindow
         Dim blnResult As Boolean = True
         '  Get PATH FROM  SQL SERVER FOR BACKUP
         Dim parBackupPath As New OleDbParameter("@BackupPath", blnResult)
+        Dim dbConnection As OleDbConnection = Nothing
         Try
             If _TotalDBSize > 9000 Then
                 Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("4", "Warning")))
                 Return blnResult
             End If
-            Dim dbConnection As OleDbConnection
             dbConnection = New OleDbConnection("Provider=SQLOLEDB;" & sqlConnectionString)
             Dim sqlCommand As New OleDbCommand
             sqlCommand.CommandText = "ky_NETDatabaseBackup"
@@ -647,6 +648,8 @@ Public Class MainWindow
             Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("4", "Failed (View Error Log)")))
             Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() pgUpdateStatus.Foreground = Brushes.Red))
             blnResult = False
+        Finally
+            If dbConnection IsNot Nothing Then dbConnection.Dispose()
         End Try
         Return blnResult
     End Function
@@ -699,6 +702,8 @@ Public Class MainWindow
         Dim CommandLine As String = String.Empty
         Dim proc As Process
         Dim ErrorLog As String = (CurrentEvlavelInstallationDrive & ":\ErrorLog\KHErrorLog.txt")
+        Dim ScriptOutputLog As String = (CurrentEvlavelInstallationDrive & ":\ErrorLog\ScriptOutput.txt")
+        Dim ScriptOutputText As String = String.Empty
         Try
             If ScriptList.Count > 0 Then
                 If ScriptList(0) = "" Then
@@ -715,23 +720,32 @@ Public Class MainWindow
                         If WindowsLogon = "1" Then
                             'Windows Auth
                             proc.StartInfo.Arguments = "-S " & QuoteCommandArgument(ApplicationServer) & " -d " & QuoteCommandArgument(ApplicationDatabase) & " -i " & Chr(34) & Script &
-                                Chr(34) & " -o " & Chr(34) & ErrorLog & Chr(34)
+                                Chr(34) & " -o " & Chr(34) & ScriptOutputLog & Chr(34)
                         Else
                             proc.StartInfo.Arguments = "-S " & QuoteCommandArgument(ApplicationServer) & " -d " & QuoteCommandArgument(ApplicationDatabase) & " -U " & QuoteCommandArgument(ApplicationDBUserName) & " -P " & _
-                                                        QuoteCommandArgument(ApplicationDBPassword) & " -i " & Chr(34) & Script & Chr(34) & " -o " & Chr(34) & ErrorLog & Chr(34)
+                                                        QuoteCommandArgument(ApplicationDBPassword) & " -i " & Chr(34) & Script & Chr(34) & " -o " & Chr(34) & ScriptOutputLog & Chr(34)
                         End If
                         proc.StartInfo.CreateNoWindow = True
                         Try
                             proc.Start()
                             proc.WaitForExit()
-                        Catch ex As Exception
                             proc.Dispose()
+                            If File.Exists(ScriptOutputLog) Then
+                                Dim TextOfScriptLog As String = System.IO.File.ReadAllText(ScriptOutputLog)
+                                ScriptOutputText &= TextOfScriptLog
+                                System.IO.File.AppendAllText(ErrorLog, TextOfScriptLog)
+                            End If
+                        Catch ex As Exception
+                            WriteErrorLog(ex)
+                            proc.Dispose()
+                            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("5", "Failed (View Error Log)")))
+                            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() pgUpdateStatus.Foreground = Brushes.Red))
                             blnResult = False
                             Exit For
                         End Try
                     Next
-                    If File.Exists(ErrorLog) Then
-                        Dim TextOfErrorLog As String = System.IO.File.ReadAllText(ErrorLog)
+                    If blnResult AndAlso File.Exists(ScriptOutputLog) Then
+                        Dim TextOfErrorLog As String = ScriptOutputText
                         If TextOfErrorLog.Length > 0 Then
                             If TextOfErrorLog.Contains("Msg") Then
                                 Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("5", "Failed (View Error Log)")))
@@ -773,11 +787,11 @@ Public Class MainWindow
                         zip1.AddFiles(dirs)
                         Dim dirss() As String = Directory.GetDirectories(My.Application.Info.DirectoryPath)
                         For Each subDir In dirss
-                            zip1.AddDirectoryByName(subDir)
+                            zip1.AddDirectory(subDir, System.IO.Path.GetFileName(subDir))
                             Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateCurrentProgress("Compressing...", subDir.ToString)))
                         Next
                         zip1.CompressionLevel = Ionic.Zlib.CompressionLevel.BestSpeed
-                        zip1.Save(String.Format("{0}Evlavel V{1}.zip", CurrentInstallationPath, ApplicationVersion))
+                        zip1.Save(System.IO.Path.Combine(CurrentInstallationPath, String.Format("Evlavel V{0}.zip", ApplicationVersion)))
                     End Using
                     blnResult = True
                 Catch ex As Exception
@@ -792,6 +806,10 @@ Public Class MainWindow
             Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("6", "Failed (View Error Log)")))
             blnResult = False
         End Try
+
+        If Not blnResult Then
+            Return blnResult
+        End If
 
         Try
             'Extracted new versions files and sub directories
@@ -814,6 +832,9 @@ Public Class MainWindow
                 Catch ex As Exception
                     If fname = "ObroVio.exe" Then
                         My.Computer.FileSystem.CopyFile(Dir, My.Application.Info.DirectoryPath & "\" & "1_" & fname, True)
+                    ElseIf Not Process.GetCurrentProcess().Modules.Cast(Of ProcessModule)().Any(Function(m) String.Equals(m.FileName, My.Application.Info.DirectoryPath & "\" & fname, StringComparison.OrdinalIgnoreCase)) Then
+                        ' A file that the updater itself has loaded stays locked and keeps its old copy.
+                        Throw
                     End If
                 End Try
             Next
