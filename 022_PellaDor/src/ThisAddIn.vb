@@ -403,8 +403,8 @@ Partial Public NotInheritable Class ThisAddIn
                     End Try
                     If String.IsNullOrEmpty(sVal) Then sVal = ""
                     ' This matches any add-in whose manifest value holds this assembly's name plus
-                    ' ".vsto", ignoring case. With several matches, the last one found wins,
-                    ' because each call rebuilds from the machine PATH.
+                    ' ".vsto", ignoring case. With several matches, each matching folder is
+                    ' added to the process PATH in turn.
                     If sVal.IndexOf(sAddIn + ".vsto", 0, StringComparison.CurrentCultureIgnoreCase) >= 0 Then
                         'This is my add-in
                         If sVal.IndexOf("file:///", 0, StringComparison.CurrentCultureIgnoreCase) >= 0 Then
@@ -431,13 +431,13 @@ Partial Public NotInheritable Class ThisAddIn
     Private Sub AddPathToEnvPath(ByVal sPath As String)
         Try
             If sPath = "" Then Exit Sub
-            Dim sEnvPaths As String = System.Environment.GetEnvironmentVariable("PATH", System.EnvironmentVariableTarget.Machine)
-            ' With no machine PATH the result is just ";", so the new value becomes ";" plus the
+            Dim sEnvPaths As String = System.Environment.GetEnvironmentVariable("PATH", System.EnvironmentVariableTarget.Process)
+            ' With no process PATH the result is just ";", so the new value becomes ";" plus the
             ' folder. The trailing ";" also lets the check below match the last entry.
             sEnvPaths = sEnvPaths & ";"
-            ' Each call starts again from the machine PATH, not the current process PATH, so a
-            ' later call replaces the folder an earlier call set. Only this process sees the
-            ' change. For example, machine PATH "C:\A;C:\B" and folder "D:\X" give
+            ' Each call starts from the current process PATH, so folders added by earlier calls
+            ' are kept. Only this process sees the
+            ' change. For example, process PATH "C:\A;C:\B" and folder "D:\X" give
             ' "C:\A;C:\B;D:\X".
             If sEnvPaths.ToLower.IndexOf((sPath + ";").ToLower) >= 0 Then Exit Sub
             sEnvPaths = sEnvPaths & sPath
