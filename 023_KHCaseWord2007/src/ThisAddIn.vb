@@ -656,19 +656,19 @@ Partial Public NotInheritable Class ThisAddIn
         AddPathToEnvPath(sVer)
     End Sub
     ''' <summary>
-    ''' Builds the new value from the machine-level PATH, not the current process PATH, and writes
-    ''' it to the process only. Each call therefore sets the process PATH to the machine PATH plus
-    ''' this one folder. An empty folder is ignored, and any exception is swallowed.
+    ''' Builds the new value from the current process PATH, and writes
+    ''' it to the process only. Each call therefore appends this one folder to the process PATH
+    ''' when it is not already listed. An empty folder is ignored, and any exception is swallowed.
     ''' </summary>
     Private Sub AddPathToEnvPath(ByVal sPath As String)
         Try
             If sPath <> "" Then
-                Dim sPath1 As String = Environment.GetEnvironmentVariable("PATH", System.EnvironmentVariableTarget.Machine)
+                Dim sPath1 As String = Environment.GetEnvironmentVariable("PATH", System.EnvironmentVariableTarget.Process)
                 ' In VB a Nothing PATH concatenates as empty, giving ";". The trailing semicolon
                 ' also lets the last entry match below.
                 sPath1 &= ";"
                 ' A case-insensitive match on "folder;" means a folder already listed is not added
-                ' again. For example, with a machine PATH of "C:\A;C:\B" and folder "C:\B", the
+                ' again. For example, with a process PATH of "C:\A;C:\B" and folder "C:\B", the
                 ' text "c:\a;c:\b;" already contains "c:\b;" and nothing is written.
                 If sPath1.ToLower.IndexOf((sPath & ";").ToLower) < 0 Then
                     sPath1 &= sPath
