@@ -93,6 +93,13 @@ Partial Public Class ACLedgerPage
                     If String.IsNullOrEmpty(msCurrentMatterCode) = True Then msCurrentMatterCode = Globals.oMainWindow.moCurrentMatter.MatterCode
                 End If
 
+                Try
+                    If Not m_oMatterSelector Is Nothing Then
+                        RemoveHandler m_oMatterSelector.NewMatterSelected, AddressOf m_oMatterSelector_NewMatterSelected
+                    End If
+                Catch
+                End Try
+
                 m_oMatterSelector = Globals.oMainWindow.ctrTopBar.ctrTopBarClientCase.MatterSelector
                 Try
                     If Not m_oMatterSelector Is Nothing Then
@@ -713,6 +720,13 @@ Partial Public Class ACLedgerPage
                 End Try
 
                 m_oMatterSelector = Nothing
+
+                Try
+                    If Not Globals.oMainWindow Is Nothing AndAlso Not Globals.oMainWindow.moCurrentMatter Is Nothing Then
+                        RemoveHandler Globals.oMainWindow.moCurrentMatter.CurrentMatterChanged, AddressOf CurrentMatterChanged
+                    End If
+                Catch
+                End Try
 
                 m_oME = Nothing
 
