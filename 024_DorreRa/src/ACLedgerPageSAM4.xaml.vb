@@ -96,6 +96,11 @@ Public Class ACLedgerPageSAM4
                     End If
                 End If
 
+                Try
+                    If Not m_oMatterSelector Is Nothing Then RemoveHandler m_oMatterSelector.NewMatterSelected, AddressOf m_oMatterSelector_NewMatterSelected
+                Catch
+                End Try
+
                 m_oMatterSelector = Globals.oMainWindow.ctrTopBar.ctrTopBarClientCase.MatterSelector
                 Try
                     If Not m_oMatterSelector Is Nothing Then AddHandler m_oMatterSelector.NewMatterSelected, AddressOf m_oMatterSelector_NewMatterSelected
@@ -775,6 +780,13 @@ Public Class ACLedgerPageSAM4
 
                 m_oMatterSelector = Nothing
                 m_oME = Nothing
+
+                Try
+                    If Not Globals.oMainWindow Is Nothing AndAlso Not Globals.oMainWindow.moCurrentMatter Is Nothing Then
+                        RemoveHandler Globals.oMainWindow.moCurrentMatter.CurrentMatterChanged, AddressOf CurrentMatterChanged
+                    End If
+                Catch
+                End Try
             End If
 
         End If
