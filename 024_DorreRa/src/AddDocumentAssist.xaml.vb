@@ -736,7 +736,10 @@ Public Class AddDocumentAssistDialog
                         LoadDocumentGrid()
                     End If
                 Catch ex As Exception
-
+                    Application.LogHandledError(ex)
+                    Dim lButtons As List(Of String) = New List(Of String)
+                    lButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+                    ShowMessage(m_oME, ex.Message, ResCode.GetResourceString("DocumentAssists"), MessageIcons.IconType.Warning, lButtons, Nothing, 1)
                 End Try
         End Select
     End Sub
