@@ -77,7 +77,7 @@ Public Class AddMatterEstimatedFeesDialog
     Private Sub btnSaveMatter_Click(sender As Object, e As RoutedEventArgs) Handles btnSaveMatter.Click
         Try
             ' An empty fee type lookup is sent as DBNull.Value so the parameter carries a database
-            ' NULL. Any exception leaves the dialog open with nothing shown.
+            ' NULL. Any exception leaves the dialog open and shows the error message.
             Dim oParams() As OleDbParameter = {New OleDbParameter("@RecordID", RecordID),
                                                     New OleDbParameter("@MatterCode", txtMatter.Text),
                                                     New OleDbParameter("@EstimatedDate", DpEstimatedDate.EditValue),
@@ -90,6 +90,8 @@ Public Class AddMatterEstimatedFeesDialog
             DialogResult = True
             Close()
         Catch ex As Exception
+            Application.LogHandledError(ex)
+            Globals.ShowMessage(Me, ex.Message, Title, MessageDialog.IconType.Exclamation, New List(Of String) From {KHSkin.GetResourceString("OkButton")}, Nothing, 1)
         End Try
     End Sub
 
