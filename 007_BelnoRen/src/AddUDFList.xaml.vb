@@ -55,8 +55,8 @@ Public Class ValidationItemDialog
     Private Sub btnOk_Click(sender As Object, e As Windows.RoutedEventArgs) Handles btnOk.Click
         Dim arButtons As Generic.List(Of String)
 
-        ' A code is required. Whitespace-only text passes this check.
-        If String.IsNullOrEmpty(txtCode.Text) Then
+        ' A code is required. Whitespace-only text does not pass this check.
+        If String.IsNullOrWhiteSpace(txtCode.Text) Then
             arButtons = New Generic.List(Of String)
             arButtons.Add(KHSkin.GetResourceString("OkButton"))
             Globals.ShowMessage(m_oME, ResCode.GetResourceString("EnterCode"), ResCode.GetResourceString("CaseWorkFlowSetup", Globals.CaseLabel), MessageDialog.IconType.Warning, arButtons, Nothing, 1)
