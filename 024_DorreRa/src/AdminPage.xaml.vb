@@ -112,7 +112,7 @@ Public Class AdminPage
             ' below, so they stay as they are.
             For Each oColumn As DataColumn In oTable.Columns
                 oColumn.ReadOnly = False
-                If Not String.IsNullOrEmpty(oRow(oColumn.ColumnName)) Then
+                If oRow.IsNull(oColumn.ColumnName) OrElse Not String.IsNullOrEmpty(oRow(oColumn.ColumnName).ToString()) Then
                     If oRow.IsNull(oColumn.ColumnName) Then
                         If oRow("Supervisor") = "Yes" Then
                             oRow(oColumn.ColumnName) = "Yes"
@@ -162,8 +162,8 @@ Public Class AdminPage
             ' every match is selected and the last one keeps focus.
             While nCount < oTable.Rows.Count
                 If oTable.Rows(nCount)("HandlerCode").ToString().Trim().ToLower() = sSelectedHandler.Trim().ToLower() Then
-                    Me.gUsers.SelectItem(nCount)
-                    Me.gUsers.View.FocusedRowHandle = nCount
+                    Me.gUsers.SelectItem(Me.gUsers.GetRowHandleByListIndex(nCount))
+                    Me.gUsers.View.FocusedRowHandle = Me.gUsers.GetRowHandleByListIndex(nCount)
                 End If
                 nCount = nCount + 1
             End While
@@ -533,7 +533,11 @@ Public Class AdminPage
             oRepPriv = Nothing
             parm = Nothing
         Catch ex As Exception
-
+            Dim oFailChk As CheckBox = TryCast(sender, CheckBox)
+            If oFailChk IsNot Nothing Then oFailChk.IsChecked = Not oFailChk.IsChecked
+            Dim oResponses As New List(Of String)
+            oResponses.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+            ShowMessage(Window.GetWindow(Me), ex.Message, GetResourceString("ReportModulePermission"), MessageDialog.IconType.Critical, oResponses, Nothing, 1)
         End Try
 
     End Sub
