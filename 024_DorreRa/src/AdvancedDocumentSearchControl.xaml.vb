@@ -47,16 +47,20 @@ Public Class AdvancedDocumentSearchPanel
 
         Dim oDocClassData As System.Data.DataSet = Nothing
         ' If the class list cannot be read or has no tables, the method returns before the lookups
-        ' are bound and before btnOk is enabled.
+        ' are bound, but btnOk is still enabled and loading still ends.
         Try
             oDocClassData = DBCode.FillDataSetWithoutTransactionStayConnected("ListDocumentClasses")
         Catch
+            btnOk.SetEnabled(True)
+            mbLoading = False
             Exit Sub
         End Try
         If oDocClassData IsNot Nothing Then
             If oDocClassData.Tables.Count = 0 Then
                 oDocClassData.Dispose()
                 oDocClassData = Nothing
+                btnOk.SetEnabled(True)
+                mbLoading = False
                 Exit Sub
             End If
             oDocClass.ItemsSource = oDocClassData.Tables(0)
@@ -73,6 +77,9 @@ Public Class AdvancedDocumentSearchPanel
 
             mbLoading = False
 
+        Else
+            btnOk.SetEnabled(True)
+            mbLoading = False
         End If
     End Sub
 
