@@ -93,8 +93,7 @@ Public Class AppSkin
     End Property
 
     ''' <summary>
-    ''' Same rule as DefaultTextBoxHeight but based on BigFontSize. ResetValues does not clear this
-    ''' cache.
+    ''' Same rule as DefaultTextBoxHeight but based on BigFontSize. ResetValues clears this cache.
     ''' </summary>
     Public Property DefaultTextBoxBigHeight As Integer
         Get
@@ -110,7 +109,7 @@ Public Class AppSkin
     End Property
 
     ''' <summary>
-    ''' 2 * DefaultFontSize + 8, so font 13 gives 34. ResetValues does not clear this cache.
+    ''' 2 * DefaultFontSize + 8, so font 13 gives 34. ResetValues clears this cache.
     ''' </summary>
     Public Property DefaultTextBoxDoubleHeight As Integer
         Get
@@ -126,7 +125,7 @@ Public Class AppSkin
     End Property
 
     ''' <summary>
-    ''' 2 * DefaultFontSize - 2, so font 13 gives 24. ResetValues does not clear this cache.
+    ''' 2 * DefaultFontSize - 2, so font 13 gives 24. ResetValues clears this cache.
     ''' </summary>
     Public Property DefaultTextBoxShortHeight As Integer
         Get
@@ -144,7 +143,7 @@ Public Class AppSkin
     ''' <summary>
     ''' The button widths use Math.Round without a MidpointRounding argument, which rounds halves to
     ''' even, unlike the font sizes. For example, 65 at factor 90 gives 58.5, so 58 (not 59).
-    ''' ResetValues clears none of the button width caches.
+    ''' ResetValues clears all of the button width caches.
     ''' </summary>
     Public Property DefaultButtonWidth60 As Integer
         Get
@@ -363,8 +362,7 @@ Public Class AppSkin
             If mnSmallHeaderFontSize <> 0 Then Return mnSmallHeaderFontSize
             Dim nSizeFactor As Integer = SizeFactor
             mnSmallHeaderFontSize = KHSkins.KHSkin.HeaderFontSize
-            ' 10 / 13 is Double division. A header size of 26 at factor 100 gives 20. ResetValues
-            ' does not clear this cache, so it keeps the factor in use when it was first read.
+            ' 10 / 13 is Double division. A header size of 26 at factor 100 gives 20.
             mnSmallHeaderFontSize = Math.Round(mnSmallHeaderFontSize * (10 / 13) * nSizeFactor / 100, 0, MidpointRounding.AwayFromZero)
             Return mnSmallHeaderFontSize
         End Get
@@ -588,9 +586,8 @@ Public Class AppSkin
     End Property
 
     ''' <summary>
-    ''' Clears only these caches, so they are recomputed with the current factor. The button widths,
-    ''' the big, double and short text box heights, SmallHeaderFontSize, the strings and the images
-    ''' keep their cached values.
+    ''' Clears only these caches, so they are recomputed with the current factor.
+    ''' The strings and the images keep their cached values.
     ''' </summary>
     Public Sub ResetValues()
         mnDefaultFontSize = 0
@@ -598,10 +595,25 @@ Public Class AppSkin
         mnHeaderFontSize = 0
         mnSubHeaderFontSize = 0
         mnSubSubHeaderFontSize = 0
+        mnSmallHeaderFontSize = 0
         mnMediumFontSize = 0
         mnTinyFontSize = 0
         mnLittleFontSize = 0
         mnDefaultTextBoxHeight = 0
+        mnDefaultTextBoxBigHeight = 0
+        mnDefaultTextBoxDoubleHeight = 0
+        mnDefaultTextBoxShortHeight = 0
+        mnDefaultButtonWidth60 = 0
+        mnDefaultButtonWidth65 = 0
+        mnDefaultButtonWidth70 = 0
+        mnDefaultButtonWidth80 = 0
+        mnDefaultButtonWidth90 = 0
+        mnDefaultButtonWidth100 = 0
+        mnDefaultButtonWidth110 = 0
+        mnDefaultButtonWidth150 = 0
+        mnDefaultButtonWidth200 = 0
+        mnDefaultButtonWidth250 = 0
+        mnDefaultButtonWidth300 = 0
         mnbgTopLeftHeight = 0
         mnbgTopLeftWidth = 0
         mnbgFormHeaderCaptionHeight = 0
