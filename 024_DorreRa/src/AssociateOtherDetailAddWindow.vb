@@ -72,7 +72,7 @@ Public Class AssociateOtherDetailAddWindow
             ReturnList.Add(KHSkin.GetResourceString("CancelButton"))
             Dim oResult As Integer = Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("SelectField"), ResCode.GetResourceString("OtherCaseDetails", Globals.AssociateLabel), MessageDialog.IconType.Warning, ReturnList, Nothing, 1)
             If oResult = 0 Then
-                Me.m_oME.Close()
+                Me.Close()
             End If
             oReturn = False
 
@@ -96,7 +96,6 @@ Public Class AssociateOtherDetailAddWindow
                                         New System.Data.OleDb.OleDbParameter("@FILEPREFIX", sFilePrefix),
                                         New System.Data.OleDb.OleDbParameter("@FIELDNAME", sFieldName), oResult}
                 DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("SaveAssociateUDF"), oParams, True)
-                Me.DialogResult = True
 
                 ' If the procedure leaves @Result as DBNull, ToString gives an empty string and
                 ' Integer.Parse throws; the catch below logs it.
@@ -104,6 +103,7 @@ Public Class AssociateOtherDetailAddWindow
                     ' Outcome 1 is the only path that fills FieldName; on every other outcome the
                     ' caller sees an empty string.
                     FieldName = sFieldName
+                    Me.DialogResult = True
                 Else
                     If Integer.Parse(oResult.Value.ToString) = 2 Then
                         Me.Close()
@@ -112,7 +112,7 @@ Public Class AssociateOtherDetailAddWindow
                         ReturnList.Add(KHSkin.GetResourceString("CancelButton"))
                         Dim oResult1 As Integer = Globals.ShowMessage(Me.m_oME, ResCode.GetResourceString("OtherCaseDetailsAlreadyExist", Globals.AssociateLabel), ResCode.GetResourceString("OtherCaseDetails", Globals.AssociateLabel), MessageDialog.IconType.Warning, ReturnList, Nothing, 1)
                         If oResult1 = 0 Then
-                            Me.m_oME.Close()
+                            Me.Close()
                         End If
                     End If
                 End If
