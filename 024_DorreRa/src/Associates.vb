@@ -50,12 +50,12 @@ Public Class Associates
         xNodeParent.Attributes.SetNamedItem(xAttr)
 
         Dim oDS As DataSet = Nothing
-        ' Any failure from the database call is swallowed here. The caller then gets Nothing, the
-        ' same as for an empty result.
+        ' Any failure from the database call is passed on to the caller, so it is not
+        ' mistaken for an empty result.
         Try
             oDS = DBCode.FillDataSetWithoutTransactionStayConnected("LoadAssociateParties", xNodeParent.OuterXml)
         Catch e As Exception
-
+            Throw
         End Try
         If oDS Is Nothing Then
             Return Nothing
