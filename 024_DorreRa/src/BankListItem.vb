@@ -211,7 +211,8 @@ Public Class BankListItem
 
         Try
             oData = DBCode.FillDataSetWithoutTransactionStayConnected("AllNominals", sPreferred).Tables(0)
-        Catch
+        Catch ex As Exception
+            Application.LogHandledError(ex)
             Return aryBanks
         End Try
 
@@ -269,7 +270,8 @@ Public Class BankListItem
 
         Try
             oData = DBCode.FillDataSetWithoutTransactionStayConnected("ListDebtLedgerBankAccounts").Tables(0)
-        Catch
+        Catch ex As Exception
+            Application.LogHandledError(ex)
             Return aryBanks
         End Try
 
