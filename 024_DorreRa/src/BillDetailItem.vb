@@ -78,11 +78,11 @@
         Dim tbl As DataTable = Nothing
 
         Try
-            ' A failed query returns an empty list rather than throwing, so callers cannot tell an
-            ' error from a bill with no lines.
+            ' A failed query is passed on to the caller, so an error is not mistaken for a bill
+            ' with no lines.
             tbl = DBCode.FillDataSetWithoutTransactionStayConnected("GetBillDetails", oBill.DraftNo.ToString()).Tables(0)
         Catch
-            Return oBillDetails
+            Throw
         End Try
 
         If tbl Is Nothing Then
@@ -119,8 +119,8 @@
 
             ' If the last space is past position 90, the text is cut there so no word is split.
             ' For example, 110 characters with the last space at 104 leave 104 characters. This
-            ' also trims unsplit narratives of 92 to 110 characters.
-            If oBillDetail.ShortNarrative.LastIndexOf(" ") > 90 Then
+            ' only applies to narratives that were cut; shorter ones are left whole.
+            If oBillDetail.Narrative.Length > 110 AndAlso oBillDetail.ShortNarrative.LastIndexOf(" ") > 90 Then
                 oBillDetail.ShortNarrative = oBillDetail.ShortNarrative.Substring(0, oBillDetail.ShortNarrative.LastIndexOf(" "))
             End If
 
