@@ -109,10 +109,11 @@ Imports System.Windows
         Dim tbl As DataTable = Nothing
 
         Try
-            ' Any failure here yields an empty list instead of an exception.
+            ' A failed query is passed on to the caller, so an error is not mistaken for a bill
+            ' with no lines.
             tbl = DBCode.FillDataSetWithoutTransactionStayConnected("GetBillDetailsSAM4", oBill.DraftNo.ToString()).Tables(0)
         Catch
-            Return oBillDetails
+            Throw
         End Try
 
         If tbl Is Nothing Then
@@ -144,8 +145,8 @@ Imports System.Windows
             End If
 
             ' The short narrative is cut at 110 characters, then at the last space past position
-            ' 90, as in BillDetailItem.
-            If oBillDetail.ShortNarrative.LastIndexOf(" ") > 90 Then
+            ' 90, as in BillDetailItem. Narratives that were not cut are left whole.
+            If oBillDetail.Narrative.Length > 110 AndAlso oBillDetail.ShortNarrative.LastIndexOf(" ") > 90 Then
                 oBillDetail.ShortNarrative = oBillDetail.ShortNarrative.Substring(0, oBillDetail.ShortNarrative.LastIndexOf(" "))
             End If
 
@@ -194,14 +195,14 @@ Imports System.Windows
             End If
 
             ' An empty outlay code leaves the String.Empty default in place.
-            If oRow.Table.Columns.Contains("OutlayCode") AndAlso Not String.IsNullOrEmpty(CStr(oRow("OutlayCode"))) Then
+            If oRow.Table.Columns.Contains("OutlayCode") AndAlso Not String.IsNullOrEmpty(oRow("OutlayCode").ToString()) Then
                 oBillDetail.OutlayCode = CStr(oRow("OutlayCode"))
             End If
 
             If oRow.Table.Columns.Contains("PreBilledOutlay") Then
                 Dim bPreBilledOutlay As Boolean = False
                 ' Only "Y" or "y" counts as pre-billed; anything else is False.
-                If Not String.IsNullOrEmpty(CStr(oRow("PreBilledOutlay"))) AndAlso
+                If Not String.IsNullOrEmpty(oRow("PreBilledOutlay").ToString()) AndAlso
                     oRow("PreBilledOutlay").ToString.ToUpper = "Y" Then
 
                     bPreBilledOutlay = True
