@@ -134,7 +134,7 @@ Public Class BillListItem
                 ' vbNewLine is CR+LF, so the address starts two characters past the first break.
                 ' For example, "Smith & Co" CR LF "1 High St" CR LF "Town" becomes Addressee
                 ' "Smith & Co" and Address "1 High St Town".
-                sAddress = sAddressee.Substring(sAddressee.IndexOf(vbNewLine) + 2)
+                sAddress = If(sAddressee.IndexOf(vbNewLine) > -1, sAddressee.Substring(sAddressee.IndexOf(vbNewLine) + 2), "")
                 sAddressee = sAddressee.Substring(0, sAddressee.IndexOf(vbNewLine))
                 'Replace vbnewline with blanks
                 sAddress = sAddress.Replace(vbNewLine, " ")
@@ -268,7 +268,7 @@ Public Class BillListItem
         Try
             ' Line breaks inside the address are not replaced here, so Address can still contain
             ' them.
-            sAddress = sAddressee.Substring(sAddressee.IndexOf(vbNewLine) + 2)
+            sAddress = If(sAddressee.IndexOf(vbNewLine) > -1, sAddressee.Substring(sAddressee.IndexOf(vbNewLine) + 2), "")
             sAddressee = sAddressee.Substring(0, sAddressee.IndexOf(vbNewLine))
             While sAddress.IndexOf("  ") > -1
                 sAddress = sAddress.Replace("  ", " ")
