@@ -163,7 +163,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
         For Each oRow As DataRow In oTbl.Rows
             Dim oItem As New BillListItemSAM4
 
-            oItem.ActualAddressee = oRow("ClientAddress").ToString
+            oItem.ActualAddressee = oRow("Addressee").ToString
             oItem.Addressee = oRow("Addressee").ToString
             ' List copies replace each CR LF pair with a space for single-line display; Addressee
             ' and Address keep the line breaks.
