@@ -282,7 +282,7 @@ Public Class BillingGuideItemSAM4
                 ' This column is optional. When it is absent the flag keeps the False set by the
                 ' blank constructor.
                 If oData.Tables(0).Columns.Contains("PreviouslyBilled") Then
-                    If String.IsNullOrEmpty(oRow("PreviouslyBilled")) Then
+                    If oRow.IsNull("PreviouslyBilled") OrElse String.IsNullOrEmpty(oRow("PreviouslyBilled").ToString) Then
                         .mbPreviouslyBilled = False
                     Else
                         ' Convert.ToBoolean accepts a bit, a number (non-zero is True) or
