@@ -8,7 +8,7 @@ Imports System.Windows
 Public Class BillingGuidePageSAM4
     Implements INotifyPropertyChanged
 
-    Private msPage As String = "Intro"
+    Private msPage As String = "intro"
     ''' <summary>
     ''' The value is lowered so the Select Case checks match any casing, e.g. "Groups" shows the
     ''' groups page. Setting Nothing throws on ToLower.
@@ -28,6 +28,7 @@ Public Class BillingGuidePageSAM4
             NotifyPropertyChanged("PageDetailsVisible")
             NotifyPropertyChanged("PageCompMattersVisible")
             NotifyPropertyChanged("PageAnyGroupsVisible")
+            NotifyPropertyChanged("DetailsHider")
         End Set
     End Property
     Public ReadOnly Property PageIntroVisible As Visibility
