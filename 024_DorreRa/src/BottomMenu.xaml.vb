@@ -180,9 +180,9 @@ Partial Public Class BottomMenu
 				wWin.MainSideMenu.ctrSideMenuClientCase.navBar.ActiveGroup = wWin.MainSideMenu.ctrSideMenuClientCase.navBar.Groups(0)
 				wWin.MainSideMenu.ctrSideMenuClientCase.navBar.ActiveGroup.SelectedItem = wWin.MainSideMenu.ctrSideMenuClientCase.smCaseDiary
 
-				' Reads moCurrentMatter.Closed, so a current matter must be set before navigating
-				' to ClientCase.
-				wWin.ctrTopBar.ctrTopBarClientCase.ImgCaseClosed.Visibility = If(Globals.oMainWindow.moCurrentMatter.Closed, Visibility.Visible, Visibility.Collapsed)
+				' Reads moCurrentMatter.Closed when a current matter is set. With no matter the
+				' closed image is hidden.
+				wWin.ctrTopBar.ctrTopBarClientCase.ImgCaseClosed.Visibility = If(Globals.oMainWindow.moCurrentMatter IsNot Nothing AndAlso Globals.oMainWindow.moCurrentMatter.Closed, Visibility.Visible, Visibility.Collapsed)
 				LogNavigation(Reflection.MethodBase.GetCurrentMethod.Name, "About to Get Case Diary Page (no remove)", Nothing)
 
 				' Reuses an existing case diary page by showing and reloading it. A new page is
