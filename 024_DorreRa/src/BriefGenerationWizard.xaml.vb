@@ -177,6 +177,7 @@ Partial Public Class BriefGenerationWizard
                     End If
                     NetworkSecurity.FileCopy(Path.Combine(msBriefTempFolder, "Brief.xml"), Path.Combine(msBriefPath, "Brief.xml"))
                 Catch ex As Exception
+                    Throw
 
                 End Try
 
@@ -201,6 +202,7 @@ Partial Public Class BriefGenerationWizard
                 Try
                     dt = moKHD.FillDataSetWithoutTransaction(GetSQLStatement("GetBriefLocation"), prmS, True)
                 Catch
+                    Throw
                 End Try
 
                 If Not dt Is Nothing Then
