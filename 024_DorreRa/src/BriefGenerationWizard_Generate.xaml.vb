@@ -37,6 +37,7 @@ Partial Public Class BriefGenerationWizard
                 If Not NetworkSecurity.DirectoryExists(Globals.EvlavelTempFolderPath) Then NetworkSecurity.DirectoryCreate(Globals.EvlavelTempFolderPath)
                 If Not NetworkSecurity.DirectoryExists(IO.Path.Combine(Globals.EvlavelTempFolderPath, "MoveActionTemp")) Then NetworkSecurity.DirectoryCreate(IO.Path.Combine(Globals.EvlavelTempFolderPath, "MoveActionTemp"))
                 If Not NetworkSecurity.DirectoryExists(IO.Path.Combine(Globals.EvlavelTempFolderPath, "MoveActionTemp", oBD.MatterUniqueID.ToString)) Then NetworkSecurity.DirectoryCreate(IO.Path.Combine(Globals.EvlavelTempFolderPath, "MoveActionTemp", oBD.MatterUniqueID.ToString))
+                If NetworkSecurity.DirectoryExists(IO.Path.Combine(Globals.EvlavelTempFolderPath, "MoveActionTemp", oBD.MatterUniqueID.ToString, oBD.TrackReference.ToString)) Then NetworkSecurity.DirectoryDelete(IO.Path.Combine(Globals.EvlavelTempFolderPath, "MoveActionTemp", oBD.MatterUniqueID.ToString, oBD.TrackReference.ToString), True, True)
                 If Not NetworkSecurity.DirectoryExists(IO.Path.Combine(Globals.EvlavelTempFolderPath, "MoveActionTemp", oBD.MatterUniqueID.ToString, oBD.TrackReference.ToString)) Then NetworkSecurity.DirectoryCreate(IO.Path.Combine(Globals.EvlavelTempFolderPath, "MoveActionTemp", oBD.MatterUniqueID.ToString, oBD.TrackReference.ToString))
                 ' Blob mode keeps the real mirror path as the blob prefix for upload, while
                 ' conversion writes into a local staging folder keyed by matter and track
@@ -84,6 +85,7 @@ Partial Public Class BriefGenerationWizard
                 bDocExists = NetworkSecurity.FileExists(sFirstPath)
             End If
         Catch ex As Exception
+            bDocExists = False
         End Try
         If bDocExists = True Then
             'no need for downloading groups isnt in here, do not need to differentiate since pages each have own image (ex. they are not overwritten if used as an attachment)
