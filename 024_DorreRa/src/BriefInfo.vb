@@ -298,10 +298,10 @@ Public Class BriefInfo
                 Return String.Empty
             Else
                 Try
-                    ' The file share is checked when Azure is off, or when the row has no track
-                    ' reference. A nonzero reference is checked through the tracked overload. This
-                    ' differs from PDFVersion, which checks the blob when the reference is 0.
-                    If Not Globals.UseAzureBlobStorage Or nTrackReference = 0 Then
+                    ' The file share is checked when Azure is off. In Azure mode a zero track
+                    ' reference checks the blob, and a nonzero reference is checked through the
+                    ' tracked overload, as in PDFVersion.
+                    If Not Globals.UseAzureBlobStorage Then
                         If NetworkSecurity.FileExists(sFilePath) Then
                             Return sFilePath
                         End If
@@ -417,7 +417,7 @@ Public Class BriefInfo
                 Return String.Empty
             Else
                 Try
-                    If Not Globals.UseAzureBlobStorage Or nTrackReference = 0 Then
+                    If Not Globals.UseAzureBlobStorage Then
                         If NetworkSecurity.FileExists(sFilePath) Then
                             Return sFilePath
                         End If
@@ -818,7 +818,9 @@ Public Class BriefInfo
                         End If
                     End If
                 Catch
-
+                    Dim aokButsArray As New List(Of String)()
+                    aokButsArray.Add(KHSkin.GetResourceString("OkButton"))
+                    Globals.ShowMessage(o_ME, ResCode.GetResourceString("CannotFindBriefDocument"), ResCode.GetResourceString("CannotFindBriefDocumentHeader"), MessageDialog.IconType.Exclamation, aokButsArray, Nothing, 1)
                 End Try
 
             End If
