@@ -75,9 +75,9 @@ Public Class BusyOrNot
             End Try
             moDT = Nothing
         End If
+        '1st turn BUSY off
+        bBusy = False
         If StayBusy = False Then
-            '1st turn BUSY off
-            bBusy = False
             'then reset the WAIT_CURSOR
             Try
                 If (Application.Current IsNot Nothing) AndAlso (Application.Current.Dispatcher IsNot Nothing) Then
