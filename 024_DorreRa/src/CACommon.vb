@@ -301,15 +301,15 @@ Public Class CACommon
 				ds = Nothing
 
 
+				Dim _Target As String = String.Empty
+
+				Try
+					_Target = Clipboard.GetText
+				Catch
+				End Try
+
 				If bAddActionCopiedDocumentsPTA = True Then
-					Dim _Target As String = String.Empty
-
-					Try
-						_Target = Clipboard.GetText
-					Catch
-					End Try
-
-					DocumentListItem.CopyDocuments(Clipboard.GetText(), oData, nActionID, oBrief, DocumentListItem.GoToWhere.Stay, sUserSetting)
+					DocumentListItem.CopyDocuments(_Target, oData, nActionID, oBrief, DocumentListItem.GoToWhere.Stay, sUserSetting)
 					Return True
 				Else
 					Dim oButtons As New List(Of String)
@@ -328,7 +328,7 @@ Public Class CACommon
 								DBCode.ExecuteNonQueryStayConnected("SetUserSettings", CurrentUser.msCurrentHandler, "AddActionPTADocClassAsk", "False")
 								DBCode.ExecuteNonQueryStayConnected("SetUserSettings", CurrentUser.msCurrentHandler, "AddActionPTADocClassPicked", sUserSetting)
 							End If
-							DocumentListItem.CopyDocuments(Clipboard.GetText(), oData, nActionID, oBrief, DocumentListItem.GoToWhere.Stay, sUserSetting)
+							DocumentListItem.CopyDocuments(_Target, oData, nActionID, oBrief, DocumentListItem.GoToWhere.Stay, sUserSetting)
 							Return True
 
 						Case 2	'cancel
