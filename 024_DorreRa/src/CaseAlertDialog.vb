@@ -308,11 +308,8 @@ Partial Public Class CaseAlertDialog
                     CaseGrid.Columns(5).Header = "Narrative"
                     CaseGrid.Columns(6).FieldName = "Date"
                     CaseGrid.Columns(6).Header = "Date"
-                    ' This total uses a literal format instead of NumericDisplayFormat(). The
-                    ' first section has no decimals and no 0 placeholder, so 1234567.891 shows as
-                    ' "1,234,568" and a zero total shows as an empty string. Negatives use the
-                    ' second section, so -1234.5 shows as "(1,234.50)".
-                    CaseGrid.TotalSummary.Add(New GridSummaryItem With {.FieldName = "Fee", .SummaryType = DevExpress.Data.SummaryItemType.Sum, .DisplayFormat = "###,###,###,###;(###,###,###,##0.00)"})
+                    ' This total uses NumericDisplayFormat(), the same format as the Fee cells.
+                    CaseGrid.TotalSummary.Add(New GridSummaryItem With {.FieldName = "Fee", .SummaryType = DevExpress.Data.SummaryItemType.Sum, .DisplayFormat = NumericDisplayFormat()})
                     Do While CaseGrid.Columns.Count > 7
                         CaseGrid.Columns.RemoveAt(7)
                     Loop
@@ -332,10 +329,8 @@ Partial Public Class CaseAlertDialog
                     CaseGrid.Columns(5).Header = "Narrative"
                     CaseGrid.Columns(6).FieldName = "Date"
                     CaseGrid.Columns(6).Header = "Date"
-                    ' This uses the same literal total format as the year to date case. Positive
-                    ' totals are whole numbers, negatives are in parentheses with two decimals,
-                    ' and zero is empty.
-                    CaseGrid.TotalSummary.Add(New GridSummaryItem With {.FieldName = "Fee", .SummaryType = DevExpress.Data.SummaryItemType.Sum, .DisplayFormat = "###,###,###,###;(###,###,###,##0.00)"})
+                    ' This uses the same total format as the year to date case.
+                    CaseGrid.TotalSummary.Add(New GridSummaryItem With {.FieldName = "Fee", .SummaryType = DevExpress.Data.SummaryItemType.Sum, .DisplayFormat = NumericDisplayFormat()})
                     Do While CaseGrid.Columns.Count > 7
                         CaseGrid.Columns.RemoveAt(7)
                     Loop
@@ -355,9 +350,8 @@ Partial Public Class CaseAlertDialog
                     CaseGrid.Columns(5).Header = "Narrative"
                     CaseGrid.Columns(6).FieldName = "Date"
                     CaseGrid.Columns(6).Header = "Date"
-                    ' This also uses the literal total format. Only the Fee cells themselves go
-                    ' through NumericDisplayFormat().
-                    CaseGrid.TotalSummary.Add(New GridSummaryItem With {.FieldName = "Fee", .SummaryType = DevExpress.Data.SummaryItemType.Sum, .DisplayFormat = "###,###,###,###;(###,###,###,##0.00)"})
+                    ' Both the total and the Fee cells go through NumericDisplayFormat().
+                    CaseGrid.TotalSummary.Add(New GridSummaryItem With {.FieldName = "Fee", .SummaryType = DevExpress.Data.SummaryItemType.Sum, .DisplayFormat = NumericDisplayFormat()})
                     Do While CaseGrid.Columns.Count > 7
                         CaseGrid.Columns.RemoveAt(7)
                     Loop
