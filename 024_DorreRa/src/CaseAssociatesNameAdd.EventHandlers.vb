@@ -95,10 +95,10 @@ Partial Public Class CaseAssociatesNameAdd
     Private Sub txtWebAddress_KeyDown_1(sender As Object, e As KeyEventArgs)
 
         ' KeyDown fires before the key's character is added. A box with fewer than 10 characters
-        ' is reset to the 9-character prefix, and the keystroke then makes it 10, so later keys
+        ' is reset to the 11-character prefix, and the keystroke then makes it 12, so later keys
         ' leave it alone.
         If txtWebAddress.Text.Count < 10 Then
-            txtWebAddress.Text = "http:www."
+            txtWebAddress.Text = "http://www."
         End If
 
     End Sub
