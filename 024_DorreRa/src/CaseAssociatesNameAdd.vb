@@ -65,8 +65,7 @@ Partial Public Class CaseAssociatesNameAdd
 
     ''' <summary>
     ''' Fills the dialog for editing the associate identified by Code, _Contype and _connum on the
-    ''' current matter. It returns False on every path, so the result cannot tell success from a
-    ''' logged failure.
+    ''' current matter. It returns True when the load completes and False after a logged failure.
     ''' </summary>
     Public Function LoadDataOnEdit()
         Dim moDataSet As New DataSet
@@ -391,11 +390,11 @@ Partial Public Class CaseAssociatesNameAdd
 
             End If
         Catch ex As Exception
-            ' The error is logged and False is returned, the same value as on success.
+            ' The error is logged and False is returned.
             Application.LogHandledError(ex)
             Return False
         End Try
-        Return False
+        Return True
     End Function
 
 End Class
