@@ -218,8 +218,12 @@ Partial Public Class CaseAssociatesNameAdd
 
         ElseIf dteMarriageDate.EditValue > dteDateSeparated.EditValue Then
 
-            lblErrMessage.Text = ResCode.GetResourceString("MarriageSeparateDate")
-            Exit Sub
+            If dteDateSeparated.IsEnabled = True Then
+
+                lblErrMessage.Text = ResCode.GetResourceString("MarriageSeparateDate")
+                Exit Sub
+
+            End If
 
         ElseIf dteMarriageDate.EditValue > dteDeceased.EditValue Then
 
