@@ -127,12 +127,12 @@ Public Class CaseAssociatesProfessionalPage
         AddAssociateType()
     End Sub
     Private Sub ATChange_ItemClick(sender As System.Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs) Handles ATChange.ItemClick
-        If Not String.IsNullOrEmpty(lstAssociateTypes.GetFocusedRowCellValue("CODE").ToString) Then
+        If lstAssociateTypes.GetFocusedRowCellValue("CODE") Is Nothing OrElse Not String.IsNullOrEmpty(lstAssociateTypes.GetFocusedRowCellValue("CODE").ToString) Then
             OnEditAssociateType()
         End If
     End Sub
     Private Sub ATDelete_ItemClick(sender As System.Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs) Handles ATDelete.ItemClick
-        If Not String.IsNullOrEmpty(lstAssociateTypes.GetFocusedRowCellValue("CODE").ToString) Then
+        If lstAssociateTypes.GetFocusedRowCellValue("CODE") Is Nothing OrElse Not String.IsNullOrEmpty(lstAssociateTypes.GetFocusedRowCellValue("CODE").ToString) Then
             DeleteAssociateType()
         End If
     End Sub
@@ -196,6 +196,7 @@ Public Class CaseAssociatesProfessionalPage
             lstAssociateTypes.ItemsSource = DBCode.moKHD.FillDataTableWithoutTransaction(ResCode.GetSQLStatement("CaseAssociateFetchLoadData"))
         Catch ex As Exception
             Application.LogHandledError(ex)
+            AddHandler lstAssociateTypes.SelectedItemChanged, AddressOf lstAssociateTypes_SelectedItemChanged
             Return False
         End Try
         Try
@@ -671,7 +672,7 @@ Public Class CaseAssociatesProfessionalPage
     End Sub
 
     ''' <summary>
-    ''' Looks up the trimmed NAMECODE in the loaded table and uses its row index as the grid row
+    ''' Looks up the trimmed NAMECODE in the loaded table and maps its row index to the grid row
     ''' handle. The only caller passes an already trimmed code. Nothing happens on an empty table or
     ''' when no row matches.
     ''' </summary>
@@ -691,12 +692,13 @@ Public Class CaseAssociatesProfessionalPage
             End If
         Next
         If nFound = True Then
+            Dim nRowHandle As Integer = gvAssociateParties.GetRowHandleByListIndex(nti)
             While gvAssociateParties.SelectedItems.Count > 0
                 gvAssociateParties.SelectedItems.Remove(gvAssociateParties.SelectedItems(0))
             End While
-            gvAssociateParties.SelectItem(nti)
+            gvAssociateParties.SelectItem(nRowHandle)
             gvAssociateParties.View.Focus()
-            gvAssociateParties.View.FocusedRowHandle = nti
+            gvAssociateParties.View.FocusedRowHandle = nRowHandle
         End If
         dtTempDataTable = Nothing
         nti = 0
@@ -1028,7 +1030,7 @@ Public Class CaseAssociatesProfessionalPage
             mlButtons.Add(KHSkin.GetResourceString(("OkButton")))
             mlButtons.Add(KHSkin.GetResourceString(("CancelButton")))
             ' Merges NameCode into NewNameCode, taking the type from the second selected row; by
-            ' the enable rule it equals the first. Any error here is swallowed without logging.
+            ' the enable rule it equals the first. Any error here is logged.
             Dim mResult As Integer = Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("MergeCase", Me.NameCode, Me.NewNameCode, Globals.CaseLabel, Globals.AssociateLabel), ResCode.GetResourceString("CaseAssociate", Globals.CaseLabel, Globals.AssociateLabel), MessageDialog.IconType.Question, mlButtons, Nothing, 1)
             If mResult = 1 Then
                 Dim params() As System.Data.OleDb.OleDbParameter = {
@@ -1040,6 +1042,7 @@ Public Class CaseAssociatesProfessionalPage
                 NewAssociateTypeSelection()
             End If
         Catch ex As Exception
+            Application.LogHandledError(ex)
 
         End Try
     End Sub
