@@ -736,10 +736,11 @@ Public Class CaseDiaryItem
                 Return moActionTypeIcon
             End If
             mbActionTypeIconSet = True
+            moActionTypeIcon = Nothing
 
             ' ACTIONTYPE must not be Nothing when this runs, or ToUpper throws. Lower-case codes
-            ' match their upper-case Case. A code with no Case leaves moActionTypeIcon as it
-            ' already was, which for a new item is Nothing.
+            ' match their upper-case Case. A code with no Case leaves moActionTypeIcon as
+            ' Nothing.
             Select Case ACTIONTYPE.ToUpper
                 Case "R"
                     If moActionTypeRIcon Is Nothing Then
@@ -962,9 +963,12 @@ Public Class CaseDiaryItem
             If value = Visibility.Visible Then
                 msNeedsAttention = "Yes"
                 mvNeedsAttentionIcon = Visibility.Visible
+                RaisePropertyChanged("NeedsAttention")
+                RaisePropertyChanged("NeedsAttentionIcon")
             Else
                 msNeedsAttention = "No"
                 mvNeedsAttentionIcon = Visibility.Collapsed
+                RaisePropertyChanged("NeedsAttention")
                 RaisePropertyChanged("NeedsAttentionIcon")
             End If
         End Set
