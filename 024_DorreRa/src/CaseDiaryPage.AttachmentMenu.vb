@@ -44,11 +44,11 @@ Partial Public Class CaseDiaryPage
             If oDR IsNot Nothing Then
                 Try
                     ' DataRow column lookup ignores case, so "TrackReference" finds the
-                    ' TRACKREFERENCE column. A DBNull value fails CInt; the error is swallowed and
+                    ' TRACKREFERENCE column. A DBNull value fails CInt; the error is logged and
                     ' no window opens.
                     oDocItem = DocumentListItem.GetDocument(CInt(oDR.Item("TrackReference")))
                 Catch ex As Exception
-
+                    Application.LogHandledError(ex)
                 End Try
                 Dim oHistoryWindow As DocumentHistoryWindow = Nothing
                 If oDocItem IsNot Nothing Then
@@ -72,6 +72,7 @@ Partial Public Class CaseDiaryPage
                         dxgAttachments.SelectItem(row)
                         dxgAttachments.View.FocusedRowHandle = row
                     Catch ex As Exception
+                        Application.LogHandledError(ex)
                         ' Close and Dispose are wrapped separately, so a failure in Close still
                         ' lets Dispose run.
                         If oHistoryWindow IsNot Nothing Then
@@ -146,11 +147,12 @@ Partial Public Class CaseDiaryPage
                 Next
             End If
             If nIndexOfRowWithTrackReference > -1 Then
-                dxgAttachments.CurrentItem = oDataTable.Rows(nIndexOfRowWithTrackReference)
+                ' The table index is mapped to the grid's row handle, so sorting or filtering
+                ' does not change which row is focused and selected.
+                Dim nRowHandle As Integer = dxgAttachments.GetRowHandleByListIndex(nIndexOfRowWithTrackReference)
+                dxgAttachments.CurrentItem = dxgAttachments.GetRow(nRowHandle)
                 dxgAttachments.UnselectAll()
-                ' The table index is passed as a row handle; the two coincide only while the grid
-                ' shows rows in table order, unsorted and unfiltered.
-                dxgAttachments.SelectItem(nIndexOfRowWithTrackReference)
+                dxgAttachments.SelectItem(nRowHandle)
             End If
         End If
     End Sub
