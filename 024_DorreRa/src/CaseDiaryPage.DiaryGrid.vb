@@ -72,6 +72,9 @@ Partial Public Class CaseDiaryPage
             'zoom fit flag
             If Boolean.TryParse(oReg.GetValue("CaseDiaryPageZoomFit", "True"), bFit) Then
                 pvPreview.PDFFitToWidth = bFit
+            Else
+                bFit = True
+                pvPreview.PDFFitToWidth = bFit
             End If
         Catch
             'Do nothing - stay zoomed to width
