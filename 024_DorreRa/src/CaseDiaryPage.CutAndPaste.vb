@@ -490,7 +490,7 @@ Partial Public Class CaseDiaryPage
                 Dim bitmapLogoCut As New BitmapImage(uriImageCut)
 
                 ImgCut.Source = bitmapLogoCut
-            ElseIf CACommon._CopyOrCut = "Cut" Then
+            ElseIf CACommon._CopyOrCut = "Copy" Then
                 Dim uriImageCopy As New Uri("pack://application:,,,/Images/CopyIcon1.png", UriKind.Absolute)
                 Dim bitmapLogoCopy As New BitmapImage(uriImageCopy)
 
@@ -556,7 +556,7 @@ Partial Public Class CaseDiaryPage
                 Dim bitmapLogoCut As New BitmapImage(uriImageCut)
 
                 ImgCut.Source = bitmapLogoCut
-            ElseIf CACommon._CopyOrCut = "Cut" Then
+            ElseIf CACommon._CopyOrCut = "Copy" Then
                 Dim uriImageCopy As New Uri("pack://application:,,,/Images/CopyIcon1.png", UriKind.Absolute)
                 Dim bitmapLogoCopy As New BitmapImage(uriImageCopy)
 
