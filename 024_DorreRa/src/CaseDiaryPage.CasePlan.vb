@@ -226,6 +226,10 @@ Partial Public Class CaseDiaryPage
                 Process.Start(strValue)
 
             Catch ex As Exception
+                Application.LogHandledError(ex)
+                Dim btnString As New List(Of String)
+                btnString.Add(KHSkin.GetResourceString("OkButton"))
+                Globals.ShowMessage(Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("CaseDiary", Globals.CaseLabel), MessageDialog.IconType.Exclamation, btnString, Nothing, 1)
 
             End Try
 
