@@ -19,6 +19,8 @@ Imports KHSkins
 Partial Public Class CaseDocumentsBriefPage
     Inherits System.Windows.Controls.UserControl
 
+    Private mbDraggingSectionDocuments As Boolean = False
+
     Private Sub lvBriefMaintenance_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles lvBriefMaintenance.SelectionChanged
 
         'Brief section menu items
@@ -147,7 +149,9 @@ Partial Public Class CaseDocumentsBriefPage
 
                 MoveBriefDocuments(oDropSection, oDocuments)
 
-            Catch
+            Catch ex As Exception
+                Application.LogHandledError(ex)
+                Globals.ShowMessage(System.Windows.Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("ErrorHeader"), MessageDialog.IconType.Exclamation, New List(Of String) From {KHSkin.GetResourceString("OkButton")}, Nothing, 1)
             End Try
 
         End If
@@ -162,7 +166,7 @@ Partial Public Class CaseDocumentsBriefPage
         Dim curControl As Object = Nothing
         Dim curSection As BriefSectionItem = Nothing
 
-        If Globals.oMainWindow.moCurrentMatter.Closed Then
+        If Globals.oMainWindow.moCurrentMatter.Closed OrElse Not mbDraggingSectionDocuments Then
             e.Effects = DragDropEffects.None
             e.Handled = True
             Return Nothing
@@ -498,7 +502,12 @@ Partial Public Class CaseDocumentsBriefPage
                 If TypeOf oData.CurrentItem Is BriefDocInfo Then
                     ' DoDragDrop does not return until the drag ends. The selection is passed as
                     ' the drag data.
-                    System.Windows.DragDrop.DoDragDrop(gSectionDocuments, gSectionDocuments.SelectedItems, DragDropEffects.All)       'better for allowing user to abort drag'n'drop
+                    mbDraggingSectionDocuments = True
+                    Try
+                        System.Windows.DragDrop.DoDragDrop(gSectionDocuments, gSectionDocuments.SelectedItems, DragDropEffects.All)       'better for allowing user to abort drag'n'drop
+                    Finally
+                        mbDraggingSectionDocuments = False
+                    End Try
                 End If
             End If
         End If
