@@ -46,6 +46,9 @@ Partial Public Class CaseDocumentsBriefPage
 
         'For moving to another section
         Dim nFromSection As Integer = -1
+        'Changes to moDocsNotInBriefList, applied once the database call succeeds
+        Dim oNotInBriefRemove As New List(Of BriefDocInfo)
+        Dim oNotInBriefAdd As New List(Of BriefDocInfo)
         ' nFromSection ends up as the section of the last document in oDocs. It stays -1 only
         ' when oDocs is empty. If building the XML throws, the remaining documents are left
         ' out of the batch and the call still runs.
@@ -55,16 +58,16 @@ Partial Public Class CaseDocumentsBriefPage
                 nFromSection = oDoc.SectionID
                 ' Only crossings of section 0 touch moDocsNotInBriefList. Moves between two
                 ' real sections leave it unchanged.
-                If oDoc.SectionID = 0 Then
+                If oDoc.SectionID = 0 AndAlso oToSection.SectionID <> 0 Then
                     Try
                         'Move documents to another section
-                        moDocsNotInBriefList.Remove(oDoc)
+                        oNotInBriefRemove.Add(oDoc)
                     Catch
                     End Try
-                ElseIf oToSection.SectionID = 0 Then
+                ElseIf oToSection.SectionID = 0 AndAlso oDoc.SectionID <> 0 Then
                     Try
                         'Move documents to another section
-                        moDocsNotInBriefList.Add(oDoc)
+                        oNotInBriefAdd.Add(oDoc)
                     Catch
                     End Try
                 End If
@@ -101,6 +104,18 @@ Partial Public Class CaseDocumentsBriefPage
         End Try
 
         If ExecuteNonQueryStayConnected("MoveBriefDocuments", oXML.InnerXml) Then
+            For Each oMovedDoc As BriefDocInfo In oNotInBriefRemove
+                Try
+                    moDocsNotInBriefList.Remove(oMovedDoc)
+                Catch
+                End Try
+            Next
+            For Each oMovedDoc As BriefDocInfo In oNotInBriefAdd
+                Try
+                    moDocsNotInBriefList.Add(oMovedDoc)
+                Catch
+                End Try
+            Next
             Dim nTrack As Integer = 0
             ' Row handles are only valid until OpenBrief reloads the grid, so the row to
             ' highlight is fixed here by TrackReference. Any failure leaves nTrack at 0, which
@@ -120,12 +135,12 @@ Partial Public Class CaseDocumentsBriefPage
                     If nLastRow > -1 Then
                         ' Prefer the row just below the selection, but only if it belongs to
                         ' the section the documents came from.
-                        oDoc = gSectionDocuments.GetRowByListIndex(gSectionDocuments.GetRowHandleByVisibleIndex(nLastRow + 1))        'The row moved down because the documents were no longer in the view
+                        oDoc = gSectionDocuments.GetRow(gSectionDocuments.GetRowHandleByVisibleIndex(nLastRow + 1))        'The row moved down because the documents were no longer in the view
                         If Not oDoc Is Nothing AndAlso oDoc.SectionID = nFromSection Then nTrack = oDoc.TrackReference
                         If nTrack = 0 Then
                             ' Otherwise fall back to the row just above the last selected row,
                             ' under the same same-section rule.
-                            oDoc = gSectionDocuments.GetRowByListIndex(gSectionDocuments.GetRowHandleByVisibleIndex(nLastRow - 1))
+                            oDoc = gSectionDocuments.GetRow(gSectionDocuments.GetRowHandleByVisibleIndex(nLastRow - 1))
                             If Not oDoc Is Nothing AndAlso oDoc.SectionID = nFromSection Then nTrack = oDoc.TrackReference
                         End If
                     End If
@@ -138,7 +153,7 @@ Partial Public Class CaseDocumentsBriefPage
                     If nLastRow > -1 Then
                         ' The highlight target is that selected document itself, so it can be
                         ' found again in its new section.
-                        oDoc = gSectionDocuments.GetRowByListIndex(gSectionDocuments.GetRowHandleByVisibleIndex(nLastRow))
+                        oDoc = gSectionDocuments.GetRow(gSectionDocuments.GetRowHandleByVisibleIndex(nLastRow))
                         If Not oDoc Is Nothing Then nTrack = oDoc.TrackReference
                     End If
                 End If
