@@ -357,7 +357,6 @@ Partial Public Class CaseDocumentsBriefPage : Inherits UserControl : Implements 
                                         Nothing,
                                         1
                                     )
-                                    Exit Sub
                                 End If
 
                             End If
