@@ -230,7 +230,7 @@ Partial Public Class CaseDocumentsBriefPage
                 Else
                     oSectionItem.ShowSectionMoveButtons = Visibility.Visible
                 End If
-                ' Any failure while reading this section's documents is swallowed. The section
+                ' Any failure while reading this section's documents is logged. The section
                 ' is still listed, holding whatever documents were added before the failure.
                 ' ShowDocuments is then not collapsed.
                 Try
@@ -284,7 +284,7 @@ Partial Public Class CaseDocumentsBriefPage
                         oSectionItem.ShowDocuments = Visibility.Collapsed
                     End If
                 Catch ex As System.Exception
-
+                    Application.LogHandledError(ex)
                 End Try
                 oSectionsList.Add(oSectionItem)
             Next
