@@ -146,12 +146,12 @@ Partial Public Class CaseDocumentsBriefPage
             msTempFolder = CreateATempFolder(False)
             OwnerWindow = Window.GetWindow(Me)
 
-            ' The processor is created once and keeps its first matter code until a matter change
-            ' updates it in m_oMatterSelector_NewMatterSelected.
+            ' The processor is created once; its matter code is refreshed on every show and on a
+            ' matter change in m_oMatterSelector_NewMatterSelected.
             If moDocumentProcessor Is Nothing Then
                 moDocumentProcessor = New DocumentProcessor
-                moDocumentProcessor.MatterCode = oMainWindow.moCurrentMatter.MatterCode
             End If
+            moDocumentProcessor.MatterCode = oMainWindow.moCurrentMatter.MatterCode
             ' Reassigned on every show because a new temp folder is created each time.
             moDocumentProcessor.OwnerWindow = OwnerWindow
 
@@ -162,6 +162,7 @@ Partial Public Class CaseDocumentsBriefPage
             Try
                 If m_oMatterSelector IsNot Nothing Then
                     ' Added on each visible reload and removed on hide and in Dispose.
+                    RemoveHandler m_oMatterSelector.NewMatterSelected, AddressOf m_oMatterSelector_NewMatterSelected
                     AddHandler m_oMatterSelector.NewMatterSelected, AddressOf m_oMatterSelector_NewMatterSelected
                 End If
             Catch
@@ -183,7 +184,7 @@ Partial Public Class CaseDocumentsBriefPage
                 If oSettingsKey.GetValue("CaseDocumentsBriefPagePreviewDocked", "True") = "False" Then
                     DockToggle()
                 Else
-                    ShowPreviewColumn(CInt(oSettingsKey.GetValue("CaseDocumentsBriefPagePreviewWidth", "400")))
+                    ShowPreviewColumn(CInt(Double.Parse(CStr(oSettingsKey.GetValue("CaseDocumentsBriefPagePreviewWidth", "400")), Globalization.CultureInfo.InvariantCulture)))
                 End If
             End If
 
