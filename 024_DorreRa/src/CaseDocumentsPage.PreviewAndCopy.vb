@@ -171,7 +171,7 @@ Partial Public Class CaseDocumentsPage
             gPageColumnPreview.MinWidth = 200
             ' The width comes from the registry, defaulting to 400; CInt throws if the stored
             ' value is not numeric.
-            gPageColumnPreview.Width = New GridLength(CInt(oReg.GetValue("CaseDocumentsPagePreviewWidth", "400")))
+            gPageColumnPreview.Width = New GridLength(CInt(Double.Parse(CStr(oReg.GetValue("CaseDocumentsPagePreviewWidth", "400")), Globalization.CultureInfo.InvariantCulture)))
             gSplitterPreview.Visibility = Windows.Visibility.Visible
         Else
             gPageColumnPreview.MinWidth = 0
@@ -269,7 +269,7 @@ Partial Public Class CaseDocumentsPage
         End If
 
         gPageColumnPreview.MinWidth = 200
-        gPageColumnPreview.Width = New GridLength(CInt(oReg.GetValue("CaseDocumentsPagePreviewWidth", "400")))
+        gPageColumnPreview.Width = New GridLength(CInt(Double.Parse(CStr(oReg.GetValue("CaseDocumentsPagePreviewWidth", "400")), Globalization.CultureInfo.InvariantCulture)))
         gSplitterPreview.Visibility = Windows.Visibility.Visible
         DoPreview()
     End Sub
@@ -286,7 +286,7 @@ Partial Public Class CaseDocumentsPage
         ' the next mouse leave collapses it again; the dock icon stays hidden.
         gPreviewToggle.Visibility = Windows.Visibility.Collapsed
         gPageColumnPreview.MinWidth = 200
-        gPageColumnPreview.Width = New GridLength(CInt(oReg.GetValue("CaseDocumentsPagePreviewWidth", "400")))
+        gPageColumnPreview.Width = New GridLength(CInt(Double.Parse(CStr(oReg.GetValue("CaseDocumentsPagePreviewWidth", "400")), Globalization.CultureInfo.InvariantCulture)))
         gSplitterPreview.Visibility = Windows.Visibility.Visible
         pvPreview.ShowDockIcon = False
         DoPreview()
@@ -520,7 +520,7 @@ Partial Public Class CaseDocumentsPage
 
     Private Sub m_oME_SizeChanged(sender As Object, e As System.Windows.SizeChangedEventArgs) Handles HostWindow.SizeChanged
         ' Leaves 725 px for the document grid: a 1600 px window caps the preview at 875 px.
-        gPageColumnPreview.MaxWidth = HostWindow.ActualWidth - 725
+        gPageColumnPreview.MaxWidth = Math.Max(0, HostWindow.ActualWidth - 725)
     End Sub
 
 #End Region
