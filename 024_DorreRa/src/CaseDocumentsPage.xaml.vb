@@ -79,10 +79,12 @@ Partial Public Class CaseDocumentsPage
 
 		' We use this to remember the document zoom settings.
 		Try
-			' A missing value reads as "True". If the stored text is not a Boolean, TryParse sets
-			' bPDFZoomFit to False, so the saved zoom factor below is read instead of
-			' fit-to-width.
+			' A missing value reads as "True". If the stored text is not a Boolean, fit-to-width
+			' is kept.
 			If Boolean.TryParse(oVersionKey.GetValue("CaseDocumentsPageZoomFit", "True"), bPDFZoomFit) Then
+				pvPreview.PDFFitToWidth = bPDFZoomFit
+			Else
+				bPDFZoomFit = True
 				pvPreview.PDFFitToWidth = bPDFZoomFit
 			End If
 		Catch
@@ -400,6 +402,7 @@ Partial Public Class CaseDocumentsPage
 				If Not m_oMatterSelector Is Nothing Then
 					' Attached each time the page becomes visible and detached in the hidden
 					' branch below.
+					RemoveHandler m_oMatterSelector.NewMatterSelected, AddressOf m_oMatterSelector_NewMatterSelected
 					AddHandler m_oMatterSelector.NewMatterSelected, AddressOf m_oMatterSelector_NewMatterSelected
 				End If
 			Catch
@@ -428,7 +431,7 @@ Partial Public Class CaseDocumentsPage
 					' 1200-wide window with a saved width of 600 gives 1200 - 600 = 600, which is
 					' under 725, so the width becomes 475. Before layout, HostWindow.ActualWidth
 					' is 0, so the main window's width is used instead.
-					Dim iPreviewWidth As Integer = oVersionKey.GetValue("CaseDocumentsPagePreviewWidth", "400")
+					Dim iPreviewWidth As Integer = CInt(Double.Parse(CStr(oVersionKey.GetValue("CaseDocumentsPagePreviewWidth", "400")), Globalization.CultureInfo.InvariantCulture))
 					CheckDocumentProcessor()
 					If Not HostWindow Is Nothing AndAlso Not Globals.oMainWindow Is Nothing Then
 						If HostWindow.ActualWidth = 0 Then
@@ -442,8 +445,8 @@ Partial Public Class CaseDocumentsPage
 						End If
 						If Not gPageColumnPreview Is Nothing Then
 							gPageColumnPreview.MinWidth = 200
-							gPageColumnPreview.Width = New System.Windows.GridLength(iPreviewWidth)
-							gPageColumnPreview.MaxWidth = Globals.oMainWindow.ActualWidth - 725
+							gPageColumnPreview.Width = New System.Windows.GridLength(Math.Max(0, iPreviewWidth))
+							gPageColumnPreview.MaxWidth = Math.Max(0.0, Globals.oMainWindow.ActualWidth - 725)
 						End If
 					End If
 				End If
@@ -615,7 +618,7 @@ Partial Public Class CaseDocumentsPage
 		' the refocus timer be stopped and released.
 		Try
 			If moDocumentProcessor IsNot Nothing Then
-				moDocumentProcessor.KillMyTimers(True)
+				moDocumentProcessor.KillMyTimers(bClearPreview)
 			End If
 		Catch ex2 As Exception
 			' oh well
