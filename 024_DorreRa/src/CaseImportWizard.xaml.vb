@@ -58,6 +58,7 @@ Public Class CaseImportWizard
         btnFinish.IsEnabled = False
         BusyOrNot.SetBusy()
         Me.ImportCase()
+        btnFinish.IsEnabled = True
     End Sub
 
     Private Sub btnPrevious_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
@@ -189,8 +190,8 @@ Public Class CaseImportWizard
                 Result = False
                 lblError.Text = "Select option "
             End If
-            ' The client list must have rows even when a new client is chosen.
-            If gvClientList.VisibleRowCount <= 0 Then
+            ' The client list must have rows when an existing client is chosen.
+            If rbExistingClient.IsChecked AndAlso gvClientList.VisibleRowCount <= 0 Then
                 Result = False
                 lblError.Text = ResCode.GetResourceString("SelectClientToImport")
                 lblError.Visibility = Windows.Visibility.Visible
@@ -711,7 +712,7 @@ Public Class CaseImportWizard
 
     ''' <summary>
     ''' With "Load all profiles" ticked, an empty client code is sent. When no profiles come back,
-    ''' the previous list stays bound.
+    ''' the list is cleared.
     ''' </summary>
     Private Sub FetchProfileList()
         Dim dt As DataTable = New DataTable
@@ -727,6 +728,8 @@ Public Class CaseImportWizard
                                        True)
         If dt.Rows.Count > 0 Then
             cmbProfileName.ItemsSource = dt
+        Else
+            cmbProfileName.ItemsSource = Nothing
         End If
     End Sub
     Private Sub SelectProfileData()
@@ -754,6 +757,8 @@ Public Class CaseImportWizard
             ' The retired notice is kept and shown when the defaults page opens.
             If dt.Rows(0)("Retired").ToString() = "Y" Then
                 _Retired = ResCode.GetResourceString("ActionStatusRetired", "file colour")
+            Else
+                _Retired = ""
             End If
             ' Only "P" ticks Publish; any other value leaves the box as it was.
             If Not dt.Rows(0)("Publish") Is Nothing Then
@@ -812,6 +817,8 @@ Public Class CaseImportWizard
         chkSaveProfile.IsChecked = False
         cmbHandleFirstStep.EditValue = Nothing
         dxgDestination.ItemsSource = Nothing
+        dtImportFormat = dtImportFormat.Clone()
+        _Retired = ""
     End Sub
 
     ''' <summary>
@@ -1129,7 +1136,7 @@ Public Class CaseImportWizard
 
             End If
         Catch ex As Exception
-
+            Application.LogHandledError(ex)
         End Try
 
 
@@ -1553,7 +1560,7 @@ Getout:
     ''' </summary>
     Private Sub ResetRows()
         For i As Integer = 0 To dxgSourcePreview.VisibleRowCount - 1 Step 1
-            dxgSourcePreview.SetCellValue(i, "MatterCode", " ")
+            dxgSourcePreview.SetCellValue(i, "MatterCode", String.Empty)
             dxgSourcePreview.RefreshRow(i)
         Next
         spRemark.Visibility = Windows.Visibility.Collapsed
@@ -1636,7 +1643,7 @@ Getout:
                                 Dim MessageButtons6 As New List(Of String)
                                 MessageButtons6 = New List(Of String)(New String() {hs.KHSkin.GetResourceString("OkButton")})
                                 ShowMessage(Window.GetWindow(Me),
-                                            ResCode.GetResourceString("TruncatedError", ExcelColumn, Me.cmbFields.EditValue, Fieldlength.ToString),
+                                            ResCode.GetResourceString("TruncatedError", ExcelColumn, FieldName, Fieldlength.ToString),
                                             ResCode.GetResourceString("Warning"),
                                             hs.IconType.Warning,
                                             MessageButtons6,
