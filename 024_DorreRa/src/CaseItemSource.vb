@@ -44,10 +44,14 @@ Public Class CaseItemSource
 
     Private Sub RaisePropertyChanged(ByVal fieldName As String)
         If Me.PropertyChangedEvent IsNot Nothing Then
-            Try
-                RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(fieldName))
-            Catch ex As Exception
-            End Try
+            Dim oArgs As New System.ComponentModel.PropertyChangedEventArgs(fieldName)
+            For Each oHandler As System.Delegate In Me.PropertyChangedEvent.GetInvocationList()
+                Try
+                    oHandler.DynamicInvoke(Me, oArgs)
+                Catch ex As Exception
+                    Application.LogHandledError(If(ex.InnerException, ex))
+                End Try
+            Next
         End If
     End Sub
 
