@@ -1233,8 +1233,8 @@ Public Class CaseSearchMyViewPage
     ''' <summary>
     ''' Copies the embedded template workbook to sFileName, then rewrites docProps/core.xml and
     ''' xl/connections.xml inside it so Excel's data connection runs the current view's query. A
-    ''' failure in writing the file, the temp folder or opening the zip ends the export with no
-    ''' message.
+    ''' failure in writing the file or saving the zip is passed to the caller. A failure in the
+    ''' temp folder or opening the zip ends the export with no message.
     ''' </summary>
     Private Sub ExportView(sFileName As String)
 
@@ -1243,7 +1243,7 @@ Public Class CaseSearchMyViewPage
         Try
             KHNetworkSecurity.NetworkSecurity.FileWriteAllBytes(sFileName, GetEmbeddedResourceBytes("UDFViewOutput.xlsx"))
         Catch
-            Exit Sub
+            Throw
         End Try
 
         If File.Exists(sFileName) Then
@@ -1305,8 +1305,8 @@ Public Class CaseSearchMyViewPage
 
                     oRoot.SelectSingleNode("dc:creator", oNS).InnerText = CurrentUser.msCurrentHandlerName
                     oRoot.SelectSingleNode("cp:lastModifiedBy", oNS).InnerText = CurrentUser.msCurrentHandlerName
-                    oRoot.SelectSingleNode("dcterms:created", oNS).InnerText = dtAdded.ToString("yyyy-MM-dd") & "T" & dtAdded.ToString("HH:mm:ss") & "Z"
-                    oRoot.SelectSingleNode("dcterms:modified", oNS).InnerText = dtAdded.ToString("yyyy-MM-dd") & "T" & dtAdded.ToString("HH:mm:ss") & "Z"
+                    oRoot.SelectSingleNode("dcterms:created", oNS).InnerText = dtAdded.ToUniversalTime.ToString("yyyy-MM-dd") & "T" & dtAdded.ToUniversalTime.ToString("HH:mm:ss") & "Z"
+                    oRoot.SelectSingleNode("dcterms:modified", oNS).InnerText = dtAdded.ToUniversalTime.ToString("yyyy-MM-dd") & "T" & dtAdded.ToUniversalTime.ToString("HH:mm:ss") & "Z"
 
                     Try
                         oXML.Save(Path.Combine(sTempFolder, "docProps", "core.xml"))
@@ -1427,6 +1427,11 @@ Public Class CaseSearchMyViewPage
                     ' Writes the updated entries back into sFileName itself.
                     oZip.Save()
                 Catch
+                    Try
+                        oZip.Dispose()
+                    Catch
+                    End Try
+                    Throw
                 End Try
 
                 Try
