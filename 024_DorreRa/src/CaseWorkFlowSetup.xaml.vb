@@ -226,7 +226,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog, Doc
                 LaunchDocument(strPath, Window.GetWindow(Me))
             End If
         Catch ex As Exception
-
+            Application.LogHandledError(ex)
         End Try
 
     End Sub
@@ -786,13 +786,16 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog, Doc
                 Next
             End If
         Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
     End Sub
 
     Private Sub GraphicPrint(sender As Object, e As System.Drawing.Printing.PrintPageEventArgs)
         ' The image is stretched to the printable area without keeping its aspect ratio, and
         ' always prints on a single page.
-        e.Graphics.DrawImage(System.Drawing.Image.FromFile(_PrintFilePath), e.Graphics.VisibleClipBounds)
+        Using oImage As System.Drawing.Image = System.Drawing.Image.FromFile(_PrintFilePath)
+            e.Graphics.DrawImage(oImage, e.Graphics.VisibleClipBounds)
+        End Using
         e.HasMorePages = False
     End Sub
 
@@ -1057,6 +1060,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog, Doc
                 End If
             End If
         Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
     End Sub
 
@@ -1106,6 +1110,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog, Doc
 
             End If
         Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
     End Sub
 
@@ -1333,7 +1338,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog, Doc
                 moKHD.ExecuteNonQuery(GetSQLStatement("CaseWorkflowSetupUDFDelete"), oParams, True)
                 ReloadUDF()
             Catch ex As Exception
-
+                Application.LogHandledError(ex)
             End Try
         End If
     End Sub
