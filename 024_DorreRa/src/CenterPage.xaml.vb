@@ -465,7 +465,7 @@ Public Class CenterPage
     ''' </summary>
     Public Function GetACLedgerPageSAM4() As ACLedgerPageSAM4
         Try
-            HideLoadedControls("ACLedgerPage")
+            HideLoadedControls("ACLedgerPageSAM4")
         Catch
             Return Nothing
         End Try
@@ -2683,7 +2683,7 @@ Public Class CenterPage
     ''' </summary>
     Public Function GetMyBillsPageSAM4() As MyBillsPageSAM4
         Try
-            HideLoadedControls("MyBillsPage")
+            HideLoadedControls("MyBillsPageSAM4")
         Catch
             Return Nothing
         End Try
