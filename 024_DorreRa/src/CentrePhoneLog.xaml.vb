@@ -300,9 +300,9 @@ Public Class CentrePhoneLog
                 DxgPhoneLog.SelectedItems.Remove(DxgPhoneLog.SelectedItems(0))
 
             End While
-            DxgPhoneLog.SelectItem(nRow)
+            DxgPhoneLog.SelectItem(DxgPhoneLog.GetRowHandleByListIndex(nRow))
             DxgPhoneLog.View.Focus()
-            DxgPhoneLog.View.FocusedRowHandle = nRow
+            DxgPhoneLog.View.FocusedRowHandle = DxgPhoneLog.GetRowHandleByListIndex(nRow)
         End If
 
         dt = Nothing
