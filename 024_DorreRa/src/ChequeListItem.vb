@@ -483,7 +483,7 @@ Public Class ChequeListItem
 
             ' Client Account "N" is stored as office account "O"; any other string is stored as
             ' client account "C".
-            If dtr("Client Account") = "N" Then
+            If dtr("Client Account").ToString = "N" Then
                 srq.ClientOrOfficeAccount = "O"
             Else
                 srq.ClientOrOfficeAccount = "C"
@@ -619,7 +619,7 @@ Public Class ChequeListItem
 
         ' ActionID is read only when the result has that column; otherwise it keeps its default of
         ' 0.
-        If dtr.Table.Columns.Contains("ActionID") Then
+        If dtr.Table.Columns.Contains("ActionID") AndAlso Not IsDBNull(dtr("ActionID")) Then
             srq.ActionID = dtr("ActionID")
         End If
 
