@@ -68,12 +68,15 @@ Public Class ChequeReleaseApprovalWindow
                 sActive = ""
                 sSupervisor = ""
             Else
-                sCheckPassword = CStr(dsTemp.Tables(0).Rows(0)("Password"))
-                sActive = CStr(dsTemp.Tables(0).Rows(0)("Active"))
-                sSupervisor = CStr(dsTemp.Tables(0).Rows(0)("Supervisor"))
-                Dim lBitWiseID As Long = CLng(dsTemp.Tables(0).Rows(0)("BitWiseID"))
+                sCheckPassword = dsTemp.Tables(0).Rows(0)("Password").ToString
+                sActive = dsTemp.Tables(0).Rows(0)("Active").ToString
+                sSupervisor = dsTemp.Tables(0).Rows(0)("Supervisor").ToString
             End If
         Catch ex As Exception
+            Dim errButts As New List(Of String)
+            errButts.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+            ShowMessage(Me, ex.Message, ResCode.GetResourceString("LogonProblemsHeader"), MessageDialog.IconType.Exclamation, errButts, Nothing, 1)
+            Exit Sub
         End Try
         Try
             dsTemp.Dispose()
@@ -127,7 +130,7 @@ Public Class ChequeReleaseApprovalWindow
                 Return True
             Else
                 txtPassword.Password = ""
-                If sHandler = "" Then
+                If sHandler.Trim = "" Then
                     txtHandlerCode.Focus()
                 Else
                     txtPassword.Focus()
