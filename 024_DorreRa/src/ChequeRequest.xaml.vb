@@ -680,7 +680,7 @@ Public Class ChequeRequestWindow
                 leLedgerNarratives.EditValue = ""
                 leLedgerNarratives.DisplayValue = sNarr
                 m_oCheque.LedgerNarrative = sNarr
-            ElseIf leLedgerNarratives.DisplayValue.ToLower = ("pd " & lePayee.DisplayValue).Substring(0, CInt(IIf(leNarratives.DisplayValue.Length > lePayee.DisplayValue.Length, lePayee.DisplayValue.Length + 3, leNarratives.DisplayValue.Length))).ToLower Then
+            ElseIf leLedgerNarratives.DisplayValue.ToLower = ("pd " & lePayee.DisplayValue).Substring(0, CInt(IIf(leLedgerNarratives.DisplayValue.Length > lePayee.DisplayValue.Length, lePayee.DisplayValue.Length + 3, leLedgerNarratives.DisplayValue.Length))).ToLower Then
                 Dim sNarr As String = "Pd " & lePayee.DisplayValue
                 If leLedgerNarratives.MaxLength > 0 Then
                     If sNarr.Length > leLedgerNarratives.MaxLength Then sNarr = sNarr.Substring(0, leLedgerNarratives.MaxLength)
@@ -805,7 +805,7 @@ Public Class ChequeRequestWindow
         If m_oCheque.Narrative = "" Then
             If Not String.IsNullOrEmpty(lePayee.DisplayValue) Then
                 sCurNarr = "Pd " & Me.lePayee.DisplayValue
-            Else
+            ElseIf msCase.Contact IsNot Nothing Then
                 sCurNarr = "Pd " & msCase.Contact.Name
             End If
         Else
@@ -1003,7 +1003,11 @@ Public Class ChequeRequestWindow
             Dim odt As DataTable = Nothing
             Try
                 odt = DBCode.FillDataSetWithoutTransactionStayConnected("CaseBalances", m_oCheque.MatterCode).Tables(0)
-            Catch
+            Catch ex As Exception
+                Application.LogHandledError(ex)
+                txtOutlayAccount.Text = String.Empty
+                txtClientCurAccount.Text = String.Empty
+                mdClientBal = 0
             End Try
             If odt IsNot Nothing Then
                 If odt.Rows.Count > 0 Then
@@ -1070,7 +1074,7 @@ Public Class ChequeRequestWindow
                     leLedgerNarratives.DisplayValue = sNarr
                     m_oCheque.LedgerNarrative = sNarr
 
-                ElseIf leLedgerNarratives.DisplayValue.ToLower = ("pd " & lePayee.DisplayValue).Substring(0, CInt(IIf(leNarratives.DisplayValue.Length > lePayee.DisplayValue.Length, lePayee.DisplayValue.Length + 3, leNarratives.DisplayValue.Length))).ToLower Then
+                ElseIf leLedgerNarratives.DisplayValue.ToLower = ("pd " & lePayee.DisplayValue).Substring(0, CInt(IIf(leLedgerNarratives.DisplayValue.Length > lePayee.DisplayValue.Length, lePayee.DisplayValue.Length + 3, leLedgerNarratives.DisplayValue.Length))).ToLower Then
                     Dim sNarr As String = "Pd " & msCase.Contact.Name
                     If leLedgerNarratives.MaxLength > 0 Then
                         If sNarr.Length > leLedgerNarratives.MaxLength Then sNarr = sNarr.Substring(0, leLedgerNarratives.MaxLength)
@@ -1163,11 +1167,11 @@ Public Class ChequeRequestWindow
                     End If
                 End If
             End If
-            ' sStatus is built from MatterLabel and FeeEarnerLabel, but here it is compared with
-            ' the literal "Released to Matter Fee Earner". The handler prompt therefore appears
-            ' only when those labels read "Matter" and "Fee Earner". The partner branch below uses
-            ' the same literal that sStatus is set to, so it does not depend on labels.
-            If (oMainWindow.moCurrentMatter.FeeEarner Is Nothing Or String.IsNullOrEmpty(oMainWindow.moCurrentMatter.FeeEarner)) And sStatus = "Released to Matter Fee Earner" Then
+            ' sStatus is built from MatterLabel and FeeEarnerLabel, and is compared here with the
+            ' same text, so the handler prompt appears whatever those labels read. The partner
+            ' branch below uses the same literal that sStatus is set to, so it does not depend on
+            ' labels.
+            If (oMainWindow.moCurrentMatter.FeeEarner Is Nothing Or String.IsNullOrEmpty(oMainWindow.moCurrentMatter.FeeEarner)) And sStatus = "Released to " & MatterLabel & " " & SharedProc.FeeEarnerLabel Then
                 Dim oDialog As New SelectHandlerDialog()
                 oDialog.lText.Text = MatterLabel & " " & SharedProc.FeeEarnerLabel & " is not specified. Please select a " & SharedProc.FeeEarnerLabel & " to release cheque to:"
                 oDialog.ShowDialog()
@@ -1483,7 +1487,7 @@ Public Class ChequeRequestWindow
                         leLedgerNarratives.DisplayValue = sNarr
                         m_oCheque.LedgerNarrative = sNarr
 
-                    ElseIf leLedgerNarratives.DisplayValue.ToLower = ("pd " & lePayee.DisplayValue).Substring(0, CInt(IIf(leNarratives.DisplayValue.Length > lePayee.DisplayValue.Length, lePayee.DisplayValue.Length + 3, leNarratives.DisplayValue.Length))).ToLower Then
+                    ElseIf leLedgerNarratives.DisplayValue.ToLower = ("pd " & lePayee.DisplayValue).Substring(0, CInt(IIf(leLedgerNarratives.DisplayValue.Length > lePayee.DisplayValue.Length, lePayee.DisplayValue.Length + 3, leLedgerNarratives.DisplayValue.Length))).ToLower Then
                         Dim sNarr As String = "Pd " & lePayee.DisplayValue
                         If leLedgerNarratives.MaxLength > 0 Then
                             If sNarr.Length > leLedgerNarratives.MaxLength Then sNarr = sNarr.Substring(0, leLedgerNarratives.MaxLength)
@@ -1646,7 +1650,7 @@ Public Class ChequeRequestWindow
 
                 m_oCheque.LedgerNarrative = sNarr
 
-            ElseIf leLedgerNarratives.DisplayValue.ToLower = ("pd " & lePayee.DisplayValue).Substring(0, CInt(IIf(leNarratives.DisplayValue.Length > lePayee.DisplayValue.Length, lePayee.DisplayValue.Length + 3, leNarratives.DisplayValue.Length))).ToLower Then
+            ElseIf leLedgerNarratives.DisplayValue.ToLower = ("pd " & lePayee.DisplayValue).Substring(0, CInt(IIf(leLedgerNarratives.DisplayValue.Length > lePayee.DisplayValue.Length, lePayee.DisplayValue.Length + 3, leLedgerNarratives.DisplayValue.Length))).ToLower Then
                 Dim sNarr As String = "Pd " & lePayee.DisplayValue
                 If leLedgerNarratives.MaxLength > 0 Then
                     If sNarr.Length > leLedgerNarratives.MaxLength Then sNarr = sNarr.Substring(0, leLedgerNarratives.MaxLength)
@@ -2216,7 +2220,7 @@ Public Class ChequeRequestWindow
 
     ''' <summary>
     ''' The matter comes from msCase while it is visible, and from txtMatterCode when client payment
-    ''' has hidden it. Any error is swallowed and leaves the associate list as it was.
+    ''' has hidden it. Any error is logged and leaves the associate list as it was.
     ''' </summary>
     Private Sub LoadCaseAssociates()
         Dim odsMatterBasedCaseAssociates As DataSet
@@ -2263,6 +2267,7 @@ Public Class ChequeRequestWindow
                 leFeeEarner.EditValue = oMainWindow.moCurrentMatter.FeeEarner
             End If
         Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
 
     End Sub
