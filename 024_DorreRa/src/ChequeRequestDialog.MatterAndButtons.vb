@@ -88,11 +88,22 @@ Partial Public Class ChequeRequestDialog
 
             Dim oBalancesSet As DataTable = Nothing
             Try
-                ' If the query throws or returns no table, oBalancesSet stays Nothing and every
-                ' balance field keeps the previous matter's figures.
+                ' If the query throws, the error is logged and the balance fields are cleared so
+                ' the previous matter's figures are not kept.
                 oBalancesSet = DBCode.FillDataSetWithoutTransactionStayConnected("GetMatterBalances", m_oCheque.MatterCode).Tables(0)
 
-            Catch
+            Catch ex As Exception
+                Application.LogHandledError(ex)
+                txtOutlayAccount.Text = String.Empty
+                txtClientCurAccount.Text = String.Empty
+                mdOutlayBal = 0
+                mdClientCurBal = 0
+                mdClientDepBal = 0
+                mdUnpostedClientCurBal = 0
+                mdUnpostedClientDepBal = 0
+                mdUnpostedOutlayBal = 0
+                mdOutstandingOfficeCheques = 0
+                mdOutstandingClientCheques = 0
             End Try
             If oBalancesSet IsNot Nothing Then
                 Dim oRow As DataRow
@@ -195,7 +206,7 @@ Partial Public Class ChequeRequestDialog
                     leLedgerNarratives.EditValue = ""
                     leLedgerNarratives.DisplayValue = "Pd " & msCase.Contact.Name
                     m_oCheque.LedgerNarrative = leLedgerNarratives.DisplayValue
-                ElseIf leLedgerNarratives.DisplayValue.ToLower = ("pd " & lePayee.DisplayValue).Substring(0, If(leNarratives.DisplayValue.Length > lePayee.DisplayValue.Length, lePayee.DisplayValue.Length + 3, leNarratives.DisplayValue.Length)).ToLower Then
+                ElseIf leLedgerNarratives.DisplayValue.ToLower = ("pd " & lePayee.DisplayValue).Substring(0, If(leLedgerNarratives.DisplayValue.Length > lePayee.DisplayValue.Length, lePayee.DisplayValue.Length + 3, leLedgerNarratives.DisplayValue.Length)).ToLower Then
                     leLedgerNarratives.EditValue = ""
                     leLedgerNarratives.DisplayValue = "Pd " & msCase.Contact.Name
                     m_oCheque.LedgerNarrative = leLedgerNarratives.DisplayValue
@@ -321,10 +332,9 @@ Partial Public Class ChequeRequestDialog
                     sStage = "Released to " & MatterLabel & " " & SharedProc.FeeEarnerLabel
                 End If
             End If
-            ' The fee earner prompt runs only when sStage equals this exact text. The value built
-            ' above matches it only when MatterLabel and FeeEarnerLabel read "Matter" and "Fee
-            ' Earner".
-            If (oMainWindow.moCurrentMatter.FeeEarner Is Nothing Or String.IsNullOrEmpty(oMainWindow.moCurrentMatter.FeeEarner)) And sStage = "Released to Matter Fee Earner" Then
+            ' The fee earner prompt runs only when sStage equals the fee earner release text built
+            ' from the current MatterLabel and FeeEarnerLabel.
+            If (oMainWindow.moCurrentMatter.FeeEarner Is Nothing Or String.IsNullOrEmpty(oMainWindow.moCurrentMatter.FeeEarner)) And sStage = "Released to " & MatterLabel & " " & SharedProc.FeeEarnerLabel Then
                 Dim oMatSt As New SelectHandlerDialog
                 oMatSt.lText.Text = MatterLabel & " " & SharedProc.FeeEarnerLabel & " is not specified. Please select a " & SharedProc.FeeEarnerLabel & " to release cheque to:"
                 oMatSt.ShowDialog()
@@ -430,18 +440,17 @@ Partial Public Class ChequeRequestDialog
     End Sub
 
     ''' <summary>
-    ''' The dialog closes even if the return fails, because the error is only logged. DialogResult
-    ''' is not set.
+    ''' The dialog closes only when the return succeeds; a failure is logged and the dialog stays
+    ''' open. DialogResult is not set.
     ''' </summary>
     Private Sub btnReturn_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnReturn.Click
         Try
             If Not m_oCheque Is Nothing Then
                 DBCode.ExecuteNonQueryStayConnected("ReturnChequeRequest", m_oCheque.ID)
             End If
+            Me.Close()
         Catch ex As Exception
             Application.LogHandledError(ex)
-        Finally
-            Me.Close()
         End Try
     End Sub
 
