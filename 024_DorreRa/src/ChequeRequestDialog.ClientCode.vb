@@ -71,7 +71,7 @@ Partial Public Class ChequeRequestDialog
 
                 Else
                     'Update if this is not a custom narrative of the user
-                    If leLedgerNarratives.DisplayValue.ToLower = ("pd " & lePayee.DisplayValue).Substring(0, (IIf(leNarratives.DisplayValue.Length > lePayee.DisplayValue.Length, lePayee.DisplayValue.Length + 3, leNarratives.DisplayValue.Length))).ToLower Then
+                    If leLedgerNarratives.DisplayValue.ToLower = ("pd " & lePayee.DisplayValue).Substring(0, (IIf(leLedgerNarratives.DisplayValue.Length > lePayee.DisplayValue.Length, lePayee.DisplayValue.Length + 3, leLedgerNarratives.DisplayValue.Length))).ToLower Then
                         If Not Me.leLedgerNarratives.ItemsSource Is Nothing Then
                             Me.leLedgerNarratives.EditValue = ""
                         End If
@@ -230,7 +230,7 @@ Partial Public Class ChequeRequestDialog
                 m_oCheque.LedgerNarrative = Me.leLedgerNarratives.DisplayValue
             Else
                 'Update if this is not a custom ledger narrative of the user
-                If leLedgerNarratives.DisplayValue.ToLower = ("pd " & lePayee.DisplayValue).Substring(0, (IIf(leNarratives.DisplayValue.Length > lePayee.DisplayValue.Length, lePayee.DisplayValue.Length + 3, leNarratives.DisplayValue.Length))).ToLower Then
+                If leLedgerNarratives.DisplayValue.ToLower = ("pd " & lePayee.DisplayValue).Substring(0, (IIf(leLedgerNarratives.DisplayValue.Length > lePayee.DisplayValue.Length, lePayee.DisplayValue.Length + 3, leLedgerNarratives.DisplayValue.Length))).ToLower Then
                     If Not Me.leLedgerNarratives.ItemsSource Is Nothing Then
                         Me.leLedgerNarratives.EditValue = ""
                     End If
