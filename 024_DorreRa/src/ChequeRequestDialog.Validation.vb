@@ -31,7 +31,7 @@ Partial Public Class ChequeRequestDialog
 
             iButtonResult = Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedNoMatter", {Globals.MatterLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Exclamation, oMsgButtons, Nothing, 1)
             ' Result 1 keeps the dialog open and result 2 exits. Any other result falls through to
-            ' the next check, and the same handling repeats for each required field.
+            ' the next check, and the same handling repeats for each required field except the bank.
             If iButtonResult = 1 Then
                 Me.msCase.Focus()
                 Return ValidationResult.StayOnScreen
@@ -56,6 +56,7 @@ Partial Public Class ChequeRequestDialog
             ElseIf iButtonResult = 2 Then
                 Return ValidationResult.ExitScreen
             End If
+            Return ValidationResult.StayOnScreen
         End If
 
         If Not oBank.ValidBank Then
