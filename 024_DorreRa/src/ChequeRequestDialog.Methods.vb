@@ -34,6 +34,7 @@ Partial Public Class ChequeRequestDialog
         End If
         ' Status must take the new action before the mapping below, because the stored proof-read
         ' code is derived from it.
+        Dim sOldStatus As String = m_oCheque.Status
         m_oCheque.Status = Action
         Dim sChequeID As String = ChequeID
         Dim sValue As String = txtValue.EditValue.ToString
@@ -94,6 +95,9 @@ Partial Public Class ChequeRequestDialog
 
 
         Catch ex As Exception
+            Application.LogHandledError(ex)
+            m_oCheque.Status = sOldStatus
+            Globals.ShowMessage(Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("ErrorHeader"), MessageDialog.IconType.Exclamation, New List(Of String) From {KHSkin.GetResourceString("OkButton")}, Nothing, 1)
         End Try
 
         ' A failed call, a result with no tables or a table with no rows all return 0, the same as
@@ -150,9 +154,10 @@ Partial Public Class ChequeRequestDialog
         If chkOnceOffPayment.IsChecked = True Then
             bFlag = True
             bValidSelectedCaseAssociate = ValidateCaseAssociate()
+            If bValidSelectedCaseAssociate = False Then Return bValidCheck
         End If
 
-        ' True when neither option is checked, or when at least one checked option validated.
+        ' True when neither option is checked, or when every checked option validated.
         If bValidSelectedMatter Or Not bFlag Or bValidSelectedCaseAssociate Then
             bValidCheck = True
         End If
@@ -341,6 +346,7 @@ Partial Public Class ChequeRequestDialog
 
 
         Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
     End Sub
 
