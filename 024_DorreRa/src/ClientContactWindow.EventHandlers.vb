@@ -263,7 +263,7 @@ Partial Public Class ClientContactWindow
     End Sub
     Private Sub txtCompanyWebsite_KeyDown(sender As Object, e As System.Windows.Input.KeyEventArgs)
         If txtCompanyWebsite.Text.Length < 10 Then
-            txtCompanyWebsite.Text = "http:www."
+            txtCompanyWebsite.Text = "http://www."
         End If
     End Sub
 #End Region
@@ -443,7 +443,7 @@ Partial Public Class ClientContactWindow
             btnAddExisting.Content = "All Handlers"
             btnAddExisting.ToolTip = "Add all existing Handlers"
         Else
-            btnAddExisting.Content = String.Format("Add all CG Handlers", lkChargeGroup.EditValue.ToString.Trim)
+            btnAddExisting.Content = String.Format("Add all {0} CG Handlers", lkChargeGroup.EditValue.ToString.Trim)
             btnAddExisting.ToolTip = String.Format("Add all {0} charge group handlers", lkChargeGroup.EditValue.ToString.Trim)
         End If
     End Sub
@@ -618,7 +618,7 @@ Partial Public Class ClientContactWindow
         email.Documents = New List(Of NSDocItem)
         ' Sends to the focused row's address, not the client's own email box. The empty document
         ' list means no attachments.
-        email.OverrideSendTo = gcOtherDetails.GetFocusedRowCellValue("EmailAddress").ToString.Trim
+        email.OverrideSendTo = Convert.ToString(gcOtherDetails.GetFocusedRowCellValue("EmailAddress")).Trim
         email.DocumentEmail()
         email.Dispose()
     End Sub
