@@ -112,10 +112,10 @@ Partial Public Class ClientContactWindow
                     txtIntroducer.Text = ds.Tables(0).Rows(0)("Introducer").ToString.Trim
                     lkIntroFeeEarner.EditValue = ds.Tables(0).Rows(0)("IntroFE").ToString.Trim
                     txtNotes.Text = ds.Tables(0).Rows(0)("Comments").ToString.Trim
-                    ' This relies on late conversion of the text to Boolean. "True", "False" or
-                    ' numeric text converts; empty or other text throws, and the outer Catch stops
-                    ' the load here.
-                    chkIsCorporate.IsChecked = ds.Tables(0).Rows(0)("Corporate").ToString
+                    ' This relies on conversion of the text to Boolean. "True", "False" or
+                    ' numeric text converts; empty text leaves the box unticked; other text throws,
+                    ' and the outer Catch stops the load here.
+                    chkIsCorporate.IsChecked = If(String.IsNullOrEmpty(ds.Tables(0).Rows(0)("Corporate").ToString.Trim), False, CBool(ds.Tables(0).Rows(0)("Corporate").ToString))
                     txtWebPassword.Text = ds.Tables(0).Rows(0)("Password").ToString
                     chkRemoteAccess.IsChecked = If(ds.Tables(0).Rows(0)("RemoteAccess").ToString = "1", True, False)
 
@@ -237,16 +237,15 @@ Partial Public Class ClientContactWindow
                         End If
                     End If
                     txtPPSNo.Text = ds.Tables(0).Rows(0)("PPSNo").ToString.Trim
-                    chkIsStatement.IsChecked = ds.Tables(0).Rows(0)("IsStatement").ToString.Trim
-                    chkLiquidation.IsChecked = ds.Tables(0).Rows(0)("InActive").ToString.Trim
+                    chkIsStatement.IsChecked = If(String.IsNullOrEmpty(ds.Tables(0).Rows(0)("IsStatement").ToString.Trim), False, CBool(ds.Tables(0).Rows(0)("IsStatement").ToString.Trim))
+                    chkLiquidation.IsChecked = If(String.IsNullOrEmpty(ds.Tables(0).Rows(0)("InActive").ToString.Trim), False, CBool(ds.Tables(0).Rows(0)("InActive").ToString.Trim))
                     ' Called only after chkLiquidation has its loaded value.
                     ChangeVisibilityofLiquidation()
                     If Not String.IsNullOrEmpty(ds.Tables(0).Rows(0)("Dateinactive").ToString) Then
                         Dim dtDateinactive As Date = Date.ParseExact(ds.Tables(0).Rows(0)("Dateinactive").ToString, "yyyyMMdd", Nothing)
                         If dtDateinactive.ToString(System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern) <> "01 Jan 1900" Then
-                            ' Dateinactive fills the same editor as LastAr below. When both are
-                            ' set, LastAr's value is the one kept.
-                            deLastAnnualReturn.EditValue = (CDate(Date.ParseExact(ds.Tables(0).Rows(0)("Dateinactive").ToString, "yyyyMMdd", Nothing).ToString(CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern)))
+                            ' Dateinactive fills the liquidation date editor.
+                            deLiqDate.EditValue = (CDate(Date.ParseExact(ds.Tables(0).Rows(0)("Dateinactive").ToString, "yyyyMMdd", Nothing).ToString(CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern)))
                         End If
                     End If
 
@@ -285,7 +284,7 @@ Partial Public Class ClientContactWindow
                     txtCounty.Text = ds.Tables(0).Rows(0)("County").ToString.Trim
                     txtCompositeBilling.Text = ds.Tables(0).Rows(0)("CompMatter").ToString.Trim
                     txtWarningMessage.Text = ds.Tables(0).Rows(0)("WarningMessage").ToString.Trim
-                    chkDisallowNewMatters.IsChecked = ds.Tables(0).Rows(0)("DisallowNewMatter").ToString
+                    chkDisallowNewMatters.IsChecked = If(String.IsNullOrEmpty(ds.Tables(0).Rows(0)("DisallowNewMatter").ToString.Trim), False, CBool(ds.Tables(0).Rows(0)("DisallowNewMatter").ToString))
                     txtDXAddress.Text = ds.Tables(0).Rows(0)("DXAddress").ToString
 
                     ' Tables 1 to 6 are indexed without checking the count. If fewer tables come
