@@ -394,8 +394,11 @@ Public Class ConflictSearchWindow
 
         Try
             oResult = DBCode.FillDataSetStayConnected("ConflictSearch", {oXml.OuterXml, Me.moCurrentMatter.MatterCode, "0"})
-        Catch
-            bOK = False
+        Catch ex As Exception
+            Dim colErrOptions As New List(Of String)
+            colErrOptions.Add(KHSkin.GetResourceString("OkButton"))
+            Globals.ShowMessage(Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("CannotProceed"), MessageDialog.IconType.Exclamation, colErrOptions, Nothing, 1)
+            Exit Sub
         End Try
 
         If bOK Then
@@ -445,7 +448,7 @@ Public Class ConflictSearchWindow
         ' The report lists the search terms from this XML, not from the text boxes.
         Me.moSearchXML = oXml
 
-        ' The results view opens even when nothing matched or the search failed. A report can
+        ' The results view opens even when nothing matched or no table came back. A report can
         ' still be produced from it, listing the search terms with whatever table is bound.
         Me.gSelection.Visibility = Visibility.Hidden
         Me.gResult.Visibility = Visibility.Visible
@@ -679,6 +682,7 @@ Public Class ConflictSearchWindow
         End If
 
         oReport.Save()
+        oReport.Dispose()
 
         'convert to pdf
         Dim sPath As String = String.Empty
@@ -762,8 +766,11 @@ Public Class ConflictSearchWindow
 
         Try
             oData = DBCode.moKHD.FillDataSetWithoutTransaction(ResCode.GetSQLStatement("CreateTemplatedDiaryStep"), oParameters, True)
-        Catch
-
+        Catch ex As Exception
+            Dim colErrOptions As New List(Of String)
+            colErrOptions.Add(KHSkin.GetResourceString("OkButton"))
+            Globals.ShowMessage(Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("CannotProceed"), MessageDialog.IconType.Exclamation, colErrOptions, Nothing, 1)
+            Exit Sub
         End Try
 
         Dim iNewActionID As Integer = 0
@@ -1007,6 +1014,7 @@ Public Class ConflictSearchWindow
         End If
 
         oReport.Save()
+        oReport.Dispose()
 
         'convert to pdf
         Dim sPath As String = String.Empty
