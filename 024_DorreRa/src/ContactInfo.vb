@@ -281,28 +281,28 @@ Public Class ContactInfo
                             End If
                             CI.ChargeOutRateInd = oRow("ChargeOutRateInd").ToString
                             CI.BillingMatter = oRow("BillingMatter").ToString
-                            ' These columns are read only when the result set includes them.
-                            ' Otherwise the defaults from the field declarations stay, for example
+                            ' These columns are read only when the result set includes them and the
+                            ' value is not null. Otherwise the defaults from the field declarations stay, for example
                             ' DisallowNewMatter False and LastMatter 0.
-                            If oDS.Tables(0).Columns.Contains("DisallowNewMatter") Then
+                            If oDS.Tables(0).Columns.Contains("DisallowNewMatter") AndAlso Not IsDBNull(oRow("DisallowNewMatter")) Then
                                 CI.DisallowNewMatter = Convert.ToBoolean(oRow("DisallowNewMatter"))
                             End If
-                            If oDS.Tables(0).Columns.Contains("WarningMsg") Then
+                            If oDS.Tables(0).Columns.Contains("WarningMsg") AndAlso Not IsDBNull(oRow("WarningMsg")) Then
                                 CI.WarningMessage = oRow("WarningMsg")
                             End If
-                            If oDS.Tables(0).Columns.Contains("PPSNo") Then
+                            If oDS.Tables(0).Columns.Contains("PPSNo") AndAlso Not IsDBNull(oRow("PPSNo")) Then
                                 CI.PPSNo = oRow("PPSNo")
                             End If
-                            If oDS.Tables(0).Columns.Contains("FeeEarner") Then
+                            If oDS.Tables(0).Columns.Contains("FeeEarner") AndAlso Not IsDBNull(oRow("FeeEarner")) Then
                                 CI.FeeEarner = oRow("FeeEarner")
                             End If
-                            If oDS.Tables(0).Columns.Contains("SecondaryEmail") Then
+                            If oDS.Tables(0).Columns.Contains("SecondaryEmail") AndAlso Not IsDBNull(oRow("SecondaryEmail")) Then
                                 CI.SecondaryEmail = oRow("SecondaryEmail")
                             End If
-                            If oDS.Tables(0).Columns.Contains("MobileNo") Then
+                            If oDS.Tables(0).Columns.Contains("MobileNo") AndAlso Not IsDBNull(oRow("MobileNo")) Then
                                 CI.MobileNo = oRow("MobileNo")
                             End If
-                            If oDS.Tables(0).Columns.Contains("LastMatter") Then
+                            If oDS.Tables(0).Columns.Contains("LastMatter") AndAlso Not IsDBNull(oRow("LastMatter")) Then
                                 CI.LastMatter = Convert.ToInt32(oRow("LastMatter"))
                             End If
 
