@@ -152,7 +152,7 @@ Public Class CreditorsLedgerWindow
             lkSupplier.ItemsSource = dt
 
         Catch ex As Exception
-
+            Application.LogHandledError(ex)
         End Try
     End Sub
     ''' <summary>
@@ -281,7 +281,6 @@ Public Class CreditorsLedgerWindow
                                          .TextExportMode = TextExportMode.Value,
                                          .ShowGridLines = True
                             })
-                            Process.Start(strFileName)
                         End If
                 End Select
                 ' Opens the exported file in the application associated with its extension, if the
@@ -290,6 +289,7 @@ Public Class CreditorsLedgerWindow
                 gvCreditorsView.AllowBestFit = False
             End If
         Catch
+            gvCreditorsView.AllowBestFit = False
             ' Any failure, whether in the dialog, the export or opening the file, shows the same
             ' cannot-create message.
             Dim btns As New List(Of String)
