@@ -238,10 +238,10 @@ Partial Public Class ClientContactWindow
             iSelectedItemIndex = gcOtherDetails.View.FocusedRowHandle
             Dim oChangeOtherContacts As MaintainContactOtherContactWindow = Nothing
             Try
-                ' If the edit window cannot be built, the exception is dropped: nothing opens and
-                ' no message is shown.
+                ' If the edit window cannot be built, the exception is logged and nothing opens.
                 oChangeOtherContacts = New MaintainContactOtherContactWindow(txtClientCode.Text, _OtherContactDetailsClientNumber)
             Catch ex As Exception
+                Application.LogHandledError(ex)
             End Try
             If Not oChangeOtherContacts Is Nothing Then
                 oChangeOtherContacts.Owner = GetWindow(Me)
@@ -369,6 +369,7 @@ Partial Public Class ClientContactWindow
             Try
                 oChangeOtherContacts = New MaintainContactOtherContactWindow(txtClientCode.Text, _OtherContactDetailsClientNumber)
             Catch ex As Exception
+                Application.LogHandledError(ex)
             End Try
             If Not oChangeOtherContacts Is Nothing Then
                 oChangeOtherContacts.Owner = GetWindow(Me)
@@ -479,7 +480,7 @@ Partial Public Class ClientContactWindow
             Try
                 oChangeOtherContacts = New MaintainContactOtherContactWindow(txtClientCode.Text, _OtherContactDetailsClientNumber)
             Catch ex As Exception
-
+                Application.LogHandledError(ex)
             End Try
             If Not oChangeOtherContacts Is Nothing Then
                 oChangeOtherContacts.Owner = GetWindow(Me)
