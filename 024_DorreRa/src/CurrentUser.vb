@@ -33,8 +33,9 @@ Public Class CurrentUser
 			Dim oDS As System.Data.DataSet = Nothing
 
 			' The User element and Handler attribute are built before the query runs. If the query
-			' fails or returns no rows, the cache still holds an empty User for this handler, so
-			' no restrictions apply and nothing is reloaded until the handler changes.
+			' fails, the cache is cleared so the next lookup loads it again. If it returns no rows,
+			' the cache still holds an empty User for this handler, so no restrictions apply and
+			' nothing is reloaded until the handler changes.
 			moControlSettings = New System.Xml.XmlDocument
 			oElem = moControlSettings.CreateElement("User")
 			moControlSettings.AppendChild(oElem)
@@ -47,10 +48,12 @@ Public Class CurrentUser
 					oDT = oDS.Tables(0)
 				End If
 			Catch
+				moControlSettings = Nothing
 				Return
 			End Try
 			With oDT
 				If oDT Is Nothing Then
+					moControlSettings = Nothing
 					If oDS Is Nothing = False Then
 						Try
 							oDS.Dispose()
