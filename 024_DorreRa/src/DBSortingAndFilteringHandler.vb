@@ -300,7 +300,7 @@ Public Class DBSortingAndFilteringHandler
 					oFilterNode = oXML.CreateElement("filter")
 					oRoot.AppendChild(oFilterNode)
 					oFilterAttrib = oXML.CreateAttribute("field")
-					oFilterAttrib.Value = moColumns(sControlName).FilterNode
+					oFilterAttrib.Value = GetFilterNode(sControlName)
 					oFilterNode.Attributes.SetNamedItem(oFilterAttrib)
 					'Set to Value
 					oFilterNode.InnerXml = sFilterValue
