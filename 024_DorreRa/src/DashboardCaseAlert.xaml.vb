@@ -156,8 +156,9 @@ Partial Public Class CaseAlertDialog
                     dtData = moKHD.FillDataTableWithoutTransaction(GetSQLStatement("DashboardCaseAlert"), oKeysen)
                 End If
 
-            Catch
-                ' Any query failure just empties the grid and is not logged.
+            Catch ex As Exception
+                ' Any query failure is logged and empties the grid.
+                Application.LogHandledError(ex)
                 CaseGrid.ItemsSource = Nothing
                 Exit Sub
             End Try
@@ -207,6 +208,7 @@ Partial Public Class CaseAlertDialog
             End If
             CaseGridView.AllowBestFit = False
         Catch ex As Exception
+            CaseGridView.AllowBestFit = False
             Dim InfoList As New List(Of String)
             InfoList.Add(KHSkin.GetResourceString("OkButton"))
             ' Any failure in building, exporting or opening the file gives the same
