@@ -22,6 +22,8 @@ Public NotInheritable Class DataStorageSAM4
 
         dtMatters = DBCode.moKHD.FillDataTableWithoutTransaction(ResCode.GetSQLStatement("GetMatters"))
 
+        m_employees.Clear()
+
         For Each oRow As DataRow In dtMatters.Rows
             ' CStr throws InvalidCastException if either column holds DBNull.
             m_employees.Add(New MatterCodes(CStr(oRow("MatterCode")), CStr(oRow("Description"))))
