@@ -139,6 +139,7 @@ Public Class DateRangeControl
                 If value > dxToDate.DateTime Then
                     dxToDate.DateTime = value
                 End If
+                dxFromDate.DateTime = value
             Else
                 radMonthYear.IsChecked = False
                 radYear.IsChecked = False
@@ -236,13 +237,17 @@ Public Class DateRangeControl
                 sDate = txtYear.Text.ToString & "-" & (101 + lMonth.SelectedIndex).ToString.Substring(1) & "-"
             End If
             ' txtYear must hold a year for this text to convert to a Date.
-            mdtFromDate = CType(sDate & "01", Date)
-            ' Last day of the month is the first of the next month minus one day. For 2024-02 that
-            ' is 2024-02-29.
-            mdtToDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Month, 1, CType(sDate & "01", Date)))
+            If IsDate(sDate & "01") Then
+                mdtFromDate = CType(sDate & "01", Date)
+                ' Last day of the month is the first of the next month minus one day. For 2024-02 that
+                ' is 2024-02-29.
+                mdtToDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Month, 1, CType(sDate & "01", Date)))
+            End If
         ElseIf radYear.IsChecked Then
-            mdtFromDate = CType(txtYear.Text & "-01-01", Date)
-            mdtToDate = CType(txtYear.Text & "-12-31", Date)
+            If IsDate(txtYear.Text & "-01-01") Then
+                mdtFromDate = CType(txtYear.Text & "-01-01", Date)
+                mdtToDate = CType(txtYear.Text & "-12-31", Date)
+            End If
         End If
         ' A single day shows as one date. When From is also empty the text is blank.
         If mdtFromDate = mdtToDate Or mdtToDate = #12:00:00 AM# Then
