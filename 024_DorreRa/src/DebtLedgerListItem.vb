@@ -435,9 +435,8 @@ Public Class DebtLedgerListItem
 #End Region
     ''' <summary>
     ''' Runs the stored procedure sProc with sMatter as its only argument and maps each returned row
-    ''' to an item. It never throws: any failure is logged and the list built so far is returned. An
-    ''' empty result can therefore mean no entries, a missing column or a bad value, and callers
-    ''' cannot tell these apart.
+    ''' to an item. Any failure is logged and then rethrown, so a returned list is always complete
+    ''' and an empty result means no entries.
     ''' </summary>
     Private Shared Function FetchData(ByVal sMatter As String, ByVal sProc As String) As List(Of DebtLedgerListItem)
         Dim oList As New List(Of DebtLedgerListItem)
@@ -460,9 +459,9 @@ Public Class DebtLedgerListItem
                 oDT = New DebtLedgerListItem
                 With dr
                     ' Every CInt, CStr, CDbl and CDate below throws on DBNull, so the procedure
-                    ' must return a value for every column in every row. One null in row 5 stops
-                    ' the load there, and the caller gets rows 1 to 4. A column missing from the
-                    ' result fails on the first row and gives an empty list.
+                    ' must return a value for every column in every row. One null in any row or a
+                    ' column missing from the result stops the load and the error is raised to
+                    ' the caller.
                     oDT.BatchNo = CInt(.Item("BatchNo"))
                     oDT.ClientCode = CStr(.Item("ClientCode"))
                     oDT.ClientCompBillOnOff = CStr(.Item("CompBillOnOff"))
@@ -526,12 +525,13 @@ Public Class DebtLedgerListItem
             oTable.Dispose()
             oTable = Nothing
         Catch ex As Exception
-            ' Errors are logged and swallowed so the screen still opens with whatever rows loaded.
+            ' Errors are logged and rethrown so a partial ledger is never returned as complete.
             ' The catch also covers the Dispose calls, which is why the table may not be released
             ' on an error path.
             Application.LogHandledError(ex)
+            Throw
         End Try
-        ' The list is always returned, never Nothing, so callers can rely on it in every case.
+        ' When no error occurs the list is returned, never Nothing, so callers can rely on it.
         Return oList
     End Function
 
