@@ -124,6 +124,7 @@ Public Class DebtLedgerPage
             m_oMatterSelector = Globals.oMainWindow.ctrTopBar.ctrTopBarClientCase.MatterSelector
             Try
                 If Not m_oMatterSelector Is Nothing Then
+                    RemoveHandler m_oMatterSelector.NewMatterSelected, AddressOf m_oMatterSelector_NewMatterSelected
                     AddHandler m_oMatterSelector.NewMatterSelected, AddressOf m_oMatterSelector_NewMatterSelected
                 End If
             Catch
@@ -405,6 +406,11 @@ Public Class DebtLedgerPage
         End Try
     End Sub
 
+    Private Function CellDecimal(ByVal oValue As Object) As Decimal
+        If oValue Is Nothing OrElse IsDBNull(oValue) Then Return 0D
+        Return Convert.ToDecimal(oValue)
+    End Function
+
     Private Sub LoadGrid(Optional ByVal mattercode As String = "")
         Try
             Dim oParam(0) As OleDbParameter
@@ -418,7 +424,7 @@ Public Class DebtLedgerPage
             ' Runs after binding so VisibleRowCount reflects the new table.
             For X = 0 To CostingLedgerGrid.VisibleRowCount - 1
                 ' set payment, principle if it is principle that has bounced.
-                If Convert.ToInt64(CostingLedgerGrid.GetCellValue(X, "Payment")) = 0 And Convert.ToInt64(CostingLedgerGrid.GetCellValue(X, "Principal Paid")) <> 0 Then
+                If CellDecimal(CostingLedgerGrid.GetCellValue(X, "Payment")) = 0D AndAlso CellDecimal(CostingLedgerGrid.GetCellValue(X, "Principal Paid")) <> 0D Then
                     CostingLedgerGrid.SetCellValue(X, "Payment", CostingLedgerGrid.GetCellValue(X, "Bounced"))
                 End If
             Next X
@@ -479,8 +485,7 @@ Public Class DebtLedgerPage
             End Select
 
             If oSaveFileDialog.ShowDialog(New Win32Wrapper(Window.GetWindow(Me))) = DialogResult.OK Then
-                ' Best fit is on only while exporting. If an export throws, the reset below does
-                ' not run.
+                ' Best fit is on only while exporting.
                 CostingTableview.AllowBestFit = True
                 Dim Filename As String = ""
                 Filename = oSaveFileDialog.FileName
@@ -529,6 +534,7 @@ Public Class DebtLedgerPage
             End If
             oSaveFileDialog = Nothing
         Catch ex As Exception
+            CostingTableview.AllowBestFit = False
             ' Every failure, including opening the file, ends in the same FileCannotCreate
             ' message. The exception itself is not logged.
             Dim sMsg As String = ResCode.GetResourceString("FileCannotCreate")
@@ -836,6 +842,13 @@ Public Class DebtLedgerPage
                 Catch
                 End Try
 
+                Try
+                    If Not Globals.oMainWindow Is Nothing AndAlso Not Globals.oMainWindow.moCurrentMatter Is Nothing Then
+                        RemoveHandler Globals.oMainWindow.moCurrentMatter.CurrentMatterChanged, AddressOf CurrentMatterChanged
+                    End If
+                Catch
+                End Try
+
                 m_oMatterSelector = Nothing
                 m_oME = Nothing
             End If
@@ -876,7 +889,7 @@ Public Class DebtLedgerPage
 
     Private Sub CostingLedgerGrid_CustomSummary(sender As Object, e As DevExpress.Data.CustomSummaryEventArgs) Handles CostingLedgerGrid.CustomSummary
         Try
-            If CType(e.Item, GridSummaryItem).FieldName <> "Principal Paid" AndAlso e.IsTotalSummary Then
+            If CType(e.Item, GridSummaryItem).FieldName = "Principal Paid" AndAlso e.IsTotalSummary Then
                 If e.SummaryProcess = CustomSummaryProcess.Start Then
                     _PrincipalTotal = 0
                 End If
@@ -892,7 +905,7 @@ Public Class DebtLedgerPage
                     e.TotalValue = _PrincipalTotal
                 End If
             End If
-            If CType(e.Item, GridSummaryItem).FieldName <> "Payment" AndAlso e.IsTotalSummary Then
+            If CType(e.Item, GridSummaryItem).FieldName = "Payment" AndAlso e.IsTotalSummary Then
                 If e.SummaryProcess = CustomSummaryProcess.Start Then
                     _PaymentTotal = 0
                 End If
@@ -906,7 +919,7 @@ Public Class DebtLedgerPage
                     e.TotalValue = _PaymentTotal
                 End If
             End If
-            If CType(e.Item, GridSummaryItem).FieldName <> "Interest Paid" AndAlso e.IsTotalSummary Then
+            If CType(e.Item, GridSummaryItem).FieldName = "Interest Paid" AndAlso e.IsTotalSummary Then
                 If e.SummaryProcess = CustomSummaryProcess.Start Then
                     _InterestTotal = 0
                 End If
@@ -920,7 +933,7 @@ Public Class DebtLedgerPage
                     e.TotalValue = _InterestTotal
                 End If
             End If
-            If CType(e.Item, GridSummaryItem).FieldName <> "Cost Paid" AndAlso e.IsTotalSummary Then
+            If CType(e.Item, GridSummaryItem).FieldName = "Cost Paid" AndAlso e.IsTotalSummary Then
                 If e.SummaryProcess = CustomSummaryProcess.Start Then
                     _CostTotal = 0
                 End If
