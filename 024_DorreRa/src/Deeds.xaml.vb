@@ -40,7 +40,8 @@ Partial Public Class MaintainStrongRoomManageFileWindow
 
             hItem = DocumentListItem.GetDocument(nTrackreference)
 
-        Catch
+        Catch ex As Exception
+            Application.LogHandledError(ex)
             If (oForm IsNot Nothing) Then
                 Try
                     oForm.Close()
@@ -99,9 +100,10 @@ Partial Public Class MaintainStrongRoomManageFileWindow
 
             ' CurrentItem moves focus and SelectItem the selection, so after UnselectAll only
             ' the matched row is both focused and selected.
-            gvDiaryAttachment.CurrentItem = oTable.Rows(nFocusRow)
+            Dim nRowHandle As Integer = gvDiaryAttachment.GetRowHandleByListIndex(nFocusRow)
+            gvDiaryAttachment.CurrentItem = gvDiaryAttachment.GetRow(nRowHandle)
             gvDiaryAttachment.UnselectAll()
-            gvDiaryAttachment.SelectItem(nFocusRow)
+            gvDiaryAttachment.SelectItem(nRowHandle)
 
         End If
 
@@ -233,7 +235,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
 
                 ' The type is the three characters after the dot, upper-cased: ".docx" gives
                 ' "DOC", and ".wav" gives "WAV", which marks a dictation file.
-                Dim DocType As String = Path.GetExtension(oFile.FileName).ToString.Substring(1, 3).ToUpper()
+                Dim DocType As String = Globals.Get3CharFileType(oFile.FileName)
                 Dim FilePath As String = DocItem.GetEvlavelLocation(MatterCode, oDoc.DocumentName, oDoc.TrackReference)
 
                 ' A Nothing location means no storage path could be built for the matter. The
@@ -336,7 +338,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
 
     ''' <summary>
     ''' Adds a folder as a diary attachment of type "FOL" under the main window's current
-    ''' matter. No file is copied, only the selected path is stored. Any error is swallowed.
+    ''' matter. No file is copied, only the selected path is stored. Any error is shown to the user.
     ''' </summary>
     Private Sub AddLinkItem(actionid As Integer)
 
@@ -393,7 +395,9 @@ Partial Public Class MaintainStrongRoomManageFileWindow
             End If
 
         Catch ex As Exception
-
+            Dim slMessage As New List(Of String)
+            slMessage.Add(KHSkin.GetResourceString("OkButton"))
+            ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("ErrorCaptureDocument"), ResCode.GetResourceString("ErrorHeader"), MessageIcons.IconType.Critical, slMessage, Nothing, 1)
         End Try
 
     End Sub
@@ -458,11 +462,11 @@ Partial Public Class MaintainStrongRoomManageFileWindow
                 End If
             End If
 
+        Catch
+        Finally
             If MatterCode <> matNumber Then
                 Globals.oMainWindow.moCurrentMatter.MatterCode = MatterCode
             End If
-
-        Catch
         End Try
         ' Opens the list so the newly added contact can be picked straight away.
         cmbToWhomCode.IsPopupOpen = True
@@ -497,12 +501,12 @@ Partial Public Class MaintainStrongRoomManageFileWindow
                 End If
             End If
 
+        Catch
+
+        Finally
             If MatterCode <> matNumber Then
                 Globals.oMainWindow.moCurrentMatter.MatterCode = MatterCode
             End If
-
-        Catch
-
         End Try
 
         cmbFromWhomCode.IsPopupOpen = True
