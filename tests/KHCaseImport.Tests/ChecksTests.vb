@@ -32,6 +32,24 @@ Public Class ChecksTests
     End Sub
 
     <Fact>
+    Public Sub FastChecksOnSeveralThreadsEachGetTheirOwnAnswer()
+        Dim sMissing As String = Path.Combine(msRoot, "Missing.xlsx")
+        Dim nWrong As Integer = 0
+        Dim aThreads As New List(Of Thread)
+        For i As Integer = 0 To 7
+            Dim bFile As Boolean = (i Mod 2 = 0)
+            aThreads.Add(New Thread(Sub()
+                                        For j As Integer = 1 To 100
+                                            If FastChecks.FastFileExists(If(bFile, msFile, sMissing)) <> bFile Then Interlocked.Increment(nWrong)
+                                        Next
+                                    End Sub))
+        Next
+        aThreads.ForEach(Sub(t) t.Start())
+        aThreads.ForEach(Sub(t) t.Join())
+        Assert.Equal(0, nWrong)
+    End Sub
+
+    <Fact>
     Public Sub RobustChecksAnswerFalseWithTheFailedStepRatherThanThrow()
         Dim sError As String = "left over"
         Assert.True(RobustChecks.FileExists(msFile, sError))
