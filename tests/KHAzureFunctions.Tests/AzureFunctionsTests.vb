@@ -86,6 +86,21 @@ Public Class AzureFunctionsTests
     End Sub
 
     <Fact>
+    Public Sub AContainerThatUploadMakesIsNotReadableWithoutTheKey()
+        AzureFunctions.UploadDocumentToAzure(MakeFile("p.pdf", "x", Date.Now), "p.pdf", msContainer)
+        Dim oAccount = Microsoft.WindowsAzure.Storage.CloudStorageAccount.Parse(String.Format("DefaultEndpointsProtocol=http;AccountName={0};AccountKey={1};BlobEndpoint={2}", AzureFunctions.AccountName, AzureFunctions.AccountKey, AzureFunctions.BlobEndpoint))
+        Dim oPermissions = oAccount.CreateCloudBlobClient.GetContainerReference(msContainer).GetPermissions
+        Assert.Equal(Microsoft.WindowsAzure.Storage.Blob.BlobContainerPublicAccessType.Off, oPermissions.PublicAccess)
+    End Sub
+
+    <Fact>
+    Public Sub MetadataForAMissingBlobIsReportedAsAFailure()
+        AzureFunctions.GetOrCreateAzureContainer(msContainer)
+        Dim oMeta As New AzureMetaData From {{"FileName", "x.docx"}}
+        Assert.Equal(Code.BlockBlobFailure, AzureFunctions.UpdateDocumentMetadataToAzure("none.docx", msContainer, oMeta).ErrorCode)
+    End Sub
+
+    <Fact>
     Public Sub DeleteRemovesTheBlobAndAMissingBlobOrContainerIsReported()
         AzureFunctions.UploadDocumentToAzure(MakeFile("d.pdf", "x", Date.Now), "d.pdf", msContainer)
         Assert.Equal(Code.Ok, AzureFunctions.DeleteAzureDocument("d.pdf", msContainer).ErrorCode)
