@@ -12,11 +12,15 @@ Public Class StartupTests
         File.WriteAllText(sLog, "from an earlier session")
         Dim sPath As String = Environment.GetEnvironmentVariable("PATH")
         Try
+            ' An entry of the process's own, e.g. from the user PATH, stays on it.
+            Dim sOwn As String = Path.Combine(Path.GetTempPath, "own-tools")
+            Environment.SetEnvironmentVariable("PATH", sPath & Path.PathSeparator & sOwn)
             Dim aRibbons() As IRibbonExtension = OfficeAddinHost.Host.Start(New KHCaseWord2007.ThisAddIn(New ApplicationFactory, Nothing))
 
             Assert.False(File.Exists(sLog))
             Dim sFolder As String = Path.GetDirectoryName(New Uri(GetType(KHCaseWord2007.ThisAddIn).Assembly.CodeBase).LocalPath)
             Assert.Contains(sFolder, Environment.GetEnvironmentVariable("PATH"))
+            Assert.Contains(sOwn, Environment.GetEnvironmentVariable("PATH"))
             Dim oRibbon As RibbonBase = Assert.Single(aRibbons)
             Dim oGroup As RibbonGroup = Assert.Single(Assert.Single(oRibbon.Tabs).Groups)
             Assert.Equal({"Save to Case", "Find in Case", "About this Addin", "Insert", "Update Fields", "Document Information"},
