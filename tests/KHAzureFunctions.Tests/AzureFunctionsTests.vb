@@ -86,6 +86,24 @@ Public Class AzureFunctionsTests
     End Sub
 
     <Fact>
+    Public Sub ADownloadIsStampedWithTheServersTimeInAZoneAwayFromUtc()
+        Dim sZone = Environment.GetEnvironmentVariable("TZ")
+        Environment.SetEnvironmentVariable("TZ", "Asia/Tokyo")
+        TimeZoneInfo.ClearCachedData()
+        Try
+            AzureFunctions.UploadDocumentToAzure(MakeFile("z.txt", "x", New Date(2020, 1, 2)), "z.txt", msContainer)
+
+            Assert.Equal(Code.Ok, AzureFunctions.DownloadDocumentFromAzure("z.txt", msContainer, msFolder, "z2.txt").ErrorCode)
+
+            Dim dStamp = File.GetLastWriteTimeUtc(Path.Combine(msFolder, "z2.txt"))
+            Assert.True(Math.Abs((dStamp - Date.UtcNow).TotalMinutes) < 10, dStamp.ToString("o") & " against " & Date.UtcNow.ToString("o"))
+        Finally
+            Environment.SetEnvironmentVariable("TZ", sZone)
+            TimeZoneInfo.ClearCachedData()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AContainerThatUploadMakesIsNotReadableWithoutTheKey()
         AzureFunctions.UploadDocumentToAzure(MakeFile("p.pdf", "x", Date.Now), "p.pdf", msContainer)
         Dim oAccount = Microsoft.WindowsAzure.Storage.CloudStorageAccount.Parse(String.Format("DefaultEndpointsProtocol=http;AccountName={0};AccountKey={1};BlobEndpoint={2}", AzureFunctions.AccountName, AzureFunctions.AccountKey, AzureFunctions.BlobEndpoint))
