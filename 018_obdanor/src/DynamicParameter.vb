@@ -366,11 +366,13 @@ Public Class DynamicParameter
     End Sub
 
     ''' <summary>
-    ''' Runs the matter search on every focus and mouse-down. A returned code replaces the box text,
-    ''' and an empty result leaves the text as it was.
+    ''' Runs the matter search when the box gets focus, and on a mouse-down in a box that has it. A
+    ''' returned code replaces the box text, and an empty result leaves the text as it was.
     ''' </summary>
     Private Sub AdvanceMatterSearch(sender As Object, e As RoutedEventArgs)
         Dim sMatterCode As String = ""
+        ' A press on a box without focus is left to GotFocus, so the search opens once.
+        If e.RoutedEvent Is UIElement.PreviewMouseDownEvent AndAlso Not CType(sender, ComboBox).IsKeyboardFocusWithin Then Exit Sub
         EventOwner.RaiseDoMatterSearch(Window.GetWindow(Me), sMatterCode)
         If Not String.IsNullOrEmpty(sMatterCode) Then
             Try
