@@ -448,6 +448,9 @@ Public Class DocManagerImportFromCSV
 
     Private Sub dxlookupCaseTypes_SelectedIndexChanged(sender As Object, e As RoutedEventArgs) Handles dxlookupCaseTypes.SelectedIndexChanged
         ' EditValue holds the CODE column, because CODE is the lookup's ValueMember.
+        If dxlookupCaseTypes.EditValue Is Nothing Then
+            Return
+        End If
         Dim casetype As String = dxlookupCaseTypes.EditValue.ToString()
 
         Dim caseActions As DataTable = LoadCaseActions(casetype)
