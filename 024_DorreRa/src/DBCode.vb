@@ -29,15 +29,18 @@ Public Class DBCode
 		Get
 			Dim nKey As Integer
 			nKey = System.Threading.Thread.CurrentThread.ManagedThreadId
+			SyncLock moKHDs
 			If moKHDs.ContainsKey(nKey) Then
 				Return moKHDs(nKey)
 			Else
 				Return Nothing
 			End If
+			End SyncLock
 		End Get
 		Set(ByVal value As KHData)
 			Dim nKey As Integer
 			nKey = System.Threading.Thread.CurrentThread.ManagedThreadId
+			SyncLock moKHDs
 			If moKHDs.ContainsKey(nKey) Then
 				' Assigning the instance already held must not close its connection.
 				If moKHDs(nKey) Is value Then
@@ -58,6 +61,7 @@ Public Class DBCode
 			If value Is Nothing = False Then
 				moKHDs.Add(nKey, value)
 			End If
+			End SyncLock
 		End Set
 	End Property
 
@@ -181,6 +185,8 @@ Public Class DBCode
 			End If
 
 		Catch ex As Exception
+			mnLastErrorCode = System.Runtime.InteropServices.Marshal.GetHRForException(ex)
+			msLastError = ex.Message
 			FillDataSetStayConnected = Nothing
 		End Try
 
@@ -226,6 +232,8 @@ Public Class DBCode
 			End If
 
 		Catch ex As Exception
+			mnLastErrorCode = System.Runtime.InteropServices.Marshal.GetHRForException(ex)
+			msLastError = ex.Message
 			FillDataSetWithoutTransactionStayConnected = Nothing
 		End Try
 
@@ -272,6 +280,8 @@ Public Class DBCode
 			End If
 
 		Catch ex As Exception
+			mnLastErrorCode = System.Runtime.InteropServices.Marshal.GetHRForException(ex)
+			msLastError = ex.Message
 			ExecuteNonQuery = 0
 		End Try
 
@@ -315,6 +325,8 @@ Public Class DBCode
 			End If
 
 		Catch ex As Exception
+			mnLastErrorCode = System.Runtime.InteropServices.Marshal.GetHRForException(ex)
+			msLastError = ex.Message
 			ExecuteNonQueryStayConnected = 0
 		End Try
 
@@ -358,6 +370,8 @@ Public Class DBCode
 			End If
 
 		Catch ex As Exception
+			mnLastErrorCode = System.Runtime.InteropServices.Marshal.GetHRForException(ex)
+			msLastError = ex.Message
 			ExecuteScalar = 0
 		End Try
 
@@ -398,6 +412,8 @@ Public Class DBCode
 			End If
 
 		Catch ex As Exception
+			mnLastErrorCode = System.Runtime.InteropServices.Marshal.GetHRForException(ex)
+			msLastError = ex.Message
 			ExecuteScalarStayConnected = 0
 		End Try
 
