@@ -285,7 +285,7 @@ Partial Public Class ChequeRequestDialog
         If m_oCheque.Narrative = "" Then
             If Not String.IsNullOrEmpty(lePayee.DisplayValue) Then
                 sPd = "Pd " & lePayee.DisplayValue
-            Else
+            ElseIf msCase.Contact IsNot Nothing Then
                 sPd = "Pd " & msCase.Contact.Name
             End If
         Else
