@@ -23,7 +23,7 @@ Partial Public Class KnowYourClientTab
         End If
     End Sub
     Private Sub bMailClientContact_ItemClick(sender As Object, e As RoutedEventArgs) Handles bMailClientContact.Click
-        Dim sendTo As String = gcOtherDetails.GetFocusedRowCellValue("EmailAddress").ToString.Trim()
+        Dim sendTo As String = Convert.ToString(gcOtherDetails.GetFocusedRowCellValue("EmailAddress")).Trim()
         Dim docProcessor As New DocumentProcessor With {.Documents = New List(Of NSDocItem),
                        .OverrideSendTo = sendTo}
         docProcessor.DocumentEmail()
