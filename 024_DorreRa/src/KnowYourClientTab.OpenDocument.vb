@@ -135,12 +135,12 @@ Partial Public Class KnowYourClientTab
                         End If
                     Next
                     ' nSelected guards the selection because a loop that finds no match leaves
-                    ' nIndex at Rows.Count, one past the last row. The DataTable index is used
-                    ' both as the selection index and as the row handle.
+                    ' nIndex at Rows.Count, one past the last row. The DataTable index is turned
+                    ' into the grid's row handle, which differs once the grid is sorted or grouped.
                     If nSelected = True Then
-                        CType(Me.gvOtherCaseDetails, GridControl).SelectItem(nIndex)
+                        CType(Me.gvOtherCaseDetails, GridControl).SelectItem(Me.gvOtherCaseDetails.GetRowHandleByListIndex(nIndex))
                         Me.gvOtherCaseDetails.View.Focus()
-                        Me.gvOtherCaseDetails.View.FocusedRowHandle = nIndex
+                        Me.gvOtherCaseDetails.View.FocusedRowHandle = Me.gvOtherCaseDetails.GetRowHandleByListIndex(nIndex)
                     End If
                     dtDetails = Nothing
                     nIndex = Nothing
