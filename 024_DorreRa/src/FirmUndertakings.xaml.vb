@@ -96,10 +96,11 @@ Public Class FirmUndertakings
 
         oKey = RegCode.GetAppRegistryKey
         Try
-            ' Boolean.TryParse sets bGot to False when the stored text is not a Boolean. An
-            ' unreadable value therefore falls through to the zoom-factor branch below, while an
-            ' exception keeps fit-to-width.
+            ' A stored text that is not a Boolean, like an exception, keeps fit-to-width.
             If Boolean.TryParse(CStr(oKey.GetValue("FirmUndertakingsPageZoomFit", "True")), bGot) Then
+                Me.pvPreview.PDFFitToWidth = bGot
+            Else
+                bGot = True
                 Me.pvPreview.PDFFitToWidth = bGot
             End If
         Catch
