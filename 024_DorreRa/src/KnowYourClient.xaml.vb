@@ -52,10 +52,11 @@ Partial Public Class KnowYourClientTab
         Dim bDefaultZoomFit As Boolean = True
         Dim oRegKey As Microsoft.Win32.RegistryKey = RegCode.GetAppRegistryKey
         Try
-            ' A stored value that is not "True" or "False" fails the parse, and TryParse then sets
-            ' bDefaultZoomFit to False, so the zoom-factor branch below runs rather than
-            ' fit-to-width.
+            ' A stored value that is not "True" or "False" fails the parse and keeps fit-to-width.
             If Boolean.TryParse(oRegKey.GetValue("KYCPageZoomFit", "True"), bDefaultZoomFit) Then
+                pvPreview.PDFFitToWidth = bDefaultZoomFit
+            Else
+                bDefaultZoomFit = True
                 pvPreview.PDFFitToWidth = bDefaultZoomFit
             End If
         Catch
@@ -195,6 +196,7 @@ Partial Public Class KnowYourClientTab
                     If m_oMatterSelector IsNot Nothing Then
                         ' The handler is attached on every visible reload, after the current
                         ' selector is fetched from the top bar.
+                        RemoveHandler m_oMatterSelector.NewMatterSelected, AddressOf m_oMatterSelector_NewMatterSelected
                         AddHandler m_oMatterSelector.NewMatterSelected, AddressOf m_oMatterSelector_NewMatterSelected
                     End If
                 Catch
