@@ -26,9 +26,11 @@ Partial Public Class TasksMain
         Dim bFitToWidth As Boolean = True
         Dim oKey As Microsoft.Win32.RegistryKey = RegCode.GetAppRegistryKey()
         Try
-            ' Boolean.TryParse sets bFitToWidth to False when the stored text does not parse, so
-            ' an unreadable value skips fit-to-width and goes on to the stored zoom factor.
+            ' A stored text that does not parse keeps fit-to-width.
             If Boolean.TryParse(CStr(oKey.GetValue("TasksMainPageZoomFit", "True")), bFitToWidth) Then
+                pvPreview.PDFFitToWidth = bFitToWidth
+            Else
+                bFitToWidth = True
                 pvPreview.PDFFitToWidth = bFitToWidth
             End If
         Catch
