@@ -32,9 +32,10 @@ Partial Public Class TasksCalenderView
         Dim PDFZoomFit As Boolean = True
         Dim oKey As Microsoft.Win32.RegistryKey = RegCode.GetAppRegistryKey()
         Try
-            ' A missing value reads as "True", so fit-to-width is the default. If the key cannot
-            ' be read at all, the catch also falls back to fit-to-width.
-            If Boolean.TryParse(oKey.GetValue("TasksCalendarViewPageZoomFit", "True"), PDFZoomFit) Then pvPreview.PDFFitToWidth = PDFZoomFit
+            ' A missing value reads as "True", so fit-to-width is the default. A value that does not
+            ' parse, or a key that cannot be read at all, also falls back to fit-to-width.
+            If Not Boolean.TryParse(oKey.GetValue("TasksCalendarViewPageZoomFit", "True"), PDFZoomFit) Then PDFZoomFit = True
+            pvPreview.PDFFitToWidth = PDFZoomFit
         Catch
             PDFZoomFit = True
             pvPreview.PDFFitToWidth = PDFZoomFit
