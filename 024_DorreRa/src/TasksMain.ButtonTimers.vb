@@ -556,7 +556,9 @@ Partial Public Class TasksMain
     Private Sub GraphicPrint(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs)
         ' Draws one page stretched to the visible clip bounds, so the image's aspect ratio is not
         ' kept.
-        e.Graphics.DrawImage(System.Drawing.Image.FromFile(_PrintFilePath), e.Graphics.VisibleClipBounds)
+        Using oImage As System.Drawing.Image = System.Drawing.Image.FromFile(_PrintFilePath)
+            e.Graphics.DrawImage(oImage, e.Graphics.VisibleClipBounds)
+        End Using
         ' Always a single page per image.
         e.HasMorePages = False
     End Sub
