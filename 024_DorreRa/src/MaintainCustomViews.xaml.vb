@@ -538,7 +538,7 @@ Partial Public Class MaintainCustomViewsDialog
             ' if the file exists, lets extract data to connection string. if not, ignore.
             NetworkSecurity.FileWriteAllBytes(sFileName, Globals.GetEmbeddedResourceBytes("UDFViewOutput.xlsx"))
         Catch
-            Return
+            Throw
         End Try
 
         If IO.File.Exists(sFileName) Then
@@ -597,10 +597,9 @@ Partial Public Class MaintainCustomViewsDialog
                     ' contain them.
                     oRoot.SelectSingleNode("dc:creator", nsmgr).InnerText = CurrentUser.msCurrentHandlerName
                     oRoot.SelectSingleNode("cp:lastModifiedBy", nsmgr).InnerText = CurrentUser.msCurrentHandlerName
-                    ' Written as yyyy-MM-ddTHH:mm:ssZ from dtTimeStamp, which comes from
-                    ' DateTime.Now.
-                    oRoot.SelectSingleNode("dcterms:created", nsmgr).InnerText = dtTimeStamp.ToString("yyyy-MM-dd") & "T" & dtTimeStamp.ToString("HH:mm:ss") & "Z"
-                    oRoot.SelectSingleNode("dcterms:modified", nsmgr).InnerText = dtTimeStamp.ToString("yyyy-MM-dd") & "T" & dtTimeStamp.ToString("HH:mm:ss") & "Z"
+                    ' Written as yyyy-MM-ddTHH:mm:ssZ from dtTimeStamp (DateTime.Now) in UTC.
+                    oRoot.SelectSingleNode("dcterms:created", nsmgr).InnerText = dtTimeStamp.ToUniversalTime.ToString("yyyy-MM-dd") & "T" & dtTimeStamp.ToUniversalTime.ToString("HH:mm:ss") & "Z"
+                    oRoot.SelectSingleNode("dcterms:modified", nsmgr).InnerText = dtTimeStamp.ToUniversalTime.ToString("yyyy-MM-dd") & "T" & dtTimeStamp.ToUniversalTime.ToString("HH:mm:ss") & "Z"
                     Try
                         oXMLDoc.Save(IO.Path.Combine(sExtractionPath, "docProps", "core.xml"))
                         ' Replaces the entry in the archive's docProps folder. Nothing is written
@@ -684,6 +683,11 @@ Partial Public Class MaintainCustomViewsDialog
                 Try
                     oZipFile.Save()
                 Catch
+                    Try
+                        oZipFile.Dispose()
+                    Catch
+                    End Try
+                    Throw
                 End Try
                 Try
                     oZipFile.Dispose()
