@@ -600,10 +600,11 @@ Partial Public Class Globals
                                  ByVal OtherContactDetailsPostalCode As String, ByVal OtherContactDetailsCounty As String, ByVal OtherContactDetailsClientNumber As String)
         Dim oMaintain As MaintainContactOtherContactWindow = Nothing
         Try
-            ' A client number that is not numeric makes CType throw. The exception is swallowed
+            ' A client number that is not numeric makes CType throw. The exception is logged
             ' and no window is shown.
             oMaintain = New MaintainContactOtherContactWindow(ContactCode, CType(OtherContactDetailsClientNumber, Integer))
-        Catch
+        Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
         If oMaintain IsNot Nothing Then
             oMaintain.Owner = oOwner
