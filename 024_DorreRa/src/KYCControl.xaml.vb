@@ -465,7 +465,7 @@ Partial Public Class KnowYourClientTab
     End Sub
     ''' <summary>
     ''' Only CLNUMCONTACT and the client code reach the dialog. If the dialog's constructor throws,
-    ''' the error is dropped and nothing opens. With a selection but no visible rows, the user is
+    ''' the error is logged and nothing opens. With a selection but no visible rows, the user is
     ''' asked to select a record; with no selection, nothing happens.
     ''' </summary>
     Sub ChangeClientContact()
@@ -500,7 +500,8 @@ Partial Public Class KnowYourClientTab
                 Try
                     oWin = New MaintainContactOtherContactWindow(Globals.oMainWindow.moCurrentMatter.ClientCode, CLNUMCONTACT)
 
-                Catch
+                Catch ex As Exception
+                    Application.LogHandledError(ex)
                 End Try
                 If oWin Is Nothing Then Return
 
@@ -597,7 +598,8 @@ Partial Public Class KnowYourClientTab
                 Try
                     oWin = New MaintainContactOtherContactWindow(Globals.oMainWindow.moCurrentMatter.ClientCode, CLNUMCONTACT)
 
-                Catch
+                Catch ex As Exception
+                    Application.LogHandledError(ex)
                 End Try
                 If oWin Is Nothing Then Return
 
