@@ -42,8 +42,7 @@ Public Class DebtLedgerListItemSAM4
 
     ''' <summary>
     ''' Runs sProc with the matter code as its only argument and maps the first result table. Any
-    ''' failure is logged and the rows mapped before it are returned. Callers can get a partial
-    ''' list, but never Nothing.
+    ''' failure is logged and then rethrown, so a returned list is always complete, never Nothing.
     ''' </summary>
     Private Shared Function FetchData(sMatter As String, sProc As String) As List(Of DebtLedgerListItemSAM4)
         Dim oReturn As New List(Of DebtLedgerListItemSAM4)
@@ -104,7 +103,7 @@ Public Class DebtLedgerListItemSAM4
 
         Catch ex As Exception
             Application.LogHandledError(ex)
-            Return oReturn
+            Throw
         End Try
 
         Return oReturn
