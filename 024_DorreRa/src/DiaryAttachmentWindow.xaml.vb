@@ -312,9 +312,10 @@ Partial Public Class DiaryAttachmentWindow
             End If
         Next
         If iFocus > -1 Then
-            gvDiaryAttachment.CurrentItem = dt.Rows(iFocus)
+            Dim nRowHandle As Integer = gvDiaryAttachment.GetRowHandleByListIndex(iFocus)
+            gvDiaryAttachment.CurrentItem = gvDiaryAttachment.GetRow(nRowHandle)
             gvDiaryAttachment.UnselectAll()
-            gvDiaryAttachment.SelectItem(iFocus)
+            gvDiaryAttachment.SelectItem(nRowHandle)
         End If
 
     End Sub
