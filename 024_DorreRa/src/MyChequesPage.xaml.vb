@@ -569,7 +569,6 @@ Public Class MyChequesPage
                             ' TextExportMode.Value writes cell values rather than their display
                             ' text, and SingleFile keeps all rows in one file.
                             tv.ExportToXlsx(sFileName, New DevExpress.XtraPrinting.XlsxExportOptions With {.ExportMode = DevExpress.XtraPrinting.XlsxExportMode.SingleFile, .TextExportMode = DevExpress.XtraPrinting.TextExportMode.Value, .ShowGridLines = True})
-                            Process.Start(sFileName)
                         End If
                 End Select
 
@@ -581,6 +580,7 @@ Public Class MyChequesPage
                 gChequesTableView.AllowBestFit = False
             End If
         Catch ex As Exception
+            gChequesTableView.AllowBestFit = False
             'display an error
             Dim ButtonsList As New List(Of String)
             ButtonsList.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
