@@ -247,8 +247,7 @@ Public Class NominalLedgerDialog
             End Select
             If oNewFile.ShowDialog(New Win32Wrapper(Window.GetWindow(Me))) = Forms.DialogResult.OK Then
 
-                ' Best fit is switched on only while exporting and switched off again after a
-                ' successful save.
+                ' Best fit is switched on only while exporting and switched off again afterwards.
                 gvNominalView.AllowBestFit = True
                 sSaveFileName = ""
                 sSaveFileName = oNewFile.FileName
@@ -288,7 +287,6 @@ Public Class NominalLedgerDialog
                             Dim gv As TableView = TryCast(Me.gvNominal.View, TableView)
 
                             gv.ExportToXlsx(sSaveFileName, New DevExpress.XtraPrinting.XlsxExportOptions() With {.ExportMode = DevExpress.XtraPrinting.XlsxExportMode.SingleFile, .TextExportMode = DevExpress.XtraPrinting.TextExportMode.Value, .ShowGridLines = True})
-                            Process.Start(sSaveFileName)
                         End If
                     Case Else
 
@@ -305,6 +303,7 @@ Public Class NominalLedgerDialog
             End If
 
         Catch ex As Exception
+            gvNominalView.AllowBestFit = False
             ' Any failure in the save dialog or the export is shown to the user as a single
             ' generic message.
             Dim lButList3 As New List(Of String)
