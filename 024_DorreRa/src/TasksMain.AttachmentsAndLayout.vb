@@ -105,7 +105,6 @@ Partial Public Class TasksMain
                             view.ExportToXlsx(sPath, New XlsxExportOptions() With {
                             .ExportMode = XlsxExportMode.SingleFile,
                             .TextExportMode = TextExportMode.Value, .ShowGridLines = True})
-                            System.Diagnostics.Process.Start(sPath)
                         End If
                 End Select
                 ' Open the saved file.
@@ -119,6 +118,7 @@ Partial Public Class TasksMain
                 dxgTaskView.AllowBestFit = False
             End If
         Catch ex As Exception
+            dxgTaskView.AllowBestFit = False
             Dim saMsgButton As New List(Of String)
             saMsgButton.Add(GetResourceString("OkButton"))
 
