@@ -373,6 +373,7 @@ Public Class PrintLedgerPage
             oSaveFileDialog = Nothing
 
         Catch ex As Exception
+            PrintLedgerView.AllowBestFit = False
             Dim oButtons As New List(Of String)
             oButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
             Globals.ShowMessage(
