@@ -61,6 +61,7 @@ Partial Public Class ReserveLedgerPage
             Try
                 If Not m_oMatterSelector Is Nothing Then
 
+                    RemoveHandler m_oMatterSelector.NewMatterSelected, AddressOf m_oMatterSelector_NewMatterSelected
                     AddHandler m_oMatterSelector.NewMatterSelected, AddressOf m_oMatterSelector_NewMatterSelected
 
                 End If
@@ -471,6 +472,7 @@ Partial Public Class ReserveLedgerPage
 
             dialog = Nothing
         Catch ex As Exception
+            ReserveledgerView.AllowBestFit = False
             Dim buttons As New List(Of String)
             buttons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
             ' Any failure in this method, whether in the dialog or during export, ends up in this
@@ -557,6 +559,7 @@ Partial Public Class ReserveLedgerPage
                         RemoveHandler m_oMatterSelector.NewMatterSelected, AddressOf m_oMatterSelector_NewMatterSelected
 
                     End If
+                    RemoveHandler oMainWindow.moCurrentMatter.CurrentMatterChanged, AddressOf CurrentMatterChanged
                 Catch
                 End Try
 
