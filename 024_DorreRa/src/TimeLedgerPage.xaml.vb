@@ -44,6 +44,7 @@ Public Class TimeLedgerPage
             ' the page is hidden and in Dispose.
             Try
                 If m_oMatterSelector IsNot Nothing Then
+                    RemoveHandler m_oMatterSelector.NewMatterSelected, AddressOf Me.m_oMatterSelector_NewMatterSelected
                     AddHandler m_oMatterSelector.NewMatterSelected, AddressOf Me.m_oMatterSelector_NewMatterSelected
                 End If
             Catch
@@ -769,6 +770,7 @@ Public Class TimeLedgerPage
 
             saveFileDialog1 = Nothing
         Catch ex As Exception
+            Me.TimeLedgerView.AllowBestFit = False
             Dim sOKButton As List(Of String) = New List(Of String)
             sOKButton.Add(KHSkin.GetResourceString("OkButton"))
             Dim iMsgBoxResult As Integer = Globals.ShowMessage(System.Windows.Window.GetWindow(Me), ResCode.GetResourceString("FileCannotCreate"),
@@ -870,6 +872,10 @@ Public Class TimeLedgerPage
                 If m_oMatterSelector IsNot Nothing Then
                     RemoveHandler m_oMatterSelector.NewMatterSelected, AddressOf Me.m_oMatterSelector_NewMatterSelected
                     m_oMatterSelector = Nothing
+                End If
+
+                If oMainWindow IsNot Nothing AndAlso oMainWindow.moCurrentMatter IsNot Nothing Then
+                    RemoveHandler oMainWindow.moCurrentMatter.CurrentMatterChanged, AddressOf Me.CurrentMatterChanged
                 End If
 
                 m_oME = Nothing
