@@ -151,6 +151,7 @@ Public Class UndertakingsPage
             m_oMatterSelector = oMainWindow.ctrTopBar.ctrTopBarClientCase.MatterSelector
             Try
                 If Not m_oMatterSelector Is Nothing Then
+                    RemoveHandler m_oMatterSelector.NewMatterSelected, AddressOf Me.m_oMatterSelector_NewMatterSelected
                     AddHandler m_oMatterSelector.NewMatterSelected, AddressOf Me.m_oMatterSelector_NewMatterSelected
                 End If
             Catch
@@ -547,6 +548,7 @@ Public Class UndertakingsPage
             End If
 
         Catch ex As Exception
+            dxgTaskView.AllowBestFit = False
             Dim oButtonsAsList As New List(Of String)
             oButtonsAsList.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
             Globals.ShowMessage(Window.GetWindow(Me), GetResourceString("FileCannotCreate"), GetResourceString("Undertakings"), MessageDialog.IconType.Exclamation, oButtonsAsList, Nothing, 1)
@@ -886,6 +888,7 @@ Public Class UndertakingsPage
                     If Not m_oMatterSelector Is Nothing Then
                         RemoveHandler m_oMatterSelector.NewMatterSelected, AddressOf Me.m_oMatterSelector_NewMatterSelected
                     End If
+                    RemoveHandler oMainWindow.moCurrentMatter.CurrentMatterChanged, AddressOf CurrentMatterChanged
                 Catch
                 End Try
                 m_oMatterSelector = Nothing
