@@ -361,8 +361,7 @@ Public Class EvlavelControlProfilesDialog
 
             ' This window is passed as the owner of the Windows Forms save dialog.
             If validFiles.ShowDialog(New Win32Wrapper(Window.GetWindow(Me))) = Windows.Forms.DialogResult.OK Then
-                ' Best fit is enabled only for the export. If an export throws, the reset at the
-                ' end is skipped and it stays enabled.
+                ' Best fit is enabled only for the export.
                 _View.AllowBestFit = True
                 Dim sName As String = ""
                 sName = validFiles.FileName
@@ -412,6 +411,7 @@ Public Class EvlavelControlProfilesDialog
 
             validFiles = Nothing
         Catch ex As Exception
+            _View.AllowBestFit = False
             Dim saButtons As New List(Of String)
             saButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
             Globals.ShowMessage(m_oME, ResCode.GetResourceString("FileCannotCreate"), "Reserve Ledger", MessageDialog.IconType.Critical, saButtons, Nothing, MessageDialog.MessageFormButtons.Vert)
