@@ -245,6 +245,7 @@ Public Class EvlavelControlAccessDialog
       End If
       saveDg = Nothing
     Catch ex As Exception
+      Me.gKHControlAccessView.AllowBestFit = False
       Dim btns As New List(Of String)
       btns.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
       Globals.ShowMessage(Me.m_oME, ResCode.GetResourceString("FileCannotCreate"), "Reserve Ledger", MessageDialog.IconType.Critical, btns, Nothing, 1)
