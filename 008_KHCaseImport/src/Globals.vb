@@ -754,6 +754,7 @@ Public Class Globals
         moPopup = oPopup
         ' The popup is opened 100 ms later on the UI thread. If this is called again before the
         ' tick, the latest popup replaces the earlier one.
+        If mdtShowPopup IsNot Nothing Then mdtShowPopup.Dispose()
         mdtShowPopup = New System.Windows.Forms.Timer
         mdtShowPopup.Interval = 100
         mdtShowPopup.Enabled = True
@@ -763,6 +764,7 @@ Public Class Globals
 
     Private Shared Sub mdtShowPopup_Tick(sender As Object, e As EventArgs) Handles mdtShowPopup.Tick
         mdtShowPopup.Enabled = False
+        mdtShowPopup.Dispose()
         mdtShowPopup = Nothing
         Try
             If moPopup IsNot Nothing Then
