@@ -38,7 +38,8 @@ Public Class DocumentAssistView
 
     End Sub
     Private Sub btnCancel_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnCancel.Click
-        DialogResult = True
+        Cancelled = True
+        DialogResult = False
         Me.Close()
     End Sub
     Private Sub LoadGrid()
