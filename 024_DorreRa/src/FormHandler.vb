@@ -523,7 +523,7 @@ Public Class FormHandler
 
                 If mMyWindowState = WindowState.Maximized Then
                     'Unmaximize
-                    m_oME.ResizeMode = ResizeMode.CanResizeWithGrip
+                    m_oME.ResizeMode = moDefaultResizeMode
                     m_oME.WindowStyle = Windows.WindowStyle.None
                     mMyWindowState = WindowState.Normal
                     mbProgrammaticalSizeChange = True
@@ -690,7 +690,7 @@ Public Class FormHandler
 
     Private Sub m_oME_LocationChanged(sender As Object, e As EventArgs) Handles m_oME.LocationChanged
         ' A user move copies the WPF WindowState, which stays Normal because WPF maximizing is not
-        ' used. Dragging a maximized window therefore drops the Maximized mark.
+        ' used; a window that still fills the working area is marked maximized again below.
         If Not mbProgrammaticalSizeChange Then mMyWindowState = m_oME.WindowState
 
         Dim oScreen As Forms.Screen
@@ -698,10 +698,10 @@ Public Class FormHandler
             If (m_oME.Left >= oScreen.WorkingArea.Left - 5) And (m_oME.Left < oScreen.WorkingArea.Left + oScreen.WorkingArea.Width - 5) And (m_oME.Top >= oScreen.WorkingArea.Top - 5) And (m_oME.Top < oScreen.WorkingArea.Top + oScreen.WorkingArea.Height - 5) Then
                 ' The height cap follows whichever screen now holds the window's top-left corner.
                 m_oME.MaxHeight = oScreen.WorkingArea.Bottom - oScreen.WorkingArea.Top
-                ' A window whose bounds equal the working area exactly keeps its current state and
-                ' resize mode.
+                ' A window whose bounds equal the working area exactly stays marked maximized and
+                ' keeps its resize mode.
                 If m_oME.Left = oScreen.WorkingArea.Left And m_oME.Top = oScreen.WorkingArea.Top And m_oME.Height = oScreen.WorkingArea.Height And m_oME.Width = oScreen.WorkingArea.Width Then
-                    'Do Nothing
+                    If Not mbProgrammaticalSizeChange Then mMyWindowState = WindowState.Maximized
                 Else
                     ' Only a user move restores the default resize mode. The maximize image is
                     ' shown only when that mode allows resizing.
