@@ -16,8 +16,9 @@ Public Class FastChecks
         ' Reset before each check, so a True left by an earlier call is not returned.
         mbExists = False
         Dim t As Thread = Nothing
+        Dim bExists As Boolean = False
         Try
-            t = New Thread(Sub() CheckFileFunction(path))
+            t = New Thread(Sub() bExists = CheckFileFunction(path))
         Catch ex As Exception
         End Try
         If t Is Nothing Then
@@ -37,7 +38,7 @@ Public Class FastChecks
         Dim bStarted As Boolean = True
         Try
             ' Join returns False if the check is still running after Timeout. If Join throws,
-            ' bStarted stays True and the current mbExists is returned.
+            ' bStarted stays True and this call's bExists is returned.
             bStarted = t.Join(Timeout)
         Catch ex As Exception
         End Try
@@ -49,25 +50,27 @@ Public Class FastChecks
                 Return False
             End Try
         Else
-            Return mbExists
+            Return bExists
         End If
         Return False
 
     End Function
     Private Shared Function CheckFileFunction(ByVal path As String) As Boolean
-        mbExists = False
+        Dim bResult As Boolean = False
         Try
             ' Any exception from the check counts as the file not existing.
-            mbExists = KHNetworkSecurity.NetworkSecurity.FileExists(path)
+            bResult = KHNetworkSecurity.NetworkSecurity.FileExists(path)
         Catch ex As Exception
         End Try
-        Return mbExists
+        mbExists = bResult
+        Return bResult
     End Function
     Public Shared Function FastDirectoryExists(ByVal path As String) As Boolean
         mbExists = False
         Dim t As Thread = Nothing
+        Dim bExists As Boolean = False
         Try
-            t = New Thread(Sub() CheckDirectoryFunction(path))
+            t = New Thread(Sub() bExists = CheckDirectoryFunction(path))
         Catch ex As Exception
         End Try
         If t Is Nothing Then
@@ -94,18 +97,19 @@ Public Class FastChecks
                 Return False
             End Try
         Else
-            Return mbExists
+            Return bExists
         End If
         Return False
     End Function
     Private Shared Function CheckDirectoryFunction(ByVal path As String) As Boolean
-        mbExists = False
+        Dim bResult As Boolean = False
         Try
             ' Any exception from the check counts as the folder not existing.
-            mbExists = KHNetworkSecurity.NetworkSecurity.DirectoryExists(path)
+            bResult = KHNetworkSecurity.NetworkSecurity.DirectoryExists(path)
         Catch ex As Exception
         End Try
-        Return mbExists
+        mbExists = bResult
+        Return bResult
     End Function
 
 
