@@ -113,7 +113,9 @@ Partial Public Class CaseSummaryPage
             m_oMatterSelector = oMainWindow.ctrTopBar.ctrTopBarClientCase.MatterSelector
             Try
                 If (m_oMatterSelector IsNot Nothing) Then
+                    RemoveHandler m_oMatterSelector.AboutToSelectMatter, AddressOf m_oMatterSelector_AboutToSelectMatter
                     AddHandler m_oMatterSelector.AboutToSelectMatter, AddressOf m_oMatterSelector_AboutToSelectMatter
+                    RemoveHandler m_oMatterSelector.NewMatterSelected, AddressOf m_oMatterSelector_NewMatterSelected
                     AddHandler m_oMatterSelector.NewMatterSelected, AddressOf m_oMatterSelector_NewMatterSelected
 
                 End If
