@@ -490,6 +490,12 @@ Partial Public Class CaseDocumentsPage
             moPreviewDialog = Nothing
         End If
         If VisibilityChangedDescriptor IsNot Nothing Then VisibilityChangedDescriptor.RemoveValueChanged(grdDocuments58TableView, AddressOf moVCPD_ValueChanged)
+        Try
+            If Not Globals.oMainWindow Is Nothing AndAlso Not Globals.oMainWindow.moCurrentMatter Is Nothing Then
+                RemoveHandler Globals.oMainWindow.moCurrentMatter.CurrentMatterChanged, AddressOf CurrentMatterChanged
+            End If
+        Catch
+        End Try
         disposedValue = True
     End Sub
 
