@@ -599,7 +599,7 @@ Partial Public Class MatterDetailsWindow
             btnAddExistingChargeRates.Content = "All Handlers"
             btnAddExistingChargeRates.ToolTip = "Add all existing Handlers"
         Else
-            btnAddExistingChargeRates.Content = "Add all CG Handlers"
+            btnAddExistingChargeRates.Content = String.Format("Add all {0} CG Handlers", lkChargeGroup.EditValue.ToString.Trim)
             btnAddExistingChargeRates.ToolTip = String.Format("Add all {0} charge group handlers", lkChargeGroup.EditValue.ToString.Trim)
         End If
     End Sub
