@@ -30,37 +30,31 @@ Public Class FolderSystemItemModel
             ' An exception while listing, or from a child constructor, ends both loops; this
             ' folder keeps the children collected up to that point.
             For Each f In NetworkSecurity.GetDirectories(folderPath)
-                If (dTimeoutStart <> DateTime.MinValue) Then
-                    If dTimeoutStart <> DateTime.MinValue Then
+                If dTimeoutStart <> DateTime.MinValue Then
 
-                        ' DateDiff by seconds counts whole second boundaries. With a start at
-                        ' 0 s, any check at 20 s or later stops the walk.
-                        If DateDiff(DateInterval.Second, dTimeoutStart, Date.Now) > 19 Then
+                    ' DateDiff by seconds counts whole second boundaries. With a start at
+                    ' 0 s, any check at 20 s or later stops the walk.
+                    If DateDiff(DateInterval.Second, dTimeoutStart, Date.Now) > 19 Then
 
-                            ' Returning here leaves this folder's Items and dates unset.
-                            ' Folders higher up stop at their next check as well, because the
-                            ' elapsed time stays past the limit.
-                            bTimeout = True
-                            n.Clear()
-                            Return
-                        End If
+                        ' Returning here leaves this folder's Items and dates unset.
+                        ' Folders higher up stop at their next check as well, because the
+                        ' elapsed time stays past the limit.
+                        bTimeout = True
+                        n.Clear()
+                        Return
                     End If
-
                 End If
                 n.Add(New FolderSystemItemModel(f))
             Next
             For Each f In NetworkSecurity.GetFiles(folderPath)
-                If (dTimeoutStart <> DateTime.MinValue) Then
-                    If dTimeoutStart <> DateTime.MinValue Then
+                If dTimeoutStart <> DateTime.MinValue Then
 
-                        If DateDiff(DateInterval.Second, dTimeoutStart, Date.Now) > 19 Then
+                    If DateDiff(DateInterval.Second, dTimeoutStart, Date.Now) > 19 Then
 
-                            bTimeout = True
-                            n.Clear()
-                            Return
-                        End If
+                        bTimeout = True
+                        n.Clear()
+                        Return
                     End If
-
                 End If
 
                 n.Add(New FileSystemItemModel(f))
