@@ -27,7 +27,6 @@ Public Class ucSaveDetails
     Public Event NewMatterSelected()
     Private mbNewMatterForDocfolders As Boolean = True
     Private mbPinDocFolders As Boolean = False
-    Private mbSettingsSaved As Boolean = False
 
     Public Property SelectedActionCode As String
     Private dtSelectedFiles As DataTable
@@ -865,10 +864,9 @@ Public Class ucSaveDetails
     ''' <summary>
     ''' Builds &lt;ScanCaptureUserSettings handler="…"&gt; with one &lt;Setting Key="…"
     ''' Value="…"/&gt; per option. The keys must match those read in LoadLastSettings. Any failure
-    ''' is logged, and mbSettingsSaved tells callers whether the settings were stored.
+    ''' is logged, and the result tells callers whether the settings were stored.
     ''' </summary>
-    Private Sub SaveUserSettings()
-        mbSettingsSaved = False
+    Private Function SaveUserSettings() As Boolean
         Try
             Dim objKhData As New KHData
 
@@ -1068,12 +1066,13 @@ Public Class ucSaveDetails
             oDocXMLParam.Value = xDoc.OuterXml
             e(0) = oDocXMLParam
             objKhData.ExecuteNonQuery("ky_NETSPSaveScanCaptureUserSettings", e, True)
-            mbSettingsSaved = True
+            Return True
         Catch ex As Exception
             Dim objErrorLog As New ErrorLog()
             objErrorLog.LogError(ex)
+            Return False
         End Try
-    End Sub
+    End Function
 
     ''' <summary>
     ''' A result of "0" means the action code was not recognised, and the action picker opens
@@ -1098,8 +1097,7 @@ Public Class ucSaveDetails
     End Sub
 
     Private Sub btnSaveSettings_Click(sender As Object, e As RoutedEventArgs) Handles btnSaveSettings.Click
-        SaveUserSettings()
-        If mbSettingsSaved Then
+        If SaveUserSettings() Then
             MessageBox.Show("The settings has been saved.",
                                        "Evlavel - Capture Documents", MessageBoxButton.OK, System.Windows.MessageBoxImage.Information)
         Else
