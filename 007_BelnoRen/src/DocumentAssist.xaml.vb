@@ -293,31 +293,10 @@ Public Class DocumentAssistWindow : Implements IDialog
         End If
     End Sub
 
-    Private Sub chkcommon_Checked(sender As Object, e As RoutedEventArgs) Handles chkcommon.Checked
+    Private Sub chkcommon_CheckedChanged(sender As Object, e As RoutedEventArgs) Handles chkcommon.Checked, chkcommon.Unchecked
         ' The selected row's CID is remembered, falling back to PID when CID is 0, so the same
         ' node can be reselected after the reload. The view state is saved and restored around the
         ' reload so expansion is kept.
-        Dim nActionID As Object = Nothing
-        If Me.DocumentAssistGrid.GetSelectedRowHandles().Length > 0 Then
-            nActionID = Me.DocumentAssistGrid.GetCellValue(Me.DocumentAssistGrid.GetSelectedRowHandles()(0), "CID")
-            If nActionID = 0 Then
-                nActionID = Me.DocumentAssistGrid.GetCellValue(Me.DocumentAssistGrid.GetSelectedRowHandles()(0), "PID")
-            End If
-        End If
-        Dim state As New TreeListViewState(DocumentAssistGridView)
-        state.SaveState()
-        If chkcommon.IsChecked = True Then
-            LoadTree(0)
-        Else
-            LoadTree(1)
-        End If
-        state.LoadState()
-        If nActionID IsNot Nothing Then
-            SelectDocumentAssists1(nActionID.ToString.Trim)
-        End If
-    End Sub
-
-    Private Sub chkcommon_Unchecked(sender As Object, e As RoutedEventArgs) Handles chkcommon.Unchecked
         Dim nActionID As Object = Nothing
         If Me.DocumentAssistGrid.GetSelectedRowHandles().Length > 0 Then
             nActionID = Me.DocumentAssistGrid.GetCellValue(Me.DocumentAssistGrid.GetSelectedRowHandles()(0), "CID")
