@@ -297,13 +297,15 @@ Public Class DocumentAssistWindow
         End If
     End Sub
 
-    Private Sub chkcommon_Checked(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles chkcommon.Checked
-        Dim ID As Object
+    Private Sub chkcommon_CheckedChanged(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles chkcommon.Checked, chkcommon.Unchecked
+        Dim ID As Object = Nothing
         ' Remembers the selected row by CID, falling back to its PID when CID is 0, so the same
-        ' node can be reselected after the reload.
-        ID = DocumentAssistGrid.GetCellValue(DocumentAssistGrid.GetSelectedRowHandles()(0), "CID")
-        If ID = 0 Then
-            ID = DocumentAssistGrid.GetCellValue(DocumentAssistGrid.GetSelectedRowHandles()(0), "PID")
+        ' node can be reselected after the reload. With no row selected nothing is reselected.
+        If DocumentAssistGrid.GetSelectedRowHandles().Length > 0 Then
+            ID = DocumentAssistGrid.GetCellValue(DocumentAssistGrid.GetSelectedRowHandles()(0), "CID")
+            If ID = 0 Then
+                ID = DocumentAssistGrid.GetCellValue(DocumentAssistGrid.GetSelectedRowHandles()(0), "PID")
+            End If
         End If
         ' The view state must be saved before LoadTree replaces the data and loaded after it, so
         ' the tree's layout survives switching Common.
@@ -315,26 +317,9 @@ Public Class DocumentAssistWindow
             LoadTree(1)
         End If
         state.LoadState()
-        SelectDocumentAssists1(ID.ToString().Trim())
-    End Sub
-
-    Private Sub chkcommon_Unchecked(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles chkcommon.Unchecked
-        Dim ID As Object
-        ' Same steps as the Checked handler. LoadTree reads IsChecked again, so both handlers
-        ' reload with the new setting.
-        ID = DocumentAssistGrid.GetCellValue(DocumentAssistGrid.GetSelectedRowHandles()(0), "CID")
-        If ID = 0 Then
-            ID = DocumentAssistGrid.GetCellValue(DocumentAssistGrid.GetSelectedRowHandles()(0), "PID")
+        If ID IsNot Nothing Then
+            SelectDocumentAssists1(ID.ToString().Trim())
         End If
-        Dim state As TreeListViewState = New TreeListViewState(DocumentAssistGridView)
-        state.SaveState()
-        If chkcommon.IsChecked = True Then
-            LoadTree(0)
-        Else
-            LoadTree(1)
-        End If
-        state.LoadState()
-        SelectDocumentAssists1(ID.ToString().Trim())
     End Sub
 
     Private Sub DocumentAssistGrid_FilterChanged(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles DocumentAssistGrid.FilterChanged
@@ -425,6 +410,10 @@ Public Class DocumentAssistWindow
                 End If
             End If
         Catch ex As Exception
+            DorreRa.Application.LogHandledError(ex)
+            Dim sButtons As New List(Of String)
+            sButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+            DorreRa.Globals.ShowMessage(Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("DocumentAssists"), MessageDialog.IconType.Exclamation, sButtons, Nothing, 1)
         End Try
     End Sub
 
@@ -487,6 +476,8 @@ Public Class DocumentAssistWindow
             LoadTree(1)
         End If
         StImport.Visibility = Windows.Visibility.Collapsed
+        barDelete.IsEnabled = True
+        barPrint.IsEnabled = True
         btnAdd.IsEnabled = True
         barModify.IsEnabled = True
         barExport.IsEnabled = True
@@ -570,6 +561,8 @@ Public Class DocumentAssistWindow
             LoadTree(1)
         End If
         StImport.Visibility = Windows.Visibility.Collapsed
+        barDelete.IsEnabled = True
+        barPrint.IsEnabled = True
         btnAdd.IsEnabled = True
         barModify.IsEnabled = True
         barExport.IsEnabled = True
@@ -624,6 +617,7 @@ Public Class DocumentAssistWindow
             End If
             dtIEDocument = dtDocument.Clone
         Catch ex As Exception
+            dtIEDocument = New DataTable
             DorreRa.Application.LogHandledError(ex)
         End Try
     End Sub
