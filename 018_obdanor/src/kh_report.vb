@@ -42,9 +42,7 @@ Public Class kh_report
                     ' A Nothing stack trace throws here, and the catch below swallows it.
                     errwrite1.WriteLine(ex.StackTrace.ToString())
                     errwrite1.WriteLine(Environment.NewLine)
-                    errwrite1.Close()
                 End Using
-                errfile1.Close()
             End Using
         Catch exx As Exception
 
