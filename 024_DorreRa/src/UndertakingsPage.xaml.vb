@@ -102,8 +102,11 @@ Public Class UndertakingsPage
         oKey = GetAppRegistryKey()
         Try
             ' A missing value defaults to fit-to-width. A stored value that cannot be parsed
-            ' leaves fit-to-width True and skips the zoom factor below.
+            ' also keeps fit-to-width and skips the zoom factor below.
             If Boolean.TryParse(oKey.GetValue("UndertakingsPageZoomFit", "True"), bPDFFitToWidth) Then
+                pvPreview.PDFFitToWidth = bPDFFitToWidth
+            Else
+                bPDFFitToWidth = True
                 pvPreview.PDFFitToWidth = bPDFFitToWidth
             End If
         Catch
