@@ -64,9 +64,11 @@ Public Class MainWindow
         Dim regKey As Microsoft.Win32.RegistryKey = Globals.GetFrameworkRegistryKey()
         Dim bFitToWidth As Boolean = True
         Try
-            ' When TryParse fails it sets bFitToWidth to False, so an unreadable flag falls
-            ' through to the zoom-factor branch below rather than keeping the default.
+            ' An unreadable flag keeps the fit-to-width default.
             If Boolean.TryParse(regKey.GetValue("ScanCaptureZoomFit", "True"), bFitToWidth) Then
+                ucPreviewControl.PDFFitToWidth = bFitToWidth
+            Else
+                bFitToWidth = True
                 ucPreviewControl.PDFFitToWidth = bFitToWidth
             End If
         Catch ex As Exception
