@@ -359,7 +359,7 @@ Partial Public Class CaseDocumentsBriefPage
 
         If mbPreviewHidden = False Then
             ' The stored width falls back to 400. CInt throws if the stored value is not numeric.
-            nWidth = CInt(Double.Parse(CStr(oWidthKey.GetValue("CaseDocumentsBriefPagePreviewWidth", "400")), Globalization.CultureInfo.InvariantCulture))
+            nWidth = RegCode.GetPreviewWidth(oWidthKey, "CaseDocumentsBriefPagePreviewWidth")
             ShowPreviewColumn(nWidth)
         Else
             HidePreviewColumn()
@@ -458,7 +458,7 @@ Partial Public Class CaseDocumentsBriefPage
         If oWidthKey.GetValue("CaseDocumentsBriefPagePreviewDocked", "True") = "False" Then
             DockToggle()
         Else
-            nWidth = CInt(Double.Parse(CStr(oWidthKey.GetValue("CaseDocumentsBriefPagePreviewWidth", "400")), Globalization.CultureInfo.InvariantCulture))
+            nWidth = RegCode.GetPreviewWidth(oWidthKey, "CaseDocumentsBriefPagePreviewWidth")
             ShowPreviewColumn(nWidth)
             DoPreview()
         End If

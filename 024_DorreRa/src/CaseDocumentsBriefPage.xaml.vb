@@ -184,7 +184,7 @@ Partial Public Class CaseDocumentsBriefPage
                 If oSettingsKey.GetValue("CaseDocumentsBriefPagePreviewDocked", "True") = "False" Then
                     DockToggle()
                 Else
-                    ShowPreviewColumn(CInt(Double.Parse(CStr(oSettingsKey.GetValue("CaseDocumentsBriefPagePreviewWidth", "400")), Globalization.CultureInfo.InvariantCulture)))
+                    ShowPreviewColumn(RegCode.GetPreviewWidth(oSettingsKey, "CaseDocumentsBriefPagePreviewWidth"))
                 End If
             End If
 

@@ -171,7 +171,7 @@ Partial Public Class CaseDocumentsPage
             gPageColumnPreview.MinWidth = 200
             ' The width comes from the registry, defaulting to 400; CInt throws if the stored
             ' value is not numeric.
-            gPageColumnPreview.Width = New GridLength(CInt(Double.Parse(CStr(oReg.GetValue("CaseDocumentsPagePreviewWidth", "400")), Globalization.CultureInfo.InvariantCulture)))
+            gPageColumnPreview.Width = New GridLength(RegCode.GetPreviewWidth(oReg, "CaseDocumentsPagePreviewWidth"))
             gSplitterPreview.Visibility = Windows.Visibility.Visible
         Else
             gPageColumnPreview.MinWidth = 0
@@ -269,7 +269,7 @@ Partial Public Class CaseDocumentsPage
         End If
 
         gPageColumnPreview.MinWidth = 200
-        gPageColumnPreview.Width = New GridLength(CInt(Double.Parse(CStr(oReg.GetValue("CaseDocumentsPagePreviewWidth", "400")), Globalization.CultureInfo.InvariantCulture)))
+        gPageColumnPreview.Width = New GridLength(RegCode.GetPreviewWidth(oReg, "CaseDocumentsPagePreviewWidth"))
         gSplitterPreview.Visibility = Windows.Visibility.Visible
         DoPreview()
     End Sub
@@ -286,7 +286,7 @@ Partial Public Class CaseDocumentsPage
         ' the next mouse leave collapses it again; the dock icon stays hidden.
         gPreviewToggle.Visibility = Windows.Visibility.Collapsed
         gPageColumnPreview.MinWidth = 200
-        gPageColumnPreview.Width = New GridLength(CInt(Double.Parse(CStr(oReg.GetValue("CaseDocumentsPagePreviewWidth", "400")), Globalization.CultureInfo.InvariantCulture)))
+        gPageColumnPreview.Width = New GridLength(RegCode.GetPreviewWidth(oReg, "CaseDocumentsPagePreviewWidth"))
         gSplitterPreview.Visibility = Windows.Visibility.Visible
         pvPreview.ShowDockIcon = False
         DoPreview()

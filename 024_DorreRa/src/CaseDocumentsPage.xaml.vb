@@ -431,7 +431,7 @@ Partial Public Class CaseDocumentsPage
 					' 1200-wide window with a saved width of 600 gives 1200 - 600 = 600, which is
 					' under 725, so the width becomes 475. Before layout, HostWindow.ActualWidth
 					' is 0, so the main window's width is used instead.
-					Dim iPreviewWidth As Integer = CInt(Double.Parse(CStr(oVersionKey.GetValue("CaseDocumentsPagePreviewWidth", "400")), Globalization.CultureInfo.InvariantCulture))
+					Dim iPreviewWidth As Integer = RegCode.GetPreviewWidth(oVersionKey, "CaseDocumentsPagePreviewWidth")
 					CheckDocumentProcessor()
 					If Not HostWindow Is Nothing AndAlso Not Globals.oMainWindow Is Nothing Then
 						If HostWindow.ActualWidth = 0 Then
