@@ -436,8 +436,8 @@ Partial Public NotInheritable Class ThisAddIn
             ' folder. The trailing ";" also lets the check below match the last entry.
             sEnvPaths = sEnvPaths & ";"
             ' Each call starts from the current process PATH, so folders added by earlier calls
-            ' are kept. Only this process sees the
-            ' change. For example, process PATH "C:\A;C:\B" and folder "D:\X" give
+            ' are kept. Only this process sees the change. For example, process PATH "C:\A;C:\B"
+            ' and folder "D:\X" give
             ' "C:\A;C:\B;D:\X".
             If sEnvPaths.ToLower.IndexOf((sPath + ";").ToLower) >= 0 Then Exit Sub
             sEnvPaths = sEnvPaths & sPath

@@ -656,8 +656,8 @@ Partial Public NotInheritable Class ThisAddIn
         AddPathToEnvPath(sVer)
     End Sub
     ''' <summary>
-    ''' Builds the new value from the current process PATH, and writes
-    ''' it to the process only. Each call therefore appends this one folder to the process PATH
+    ''' Builds the new value from the current process PATH, and writes it to the process only.
+    ''' Each call therefore appends this one folder to the process PATH
     ''' when it is not already listed. An empty folder is ignored, and any exception is swallowed.
     ''' </summary>
     Private Sub AddPathToEnvPath(ByVal sPath As String)
