@@ -261,8 +261,8 @@ Partial Public Class DiaryActionWindow
             ' Each generated file keeps its base name and gets an .xml extension. For example, a
             ' temp file "abc123.tmp" is copied as "abc123.xml" into the chosen folder.
             For Each DocItem In DocumentListToGenerate
-                ' A failed copy is swallowed so the remaining files are still exported. No success
-                ' message is shown for that file.
+                ' A failed copy is logged and reported, and the remaining files are still exported.
+                ' No success message is shown for that file.
                 Try
                     NetworkSecurity.FileCopy(DocItem.TempGenFile, Path.Combine(GetPath, Path.GetFileNameWithoutExtension(DocItem.TempGenFile) & ".xml"))
                     Dim MessageText As List(Of String) = New List(Of String)
@@ -270,7 +270,11 @@ Partial Public Class DiaryActionWindow
                     ShowMessage(Window.GetWindow(Me), "Exported Successfully to the following path: " & Path.Combine(GetPath, Path.GetFileNameWithoutExtension(DocItem.TempGenFile) &
                                                                                                                    ".xml"), "SDLT form", MessageDialog.IconType.Information, MessageText, Nothing, 1)
                 Catch ex As Exception
-
+                    Application.LogHandledError(ex)
+                    Dim ErrorText As List(Of String) = New List(Of String)
+                    ErrorText.Add(KHSkin.GetResourceString("OkButton"))
+                    ShowMessage(Window.GetWindow(Me), "Could not export to the following path: " & Path.Combine(GetPath, Path.GetFileNameWithoutExtension(DocItem.TempGenFile) &
+                                                                                                                   ".xml"), "SDLT form", MessageDialog.IconType.Warning, ErrorText, Nothing, 1)
                 End Try
             Next
             ' The popup closes only after every file has been tried. An exception before this
