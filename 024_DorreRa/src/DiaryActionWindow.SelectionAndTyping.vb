@@ -202,8 +202,8 @@ Partial Public Class DiaryActionWindow
     End Sub
 
     ''' <summary>
-    ''' The bar check items and the radio buttons are kept in step. The priority icon changes only
-    ''' in these bar handlers, and Normal clears it.
+    ''' The bar check items and the radio buttons are kept in step. The priority icon changes in
+    ''' these bar handlers and in the radio handlers, and Normal clears it.
     ''' </summary>
     Private Sub bHigh_ItemClick(ByVal sender As Object, ByVal e As DevExpress.Xpf.Bars.ItemClickEventArgs) Handles bHigh.ItemClick
         If bHigh.IsChecked = True Then
@@ -228,22 +228,25 @@ Partial Public Class DiaryActionWindow
         End If
     End Sub
     ''' <summary>
-    ''' This mirrors only a checked radio into the bar item; the bar item's handler then mirrors
-    ''' back.
+    ''' This mirrors only a checked radio into the bar item and sets the priority icon, since
+    ''' setting the bar item's checked state in code does not raise its click handler.
     ''' </summary>
     Private Sub PHigh_Click(sender As Object, e As RoutedEventArgs) Handles PHigh.Click
         If PHigh.IsChecked = True Then
             bHigh.IsChecked = True
+            imgPriority.Source = Me.Getimage("HighPriority128.png")
         End If
     End Sub
     Private Sub PNormal_Click(sender As Object, e As RoutedEventArgs) Handles PNormal.Click
         If PNormal.IsChecked = True Then
             bNormal.IsChecked = True
+            imgPriority.Source = Nothing
         End If
     End Sub
     Private Sub PLow_Click(sender As Object, e As RoutedEventArgs) Handles PLow.Click
         If PLow.IsChecked = True Then
             bLow.IsChecked = True
+            imgPriority.Source = Me.Getimage("Priority_Low128.png")
         End If
     End Sub
 
