@@ -82,10 +82,14 @@ Partial Public Class DiaryActionWindow
                 If Not String.IsNullOrEmpty(_documentName) AndAlso msDocumentNamingMethod <> "T" AndAlso _documentName.LastIndexOf("_") > -1 Then
                     _doc.DocumentName = _documentName.Substring(0, _documentName.LastIndexOf("_"))
                 End If
-                ' Errors while saving are swallowed, so the grid is still refreshed and the file
-                ' still opened.
+                ' Errors while saving are logged and reported, and the file is then not opened.
                 _doc.SaveAsEvlavelDocument(txtCase.Text, MakeFileReadonlyWhenComplete)
             Catch ex As Exception
+                Application.LogHandledError(ex)
+                Dim lstButtons3 As New List(Of String)
+                lstButtons3.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+                ShowMessage(Window.GetWindow(Me), GetResourceString("ErrorCaptureDocument"), GetResourceString("ErrorHeader"), IconType.Critical, lstButtons3, Nothing, 1)
+                Return
             End Try
 
         Else
