@@ -66,7 +66,7 @@ Partial Public Class DiaryActionWindow
                 ' If more than one row has OWNER = "Y", the last one read becomes the taking
                 ' handler.
                 For Each oDR As DataRow In dtDiaryDelegations.Rows
-                    If Not String.IsNullOrEmpty(CStr(oDR("OWNER"))) AndAlso oDR("OWNER") = "Y" Then
+                    If Not String.IsNullOrEmpty(oDR("OWNER").ToString()) AndAlso oDR("OWNER") = "Y" Then
                         sTakeHandler = oDR("HANDLER").ToString().Trim()
                     End If
                 Next
