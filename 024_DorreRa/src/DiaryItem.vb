@@ -110,10 +110,11 @@ Public Class DiaryItem
                         Next
                     End If
                 End If
+                ' This is set only on the first eligible action, so it holds the first one moved.
+                If bAtLeastOneMoved = False Then
+                    nFirstActionID = oItem.ActionID
+                End If
                 bAtLeastOneMoved = True
-                ' This is overwritten on each pass, so it ends up holding the last eligible action
-                ' rather than the first.
-                nFirstActionID = oItem.ActionID
                 Dim oParams2(2) As OleDb.OleDbParameter
                 oParams2(0) = New OleDb.OleDbParameter("@ACTIONID", oItem.ActionID)
                 oParams2(1) = New OleDb.OleDbParameter("@CASECODE", sMatterCaseCode)
