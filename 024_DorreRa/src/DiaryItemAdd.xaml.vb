@@ -138,12 +138,12 @@ Partial Public Class DiaryAttachmentWindow
 
     Private Sub gvDiaryAttachment_MouseDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles gvDiaryAttachment.MouseDown
 
-        ' Every attachment command, including paste, is enabled only while a row is selected when
-        ' the mouse is pressed on the grid.
+        ' Every attachment command except paste is enabled only while a row is selected when
+        ' the mouse is pressed on the grid. Paste stays enabled so an empty list can receive items.
         If gvDiaryAttachment.SelectedItems.Count = 0 Then
             bcopy.IsEnabled = False
             bCut.IsEnabled = False
-            bpaste.IsEnabled = False
+            bpaste.IsEnabled = True
 
             bHistory.IsEnabled = False
             bModifyDocument.IsEnabled = False
