@@ -10,7 +10,7 @@ Imports TelleVia
 Public Class DocGenProgressControl
     ''' <summary>
     ''' Handlers are attached to events reached through the KHNetDocumentGenerator and Globals types
-    ''' rather than an instance, so every constructed panel responds to every stage.
+    ''' rather than an instance, so every loaded panel responds to every stage.
     ''' </summary>
     Public Sub New()
 
@@ -18,6 +18,12 @@ Public Class DocGenProgressControl
         InitializeComponent()
 
         ' Add any initialization after the InitializeComponent() call.
+        AddHandler Me.Loaded, AddressOf Me.AttachProgressHandlers
+        AddHandler Me.Unloaded, AddressOf Me.DetachProgressHandlers
+    End Sub
+
+    Private Sub AttachProgressHandlers(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
+        DetachProgressHandlers(sender, e)
         AddHandler KHNetDocumentGenerator.ShowPrepareProgress, AddressOf Me.ShowPrepareProgress
         AddHandler KHNetDocumentGenerator.ClosePrepareProgress, AddressOf Me.ClosePrepareProgress
         AddHandler KHNetDocumentGenerator.ChangePrepareProgress, AddressOf Me.ChangePrepareProgress
@@ -30,6 +36,21 @@ Public Class DocGenProgressControl
         AddHandler Globals.ShowCopyProgress, AddressOf Me.ShowCopyProgress
         AddHandler Globals.CloseCopyProgress, AddressOf Me.CloseCopyProgress
         AddHandler Globals.ChangeCopyProgress, AddressOf Me.ChangeCopyProgress
+    End Sub
+
+    Private Sub DetachProgressHandlers(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
+        RemoveHandler KHNetDocumentGenerator.ShowPrepareProgress, AddressOf Me.ShowPrepareProgress
+        RemoveHandler KHNetDocumentGenerator.ClosePrepareProgress, AddressOf Me.ClosePrepareProgress
+        RemoveHandler KHNetDocumentGenerator.ChangePrepareProgress, AddressOf Me.ChangePrepareProgress
+        RemoveHandler KHNetDocumentGenerator.ShowParseProgress, AddressOf Me.ShowParseProgress
+        RemoveHandler KHNetDocumentGenerator.CloseParseProgress, AddressOf Me.CloseParseProgress
+        RemoveHandler KHNetDocumentGenerator.ChangeParseProgress, AddressOf Me.ChangeParseProgress
+        RemoveHandler KHNetDocumentGenerator.ShowGenProgress, AddressOf Me.ShowGenProgress
+        RemoveHandler KHNetDocumentGenerator.CloseGenProgress, AddressOf Me.CloseGenProgress
+        RemoveHandler KHNetDocumentGenerator.ChangeGenProgress, AddressOf Me.ChangeGenProgress
+        RemoveHandler Globals.ShowCopyProgress, AddressOf Me.ShowCopyProgress
+        RemoveHandler Globals.CloseCopyProgress, AddressOf Me.CloseCopyProgress
+        RemoveHandler Globals.ChangeCopyProgress, AddressOf Me.ChangeCopyProgress
     End Sub
 
     Private Sub ShowPrepareProgress()
