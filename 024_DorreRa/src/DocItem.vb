@@ -114,6 +114,7 @@ Public Class DocItem
 
         ' Get evlavel destination path
         sEvlavelFilePath = DocItem.GetEvlavelLocation(sMatter, DocumentName, TrackReference)
+        If String.IsNullOrEmpty(sEvlavelFilePath) Then Return 0
 
         ' Add the file extension
         If Not String.IsNullOrEmpty(sType) Then
@@ -289,12 +290,12 @@ Public Class DocItem
                 If DBCode.ExecuteNonQueryStayConnected("CopyDiaryAttachment", {TrackReference.ToString, nActionID.ToString, nTrack.ToString, sUNC, CurrentUser.msCurrentHandler, _status}) <= 0 Then
                     Try
                         NetworkSecurity.DeleteFileHard(sUNC)
-                        Threading.Thread.Sleep(250)
-                        nTries -= 1
-                        nTrack = 0
-                        Continue While
                     Catch
                     End Try
+                    Threading.Thread.Sleep(250)
+                    nTries -= 1
+                    nTrack = 0
+                    Continue While
                 End If
                 Try
                     If IManageHandler.bImanageActive Then
@@ -411,6 +412,8 @@ Public Class DocItem
 
                     sActivity = "marshal release doc"
                     Marshal.ReleaseComObject(oDoc)
+                    Marshal.ReleaseComObject(objDocs)
+                    objDocs = Nothing
 
                     sActivity = "quit application"
                     Word.Quit(SaveChanges:=False)
