@@ -23,6 +23,9 @@ Public Class BriefPropertiesDialog
         ' nothing on oBrf is changed.
         If DBCode.ExecuteNonQueryStayConnected("UpdateBriefSettings", oBrf.ID.ToString, txtBABriefName.Text, _
                                                 txtBABriefDescription.Text, txtBABriefAuthor.Text) >= 1 Then
+            oBrf.TITLE = txtBABriefName.Text
+            oBrf.DESCRIPTION = txtBABriefDescription.Text
+            oBrf.Author = txtBABriefAuthor.Text
             Me.Cancelled = False
             Me.Close()
         End If
