@@ -361,9 +361,9 @@ Public Class DocManagerBriefTocDialog
         If oBDI Is Nothing Then Return False
 
         If DBCode.ExecuteNonQueryStayConnected("MoveBriefDocumentWithinSection", {oBDI.recordid.ToString, CInt(dmdDirection).ToString, CInt(dmdMagnitude).ToString}) > 0 Then
-            Return False
-        Else
             Return True
+        Else
+            Return False
         End If
     End Function
 
