@@ -15,10 +15,13 @@ Partial Public Class CategoriseDialog
     Friend Sub AfterLoad() Implements IDialog.AfterLoad
         Dim dsStateList As DataSet = Nothing
 
-        ' A failed query leaves the grid empty and the dialog open.
+        ' A failed query is reported, and leaves the grid empty and the dialog open.
         Try
             dsStateList = DBCode.FillDataSetWithoutTransactionStayConnected("ListDocumentClasses")
-        Catch
+        Catch ex As Exception
+            Dim buttons As New List(Of String)
+            buttons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+            ShowMessage(GetWindow(Me), ex.Message, String.Empty, MessageDialog.IconType.Exclamation, buttons, Nothing, 1)
             Return
         End Try
 
