@@ -315,7 +315,7 @@ Public Class DocumentHistoryWindow
                 cmRevert.Visibility = Visibility.Visible
             End If
         End If
-        If moDLI.DocumentType = "Document" AndAlso gHistory.SelectedItems IsNot Nothing AndAlso gHistory.SelectedItems.Count = 2 Then
+        If moDLI IsNot Nothing AndAlso moDLI.DocumentType = "Document" AndAlso gHistory.SelectedItems IsNot Nothing AndAlso gHistory.SelectedItems.Count = 2 Then
             cmCompareWithWord.Visibility = Visibility.Visible
             ' Workshare is offered only when an executable path is configured, and Litera only
             ' when HasLitera is set.
@@ -374,8 +374,8 @@ Public Class DocumentHistoryWindow
                             End If
                         Catch
                         End Try
-                        ' A selected version whose path has no extension reverts nothing.
-                        If sExtension1 <> "" Then
+                        ' A selected version or current document whose path has no extension reverts nothing.
+                        If sExtension1 <> "" AndAlso sExtension2 <> "" Then
 
                             ' This is the backup path for the current file. For example,
                             ' "C:\Docs\Lease.docx" with mnCurrentVersion 5 and sExtension2 "docx"
@@ -400,7 +400,10 @@ Public Class DocumentHistoryWindow
                                 Try
                                     sFilePathOld = DocumentProcessor.SharedGetDocument(oDocument, False, Globals.EvlavelTempFolderPath, sTempFilePath)
                                 Catch
+                                    Exit Sub
                                 End Try
+                                ' A failed download returns an empty path.
+                                If String.IsNullOrEmpty(sFilePathOld) Then Exit Sub
 
                                 ' The same path is passed as both source and target. The comment
                                 ' reads, for example, "Reverted to Version 3 by Name(ID)".
@@ -453,10 +456,15 @@ Public Class DocumentHistoryWindow
                                     End Try
                                     'if there is no file at the destination copyfile will assume its a new file and not create a new version copy
                                     NetworkSecurity.FileCopy(oDocumentVersioningItem.FilePath, nDestinationTR, 0, lError, oError)
+                                    ' lError receives FileCopy's result, True when the copy worked.
+                                    If Not lError Then
+                                        Exit Sub
+                                    End If
                                 Catch
+                                    Exit Sub
                                 End Try
-                                ' This runs even when the copy block above threw, because that
-                                ' block swallows its errors.
+                                ' This runs only when the copy block above completed without
+                                ' error.
                                 DBCode.ExecuteNonQueryStayConnected("RevertDocVersion", New String() {moDLI.TrackReference.ToString, CurrentUser.msCurrentHandler, oDocumentVersioningItem.Version.ToString})
                             End If
                             ' The grid is rebound to whatever DocumentVersions returns after being
