@@ -16,7 +16,7 @@ Partial Public Class BriefSectionNameDialog
         End Set
     End Property
 
-    Private _Cancelled As Boolean
+    Private _Cancelled As Boolean = True
     Public Property Cancelled As Boolean Implements IDialog.Cancelled
         Get
             Return _Cancelled
