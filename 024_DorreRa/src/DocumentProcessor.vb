@@ -310,7 +310,7 @@ Public Class DocumentProcessor
 
         sAllPaths = "" ' Reset the string sent to the function
 
-        Dim dictDocumentName As Dictionary(Of String, DocDuplicator) = New Dictionary(Of String, DocDuplicator)
+        Dim dictDocumentName As Dictionary(Of String, DocDuplicator) = New Dictionary(Of String, DocDuplicator)(StringComparer.OrdinalIgnoreCase)
 
         Me.KillMyTimers(True)
 
@@ -485,12 +485,13 @@ Public Class DocumentProcessor
                         Dim nLastIndex As Integer = -1
                         Try
                             ' The "_" suffix is dropped only when everything after the last
-                            ' underscore converts to an Integer equal to TrackReference. Text that
-                            ' does not convert leaves -1, and the name is kept whole.
-                            nLastIndex = CType(sFullDocName.Substring(sFullDocName.LastIndexOf("_") + 1), Integer)
+                            ' underscore, extension excluded, converts to an Integer equal to
+                            ' TrackReference. Text that does not convert leaves -1, and the name is kept whole.
+                            nLastIndex = CType(Path.GetFileNameWithoutExtension(sFullDocName).Substring(Path.GetFileNameWithoutExtension(sFullDocName).LastIndexOf("_") + 1), Integer)
                         Catch
                         End Try
                         If nLastIndex = oDoc.TrackReference Then
+                            sFullDocName = Path.GetFileNameWithoutExtension(sFullDocName)
                             sFullDocName = sFullDocName.Substring(0, sFullDocName.LastIndexOf("_"))
 
                             If sFileExtension <> "" Then
@@ -533,10 +534,10 @@ Public Class DocumentProcessor
             End If
 
             If bHasWordDocument = True Then
-                ' This loads the stored user preference. For the three PDF email verbs, the dialog
-                ' answer below replaces bIncludeTrackChanges.
+                ' This loads the stored user preference. When prompting is on, for the three PDF
+                ' email verbs, the dialog answer below replaces bIncludeTrackChanges.
                 PDFMustIncludeTrackChanges(bIncludeTrackChanges, bPrompt)
-                Select Case sVerb
+                Select Case If(bPrompt, sVerb, String.Empty)
                     Case "EmailPDF", "EmailBoth", "EmailEncryptedPDF"
                         Dim oOptions As List(Of String)
                         Dim bRemember As Boolean = False
@@ -633,8 +634,7 @@ Public Class DocumentProcessor
                     Else
                         ' Filename not found so add to the dictionary.
                         Dim oDD As New DocDuplicator
-                        ' The key is the raw DocumentName, compared case-sensitively by the
-                        ' default comparer.
+                        ' The key is the raw DocumentName, compared without regard to case.
                         dictDocumentName.Add(oDoc.DocumentName, oDD)
                         sFullDocName = Globals.MakeFilePathEvenSafer(oDoc.DocumentName)
                     End If
@@ -648,10 +648,11 @@ Public Class DocumentProcessor
                     If sFullDocName.LastIndexOf("_") <> -1 Then
                         Dim nLastIndex As Integer = -1
                         Try
-                            nLastIndex = CType(sFullDocName.Substring(sFullDocName.LastIndexOf("_") + 1), Integer)
+                            nLastIndex = CType(Path.GetFileNameWithoutExtension(sFullDocName).Substring(Path.GetFileNameWithoutExtension(sFullDocName).LastIndexOf("_") + 1), Integer)
                         Catch
                         End Try
                         If nLastIndex = oDoc.TrackReference Then
+                            sFullDocName = Path.GetFileNameWithoutExtension(sFullDocName)
                             sFullDocName = sFullDocName.Substring(0, sFullDocName.LastIndexOf("_"))
 
                             ' Need to check if the filename is in the dictionary.
@@ -735,7 +736,12 @@ Public Class DocumentProcessor
                                 Try
                                     LanneVan.Pose.SetPDFPassword(sPath, sPDFPassword)
                                 Catch ex As Exception
-
+                                    Application.LogHandledError(ex)
+                                    Dim oPWL As List(Of String) = New List(Of String)
+                                    oPWL.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+                                    Globals.ShowMessage(OwnerWindow, "The system was unable to apply the password to the PDF.", "Cannot Email Encrypted PDF", MessageDialog.IconType.Exclamation, oPWL, Nothing, 1)
+                                    sAllPaths = ""
+                                    Return False
                                 End Try
                             End If
                         Catch ex As Exception
@@ -1025,6 +1031,7 @@ Public Class DocumentProcessor
                                 .StartInfo.UseShellExecute = True
                                 .StartInfo.Verb = "open"
                                 .Start()
+                                .Dispose()
                             End With
 
                         Catch ex As Exception
@@ -1055,9 +1062,11 @@ Public Class DocumentProcessor
                         oPDFPW.Owner = CType(Globals.oMainWindow, Window)
                     End If
                     oPDFPW.ShowDialog()
-                    ' Cancelling the dialog leaves the password empty.
+                    ' Cancelling the dialog ends the run without emailing.
                     If oPDFPW.Cancelled = False Then
                         msPDFPassword = oPDFPW.Password
+                    Else
+                        Exit Sub
                     End If
                 Catch ex As Exception
                 End Try
@@ -2151,7 +2160,7 @@ Public Class DocumentProcessor
         Dim sNewDocNamePath As String = sDocNamePath2
         ' The name is fixed per second document, so a new compare replaces the previous result
         ' after the delete below.
-        Dim sDocNamePathResult As String = sTempFolder & "\" & oDoc2.DocumentName & "_Compare.DOC"
+        Dim sDocNamePathResult As String = sTempFolder & "\" & Globals.MakeFilePathEvenSafer(oDoc2.DocumentName) & "_Compare.DOC"
         Try
             If NetworkSecurity.FileExists(sDocNamePathResult) = True Then
                 NetworkSecurity.DeleteFileHard(sDocNamePathResult)
@@ -2321,7 +2330,7 @@ Public Class DocumentProcessor
         Dim sNewDocNamePath As String = sDocNamePath2
         Dim sDocNamePathResult As String
 
-        sDocNamePathResult = sTempFolder & "\" & oDoc2.DocumentName & "_Compare.RTF"
+        sDocNamePathResult = sTempFolder & "\" & Globals.MakeFilePathEvenSafer(oDoc2.DocumentName) & "_Compare.RTF"
         Try
             If NetworkSecurity.FileExists(sDocNamePathResult) = True Then
                 NetworkSecurity.DeleteFileHard(sDocNamePathResult)
@@ -2528,7 +2537,7 @@ Public Class DocumentProcessor
             oD2 = Nothing
 
             'need to resave as word document to ensure that compare can then be retrieved via exchange again for 'compare documents...'
-            Dim sDocNamePathResult As String = sTempFolder & "\" & oDoc2.DocumentName & "_Compare.DOC"
+            Dim sDocNamePathResult As String = sTempFolder & "\" & Globals.MakeFilePathEvenSafer(oDoc2.DocumentName) & "_Compare.DOC"
             ' Once the sources are closed, the comparison is the active document. It is saved
             ' under the result name and then closed without further changes.
             CType(aw.ActiveDocument, Microsoft.Office.Interop.Word._Document).SaveAs(sDocNamePathResult, SaveFormsData:=False)
@@ -2585,7 +2594,7 @@ Public Class DocumentProcessor
             oD2 = Nothing
 
             'need to resave as word document to ensure that compare can then be retrieved via exchange again for 'compare documents...'
-            Dim sDocNamePathResult As String = sTempFolder & "\" & oDoc2.DocumentName & "_Compare.DOC"
+            Dim sDocNamePathResult As String = sTempFolder & "\" & Globals.MakeFilePathEvenSafer(oDoc2.DocumentName) & "_Compare.DOC"
             CType(aw.ActiveDocument, Microsoft.Office.Interop.Word._Document).SaveAs(sDocNamePathResult, SaveFormsData:=False)
             CType(aw.ActiveDocument, Microsoft.Office.Interop.Word._Document).Close(False)
 
