@@ -116,12 +116,12 @@ Public Class DocumentSync
                 Dim lstButtons As New List(Of String)()
                 lstButtons.Add(KHSkin.GetResourceString("YesButton"))
                 lstButtons.Add(KHSkin.GetResourceString("NoButton"))
-                ' Any result other than 1 or 2 leaves DocumentSyncValue as it was. The field is
-                ' Shared, so that value can come from an earlier dialog.
+                ' Any result other than 1 is taken as No, so a value left by an earlier dialog
+                ' is never reused.
                 Select Case ShowMessage(m_oME, ResCode.GetResourceString("DocumentSyncMsg", sNotSameVersionDoc, sNotSameVersionHandlerName), ResCode.GetResourceString("DocumentSync"), MessageDialog.IconType.Information, lstButtons, Nothing, MessageDialog.DefaultKey.First)
                     Case 1
                         DocumentSyncValue = True
-                    Case 2
+                    Case Else
                         DocumentSyncValue = False
                 End Select
             Else
@@ -211,8 +211,9 @@ Public Class DocumentSync
             For Each row As Object In oDT.Rows
                 Dim sVersion As Integer = row.Item("NewVersion")
                 ' FileName must contain at least one dot. "report.docx" gives "report" and "docx";
-                ' "a.b.docx" gives "a" and "b"; no dot makes sName(1) throw.
-                Dim sName() As String = row.Item("FileName").ToString.Split(".")
+                ' "a.b.docx" gives "a.b" and "docx"; no dot makes the split throw.
+                Dim sFileName As String = row.Item("FileName").ToString
+                Dim sName() As String = {sFileName.Substring(0, sFileName.LastIndexOf("."c)), sFileName.Substring(sFileName.LastIndexOf("."c) + 1)}
                 Dim sLastName As String = row.Item("OldFilePath").ToString.Substring(0, row.Item("OldFilePath").ToString.LastIndexOf("\", Len(row.Item("OldFilePath").ToString)))
                 ' With OldFilePath "C:\Docs\report.docx", FileName "report.docx" and NewVersion 3,
                 ' this is "C:\Docs\report_V3.docx".
@@ -249,6 +250,7 @@ Public Class DocumentSync
                     ' The comparison is case-sensitive, so "DOCX" is not opened in Word.
                     If (sName(1) = "docx") Or (sName(1) = "doc") Then
                         Dim objWord As Word.Application = Nothing
+                        Dim bQuitWord As Boolean = False
                         Try
                             Try
                                 objWord = Runtime.InteropServices.Marshal.GetActiveObject("Word.Application")
@@ -256,6 +258,7 @@ Public Class DocumentSync
                             End Try
 
                             If objWord Is Nothing Then
+                                bQuitWord = True
                                 Try
                                     objWord = CType(GetObject("", "Word.Application"), Word.Application)
                                 Catch
@@ -268,32 +271,37 @@ Public Class DocumentSync
                         Catch
                         End Try
                         If objWord IsNot Nothing Then
-                            With objWord.Documents
-                                Dim adoc As Word.Document = .Open(row.Item("OldFilePath"))
-                                Dim oDoc As Word.Document
-                                oDoc = adoc
-                                oDoc = objWord.ActiveDocument
-                                IncreaseDocVersion(oDoc, sVersion)
-                                Try
-                                    ' StoryRanges also covers headers, footers and other stories
-                                    ' that the main range's Fields would miss. Update errors are
-                                    ' ignored so the document is still saved.
-                                    For Each oSection As Word.Range In oDoc.StoryRanges
-                                        oSection.Fields.Update()
-                                    Next
+                            Try
+                                With objWord.Documents
+                                    Dim adoc As Word.Document = .Open(row.Item("OldFilePath"))
+                                    Dim oDoc As Word.Document
+                                    oDoc = adoc
+                                    oDoc = objWord.ActiveDocument
+                                    IncreaseDocVersion(oDoc, sVersion)
+                                    Try
+                                        ' StoryRanges also covers headers, footers and other stories
+                                        ' that the main range's Fields would miss. Update errors are
+                                        ' ignored so the document is still saved.
+                                        For Each oSection As Word.Range In oDoc.StoryRanges
+                                            oSection.Fields.Update()
+                                        Next
 
-                                Catch ex As Exception
+                                    Catch ex As Exception
 
-                                End Try
-                                oDoc.Save()
-                                oDoc.Close()
-                                oDoc = Nothing
-                            End With
-                            ' Quit runs even when GetActiveObject returned a Word instance that
-                            ' was already running, closing that instance too.
-                            objWord.Quit()
+                                    End Try
+                                    oDoc.Save()
+                                    oDoc.Close()
+                                    oDoc = Nothing
+                                End With
+                            Finally
+                                ' Quit runs only for a Word instance started here, not for one
+                                ' that was already running.
+                                If bQuitWord Then
+                                    objWord.Quit(Word.WdSaveOptions.wdDoNotSaveChanges)
+                                End If
 
-                            objWord = Nothing
+                                objWord = Nothing
+                            End Try
                         End If
                     End If
                 End If
