@@ -292,14 +292,14 @@ Public Class DocumentVersioningItem
 
         Try
             ' oDLI is dereferenced inside the Try, so a Nothing item, a failed call or a result
-            ' with no tables all end in the Catch below.
+            ' with no tables all reach the Catch below, which passes the exception on.
             oDT = DBCode.FillDataSetWithoutTransactionStayConnected("GetDocumentVersioning",
                                                                     oDLI.TrackReference.ToString,
                                                                     oDLI.RowIMDocID).Tables(0)
         Catch
-            ' Any failure gives an empty list, so callers cannot tell an error from a document
+            ' Any failure is passed on to the caller, so an error is not mistaken for a document
             ' with no stored versions.
-            Return results
+            Throw
         End Try
 
         If oDT Is Nothing Then Return results
