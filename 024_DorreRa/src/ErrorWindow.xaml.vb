@@ -209,7 +209,7 @@ Public Class ErrorReportWindow
             If Not String.IsNullOrEmpty(sResult) Then
                 sResult &= vbNewLine & vbNewLine
             End If
-            sResult = "Application Version: " & System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString
+            sResult &= "Application Version: " & System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString
         End If
 
         ' The final text is context, then "Summary:", then "Details:", each separated by a blank
