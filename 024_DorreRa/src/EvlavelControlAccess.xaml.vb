@@ -25,6 +25,7 @@ Public Class EvlavelControlAccessDialog
         Dim oFontStyle As System.Drawing.FontStyle = System.Drawing.FontStyle.Regular
         oFont = New System.Drawing.Font(KHSkins.KHSkin.FontFamily, KHSkins.KHSkin.DefaultFontSize, oFontStyle)
         Dim textSize = System.Windows.Forms.TextRenderer.MeasureText(CType(col.Header, String), oFont)
+        oFont.Dispose()
         ' Width is the header text width plus 50 px of room for the check box and padding. For
         ' example, a 60 px header gives a 110 px column.
         col.Width = textSize.Width + 50
@@ -169,7 +170,7 @@ Public Class EvlavelControlAccessDialog
   Public Sub SaveFile(FileType As Integer)
 
     Try
-      Dim saveDg As New System.Windows.Forms.SaveFileDialog()
+      Using saveDg As New System.Windows.Forms.SaveFileDialog()
       ' With the Excel filter this preselects the second entry, .xlsx.
       saveDg.FilterIndex = 2
       saveDg.RestoreDirectory = True
@@ -213,10 +214,10 @@ Public Class EvlavelControlAccessDialog
             printableControlLink.CreateDocument()
             printableControlLink.ExportToRtf(fileName)
           Case 3 'EXCEL
-            ' The text after the last dot must be exactly "xls" in lower case. For example,
-            ' "access.xls" gives xls, while "access.XLS" or no extension gives xlsx.
+            ' The text after the last dot must be "xls" in any letter case. For example,
+            ' "access.xls" or "access.XLS" gives xls, while no extension gives xlsx.
             Dim ext = fileName.Split(New Char() {"."c})
-            If ext(ext.Length - 1) = "xls" Then
+            If String.Equals(ext(ext.Length - 1), "xls", StringComparison.OrdinalIgnoreCase) Then
               Dim printableControlLink = New DevExpress.Xpf.Printing.PrintableControlLink(Me.gKHControlAccessView)
               printableControlLink.Landscape = True
               printableControlLink.PaperKind = System.Drawing.Printing.PaperKind.B4
@@ -243,7 +244,7 @@ Public Class EvlavelControlAccessDialog
         Me.gKHControlAccessView.AllowBestFit = False
 
       End If
-      saveDg = Nothing
+      End Using
     Catch ex As Exception
       Me.gKHControlAccessView.AllowBestFit = False
       Dim btns As New List(Of String)
