@@ -330,6 +330,13 @@ Public Class EvlavelControlGroupItem
             ds = DBCode.FillDataSetWithoutTransactionStayConnected("GetCtlGroups")
         Catch
         End Try
+        ' FillDataSetWithoutTransactionStayConnected returns Nothing on a failed call, so the
+        ' failure is reported rather than shown as an empty list.
+        If ds Is Nothing Then
+            Dim lsaMessages As New List(Of String)
+            lsaMessages.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+            ShowMessage(Nothing, DBCode.msLastError, String.Empty, MessageDialog.IconType.Information, lsaMessages, Nothing, 1)
+        End If
 
         If ds IsNot Nothing Then
             If ds.Tables IsNot Nothing AndAlso ds.Tables.Count > 0 Then
