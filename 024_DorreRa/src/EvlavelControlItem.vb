@@ -252,6 +252,7 @@ Public Class EvlavelControlItem
                                     ' so that row has no match in the scan.
                                     Case sFile1.ToLower > sLastFileName.ToLower         ' no entries in list for sFile1
                                         Dim oControlItem As New EvlavelControlItem
+                                        oControlItem.ID = nLastID
 
                                         oControlItem.FileName = sLastFileName
                                         oControlItem.FormFriendlyName = sLastFormFriendlyName
@@ -287,6 +288,7 @@ Public Class EvlavelControlItem
                                                 nIndex1 += 1
                                             Case sFile2.ToLower > sLastControlName.ToLower   ' control in list, but not found in file, this one was deleted
                                                 Dim oControlItem As New EvlavelControlItem
+                                                oControlItem.ID = nLastID
 
                                                 oControlItem.FileName = sLastFileName
                                                 oControlItem.FormFriendlyName = sLastFormFriendlyName
