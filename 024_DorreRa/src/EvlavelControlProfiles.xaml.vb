@@ -41,6 +41,7 @@ Public Class EvlavelControlProfilesDialog
                 Dim stl As System.Drawing.FontStyle = System.Drawing.FontStyle.Regular
                 sCol = New System.Drawing.Font(KHSkins.KHSkin.FontFamily, KHSkins.KHSkin.DefaultFontSize, stl)
                 Dim size As System.Drawing.Size = TextRenderer.MeasureText(oCol.Header, sCol)
+                sCol.Dispose()
                 ' Adds 50 pixels to the measured header text to leave room for the checkbox. A
                 ' header measuring 80 wide gives a column of 130.
                 oCol.Width = size.Width + 50
