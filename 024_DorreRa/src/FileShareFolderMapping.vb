@@ -100,8 +100,8 @@ Public Class FileShareFolderMapping
 	End Function
 	''' <summary>
 	''' Returns this folder's mappings keyed by ServerID, so each server appears at most once. A
-	''' failed query returns the same empty dictionary as a folder with no mappings, so callers
-	''' cannot tell the two apart.
+	''' failed query throws its exception to the caller, so it is not mistaken for a folder with
+	''' no mappings.
 	''' </summary>
 	Public Shared Function GetFileShareFolderMappings(ByVal nFolderID As Integer) As Dictionary(Of Integer, FileShareFolderMapping)
 		BusyOrNot.SetBusy()
@@ -111,7 +111,7 @@ Public Class FileShareFolderMapping
 			' Only the first result table is read.
 			dtMappings = DBCode.FillDataSetWithoutTransactionStayConnected("FileSharingGetFolderMappings", nFolderID.ToString).Tables(0)
 		Catch
-			Return retMappingDic
+			Throw
 		End Try
 		If dtMappings Is Nothing Then Return retMappingDic
 		If dtMappings.Rows.Count = 0 Then
