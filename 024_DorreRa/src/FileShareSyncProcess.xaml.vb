@@ -110,7 +110,7 @@ Public Class FileShareSyncWindow
   End Property
   Public Shared Property FolderItem(nThreadID As Integer) As Integer
     Get
-      Return FileSyncParametersObject.mnFolderItem
+      Return FileSyncParametersPrivate(nThreadID).mnFolderItem
     End Get
     Set(value As Integer)
       FileSyncParametersPrivate(nThreadID).mnFolderItem = value
