@@ -98,6 +98,7 @@ Public Class FileSharingGlobals
         If System.Guid.TryParse("{374DE290-123F-4565-9164-39C4925E467B}", gFolderGUID) Then
             SHGetKnownFolderPath(gFolderGUID, &H4000, System.IntPtr.Zero, ptrPath)
             sRet = System.Runtime.InteropServices.Marshal.PtrToStringUni(ptrPath)
+            System.Runtime.InteropServices.Marshal.FreeCoTaskMem(ptrPath)
         End If
 
         Return sRet
@@ -166,9 +167,9 @@ Public Class FileSharingGlobals
             If dataCredentials Is Nothing Then
                 moFileSharingLoggedIn.Item(nDocFolderID) = False
                 If nDocFolderID <> 0 Then
-                    ' This calls the prompting overload for folder 0. Folder 0 never recurses
-                    ' further, because of the nDocFolderID <> 0 tests.
-                    CheckFileSharingLogons(sHandler, 0)
+                    ' This runs the same check for folder 0, prompting only when this call may.
+                    ' Folder 0 never recurses further, because of the nDocFolderID <> 0 tests.
+                    CheckFileSharingLogons(sHandler, 0, bWithPrompt)
                     moFileSharingLoggedIn.Item(nDocFolderID) = moFileSharingLoggedIn.Item(0)
                     Exit Sub
                 End If
@@ -176,7 +177,7 @@ Public Class FileSharingGlobals
                 If FENDAREXHandlerLogon.GetFENDAREXHandlerLogons(sHandler, nDocFolderID).Count > 0 Then
                     moFileSharingLoggedIn.Item(nDocFolderID) = True
                 ElseIf nDocFolderID <> 0 Then
-                    CheckFileSharingLogons(sHandler, 0)
+                    CheckFileSharingLogons(sHandler, 0, bWithPrompt)
                     moFileSharingLoggedIn.Item(nDocFolderID) = moFileSharingLoggedIn.Item(0)
                     moFileSharingLogonsChecked.Item(nDocFolderID) = moFileSharingLogonsChecked.Item(0)
                     Exit Sub
@@ -260,6 +261,11 @@ Public Class FileSharingGlobals
             Dim oServerClientFolder As FileShareClientMapping = Nothing
             If collServerClientFolders.ContainsKey(nServerID) Then
                 oServerClientFolder = collServerClientFolders.Item(nServerID)
+            Else
+                oServerClientFolder = New FileShareClientMapping
+                oServerClientFolder.ServerID = nServerID
+                oServerClientFolder.ClientCode = FileShareSyncWindow.FileSyncParametersObject.oCurrentMatter.ClientCode
+                oServerClientFolder.ServerFolderID = String.Empty
             End If
 
             Dim sServerHandlerName As String = oServerMatterFolder.ServerName
@@ -269,7 +275,7 @@ Public Class FileSharingGlobals
                 Continue For
             End If
 
-            CheckFileSharingLogons(CurrentUser.msCurrentHandler, oServer.ServerDocFolderID)
+            CheckFileSharingLogons(CurrentUser.msCurrentHandler, oServer.ServerDocFolderID, False)
 
             Dim oServerConnection As KHFileShare.iKHShare
             If KHFileShare.FileShareHandler.FileShares.ContainsKey(sServerHandlerName) Then
@@ -279,7 +285,7 @@ Public Class FileSharingGlobals
             End If
 
             ' Servers the user is not logged in to are skipped silently.
-            If Not FileSharingLoggedIn(oServer.ServerDocFolderID) Then
+            If Not moFileSharingLoggedIn.Item(oServer.ServerDocFolderID) Then
                 Continue For
             End If
 
@@ -454,7 +460,11 @@ Public Class FileSharingGlobals
                 Dim oServer As FileShareRootFolder = FileShareRootFolder.GetFileShareServer(oServerFolder.ServerID)
                 Dim sServerHandlerName As String = oServer.ServerName
                 Dim nSiteID = oServer.SiteID
-                CheckFileSharingLogons(CurrentUser.msCurrentHandler, oServer.ServerDocFolderID)
+                CheckFileSharingLogons(CurrentUser.msCurrentHandler, oServer.ServerDocFolderID, False)
+                If Not KHFileShare.FileShareHandler.FileShares.ContainsKey(sServerHandlerName) Then
+                    FileShareSyncWindow.FolderItem(nCallingThreadID) += 1
+                    Continue For
+                End If
                 Dim oServerConnection As KHFileShare.iKHShare = KHFileShare.FileShareHandler.FileShares(sServerHandlerName).FileShareConnection
                 'Create the share folder if necessary
                 Dim oServerShareFolder As KHFileShare.iKHShareFolder = Nothing
@@ -501,7 +511,7 @@ Public Class FileSharingGlobals
                     End If
                 End If
 
-                If oServerFolder.IsShared Then
+                If oServerFolder.IsShared AndAlso oServerShareFolder IsNot Nothing Then
                     ' The existing-document lookups are cleared before each folder's import, so
                     ' they are made afresh.
                     FileShareExistingDocs.Reset()
@@ -818,8 +828,8 @@ Public Class FileSharingGlobals
                                     Else
                                         Dim collServerDocs As List(Of KHFileShare.iKHShareFile) = Nothing
                                         ' The loop runs until the upload returns a non-empty list.
-                                        ' Nothing from the upload, or a declined large file, ends
-                                        ' it. A list left empty by the clean-up below makes it try
+                                        ' Nothing or an empty list from the upload, or a declined
+                                        ' large file, ends it. A list left empty by the clean-up below makes it try
                                         ' the upload again.
                                         Do Until collServerDocs IsNot Nothing
                                             Dim bContinueUpload As Boolean = True
@@ -874,7 +884,7 @@ Public Class FileSharingGlobals
                                                 Exit Do
                                             Else
                                                 If collServerDocs.Count = 0 Then
-                                                    collServerDocs = Nothing
+                                                    Exit Do
                                                 Else
                                                     ' The list is walked backwards because entries are
                                                     ' removed during the loop. Removing index n-1 does
@@ -1283,7 +1293,7 @@ Public Class FileSharingGlobals
             Dim collServerClientFolders As Dictionary(Of Integer, FileShareClientMapping) = FileShareClientMapping.GetFileShareClientMappings(oMainWindow.moCurrentMatter.ClientCode)
             For Each nServerID As Integer In collServerFolders.Keys
                 ' After the first failure bKeepGoing stays False and the remaining servers are
-                ' skipped. Exceptions inside one server's work are swallowed.
+                ' skipped. An exception inside one server's work counts as a failure.
                 If bKeepGoing Then
                     Dim sServerHandlerName As String
                     Dim oServerShare As FileShareFolderMapping = collServerFolders.Item(nServerID)
@@ -1500,6 +1510,7 @@ Public Class FileSharingGlobals
                             oServerParentFolder = Nothing
                         End If
                     Catch ex As Exception
+                        bKeepGoing = False
                     End Try
                 End If
             Next
@@ -1705,7 +1716,11 @@ Public Class FileSharingGlobals
 
                         Try
                             myKHRequest = oServerShareFolder.RequestFiles(bRequestThroughAPI, sSubject, sPostMessage, colSelectedEmails)
-                        Catch
+                        Catch ex As Exception
+                            Dim oButtons As New List(Of String)
+                            oButtons.Add(KHSkin.GetResourceString("OkButton"))
+                            ShowMessage(oOwner, ex.Message, ResCode.GetResourceString("CannotProceed"), MessageDialog.IconType.Exclamation, oButtons, , 1)
+                            Exit Sub
                         End Try
 
                         ' Recipients and contacts are read as parallel lists by index, so
@@ -1813,7 +1828,7 @@ Public Class FileSharingGlobals
                                         Dim sHTMLBody As String = "<div><p><span style='font-size:12.0pt;font-family:" & Chr(34) & "Calibri" & Chr(34) & ",sans-serif'>xxx</span><o:p></o:p></p><table border=0 cellspacing=0 cellpadding=0 style='border-collapse:collapse'><tr style='height:24.8pt'><td width=85 valign=top style='width:63.8pt;background:#00DA00;padding:0cm 5.4pt 0cm 5.4pt;height:24.8pt'><p align=center style='text-align:center'><span style='font-size:16.0pt;font-family:" & Chr(34) & "Calibri" & Chr(34) & ",sans-serif;color:black'><a href=" & Chr(34) & "xxxurl" & Chr(34) & "><span style='color:black'>Upload</span></a></span><span style='font-size:16.0pt;font-family:" & Chr(34) & "Calibri" & Chr(34) & ",sans-serif'><o:p></o:p></span></p></td></tr></table><p><o:p>&nbsp;</o:p></p></div>"
                                         ' "xxxurl" is replaced before "xxx" for the same reason as
                                         ' the token order in NotifyUsers. If the request call
-                                        ' above failed, myKHRequest is Nothing. This line then
+                                        ' above returned Nothing, myKHRequest is Nothing. This line then
                                         ' throws, the Catch swallows it, and the mail opens
                                         ' without HTML body or subject.
                                         sHTMLBody = sHTMLBody.Replace("xxxurl", myKHRequest.KHRequestURL)
@@ -2233,6 +2248,9 @@ Public Class FileSharingGlobals
 
                     Dim oServer As FileShareRootFolder = Nothing
                     oServer = FileShareRootFolder.GetFileShareServer(nServerID)
+                    If oServer Is Nothing Then
+                        Continue For
+                    End If
                     Dim sRootFolder As String = String.Empty
                     Dim sServerType As String = oServer.ServerType
                     Dim sDomain As String = oServer.ServerHost
@@ -2522,7 +2540,7 @@ Public Class FileSharingGlobals
                             End Try
                             If bIsNewAddin Then
                                 Try
-                                    oKHAppObject.SetSendTop(oMailForUs, oFileSharingSettings.OuterXml)
+                                    oKHAppObject.SetSendTop(oMailForUs, oKHAppObjectXmlDoc.OuterXml)
                                 Catch ex As Exception
                                 End Try
                             End If
@@ -2622,7 +2640,7 @@ Public Class FileSharingGlobals
 
                     If Not String.IsNullOrEmpty(sFolderLink) Then
                         System.Diagnostics.Process.Start(sFolderLink)
-                    Else
+                    ElseIf oServer IsNot Nothing Then
                         Dim btns As New List(Of String)
                         btns.Add(KHSkin.GetResourceString("OkButton"))
                         ShowMessage(oMainWindow, ResCode.GetResourceString("FileSharingNoPermissionsURL", oServer.ServerType), ResCode.GetResourceString("CannotProceed"), MessageDialog.IconType.Exclamation, btns, , 1)
