@@ -96,6 +96,10 @@ Partial Public Class OAuth2LogonWindow
     As Boolean
     End Function
 
+    <DllImport("wininet", SetLastError:=True, CallingConvention:=CallingConvention.StdCall)>
+    Private Shared Function FindCloseUrlCache(ByVal hEnumHandle As IntPtr) As Boolean
+    End Function
+
 
     ''' <summary>
     ''' Deletes every cache group and then every cache entry for the current user, because a Nothing
@@ -114,6 +118,7 @@ Partial Public Class OAuth2LogonWindow
                 DeleteUrlCacheGroup(dwGroupId, 2, IntPtr.Zero)
                 bResult = FindNextUrlCacheGroup(hGroupEnum, dwGroupId, IntPtr.Zero)
             Loop Until bResult = False
+            FindCloseUrlCache(hGroupEnum)
         End If
 
         dwEntrySize = 0
@@ -149,6 +154,7 @@ Partial Public Class OAuth2LogonWindow
                         bFound = FindNextUrlCacheEntry(hGroupEnum, pEntry, dwEntrySize)
                     End If
                 Loop Until bFound = False
+                FindCloseUrlCache(hGroupEnum)
             End If
 
             Marshal.FreeHGlobal(pEntry)
@@ -179,6 +185,7 @@ Partial Public Class OAuth2LogonWindow
 
         ' A zero handle applies the option to the whole process, not to one connection.
         InternetSetOption(System.IntPtr.Zero, INTERNET_OPTION_SUPPRESS_BEHAVIOR, lpBuffer, dwBufLen)
+        Marshal.FreeCoTaskMem(lpBuffer)
 
         wbLogin = New WebBrowser()
         ' The browser starts at 0x0, so the user sees only the progress panels while the automated
@@ -199,7 +206,9 @@ Partial Public Class OAuth2LogonWindow
         gBody.Children.Remove(wbLogin)
         ' The COM document is released before Dispose so the browser control can tear down its
         ' native object.
-        System.Runtime.InteropServices.Marshal.FinalReleaseComObject(wbLogin.Document)
+        If wbLogin.Document IsNot Nothing Then
+            System.Runtime.InteropServices.Marshal.FinalReleaseComObject(wbLogin.Document)
+        End If
         wbLogin.Dispose()
 
         Dim dwBufLen As Integer = 0
@@ -386,6 +395,9 @@ Partial Public Class OAuth2LogonWindow
                                 RemoveHandler wbLogin.LoadCompleted, AddressOf wbLogin_AllowCompleted
                             End Try
                         End Try
+                    Else
+                        ShowBrowser2()
+                        RemoveHandler wbLogin.LoadCompleted, AddressOf wbLogin_AllowCompleted
                     End If
                     Try
                         If Not oAllowBtn Is Nothing Then
@@ -414,6 +426,8 @@ Partial Public Class OAuth2LogonWindow
             If sCode.IndexOf("?code=") > -1 Then
                 ' 6 is the length of "?code=".
                 sCode = sCode.Substring(sCode.IndexOf("?code=") + 6)
+            Else
+                sCode = String.Empty
             End If
         End If
         If Not String.IsNullOrEmpty(sCode) Then
