@@ -312,11 +312,13 @@ Public Class FileSharingPurposeWindow : Inherits Window : Implements IDialog
                 tbServerName.Text = tbServerName.Text.Substring(0, 50).Trim
             End If
 
-            tbServer.Text = oActiveRoot.ServerHost
-            tbServerDomain.Text = oActiveRoot.Domain
-            tbClientID.Password = oActiveRoot.ClientID
-            tbClientSecret.Password = oActiveRoot.ClientSecret
-            tbSiteID.Text = oActiveRoot.SiteID
+            If Not oActiveRoot Is Nothing Then
+                tbServer.Text = oActiveRoot.ServerHost
+                tbServerDomain.Text = oActiveRoot.Domain
+                tbClientID.Password = oActiveRoot.ClientID
+                tbClientSecret.Password = oActiveRoot.ClientSecret
+                tbSiteID.Text = oActiveRoot.SiteID
+            End If
 
             Dim oHandler As KHFileShare.FileShare = Nothing
 
@@ -596,6 +598,7 @@ Public Class FileSharingPurposeWindow : Inherits Window : Implements IDialog
             End If
 
             If String.IsNullOrEmpty(oNewRoot.ServerFolderID) Then
+                oHandler.Kill()
                 olRoots = New List(Of String)
                 olRoots.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
                 ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("FileSharingNoAddRoot", sRootName), ResCode.GetResourceString("FileSharingNoAddHeader"), MessageDialog.IconType.Exclamation, olRoots, Nothing, 1)
@@ -658,6 +661,7 @@ Public Class FileSharingPurposeWindow : Inherits Window : Implements IDialog
             If oNewRoot.ServerID <> 0 Then
                 'OK, Close the window
             Else
+                oHandler.Kill()
                 Exit Sub
             End If
         End If
@@ -765,7 +769,11 @@ Public Class FileSharingPurposeWindow : Inherits Window : Implements IDialog
 
         If Not String.IsNullOrEmpty(sContents) Then
             Dim oDoc As New XmlDocument
-            oDoc.LoadXml(sContents)
+            Try
+                oDoc.LoadXml(sContents)
+            Catch ex As XmlException
+                Exit Sub
+            End Try
             ' Expected layout: a EvlavelFileSharingSettings root with a ServerType text element
             ' and a Server element whose attributes hold the values. clientid, clientsecret,
             ' clientuserid and clientpassword are encrypted.
@@ -866,7 +874,18 @@ Public Class FileSharingPurposeWindow : Inherits Window : Implements IDialog
                         ' accepted.
                         OkClicked(oWindow)
 
-                        If Not ValidationAlreadyPassed Then SetDefaultValues(FileSharingPurposes.nEvlavel)
+                        If Not ValidationAlreadyPassed Then
+                            msFileSharingMatterFolderID = String.Empty
+                            tbServerName.Text = String.Empty
+                            tbServer.Text = String.Empty
+                            tbServerDomain.Text = String.Empty
+                            tbSiteID.Text = String.Empty
+                            tbClientID.Password = String.Empty
+                            tbClientSecret.Password = String.Empty
+                            tbUserName.Text = String.Empty
+                            tbPassword.Password = String.Empty
+                            SetDefaultValues(FileSharingPurposes.nEvlavel)
+                        End If
                     End If
                 End If
             End If
