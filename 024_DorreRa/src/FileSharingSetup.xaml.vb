@@ -187,7 +187,8 @@ Partial Public Class FileSharingSetupWindow
                         cmServerTypes.SelectedItem = oItem
                     End If
                 Next
-                Exit Sub
+                mbNewShare = False
+                GoTo ReattachHandlers
             End If
             For Each oItem As FileShareServerType In TryCast(Me.cmServerTypes.ItemsSource, List(Of FileShareServerType))
                 If oItem.id = zSelectedFileSrv.ServerTypeID Then
@@ -223,10 +224,14 @@ Partial Public Class FileSharingSetupWindow
             tbServerDomain.Text = String.Empty
             tbUserName.Text = String.Empty
             tbPassword.Password = String.Empty
+            tbClientID.Password = String.Empty
+            tbClientSecret.Password = String.Empty
+            tbSiteID.Text = String.Empty
             cmServerTypes.SelectedItem = Nothing
             mbNewShare = True
             radProxyDefault.IsChecked = True
         End If
+ReattachHandlers:
         AddHandler radProxyDefault.Checked, AddressOf ProxyChecked
         AddHandler radProxyNoProxy.Checked, AddressOf ProxyChecked
         AddHandler radProxySpecific.Checked, AddressOf ProxyChecked
