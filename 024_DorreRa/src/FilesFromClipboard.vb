@@ -119,6 +119,10 @@ Public Class FilesFromClipboard
     Private Shared Function StgCreateDocfileOnILockBytes(oILockBytes As ILockBytes, grfMode As UInt32, reserved As UInt32) As IStorage
     End Function
 
+    <DllImport("ole32.dll")>
+    Private Shared Sub ReleaseStgMedium(ByRef pmedium As ComTypes.STGMEDIUM)
+    End Sub
+
     <ComImport, InterfaceType(ComInterfaceType.InterfaceIsIUnknown)>
     <Guid("0000000C-0000-0000-C000-000000000046")>
     Private Interface IStream
@@ -297,6 +301,8 @@ Public Class FilesFromClipboard
                 Catch : End Try
                 oIStorageRoot = Nothing
 
+            Else
+                ReleaseStgMedium(oMedium)
             End If
             oMedium = New ComTypes.STGMEDIUM()
 
