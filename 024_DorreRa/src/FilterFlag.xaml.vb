@@ -121,9 +121,9 @@ Public Class FilterFlag
 
         oRoot.InnerXml = sFilter
 
-        ' The path is evaluated from the document, so it finds Flag elements only when FilterNode
-        ' is "Flags".
-        Dim oFlags As XmlNodeList = oDoc.SelectNodes("Flags/Flag")
+        ' The path is evaluated from the root element, so it finds Flag elements whatever
+        ' FilterNode is.
+        Dim oFlags As XmlNodeList = oRoot.SelectNodes("Flag")
         For Each oNode As XmlElement In oFlags
             Dim oAtt As XmlAttribute = oNode.Attributes.GetNamedItem("Value")
             Dim nFlag As Integer = -1
