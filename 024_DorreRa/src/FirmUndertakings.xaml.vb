@@ -337,6 +337,10 @@ Public Class FirmUndertakings
             Me.pvPreview.PreviewFile(Me.dtPreviewAttachment.Rows(0)("DOCUMENT").ToString.Trim, Me.dtPreviewAttachment.Rows(0)("FILEPATH").ToString.Trim, Me.dtPreviewAttachment.Rows(0)("TYPE").ToString.Trim.ToUpper, Me.dtPreviewAttachment.Rows(0)("IMDOCID").ToString.Trim, CInt(Me.dtPreviewAttachment.Rows(0)("TRACKREFERENCE")))
             If Me.pvPreview.IsEnabled = False Then
                 Me.mnRefocusCounter = 20
+                If Me.mdtRefocusTimer IsNot Nothing Then
+                    Me.mdtRefocusTimer.Stop()
+                    Me.mdtRefocusTimer.Dispose()
+                End If
                 Me.mdtRefocusTimer = New System.Windows.Forms.Timer()
                 Me.mdtRefocusTimer.Interval = 500
                 Me.mdtRefocusTimer.Enabled = True
@@ -885,8 +889,9 @@ Public Class FirmUndertakings
                         Exit Sub
                     End If
 
+                    Dim nSelectedRecordId As Integer = shrRecordId
                     ReloadPage()
-                    SelectItem(shrRecordId)
+                    SelectItem(nSelectedRecordId)
                 End If
             Catch
                 Dim oButtons1 As New List(Of String)
@@ -973,6 +978,11 @@ Public Class FirmUndertakings
                                 Me.gUndertaking.View.FocusedRowHandle = 0
                             End If
                         Catch ex As Exception
+                            Application.LogHandledError(ex)
+                            Dim oErrButtons As New List(Of String)
+                            oErrButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+                            Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("UndertakingCannotDelete"), ResCode.GetResourceString("Undertakings"), MessageDialog.IconType.Warning, oErrButtons, Nothing, 1)
+                            LoadPage()
                         End Try
 
                     End If
