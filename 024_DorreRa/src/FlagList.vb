@@ -23,8 +23,11 @@ Public Class FlagList
             If Not mlFlags Is Nothing Then
                 Return mlFlags
             End If
-            mlFlags = IndexedFlags.Values.ToList
-            Return mlFlags
+            Dim oFlagList As List(Of FlagListItem) = IndexedFlags.Values.ToList
+            If Not mdFlags Is Nothing Then
+                mlFlags = oFlagList
+            End If
+            Return oFlagList
         End Get
     End Property
 
@@ -34,12 +37,12 @@ Public Class FlagList
                 Return mdFlags
             End If
 
-            ' Assigned before loading, so a failed or empty load caches an empty dictionary and is
-            ' never retried.
-            mdFlags = New Dictionary(Of Integer, FlagListItem)
+            ' Filled locally and published only once complete; a failed load is not cached and is
+            ' retried on the next access.
+            Dim oFlags As New Dictionary(Of Integer, FlagListItem)
 
             Dim odsFlags As DataSet = Nothing
-            ' Load errors are swallowed, leaving the cache empty.
+            ' Load errors are swallowed, leaving the cache unset.
             Try
                 odsFlags = moKHD.FillDataSetWithoutTransaction(ResCode.GetSQLStatement("FlagGetDetails"), True)
             Catch
@@ -93,8 +96,8 @@ Public Class FlagList
                                             End Try
                                             oFlag.FlagImage = oImage
                                             ' ActionFlagID must be unique: a duplicate throws
-                                            ' here, leaving the flags added so far cached.
-                                            mdFlags.Add(oFlag.Flag, oFlag)
+                                            ' here, and nothing is cached.
+                                            oFlags.Add(oFlag.Flag, oFlag)
                                         End If
                                     End If
                                 Next
@@ -107,9 +110,10 @@ Public Class FlagList
                 Catch
                 End Try
                 odsFlags = Nothing
+                mdFlags = oFlags
             End If
 
-            Return mdFlags
+            Return oFlags
 
         End Get
     End Property
