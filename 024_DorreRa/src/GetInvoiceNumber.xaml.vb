@@ -56,7 +56,15 @@ Public Class InvoiceNumberDialog
             Globals.ShowMessage(m_oME, ResCode.GetResourceString("InvoiceNumber"), ResCode.GetResourceString("GetInvoiceNumber"), MessageDialog.IconType.Warning, ResA, Nothing, 1)
         Else
             ' CInt throws for text that is not numeric.
-            iInvoiceNumber = CInt(txtInvoiceNumber.Text.Trim())
+            Try
+                iInvoiceNumber = CInt(txtInvoiceNumber.Text.Trim())
+            Catch ex As Exception When TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
+                Dim ResB As New List(Of String)
+                ResB.Add(KHSkin.GetResourceString("OkButton"))
+
+                Globals.ShowMessage(m_oME, ResCode.GetResourceString("InvoiceNumber"), ResCode.GetResourceString("GetInvoiceNumber"), MessageDialog.IconType.Warning, ResB, Nothing, 1)
+                Return
+            End Try
             DialogResult = True
             Hide()
         End If
