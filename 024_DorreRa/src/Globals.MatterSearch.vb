@@ -110,7 +110,10 @@ Partial Public Class Globals
             ' A container that is none of the listed page types leaves oTarget as Nothing and is
             ' skipped.
             If oTarget IsNot Nothing Then
-                oTarget.StopGrabbing()
+                Try
+                    oTarget.StopGrabbing()
+                Catch
+                End Try
             End If
         Next
     End Sub
@@ -133,9 +136,8 @@ Partial Public Class Globals
             End Try
 
         End If
-        ' The dialog result is not checked, so Cancel still writes the printer name the dialog
-        ' holds back to the settings.
-        printDialog1.ShowDialog()
+        ' On Cancel the settings are left as they were.
+        If printDialog1.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Exit Sub
         oTempPrinter = printDialog1.PrinterSettings.PrinterName.ToString
 
         My.Settings.PrinterName = oTempPrinter
