@@ -194,9 +194,12 @@ Partial Public Class Globals
                         oOutput = DBCode.moKHD.FillDataTable(ResCode.GetSQLStatement("CreateDiaryAttachment"), New OleDb.OleDbParameter() {oXMLParam1}, True)
                     Catch ex As Exception
                         oOutput = Nothing
+                        Dim oMessageButtons As New List(Of String)
+                        oMessageButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+                        ShowMessage(oOwnerWindow, ResCode.GetResourceString("NoGen", New String() {oCollectionOfDocsToGenerate(iCurrentIndex).Name}), ResCode.GetResourceString("NoGenHeader"), MessageDialog.IconType.Exclamation, oMessageButtons, Nothing, 1)
                     End Try
-                    ' An empty result is handled like a failed insert. The document is then not
-                    ' copied, not added to the folder list, and no message is shown.
+                    ' An empty result skips the document. It is then not copied, not added to
+                    ' the folder list, and no message is shown.
                     If Not oOutput Is Nothing AndAlso oOutput.Rows.Count = 0 Then
                         oOutput.Dispose()
                         oOutput = Nothing
@@ -241,7 +244,9 @@ Partial Public Class Globals
                             ' The UNC path is tried first. The plain path is used only when that
                             ' copy returns False.
                             If Not NSDocItem.CopyToNewPath(oCollectionOfDocsToGenerate(iCurrentIndex).TempGenFile, sUNCPath, sNewExtension, iTrackReference, 0, sCaseCode, False) Then
-                                NSDocItem.CopyToNewPath(oCollectionOfDocsToGenerate(iCurrentIndex).TempGenFile, sPath, sNewExtension, iTrackReference, 0, sCaseCode, False)
+                                If Not NSDocItem.CopyToNewPath(oCollectionOfDocsToGenerate(iCurrentIndex).TempGenFile, sPath, sNewExtension, iTrackReference, 0, sCaseCode, False) Then
+                                    Throw New IOException(sUNCPath)
+                                End If
                             End If
                             ' Target and track reference are recorded only when nothing above
                             ' threw.
