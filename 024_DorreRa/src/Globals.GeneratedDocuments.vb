@@ -450,7 +450,7 @@ Partial Public Class Globals
 
             'get from system
             For Each oDrive In oDrives
-                If oDrive.Name = sDriveName Then
+                If String.Equals(oDrive.Name, sDriveName, StringComparison.OrdinalIgnoreCase) Then
                     iReturn = CInt(oDrive.DriveType)
                     Exit For
                 End If
