@@ -53,6 +53,7 @@ Partial Public Class Globals
             If (noError = ERROR_MORE_DATA) Then
                 ' allocate memory for the buffer
                 lpBuffer = Marshal.AllocCoTaskMem(dwNameSize)
+                lpBufferAllocation = lpBuffer
                 ' now call again with the allocated memory pointer
                 noError = WNetGetUniversalName(sLocal, 1, lpBuffer, dwNameSize)
                 ' Parse the buffer (note, that the variable dwNameSize is never
@@ -65,10 +66,10 @@ Partial Public Class Globals
                     ' start. lpBufferAllocation keeps the start address, because only that
                     ' address can be passed to FreeCoTaskMem.
                     lpBuffer = CType(System.IntPtr.Add(lpBuffer, System.IntPtr.Size), System.IntPtr)
-                    sUniversalName = Marshal.PtrToStringUni(lpBuffer, dwNameSize)
-                    ' The read length comes from a byte count, not a character count, so the
-                    ' text can run past the name's terminator. Everything from the first null
-                    ' character onward is cut off.
+                    sUniversalName = Marshal.PtrToStringUni(lpBuffer, (dwNameSize - System.IntPtr.Size) \ 2)
+                    ' The read length covers the rest of the buffer, so the text can run past
+                    ' the name's terminator. Everything from the first null character onward is
+                    ' cut off.
                     If sUniversalName.IndexOf(ChrW(0)) > -1 Then
                         sUniversalName = sUniversalName.Substring(0, sUniversalName.IndexOf(ChrW(0)))
                     End If
@@ -215,6 +216,8 @@ Partial Public Class Globals
             End If
             mbStartingDocAssist = False
         Catch ex As Exception
+            mbStartingDocAssist = False
+            Application.LogHandledError(ex)
         End Try
     End Sub
 #End Region
