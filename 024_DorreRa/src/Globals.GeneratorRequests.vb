@@ -516,7 +516,7 @@ Partial Public Class Globals
 
             sNarrative = sString
 
-            RibbonBarHome.PostTime(oOwner, "P", sFeeCode, oMainWindow.moCurrentMatter.MatterCode, CurrentUser.msCurrentHandler, sNarrative)
+            RibbonBarHome.PostTime(oOwner, "P", sFeeCode, oMainWindow.moCurrentMatter.MatterCode, sHandler, sNarrative)
             sResult = String.Empty
 
         ElseIf sSystemFunction.IndexOf("sys:aupdatearr") = 0 Or sSystemFunction.IndexOf("sys:bupdatearr") = 0 Then
