@@ -256,6 +256,14 @@ Partial Public Class Globals
 
                                             End Try
                                             oApp_W = Nothing
+                                            dGenerateOrLaunchFinished = DateTime.Now
+                                            If System.Windows.Application.Current IsNot Nothing AndAlso System.Windows.Application.Current.Dispatcher IsNot Nothing Then
+                                                'Start another thread after a render to free up the dispatcher
+                                                System.Windows.Application.Current.Dispatcher.Invoke(
+                                                    Sub()
+                                                        StartNextLaunchThread()
+                                                    End Sub, System.Windows.Threading.DispatcherPriority.Render)
+                                            End If
                                             Exit Sub
 
                                         End If
@@ -312,7 +320,7 @@ Partial Public Class Globals
                                     Dim sNewFile As String = String.Empty
                                     Try
                                         sNewFile = Path.Combine(Path.GetDirectoryName(oWordState.PasswordRequest.DocumentPath), Path.GetFileNameWithoutExtension(oWordState.PasswordRequest.DocumentPath) & "ROR" & Path.GetExtension(oWordState.PasswordRequest.DocumentPath))
-                                        oDoc_W.SaveAs2(sNewFile, Word.WdSaveFormat.wdFormatDocumentDefault, ReadOnlyRecommended:=False)
+                                        oDoc_W.SaveAs2(sNewFile, ReadOnlyRecommended:=False)
                                         DeleteFileHard(oWordState.PasswordRequest.DocumentPath)
                                         bSaved = True
                                     Catch
@@ -320,7 +328,7 @@ Partial Public Class Globals
                                     End Try
                                     If bSaved Then
                                         Try
-                                            oDoc_W.SaveAs2(oWordState.PasswordRequest.DocumentPath, Word.WdSaveFormat.wdFormatDocumentDefault, ReadOnlyRecommended:=False)
+                                            oDoc_W.SaveAs2(oWordState.PasswordRequest.DocumentPath, ReadOnlyRecommended:=False)
                                         Catch
 
                                         End Try
@@ -617,7 +625,7 @@ Partial Public Class Globals
                                     ' with the flag off, delete the original, then save back under
                                     ' the original name.
                                     sNewFile = Path.Combine(Path.GetDirectoryName(oExcelState.ReadOnlyRequest.DocumentPath), Path.GetFileNameWithoutExtension(oExcelState.ReadOnlyRequest.DocumentPath) & "ROR" & Path.GetExtension(oExcelState.ReadOnlyRequest.DocumentPath))
-                                    oExcel_Workbook.SaveAs(sNewFile, Excel.XlFileFormat.xlOpenXMLWorkbook, ReadOnlyRecommended:=False)
+                                    oExcel_Workbook.SaveAs(sNewFile, ReadOnlyRecommended:=False)
                                     DeleteFileHard(oExcelState.ReadOnlyRequest.DocumentPath)
                                     bSaved = True
                                 Catch
@@ -625,7 +633,7 @@ Partial Public Class Globals
                                 End Try
                                 If bSaved Then
                                     Try
-                                        oExcel_Workbook.SaveAs2(FileName:=oExcelState.ReadOnlyRequest.DocumentPath, FileFormat:=Excel.XlFileFormat.xlOpenXMLWorkbook, ReadOnlyRecommended:=False)
+                                        oExcel_Workbook.SaveAs2(FileName:=oExcelState.ReadOnlyRequest.DocumentPath, ReadOnlyRecommended:=False)
                                     Catch
 
                                     End Try
