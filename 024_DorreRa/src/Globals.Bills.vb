@@ -248,7 +248,7 @@ Partial Public Class Globals
                         ' Any successful fill ends the wait, even when it returns no rows.
                         If oDataSet IsNot Nothing Then Exit While
                     End While
-                Else
+                ElseIf oDataSet Is Nothing Then
                     ' End stops the process at once. Code after this call does not run and no
                     ' shutdown handlers are involved.
                     MsgBox("Your IP address " & DBCode.moKHD.AzureIP & " has not been authorised to access this service. Please contact your administrator.", MsgBoxStyle.Exclamation, "Cannot log in")
