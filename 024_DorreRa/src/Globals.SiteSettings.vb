@@ -209,7 +209,7 @@ Partial Public Class Globals
                     ' Convert.ToBoolean accepts a bit or Boolean column. A DBNull value here
                     ' throws.
                     moStrongRoomAdmin.IsFeeEarner = Convert.ToBoolean(oUserData.Tables(0).Rows(0)("IsFeeEarner"))
-                    moStrongRoomAdmin.Code = Convert.ToBoolean(oUserData.Tables(0).Rows(0)("IsPartner"))
+                    moStrongRoomAdmin.IsPartner = Convert.ToBoolean(oUserData.Tables(0).Rows(0)("IsPartner"))
 
 
                 End If
@@ -694,7 +694,7 @@ Partial Public Class Globals
             msHotfixRevision = Nothing
 
             If String.IsNullOrEmpty(value) Then
-                msHotfixVersion = String.Empty
+                value = String.Empty
             End If
             msHotfixVersion = value
 
