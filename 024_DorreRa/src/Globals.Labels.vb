@@ -263,10 +263,10 @@ Partial Public Class Globals
             Try
                 DBCode.moKHD.ExecuteStatement(sSql, True)
                 ' The cache changes only after the update succeeds. On failure the old cached
-                ' value stays and the error is swallowed.
+                ' value stays and the error is passed on to the caller.
                 msAutoGenerateStrongroomItemCode = sValue
             Catch ex As Exception
-                'do nothing
+                Throw
             End Try
         End Set
     End Property
