@@ -207,12 +207,15 @@ Partial Public Class Globals
                     ' handler, and disposed after the fill. Any exception during the fill is
                     ' swallowed and leaves dtUserSettings as Nothing.
                     Dim u As KHData = New KHData()
-                    u.ApplicationName(GetMyAppName)
-                    SetCurrentHandler(u)
-                    dtUserSettings = u.FillDataTableWithoutTransaction(ResCode.GetSQLStatement("GetUserSettings"), odParam)
                     Try
-                        u.Dispose()
-                    Catch
+                        u.ApplicationName(GetMyAppName)
+                        SetCurrentHandler(u)
+                        dtUserSettings = u.FillDataTableWithoutTransaction(ResCode.GetSQLStatement("GetUserSettings"), odParam)
+                    Finally
+                        Try
+                            u.Dispose()
+                        Catch
+                        End Try
                     End Try
                 Catch ex1 As Exception
                 End Try
