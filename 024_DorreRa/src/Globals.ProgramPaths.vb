@@ -258,7 +258,7 @@ Partial Public Class Globals
                         ' The shared FastChecks timeout is set before each probe, so a slow or
                         ' unreachable share does not stall the check.
                         FastChecks.Timeout = 1000
-                        bSend = FastChecks.FastDirectoryExists(oIndex.IndexPath)
+                        If FastChecks.FastDirectoryExists(oIndex.IndexPath) Then bSend = True
                     Catch
                     End Try
                 End If
