@@ -170,6 +170,10 @@ Partial Public Class Globals
     ''' </summary>
     Public Shared Sub ShowContextPopup(ByVal oPopup As System.Windows.Controls.Primitives.Popup)
         moPopup = oPopup
+        If mdtShowPopup IsNot Nothing Then
+            mdtShowPopup.Enabled = False
+            mdtShowPopup.Dispose()
+        End If
         mdtShowPopup = New Windows.Forms.Timer
         mdtShowPopup.Interval = 100
         mdtShowPopup.Enabled = True
@@ -404,10 +408,10 @@ Partial Public Class Globals
                             End If
                             ' Include starts as the row's default; a null default counts as 0.
                             oIndex.Include = oIndex.IncludeByDefault
-                            ' CStr throws on DBNull, so a null LocalIndexPath or LocalDTSearch
-                            ' stops the load at this row.
-                            oIndex.LocalIndexPath = CStr(oRow("LocalIndexPath"))
-                            oIndex.LocalDTSearch = CStr(oRow("LocalDTSearch"))
+                            ' A null LocalIndexPath or LocalDTSearch is read as an empty
+                            ' string.
+                            oIndex.LocalIndexPath = oRow("LocalIndexPath").ToString
+                            oIndex.LocalDTSearch = oRow("LocalDTSearch").ToString
                             EvlavelDTSearchIndices.Add(oIndex)
                             ' msEvlavelDTSearchIndex ends up as the path of the last Evlavel row
                             ' included by default. If there is no such row, it keeps its previous
