@@ -36,6 +36,9 @@ Partial Public Class Globals
         Try
             oConn = oData.EvlavelConnection
         Catch
+            Try
+                oData.Dispose()
+            Catch : End Try
             Return Nothing
         End Try
         If Not oConn Is Nothing Then
