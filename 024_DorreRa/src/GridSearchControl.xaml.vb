@@ -258,12 +258,12 @@ Public Class GridSearchBar
 
     Public Property lblFilterVisible As String
         Get
-            Return mlblFilterVisible
+            Return mlblFilterVisible.ToString()
         End Get
         Set(value As String)
-            mlblFilterVisible = value
             Try
-                lblTaskFilter.Visibility = value
+                mlblFilterVisible = CType([Enum].Parse(GetType(Visibility), value, True), Visibility)
+                lblTaskFilter.Visibility = mlblFilterVisible
             Catch
             End Try
         End Set
@@ -1288,6 +1288,11 @@ Public Class GridSearchBar
                 If bSearchChanged Then
 
                     'Now do the quick search calculations
+                    If Not (mdtGridSearch Is Nothing) Then
+                        mdtGridSearch.Enabled = False
+                        mdtGridSearch.Stop()
+                        mdtGridSearch = Nothing
+                    End If
                     mdtGridSearch = New Forms.Timer
                     mdtGridSearch.Interval = 1
                     mdtGridSearch.Start()
@@ -1845,6 +1850,12 @@ Public Class GridSearchBar
         'Need to store the time last popup was closed to prevent it being showing straight away if the user clicked the 
         'button again when it closed
         mdLastTimeAdvancedShown = DateTime.Now()
+    End Sub
+
+    Private Sub GridSearchControl_Loaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Loaded
+        ' Removing first keeps a single attachment when the constructor has already added it.
+        RemoveHandler ViewMaintenanceDialog.ReloadLists, AddressOf ReloadLists
+        AddHandler ViewMaintenanceDialog.ReloadLists, AddressOf ReloadLists
     End Sub
 
     Private Sub GridSearchControl_Unloaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Unloaded
