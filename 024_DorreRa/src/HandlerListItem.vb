@@ -23,11 +23,11 @@ Public Class HandlerListItem
         Dim odt As DataTable = Nothing
 
         Try
-            ' Any error while fetching is swallowed and an empty list returned. Callers cannot
-            ' tell a database failure from a query with no rows.
+            ' Any error while fetching is passed on to the caller, so a database failure can be
+            ' told apart from a query with no rows.
             odt = DBCode.FillDataSetWithoutTransactionStayConnected("GetOrphanedHandlers").Tables(0)
         Catch
-            Return foRetList
+            Throw
         End Try
 
         If odt Is Nothing Then
@@ -70,7 +70,7 @@ Public Class HandlerListItem
         Try
             odt = DBCode.FillDataSetWithoutTransactionStayConnected("GetActiveHandlersLookupList").Tables(0)
         Catch
-            Return foRetList
+            Throw
         End Try
 
         If odt Is Nothing Then
@@ -139,7 +139,7 @@ Public Class HandlerListItem
             ' current handler must still be found. Retired rows are skipped by the test below.
             odt = DBCode.FillDataSetWithoutTransactionStayConnected("GetAllHandlersLookupList").Tables(0)
         Catch
-            Return foRetList
+            Throw
         End Try
 
         If odt Is Nothing Then
@@ -291,7 +291,7 @@ Public Class HandlerListItem
         Try
             odt = DBCode.FillDataSetWithoutTransactionStayConnected("GetAllHandlersLookupList").Tables(0)
         Catch
-            Return foRetList
+            Throw
         End Try
 
         If odt Is Nothing Then
@@ -355,7 +355,7 @@ Public Class HandlerListItem
         Try
             odt = DBCode.FillDataSetWithoutTransactionStayConnected("GetAllTeamsLookupList").Tables(0)
         Catch
-            Return foRetList
+            Throw
         End Try
 
         If odt Is Nothing Then
@@ -416,7 +416,7 @@ Public Class HandlerListItem
         Try
             ods = DBCode.moKHD.FillDataSetWithoutTransaction(ResCode.GetSQLStatement("GetDiaryHandlers"), oParams, True)
         Catch
-            Return foRetList
+            Throw
         End Try
 
         If ods Is Nothing Then
@@ -472,7 +472,7 @@ Public Class HandlerListItem
         Try
             ods = DBCode.moKHD.FillDataSetWithoutTransaction(ResCode.GetSQLStatement("GetDiaryTeams"), oParams, True)
         Catch
-            Return foRetList
+            Throw
         End Try
 
         If ods Is Nothing Then
