@@ -515,6 +515,7 @@ Public Class IMSelectWorkspace
     ''' </summary>
     Private Sub ShowNextWorkspaces(ByVal sender As System.Object, ByVal e As MouseButtonEventArgs)
         mnStartWorkspace += mnWorkspacePage
+        StopAllTimers()
         tmrWorkspacesSearch = New Windows.Forms.Timer
         tmrWorkspacesSearch.Interval = 300
         tmrWorkspacesSearch.Start()
@@ -524,6 +525,8 @@ Public Class IMSelectWorkspace
         ' The arrow is shown only when the start is at least 1, so stepping back by one page goes
         ' from 1000 to 0 and not below.
         mnStartWorkspace -= mnWorkspacePage
+        If mnStartWorkspace < 0 Then mnStartWorkspace = 0
+        StopAllTimers()
         tmrWorkspacesSearch = New Windows.Forms.Timer
         tmrWorkspacesSearch.Interval = 300
         tmrWorkspacesSearch.Start()
