@@ -28,8 +28,9 @@ Public Class cIManageClassReference
                     c.IManageClass = r("IManageClass")
                     c.IManageFolder = r("IManageFolder")
                     ' The sub-class column is optional; without it IManageSubClass stays Nothing.
+                    ' A null sub-class gives an empty string.
                     If ds.Tables(0).Columns.Contains("IManageSubClass") Then
-                        c.IManageSubClass = r("IManageSubClass")
+                        c.IManageSubClass = r("IManageSubClass").ToString()
                     End If
                     l.Add(c)
                 Next
@@ -71,7 +72,7 @@ Public Class cIManageClassFolder
                     c.IManageFolder = r("IManageFolder")
                     ' The sub-class column is optional here as well.
                     If ds.Tables(0).Columns.Contains("IManageSubClass") Then
-                        c.IManageSubClass = r("IManageSubClass")
+                        c.IManageSubClass = r("IManageSubClass").ToString()
                     End If
                     l.Add(c)
                 Next
