@@ -128,7 +128,7 @@ Partial Public Class ClassMappingsWindow
 		' equals the key box.
 		For Each oIManageClassReference As cIManageClassReference In Me.lvMappings.ItemsSource
 			If Not oIManageClassReference.EvlavelClass = Me.tbEvlavelClass.Text Then
-				If oIManageClassReference.IManageClass = sIManageClass Then
+				If oIManageClassReference.IManageFolder = sIManageClass Then
 					classCount += 1
 				End If
 			End If
