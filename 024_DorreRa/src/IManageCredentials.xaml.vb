@@ -49,7 +49,7 @@ Public Class IManageCredentials
         If String.IsNullOrEmpty(IManageHandler.Logon( _
                                 tbLoginServer.Text, _
                                 tbLoginUser.Text, _
-                                tbLoginDatabase.Text)) = True Then
+                                tbLoginPassword.Password)) = True Then
 
             Dim buttonNames As List(Of String) = New List(Of String)
             buttonNames.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
