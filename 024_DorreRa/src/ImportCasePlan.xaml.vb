@@ -390,12 +390,14 @@ Public Class ImportCasePlanDialog
                                                     Try
                                                         KHAzureFunctions.AzureFunctions.UploadDocumentToAzure((sTemplateFolder + "\" + fileName), azureTemplateFolder, Globals.AzureBlobStorageTemplatesFolder)
                                                     Catch ex As Exception
+                                                        Application.LogHandledError(ex)
                                                     End Try
                                                 ElseIf KHNetworkSecurity.NetworkSecurity.FileExists(sFileName + "\" + fileName) Then
                                                     ' upload document to blob
                                                     Try
                                                         KHAzureFunctions.AzureFunctions.UploadDocumentToAzure((sFileName + "\" + fileName), azureTemplateFolder, Globals.AzureBlobStorageTemplatesFolder)
                                                     Catch ex As Exception
+                                                        Application.LogHandledError(ex)
                                                     End Try
 
                                                 End If
@@ -418,6 +420,7 @@ Public Class ImportCasePlanDialog
                                                     KHNetworkSecurity.NetworkSecurity.FileCopy((sFileName + "\" + fileName), sDestinationFolder + "\" + fileName, True)
                                                 End If
                                             Catch ex As Exception
+                                                Application.LogHandledError(ex)
                                             End Try
                                         End If
                                     Else
@@ -510,7 +513,7 @@ Public Class ImportCasePlanDialog
 
             moKHD.ExecuteScalar(GetSQLStatement("ImportAddCasePlan"), params, True)
         Catch ex As Exception
-
+            Application.LogHandledError(ex)
         End Try
     End Sub
 
@@ -815,7 +818,7 @@ Public Class ImportCasePlanDialog
                 bequl = False
                 Return bequl
             End If
-            If LeftdataRow("LEFT") = rightdatarow("LEFT") Then
+            If LeftdataRow("DECIMAL") = rightdatarow("DECIMAL") Then
                 bequl = True
             Else
                 bequl = False
