@@ -533,15 +533,13 @@ Public Class FilterColumnHeaderControl
                     ' An empty filter resets both dates to unset before prompting.
                     If Not String.IsNullOrEmpty(Me.Filter) Then
                         Dim xmlDates As New System.Xml.XmlDocument
-                        ' The stored filter is read back from a root element named Dates, while
-                        ' GetDateRange names its root after FilterNode. Stored dates are therefore
-                        ' restored only when FilterNode is "Dates"; any other root makes
-                        ' SelectSingleNode return Nothing and both dates reset. LoadXml throws on
+                        ' The stored filter is read back from its root element, which
+                        ' GetDateRange names after FilterNode. LoadXml throws on
                         ' text that is not XML.
                         xmlDates.LoadXml(Filter)
 
                         ' Load up the values from the filter
-                        SetDateRange(CType(xmlDates.SelectSingleNode("Dates"), System.Xml.XmlElement))
+                        SetDateRange(xmlDates.DocumentElement)
                     Else
                         ' Load up the values from the filter
                         SetDateRange(Nothing)
