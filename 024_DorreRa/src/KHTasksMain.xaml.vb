@@ -100,6 +100,7 @@ Partial Public Class TasksMain
                 ' mnRefocusCounter is set here, but the tick handler never reads it.
                 If pvPreview.IsEnabled = False Then
                     mnRefocusCounter = 20
+                    If mdtRefocusTimer IsNot Nothing Then mdtRefocusTimer.Dispose()
                     mdtRefocusTimer = New System.Windows.Forms.Timer
 
                     mdtRefocusTimer.Interval = 500
@@ -477,6 +478,7 @@ Partial Public Class TasksMain
             TasksMainLoadTasksSettings.TaskCurrentFromDate = dtFromDate.DateTime
 
         Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
     End Sub
 
@@ -513,13 +515,14 @@ Partial Public Class TasksMain
             Dim rowHandles As Integer() = dxgDiary.GetSelectedRowHandles
             For Each rowHandle As Integer In rowHandles
                 ' The Flag value already in the grid cell is saved, once per selected row. A
-                ' failure on one row skips the rows after it, and nothing is reported.
+                ' failure on one row skips the rows after it, and the error is logged.
                 Dim AddFlagParam(1) As OleDbParameter
                 AddFlagParam(0) = New OleDbParameter("@Actionid", dxgDiary.GetCellValue(rowHandle, "ACTIONID"))
                 AddFlagParam(1) = New OleDbParameter("@Flag", dxgDiary.GetCellValue(rowHandle, "Flag"))
                 moKHD.ExecuteNonQuery(GetSQLStatement("TaskAddFlag"), AddFlagParam)
             Next
         Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
     End Sub
 
@@ -617,6 +620,7 @@ Partial Public Class TasksMain
             End If
 
         Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
     End Sub
 #End Region
