@@ -69,6 +69,7 @@ Partial Public Class KnowYourClientTab
 
                 If pvPreview.IsEnabled = False Then
                     mnRefocusCounter = 20
+                    If Me.mdtRefocusTimer IsNot Nothing Then Me.mdtRefocusTimer.Dispose()
                     Me.mdtRefocusTimer = New Windows.Forms.Timer
                     Me.mdtRefocusTimer.Interval = 500
                     Me.mdtRefocusTimer.Enabled = True
@@ -123,6 +124,7 @@ Partial Public Class KnowYourClientTab
             End If
 
         Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
     End Sub
 
@@ -132,8 +134,8 @@ Partial Public Class KnowYourClientTab
     Private dtActivityTabPreviewAttachment As DataTable
     ''' <summary>
     ''' KillMyTimers runs first, so one start of dtAttachmentLoad gives one load. The lookup matches
-    ''' the selection handler, with three differences: attachments use the KHTasksMain subfolder,
-    ''' PDFs get no disable-and-refocus step, and errors are logged rather than dropped.
+    ''' the selection handler, with two differences: attachments use the KHTasksMain subfolder,
+    ''' and PDFs get no disable-and-refocus step.
     ''' </summary>
     Private Sub dtAttachmentLoadn_Tick(sender As Object, e As System.EventArgs) Handles dtAttachmentLoad.Tick
         KillMyTimers(True)
@@ -266,7 +268,7 @@ Partial Public Class KnowYourClientTab
 
             If dtActivityTabPreviewAttachment.Rows.Count > 0 And SCWPFolderExists Then
                 pvaPreview.PreviewTempSubfolder = "KHUndertaking"
-                If dtActivityTabPreviewAttachment.Rows(0)("TYPE").ToString().Trim().ToUpper() = "PDF" Then pvPreview.IsEnabled = False
+                If dtActivityTabPreviewAttachment.Rows(0)("TYPE").ToString().Trim().ToUpper() = "PDF" Then pvaPreview.IsEnabled = False
 
                 If dtActivityTabPreviewAttachment.Rows(0)("TRACKREFERENCE") <> 0 Then
                     ' log access
@@ -277,13 +279,14 @@ Partial Public Class KnowYourClientTab
                 pvaPreview.PreviewFile(dtActivityTabPreviewAttachment.Rows(0)("DOCUMENT").ToString().Trim(), dtActivityTabPreviewAttachment.Rows(0)("FILEPATH").ToString().Trim(),
                                                dtActivityTabPreviewAttachment.Rows(0)("TYPE").ToString().Trim().ToUpper(), sImDocId, dtActivityTabPreviewAttachment.Rows(0)("TRACKREFERENCE"))
 
-                If pvPreview.IsEnabled = False Then
+                If pvaPreview.IsEnabled = False Then
                     mnRefocusCounter = 20
+                    If Me.mdtRefocusTimer IsNot Nothing Then Me.mdtRefocusTimer.Dispose()
                     Me.mdtRefocusTimer = New Windows.Forms.Timer
                     Me.mdtRefocusTimer.Interval = 500
                     Me.mdtRefocusTimer.Enabled = True
                     Me.mdtRefocusTimer.Start()
-                    pvPreview.IsEnabled = True
+                    pvaPreview.IsEnabled = True
                 End If
             Else
 
@@ -376,8 +379,8 @@ Partial Public Class KnowYourClientTab
 
     ''' <summary>
     ''' Deletes one extra case detail after confirmation. With no selection it falls back to the
-    ''' first row of the grid's DataTable. If that table is empty, Rows(0) throws, the empty Catch
-    ''' takes it, and nothing is deleted.
+    ''' first row of the grid's DataTable. If that table is empty, Rows(0) throws, the Catch logs
+    ''' and reports it, and nothing is deleted.
     ''' </summary>
     Private Sub bDelete_Click(sender As Object, e As RoutedEventArgs) Handles bDelete.Click
         Try
@@ -433,7 +436,10 @@ Partial Public Class KnowYourClientTab
             sFILEPREFIX = Nothing
 
         Catch ex As Exception
-
+            Application.LogHandledError(ex)
+            Dim lsErrButtons As New List(Of String)
+            lsErrButtons.Add(KHSkin.GetResourceString("OkButton"))
+            ShowMessage(Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("OtherCaseDetails", Globals.CaseLabel), MessageDialog.IconType.Warning, lsErrButtons)
         End Try
     End Sub
 
