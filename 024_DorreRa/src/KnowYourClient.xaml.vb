@@ -194,8 +194,8 @@ Partial Public Class KnowYourClientTab
                 m_oMatterSelector = Globals.oMainWindow.ctrTopBar.ctrTopBarClientCase.MatterSelector
                 Try
                     If m_oMatterSelector IsNot Nothing Then
-                        ' The handler is attached on every visible reload, after the current
-                        ' selector is fetched from the top bar.
+                        ' The handler is detached and attached again on every visible reload, after
+                        ' the current selector is fetched from the top bar, so it is held only once.
                         RemoveHandler m_oMatterSelector.NewMatterSelected, AddressOf m_oMatterSelector_NewMatterSelected
                         AddHandler m_oMatterSelector.NewMatterSelected, AddressOf m_oMatterSelector_NewMatterSelected
                     End If
@@ -231,7 +231,7 @@ Partial Public Class KnowYourClientTab
 
 #Region "Initial_Load"
     Private Sub Initial_Load(ClientCode As String, clientName As String)
-        ' Any error is swallowed, and the remaining steps after the failing one are skipped, which
+        ' Any error is logged, and the remaining steps after the failing one are skipped, which
         ' can leave dropdowns or grids empty.
         Try
 
@@ -266,7 +266,7 @@ Partial Public Class KnowYourClientTab
 
             End Try
 
-            cmbClientType.ItemsSource = Nothing
+            cmbType.ItemsSource = Nothing
             cmbClientType.ItemsSource = Nothing
             cmdIntroductionBy.ItemsSource = Nothing
             ' Status entries are added to Items directly rather than bound, so they must be
@@ -297,7 +297,7 @@ Partial Public Class KnowYourClientTab
 
 
         Catch ex As Exception
-
+            Application.LogHandledError(ex)
         End Try
     End Sub
 #End Region
