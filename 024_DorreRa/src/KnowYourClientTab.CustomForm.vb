@@ -15,8 +15,8 @@ Partial Public Class KnowYourClientTab
     ''' form and the current client.
     ''' </summary>
     Private Sub CmbUDFForm_SelectedIndexChanged(sender As Object, e As RoutedEventArgs) Handles CmbUDFForm.SelectedIndexChanged
-        ' Any exception is swallowed with no log. Groups built before the failing row stay on
-        ' screen, and the later rows are simply missing.
+        ' Any exception is logged. Groups built before the failing row stay on screen, and the
+        ' later rows are missing.
         Try
             If CmbUDFForm.EditValue Is Nothing Then
                 Exit Sub
@@ -174,9 +174,9 @@ Partial Public Class KnowYourClientTab
                             txt.Name = "TextBox" & iIndex.ToString
 
 
-                            ' A blank Size gives 0. A non-numeric Size throws here and ends the
-                            ' build through the outer Catch.
-                            Dim iTextValue As Integer = If(otbUDF.Rows(iIndex)("Size").ToString.Trim = "", 0, Integer.Parse(otbUDF.Rows(iIndex)("Size").ToString.Trim))
+                            ' A blank or non-numeric Size gives 0.
+                            Dim iTextValue As Integer = 0
+                            Integer.TryParse(otbUDF.Rows(iIndex)("Size").ToString.Trim, iTextValue)
                             ' Sizes over 50 get a wrapping editor that accepts Enter, for longer
                             ' free text.
                             If iTextValue > 50 Then
@@ -246,7 +246,8 @@ Partial Public Class KnowYourClientTab
                             Dim txt As New DevExpress.Xpf.Editors.TextEdit
                             txt.Name = "TextBox" & iIndex.ToString
 
-                            Dim iTextValue As Integer = If(otbUDF.Rows(iIndex)("Size").ToString.Trim = "", 0, Integer.Parse(otbUDF.Rows(iIndex)("Size").ToString.Trim))
+                            Dim iTextValue As Integer = 0
+                            Integer.TryParse(otbUDF.Rows(iIndex)("Size").ToString.Trim, iTextValue)
                             If iTextValue > 50 Then
                                 txt.VerticalContentAlignment = Windows.VerticalAlignment.Top
                                 txt.TextWrapping = TextWrapping.Wrap
@@ -265,7 +266,8 @@ Partial Public Class KnowYourClientTab
                             IsValueAssigned = True
                             ' Unlike the Text branch, a blank or zero size here also gets the tall
                             ' 180-unit wrapping editor, as do sizes over 50.
-                            Dim sHight As Integer = If(otbUDF.Rows(iIndex)("SIZE").ToString.Trim = "", 0, Integer.Parse(otbUDF.Rows(iIndex)("SIZE").ToString.Trim))
+                            Dim sHight As Integer = 0
+                            Integer.TryParse(otbUDF.Rows(iIndex)("SIZE").ToString.Trim, sHight)
 
                             If sHight = 0 Or sHight > 50 Then
                                 txt.VerticalContentAlignment = Windows.VerticalAlignment.Top
@@ -329,6 +331,7 @@ Partial Public Class KnowYourClientTab
             otbUDF = Nothing
 
         Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
     End Sub
     ''' <summary>
