@@ -103,7 +103,7 @@ Partial Public Class KnowYourClientTab
                     If loDataSet.Tables(2).Rows.Count > 0 Then
 
                         cmbType.EditValue = If(IsDBNull(loDataSet.Tables(2).Rows(0)("TYPE")), "", loDataSet.Tables(2).Rows(0)("TYPE"))
-                        Dim obj As Object = loDataSet.Tables(2).Rows(0)("STATUS")
+                        Dim obj As Object = loDataSet.Tables(2).Rows(0)("STATUS").ToString
                         ' Only "C" and "I" map to a status; any other code shows blank.
                         If obj = "C" Then
                             cmbStatus.EditValue = "Complete"
@@ -262,7 +262,7 @@ Partial Public Class KnowYourClientTab
             End If
 
         Catch ex As System.Exception
-            ' Only this section logs its errors. The financial sections drop theirs silently.
+            ' The financial sections log only errors raised by their fetches.
             Application.LogHandledError(ex)
         End Try
 
@@ -277,8 +277,8 @@ Partial Public Class KnowYourClientTab
                 ' the per-matter rows for the grid.
                 loDataSet = DBCode.FillDataSetWithoutTransactionStayConnected("GetKYCFinancial", New String() {"client", _ClientCode, "", CurrentUser.msCurrentHandler})
                 matterlist = DBCode.FillDataSetWithoutTransactionStayConnected("GetKYCFinancial", New String() {"client", _ClientCode, "MatterList", CurrentUser.msCurrentHandler})
-            Catch
-                'Do Nothing
+            Catch ex As System.Exception
+                Application.LogHandledError(ex)
 
             End Try
             If loDataSet IsNot Nothing Then
@@ -349,8 +349,8 @@ Partial Public Class KnowYourClientTab
         Catch ex As Exception
         End Try
 
-        ' True means no client group. It becomes False only when _ClientGroup is set, and it
-        ' decides whether the group tab is shown.
+        ' True means no client group. It becomes False when _ClientGroup is set, and True again if
+        ' the group fetch throws; it decides whether the group tab is shown.
         Dim AtLeastOneClient As Boolean = True
 
         Try
@@ -428,7 +428,9 @@ Partial Public Class KnowYourClientTab
                             gcFinancialGridClientGroup.ItemsSource = matterlist.Tables(0)
                         End If
                     End If
-                Catch
+                Catch ex As System.Exception
+                    Application.LogHandledError(ex)
+                    AtLeastOneClient = True
                 End Try
 
                 If (AtLeastOneClient) Then
@@ -445,8 +447,8 @@ Partial Public Class KnowYourClientTab
         Catch ex As System.Exception
         End Try
 
-        ' Also covers the case of no group. The tab's visibility depends only on the group code,
-        ' so it can be shown even when the group fetch failed, with blank or earlier values.
+        ' Also covers the case of no group. The tab is shown only when there is a group code and
+        ' its fetch did not throw.
         If (AtLeastOneClient) Then
 
             tbFinancialClientGroup.Visibility = Windows.Visibility.Hidden
