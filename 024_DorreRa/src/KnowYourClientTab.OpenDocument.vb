@@ -467,6 +467,7 @@ Partial Public Class KnowYourClientTab
 
 
         Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
     End Sub
 
