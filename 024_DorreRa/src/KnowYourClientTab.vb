@@ -39,9 +39,11 @@ Partial Public Class KnowYourClientTab
                     ' on its type.
                     If CType(CType(DynamicLayout.Children(index), DevExpress.Xpf.LayoutControl.LayoutGroup).Children(1), DevExpress.Xpf.LayoutControl.LayoutItem).Content.ToString = "DevExpress.Xpf.Editors.TextEdit" Then
                         If CType(CType(CType(DynamicLayout.Children(index), DevExpress.Xpf.LayoutControl.LayoutGroup).Children(1), DevExpress.Xpf.LayoutControl.LayoutItem).Content, DevExpress.Xpf.Editors.TextEdit).MaskType = DevExpress.Xpf.Editors.MaskType.Numeric Then
-                            ' Empty or non-numeric text throws here. The outer Catch then ends the
-                            ' whole save, so the fields after this one are not written.
-                            dNumber = Convert.ToDecimal(CType(CType(CType(DynamicLayout.Children(index), DevExpress.Xpf.LayoutControl.LayoutGroup).Children(1), DevExpress.Xpf.LayoutControl.LayoutItem).Content, DevExpress.Xpf.Editors.TextEdit).Text)
+                            ' Empty text is sent as 0, which is how an empty stored number is shown.
+                            ' Text that is not a number leaves this field unsaved, and the fields
+                            ' after it are still written.
+                            Dim sNumber As String = CType(CType(CType(DynamicLayout.Children(index), DevExpress.Xpf.LayoutControl.LayoutGroup).Children(1), DevExpress.Xpf.LayoutControl.LayoutItem).Content, DevExpress.Xpf.Editors.TextEdit).Text
+                            If Not String.IsNullOrWhiteSpace(sNumber) AndAlso Not Decimal.TryParse(sNumber, dNumber) Then Continue For
                         Else
                             sText = CType(CType(CType(DynamicLayout.Children(index), DevExpress.Xpf.LayoutControl.LayoutGroup).Children(1), DevExpress.Xpf.LayoutControl.LayoutItem).Content, DevExpress.Xpf.Editors.TextEdit).Text
                         End If
