@@ -135,14 +135,26 @@ Public Class LoadScreen
 
             Dim value As Object = DBCode.moKHD.ExecuteScalar("Ky_NETGetUserSettings", olp, True)
 
-            ' The saved RecentMatter choice opens "SearchOpenRecent" directly and does not read
-            ' StartupMatterList, unlike the tile's Tick handler.
+            ' The saved RecentMatter choice reads StartupMatterList, as the tile's Tick handler
+            ' does, and opens "SearchOpenRecent" when that setting has no row.
             If value = "RecentMatter" Then
+
+                Dim asCenterPage As String = "SearchOpenRecent"
+                Dim asaParams(1) As String
+                asaParams(0) = CurrentUser.msCurrentHandler
+                asaParams(1) = "StartupMatterList"
+                Dim oDs As DataSet = DBCode.FillDataSetWithoutTransactionStayConnected("GetUserSettings", asaParams)
+                If oDs IsNot Nothing Then
+                    If oDs.Tables.Count > 0 AndAlso oDs.Tables(0).Rows.Count > 0 Then
+                        asCenterPage = oDs.Tables(0).Rows(0)("Value").ToString
+                    End If
+                    oDs.Dispose() : oDs = Nothing
+                End If
 
                 Globals.FWDoEvents() : With Globals.oMainWindow
                     .moLoadScreen = Nothing
                     .MainCenterForm.gCenterPage.Children.Clear()
-                    .MainBottomMenu.SetActive("SearchOpenRecent")
+                    .MainBottomMenu.SetActive(asCenterPage)
                     .MainWindow.SearchText.Visibility = Visibility.Visible
                     .MainRibbonBar.Visibility = Visibility.Visible
                 End With
@@ -261,9 +273,11 @@ Public Class LoadScreen
 
 
             oDs = DBCode.FillDataSetWithoutTransactionStayConnected("GetUserSettings", asaParams)
-        Catch
-            ' If the settings query throws, the handler leaves without saving or opening any page.
-            Exit Sub
+        Catch ex As Exception
+            ' If the settings query throws, the error is logged and the default page is used.
+            Application.LogHandledError(ex)
+            oDs = New DataSet()
+            oDs.Tables.Add()
         End Try
 
         If oDs IsNot Nothing Then
