@@ -21,10 +21,12 @@ Public Class LogoutTimeWindow
     End Property
     Public Sub HandleAccepted() Implements IDialog.HandleAccepted
         Cancelled = False
+        If Not mdtTick Is Nothing Then mdtTick.Stop()
         Me.Close()
     End Sub
     Public Sub HandleCancel() Implements IDialog.HandleCancel
         Cancelled = True
+        If Not mdtTick Is Nothing Then mdtTick.Stop()
         Me.Close()
     End Sub
     Public Sub KillMyTimers(ByVal bClearPreview As Boolean) Implements IDialog.KillMyTimers
