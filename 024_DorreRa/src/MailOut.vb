@@ -21,6 +21,7 @@ Public Class MailOut
 
     Declare Auto Function AttachThreadInput Lib "user32" Alias "AttachThreadInput" (idAttach As UInteger, idAttachTo As UInteger, fAttach As Boolean) As Boolean
     Private Declare Auto Function GetWindowThreadProcessId Lib "user32" Alias "GetWindowThreadProcessId" (hwnd As IntPtr, ByRef lpdwProcessId As Integer) As Integer
+    Private Declare Function GetCurrentThreadId Lib "kernel32" () As UInteger
 
     <DllImport("user32.dll", EntryPoint:="SendMessage", CharSet:=CharSet.Auto)>
     Public Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal Msg As Integer, ByVal wParam As Integer, ByRef lParam As IntPtr) As IntPtr
@@ -727,7 +728,7 @@ Public Class MailOut
                 ' and EndUTC.
                 With oAppt.GetRecurrencePattern
                     .StartTime = DateAdd(DateInterval.Second, (nStartTime - 1) \ 100, dDate.Date)
-                    .EndTime = (DateAdd(DateInterval.Second, (nEndTime - 1) \ 100, dDate.Date)).ToUniversalTime
+                    .EndTime = DateAdd(DateInterval.Second, (nEndTime - 1) \ 100, dDate.Date)
                 End With
             End If
             oAppt.Subject = sSubject
@@ -869,7 +870,11 @@ Public Class MailOut
                     End Try
                     ' A missing value counts as "0", so the profile prompt only appears when
                     ' PickLogonProfile is explicitly "1".
-                    If keyCheck IsNot Nothing AndAlso keyCheck.GetValue("PickLogonProfile", "0") = "1" Then
+                    Dim bPickProfile As Boolean = keyCheck IsNot Nothing AndAlso keyCheck.GetValue("PickLogonProfile", "0") = "1"
+                    If keyCheck IsNot Nothing Then
+                        keyCheck.Close()
+                    End If
+                    If bPickProfile Then
                         'need to pick profile
                         Dim oSkinButtons As New List(Of String)
                         oSkinButtons.Add(GetResourceString("OutlookWithProfilesStart"))
@@ -1298,17 +1303,18 @@ Public Class MailOut
 
                     End If
                     Dim pid As Integer = 0
+                    Dim tid As Integer = 0
                     Try
-                        GetWindowThreadProcessId(hwnd, pid)
+                        tid = GetWindowThreadProcessId(hwnd, pid)
                     Catch
 
                     End Try
-                    If pid <> 0 Then
-                        AttachThreadInput(Convert.ToUInt32(pid), Convert.ToUInt32(Process.GetCurrentProcess().Id), True)
+                    If tid <> 0 Then
+                        AttachThreadInput(Convert.ToUInt32(tid), GetCurrentThreadId(), True)
                     End If
                     SetForegroundWindow(hwnd)
-                    If pid <> 0 Then
-                        AttachThreadInput(Convert.ToUInt32(pid), Convert.ToUInt32(Process.GetCurrentProcess().Id), False)
+                    If tid <> 0 Then
+                        AttachThreadInput(Convert.ToUInt32(tid), GetCurrentThreadId(), False)
                     End If
                 Catch ex As Exception
 
