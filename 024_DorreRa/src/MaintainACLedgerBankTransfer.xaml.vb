@@ -83,7 +83,7 @@ Public Class BankTransferWindow2
 
     Private Sub dxgBankTransferView_RowDoubleClick(sender As Object, e As DevExpress.Xpf.Grid.RowDoubleClickEventArgs)
         Dim oRow As DataRowView = dxgBankTransfer.GetRow(dxgBankTransferView.FocusedRowHandle)
-        Dim oEntryDialog As New BankTransferDetailDialog2(lPostingPref.Content, lDate.Content, lPostingPref.Content, oRow.Item("OUTLAY").ToString, String.Empty, oRow.Item("MATTER").ToString, String.Empty,
+        Dim oEntryDialog As New BankTransferDetailDialog2(lPostingPref.Content, lDate.Content, lRef.Content, oRow.Item("OUTLAY").ToString, String.Empty, oRow.Item("MATTER").ToString, String.Empty,
                                                      lTotal.Text.Trim, oRow.Item("NARR").ToString, oRow.Item("VATVAL").ToString, oRow.Item("FEE").ToString)
         oEntryDialog.Owner = GetWindow(Me)
         oEntryDialog.ShowDialog()
