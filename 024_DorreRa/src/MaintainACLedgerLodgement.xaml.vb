@@ -83,7 +83,7 @@ Public Class LedgerLodgementWindow
             Dim row As System.Data.DataRowView = dxgLodgement.GetRow(dxgLodgementView.FocusedRowHandle)
             ' This passes the header's display text, so the date goes to the detail dialog as the
             ' short-date string, not a DateTime.
-            Dim detailDialog As LedgerLodgementDetailDialog = New LedgerLodgementDetailDialog(lPostingPref.Content, lDate.Content, lPostingPref.Content, row("OUTLAY").ToString, String.Empty, row("MATTER").ToString, String.Empty, lTotal.Text.Trim, row("NARR").ToString, row("VATVAL").ToString) With {.Owner = Window.GetWindow(Me)}
+            Dim detailDialog As LedgerLodgementDetailDialog = New LedgerLodgementDetailDialog(lPostingPref.Content, lDate.Content, lRef.Content, row("OUTLAY").ToString, String.Empty, row("MATTER").ToString, String.Empty, lTotal.Text.Trim, row("NARR").ToString, row("VATVAL").ToString) With {.Owner = Window.GetWindow(Me)}
             detailDialog.ShowDialog()
         Catch ex As Exception
             Application.LogHandledError(ex)
