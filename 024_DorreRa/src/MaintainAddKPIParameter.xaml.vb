@@ -31,18 +31,18 @@ Public Class KpiParameterDialog : Implements IDialog
 
         InitializeComponent()
 
-        If Not row Is Nothing Then
-            BindData(row)
-            Code = row("Id")
-        Else
-            Code = 0
-        End If
         'Default Value
         txtStartofYear.EditValue = New DateTime(Date.Now.Year, 1, 1)
         txtFromDate.EditValue = New DateTime(Date.Now.Year, Date.Now.Month, 1)
         txtToDate.EditValue = New DateTime(Date.Now.Year, Date.Now.Month, 1).AddMonths(1).AddDays(-1)
         txtPeriod.Text = Date.Now.Month.ToString
         txt_Year.Text = Date.Now.Year.ToString
+        If Not row Is Nothing Then
+            BindData(row)
+            Code = row("Id")
+        Else
+            Code = 0
+        End If
     End Sub
 
     Public Sub KillMyTimers(ByVal bClearPreview As Boolean) Implements IDialog.KillMyTimers
