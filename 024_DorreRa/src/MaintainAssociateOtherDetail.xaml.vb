@@ -14,6 +14,7 @@ Public Class AssociateOtherDetailDialog : Implements IDialog
     Public Property Cancelled As Boolean Implements IDialog.Cancelled
     Dim sNameCode, sFilePrefix, sFieldName, sCaseCode As String
     Public Property ForceCreate As Boolean
+    Dim bSaved As Boolean
 
     Public Sub HandleCancel() Implements IDialog.HandleCancel
 
@@ -114,7 +115,7 @@ Public Class AssociateOtherDetailDialog : Implements IDialog
             ElseIf lbFieldType.Content.ToString.Trim = "Numeric" Then
                 ' An empty numeric box saves as 0. The text is parsed as a Double and stored as a
                 ' Decimal.
-                dNumberValue = Double.Parse(If(txtValue.Text.Trim = "", 0, txtValue.Text.Trim))
+                dNumberValue = Double.Parse(If(txtValue.Text.Trim = "", "0", txtValue.Text.Trim), System.Globalization.NumberStyles.Any)
                 sDateValue = ""
                 sTextValue = ""
             ElseIf lbFieldType.Content.ToString.Trim = "Date" Then
@@ -144,8 +145,12 @@ Public Class AssociateOtherDetailDialog : Implements IDialog
                                                         New OleDb.OleDbParameter("@ADDIFMISSING", If(ForceCreate, 1, 0))}
             Dim sSQL As String = ResCode.GetSQLStatement("InsertOrUpdateAssociateUDF")
             DBCode.moKHD.ExecuteNonQuery(sSQL, sSQLParams, True)
+            bSaved = True
         Catch ex As Exception
             Application.LogHandledError(ex)
+            Dim lstButtons As New List(Of String)
+            lstButtons.Add(ResCode.GetResourceString("OkButton"))
+            Globals.ShowMessage(Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("Warning"), MessageDialog.IconType.Exclamation, lstButtons, Nothing, 1)
         End Try
     End Sub
 
@@ -245,7 +250,7 @@ Public Class AssociateOtherDetailDialog : Implements IDialog
                             txtValue.Visibility = Visibility.Visible
                             ' NumberValue is rounded to DECIMAL places. For example, 12.345 with
                             ' DECIMAL "1" shows 12.3, and an empty value shows 0.
-                            txtValue.Text = Math.Round(Convert.ToDecimal(If(ds.Tables(0).Rows(0)("NumberValue").ToString.Trim = "", "0", ds.Tables(0).Rows(0)("NumberValue").ToString.Trim())), Convert.ToInt16(ds.Tables(0).Rows(0)("DECIMAL").ToString.Trim))
+                            txtValue.Text = Math.Round(Convert.ToDecimal(If(ds.Tables(0).Rows(0)("NumberValue").ToString.Trim = "", "0", ds.Tables(0).Rows(0)("NumberValue").ToString.Trim())), If(Array.IndexOf(New String() {"0", "1", "2"}, ds.Tables(0).Rows(0)("DECIMAL").ToString.Trim) >= 0, Convert.ToInt32(ds.Tables(0).Rows(0)("DECIMAL").ToString.Trim), 2))
                         ElseIf ds.Tables(0).Rows(0)("TYPE").ToString.Trim = "Date" Then 'Field type is Date
                             dteValue.Visibility = Visibility.Visible
                             If Not String.IsNullOrEmpty(ds.Tables(0).Rows(0)("DateValue").ToString) Then
@@ -340,7 +345,7 @@ Public Class AssociateOtherDetailDialog : Implements IDialog
                 lbFormat.Content = ds.Tables(0).Rows(0)("Format")
                 lbPrompt.Content = ds.Tables(0).Rows(0)("Detail")
                 lbSize.Content = ds.Tables(0).Rows(0)("Size")
-                txtValue.MaxLength = ds.Tables(0).Rows(0)("Size")
+                txtValue.MaxLength = If(ds.Tables(0).Rows(0)("Size").ToString.Trim = "", txtValue.MaxLength, Int32.Parse(ds.Tables(0).Rows(0)("Size").ToString.Trim))
                 ' SaveAssociateOtherDetails reads lbValidationType and lbFieldType back to choose
                 ' which editor to save from, so these labels must hold exactly the strings tested
                 ' there.
@@ -373,11 +378,13 @@ Public Class AssociateOtherDetailDialog : Implements IDialog
     End Sub
 
     ''' <summary>
-    ''' SaveAssociateOtherDetails logs and swallows its own errors, so the dialog closes with
-    ''' DialogResult True even when nothing was saved.
+    ''' SaveAssociateOtherDetails logs and shows its own errors, so the dialog only closes with
+    ''' DialogResult True when the save completed.
     ''' </summary>
     Private Sub AddUDF()
+        bSaved = False
         SaveAssociateOtherDetails()
+        If Not bSaved Then Exit Sub
         Me.DialogResult = True
         Me.Close()
     End Sub
