@@ -121,6 +121,10 @@ Partial Public Class ChangePasswordDialog
 
                     End If
 
+                Else
+                    NewPasswordMessage.Text = ResCode.GetResourceString("RequiredPasswordPolicy")
+                    btnInfo.Visibility = Visibility.Visible
+                    Exit Sub
                 End If
 
                 Close()
