@@ -234,7 +234,6 @@ Public Class MaintainClientOtherDetailsWindow : Implements IDialog
             ' In rename mode the check is local. It compares against the forms already in the
             ' combo, skips the form being renamed, and needs an exact match on the text as typed.
             If CombAddClicked = False Then
-                CombAddClicked = True
                 FormId = Convert.ToInt64(dxlookupUDFForms.EditValue)
                 Dim FormTable As DataTable = DirectCast(dxlookupUDFForms.ItemsSource, DataTable)
                 For count As Integer = 0 To FormTable.Rows.Count - 1
@@ -248,6 +247,7 @@ Public Class MaintainClientOtherDetailsWindow : Implements IDialog
                         End If
                     End If
                 Next
+                CombAddClicked = True
             End If
             ' FormId stays 0 in add mode and holds the selected form's id when renaming. The same
             ' statement is used for both.
