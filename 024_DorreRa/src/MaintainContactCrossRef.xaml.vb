@@ -189,8 +189,11 @@ Partial Public Class MaintainContactCrossRefWindow
 			End If
 
 		Catch ex As Exception
-			' Database errors are logged only; the dialog stays open and DialogResult is not set.
+			' Database errors are logged and shown; the dialog stays open and DialogResult is not set.
 			Application.LogHandledError(ex)
+			Dim ErrOkButton As New List(Of String)
+			ErrOkButton.Add(GetResourceString("OkButton"))
+			Globals.ShowMessage(Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("CrossReference"), MessageDialog.IconType.Exclamation, ErrOkButton, Nothing, 1)
 		End Try
 
 	End Sub
