@@ -273,13 +273,13 @@ Public Class MaintainContactOtherContactWindow
         ' Only an email validation error blocks saving at this point. A date error already placed
         ' in lblError by the EditValueChanged handlers also stops the save at the Return below.
         If ValidateInvalidError() = True Then
-            If DateOfBirthPicker.EditValue.HasValue Then
+            If DateOfBirthPicker.EditValue IsNot Nothing Then
                 If DateOfBirthPicker.EditValue.ToString().Count <> 22 Then
                     ' Only one message is shown. The birth-after-death check wins over the
                     ' birth-after-marriage check.
-                    If DateOfBirthPicker.EditValue > DateOfDeathPicker.EditValue Then
+                    If DateOfDeathPicker.EditValue IsNot Nothing AndAlso DateOfBirthPicker.EditValue > DateOfDeathPicker.EditValue Then
                         lblError.Content = ResCode.GetResourceString("DeathDate")
-                    ElseIf DateOfBirthPicker.EditValue > ddMarriageDate.EditValue Then
+                    ElseIf ddMarriageDate.EditValue IsNot Nothing AndAlso DateOfBirthPicker.EditValue > ddMarriageDate.EditValue Then
                         lblError.Content = ResCode.GetResourceString("MarriageDate")
                     Else
                         lblError.Content = ""
@@ -289,8 +289,8 @@ Public Class MaintainContactOtherContactWindow
             ' Any text left in lblError, whichever check set it, stops the save.
             If Not lblError.Content = "" Then Return
             SaveOtherContactDetails()
-            ' Runs whether or not the contact was saved, including when the save was refused.
-            dtContactCategories.Clear()
+            ' Runs only when the contact was saved, not when the save was refused or failed.
+            If Me.DialogResult = True Then dtContactCategories.Clear()
         End If
     End Sub
     ''' <summary>
@@ -311,7 +311,7 @@ Public Class MaintainContactOtherContactWindow
     ''' Builds one ClientContact element whose attributes hold every field and sends it as XML to
     ''' UpdateClientContactDetails. A returned CLNUMCONTACT of 0 shows the already-exists warning
     ''' and keeps the window open. A value above 0 saves the categories and closes with DialogResult
-    ''' True. No row or an exception leaves -1, so nothing is shown and the window stays open.
+    ''' True. No row or an exception leaves -1 and the window stays open; an exception shows its message.
     ''' </summary>
     Private Sub SaveOtherContactDetails()
         Dim sBankType As String
@@ -512,6 +512,7 @@ Public Class MaintainContactOtherContactWindow
         Try
             ods = DBCode.moKHD.FillDataSetWithoutTransaction(ResCode.GetSQLStatement("UpdateClientContactDetails"), oParams, True)
         Catch ex As Exception
+            ShowSaveError(ex)
         End Try
         Dim newCTNumber As Integer = -1
         If ods IsNot Nothing AndAlso
@@ -537,7 +538,8 @@ Public Class MaintainContactOtherContactWindow
             Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("ClientContactAlreadyExists", Globals.ClientLabel), ResCode.GetResourceString("Warning"), MessageDialog.IconType.Warning, list, Nothing, 1)
         ElseIf newCTNumber > 0 Then
             ' Categories are written only after the contact save returns a positive number.
-            If dxgContactCategories.VisibleRowCount > 0 Then
+            ContactNumber = newCTNumber
+            If dxgContactCategories.ItemsSource IsNot Nothing Then
                 Call SaveClientContactCategories()
             End If
 
@@ -781,12 +783,13 @@ Public Class MaintainContactOtherContactWindow
     ''' <remarks></remarks>
     Private Sub SaveClientContactCategories()
         Dim oRow As DataRowView
-        ' The loop covers indexes 0 to VisibleRowCount - 1, so 3 visible rows give 0 to 2.
-        Dim rowcount As Integer = dxgContactCategories.VisibleRowCount - 1
+        ' The loop covers every row of the grid's source, including rows hidden by the search filter.
+        Dim dvCategories As DataView = CType(dxgContactCategories.ItemsSource, DataTable).DefaultView
+        Dim rowcount As Integer = dvCategories.Count - 1
         Dim currentRow As Integer
         Try
             For currentRow = 0 To rowcount
-                oRow = CType(Me.dxgContactCategories.GetRow(currentRow), DataRowView)
+                oRow = dvCategories(currentRow)
                 Dim oParams() As System.Data.OleDb.OleDbParameter = {
                        New OleDbParameter("@CatId", oRow("CatId")),
                        New OleDbParameter("@ClientCode", Globals.oMainWindow.moCurrentMatter.ClientCode),
@@ -804,11 +807,12 @@ Public Class MaintainContactOtherContactWindow
                    New OleDbParameter("@Prompt9", oRow("Prompt9")),
                    New OleDbParameter("@Prompt10", oRow("Prompt10")),
                 New OleDbParameter("@ContactNum", If(Me.isEdit = True, Me.ContactNumber, Me.ContactNumber))}
-                ' One statement runs per row. An exception on any row ends the loop without a
+                ' One statement runs per row. An exception on any row ends the loop with a
                 ' message, and the rows after it are not sent.
                 DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("CONUpdateContactCategories"), oParams, True)
             Next
         Catch ex As Exception
+            ShowSaveError(ex)
         End Try
     End Sub
     ''' <summary>
@@ -850,9 +854,9 @@ Public Class MaintainContactOtherContactWindow
     Private Sub ddDOB_EditValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DateOfBirthPicker.EditValueChanged
         If DateOfBirthPicker.EditValue IsNot Nothing Then
             If DateOfBirthPicker.EditValue.ToString().Count <> 22 Then
-                If DateOfBirthPicker.EditValue > DateOfDeathPicker.EditValue Then
+                If DateOfDeathPicker.EditValue IsNot Nothing AndAlso DateOfBirthPicker.EditValue > DateOfDeathPicker.EditValue Then
                     lblError.Content = ResCode.GetResourceString("DeathDate")
-                ElseIf DateOfBirthPicker.EditValue > ddMarriageDate.EditValue Then
+                ElseIf ddMarriageDate.EditValue IsNot Nothing AndAlso DateOfBirthPicker.EditValue > ddMarriageDate.EditValue Then
                     lblError.Content = ResCode.GetResourceString("MarriageDate")
                 Else
                     lblError.Content = ""
@@ -889,13 +893,20 @@ Public Class MaintainContactOtherContactWindow
             If ddMarriageDate.EditValue.ToString().Count <> 22 Then
                 If DateOfBirthPicker.EditValue > ddMarriageDate.EditValue Then
                     lblError.Content = ResCode.GetResourceString("MarriageDate")
-                ElseIf ddMarriageDate.EditValue > DateOfDeathPicker.EditValue Then
+                ElseIf DateOfDeathPicker.EditValue IsNot Nothing AndAlso ddMarriageDate.EditValue > DateOfDeathPicker.EditValue Then
                     lblError.Content = ResCode.GetResourceString("MarriageDeathDate")
                 Else
                     lblError.Content = ""
                 End If
             End If
         End If
+    End Sub
+
+    Private Sub ShowSaveError(ByVal ex As Exception)
+        Application.LogHandledError(ex)
+        Dim list As New List(Of String)
+        list.Add(GetResourceString("OkButton"))
+        Globals.ShowMessage(Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("Warning"), MessageDialog.IconType.Warning, list, Nothing, 1)
     End Sub
 
     Private WithEvents m_oME As Window
