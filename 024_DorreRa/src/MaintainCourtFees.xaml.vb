@@ -125,7 +125,7 @@ Public Class CourtFeesWindow
                     oMsgAns2.Add(KHSkin.GetResourceString("OkButton"))
                     Dim nMsgResponse2 As Integer
 
-                    nMsgResponse2 = Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("Alreadyexists", "Interest", Globals.ClientLabel), ResCode.GetResourceString("MaintainEntryForm"), MessageDialog.IconType.Warning, oMsgAns2, Nothing, 1)
+                    nMsgResponse2 = Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("Alreadyexists", "Court Fees", Globals.ClientLabel), ResCode.GetResourceString("MaintainEntryForm"), MessageDialog.IconType.Warning, oMsgAns2, Nothing, 1)
 
                     Exit Sub
                 End If
@@ -230,9 +230,11 @@ Public Class CourtFeesWindow
 
         Dim nRow As Integer = 0
         Dim bFound As Boolean = False
+        Dim nHandle As Integer = 0
 
         For nRow = 0 To Me.gvCourtFees.VisibleRowCount - 1
-            If Me.gvCourtFees.GetCellValue(nRow, "Code").ToString.Trim = tax Then
+            nHandle = Me.gvCourtFees.GetRowHandleByVisibleIndex(nRow)
+            If Not Me.gvCourtFees.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(Me.gvCourtFees.GetCellValue(nHandle, "Code")).Trim = tax Then
                 bFound = True
                 Exit For
             End If
@@ -244,9 +246,9 @@ Public Class CourtFeesWindow
                 Me.gvCourtFees.SelectedItems.Remove(Me.gvCourtFees.SelectedItems(0))
             End While
 
-            Me.gvCourtFees.SelectItem(nRow)
+            Me.gvCourtFees.SelectItem(nHandle)
             Me.gvCourtFees.View.Focus()
-            Me.gvCourtFees.View.FocusedRowHandle = nRow
+            Me.gvCourtFees.View.FocusedRowHandle = nHandle
         End If
     End Sub
 
