@@ -72,6 +72,9 @@ Public Class DebtLedgerPostCostsDialog
                 ' The lookup text shows the stored cost amount, matching its "Value" display
                 ' column.
                 LookupCosts.Text = costsTable.Rows(0).Item("COST")
+                If Globals.ClaimSystemEnabled AndAlso costsTable.Columns.Contains("CourtFeeCode") AndAlso Not IsDBNull(costsTable.Rows(0).Item("CourtFeeCode")) AndAlso Not String.IsNullOrEmpty(costsTable.Rows(0).Item("CourtFeeCode")) Then
+                    sSelectedCode = costsTable.Rows(0).Item("CourtFeeCode").Trim
+                End If
                 LookupCosts.EditValue = sSelectedCode
                 If Not String.IsNullOrEmpty(costsTable.Rows(0).Item("Date").ToString) Then
                     CostsDate.EditValue = costsTable.Rows(0).Item("Date").ToString
@@ -84,6 +87,10 @@ Public Class DebtLedgerPostCostsDialog
                 If costsTable.Rows(0).Item("TimeOrCharge") = "C" Then
                     chk_charge.IsChecked = True
                     txt_clientcharge.EditValue = costsTable.Rows(0).Item("Charge")
+                Else
+                    ' Undoes the fee defaults that selecting the stored fee above filled in.
+                    chk_charge.IsChecked = False
+                    txt_clientcharge.Text = "0.00"
                 End If
                 If Globals.ClaimSystemEnabled Then
                     'Load Cost Code!
