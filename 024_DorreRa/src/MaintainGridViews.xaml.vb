@@ -319,15 +319,15 @@ Partial Public Class ViewMaintenanceDialog
 
                 dtImportList.TableName = "ControlViews"
                 Dim readerSettings As XmlReaderSettings = New XmlReaderSettings()
-                ' A file that contains a DOCTYPE makes ReadXml throw. It then reaches the Catch
-                ' and shows the same "no views" message as an empty file.
+                ' A file that contains a DOCTYPE makes ReadXml throw. It then reaches the Catch,
+                ' which shows the error text and drops the import table.
                 readerSettings.DtdProcessing = DtdProcessing.Prohibit
                 readerSettings.XmlResolver = Nothing
                 Using reader As XmlReader = XmlReader.Create(filename, readerSettings)
                     dtImportList.ReadXml(reader)
                 End Using
 
-                ' A file that parses but has no rows gets the same message as a read failure.
+                ' A file that parses but has no rows gets the "no views" message.
                 If dtImportList.Rows.Count > 0 Then
 
                     ' Name clashes are flagged before binding, so the Status column is already
@@ -348,10 +348,11 @@ Partial Public Class ViewMaintenanceDialog
 
 
             Catch ex As Exception
+                dtImportList = Nothing
                 Dim vItems As List(Of String) = New List(Of String)()
                 vItems.Add(KHSkin.GetResourceString("OkButton"))
 
-                Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("NoViewsAvailable"), ResCode.GetResourceString("ImportView"), MessageDialog.IconType.Exclamation, vItems, , 1)
+                Globals.ShowMessage(Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("ImportView"), MessageDialog.IconType.Exclamation, vItems, , 1)
             End Try
 
 
@@ -384,7 +385,7 @@ Partial Public Class ViewMaintenanceDialog
                     ' This lookup relies on Id being unique within the imported file. DtCheck(0)
                     ' throws if no row matches.
                     Dim DtCheck As DataRow() = dtImportList.Select("Id=" & dtImportList.Rows(i)("Id").ToString())
-                    dtGridViewList.Columns("Status").ReadOnly = False
+                    dtImportList.Columns("Status").ReadOnly = False
                     DtCheck(0)("Status") = ResCode.GetResourceString("ViewAlreadyExist")
                     ' Committing keeps the row state Unchanged after the Status edit.
                     dtImportList.AcceptChanges()
