@@ -269,7 +269,7 @@ Partial Public Class MaintainMatterChargeOutRateIndicatorWindow : Inherits Syste
     Private Sub SaveRateChangesLog()
         Dim event_log As String = ""
         ' Rates are compared as decimals, so "150.00" against "150" is not logged as a change.
-        If Convert.ToDecimal(_chargeoutRateIndRate) <> Convert.ToDecimal(txtRate.Text.Trim) Then
+        If Convert.ToDecimal(_chargeoutRateIndRate) <> Convert.ToDecimal(If(txtRate.Text.Trim = ".", "0", txtRate.Text.Trim)) Then
             event_log = "Updated Matter Charge Out Rate Level from ( " + _chargeoutRateIndRate.ToString + " ) to (" + txtRate.Text.Trim.ToString + " )"
         End If
         If event_log <> "" Then
