@@ -191,6 +191,11 @@ Public Class MatterEstimatedFeesDialog
 
         Catch ex As Exception
 
+            Application.LogHandledError(ex)
+            Dim oButtons As New List(Of String)
+            oButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+            Globals.ShowMessage(Window.GetWindow(Me), ex.Message, Me.Title, MessageDialog.IconType.Exclamation, oButtons, Nothing, 1)
+
         End Try
 
         ' This reload sits outside the Try, so it runs after a delete and also after an exception.
@@ -269,12 +274,14 @@ Public Class MatterEstimatedFeesDialog
 
             Dim nRowIndex As Integer
             Dim bFound As Boolean = False
+            Dim nHandle As Integer = 0
 
             nRowIndex = 0
             For nRowIndex = 0 To Me.gvEstimatedFees.VisibleRowCount - 1
-                ' The cell value is compared with a String ID. The loop index is then used both to
-                ' select the row and as the focused row handle.
-                If Me.gvEstimatedFees.GetCellValue(nRowIndex, "ID") = nRecordID Then
+                ' The cell value is compared with a String ID. The visible index is turned into a
+                ' row handle, which is then used both to select the row and as the focused row.
+                nHandle = Me.gvEstimatedFees.GetRowHandleByVisibleIndex(nRowIndex)
+                If Not Me.gvEstimatedFees.IsGroupRowHandle(nHandle) AndAlso Me.gvEstimatedFees.GetCellValue(nHandle, "ID") = nRecordID Then
                     bFound = True
                     Exit For
                 End If
@@ -288,9 +295,9 @@ Public Class MatterEstimatedFeesDialog
                     Me.gvEstimatedFees.SelectedItems.Remove(Me.gvEstimatedFees.SelectedItems(0))
                 End While
                 Me.gvEstimatedFees.ForceCursor = True
-                Me.gvEstimatedFees.SelectItem(nRowIndex)
+                Me.gvEstimatedFees.SelectItem(nHandle)
                 Me.gvEstimatedFees.View.Focus()
-                Me.gvEstimatedFees.View.FocusedRowHandle = nRowIndex
+                Me.gvEstimatedFees.View.FocusedRowHandle = nHandle
             End If
 
         Catch ex As Exception
@@ -335,6 +342,11 @@ Public Class MatterEstimatedFeesDialog
             DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("DeleteMattersEstimatedFee"), parmDoc, True)
 
         Catch ex As Exception
+
+            Application.LogHandledError(ex)
+            Dim oButtons As New List(Of String)
+            oButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+            Globals.ShowMessage(Window.GetWindow(Me), ex.Message, Me.Title, MessageDialog.IconType.Exclamation, oButtons, Nothing, 1)
 
         End Try
 
