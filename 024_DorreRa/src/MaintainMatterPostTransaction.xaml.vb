@@ -23,6 +23,7 @@ Public Class MatterPostTransactionWindow
     Dim _transReference As String
     Dim _transAcSeq As String
     Dim _GotFocus As Boolean = True
+    Dim _Saved As Boolean = False
     Public Sub New()
 
         ' This call is required by the designer.
@@ -88,7 +89,7 @@ Public Class MatterPostTransactionWindow
     Private Sub btnPostTransaction_Click_1(sender As Object, e As RoutedEventArgs)
         If (ValidateManditoryFields()) Then
             SavePostTransaction()
-            Me.Close()
+            If (_Saved) Then Me.Close()
         End If
     End Sub
 
@@ -175,12 +176,14 @@ Public Class MatterPostTransactionWindow
                     New System.Data.OleDb.OleDbParameter("@XML", oXMLDoc.OuterXml)}
                 DBCode.moKHD.ExecuteNonQuery(sSQL, oParams, True)
             End If
-            ' Set only when the insert or update did not throw. On failure the error is only
-            ' logged, and the click handler still closes the window.
+            _Saved = True
+            ' Set only when the insert or update did not throw. On failure the error is logged,
+            ' shown to the user, and the window stays open.
             Me.DialogResult = True
 
         Catch ex As Exception
             Application.LogHandledError(ex)
+            If (Not _Saved) Then lblError.Content = ex.Message
         End Try
     End Sub
     Private Sub SetValueForEdit()
