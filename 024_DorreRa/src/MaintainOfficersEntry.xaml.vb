@@ -237,6 +237,8 @@ Public Class MaintainOfficersEntry
             bResult = ParamOutput.Value
             Return bResult
         Catch ex As Exception
+            Application.LogHandledError(ex)
+            lblErrorMsg.Content = ex.Message
             Return False
         End Try
     End Function
