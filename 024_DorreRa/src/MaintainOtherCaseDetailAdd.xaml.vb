@@ -87,10 +87,7 @@ Public Class MaintainClientOtherDetailsDialog
     Private Sub btn_Insert_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
         If Validate() Then
             Try
-                ' DialogResult is set before the insert runs, so the caller sees True whatever
-                ' result code comes back, even when an exception is logged.
-                DialogResult = True
-
+                ' DialogResult is set only once the insert reports result code 1 or 2.
                 Dim param1 As New OleDbParameter("@Result", "")
                 ' OleDb binds parameters by position, not by name, so this order must match the
                 ' placeholders in the ClientOtherDetailsInsert statement.
@@ -115,6 +112,7 @@ Public Class MaintainClientOtherDetailsDialog
                     ' The field is Shared, so this value outlives the dialog and is overwritten by
                     ' every successful insert.
                     srdDetailsOCD = cmbDetails.EditValue.ToString()
+                    DialogResult = True
 
                 ElseIf Integer.Parse(param1.Value.ToString) = 2 Then
                     Me.Close()
@@ -124,8 +122,11 @@ Public Class MaintainClientOtherDetailsDialog
                     Globals.ShowMessage(Window.GetWindow(Me), "Already Exists", "Maintain Client OtherDetails Form", MessageDialog.IconType.Warning, buttonNames, Nothing, 1)
                 End If
             Catch ex As System.Exception
-                ' Errors are only logged; no message is shown to the user.
+                ' Errors are logged and shown to the user.
                 Application.LogHandledError(ex)
+                Dim errButtonNames As New List(Of String)
+                errButtonNames.Add(KHSkins.KHSkin.GetResourceString("CancelButton"))
+                Globals.ShowMessage(Window.GetWindow(Me), ex.Message, "Maintain Client OtherDetails Form", MessageDialog.IconType.Warning, errButtonNames, Nothing, 1)
 
             End Try
 
