@@ -85,7 +85,6 @@ Partial Public Class OtherCaseDetailsAddDialog
 
         If Validate() Then
             Try
-                DialogResult = True
                 Dim oParam = New OleDbParameter("@Result", 0)
                 ' OleDb binds parameters by position rather than by name, so this order must match
                 ' the placeholders in the "OtherCaseDetailsInsert" statement.
@@ -106,6 +105,7 @@ Partial Public Class OtherCaseDetailsAddDialog
                     ' This is a Shared field, so the last inserted name persists across all
                     ' instances of the dialog until it is overwritten.
                     srdDetailsOCD = cmbDetails.EditValue.ToString()
+                    DialogResult = True
 
                 Else
                     If Integer.Parse(oParam.Value.ToString()) = 2 Then
@@ -115,7 +115,7 @@ Partial Public Class OtherCaseDetailsAddDialog
                         listButtons.Add(KHSkins.KHSkin.GetResourceString("CancelButton"))
                         Dim intOK = Globals.ShowMessage(Me.m_oME, ResCode.GetResourceString("OtherCaseDetailsAlreadyExist", Globals.CaseLabel), ResCode.GetResourceString("OtherCaseDetails", Globals.CaseLabel), MessageDialog.IconType.Warning, listButtons, Nothing, 1)
                         If intOK = 0 Then
-                            Me.m_oME.Close()
+                            Me.Close()
                         End If
                     End If
                 End If
@@ -153,7 +153,7 @@ Partial Public Class OtherCaseDetailsAddDialog
             listButtons.Add(KHSkins.KHSkin.GetResourceString("CancelButton"))
             Dim intOK = Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("SelectField"), ResCode.GetResourceString("OtherCaseDetails", Globals.CaseLabel), MessageDialog.IconType.Warning, listButtons, Nothing, 1)
             If intOK = 0 Then
-                Me.m_oME.Close()
+                Me.Close()
             End If
             Return False
         End If
