@@ -237,6 +237,7 @@ Public Class MaintainOtherCaseDetailsFormsWindow
         If (Not dxlookupCaseTypes.EditValue = Nothing) Then
             chkIsGlobal.Visibility = Windows.Visibility.Visible
         End If
+        bformEditValue = ""
         CombAddClicked = True
     End Sub
 
@@ -286,6 +287,7 @@ Public Class MaintainOtherCaseDetailsFormsWindow
                             buttonnames.Add(GetResourceString("OkButton"))
                             ShowMessage(Me, "Form name already exists", "Maintain OtherCaseDetail Forms", MessageDialog.IconType.Warning, buttonnames, Nothing, 1)
                             txtFormName.Focus()
+                            CombAddClicked = False
                             Return
 
                         End If
@@ -643,6 +645,7 @@ Public Class MaintainOtherCaseDetailsFormsWindow
 
             End If
         Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
     End Sub
 
@@ -671,6 +674,7 @@ Public Class MaintainOtherCaseDetailsFormsWindow
 
             End If
         Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
 
     End Sub
@@ -705,6 +709,7 @@ Public Class MaintainOtherCaseDetailsFormsWindow
 
             End If
         Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
 
     End Sub
@@ -740,6 +745,7 @@ Public Class MaintainOtherCaseDetailsFormsWindow
             End If
 
         Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
 
 
@@ -863,7 +869,7 @@ Public Class MaintainOtherCaseDetailsFormsWindow
                                     drDtNew("Name") = dr("FIELDNAME").ToString.Trim
                                     drDtNew("Prefix") = dr("FILEPREFIX").ToString.Trim
                                     ' FormID falls back to 0 when the lookup's EditValue is empty.
-                                    drDtNew("FormID") = Convert.ToInt64(If(dxlookupUDFForms.EditValue.ToString = "", 0, dxlookupUDFForms.EditValue))
+                                    drDtNew("FormID") = Convert.ToInt64(If(Convert.ToString(dxlookupUDFForms.EditValue) = "", 0, dxlookupUDFForms.EditValue))
                                     ' ParamID 0 marks a field not yet saved. The Delete key and
                                     ' bDelete skip the database for such rows, and btnOk_Click
                                     ' sends the 0 to the insert-or-update statement.
@@ -924,6 +930,10 @@ Public Class MaintainOtherCaseDetailsFormsWindow
                             ' onto 2: the old rows come out as 1,4,2,3 with OrderIDs 1,2,3,4.
                             Do While iRowIter < iCount
                                 dr = dt.Rows(iRowIter)
+                                If dr.RowState = DataRowState.Deleted Then
+                                    iRowIter = iRowIter + 1
+                                    Continue Do
+                                End If
                                 ' When the target is the dragged row itself, it is written here
                                 ' and then skipped below, so its position does not change.
                                 If CInt(dr("OrderID")) = iSombreroTarget Then
