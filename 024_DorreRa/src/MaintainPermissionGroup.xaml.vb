@@ -56,10 +56,10 @@ Public Class MaintainPermissionGroupWindow
                         ' are equal.
                         For Each UserRow In oDs.Tables(1).Rows
                             For Each dc As DataColumn In oDs.Tables(1).Columns
-                                If Not String.IsNullOrEmpty(UserRow(dc.ColumnName)) Then
+                                If Not IsDBNull(UserRow(dc.ColumnName)) AndAlso Not String.IsNullOrEmpty(UserRow(dc.ColumnName).ToString) Then
                                     If dc.ColumnName = "GroupID" Then
                                         If UserRow(dc.ColumnName) = GroupRow(dc.ColumnName) Then
-                                            .Users.Add(New UserData With {.HandlerCode = UserRow("Code"), .HandlerName = UserRow("Name"), .TeamCode = UserRow("Team")})
+                                            .Users.Add(New UserData With {.HandlerCode = UserRow("Code").ToString, .HandlerName = UserRow("Name").ToString, .TeamCode = UserRow("Team").ToString})
                                         End If
                                     End If
                                 End If
