@@ -85,8 +85,10 @@ Public Class MaintainSdltParameterForm
             Selectitem(txtName.Text)
             txtName.Text = ""
             txtValue.Text = ""
-            ChkText.IsChecked = False
-            istext = False
+            ' The next save is an add with the text flag set.
+            ChkText.IsChecked = True
+            istext = True
+            _status = "True"
             btn_Save.Content = "Add"
 
         Else
@@ -94,9 +96,6 @@ Public Class MaintainSdltParameterForm
             buttons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
             ShowMessage(System.Windows.Window.GetWindow(Me), ResCode.GetResourceString("SDLTFormExists"), ResCode.GetResourceString("MaintainEntryForm"), MessageDialog.IconType.Exclamation, buttons, Nothing, 1)
         End If
-        ' Whatever the outcome, the next save is an add with the text flag set.
-        istext = True
-        _status = True
     End Sub
     Private Sub lkSDLTParameter_SelectedIndexChanged(sender As Object, e As RoutedEventArgs) Handles lkSDLTParameter.SelectedIndexChanged
         LoadSDLTGrid()
@@ -105,6 +104,7 @@ Public Class MaintainSdltParameterForm
         btn_change.IsEnabled = True
     End Sub
     Private Sub SDLTGrid_MouseDoubleClick(sender As Object, e As MouseButtonEventArgs) Handles SDLTGrid.MouseDoubleClick
+        If SDLTGrid.GetFocusedRowCellValue("FieldName") Is Nothing Then Exit Sub
         btn_Save.Content = "Change"
         txtName.Text = SDLTGrid.GetFocusedRowCellValue("FieldName").ToString.Trim
         txtValue.Text = SDLTGrid.GetFocusedRowCellValue("Value").ToString.Trim
@@ -143,7 +143,7 @@ Public Class MaintainSdltParameterForm
             ' ShowDialog returns a nullable value; only an explicit True causes a reload.
             If blnLoad = True Then
                 LoadGrid()
-                Selectitem(MaintenanceEntryWindow.Category_Code)
+                SelectForm(MaintenanceEntryWindow.Category_Code)
             End If
         Catch ex As Exception
             Application.LogHandledError(ex)
@@ -163,7 +163,7 @@ Public Class MaintainSdltParameterForm
             Dim blnLoad As Boolean? = oMT.ShowDialog()
             If blnLoad = True Then
                 LoadGrid()
-                Selectitem(ocodeVal)
+                SelectForm(ocodeVal)
             End If
         Catch ex As Exception
             Application.LogHandledError(ex)
@@ -309,6 +309,16 @@ Public Class MaintainSdltParameterForm
                 SDLTGrid.View.FocusedRowHandle = _Count
             End If
         End If
+    End Sub
+    Private Sub SelectForm(_name As String)
+        Dim oData As DataTable = TryCast(lkSDLTParameter.ItemsSource, DataTable)
+        If oData Is Nothing OrElse _name Is Nothing Then Exit Sub
+        For i As Integer = 0 To oData.Rows.Count - 1
+            If oData.Rows(i)("FormName").ToString.Trim = _name.Trim Then
+                lkSDLTParameter.SelectedIndex = i
+                Exit For
+            End If
+        Next
     End Sub
     Private Sub MaintainSDLTForm()
         Dim oMT As New MaintainSDLTFormCreationWindow() With {.Owner = Window.GetWindow(Me)}
