@@ -14,9 +14,9 @@ Public Class SecurityNetGroupsWindow
         Dim TGData As New List(Of ParentData)
         Dim oDS As DataSet = Nothing
 
-        oDS = DBCode.FillDataSetWithoutTransactionStayConnected("GETHandlersAndGroups")
-
         Try
+            oDS = DBCode.FillDataSetWithoutTransactionStayConnected("GETHandlersAndGroups")
+
             For Each dr1 As DataRow In oDS.Tables(0).Rows
                 Dim tg As New ParentData With {
                     .GroupID = dr1("GroupID"),
@@ -94,11 +94,10 @@ Public Class SecurityNetGroupsWindow
 
     Private Sub gSNGView_CellValueChanged(sender As Object, e As DevExpress.Xpf.Grid.CellValueChangedEventArgs) Handles grdSecurityGroupsView.CellValueChanged
         If Not e Is Nothing AndAlso Not e.Row Is Nothing Then
-            ' Each cell edit saves straight away, keyed by the focused row's GroupID. The grid
-            ' reloads only when the save succeeds. Otherwise the typed value stays on screen.
-            If SecurityNetGroupItem.SaveSecurityNetGroup(grdSecurityGroups.GetFocusedRowCellValue("GroupID"), e.Value) Then
-                LoadGrid()
-            End If
+            ' Each cell edit saves straight away through SaveSNG, keyed by the focused row's GroupID.
+            ' A refused empty name reloads the grid; otherwise it reloads only when the save succeeds.
+            Dim oRow As ParentData = DirectCast(e.Row, ParentData)
+            SaveSNG(New List(Of ParentData) From {New ParentData With {.GroupID = grdSecurityGroups.GetFocusedRowCellValue("GroupID"), .GroupName = CStr(e.Value), .AppliedToMatter = oRow.AppliedToMatter, .AppliedToHandler = oRow.AppliedToHandler}})
         End If
     End Sub
 
