@@ -119,11 +119,11 @@ Partial Public Class DiaryAttachmentWindow
                 newItem.TrackReference = lsQueryTrackRef
                 newItem.FilePath = oDialog.FileName
                 ' This is the extension without its dot, for example ".pdf" gives "pdf".
-                newItem.Type = System.IO.Path.GetExtension(oDialog.FileName).ToString().Substring(1)
+                newItem.Type = System.IO.Path.GetExtension(oDialog.FileName).ToString().TrimStart("."c)
                 newItem.IMDocID = String.Empty
                 newItem.DocumentName = System.IO.Path.GetFileNameWithoutExtension(oDialog.FileName)
 
-                Dim newItemType As String = System.IO.Path.GetExtension(oDialog.FileName).ToString().Substring(1)
+                Dim newItemType As String = System.IO.Path.GetExtension(oDialog.FileName).ToString().TrimStart("."c)
 
                 Dim lsWhere As String = NSDocItem.GetEvlavelLocation(matterCode, newItem.DocumentName, newItem.TrackReference)
 
@@ -224,7 +224,7 @@ Partial Public Class DiaryAttachmentWindow
     End Sub
     ''' <summary>
     ''' Records a folder as an attachment of type "FOL" and class "GEN", named "Link Folder " plus
-    ''' the path. Every error is swallowed silently.
+    ''' the path. Any error is reported to the user.
     ''' </summary>
     Private Sub AddLinkItem(actionid As Integer)
 
@@ -268,7 +268,12 @@ Partial Public Class DiaryAttachmentWindow
             End If
 
         Catch ex As Exception
+            Dim saResponses As New List(Of String)
 
+            saResponses.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+
+            Dim msgResult As String = ShowMessage(System.Windows.Window.GetWindow(Me), ResCode.GetResourceString("ErrorCaptureDocument"), _
+                                ResCode.GetResourceString("ErrorHeader"), MessageDialog.IconType.Critical, saResponses, Nothing, 1)
         End Try
 
     End Sub
@@ -324,13 +329,13 @@ Partial Public Class DiaryAttachmentWindow
 
 
 
-            If lsCurrentMatterCode <> lsOriginalMatterCode Then
-                Globals.oMainWindow.moCurrentMatter.MatterCode = lsOriginalMatterCode
-            End If
-
         Catch
 
         End Try
+
+        If lsCurrentMatterCode <> lsOriginalMatterCode Then
+            Globals.oMainWindow.moCurrentMatter.MatterCode = lsOriginalMatterCode
+        End If
         ' The list is opened so the user can pick the contact just added.
         cmbToWhomCode.IsPopupOpen = True
     End Sub
@@ -365,13 +370,13 @@ Partial Public Class DiaryAttachmentWindow
             End If
 
 
-            If lsCurrentMatterCode <> lsOriginalMatterCode Then
-                Globals.oMainWindow.moCurrentMatter.MatterCode = lsOriginalMatterCode
-            End If
-
         Catch
 
         End Try
+
+        If lsCurrentMatterCode <> lsOriginalMatterCode Then
+            Globals.oMainWindow.moCurrentMatter.MatterCode = lsOriginalMatterCode
+        End If
 
         ' The list is opened so the user can pick the contact just added.
         cmbFromWhomCode.IsPopupOpen = True
