@@ -112,6 +112,16 @@ Partial Public Class MaintainStrongRoomManageFileWindow
                                     Try : myProcess.Dispose() : Catch : End Try
                                 End If
                                 errString = ex.ToString & vbNewLine & vbNewLine & ex.Message
+                                Application.LogHandledError(ex)
+                                Dim msgButtonText As New List(Of String)
+                                msgButtonText.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+                                Globals.ShowMessage(Window.GetWindow(Me) _
+                                                       , errString _
+                                                       , ResCode.GetResourceString("ErrorHeader") _
+                                                       , MessageIcons.IconType.Critical _
+                                                       , msgButtonText _
+                                                       , Nothing _
+                                                       , 1)
                             End Try
                         End If
                         ' Every WAV row ends here, whatever happened, so it never reaches the
