@@ -26,8 +26,8 @@ Public Class NextActionSelectionDialog
     If NextActionCodes IsNot Nothing AndAlso NextActionCodes.Rows.Count <> 0 Then
       ActionDt = NextActionCodes
       ' SelectRow is added to the passed-in table itself, since ActionDt refers to the same
-      ' object; with no type given, it holds strings.
-      NextActionCodes.Columns.Add("SelectRow")
+      ' object; it holds booleans.
+      NextActionCodes.Columns.Add("SelectRow", GetType(Boolean))
       For i As Integer = 0 To NextActionCodes.Columns.Count - 1
         NextActionCodes.Columns(i).ReadOnly = False
       Next
