@@ -270,6 +270,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
 
     Private Sub MaintainStrongRoomManageFile_KeyDown(sender As System.Object, e As System.Windows.Input.KeyEventArgs) Handles Me.KeyDown
         If e.Key = Key.Escape Then
+            dtDiary.Clear()
             Me.Close()
         End If
     End Sub
@@ -386,7 +387,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
             Dim bitmap1 As New BitmapImage(uri1)
             bCopyImage.Source = bitmap1
         Catch ex As Exception
-
+            Call DorreRa.Application.LogHandledError(ex)
         End Try
     End Sub
 
@@ -449,7 +450,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
                 End If
             Else
                 If CACommon.dtAttachment IsNot Nothing Then
-                    Dim AttachmentTrackRef As Integer = CACommon.SaveAttachment(CACommon.dtAttachment, Globals.oMainWindow.moCurrentMatter.MatterCode, _ActionID, Window.GetWindow(Me))
+                    Dim AttachmentTrackRef As Integer = CACommon.SaveAttachment(CACommon.dtAttachment, _matterCode, _ActionID, Window.GetWindow(Me))
                     ' A track reference of zero or less means the save failed. For a cut, the
                     ' source attachment is deleted only after a successful save, so a failed paste
                     ' never loses the original.
