@@ -56,6 +56,7 @@ Public Class ManageTimeEntryDialog
 #End Region
 
     Private Sub btnSave_Click(sender As Object, e As RoutedEventArgs)
+        Dim bSaved As Boolean = False
         Try
             ' Values are positional and must follow the order UpdateTimeEntry expects.
             DBCode.ExecuteNonQueryStayConnected("UpdateTimeEntry", New String() {
@@ -69,13 +70,19 @@ Public Class ManageTimeEntryDialog
                                 CurrentUser.msCurrentHandler,
                                 System.Security.Principal.WindowsIdentity.GetCurrent().Name
                                })
+            bSaved = True
             DialogResult = True
         Catch ex As Exception
             Application.LogHandledError(ex)
+            If Not bSaved Then
+                MessageBox.Show(ex.Message, Title, MessageBoxButton.OK, MessageBoxImage.Error)
+            End If
         Finally
-            ' Runs after both success and failure, so a failed save still hides the dialog, with
-            ' DialogResult left unset.
-            Hide()
+            ' Hides the dialog only once the update has run; a failed save keeps it open with the
+            ' user's edits.
+            If bSaved Then
+                Hide()
+            End If
         End Try
     End Sub
 
