@@ -75,6 +75,7 @@ Public Class ManageTimeWriteOffDialog
                 End If
             End If
         Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
 
     End Sub
