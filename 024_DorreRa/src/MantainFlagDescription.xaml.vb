@@ -103,7 +103,9 @@ Public Class MaintainFlagDialog : Implements IDialog
             ' Any exception before this leaves it open.
             Me.Close()
         Catch ex As System.Exception
-
+            Dim alButtons As New List(Of String)
+            alButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+            Globals.ShowMessage(Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("MaintainFlag"), MessageDialog.IconType.Warning, alButtons, Nothing, 1)
         End Try
     End Sub
 
@@ -137,7 +139,7 @@ Public Class MaintainFlagDialog : Implements IDialog
                 TxtGreenFlag.Text = dt.Rows(4).Item("Description")
                 TxtBlackFlag.Text = dt.Rows(5).Item("Description")
                 TxtYellowFlag.Text = dt.Rows(6).Item("Description")
-                If dt.Rows.Count > 6 Then
+                If dt.Rows.Count > 13 Then
                     TxtbrownFlag.Text = dt.Rows(7).Item("Description")
                     ' An IsActive of 0 leaves the box unchecked. Any other value checks it.
                     BrownFlagActive.IsChecked = IIf(dt.Rows(7).Item("IsActive") = 0, False, True)
