@@ -53,10 +53,10 @@ Partial Public Class MatterDetailsWindow
             oResultParam = New OleDbParameter("@Result", 0)
             bClearStatute = False
 
-            ' The prompt appears only when the statute editor equals DateTime.MinValue and
+            ' The prompt appears only when the statute editor is empty and
             ' _StatusDate still holds the date loaded earlier. Answering No leaves
             ' bClearStatute False, and only the main update runs.
-            If deStatute.DateTime = DateTime.MinValue And Convert.ToString(_StatusDate) <> "" Then
+            If (Not deStatute.DateTime.HasValue) And Convert.ToString(_StatusDate) <> "" Then
                 Dim lstYesNo As New List(Of String)
                 lstYesNo.Add(KHSkins.KHSkin.GetResourceString("YesButton"))
                 lstYesNo.Add(KHSkins.KHSkin.GetResourceString("NoButton"))
@@ -228,7 +228,7 @@ Partial Public Class MatterDetailsWindow
                         End Try
                     End If
                     ' @StatuteLimit comes from _StatusDate, the previously stored date,
-                    ' because the editor now holds MinValue. The clear step runs only after
+                    ' because the editor is now empty. The clear step runs only after
                     ' the main update has executed without throwing.
                     Dim aClearParams() As OleDbParameter = {New OleDbParameter("@MatterCode", Globals.oMainWindow.moCurrentMatter.MatterCode),
                                                             New OleDbParameter("@StatuteLimit", Convert.ToDateTime(_StatusDate)),
