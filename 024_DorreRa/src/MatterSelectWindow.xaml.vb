@@ -178,4 +178,9 @@ Partial Public Class MatterSelectDialog
     Private Sub MatterSelectWindow_Activated(sender As Object, e As EventArgs) Handles Me.Activated
         mcAMS.FocusOnSearch()
     End Sub
+
+    Private Sub MatterSelectWindow_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+        ' Releasing the reference unhooks this dialog's handlers from the shared search control.
+        mcAMS = Nothing
+    End Sub
 End Class
