@@ -763,6 +763,8 @@ Partial Public Class MatterSelector
                 ' raising the event even if the matter is unchanged.
                 If oFinalList(ctr).Matter.ToString.ToLower = txtCaseCode.Text.ToString.ToLower Then
                     msCurrentMatter = txtCaseCode.Text
+                    msCurrentContactCode = oFinalList(ctr).ClientCode
+                    moContact = Nothing
                     ForceNewMatterSelected()
                     Exit Sub
                 End If
