@@ -179,6 +179,8 @@ Public Class MergeCase
 
                     If (oDS.Tables(0).Rows IsNot Nothing AndAlso oDS.Tables(0).Rows.Count > 0) Then
                         grdTableList.ItemsSource = oDS.Tables(0)
+                    Else
+                        grdTableList.ItemsSource = Nothing
                     End If
 
                 End If
@@ -317,10 +319,10 @@ Public Class MergeCase
         lblError.Text = String.Empty
         Dim sresults As Boolean = True
 
-        ' The same-code test runs only when both boxes have text. It compares the raw text of the
+        ' The same-code test runs only when both boxes have text. It compares the trimmed text of the
         ' two boxes.
         If txtSourceMatter.Text <> String.Empty And txtDestinationMatter.Text <> String.Empty Then
-            If txtSourceMatter.Text = txtDestinationMatter.Text Then
+            If txtSourceMatter.Text.Trim = txtDestinationMatter.Text.Trim Then
                 lblError.Text = "Source and target code cannot be same"
                 sresults = False
             End If
@@ -388,7 +390,7 @@ Public Class MergeCase
                     For i As Integer = 0 To ds.Tables(0).Columns.Count - 1
                         ds.Tables(0).Columns(i).ReadOnly = False
                     Next
-                    grdDestinationCaseUDF.ItemsSource = ds.Tables(1)
+                    grdDestinationCaseUDF.ItemsSource = ds.Tables(0)
                     CheckedDestinationUDFMatterByDefault()
                 End If
                 If (ds.Tables(1).Rows.Count > 0) Then
@@ -396,11 +398,14 @@ Public Class MergeCase
                     For i As Integer = 0 To ds.Tables(1).Columns.Count - 1
                         ds.Tables(1).Columns(i).ReadOnly = False
                     Next
-                    grdSourceCaseUDF.ItemsSource = ds.Tables(0)
+                    grdSourceCaseUDF.ItemsSource = ds.Tables(1)
                 End If
                 btnResolveUDFConflicts.IsEnabled = True
                 btnResolveUDFConflicts.Content = "Conflict"
             Else
+                ConflictStatus = False
+                grdDestinationCaseUDF.ItemsSource = Nothing
+                grdSourceCaseUDF.ItemsSource = Nothing
                 btnResolveUDFConflicts.IsEnabled = False
                 btnResolveUDFConflicts.Content = "No Conflict"
             End If
@@ -444,6 +449,8 @@ Public Class MergeCase
                 btnChargeoutRatesConflicts.IsEnabled = True
                 btnChargeoutRatesConflicts.Content = "Conflict"
             Else
+                grdDestinationCaseChargeRates.ItemsSource = Nothing
+                grdSourceChargeRates.ItemsSource = Nothing
                 btnChargeoutRatesConflicts.IsEnabled = False
                 btnChargeoutRatesConflicts.Content = "No Conflict"
             End If
@@ -454,7 +461,7 @@ Public Class MergeCase
 
     Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs)
         ' The destination is prefilled only when a current matter exists and is not closed.
-        If Not Globals.oMainWindow.moCurrentMatter.MatterCode Is Nothing AndAlso Not (String.IsNullOrEmpty(Globals.oMainWindow.moCurrentMatter.MatterCode = String.Empty)) AndAlso Globals.oMainWindow.moCurrentMatter.Closed = False Then
+        If Not Globals.oMainWindow.moCurrentMatter.MatterCode Is Nothing AndAlso Not (String.IsNullOrEmpty(Globals.oMainWindow.moCurrentMatter.MatterCode)) AndAlso Globals.oMainWindow.moCurrentMatter.Closed = False Then
             txtDestinationMatter.Text = Globals.oMainWindow.moCurrentMatter.MatterCode
         End If
     End Sub
