@@ -275,7 +275,9 @@ Partial Public Class MoveCaseWizard
                     ' MoveMatters builds @ToCase from txtMatterCode.Text, so the generated code
                     ' must already be in that box. The argument is only used to open the moved
                     ' matter.
-                    MoveMatters(txtMoveCaseClientCode.Text, strMatterCode)
+                    If Not String.IsNullOrEmpty(txtMatterCode.Text) Then
+                        MoveMatters(txtMoveCaseClientCode.Text, strMatterCode)
+                    End If
 
                 End If
 
