@@ -17,8 +17,8 @@ Public Class MyBillsPageSAM4
     Private msLastHandlerViewed As String = ""
     Private mbLoading As Boolean
     ''' <summary>
-    ''' A Date set to Nothing is Date.MinValue, so FetchInvoices sees it as Nothing only before its
-    ''' first call.
+    ''' A Date set to Nothing is Date.MinValue, so FetchInvoices sees it as Nothing before its
+    ''' first call and after a handler change.
     ''' </summary>
     Private mdLastLoad As Date = Nothing
     Private WithEvents mdtShowBillDetailEdit As System.Windows.Forms.Timer
@@ -148,6 +148,7 @@ Public Class MyBillsPageSAM4
                                 ' against it to choose between the stored view and the default
                                 ' view.
                                 Me.msLastHandlerViewed = m_oHandlerSelector.EditValue
+                                Me.mdLastLoad = Nothing
                                 Me.FetchInvoices()
                             End If
 
