@@ -170,7 +170,7 @@ Public Class MyDayBookPage
         If dxgMyDayBook.SelectedItems.Count = 1 Then
             ' Under VB comparison a Nothing value also counts as "", so rows without a matter keep
             ' Go To Case off.
-            If dxgMyDayBook.GetFocusedRowCellValue("MATTER") = "" Then
+            If Convert.ToString(dxgMyDayBook.GetFocusedRowCellValue("MATTER")) = "" Then
                 bGotoCase.IsEnabled = False
             Else
                 bGotoCase.IsEnabled = True
@@ -334,7 +334,8 @@ Public Class MyDayBookPage
                 ' a 7.5 h target (450) gives 50, sent as 0.5 because ProgressValue runs from 0 to
                 ' 1.
                 Dim sProgress As String = iProgress * 60
-                Dim sProgressAsTime As String = CStr(dsMyDayBook.Tables(2).Rows(0)("DayBookValue").ToString)
+                Dim sProgressAsTime As String = "0"
+                If dsMyDayBook IsNot Nothing AndAlso dsMyDayBook.Tables.Count > 2 AndAlso dsMyDayBook.Tables(2).Rows.Count > 0 Then sProgressAsTime = CStr(dsMyDayBook.Tables(2).Rows(0)("DayBookValue").ToString)
                 Dim iProgressAsPercent As Integer = 0
                 If sProgress <> 0 Then
                     iProgressAsPercent = (CDbl(sProgressAsTime) / sProgress) * 100
@@ -359,10 +360,8 @@ Public Class MyDayBookPage
         Try
             ' The local iProgress hides the field and holds a percentage: logged minutes against
             ' minutes since 09:00 (540 = 9 × 60). At 13:00, 240 minutes have passed, so 200 logged
-            ' gives 83, which is green. Before 09:00 the divisor is negative and the bar goes red.
-            ' At exactly 09:00 the divisor is zero and the Integer conversion throws, so the Catch
-            ' leaves the style as it was.
-            Dim iProgress As Integer = CType((pbMyDayBook.Value / (DateAndTime.Now.TimeOfDay.TotalMinutes - 540) * 100), Integer)
+            ' gives 83, which is green. Up to 09:00 there is no target yet, which counts as 100%.
+            Dim iProgress As Integer = If(DateAndTime.Now.TimeOfDay.TotalMinutes <= 540, 100, CType((pbMyDayBook.Value / (DateAndTime.Now.TimeOfDay.TotalMinutes - 540) * 100), Integer))
             If iProgress > 75 Then
                 pbMyDayBook.Style = CType(grdMainGrid.TryFindResource("sGreenStyle"), Style)
             Else
@@ -479,7 +478,7 @@ Public Class MyDayBookPage
     End Sub
     ''' <summary>
     ''' Builds one PostDayBook element carrying the fee earner, the posting handler and the Windows
-    ''' account. A failure in FillDataSet is swallowed, so oResults stays Nothing. The closed-matter
+    ''' account. A failure in FillDataSet is logged and its message shown, and oResults stays Nothing. The closed-matter
     ''' check, the message and the reloads below still run.
     ''' </summary>
     Public Sub PostDayBookProcess(ByVal nRestriction As UpdateRestrictions)
@@ -521,7 +520,9 @@ Public Class MyDayBookPage
         Try
             oResults = DBCode.moKHD.FillDataSet(GetSQLStatement("PostMyDayBook"), oParams, True)
         Catch ex As Exception
-
+            Application.LogHandledError(ex)
+            sMessage.Append(ex.Message).AppendLine()
+            iIconType = IconType.Exclamation
         End Try
 
         If oResults IsNot Nothing Then
@@ -746,7 +747,7 @@ Public Class MyDayBookPage
         End Try
     End Sub
     ''' <summary>
-    ''' Same row-index-as-handle rule as SelectMyDayBook. DataTable column names are looked up
+    ''' The DataTable index is mapped to the grid row handle. DataTable column names are looked up
     ''' case-insensitively, so "RECORDID" finds RecordID.
     ''' </summary>
     Public Sub SelectDiaryItem(ByVal nRecordId As Integer)
@@ -770,9 +771,10 @@ Public Class MyDayBookPage
                 While dxgMyDayBook.SelectedItems.Count > 0
                     dxgMyDayBook.SelectedItems.Remove(dxgMyDayBook.SelectedItems(0))
                 End While
-                dxgMyDayBook.SelectItem(i)
+                Dim iRowHandle As Integer = dxgMyDayBook.GetRowHandleByListIndex(i)
+                dxgMyDayBook.SelectItem(iRowHandle)
                 If oMainWindow.IsActive Then dxgMyDayBook.View.Focus()
-                dxgMyDayBook.View.FocusedRowHandle = i
+                dxgMyDayBook.View.FocusedRowHandle = iRowHandle
             End If
             dt = Nothing
             i = Nothing
