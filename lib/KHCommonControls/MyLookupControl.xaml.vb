@@ -22,6 +22,7 @@ Public Class MyLookupControl
     ''' that close.
     ''' </summary>
     Private mbForceClosePopup As Boolean = False
+    Private mbEditValueRaised As Boolean = False
     Public WithEvents gList As GridControl
     Public gListView As TableView
     Private moSelectGrid As MyLookupSelectGrid
@@ -180,6 +181,7 @@ Public Class MyLookupControl
                     Catch
                     End Try
                     If oCol Is Nothing Then
+                        mbLoading = False
                         RaiseEvent EditValueChanged()
                         Exit Property
                     End If
@@ -289,6 +291,7 @@ Public Class MyLookupControl
                         mdtClosePopups.Enabled = True
                         mdtClosePopups.Start()
                     End If
+                    mbEditValueRaised = True
                     RaiseEvent EditValueChanged()
                 End If
             End If
@@ -365,12 +368,18 @@ Public Class MyLookupControl
                 Loop
                 mbLoading = False
 
+                mbEditValueRaised = False
                 gList.SelectItem(nRow)
                 ' Selects only the auto-completed tail so further typing overwrites it. Example:
                 ' typed "Ab" matching "Abbey" gives start 2, length 3.
-                oText.SelectionStart = sLast.Length
-                oText.SelectionLength = oText.Text.Length - sLast.Length
-                RaiseEvent EditValueChanged()
+                If oText.Text.StartsWith(sLast, StringComparison.CurrentCultureIgnoreCase) Then
+                    oText.SelectionStart = sLast.Length
+                    oText.SelectionLength = oText.Text.Length - sLast.Length
+                Else
+                    oText.SelectionStart = oText.Text.Length
+                    oText.SelectionLength = 0
+                End If
+                If Not mbEditValueRaised Then RaiseEvent EditValueChanged()
                 Exit Sub
             End If
         End If
