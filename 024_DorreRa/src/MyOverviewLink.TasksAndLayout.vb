@@ -36,7 +36,7 @@ Partial Public Class MyOverviewLink
         ' Minutes since an assumed 9am start, capped at the bar's maximum. At 13:30 that is 810 -
         ' 540 = 270; with a daily maximum of 420 the target is 270, so a value of 210 is 77.8% and
         ' shows green.
-        dMaxWorkingHours = Math.Min(Now.TimeOfDay.TotalMinutes - 540, pbTimeDayBook.Maximum) 'assume 9am start for a day
+        dMaxWorkingHours = Math.Max(0, Math.Min(Now.TimeOfDay.TotalMinutes - 540, pbTimeDayBook.Maximum)) 'assume 9am start for a day
 
         ' IIf evaluates both branches, so the division runs even when the divisor is zero. The
         ' guard only picks the result, and a zero target counts as 100%, which is green.
@@ -53,7 +53,7 @@ Partial Public Class MyOverviewLink
         dMaxWorkingHoursPerWeek = (Weekday(Now, vbMonday) - 1) * pbTimeDayBook.Maximum
         ' Adds today's minutes since 9am, then caps at the week bar's maximum. Example: Wednesday
         ' 12:00 with a daily maximum of 420 gives 840 + 180 = 1020.
-        dMaxWorkingHoursPerWeek = Math.Min(dMaxWorkingHoursPerWeek + (Now.TimeOfDay.TotalMinutes - 540), pbTimethisWeek.Maximum) 'assume 9am start for a day
+        dMaxWorkingHoursPerWeek = Math.Max(0, Math.Min(dMaxWorkingHoursPerWeek + (Now.TimeOfDay.TotalMinutes - 540), pbTimethisWeek.Maximum)) 'assume 9am start for a day
         If CType(IIf(dMaxWorkingHoursPerWeek = 0, 100, pbTimethisWeek.Value / dMaxWorkingHoursPerWeek * 100), Decimal) > 75 Then
             pbTimethisWeek.Style = TryCast(grdMainGrid.TryFindResource("sGreenStyle"), System.Windows.Style)
         Else
@@ -63,7 +63,7 @@ Partial Public Class MyOverviewLink
         ' This variable holds the month target here. It is one less than WorkingDays for the KPI
         ' period, times the daily maximum, because today is added by the minutes below.
         dMaxWorkingHoursPerYear = (WorkingDays(KPIParameters.PeriodStart, KPIParameters.MonthToDate) - 1) * pbTimeDayBook.Maximum
-        dMaxWorkingHoursPerYear = Math.Min(dMaxWorkingHoursPerYear + (Now.TimeOfDay.TotalMinutes - 540), pbTimethisMonth.Maximum) 'assume 9am start for a day
+        dMaxWorkingHoursPerYear = Math.Max(0, Math.Min(dMaxWorkingHoursPerYear + (Now.TimeOfDay.TotalMinutes - 540), pbTimethisMonth.Maximum)) 'assume 9am start for a day
         If CType(IIf(dMaxWorkingHoursPerYear = 0, 100, pbTimethisMonth.Value / dMaxWorkingHoursPerYear * 100), Decimal) > 75 Then
             pbTimethisMonth.Style = TryCast(grdMainGrid.TryFindResource("sGreenStyle"), System.Windows.Style)
         Else
@@ -75,7 +75,7 @@ Partial Public Class MyOverviewLink
         ' maximum.
         dMaxWorkingHoursPerYear = timeBudgetYTD - pbTimethisMonth.Maximum
         dMaxWorkingHoursPerYear = dMaxWorkingHoursPerYear + ((WorkingDays(KPIParameters.PeriodStart, KPIParameters.MonthToDate) - 1) * pbTimeDayBook.Maximum)
-        dMaxWorkingHoursPerYear = Math.Min(dMaxWorkingHoursPerYear + (Now.TimeOfDay.TotalMinutes - 540), pbTimethisYear.Maximum) 'assume 9am start for a day
+        dMaxWorkingHoursPerYear = Math.Max(0, Math.Min(dMaxWorkingHoursPerYear + (Now.TimeOfDay.TotalMinutes - 540), pbTimethisYear.Maximum)) 'assume 9am start for a day
         If CType(IIf(dMaxWorkingHoursPerYear = 0, 100, pbTimethisYear.Value / dMaxWorkingHoursPerYear * 100), Decimal) > 75 Then
             pbTimethisYear.Style = TryCast(grdMainGrid.TryFindResource("sGreenStyle"), System.Windows.Style)
         Else
