@@ -54,8 +54,9 @@ Partial Public Class DiaryActionWindow
                 End If
 
             ElseIf e.Key = Key.Delete Then
-                ' Delete trims the fragment from its end, the same way as Backspace.
-                If _CurrentText <> "" Then
+                ' With a selection, Delete trims the fragment from its end, the same way as Backspace.
+                ' Without one it removes the character after the caret, so the fragment is kept.
+                If _CurrentText <> "" And txtOtherNotes.SelectedText.Length > 0 Then
                     If Not txtOtherNotes.SelectedText.Length > 0 Then
                         _CurrentText = _CurrentText.Substring(0, _CurrentText.Length - 1)
                     Else
@@ -79,6 +80,9 @@ Partial Public Class DiaryActionWindow
                 If PopupIn.IsOpen Then
                     PopupIn.Focus()
                     gvIntellisense.Focus()
+                Else
+                    ' With no list open they move the caret, which ends the word.
+                    _CurrentText = ""
                 End If
 
             ElseIf e.Key = Key.F2 Then
@@ -94,6 +98,11 @@ Partial Public Class DiaryActionWindow
                 PopupIn.Focus()
                 gvIntellisense.SelectedIndex = 0
                 gvIntellisense.Focus()
+            Else
+                ' Any other key, apart from Shift or Caps Lock, ends the word or moves the caret.
+                If e.Key <> Key.LeftShift And e.Key <> Key.RightShift And e.Key <> Key.Capital Then
+                    _CurrentText = ""
+                End If
             End If
             ' Matching starts at three letters. Escape and Enter are left out so the popup they
             ' just closed is not reopened.
@@ -279,7 +288,13 @@ Partial Public Class DiaryActionWindow
 
             ElseIf e.Key = System.Windows.Input.Key.Escape Then
                 PopupIn.IsOpen = False
-                txtnotes.Focus()
+                If _CursorPosition = "Subject" Then
+                    txtSubject.Focus()
+                ElseIf _CursorPosition = "OtherNotes" Then
+                    txtOtherNotes.Focus()
+                Else
+                    txtnotes.Focus()
+                End If
                 _exit = False
 
             End If
@@ -349,9 +364,14 @@ Partial Public Class DiaryActionWindow
                 i += 1
                 menuItem = New MenuItem()
                 menuItem.Header = "Add to Dictionary"
-                ' The misspelled word is selected before the add-to-dictionary click runs.
-                txtnotes.SelectionStart = selectionStart
-                txtnotes.SelectionLength = txtnotes.GetSpellingErrorLength(txtnotes.CaretIndex)
+                ' The misspelled word is selected when the add-to-dictionary item is clicked, before
+                ' the add-to-dictionary click runs.
+                Dim errorStart As Integer = selectionStart
+                Dim errorLength As Integer = txtnotes.GetSpellingErrorLength(txtnotes.CaretIndex)
+                AddHandler menuItem.Click, Sub(s As Object, a As RoutedEventArgs)
+                                               txtnotes.SelectionStart = errorStart
+                                               txtnotes.SelectionLength = errorLength
+                                           End Sub
                 ' The same click also ignores the error in this box through the spelling command.
                 menuItem.Command = EditingCommands.IgnoreSpellingError
                 menuItem.CommandTarget = txtnotes
