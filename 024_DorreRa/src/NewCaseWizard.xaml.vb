@@ -295,7 +295,7 @@ Public Class NewMatterWizard
             Return False
         Else
             isNewMatterDisallowed = CBool(pDisallowNewMatter.Value)
-            warningMsg = CStr(pWarningMsg.Value)
+            warningMsg = Convert.ToString(pWarningMsg.Value)
 
             Dim BlackListMsg As String = String.Empty
             If isNewMatterDisallowed Then
@@ -736,7 +736,7 @@ Public Class NewMatterWizard
 
     ''' <summary>
     ''' An existing client needs only a valid matter. A new client needs a valid contact and matter,
-    ''' and SaveContact must return 1 before the matter is saved. On any failure the wizard stays
+    ''' and SaveContact must return 1, once per client code, before the matter is saved. On any failure the wizard stays
     ''' open.
     ''' </summary>
     Public Sub SaveContactandMatter()
@@ -759,7 +759,8 @@ Public Class NewMatterWizard
             Else
                 If ValidateContact() Then
                     If ValidateMatter() Then
-                        If SaveContact() = 1 Then
+                        If txtClientCode.Text = _SavedClientCode OrElse SaveContact() = 1 Then
+                            _SavedClientCode = txtClientCode.Text
                             If SaveMatter() Then
                                 If _AssignFECode <> String.Empty Then
                                     Dim icons As New List(Of String)
@@ -838,11 +839,11 @@ Public Class NewMatterWizard
         Return returnValue
     End Function
     Private _AssignFECode As String = ""
+    Private _SavedClientCode As String = String.Empty
     Private IsClicked As Boolean = True
     ''' <summary>
-    ''' Inserts the matter, then its case-plan fields. It returns False only when the code limit is
-    ''' hit or no matter code comes back. An exception is logged, and the current value of
-    ''' returnvalue is returned.
+    ''' Inserts the matter, then its case-plan fields. It returns False when the code limit is
+    ''' hit or no matter code comes back. An exception is logged, and False is returned.
     ''' </summary>
     Public Function SaveMatter() As Boolean
         Dim returnvalue As Boolean = True
@@ -995,7 +996,7 @@ Public Class NewMatterWizard
             End If
         Catch ex As Exception
             Application.LogHandledError(ex)
-            Return returnvalue
+            Return False
         End Try
         Return returnvalue
     End Function
