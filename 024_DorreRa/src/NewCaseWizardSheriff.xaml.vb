@@ -329,6 +329,7 @@ Public Class NewCaseWizard
                 ' oSelectedClient was just rebuilt from the page 1 fields by
                 ' ValidateClientDetails.
                 teClientName.Text = oSelectedClient.Name
+                teMatterNumber_LostFocus(Nothing, Nothing)
             End If
         End If
 
@@ -423,7 +424,7 @@ Public Class NewCaseWizard
 
             nodeData = oXML.CreateElement("data")
             nodeData.SetAttribute("user", CurrentUser.msCurrentHandler)
-            oXML.AppendChild(oXML.CreateElement("data"))
+            oXML.AppendChild(nodeData)
 
             ' AddXMLField always appends to the root's last child. The client element must
             ' therefore be appended before its fields, and the matter element before the matter
@@ -450,7 +451,7 @@ Public Class NewCaseWizard
                 AddXMLField("CLFAX", txtFax.Text, "client")
                 AddXMLField("CLMOBNO", txtMobile.Text, "client")
                 AddXMLField("email", txtEmail.Text)
-                AddXMLField("CLEMAIL", txtEmail.Text, "email")
+                AddXMLField("CLEMAIL", txtEmail.Text, "client")
                 ''This is the Feeearner csode which is been selected in the combo box
                 AddXMLField("FE", cmbClientFeeEarner.EditValue)
                 AddXMLField("CLFNR", cmbClientFeeEarner.EditValue, "client")
