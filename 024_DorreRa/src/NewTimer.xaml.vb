@@ -324,9 +324,8 @@ Partial Public Class DiaryActionWindow
                 Next
             End If
         End If
-        ' The matter here always comes from the main window's current matter. _CaseCode is not
-        ' consulted.
-        di.PrepareTemplateEmails(docItems, Globals.oMainWindow.moCurrentMatter.MatterCode, txtActionCode.Text)
+        ' An explicit _CaseCode wins over the main window's current matter.
+        di.PrepareTemplateEmails(docItems, If(String.IsNullOrEmpty(_CaseCode), Globals.oMainWindow.moCurrentMatter.MatterCode, _CaseCode), txtActionCode.Text)
 
     End Sub
 
@@ -456,7 +455,7 @@ Partial Public Class DiaryActionWindow
                                 Return False
                             Else
                                 'Option 2: the subject and attachment have changed in the first attachment.
-                                If gvDiaryAttachment.GetCellValue(0, "DOCUMENT").ToString.Trim <> txtSubject.Text.ToString.Trim Then
+                                If gvDiaryAttachment.GetCellValue(0, "DOCUMENT") IsNot Nothing AndAlso gvDiaryAttachment.GetCellValue(0, "DOCUMENT").ToString.Trim <> txtSubject.Text.ToString.Trim Then
 
                                     If RenameDocument(nTrackReference, txtSubject.Text.ToString.Trim) = False Then
                                         Dim options2 As New List(Of String)
@@ -476,7 +475,7 @@ Partial Public Class DiaryActionWindow
                                 ' The grid is rebound last so it shows the state after both
                                 ' the database update and the document rename.
                                 DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("UpdateSubjectandAttachment"), params2, True)
-                                RenameDocumentName()
+                                If gvDiaryAttachment.GetCellValue(0, "DOCUMENT") IsNot Nothing Then RenameDocumentName()
                                 DiaryAttachmentgridbind(actionid)
                             End If
                         End If
@@ -522,7 +521,7 @@ Partial Public Class DiaryActionWindow
                                     ShowMessage(GetWindow(Me), ResCode.GetResourceString("FileOpen", New String() {sFileName}), ResCode.GetResourceString("Tasks"), MessageDialog.IconType.Exclamation, options2, Nothing, 1)
                                     Return False
                                 Else
-                                    If gvDiaryAttachment.GetCellValue(0, "DOCUMENT").ToString.Trim <> txtSubject.Text.ToString.Trim Then
+                                    If gvDiaryAttachment.GetCellValue(0, "DOCUMENT") IsNot Nothing AndAlso gvDiaryAttachment.GetCellValue(0, "DOCUMENT").ToString.Trim <> txtSubject.Text.ToString.Trim Then
 
                                         If RenameDocument(nTrackReference, txtSubject.Text.ToString.Trim) = False Then
                                             Dim options2 As New List(Of String)
@@ -540,7 +539,7 @@ Partial Public Class DiaryActionWindow
                                     params2(4) = New OleDb.OleDbParameter("@Handler", CurrentUser.msCurrentHandler)
 
                                     DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("UpdateSubjectandAttachment"), params2, True)
-                                    RenameDocumentName()
+                                    If gvDiaryAttachment.GetCellValue(0, "DOCUMENT") IsNot Nothing Then RenameDocumentName()
                                     DiaryAttachmentgridbind(actionid)
                                 End If
                             ElseIf dtResult = 2 Then
@@ -569,6 +568,7 @@ Partial Public Class DiaryActionWindow
         Catch ex As Exception
             ' Any exception returns False and leaves msOriginalSubject unchanged, so the next
             ' call tries again.
+            Application.LogHandledError(ex)
             Return False
         End Try
         ' Reached only after the Modify branch completes. The new subject becomes the
