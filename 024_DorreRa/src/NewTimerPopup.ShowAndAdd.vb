@@ -473,8 +473,8 @@ Partial Public Class NewTimerPopup
             Dim oParam0 As New OleDb.OleDbParameter("@xml", OleDb.OleDbType.VarWChar, -1)
             oParam0.Value = oDoc.OuterXml
             oParams(0) = oParam0
-            ' Any exception here is swallowed. The resets below run only after the call returns,
-            ' so if it throws, the previous record ID and ticks stay in place.
+            ' If the call throws, the error is logged and the record ID, ticks and last minute
+            ' value are cleared in the Catch below.
             oData = DBCode.moKHD.FillDataSet(ResCode.GetSQLStatement("AddTimeDayBook"), oParams, True)
             mnTimerRecordID = 0
             mnTimerStartTicks = 0
@@ -499,7 +499,10 @@ Partial Public Class NewTimerPopup
                 End If
             End If
         Catch ex As Exception
-
+            Application.LogHandledError(ex)
+            mnTimerRecordID = 0
+            mnTimerStartTicks = 0
+            mnLastMinuteValue = 0
         End Try
 
         BusyOrNot.SetBusy()
@@ -540,6 +543,7 @@ Partial Public Class NewTimerPopup
                                         If oNewTimerPopup.TimerStatus = NewTimerStatus.Started Then
                                             ' The day book is read again after the status change,
                                             ' so the list built below comes from this second read.
+                                            bThisStarted = True
                                             oDS = DBCode.moKHD.FillDataSetWithoutTransaction(ResCode.GetSQLStatement("GetMyDayBook"), oParamlist, True)
                                             Exit For
                                         Else
