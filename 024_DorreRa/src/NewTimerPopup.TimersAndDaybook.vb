@@ -426,6 +426,8 @@ Partial Public Class NewTimerPopup
                     End If
                 End If
             Catch ex As Exception
+                Application.LogHandledError(ex)
+                Exit Sub
             End Try
 
             pFeSearch = New OleDbParameter("@FECode", OleDbType.VarChar, 10)
@@ -633,17 +635,11 @@ Partial Public Class NewTimerPopup
                     Dim iLimitHours As Int32
 
 
-                    ' The target's fraction is read from the digits after the point, not its
-                    ' numeric value. One digit counts as tenths (7.5 gives 5 / 10 * 60 = 30
-                    ' minutes) and two as hundredths (7.25 gives 25 / 100 * 60 = 15). The Int32
+                    ' The target's fraction is taken from its numeric value (7.5 gives 0.5 * 60
+                    ' = 30 minutes, 7.25 gives 0.25 * 60 = 15). The Int32
                     ' assignment rounds, so 7.33 gives 19.8, stored as 20.
                     If laDailyLimit.Length > 1 Then
-                        iDailyLimit = CInt(laDailyLimit(1))
-                        If iDailyLimit < 10 Then
-                            iDailyLimit = (iDailyLimit / 10) * 60
-                        Else
-                            iDailyLimit = (iDailyLimit / 100) * 60
-                        End If
+                        iDailyLimit = (lDailyLimit - Math.Truncate(lDailyLimit)) * 60
                         iLimitHours = CInt(laDailyLimit(0))
                     Else
                         iLimitHours = CInt(laDailyLimit(0))
