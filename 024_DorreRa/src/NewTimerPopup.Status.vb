@@ -567,8 +567,8 @@ Partial Public Class NewTimerPopup
     End Sub
 
     ''' <summary>
-    ''' The popup is hidden before posting. If the query throws, oDs stays Nothing and no message is
-    ''' shown.
+    ''' The popup is hidden before posting. If the query throws, oDs stays Nothing, the error is
+    ''' logged and its message is shown.
     ''' </summary>
     Public Shared Sub GlobalPostDaybook(oOwner As Window)
         Dim oDs As DataSet
@@ -611,6 +611,10 @@ Partial Public Class NewTimerPopup
 
             Catch ex As Exception
                 oErr = ex
+                Application.LogHandledError(oErr)
+                Dim oErrVals As List(Of String) = New List(Of String)
+                oErrVals.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+                Globals.ShowMessage(oOwner, oErr.Message, GetResourceString("MyDayBook"), MessageDialog.IconType.Exclamation, oErrVals, Nothing, 1)
             End Try
             ' A first column named TOTAL with a positive value means entries stayed unposted, so
             ' one warning is shown. Any other result shape is taken as error rows, and there is
