@@ -10,6 +10,7 @@ Imports System.Globalization
 Public Class OtherCaseDialog
     Implements IDialog
     Private _Cancelled As Boolean
+    Private _SaveFailed As Boolean
     Dim _p1 As Integer
     Dim FILEPREFIX As String
     Dim FIELDNAME As String
@@ -81,6 +82,7 @@ Public Class OtherCaseDialog
     End Sub
     Private Sub btn_Insert_Click(sender As Object, e As RoutedEventArgs)
         Call SaveOtherCaseDetails()
+        If _SaveFailed Then Return
         Me.DialogResult = True
         Me.Close()
     End Sub
@@ -219,9 +221,7 @@ Public Class OtherCaseDialog
                     rdoTrueOrFalse.Visibility = Visibility.Visible
                     rdoYesOrNo.Visibility = Visibility.Hidden
                     spnValue.Visibility = Visibility.Hidden
-                    If Textvalue1 = "True" Then
-                        chkTrueOrFalse.IsChecked = True
-                    End If
+                    chkTrueOrFalse.IsChecked = (Textvalue1 = "True")
                 ElseIf oData.Rows(0).Item("VALIDATION").ToString.Trim = "R" Then
 
                     txtValue.Visibility = Visibility.Hidden
@@ -273,7 +273,7 @@ Public Class OtherCaseDialog
                     End If
                     ' MaxLength is set again from Size after this branch, so that later value is
                     ' the one that stays.
-                    txtValue.MaxLength = oData.Rows(0).Item("LENGTH").ToString
+                    txtValue.MaxLength = If(oData.Rows(0).Item("LENGTH").ToString.Trim = "", 0, Integer.Parse(oData.Rows(0).Item("LENGTH").ToString.Trim))
                     txtValue.MaskType = DevExpress.Xpf.Editors.MaskType.Numeric
                     txtValue.Visibility = Visibility.Visible
                     dteValue.Visibility = Visibility.Hidden
@@ -344,7 +344,7 @@ Public Class OtherCaseDialog
                 lbFormat.Content = oData.Rows(0).Item("Format")
                 lbPrompt.Content = oData.Rows(0).Item("Detail")
                 lbSize.Content = oData.Rows(0).Item("Size")
-                txtValue.MaxLength = oData.Rows(0).Item("Size")
+                txtValue.MaxLength = nLength
                 lbValidationType.Content = oData.Rows(0).Item("VALIDATION")
             End If
         Catch ex As Exception
@@ -355,6 +355,7 @@ Public Class OtherCaseDialog
     ''' Writes only into _dtvalue and the shared properties; nothing here goes to the database.
     ''' </summary>
     Private Sub SaveOtherCaseDetails()
+        _SaveFailed = False
         Try
             Dim nticetext As String = Nothing
             Dim sDateString As String = Nothing
@@ -447,6 +448,7 @@ Public Class OtherCaseDialog
             ' when no date is picked.
             _SetValue = ""
         Catch ex As Exception
+            _SaveFailed = True
             Application.LogHandledError(ex)
         End Try
     End Sub
