@@ -127,10 +127,11 @@ Public Class OLEWindow
             If Not nHwnd.ToInt32() = IntPtr.Zero.ToInt32() Then
                 Try
                     Dim nCurApp As Integer = 0
+                    Dim nProcId As Integer = 0
                     Try
                         ' If this lookup fails, nCurApp stays 0 and both AttachThreadInput calls
                         ' below are skipped.
-                        GetWindowThreadProcessId(nHwnd, nCurApp)
+                        nCurApp = GetWindowThreadProcessId(nHwnd, nProcId)
                     Catch
                         'ignore can't do anything about it
                     End Try
@@ -138,12 +139,12 @@ Public Class OLEWindow
                     If IsIconic(nHwnd) Then
                         ShowWindow(nHwnd, SW_RESTORE)
                     End If
-                    If nCurApp <> 0 Then AttachThreadInput(Convert.ToUInt32(nCurApp), Convert.ToUInt32(System.Diagnostics.Process.GetCurrentProcess().Id), True)
+                    If nCurApp <> 0 Then AttachThreadInput(Convert.ToUInt32(nCurApp), GetCurrentThreadId(), True)
                     FWDoEvents() ' seems to assist with getting window Restored
                     SetForegroundWindow(nHwnd)
                     ' This detach uses the same pair of ids and the same nCurApp test as the
                     ' attach, so the two stay paired.
-                    If nCurApp <> 0 Then AttachThreadInput(Convert.ToUInt32(nCurApp), Convert.ToUInt32(System.Diagnostics.Process.GetCurrentProcess().Id), False)
+                    If nCurApp <> 0 Then AttachThreadInput(Convert.ToUInt32(nCurApp), GetCurrentThreadId(), False)
                 Catch ex As Exception
                     'ignore can't do anything about it
                 End Try
@@ -201,6 +202,11 @@ Public Class OLEWindow
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Declare Auto Function GetWindowThreadProcessId Lib "user32" (ByVal hwnd As System.IntPtr, ByRef lpdwProcessId As Integer) As Integer
+
+    ''' <summary>
+    ''' Id of the calling thread
+    ''' </summary>
+    Private Declare Function GetCurrentThreadId Lib "kernel32" () As UInt32
     ''' <summary>
     ''' restore window
     ''' </summary>
