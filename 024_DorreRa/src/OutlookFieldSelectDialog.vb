@@ -56,7 +56,7 @@ Public Class OutlookFieldSelectDialog : Implements IDisposable, IDialog
 
         ' Add any initialization after the InitializeComponent() call.
 
-        Cancelled = False
+        Cancelled = True
 
 
     End Sub
