@@ -615,6 +615,10 @@ Public Class UndertakingsPage
                     'This code fragment is for forcing the focus back to the grid so that user can use keyboard navigation. 
                     If Not pvPreview.IsEnabled Then
                         mnRefocusCounter = 20
+                        If mdtRefocusTimer IsNot Nothing Then
+                            mdtRefocusTimer.Stop()
+                            mdtRefocusTimer.Dispose()
+                        End If
                         mdtRefocusTimer = New System.Windows.Forms.Timer
                         ' The timer ticks every 500 ms until the grid view has focus.
                         ' mdtRefocusTimer_Tick stops it.
