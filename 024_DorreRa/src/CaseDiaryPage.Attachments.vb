@@ -343,6 +343,7 @@ Partial Public Class CaseDiaryPage
         pvPreview.PreviewFile(oRow("DOCUMENT").ToString.Trim, oRow("FILEPATH").ToString.Trim, oRow("TYPE").ToString.Trim.ToUpper, oRow("IMDOCID").ToString.Trim, nTrackReference)
         If pvPreview.IsEnabled = False Then
             mnRefocusCounter = 20
+            StopTimer(mdtRefocusTimer)
             mdtRefocusTimer = New System.Windows.Forms.Timer()
             mdtRefocusTimer.Interval = 500
             mdtRefocusTimer.Start()
