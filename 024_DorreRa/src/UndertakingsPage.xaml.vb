@@ -422,6 +422,14 @@ Public Class UndertakingsPage
                         ' The list is reloaded whether or not the delete succeeded.
                         Call Undertakings_LoadData(oMainWindow.moCurrentMatter.MatterCode)
                     Catch ex As Exception
+                        Application.LogHandledError(ex)
+                        Dim oErrButtons As New List(Of String)
+                        oErrButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+                        Globals.ShowMessage(Window.GetWindow(Me), GetResourceString("UndertakingCannotDelete"), GetResourceString("Undertakings"), MessageDialog.IconType.Warning, oErrButtons, Nothing, 1)
+                        Try
+                            Call Undertakings_LoadData(oMainWindow.moCurrentMatter.MatterCode)
+                        Catch
+                        End Try
                     End Try
 
                 Case 2
