@@ -41,7 +41,8 @@ Partial Public Class KnowYourClientTab
     Public Sub ShowNextDocument()
         Dim intSelectedRowCount As Integer
         If gvOtherCaseDetails.SelectedItems.Count = 0 Then
-            intSelectedRowCount = 0
+            ' With nothing selected, the start is -1, so the step below lands on row 0.
+            intSelectedRowCount = -1
 
         Else
             ' The handle of the last selected row is taken as the current position.
