@@ -33,6 +33,7 @@ Partial Public Class MaintainCustomViewsDialog
     ''' </summary>
     Private Shared moGetItem As UDFViewColumn
     Private _Cancelled As Boolean
+    Private mbViewUpdated As Boolean
 
 #End Region
 
@@ -344,6 +345,7 @@ Partial Public Class MaintainCustomViewsDialog
 
     Private Sub btnUpdateView_Click(sender As Object, e As RoutedEventArgs) Handles btnAddNewView.Click, btnUpdateView.Click
         Dim oViewData As DataSet = Nothing
+        mbViewUpdated = False
 
         ' The preview run validates the definition. RunViewQuery returns Nothing on any error, and
         ' the view is only written by the non-preview call once the result has at least one table
@@ -391,6 +393,7 @@ Partial Public Class MaintainCustomViewsDialog
         End If
 
         RunViewQuery(False)
+        mbViewUpdated = True
 
         Dim sName = txtName.Text.ToString.Trim
 
@@ -496,6 +499,7 @@ Partial Public Class MaintainCustomViewsDialog
     Private Sub btnExportView_Click(sender As Object, e As RoutedEventArgs) Handles btnExportView.Click
         ' Runs the update first so the workbook queries the definition currently on screen.
         btnUpdateView_Click(sender, e)
+        If Not mbViewUpdated Then Return
 
         Dim oFileDialog As System.Windows.Forms.SaveFileDialog = Nothing
         Try
