@@ -97,7 +97,7 @@ Public Class LedgerLodgementDialog
             Dim drv As DataRowView = DirectCast(dxgLodgement.GetRow(dxgLodgementView.FocusedRowHandle), DataRowView)
 
             ' The date is passed as the short-date text already shown, not as a DateTime.
-            Dim mMaintainLedgerEntry As New LedgerLodgementDetailWindow(lPostingPref.Text, lDate.Text, lPostingPref.Text, drv.Item("OUTLAY").ToString, String.Empty, drv.Item("MATTER").ToString, String.Empty, drv.Item("LineTotal").ToString, drv.Item("NARR").ToString, drv.Item("VATVAL").ToString)
+            Dim mMaintainLedgerEntry As New LedgerLodgementDetailWindow(lPostingPref.Text, lDate.Text, lRef.Text, drv.Item("OUTLAY").ToString, String.Empty, drv.Item("MATTER").ToString, String.Empty, drv.Item("LineTotal").ToString, drv.Item("NARR").ToString, drv.Item("VATVAL").ToString)
 
             ' The owner keeps the modal detail window over this dialog.
             mMaintainLedgerEntry.Owner = Window.GetWindow(Me)
