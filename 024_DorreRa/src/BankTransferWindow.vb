@@ -75,7 +75,7 @@ Public Class BankTransferWindow
         Dim targetRow As DataRowView = dxgBankTransfer.GetRow(dxgBankTransferView.FocusedRowHandle)
         ' Header values passed to the detail dialog come from the text boxes, so they reflect row
         ' 0 of the table, not the clicked line; only the line fields come from the focused row.
-        Dim s = New BankTransferDetailDialog(lPostingPref.Text, lDate.Text, lPostingPref.Text, targetRow("OUTLAY").ToString, String.Empty, targetRow("MATTER").ToString, String.Empty, targetRow("LineTotal").ToString, targetRow("NARR").ToString, targetRow("VATVAL").ToString, targetRow("FEE").ToString) With {.Owner = Window.GetWindow(Me)}
+        Dim s = New BankTransferDetailDialog(lPostingPref.Text, lDate.Text, lRef.Text, targetRow("OUTLAY").ToString, String.Empty, targetRow("MATTER").ToString, String.Empty, targetRow("LineTotal").ToString, targetRow("NARR").ToString, targetRow("VATVAL").ToString, targetRow("FEE").ToString) With {.Owner = Window.GetWindow(Me)}
         s.ShowDialog()
     End Sub
 
