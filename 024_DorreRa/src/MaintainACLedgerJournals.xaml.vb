@@ -57,7 +57,7 @@ Public Class LedgerJournalsDialog
             Dim da As DataRowView = CType(dxgJournals.GetRow(dxgJournalsView.FocusedRowHandle), DataRowView)
             ' Header values come from the labels as shown, so the date is the short-date text and
             ' the branch is trimmed.
-            Dim d As New MaintainACLedgerJournalDetailDialog(CStr(lPostingPref.Content), CStr(lDate.Content), CStr(lPostingPref.Content), da("OUTLAY").ToString, String.Empty, da("MATTER").ToString, String.Empty, da("VALUE").ToString, da("NARR").ToString, da("VATVAL").ToString, lBranch.Content.ToString.Trim) With {
+            Dim d As New MaintainACLedgerJournalDetailDialog(CStr(lPostingPref.Content), CStr(lDate.Content), CStr(lRef.Content), da("OUTLAY").ToString, String.Empty, da("MATTER").ToString, String.Empty, da("VALUE").ToString, da("NARR").ToString, da("VATVAL").ToString, lBranch.Content.ToString.Trim) With {
                .Owner = Window.GetWindow(Me)
             }
             d.ShowDialog()
