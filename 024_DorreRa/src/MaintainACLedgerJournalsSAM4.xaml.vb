@@ -75,7 +75,7 @@ Public Class LedgerJournalDialog
             ' Header values are read back from the text boxes, so they match what is displayed.
             ' Line values come from the focused grid row.
             Dim editWin As New LedgerJournalDetailDialog(lPostingPref.Text, lDate.Text,
-                                    lPostingPref.Text,
+                                    lRef.Text,
                                     row("OUTLAY").ToString,
                                     String.Empty,
                                     row("MATTER").ToString,
