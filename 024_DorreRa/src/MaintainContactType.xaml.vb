@@ -187,10 +187,12 @@ Public Class MaintainContactTypeWindow
         End If
         Dim i As Integer = 0
         Dim found As Boolean = False
+        Dim nHandle As Integer = 0
         For i = 0 To gvContactType.VisibleRowCount - 1
             ' The cell value is trimmed and compared exactly, including case. If no row matches,
             ' the selection and focus stay as they were.
-            If gvContactType.GetCellValue(i, "Code").ToString.Trim = tax Then
+            nHandle = gvContactType.GetRowHandleByVisibleIndex(i)
+            If Not gvContactType.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(gvContactType.GetCellValue(nHandle, "Code")).Trim = tax Then
                 found = True
                 Exit For
             End If
@@ -203,10 +205,10 @@ Public Class MaintainContactTypeWindow
                 'Removes the first element element from the SelectedItems array 
                 'This will cause a deselection event
             Loop
-            gvContactType.SelectItem(i)
+            gvContactType.SelectItem(nHandle)
             ' The view takes focus before the focused row is set.
             gvContactType.View.Focus()
-            gvContactType.View.FocusedRowHandle = i
+            gvContactType.View.FocusedRowHandle = nHandle
         End If
     End Sub
 
