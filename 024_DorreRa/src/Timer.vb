@@ -626,16 +626,11 @@ Public Class Timer
                     sTotalTime = IIf(iCurrentMinutes.ToString.Length > 1, iCurrentMinutes.ToString, "0" & iCurrentMinutes.ToString) + ":" + IIf(iCurrentSeconds.ToString.Length > 1, iCurrentSeconds.ToString, "0" & iCurrentSeconds.ToString)
 
                     ' Converts the decimal target into the same two-part form as the time strings.
-                    ' The whole part is taken as is and the fraction is turned into sixtieths. For
-                    ' 7.5, "5" is below 10, so 5/10*60 = 30, giving 7:30. For 7.25, 25/100*60 =
+                    ' The whole part is taken as is and the fraction is turned into sixtieths from
+                    ' its numeric value. For 7.5, 0.5*60 = 30, giving 7:30. For 7.25, 0.25*60 =
                     ' 15, giving 7:15.
                     If aAutoProgress.Length > 1 Then
-                        iFirstSeconds = CInt(aAutoProgress(1))
-                        If iFirstSeconds < 10 Then
-                            iFirstSeconds = (iFirstSeconds / 10) * 60
-                        Else
-                            iFirstSeconds = (iFirstSeconds / 100) * 60
-                        End If
+                        iFirstSeconds = (iProgress - Math.Truncate(iProgress)) * 60
                         iFirstMinutes = CInt(aAutoProgress(0))
                     Else
                         iFirstMinutes = CInt(aAutoProgress(0))
