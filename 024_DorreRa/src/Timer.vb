@@ -755,6 +755,10 @@ Public Class Timer
                     ds = DBCode.FillDataSetStayConnected("PostMyDayBook", {CurrentUser.msCurrentHandler, "", CurrentUser.msCurrentHandler, System.Security.Principal.WindowsIdentity.GetCurrent.Name})
                 End If
             Catch ex As Exception
+                Application.LogHandledError(ex)
+                Dim dOptions As New List(Of String)
+                dOptions.Add(KHSkin.GetResourceString("OkButton"))
+                Globals.ShowMessage(m_oME, ex.Message, ResCode.GetResourceString("MyDayBook"), MessageIcons.IconType.Exclamation, dOptions, Nothing, 1)
             End Try
 
 
