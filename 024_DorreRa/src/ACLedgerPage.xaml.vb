@@ -465,8 +465,10 @@ Partial Public Class ACLedgerPage
 
             Dim nIndex As Integer = 0
             Dim bFound As Boolean = False
+            Dim nHandle As Integer = 0
             For nIndex = 0 To dxgACLedger.VisibleRowCount - 1
-                If dxgACLedger.GetCellValue(nIndex, "LRef") = nLRef Then
+                nHandle = dxgACLedger.GetRowHandleByVisibleIndex(nIndex)
+                If Not dxgACLedger.IsGroupRowHandle(nHandle) AndAlso dxgACLedger.GetCellValue(nHandle, "LRef") = nLRef Then
                     bFound = True
                     Exit For
                 End If
@@ -479,9 +481,9 @@ Partial Public Class ACLedgerPage
                 Do Until dxgACLedger.SelectedItems.Count = 0
                     dxgACLedger.SelectedItems.Remove(dxgACLedger.SelectedItems(0))
                 Loop
-                dxgACLedger.SelectItem(nIndex)
+                dxgACLedger.SelectItem(nHandle)
                 dxgACLedger.View.Focus()
-                dxgACLedger.View.FocusedRowHandle = nIndex
+                dxgACLedger.View.FocusedRowHandle = nHandle
             End If
             nIndex = 0
             bFound = False
