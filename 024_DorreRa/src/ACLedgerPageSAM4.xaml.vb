@@ -529,8 +529,10 @@ Public Class ACLedgerPageSAM4
 
                 Dim i As Integer = 0
                 Dim bFound As Boolean = False
+                Dim nHandle As Integer = 0
                 For i = 0 To dxgACLedger.VisibleRowCount - 1
-                    If dxgACLedger.GetCellValue(i, "LRef") = nLRef Then
+                    nHandle = dxgACLedger.GetRowHandleByVisibleIndex(i)
+                    If Not dxgACLedger.IsGroupRowHandle(nHandle) AndAlso dxgACLedger.GetCellValue(nHandle, "LRef") = nLRef Then
                         bFound = True
                         Exit For
                     End If
@@ -540,9 +542,9 @@ Public Class ACLedgerPageSAM4
                     While dxgACLedger.SelectedItems.Count > 0
                         dxgACLedger.SelectedItems.Remove(dxgACLedger.SelectedItems(0))
                     End While
-                    dxgACLedger.SelectItem(i)
+                    dxgACLedger.SelectItem(nHandle)
                     dxgACLedger.View.Focus()
-                    dxgACLedger.View.FocusedRowHandle = i
+                    dxgACLedger.View.FocusedRowHandle = nHandle
                 End If
                 i = 0
                 bFound = False
