@@ -368,7 +368,7 @@ Partial Public Class BillingGuideWindow
             Exit Sub
         End If
         gGrid.UnselectAll()
-        Dim nFocusHandle As Integer = 0
+        Dim nFocusHandle As Integer = gGrid.GetRowHandleByVisibleIndex(0)
         While lItems.Count > 0
             Dim nSelection As Integer = lItems(0)
             ' lItems is consumed as it is read, so the caller's list is empty afterwards; pass a
@@ -378,18 +378,19 @@ Partial Public Class BillingGuideWindow
             ' Only visible rows are scanned, so records that are filtered out or in collapsed
             ' groups are not reselected.
             For nLoop As Integer = 0 To gGrid.VisibleRowCount - 1
-                Dim oItem As TargetType = TryCast(gGrid.GetRow(nLoop), TargetType)
-                If oItem IsNot Nothing Then
+                Dim nHandle As Integer = gGrid.GetRowHandleByVisibleIndex(nLoop)
+                Dim oItem As TargetType = TryCast(gGrid.GetRow(nHandle), TargetType)
+                If Not gGrid.IsGroupRowHandle(nHandle) AndAlso oItem IsNot Nothing Then
                     ' The focused record is skipped here because it is selected once through its
                     ' handle after the loop.
-                    If oItem.RecordID = nSelection And oItem.RecordID <> nFocusedItem Then gGrid.SelectItem(nLoop)
-                    If oItem.RecordID = nFocusedItem Then nFocusHandle = nLoop
+                    If oItem.RecordID = nSelection And oItem.RecordID <> nFocusedItem Then gGrid.SelectItem(nHandle)
+                    If oItem.RecordID = nFocusedItem Then nFocusHandle = nHandle
                 End If
             Next
         End While
 
-        ' If the focus ID is 0 or not among the visible rows, nFocusHandle stays 0, so the first
-        ' visible row is focused and also selected.
+        ' If the focus ID is 0 or not among the visible rows, nFocusHandle stays the first visible
+        ' row's handle, so that row is focused and also selected.
         gGrid.View.FocusedRowHandle = nFocusHandle
         gGrid.SelectItem(nFocusHandle)
     End Sub
