@@ -118,21 +118,23 @@ Public Class FeeTypeMaintenanceWindow
         'Find the row number and select the row that is being used
         Dim nCnt As Integer = 0
         Dim bFound As Boolean = False
+        Dim nHandle As Integer = 0
         For nCnt = 0 To gvFeeTypes.VisibleRowCount - 1
             ' The row is matched on the RecordID field of the bound item. Description is the only
             ' visible column.
-            If gvFeeTypes.GetCellValue(nCnt, "RecordID") = RecordID Then
+            nHandle = gvFeeTypes.GetRowHandleByVisibleIndex(nCnt)
+            If Not gvFeeTypes.IsGroupRowHandle(nHandle) AndAlso gvFeeTypes.GetCellValue(nHandle, "RecordID") = RecordID Then
                 bFound = True
                 Exit For
             End If
         Next
-        ' After Exit For, nCnt still holds the matching index. If nothing matched, the loop leaves
-        ' nCnt one past the last row, so bFound guards the selection.
+        ' After Exit For, nHandle still holds the matching row's handle. If nothing matched, nCnt
+        ' ends one past the last row, so bFound guards the selection.
         If bFound Then
             gvFeeTypes.UnselectAll()
             gvFeeTypes.View.Focus()
-            gvFeeTypes.View.FocusedRowHandle = nCnt
-            gvFeeTypes.SelectItem(nCnt)
+            gvFeeTypes.View.FocusedRowHandle = nHandle
+            gvFeeTypes.SelectItem(nHandle)
         End If
     End Sub
 
