@@ -220,11 +220,13 @@ Partial Public Class InterestCodeWindow
 
         Dim Row As Integer = 0
         Dim bFound As Boolean = False
+        Dim nHandle As Integer = 0
 
-        ' Exit For leaves Row on the matching index; bFound guards against using Row after a full
-        ' pass, when it ends one past the last row.
+        ' Exit For leaves nHandle on the matching row's handle; bFound guards against using it
+        ' after a full pass, when it holds the last row's handle.
         For Row = 0 To gvInterestCode.VisibleRowCount - 1
-            If gvInterestCode.GetCellValue(Row, "Code").ToString.Trim = tax Then
+            nHandle = gvInterestCode.GetRowHandleByVisibleIndex(Row)
+            If Not gvInterestCode.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(gvInterestCode.GetCellValue(nHandle, "Code")).Trim = tax Then
                 bFound = True
                 Exit For
             End If
@@ -236,10 +238,10 @@ Partial Public Class InterestCodeWindow
                 gvInterestCode.SelectedItems.Remove(gvInterestCode.SelectedItems(0))
             End While
 
-            gvInterestCode.SelectItem(Row)
+            gvInterestCode.SelectItem(nHandle)
             gvInterestCode.View.Focus()
 
-            gvInterestCode.View.FocusedRowHandle = Row
+            gvInterestCode.View.FocusedRowHandle = nHandle
 
         End If
     End Sub
