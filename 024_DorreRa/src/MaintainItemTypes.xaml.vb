@@ -184,11 +184,13 @@ Public Class MaintainItemTypesWindow
         If ItemTypeGrid.VisibleRowCount = 0 Then Exit Sub
         Dim intCount As Integer = 0
         Dim bMatch As Boolean = False
+        Dim nHandle As Integer = 0
         Dim iRows As Integer = ItemTypeGrid.VisibleRowCount - 1
         For intCount = 0 To iRows
             ' Cell values are trimmed before comparing, but Code is compared exactly as it was
             ' passed in.
-            If ItemTypeGrid.GetCellValue(intCount, "TYPECODE").ToString.Trim = Code Then
+            nHandle = ItemTypeGrid.GetRowHandleByVisibleIndex(intCount)
+            If Not ItemTypeGrid.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(ItemTypeGrid.GetCellValue(nHandle, "TYPECODE")).Trim = Code Then
                 bMatch = True
                 Exit For
             End If
@@ -199,11 +201,10 @@ Public Class MaintainItemTypesWindow
         Do While ItemTypeGrid.SelectedItems.Count > 0
             ItemTypeGrid.SelectedItems.Remove(ItemTypeGrid.SelectedItems.Item(0))
         Loop
-        ' intCount still holds the index at which the search loop exited, because Exit For skips
-        ' the final increment.
-        ItemTypeGrid.SelectItem(intCount)
+        ' nHandle still holds the handle of the row at which the search loop exited.
+        ItemTypeGrid.SelectItem(nHandle)
         ItemTypeGrid.View.Focus()
-        ItemTypeGrid.View.FocusedRowHandle = intCount
+        ItemTypeGrid.View.FocusedRowHandle = nHandle
 
     End Sub
 
