@@ -227,14 +227,16 @@ Public Class MaintainOccupationWindow
         If gvOccupation.ItemsSource Is Nothing OrElse gvOccupation.VisibleRowCount = 0 Then Return
         Dim iItem As Integer = 0
         Dim bFound As Boolean = False
+        Dim nHandle As Integer = 0
 
         For iItem = 0 To gvOccupation.VisibleRowCount - 1
 
-            Dim sID As String = gvOccupation.GetCellValue(iItem, "Code").ToString.Trim
+            nHandle = gvOccupation.GetRowHandleByVisibleIndex(iItem)
+            Dim sID As String = Convert.ToString(gvOccupation.GetCellValue(nHandle, "Code")).Trim
 
             ' The cell is trimmed but tax is not, so callers pass a trimmed code. If nothing
             ' matches, the selection is left unchanged.
-            If sID = tax Then
+            If Not gvOccupation.IsGroupRowHandle(nHandle) AndAlso sID = tax Then
                 bFound = True
                 Exit For
             End If
@@ -246,12 +248,12 @@ Public Class MaintainOccupationWindow
             Do While gvOccupation.SelectedItems.Count > 0
                 gvOccupation.SelectedItems.Remove(gvOccupation.SelectedItems(0))
             Loop
-            gvOccupation.SelectItem(iItem)
+            gvOccupation.SelectItem(nHandle)
 
             ' The view gets keyboard focus before the focused row is moved, so arrow keys
             ' continue from the selected entry.
             gvOccupation.View.Focus()
-            gvOccupation.View.FocusedRowHandle = iItem
+            gvOccupation.View.FocusedRowHandle = nHandle
         End If
     End Sub
 
