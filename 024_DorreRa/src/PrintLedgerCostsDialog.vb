@@ -219,10 +219,12 @@ Public Class PrintLedgerCostsDialog
 
 		Dim i As Integer = 0
 		Dim bFound As Boolean = False
+		Dim nHandle As Integer = 0
 		For i = 0 To gvPrintLedgerCosts.VisibleRowCount - 1
-			' On a match the loop exits with i at that row; with no match, nothing is changed and
-			' the current selection stays.
-			If gvPrintLedgerCosts.GetCellValue(i, "RecordID") = RecordID Then
+			' On a match the loop exits with nHandle at that row; with no match, nothing is changed
+			' and the current selection stays.
+			nHandle = gvPrintLedgerCosts.GetRowHandleByVisibleIndex(i)
+			If Not gvPrintLedgerCosts.IsGroupRowHandle(nHandle) AndAlso gvPrintLedgerCosts.GetCellValue(nHandle, "RecordID") = RecordID Then
 				bFound = True
 				Exit For
 			End If
@@ -232,8 +234,8 @@ Public Class PrintLedgerCostsDialog
 			' Clearing first leaves the found row as the only selection.
 			gvPrintLedgerCosts.UnselectAll()
 			gvPrintLedgerCosts.View.Focus()
-			gvPrintLedgerCosts.View.FocusedRowHandle = i
-			gvPrintLedgerCosts.SelectItem(i)
+			gvPrintLedgerCosts.View.FocusedRowHandle = nHandle
+			gvPrintLedgerCosts.SelectItem(nHandle)
 		End If
 
 	End Sub
