@@ -504,8 +504,10 @@ Public Class PrintLedgerPage
             If dxgPrintLedger.VisibleRowCount <> 0 Then
                 Dim idx As Integer = 0
                 Dim bFound As Boolean = False
+                Dim nHandle As Integer = 0
                 For idx = 0 To dxgPrintLedger.VisibleRowCount - 1
-                    If dxgPrintLedger.GetCellValue(idx, "RecordID").ToString.Trim = RecordID Then
+                    nHandle = dxgPrintLedger.GetRowHandleByVisibleIndex(idx)
+                    If Not dxgPrintLedger.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(dxgPrintLedger.GetCellValue(nHandle, "RecordID")).Trim = RecordID Then
                         bFound = True
                         Exit For
                     End If
@@ -515,9 +517,9 @@ Public Class PrintLedgerPage
                     While dxgPrintLedger.SelectedItems.Count > 0
                         dxgPrintLedger.SelectedItems.Remove(dxgPrintLedger.SelectedItems(0))
                     End While
-                    dxgPrintLedger.SelectItem(idx)
+                    dxgPrintLedger.SelectItem(nHandle)
                     dxgPrintLedger.View.Focus()
-                    dxgPrintLedger.View.FocusedRowHandle = idx
+                    dxgPrintLedger.View.FocusedRowHandle = nHandle
                 End If
             End If
         End If
