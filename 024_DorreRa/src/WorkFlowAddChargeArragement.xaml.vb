@@ -382,13 +382,15 @@ ShowModify:
             If gvCharge.ItemsSource Is Nothing Then Exit Sub
 
             Dim nCounter As Integer = 0
+            Dim nHandle As Integer = 0
             bFoundInList = False
 
             If gvCharge.VisibleRowCount = 0 Then Exit Sub
 
             For nCounter = 0 To gvCharge.VisibleRowCount - 1
 
-                If gvCharge.GetCellValue(nCounter, "CHARGECODE").ToString.Trim = nActionID.Trim Then
+                nHandle = gvCharge.GetRowHandleByVisibleIndex(nCounter)
+                If Not gvCharge.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(gvCharge.GetCellValue(nHandle, "CHARGECODE")).Trim = nActionID.Trim Then
                     bFoundInList = True
                     Exit For
                 End If
@@ -396,9 +398,9 @@ ShowModify:
             Next
 
             If bFoundInList Then
-                gvCharge.SelectItem(nCounter)
+                gvCharge.SelectItem(nHandle)
                 gvCharge.View.Focus()
-                gvCharge.View.FocusedRowHandle = nCounter
+                gvCharge.View.FocusedRowHandle = nHandle
             End If
         Catch ex As Exception
 
