@@ -951,10 +951,12 @@ Partial Public Class CaseAssociatesDialog
             End If
             Dim x As Integer = 0
             Dim bFoundName As Boolean = False
+            Dim nHandle As Integer = 0
             For x = 0 To gvAssociateParties.VisibleRowCount - 1
                 ' The comparison is an exact match with no trimming, and x is a visible row index
-                ' reused as the row handle.
-                If gvAssociateParties.GetCellValue(x, "CODE") = nCode Then
+                ' turned into the row handle nHandle.
+                nHandle = gvAssociateParties.GetRowHandleByVisibleIndex(x)
+                If Not gvAssociateParties.IsGroupRowHandle(nHandle) AndAlso gvAssociateParties.GetCellValue(nHandle, "CODE") = nCode Then
                     bFoundName = True
                     Exit For
                 End If
@@ -964,9 +966,9 @@ Partial Public Class CaseAssociatesDialog
                 Do Until gvAssociateParties.SelectedItems.Count <= 0
                     gvAssociateParties.SelectedItems.Remove(gvAssociateParties.SelectedItems.Item(0))
                 Loop
-                gvAssociateParties.SelectItem(x)
+                gvAssociateParties.SelectItem(nHandle)
                 gvAssociateParties.View.Focus()
-                gvAssociateParties.View.FocusedRowHandle = x
+                gvAssociateParties.View.FocusedRowHandle = nHandle
             End If
         Catch ex As Exception
 
@@ -985,10 +987,12 @@ Partial Public Class CaseAssociatesDialog
             End If
             Dim x As Integer = 0
             Dim bFoundName As Boolean = False
+            Dim nHandle As Integer = 0
             For x = 0 To lstAssociateTypes.VisibleRowCount - 1
                 ' Only nCode is upper-cased; list codes are just trimmed. A type code stored with
                 ' lower-case letters never matches.
-                If lstAssociateTypes.GetCellValue(x, "CODE").ToString.Trim = nCode.Trim.ToUpper Then
+                nHandle = lstAssociateTypes.GetRowHandleByVisibleIndex(x)
+                If Not lstAssociateTypes.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(lstAssociateTypes.GetCellValue(nHandle, "CODE")).Trim = nCode.Trim.ToUpper Then
                     bFoundName = True
                     Exit For
                 End If
@@ -1004,9 +1008,9 @@ Partial Public Class CaseAssociatesDialog
                 Do Until lstAssociateTypes.SelectedItems.Count <= 0
                     lstAssociateTypes.SelectedItems.Remove(lstAssociateTypes.SelectedItems.Item(0))
                 Loop
-                lstAssociateTypes.SelectItem(x)
+                lstAssociateTypes.SelectItem(nHandle)
                 lstAssociateTypes.Focus()
-                lstAssociateTypes.View.FocusedRowHandle = x
+                lstAssociateTypes.View.FocusedRowHandle = nHandle
                 Try
                     AddHandler lstAssociateTypes.SelectedItemChanged, AddressOf lstAssociateTypes_SelectedItemChanged
                 Catch
