@@ -487,8 +487,10 @@ Public Class CaseAssociatesProfessionalPage
             If gvAssociateParties.VisibleRowCount = 0 Then Exit Sub
             Dim nti As Integer = 0
             Dim nFound As Boolean = False
+            Dim nHandle As Integer = 0
             For nti = 0 To gvAssociateParties.VisibleRowCount - 1
-                If gvAssociateParties.GetCellValue(nti, "CODE") = nCode Then
+                nHandle = gvAssociateParties.GetRowHandleByVisibleIndex(nti)
+                If Not gvAssociateParties.IsGroupRowHandle(nHandle) AndAlso gvAssociateParties.GetCellValue(nHandle, "CODE") = nCode Then
                     nFound = True
                     Exit For
                 End If
@@ -497,9 +499,9 @@ Public Class CaseAssociatesProfessionalPage
                 While gvAssociateParties.SelectedItems.Count > 0
                     gvAssociateParties.SelectedItems.Remove(gvAssociateParties.SelectedItems(0))
                 End While
-                gvAssociateParties.SelectItem(nti)
+                gvAssociateParties.SelectItem(nHandle)
                 gvAssociateParties.View.Focus()
-                gvAssociateParties.View.FocusedRowHandle = nti
+                gvAssociateParties.View.FocusedRowHandle = nHandle
             End If
             nti = 0
             nFound = False
@@ -515,9 +517,11 @@ Public Class CaseAssociatesProfessionalPage
             If lstAssociateTypes.VisibleRowCount = 0 Then Exit Sub
             Dim nti As Integer = 0
             Dim nFound As Boolean = False
+            Dim nHandle As Integer = 0
             For nti = 0 To lstAssociateTypes.VisibleRowCount - 1
                 ' Both sides are trimmed, so codes padded with spaces still match.
-                If lstAssociateTypes.GetCellValue(nti, "CODE").ToString.Trim = nCode.Trim Then
+                nHandle = lstAssociateTypes.GetRowHandleByVisibleIndex(nti)
+                If Not lstAssociateTypes.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(lstAssociateTypes.GetCellValue(nHandle, "CODE")).Trim = nCode.Trim Then
                     nFound = True
                     Exit For
                 End If
@@ -532,9 +536,9 @@ Public Class CaseAssociatesProfessionalPage
                 While lstAssociateTypes.SelectedItems.Count > 0
                     lstAssociateTypes.SelectedItems.Remove(lstAssociateTypes.SelectedItems(0))
                 End While
-                lstAssociateTypes.SelectItem(nti)
+                lstAssociateTypes.SelectItem(nHandle)
                 lstAssociateTypes.Focus()
-                lstAssociateTypes.View.FocusedRowHandle = nti
+                lstAssociateTypes.View.FocusedRowHandle = nHandle
                 Try
                     AddHandler lstAssociateTypes.SelectedItemChanged, AddressOf lstAssociateTypes_SelectedItemChanged
                 Catch
