@@ -1292,8 +1292,10 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog, Doc
 
             Dim nRow As Integer = 0
             Dim bFound As Boolean = False
+            Dim nHandle As Integer = 0
             For nRow = 0 To gvUserDefineFields.VisibleRowCount - 1
-                If gvUserDefineFields.GetCellValue(nRow, "SEQ") = _ID Then
+                nHandle = gvUserDefineFields.GetRowHandleByVisibleIndex(nRow)
+                If Not gvUserDefineFields.IsGroupRowHandle(nHandle) AndAlso gvUserDefineFields.GetCellValue(nHandle, "SEQ") = _ID Then
                     bFound = True
                     Exit For
                 End If
@@ -1302,9 +1304,9 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog, Doc
                 While gvUserDefineFields.SelectedItems.Count > 0
                     gvUserDefineFields.SelectedItems.Remove(gvUserDefineFields.SelectedItems.Item(0))
                 End While
-                gvUserDefineFields.SelectItem(nRow)
+                gvUserDefineFields.SelectItem(nHandle)
                 gvUserDefineFields.View.Focus()
-                gvUserDefineFields.View.FocusedRowHandle = nRow
+                gvUserDefineFields.View.FocusedRowHandle = nHandle
             End If
         Catch ex As Exception
 
