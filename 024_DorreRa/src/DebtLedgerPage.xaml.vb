@@ -687,9 +687,11 @@ Public Class DebtLedgerPage
 
             Dim nRow As Integer = 0
             Dim bFound As Boolean = False
+            Dim nHandle As Integer = 0
 
             For nRow = 0 To CostingLedgerGrid.VisibleRowCount - 1
-                If CostingLedgerGrid.GetCellValue(nRow, "Posting Ref") = nRecordID Then
+                nHandle = CostingLedgerGrid.GetRowHandleByVisibleIndex(nRow)
+                If Not CostingLedgerGrid.IsGroupRowHandle(nHandle) AndAlso CostingLedgerGrid.GetCellValue(nHandle, "Posting Ref") = nRecordID Then
                     bFound = True
                     Exit For
                 End If
@@ -701,9 +703,9 @@ Public Class DebtLedgerPage
                 While CostingLedgerGrid.SelectedItems.Count > 0
                     CostingLedgerGrid.SelectedItems.Remove(CostingLedgerGrid.SelectedItems(0))
                 End While
-                CostingLedgerGrid.SelectItem(nRow)
+                CostingLedgerGrid.SelectItem(nHandle)
                 CostingLedgerGrid.View.Focus()
-                CostingLedgerGrid.View.FocusedRowHandle = nRow
+                CostingLedgerGrid.View.FocusedRowHandle = nHandle
             End If
 
         Catch ex As Exception
