@@ -460,21 +460,23 @@ Partial Public Class KnowYourClientTab
             Dim ID As Object = gcActivityGrid.GetFocusedRowCellValue("ActionId")
             Dim RowIndex As Integer = 0
             Dim b_FoundRow As Boolean = False
+            Dim nHandle As Integer = 0
 
             ' The focused activity row is found by ActionId and reselected, so the grid keeps
             ' focus on that action while the preview changes.
             For RowIndex = 0 To gcActivityGrid.VisibleRowCount - 1
-                If gcActivityGrid.GetCellValue(RowIndex, "ActionId") = ID Then
+                nHandle = gcActivityGrid.GetRowHandleByVisibleIndex(RowIndex)
+                If Not gcActivityGrid.IsGroupRowHandle(nHandle) AndAlso gcActivityGrid.GetCellValue(nHandle, "ActionId") = ID Then
                     b_FoundRow = True
                     Exit For
                 End If
             Next
 
             If b_FoundRow = True Then
-                gcActivityGrid.SelectItem(RowIndex)
+                gcActivityGrid.SelectItem(nHandle)
                 CType(gcActivityGrid.View, UIElement).Focus()
                 CType(gcActivityGrid, UIElement).Focus()
-                gcActivityGrid.View.FocusedRowHandle = RowIndex
+                gcActivityGrid.View.FocusedRowHandle = nHandle
             End If
 
             If dtPreviewAttachment Is Nothing Then Exit Sub
@@ -501,19 +503,21 @@ Partial Public Class KnowYourClientTab
             Dim ID As Object = gcActivityGrid.GetFocusedRowCellValue("ActionId")
             Dim RowIndex As Integer = 0
             Dim b_FoundRow As Boolean = False
+            Dim nHandle As Integer = 0
 
             For RowIndex = 0 To gcActivityGrid.VisibleRowCount - 1
-                If gcActivityGrid.GetCellValue(RowIndex, "ActionId") = ID Then
+                nHandle = gcActivityGrid.GetRowHandleByVisibleIndex(RowIndex)
+                If Not gcActivityGrid.IsGroupRowHandle(nHandle) AndAlso gcActivityGrid.GetCellValue(nHandle, "ActionId") = ID Then
                     b_FoundRow = True
                     Exit For
                 End If
             Next
 
             If b_FoundRow = True Then
-                gcActivityGrid.SelectItem(RowIndex)
+                gcActivityGrid.SelectItem(nHandle)
                 CType(gcActivityGrid.View, UIElement).Focus()
                 CType(gcActivityGrid, UIElement).Focus()
-                gcActivityGrid.View.FocusedRowHandle = RowIndex
+                gcActivityGrid.View.FocusedRowHandle = nHandle
             End If
 
             If dtPreviewAttachment Is Nothing Then Exit Sub
