@@ -503,17 +503,19 @@ Partial Public Class KnowYourClientTab
 
             Dim nCounter As Integer = 0
             Dim bFound As Boolean = False
+            Dim nHandle As Integer = 0
             For nCounter = 0 To Me.gcDiaryRecord.VisibleRowCount - 1
-                If Me.gcDiaryRecord.GetCellValue(nCounter, "ActionId") = vAID Then
+                nHandle = Me.gcDiaryRecord.GetRowHandleByVisibleIndex(nCounter)
+                If Not Me.gcDiaryRecord.IsGroupRowHandle(nHandle) AndAlso Me.gcDiaryRecord.GetCellValue(nHandle, "ActionId") = vAID Then
                     bFound = True
                     Exit For
                 End If
             Next
             If bFound = True Then
-                Me.gcDiaryRecord.SelectItem(nCounter)
+                Me.gcDiaryRecord.SelectItem(nHandle)
                 Me.gcDiaryRecord.View.Focus()
                 Me.gcDiaryRecord.Focus()
-                Me.gcDiaryRecord.View.FocusedRowHandle = nCounter
+                Me.gcDiaryRecord.View.FocusedRowHandle = nHandle
             End If
 
             If dtActivityTabPreviewAttachment Is Nothing Then
@@ -556,17 +558,19 @@ Partial Public Class KnowYourClientTab
 
             Dim nCounter As Integer = 0
             Dim bFound As Boolean = False
+            Dim nHandle As Integer = 0
             For nCounter = 0 To Me.gcDiaryRecord.VisibleRowCount - 1
-                If Me.gcDiaryRecord.GetCellValue(nCounter, "ActionId") = vAID Then
+                nHandle = Me.gcDiaryRecord.GetRowHandleByVisibleIndex(nCounter)
+                If Not Me.gcDiaryRecord.IsGroupRowHandle(nHandle) AndAlso Me.gcDiaryRecord.GetCellValue(nHandle, "ActionId") = vAID Then
                     bFound = True
                     Exit For
                 End If
             Next
             If bFound = True Then
-                Me.gcDiaryRecord.SelectItem(nCounter)
+                Me.gcDiaryRecord.SelectItem(nHandle)
                 Me.gcDiaryRecord.View.Focus()
                 Me.gcDiaryRecord.Focus()
-                Me.gcDiaryRecord.View.FocusedRowHandle = nCounter
+                Me.gcDiaryRecord.View.FocusedRowHandle = nHandle
             End If
 
             If dtActivityTabPreviewAttachment Is Nothing Then
