@@ -179,6 +179,7 @@ Public Class MaintainAddUDFCategoryWindow
     Public Sub SelectLoactionItem(ByVal Code As String)
         Dim rH As Integer
         Dim bFound As Boolean
+        Dim nHandle As Integer
 
 
         If gvCategory.ItemsSource Is Nothing Then Exit Sub
@@ -190,7 +191,8 @@ Public Class MaintainAddUDFCategoryWindow
 
             ' Trimmed IDs are compared, matching the trimmed code captured before the edit. If no
             ' row matches, the selection and focus stay as they are.
-            If gvCategory.GetCellValue(rH, "ID").ToString.Trim = Code Then
+            nHandle = gvCategory.GetRowHandleByVisibleIndex(rH)
+            If Not gvCategory.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(gvCategory.GetCellValue(nHandle, "ID")).Trim = Code Then
                 bFound = True
                 Exit For
             End If
@@ -202,10 +204,10 @@ Public Class MaintainAddUDFCategoryWindow
             While gvCategory.SelectedItems.Count > 0
                 gvCategory.SelectedItems.Remove(gvCategory.SelectedItems(0))
             End While
-            gvCategory.SelectItem(rH)
+            gvCategory.SelectItem(nHandle)
             gvCategory.View.Focus()
             ' Setting the focused row handle makes the Change and Delete actions act on this row.
-            gvCategory.View.FocusedRowHandle = rH
+            gvCategory.View.FocusedRowHandle = nHandle
         End If
 
 
