@@ -195,6 +195,7 @@ Public Class MaintainAdminCodesWindow
 	Public Sub SelectAdminItem(ByVal Code As String)
 		Dim i As Integer
 		Dim GotIt As Boolean
+		Dim nHandle As Integer
 		If Not adminGrid.ItemsSource Is Nothing Then
 
 			If Not adminGrid.VisibleRowCount = 0 Then
@@ -202,7 +203,8 @@ Public Class MaintainAdminCodesWindow
 				GotIt = False
 				For i = 0 To adminGrid.VisibleRowCount - 1
 					' The match is exact and case-sensitive on the trimmed cell text.
-					If adminGrid.GetCellValue(i, "Code").ToString.Trim = Code Then
+					nHandle = adminGrid.GetRowHandleByVisibleIndex(i)
+					If Not adminGrid.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(adminGrid.GetCellValue(nHandle, "Code")).Trim = Code Then
 						GotIt = True
 						Exit For
 					End If
@@ -214,9 +216,9 @@ Public Class MaintainAdminCodesWindow
 					Do Until adminGrid.SelectedItems.Count = 0
 						adminGrid.SelectedItems.Remove(adminGrid.SelectedItems(0))
 					Loop
-					adminGrid.SelectItem(i)
+					adminGrid.SelectItem(nHandle)
 					adminGrid.View.Focus()
-					adminGrid.View.FocusedRowHandle = i
+					adminGrid.View.FocusedRowHandle = nHandle
 				End If
 			End If
 		End If
