@@ -178,10 +178,12 @@ Public Class MaintainBillingNarrativesWindow
             Dim iTotal As Integer = 0
 
             Dim fs As Boolean = False
+            Dim nHandle As Integer = 0
             For iTotal = 0 To billGrid.VisibleRowCount - 1
                 ' Grid values are trimmed before comparing but Search is not, so callers must pass
                 ' an already trimmed code or nothing is reselected.
-                If billGrid.GetCellValue(iTotal, "Search").ToString.Trim = Search Then
+                nHandle = billGrid.GetRowHandleByVisibleIndex(iTotal)
+                If Not billGrid.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(billGrid.GetCellValue(nHandle, "Search")).Trim = Search Then
                     fs = True
                     Exit For
                 End If
@@ -193,12 +195,9 @@ Public Class MaintainBillingNarrativesWindow
                 While (Me.billGrid.SelectedItems.Count > 0)
                     Me.billGrid.SelectedItems.Remove(Me.billGrid.SelectedItems(0))
                 End While
-                ' The loop index is used both for GetCellValue and as the row handle to select and
-                ' focus, so this relies on row handles matching visible positions 0 to
-                ' VisibleRowCount - 1, which holds while rows are not grouped.
-                Me.billGrid.SelectItem(iTotal)
+                Me.billGrid.SelectItem(nHandle)
                 Me.billGrid.View.Focus()
-                Me.billGrid.View.FocusedRowHandle = iTotal
+                Me.billGrid.View.FocusedRowHandle = nHandle
             End If
         End If
     End Sub
