@@ -174,8 +174,10 @@ Public Class BranchCodeWindow
 
 			Dim x As Integer = 0
 			Dim found As Boolean = False
+			Dim nHandle As Integer = 0
 			For x = 0 To branchGrid.VisibleRowCount - 1
-				If branchGrid.GetCellValue(x, "Branch Code").ToString.Trim = nBranchID.Trim Then
+				nHandle = branchGrid.GetRowHandleByVisibleIndex(x)
+				If Not branchGrid.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(branchGrid.GetCellValue(nHandle, "Branch Code")).Trim = nBranchID.Trim Then
 					found = True
 					Exit For
 				End If
@@ -187,9 +189,9 @@ Public Class BranchCodeWindow
 				While branchGrid.SelectedItems.Count > 0
 					branchGrid.SelectedItems.Remove(branchGrid.SelectedItems(0))
 				End While
-				branchGrid.SelectItem(x)
+				branchGrid.SelectItem(nHandle)
 				branchGrid.View.Focus()
-				branchGrid.View.FocusedRowHandle = x
+				branchGrid.View.FocusedRowHandle = nHandle
 			End If
 		Catch ex As Exception
 		End Try
