@@ -178,11 +178,13 @@ Public Class MaintainChargeGroupsWindow
 
         Dim x As Integer = 0
         Dim bFound As Boolean = False
+        Dim nHandle As Integer = 0
 
         For x = 0 To nationalGrid.VisibleRowCount - 1
             ' The cell text is trimmed before an exact, case-sensitive comparison, so callers must
             ' pass a trimmed code.
-            If (nationalGrid.GetCellValue(x, "Code")).ToString.Trim = Code Then
+            nHandle = nationalGrid.GetRowHandleByVisibleIndex(x)
+            If Not nationalGrid.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(nationalGrid.GetCellValue(nHandle, "Code")).Trim = Code Then
                 bFound = True
                 Exit For
             End If
@@ -195,10 +197,10 @@ Public Class MaintainChargeGroupsWindow
             Do While nationalGrid.SelectedItems.Count > 0
                 nationalGrid.SelectedItems.Remove(nationalGrid.SelectedItems(0))
             Loop
-            nationalGrid.SelectItem(x)
+            nationalGrid.SelectItem(nHandle)
             nationalGrid.View.Focus()
 
-            nationalGrid.View.FocusedRowHandle = x
+            nationalGrid.View.FocusedRowHandle = nHandle
 
         End If
     End Sub
