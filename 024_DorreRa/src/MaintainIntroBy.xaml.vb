@@ -196,8 +196,10 @@ Public Class DepartmentMaintenanceWindow
         If DepartmentGrid.VisibleRowCount = 0 Then Exit Sub
         Dim nEntry As Integer = 0
         Dim bentryfound As Boolean = False
+        Dim nHandle As Integer = 0
         For nEntry = 0 To DepartmentGrid.VisibleRowCount - 1
-            If DepartmentGrid.GetCellValue(nEntry, "Code").ToString().Trim() = Code Then
+            nHandle = DepartmentGrid.GetRowHandleByVisibleIndex(nEntry)
+            If Not DepartmentGrid.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(DepartmentGrid.GetCellValue(nHandle, "Code")).Trim = Code Then
                 bentryfound = True
                 Exit For
             End If
@@ -207,10 +209,10 @@ Public Class DepartmentMaintenanceWindow
             While DepartmentGrid.SelectedItems.Count > 0
                 DepartmentGrid.SelectedItems.Remove(DepartmentGrid.SelectedItems(0))
             End While
-            DepartmentGrid.SelectItem(nEntry)
+            DepartmentGrid.SelectItem(nHandle)
             ' The view takes focus before the row is focused, so keyboard input goes to the grid.
             DepartmentGrid.View.Focus()
-            DepartmentGrid.View.FocusedRowHandle = nEntry
+            DepartmentGrid.View.FocusedRowHandle = nHandle
         End If
     End Sub
 
