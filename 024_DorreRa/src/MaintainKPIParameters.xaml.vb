@@ -163,10 +163,12 @@ Public Class MaintainKpiParametersWindow
 
         Dim nCt As Integer = 0
         Dim bFound As Boolean = False
+        Dim nHandle As Integer = 0
         ' If no row matches, nCt ends at VisibleRowCount, so bFound decides whether anything gets
         ' selected.
         For nCt = 0 To gvKPIParameter.VisibleRowCount - 1
-            If gvKPIParameter.GetCellValue(nCt, "Id").ToString.Trim = Code Then
+            nHandle = gvKPIParameter.GetRowHandleByVisibleIndex(nCt)
+            If Not gvKPIParameter.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(gvKPIParameter.GetCellValue(nHandle, "Id")).Trim = Code Then
                 bFound = True
                 Exit For
             End If
@@ -177,9 +179,9 @@ Public Class MaintainKpiParametersWindow
             Do While gvKPIParameter.SelectedItems.Count > 0
                 gvKPIParameter.SelectedItems.Remove(gvKPIParameter.SelectedItems(0))
             Loop
-            gvKPIParameter.SelectItem(nCt)
+            gvKPIParameter.SelectItem(nHandle)
             gvKPIParameter.View.Focus()
-            gvKPIParameter.View.FocusedRowHandle = nCt
+            gvKPIParameter.View.FocusedRowHandle = nHandle
         End If
 
     End Sub
