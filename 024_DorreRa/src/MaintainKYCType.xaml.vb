@@ -183,6 +183,7 @@ Partial Public Class KycTypeMaintenanceWindow
     Public Sub SelectDepartmentItem(ByVal Code As String)
         Dim i As Integer = 0
         Dim blnFound As Boolean = False
+        Dim nHandle As Integer = 0
         If Not DepartmentGrid.ItemsSource Is Nothing Then
             If DepartmentGrid.VisibleRowCount = 0 Then Return
             i = 0
@@ -191,7 +192,8 @@ Partial Public Class KycTypeMaintenanceWindow
             For i = 0 To DepartmentGrid.VisibleRowCount - 1
                 ' The comparison is trimmed and case-sensitive. If no row matches, the current
                 ' selection and focus are left as they are.
-                If DepartmentGrid.GetCellValue(i, "Code").ToString.Trim = Code Then
+                nHandle = DepartmentGrid.GetRowHandleByVisibleIndex(i)
+                If Not DepartmentGrid.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(DepartmentGrid.GetCellValue(nHandle, "Code")).Trim = Code Then
                     blnFound = True
                     Exit For
                 End If
@@ -205,9 +207,9 @@ Partial Public Class KycTypeMaintenanceWindow
 
                 ' The old selection is cleared first so only the matched row stays selected. Focus
                 ' follows so that Change and Delete act on that row.
-                DepartmentGrid.SelectItem(i)
+                DepartmentGrid.SelectItem(nHandle)
                 DepartmentGrid.View.Focus()
-                DepartmentGrid.View.FocusedRowHandle = i
+                DepartmentGrid.View.FocusedRowHandle = nHandle
 
             End If
         End If
