@@ -219,9 +219,11 @@ Public Class MaintainLocationWindow : Inherits System.Windows.Window : Implement
         If gvLoaction.ItemsSource Is Nothing OrElse gvLoaction.VisibleRowCount = 0 Then Exit Sub
         Dim index As Integer = 0
         Dim isFound As Boolean = False
+        Dim nHandle As Integer = 0
         For index = 0 To gvLoaction.VisibleRowCount - 1
             ' Code must already be trimmed, since only the cell value is trimmed here.
-            If gvLoaction.GetCellValue(index, "Code").ToString.Trim = Code Then
+            nHandle = gvLoaction.GetRowHandleByVisibleIndex(index)
+            If Not gvLoaction.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(gvLoaction.GetCellValue(nHandle, "Code")).Trim = Code Then
                 isFound = True
                 Exit For
             End If
@@ -236,9 +238,9 @@ Public Class MaintainLocationWindow : Inherits System.Windows.Window : Implement
             Loop
             ' Change and Delete act on the focused row, so the focused row is set as well as the
             ' selection.
-            gvLoaction.SelectItem(index)
+            gvLoaction.SelectItem(nHandle)
             gvLoaction.View.Focus()
-            gvLoaction.View.FocusedRowHandle = index
+            gvLoaction.View.FocusedRowHandle = nHandle
         End If
     End Sub
 #End Region
