@@ -209,6 +209,7 @@ Public Class MaintainMaritalStatusWindow
     Public Sub SelectMaritalItem(Code As String)
         Dim pos As Integer = 0
         Dim Found As Boolean = False
+        Dim nHandle As Integer = 0
 
         If MaritalGrid.ItemsSource Is Nothing Then Return
         If MaritalGrid.VisibleRowCount = 0 Then Exit Sub
@@ -217,7 +218,8 @@ Public Class MaintainMaritalStatusWindow
         For pos = 0 To MaritalGrid.VisibleRowCount - 1
             ' The cell value is trimmed but Code is not, and the comparison is exact and
             ' case-sensitive.
-            If MaritalGrid.GetCellValue(pos, "Code").ToString.Trim = Code Then
+            nHandle = MaritalGrid.GetRowHandleByVisibleIndex(pos)
+            If Not MaritalGrid.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(MaritalGrid.GetCellValue(nHandle, "Code")).Trim = Code Then
                 Found = True
                 Exit For
             End If
@@ -230,9 +232,9 @@ Public Class MaintainMaritalStatusWindow
             Do While MaritalGrid.SelectedItems.Count > 0
                 MaritalGrid.SelectedItems.Remove(MaritalGrid.SelectedItems(0))
             Loop
-            MaritalGrid.SelectItem(pos)
+            MaritalGrid.SelectItem(nHandle)
             MaritalGrid.View.Focus()
-            MaritalGrid.View.FocusedRowHandle = pos
+            MaritalGrid.View.FocusedRowHandle = nHandle
         End If
     End Sub
 
