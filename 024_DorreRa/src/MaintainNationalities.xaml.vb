@@ -152,10 +152,12 @@ Public Class MaintainNationalitiesWindow
         If nationalGrid.VisibleRowCount = 0 Then Exit Sub
         Dim I As Integer = 0
         Dim Found As Boolean = False
+        Dim nHandle As Integer = 0
         For I = 0 To nationalGrid.VisibleRowCount - 1
             ' The grid value is trimmed but Code is not, so callers pass a trimmed code; the
             ' comparison is exact and case-sensitive.
-            If nationalGrid.GetCellValue(I, "Code").ToString.Trim = Code Then
+            nHandle = nationalGrid.GetRowHandleByVisibleIndex(I)
+            If Not nationalGrid.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(nationalGrid.GetCellValue(nHandle, "Code")).Trim = Code Then
                 Found = True
                 Exit For
             End If
@@ -166,9 +168,9 @@ Public Class MaintainNationalitiesWindow
             Do While nationalGrid.SelectedItems.Count > 0
                 nationalGrid.SelectedItems.Remove(nationalGrid.SelectedItems(0))
             Loop
-            nationalGrid.SelectItem(I)
+            nationalGrid.SelectItem(nHandle)
             nationalGrid.View.Focus()
-            nationalGrid.View.FocusedRowHandle = I
+            nationalGrid.View.FocusedRowHandle = nHandle
         End If
     End Sub
     Private Sub MaintainNationalities_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Input.KeyEventArgs) Handles MyBase.KeyDown, Me.KeyDown
