@@ -572,9 +572,11 @@ Public Class TimeLedgerPage
 
             Dim x As Integer = 0
             Dim bSelected As Boolean = False
+            Dim nHandle As Integer = 0
 
             For x = 0 To (dxgTimeLedger.VisibleRowCount - 1)
-                If dxgTimeLedger.GetCellValue(x, "RecordID") = nRecordID Then
+                nHandle = dxgTimeLedger.GetRowHandleByVisibleIndex(x)
+                If Not dxgTimeLedger.IsGroupRowHandle(nHandle) AndAlso dxgTimeLedger.GetCellValue(nHandle, "RecordID") = nRecordID Then
                     bSelected = True
                     Exit For
                 End If
@@ -588,9 +590,9 @@ Public Class TimeLedgerPage
                     dxgTimeLedger.SelectedItems.Remove(dxgTimeLedger.SelectedItems(0))
                 End While
 
-                dxgTimeLedger.SelectItem(x)
+                dxgTimeLedger.SelectItem(nHandle)
                 dxgTimeLedger.View.Focus()
-                dxgTimeLedger.View.FocusedRowHandle = x
+                dxgTimeLedger.View.FocusedRowHandle = nHandle
                 SetMenuItems()
             End If
 
