@@ -1014,17 +1014,19 @@ Public Class UndertakingsPage
             Dim ActionId = gvUndertakings.GetFocusedRowCellValue("ACTIONID")
             Dim nRow As Integer = 0
             Dim bFound As Boolean = False
+            Dim nHandle As Integer = 0
             For nRow = 0 To gvUndertakings.VisibleRowCount - 1
-                If gvUndertakings.GetCellValue(nRow, "ACTIONID") = ActionId Then
+                nHandle = gvUndertakings.GetRowHandleByVisibleIndex(nRow)
+                If Not gvUndertakings.IsGroupRowHandle(nHandle) AndAlso gvUndertakings.GetCellValue(nHandle, "ACTIONID") = ActionId Then
                     bFound = True
                     Exit For
                 End If
             Next nRow
             If bFound Then
-                gvUndertakings.SelectItem(nRow)
+                gvUndertakings.SelectItem(nHandle)
                 gvUndertakings.View.Focus()
                 gvUndertakings.Focus()
-                gvUndertakings.View.FocusedRowHandle = nRow
+                gvUndertakings.View.FocusedRowHandle = nHandle
             End If
             If dtPreviewAttachment Is Nothing Then Exit Sub
             If dtPreviewAttachment.Rows.Count > 0 And SCWPFolderExists Then
@@ -1045,17 +1047,19 @@ Public Class UndertakingsPage
             Dim ActionId = gvUndertakings.GetFocusedRowCellValue("ACTIONID")
             Dim nRow As Integer = 0
             Dim bFound As Boolean = False
+            Dim nHandle As Integer = 0
             For nRow = 0 To gvUndertakings.VisibleRowCount - 1
-                If gvUndertakings.GetCellValue(nRow, "ACTIONID") = ActionId Then
+                nHandle = gvUndertakings.GetRowHandleByVisibleIndex(nRow)
+                If Not gvUndertakings.IsGroupRowHandle(nHandle) AndAlso gvUndertakings.GetCellValue(nHandle, "ACTIONID") = ActionId Then
                     bFound = True
                     Exit For
                 End If
             Next nRow
             If bFound Then
-                gvUndertakings.SelectItem(nRow)
+                gvUndertakings.SelectItem(nHandle)
                 gvUndertakings.View.Focus()
                 gvUndertakings.Focus()
-                gvUndertakings.View.FocusedRowHandle = nRow
+                gvUndertakings.View.FocusedRowHandle = nHandle
             End If
 
             If dtPreviewAttachment Is Nothing Then Exit Sub
