@@ -222,10 +222,12 @@ Public Class MaintainOutlayCodesDialog
         End If
         Dim xx As Integer = 0
         Dim bFound As Boolean = False
+        Dim nHandle As Integer = 0
         ' When no row matches, xx ends one past the last row, so it is used only when bFound is
         ' set.
         For xx = 0 To gvOutlaycode.VisibleRowCount - 1
-            If gvOutlaycode.GetCellValue(xx, "Code").ToString.Trim = Code Then
+            nHandle = gvOutlaycode.GetRowHandleByVisibleIndex(xx)
+            If Not gvOutlaycode.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(gvOutlaycode.GetCellValue(nHandle, "Code")).Trim = Code Then
                 bFound = True
                 Exit For
             End If
@@ -236,9 +238,9 @@ Public Class MaintainOutlayCodesDialog
             While Me.gvOutlaycode.SelectedItems.Count > 0
                 Me.gvOutlaycode.SelectedItems.Remove(Me.gvOutlaycode.SelectedItems(0))
             End While
-            gvOutlaycode.SelectItem(xx)
+            gvOutlaycode.SelectItem(nHandle)
             gvOutlaycode.View.Focus()
-            gvOutlaycode.View.FocusedRowHandle = xx
+            gvOutlaycode.View.FocusedRowHandle = nHandle
         End If
     End Sub
 
