@@ -158,11 +158,13 @@ Public Class CategoryTypeDialog
         'Find the category type in the grid and select it
         Dim nRow As Integer = 0
         Dim bFound As Boolean = False
-        ' The loop index is passed to GetCellValue as a row handle.
+        Dim nHandle As Integer = 0
+        ' Each visible index is turned into a row handle before GetCellValue.
         For nRow = 0 To categoryGrid.VisibleRowCount - 1
             ' The grid value is trimmed but CategoryType is not, and the loop stops at the first
             ' match. If nothing matches, the current selection is kept.
-            If categoryGrid.GetCellValue(nRow, "CategoryType").ToString.Trim = CategoryType Then
+            nHandle = categoryGrid.GetRowHandleByVisibleIndex(nRow)
+            If Not categoryGrid.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(categoryGrid.GetCellValue(nHandle, "CategoryType")).Trim = CategoryType Then
                 bFound = True
                 Exit For
             End If
@@ -172,9 +174,9 @@ Public Class CategoryTypeDialog
             Do While categoryGrid.SelectedItems.Count > 0
                 categoryGrid.SelectedItems.Remove(categoryGrid.SelectedItems(0))
             Loop
-            categoryGrid.SelectItem(nRow)
+            categoryGrid.SelectItem(nHandle)
             categoryGrid.View.Focus()
-            categoryGrid.View.FocusedRowHandle = nRow
+            categoryGrid.View.FocusedRowHandle = nHandle
         End If
     End Sub
 
