@@ -250,11 +250,13 @@ Partial Public Class CaseDocumentsPage
             If grdDocuments58.VisibleRowCount = 0 Then Exit Sub
             Dim index As Integer = 0
             Dim bFound As Boolean = False
-            ' The loop index is passed where GetCellValue takes a row handle. The same index is
-            ' then selected and focused.
+            Dim nHandle As Integer = 0
+            ' Each visible index is turned into a row handle for GetCellValue. The matched handle
+            ' is then selected and focused.
             For index = 0 To (grdDocuments58.VisibleRowCount - 1)
 
-                If grdDocuments58.GetCellValue(index, "TrackReference") = nTrackno Then
+                nHandle = grdDocuments58.GetRowHandleByVisibleIndex(index)
+                If Not grdDocuments58.IsGroupRowHandle(nHandle) AndAlso grdDocuments58.GetCellValue(nHandle, "TrackReference") = nTrackno Then
                     bFound = True
                     Exit For
                 End If
@@ -271,10 +273,10 @@ Partial Public Class CaseDocumentsPage
                     grdDocuments58.SelectedItems.Remove(grdDocuments58.SelectedItems(0))
 
                 Loop
-                grdDocuments58.SelectItem(index)
+                grdDocuments58.SelectItem(nHandle)
 
                 grdDocuments58.View.Focus()
-                grdDocuments58.View.FocusedRowHandle = index
+                grdDocuments58.View.FocusedRowHandle = nHandle
             End If
         Catch ex As Exception
 
