@@ -161,9 +161,11 @@ Partial Public Class MaintainIdCodesWindow
         If IDGrid.VisibleRowCount = 0 Then Exit Sub
         Dim i As Integer = 0
         Dim bMatch As Boolean = False
+        Dim nHandle As Integer = 0
         Do While i <= IDGrid.VisibleRowCount - 1
             ' Only the grid value is trimmed, so callers must pass an already trimmed code.
-            If IDGrid.GetCellValue(i, "Code").ToString().Trim() = Code Then
+            nHandle = IDGrid.GetRowHandleByVisibleIndex(i)
+            If Not IDGrid.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(IDGrid.GetCellValue(nHandle, "Code")).Trim() = Code Then
                 bMatch = True
                 Exit Do
             End If
@@ -174,9 +176,9 @@ Partial Public Class MaintainIdCodesWindow
             Do While IDGrid.SelectedItems.Count > 0
                 IDGrid.SelectedItems.Remove(IDGrid.SelectedItems(0))
             Loop
-            IDGrid.SelectItem(i)
+            IDGrid.SelectItem(nHandle)
             IDGrid.View.Focus()
-            IDGrid.View().FocusedRowHandle = i
+            IDGrid.View().FocusedRowHandle = nHandle
         End If
     End Sub
     Private Sub MaintainIDCode_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs) Handles MyBase.KeyDown, Me.KeyDown
