@@ -195,10 +195,12 @@ Public Class SalutationCodeWindow
         If ColourGrid.VisibleRowCount = 0 Then Exit Sub
         Dim iCount As Integer = 0
         Dim bFound As Boolean = False
+        Dim nHandle As Integer = 0
 
         For iCount = 0 To ColourGrid.VisibleRowCount - 1
-            Dim sCode As String = ColourGrid.GetCellValue(iCount, "Code").ToString.Trim
-            If sCode = Code Then
+            nHandle = ColourGrid.GetRowHandleByVisibleIndex(iCount)
+            Dim sCode As String = Convert.ToString(ColourGrid.GetCellValue(nHandle, "Code")).Trim
+            If Not ColourGrid.IsGroupRowHandle(nHandle) AndAlso sCode = Code Then
                 bFound = True
                 Exit For
             End If
@@ -208,13 +210,13 @@ Public Class SalutationCodeWindow
         While ColourGrid.SelectedItems.Count > 0
             ColourGrid.SelectedItems.Remove(ColourGrid.SelectedItems(0))
         End While
-        ColourGrid.SelectItem(iCount)
+        ColourGrid.SelectItem(nHandle)
 
 
         'Set focus
         ColourGrid.View.Focus()
         ' The view takes focus first, then the matched row is focused.
-        ColourGrid.View.FocusedRowHandle = iCount
+        ColourGrid.View.FocusedRowHandle = nHandle
     End Sub
 
     Private Sub MaintainSalutationCode_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown, MyBase.KeyDown
