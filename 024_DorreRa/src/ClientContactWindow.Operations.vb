@@ -300,10 +300,11 @@ Partial Public Class ClientContactWindow
 
     Private Sub SelectPrintLedgerCostsItem(ByVal sRecordID As String)
         For i As Integer = 0 To dxgPrintLedgerCosts.VisibleRowCount - 1
-            If Convert.ToString(dxgPrintLedgerCosts.GetCellValue(i, "RecordID")) = sRecordID Then
+            Dim nHandle As Integer = dxgPrintLedgerCosts.GetRowHandleByVisibleIndex(i)
+            If Not dxgPrintLedgerCosts.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(dxgPrintLedgerCosts.GetCellValue(nHandle, "RecordID")) = sRecordID Then
                 dxgPrintLedgerCosts.UnselectAll()
-                dxgPrintLedgerCosts.View.FocusedRowHandle = i
-                dxgPrintLedgerCosts.SelectItem(i)
+                dxgPrintLedgerCosts.View.FocusedRowHandle = nHandle
+                dxgPrintLedgerCosts.SelectItem(nHandle)
                 Exit For
             End If
         Next
