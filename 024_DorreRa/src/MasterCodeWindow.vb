@@ -164,11 +164,12 @@ Public Class MasterCodeWindow
     Protected Sub SelectCode(ByVal sCode As String)
         If moGrid.ItemsSource Is Nothing OrElse String.IsNullOrEmpty(sCode) Then Exit Sub
         For nRow As Integer = 0 To moGrid.VisibleRowCount - 1
-            If Convert.ToString(moGrid.GetCellValue(nRow, msCodeField)).Trim = sCode.Trim Then
+            Dim nHandle As Integer = moGrid.GetRowHandleByVisibleIndex(nRow)
+            If Not moGrid.IsGroupRowHandle(nHandle) AndAlso Convert.ToString(moGrid.GetCellValue(nHandle, msCodeField)).Trim = sCode.Trim Then
                 moGrid.UnselectAll()
-                moGrid.SelectItem(nRow)
+                moGrid.SelectItem(nHandle)
                 moGrid.View.Focus()
-                moGrid.View.FocusedRowHandle = nRow
+                moGrid.View.FocusedRowHandle = nHandle
                 Exit Sub
             End If
         Next
