@@ -256,9 +256,9 @@ Partial Public Class TasksMain : Inherits UserControl : Implements ICenterForm, 
 
 #Region "Preview - Next and Previous - OLD"
     ''' <summary>
-    ''' The focused task is found again by ASSIGNNO among the visible rows and reselected. The loop
-    ''' index is used directly as the row handle. If no match is found, the selection is left as it
-    ''' is.
+    ''' The focused task is found again by ASSIGNNO among the visible rows and reselected. Each
+    ''' visible index is turned into its row handle. If no match is found, the selection is left as
+    ''' it is.
     ''' </summary>
     Private Sub ShowNextDocument(ByVal _ID As Integer)
         Try
@@ -269,8 +269,9 @@ Partial Public Class TasksMain : Inherits UserControl : Implements ICenterForm, 
 
 
             For i As Integer = 0 To dxgDiary.VisibleRowCount - 1
-                If dxgDiary.GetCellValue(i, "ASSIGNNO") = oFocusedItemAssignNo Then
-                    intRow = i
+                Dim nHandle As Integer = dxgDiary.GetRowHandleByVisibleIndex(i)
+                If Not dxgDiary.IsGroupRowHandle(nHandle) AndAlso dxgDiary.GetCellValue(nHandle, "ASSIGNNO") = oFocusedItemAssignNo Then
+                    intRow = nHandle
                     bFound = True
                     Exit For
                 End If
@@ -315,8 +316,9 @@ Partial Public Class TasksMain : Inherits UserControl : Implements ICenterForm, 
             Dim intRow As Integer = 0
             Dim bFound As Boolean = False
             For i As Integer = 0 To dxgDiary.VisibleRowCount - 1
-                If dxgDiary.GetCellValue(i, "ASSIGNNO") = oFocusedItemAssignNo Then
-                    intRow = i
+                Dim nHandle As Integer = dxgDiary.GetRowHandleByVisibleIndex(i)
+                If Not dxgDiary.IsGroupRowHandle(nHandle) AndAlso dxgDiary.GetCellValue(nHandle, "ASSIGNNO") = oFocusedItemAssignNo Then
+                    intRow = nHandle
                     bFound = True
                     Exit For
                 End If
