@@ -475,9 +475,9 @@ Public Class UndertakingsPage
             Do While gvUndertakings.SelectedItems.Count > 0
                 gvUndertakings.SelectedItems.Remove(gvUndertakings.SelectedItems.Item(0))
             Loop
-            gvUndertakings.SelectItem(nItem)
+            gvUndertakings.SelectItem(gvUndertakings.GetRowHandleByListIndex(nItem))
             gvUndertakings.View.Focus()
-            gvUndertakings.View.FocusedRowHandle = nItem
+            gvUndertakings.View.FocusedRowHandle = gvUndertakings.GetRowHandleByListIndex(nItem)
         End If
 
     End Sub
