@@ -19,6 +19,8 @@ Partial Public Class Globals
     Private Declare Function SetWindowLong Lib "user32" Alias "SetWindowLongA" (ByVal hWnd As IntPtr, ByVal nIndex As Integer, ByVal dwNewLong As Integer) As Integer
     Private Declare Function SetForegroundWindow Lib "user32" (ByVal hWnd As IntPtr) As Boolean
     Private Declare Function AttachThreadInput Lib "user32" (ByVal idAttach As UInteger, ByVal idAttachTo As UInteger, ByVal fAttach As Boolean) As Boolean
+    Private Declare Function GetWindowThreadProcessId Lib "user32" (ByVal hWnd As IntPtr, ByRef lpdwProcessId As Integer) As Integer
+    Private Declare Function GetCurrentThreadId Lib "kernel32" () As UInteger
     ''' <summary>A value of an INI file, written into the lpReturnedString buffer; the count of its characters.</summary>
     Public Declare Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
     ''' <summary>The network path of a mapped drive ("H:"), written into the lpszRemoteName buffer.</summary>
