@@ -115,7 +115,7 @@ Partial Public Class DiaryAttachmentWindow
                 ' SaveorUpdateDiaryDetails sends StrongRoomFileManager.oFileNumber as @Number for
                 ' every row.
                 StrongRoomFileManager.oFileNumber = NumberParameter.Value
-                If dxgDiary.VisibleRowCount > 0 Then
+                If dxgDiary.ItemsSource IsNot Nothing Then
                     SaveorUpdateDiaryDetails()
                 End If
                 Me.DialogResult = True
@@ -133,12 +133,11 @@ Partial Public Class DiaryAttachmentWindow
 
 #Region "Save or Update the Diary Information"
     ''' <summary>
-    ''' Sends one StrongRoomInsertDiary call per visible grid row. StrongRoomFileManager.oFileNumber
-    ''' must already hold the item's number.
+    ''' Sends one StrongRoomInsertDiary call per row of the grid's table, whatever the grid's sort or
+    ''' filter. StrongRoomFileManager.oFileNumber must already hold the item's number.
     ''' </summary>
     Private Sub SaveorUpdateDiaryDetails()
-        For me1 As Integer = 0 To dxgDiary.VisibleRowCount - 1
-            Dim dr As DataRowView = dxgDiary.GetRow(me1)
+        For Each dr As DataRowView In CType(dxgDiary.ItemsSource, DataTable).DefaultView
             Dim result As String = String.Empty
             Dim ResultParameter As New System.Data.OleDb.OleDbParameter("@Result", result)
             Dim oParameters(5) As System.Data.OleDb.OleDbParameter
@@ -262,6 +261,7 @@ Partial Public Class DiaryAttachmentWindow
             doc = DocumentListItem.GetDocument(nTrackreference)
 
         Catch oError As Exception
+            Application.LogHandledError(oError)
             If oPreview IsNot Nothing Then
                 Try : oPreview.Close() : Catch : End Try
                 Try : oPreview.Dispose() : Catch : End Try
