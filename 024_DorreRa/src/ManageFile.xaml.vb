@@ -552,7 +552,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
         If gvDiaryAttachment.SelectedItems.Count = 0 Then
             bcopy.IsEnabled = False
             bCut.IsEnabled = False
-            bpaste.IsEnabled = False
+            bpaste.IsEnabled = True
             bHistory.IsEnabled = False
             bModifyDocument.IsEnabled = False
             bDeleteDocument.IsEnabled = False
