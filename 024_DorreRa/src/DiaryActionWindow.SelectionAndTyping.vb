@@ -356,7 +356,8 @@ Partial Public Class DiaryActionWindow
                     End If
                 End If
             ElseIf e.Key = Key.Delete Then
-                If _CurrentText <> "" Then
+                ' Without a selection Delete removes the character after the caret, so the fragment is kept.
+                If _CurrentText <> "" And txtnotes.SelectedText.Length > 0 Then
                     If txtnotes.SelectedText.Length > 0 Then
                         If _CurrentText.Length >= txtnotes.SelectedText.Length Then
                             _CurrentText = _CurrentText.Substring(0, _CurrentText.Length - txtnotes.SelectedText.Length)
@@ -386,6 +387,9 @@ Partial Public Class DiaryActionWindow
                 If PopupIn.IsOpen Then
                     PopupIn.Focus()
                     gvIntellisense.Focus()
+                Else
+                    ' With no list open they move the caret, which ends the word.
+                    _CurrentText = ""
                 End If
 
             ElseIf e.Key = Key.F2 Then
@@ -400,6 +404,11 @@ Partial Public Class DiaryActionWindow
                 gvIntellisense.SelectedIndex = 0
                 gvIntellisense.Focus()
 
+            Else
+                ' Any other key, apart from Shift or Caps Lock, ends the word or moves the caret.
+                If e.Key <> Key.LeftShift And e.Key <> Key.RightShift And e.Key <> Key.Capital Then
+                    _CurrentText = ""
+                End If
             End If
             ' Filtering starts from the third tracked letter. PreviewKeyDown runs before the text
             ' box inserts the key, so the letter is already in _CurrentText but not yet in the
@@ -465,7 +474,8 @@ Partial Public Class DiaryActionWindow
                     End If
                 End If
             ElseIf e.Key = Key.Delete Then
-                If _CurrentText <> "" Then
+                ' Without a selection Delete removes the character after the caret, so the fragment is kept.
+                If _CurrentText <> "" And txtSubject.SelectedText.Length > 0 Then
                     If txtSubject.SelectedText.Length > 0 Then
                         If _CurrentText.Length >= txtSubject.SelectedText.Length Then
                             _CurrentText = _CurrentText.Substring(0, _CurrentText.Length - txtSubject.SelectedText.Length)
@@ -489,6 +499,9 @@ Partial Public Class DiaryActionWindow
                 If PopupIn.IsOpen Then
                     PopupIn.Focus()
                     gvIntellisense.Focus()
+                Else
+                    ' With no list open they move the caret, which ends the word.
+                    _CurrentText = ""
                 End If
 
             ElseIf e.Key = Key.F2 Then
@@ -503,6 +516,11 @@ Partial Public Class DiaryActionWindow
                 gvIntellisense.SelectedIndex = 0
                 gvIntellisense.Focus()
 
+            Else
+                ' Any other key, apart from Shift or Caps Lock, ends the word or moves the caret.
+                If e.Key <> Key.LeftShift And e.Key <> Key.RightShift And e.Key <> Key.Capital Then
+                    _CurrentText = ""
+                End If
             End If
             If _CurrentText.Length > 2 And e.Key <> Key.Escape And e.Key <> Key.Enter And e.Key <> Key.F2 Then
                 Dim drselect() As DataRow = Globals.dtNarratives.Select("Narrative like '%" + _CurrentText.Trim & "%'")
