@@ -268,10 +268,15 @@ Partial Public Class DiaryActionWindow
                 Dim mi As New MenuItem()
                 mi.Header = "Add to Dictionary"
 
-                ' Selecting the misspelled span here makes txtOtherNotes.SelectedText hold exactly
-                ' that word, which AddToDictionary2 then writes to the lexicon.
-                txtOtherNotes.SelectionStart = selectionStart
-                txtOtherNotes.SelectionLength = txtOtherNotes.GetSpellingErrorLength(txtOtherNotes.CaretIndex)
+                ' Selecting the misspelled span when the item is clicked makes
+                ' txtOtherNotes.SelectedText hold exactly that word, which AddToDictionary2 then
+                ' writes to the lexicon.
+                Dim errorStart As Integer = selectionStart
+                Dim errorLength As Integer = txtOtherNotes.GetSpellingErrorLength(txtOtherNotes.CaretIndex)
+                AddHandler mi.Click, Sub(s As Object, a As RoutedEventArgs)
+                                         txtOtherNotes.SelectionStart = errorStart
+                                         txtOtherNotes.SelectionLength = errorLength
+                                     End Sub
 
                 ' The item carries both the Ignore command and a Click handler. Both run, so the
                 ' word stops being flagged at once and is also saved for later sessions.
@@ -282,7 +287,7 @@ Partial Public Class DiaryActionWindow
                 menuIndex += 1
             End If
         End If
-        ' The selection is read again because the lines above may have moved it to the spelling
+        ' The selection is read again because the lines above set selectionStart to the spelling
         ' error.
         selectionStart = txtOtherNotes.SelectionStart
         If txtOtherNotes.SelectedText.Length > 0 Then
