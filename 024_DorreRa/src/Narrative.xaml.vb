@@ -483,8 +483,12 @@ Partial Public Class DiaryActionWindow
                 i += 1
                 menuItem = New MenuItem()
                 menuItem.Header = "Add to Dictionary"
-                txtSubject.SelectionStart = selectionStart
-                txtSubject.SelectionLength = txtSubject.GetSpellingErrorLength(txtSubject.CaretIndex)
+                Dim errorStart As Integer = selectionStart
+                Dim errorLength As Integer = txtSubject.GetSpellingErrorLength(txtSubject.CaretIndex)
+                AddHandler menuItem.Click, Sub(s As Object, a As RoutedEventArgs)
+                                               txtSubject.SelectionStart = errorStart
+                                               txtSubject.SelectionLength = errorLength
+                                           End Sub
                 menuItem.Command = EditingCommands.IgnoreSpellingError
                 menuItem.CommandTarget = txtSubject
                 AddHandler menuItem.Click, AddressOf Me.AddToDict_Click1
