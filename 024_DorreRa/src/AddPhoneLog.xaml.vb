@@ -546,8 +546,8 @@ Public Class AddPhoneLogWindow
             selectionStart = txtMessage.GetSpellingErrorStart(txtMessage.CaretIndex)
 
             ' The start is -1 when the caret is not on a spelling error. Otherwise the word is
-            ' selected so that AddToDictionary writes that word, and IgnoreSpellingError drops it
-            ' from the current check.
+            ' selected when the item is clicked, so that AddToDictionary writes that word, and
+            ' IgnoreSpellingError drops it from the current check.
             If selectionStart >= 0 Then
 
                 Dim addToDictSeparator As Separator = New Separator()
@@ -556,8 +556,12 @@ Public Class AddPhoneLogWindow
 
                 Dim addToDictionary As MenuItem = New MenuItem()
                 addToDictionary.Header = "Add to Dictionary"
-                txtMessage.SelectionStart = selectionStart
-                txtMessage.SelectionLength = txtMessage.GetSpellingErrorLength(txtMessage.CaretIndex)
+                Dim errorStart As Integer = selectionStart
+                Dim errorLength As Integer = txtMessage.GetSpellingErrorLength(txtMessage.CaretIndex)
+                AddHandler addToDictionary.Click, Sub(s As Object, a As RoutedEventArgs)
+                                                      txtMessage.SelectionStart = errorStart
+                                                      txtMessage.SelectionLength = errorLength
+                                                  End Sub
                 addToDictionary.Command = EditingCommands.IgnoreSpellingError
                 addToDictionary.CommandTarget = txtMessage
                 AddHandler addToDictionary.Click, New RoutedEventHandler(AddressOf AddToDict_Click)
@@ -685,7 +689,8 @@ Public Class AddPhoneLogWindow
                     End If
                 End If
             ElseIf e.Key = Key.Delete Then
-                If _CurrentText <> "" Then
+                ' Without a selection Delete removes the character after the caret, so the fragment is kept.
+                If _CurrentText <> "" And txtMessage.SelectedText.Length > 0 Then
                     If txtMessage.SelectedText.Length > 0 Then
                         If _CurrentText.Length >= txtMessage.SelectedText.Length Then
                             _CurrentText = _CurrentText.Substring(0, _CurrentText.Length - txtMessage.SelectedText.Length)
@@ -713,6 +718,9 @@ Public Class AddPhoneLogWindow
                 If PopupIn.IsOpen Then
                     PopupIn.Focus()
                     gvIntellisense.Focus()
+                Else
+                    ' With no list open they move the caret, which ends the word.
+                    _CurrentText = ""
                 End If
 
             ElseIf e.Key = Key.F2 Then
@@ -725,6 +733,11 @@ Public Class AddPhoneLogWindow
                 PopupIn.Focus()
                 gvIntellisense.SelectedIndex = 0
                 gvIntellisense.Focus()
+            Else
+                ' Any other key, apart from Shift or Caps Lock, ends the word or moves the caret.
+                If e.Key <> Key.LeftShift And e.Key <> Key.RightShift And e.Key <> Key.Capital Then
+                    _CurrentText = ""
+                End If
             End If
 
             ' Suggestions filter only once the fragment has 3 or more letters. Escape, Enter and
