@@ -202,8 +202,8 @@ Partial Public Class DiaryActionWindow
     End Sub
 
     ''' <summary>
-    ''' The bar check items and the radio buttons are kept in step. The priority icon changes only
-    ''' in these bar handlers, and Normal clears it.
+    ''' The bar check items and the radio buttons are kept in step. The priority icon changes in
+    ''' these bar handlers and in the radio handlers, and Normal clears it.
     ''' </summary>
     Private Sub bHigh_ItemClick(ByVal sender As Object, ByVal e As DevExpress.Xpf.Bars.ItemClickEventArgs) Handles bHigh.ItemClick
         If bHigh.IsChecked = True Then
@@ -228,22 +228,25 @@ Partial Public Class DiaryActionWindow
         End If
     End Sub
     ''' <summary>
-    ''' This mirrors only a checked radio into the bar item; the bar item's handler then mirrors
-    ''' back.
+    ''' This mirrors only a checked radio into the bar item and sets the priority icon, since
+    ''' setting the bar item's checked state in code does not raise its click handler.
     ''' </summary>
     Private Sub PHigh_Click(sender As Object, e As RoutedEventArgs) Handles PHigh.Click
         If PHigh.IsChecked = True Then
             bHigh.IsChecked = True
+            imgPriority.Source = Me.Getimage("HighPriority128.png")
         End If
     End Sub
     Private Sub PNormal_Click(sender As Object, e As RoutedEventArgs) Handles PNormal.Click
         If PNormal.IsChecked = True Then
             bNormal.IsChecked = True
+            imgPriority.Source = Nothing
         End If
     End Sub
     Private Sub PLow_Click(sender As Object, e As RoutedEventArgs) Handles PLow.Click
         If PLow.IsChecked = True Then
             bLow.IsChecked = True
+            imgPriority.Source = Me.Getimage("Priority_Low128.png")
         End If
     End Sub
 
@@ -353,7 +356,8 @@ Partial Public Class DiaryActionWindow
                     End If
                 End If
             ElseIf e.Key = Key.Delete Then
-                If _CurrentText <> "" Then
+                ' Without a selection Delete removes the character after the caret, so the fragment is kept.
+                If _CurrentText <> "" And txtnotes.SelectedText.Length > 0 Then
                     If txtnotes.SelectedText.Length > 0 Then
                         If _CurrentText.Length >= txtnotes.SelectedText.Length Then
                             _CurrentText = _CurrentText.Substring(0, _CurrentText.Length - txtnotes.SelectedText.Length)
@@ -383,6 +387,9 @@ Partial Public Class DiaryActionWindow
                 If PopupIn.IsOpen Then
                     PopupIn.Focus()
                     gvIntellisense.Focus()
+                Else
+                    ' With no list open they move the caret, which ends the word.
+                    _CurrentText = ""
                 End If
 
             ElseIf e.Key = Key.F2 Then
@@ -397,6 +404,11 @@ Partial Public Class DiaryActionWindow
                 gvIntellisense.SelectedIndex = 0
                 gvIntellisense.Focus()
 
+            Else
+                ' Any other key, apart from Shift or Caps Lock, ends the word or moves the caret.
+                If e.Key <> Key.LeftShift And e.Key <> Key.RightShift And e.Key <> Key.Capital Then
+                    _CurrentText = ""
+                End If
             End If
             ' Filtering starts from the third tracked letter. PreviewKeyDown runs before the text
             ' box inserts the key, so the letter is already in _CurrentText but not yet in the
@@ -462,7 +474,8 @@ Partial Public Class DiaryActionWindow
                     End If
                 End If
             ElseIf e.Key = Key.Delete Then
-                If _CurrentText <> "" Then
+                ' Without a selection Delete removes the character after the caret, so the fragment is kept.
+                If _CurrentText <> "" And txtSubject.SelectedText.Length > 0 Then
                     If txtSubject.SelectedText.Length > 0 Then
                         If _CurrentText.Length >= txtSubject.SelectedText.Length Then
                             _CurrentText = _CurrentText.Substring(0, _CurrentText.Length - txtSubject.SelectedText.Length)
@@ -486,6 +499,9 @@ Partial Public Class DiaryActionWindow
                 If PopupIn.IsOpen Then
                     PopupIn.Focus()
                     gvIntellisense.Focus()
+                Else
+                    ' With no list open they move the caret, which ends the word.
+                    _CurrentText = ""
                 End If
 
             ElseIf e.Key = Key.F2 Then
@@ -500,6 +516,11 @@ Partial Public Class DiaryActionWindow
                 gvIntellisense.SelectedIndex = 0
                 gvIntellisense.Focus()
 
+            Else
+                ' Any other key, apart from Shift or Caps Lock, ends the word or moves the caret.
+                If e.Key <> Key.LeftShift And e.Key <> Key.RightShift And e.Key <> Key.Capital Then
+                    _CurrentText = ""
+                End If
             End If
             If _CurrentText.Length > 2 And e.Key <> Key.Escape And e.Key <> Key.Enter And e.Key <> Key.F2 Then
                 Dim drselect() As DataRow = Globals.dtNarratives.Select("Narrative like '%" + _CurrentText.Trim & "%'")

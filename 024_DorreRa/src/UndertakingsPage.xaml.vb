@@ -422,6 +422,14 @@ Public Class UndertakingsPage
                         ' The list is reloaded whether or not the delete succeeded.
                         Call Undertakings_LoadData(oMainWindow.moCurrentMatter.MatterCode)
                     Catch ex As Exception
+                        Application.LogHandledError(ex)
+                        Dim oErrButtons As New List(Of String)
+                        oErrButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+                        Globals.ShowMessage(Window.GetWindow(Me), GetResourceString("UndertakingCannotDelete"), GetResourceString("Undertakings"), MessageDialog.IconType.Warning, oErrButtons, Nothing, 1)
+                        Try
+                            Call Undertakings_LoadData(oMainWindow.moCurrentMatter.MatterCode)
+                        Catch
+                        End Try
                     End Try
 
                 Case 2
@@ -467,9 +475,9 @@ Public Class UndertakingsPage
             Do While gvUndertakings.SelectedItems.Count > 0
                 gvUndertakings.SelectedItems.Remove(gvUndertakings.SelectedItems.Item(0))
             Loop
-            gvUndertakings.SelectItem(nItem)
+            gvUndertakings.SelectItem(gvUndertakings.GetRowHandleByListIndex(nItem))
             gvUndertakings.View.Focus()
-            gvUndertakings.View.FocusedRowHandle = nItem
+            gvUndertakings.View.FocusedRowHandle = gvUndertakings.GetRowHandleByListIndex(nItem)
         End If
 
     End Sub
@@ -615,6 +623,10 @@ Public Class UndertakingsPage
                     'This code fragment is for forcing the focus back to the grid so that user can use keyboard navigation. 
                     If Not pvPreview.IsEnabled Then
                         mnRefocusCounter = 20
+                        If mdtRefocusTimer IsNot Nothing Then
+                            mdtRefocusTimer.Stop()
+                            mdtRefocusTimer.Dispose()
+                        End If
                         mdtRefocusTimer = New System.Windows.Forms.Timer
                         ' The timer ticks every 500 ms until the grid view has focus.
                         ' mdtRefocusTimer_Tick stops it.
@@ -1002,17 +1014,19 @@ Public Class UndertakingsPage
             Dim ActionId = gvUndertakings.GetFocusedRowCellValue("ACTIONID")
             Dim nRow As Integer = 0
             Dim bFound As Boolean = False
+            Dim nHandle As Integer = 0
             For nRow = 0 To gvUndertakings.VisibleRowCount - 1
-                If gvUndertakings.GetCellValue(nRow, "ACTIONID") = ActionId Then
+                nHandle = gvUndertakings.GetRowHandleByVisibleIndex(nRow)
+                If Not gvUndertakings.IsGroupRowHandle(nHandle) AndAlso gvUndertakings.GetCellValue(nHandle, "ACTIONID") = ActionId Then
                     bFound = True
                     Exit For
                 End If
             Next nRow
             If bFound Then
-                gvUndertakings.SelectItem(nRow)
+                gvUndertakings.SelectItem(nHandle)
                 gvUndertakings.View.Focus()
                 gvUndertakings.Focus()
-                gvUndertakings.View.FocusedRowHandle = nRow
+                gvUndertakings.View.FocusedRowHandle = nHandle
             End If
             If dtPreviewAttachment Is Nothing Then Exit Sub
             If dtPreviewAttachment.Rows.Count > 0 And SCWPFolderExists Then
@@ -1033,17 +1047,19 @@ Public Class UndertakingsPage
             Dim ActionId = gvUndertakings.GetFocusedRowCellValue("ACTIONID")
             Dim nRow As Integer = 0
             Dim bFound As Boolean = False
+            Dim nHandle As Integer = 0
             For nRow = 0 To gvUndertakings.VisibleRowCount - 1
-                If gvUndertakings.GetCellValue(nRow, "ACTIONID") = ActionId Then
+                nHandle = gvUndertakings.GetRowHandleByVisibleIndex(nRow)
+                If Not gvUndertakings.IsGroupRowHandle(nHandle) AndAlso gvUndertakings.GetCellValue(nHandle, "ACTIONID") = ActionId Then
                     bFound = True
                     Exit For
                 End If
             Next nRow
             If bFound Then
-                gvUndertakings.SelectItem(nRow)
+                gvUndertakings.SelectItem(nHandle)
                 gvUndertakings.View.Focus()
                 gvUndertakings.Focus()
-                gvUndertakings.View.FocusedRowHandle = nRow
+                gvUndertakings.View.FocusedRowHandle = nHandle
             End If
 
             If dtPreviewAttachment Is Nothing Then Exit Sub
