@@ -75,7 +75,9 @@ Public Class ManageTimeEntryDialog
         Catch ex As Exception
             Application.LogHandledError(ex)
             If Not bSaved Then
-                MessageBox.Show(ex.Message, Title, MessageBoxButton.OK, MessageBoxImage.Error)
+                Dim oButtons As New List(Of String)
+                oButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+                Globals.ShowMessage(Me, ex.Message, Title, MessageDialog.IconType.Critical, oButtons, Nothing, 1)
             End If
         Finally
             ' Hides the dialog only once the update has run; a failed save keeps it open with the
