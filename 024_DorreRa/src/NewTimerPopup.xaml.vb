@@ -106,6 +106,9 @@ Partial Public Class NewTimerPopup
         Dim sFeeCode As String = String.Empty
         ' Reading oNewTimerPopup can create the window as a side effect.
         If oNewTimerPopup Is Nothing Then Exit Sub
+        ' The display is set to Stopped before the database statement runs, and it stays stopped
+        ' even if that statement fails.
+        oNewTimerPopup.TimerStatus = NewTimerStatus.Stopped
         sFeeCode = CurrentUser.msCurrentHandler
         If String.IsNullOrEmpty(sFeeCode) Then Exit Sub
 
@@ -115,10 +118,8 @@ Partial Public Class NewTimerPopup
         oParam.Value = sFeeCode
         oParameters(0) = oParam
         Try
-            ' The display is set to Stopped only after the statement succeeds. A failed statement
-            ' is logged and the display keeps its current state.
+            ' A failed statement is logged, and the display stays stopped.
             DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("StopAllTimers"), oParameters, True)
-            oNewTimerPopup.TimerStatus = NewTimerStatus.Stopped
         Catch ex As Exception
             Application.LogHandledError(ex)
         End Try
