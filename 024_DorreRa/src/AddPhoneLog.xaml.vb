@@ -690,13 +690,11 @@ Public Class AddPhoneLogWindow
                 End If
             ElseIf e.Key = Key.Delete Then
                 ' Without a selection Delete removes the character after the caret, so the fragment is kept.
-                If _CurrentText <> "" And txtMessage.SelectedText.Length > 0 Then
+                If _CurrentText <> "" Then
                     If txtMessage.SelectedText.Length > 0 Then
                         If _CurrentText.Length >= txtMessage.SelectedText.Length Then
                             _CurrentText = _CurrentText.Substring(0, _CurrentText.Length - txtMessage.SelectedText.Length)
                         End If
-                    Else
-                        _CurrentText = _CurrentText.Substring(0, _CurrentText.Length - 1)
                     End If
                 End If
             ElseIf e.Key = Key.Escape Then
