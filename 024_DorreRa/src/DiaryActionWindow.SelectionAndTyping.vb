@@ -357,13 +357,11 @@ Partial Public Class DiaryActionWindow
                 End If
             ElseIf e.Key = Key.Delete Then
                 ' Without a selection Delete removes the character after the caret, so the fragment is kept.
-                If _CurrentText <> "" And txtnotes.SelectedText.Length > 0 Then
+                If _CurrentText <> "" Then
                     If txtnotes.SelectedText.Length > 0 Then
                         If _CurrentText.Length >= txtnotes.SelectedText.Length Then
                             _CurrentText = _CurrentText.Substring(0, _CurrentText.Length - txtnotes.SelectedText.Length)
                         End If
-                    Else
-                        _CurrentText = _CurrentText.Substring(0, _CurrentText.Length - 1)
                     End If
                 End If
 
@@ -475,13 +473,11 @@ Partial Public Class DiaryActionWindow
                 End If
             ElseIf e.Key = Key.Delete Then
                 ' Without a selection Delete removes the character after the caret, so the fragment is kept.
-                If _CurrentText <> "" And txtSubject.SelectedText.Length > 0 Then
+                If _CurrentText <> "" Then
                     If txtSubject.SelectedText.Length > 0 Then
                         If _CurrentText.Length >= txtSubject.SelectedText.Length Then
                             _CurrentText = _CurrentText.Substring(0, _CurrentText.Length - txtSubject.SelectedText.Length)
                         End If
-                    Else
-                        _CurrentText = _CurrentText.Substring(0, _CurrentText.Length - 1)
                     End If
                 End If
 
