@@ -678,7 +678,8 @@ Public Class DocumentProcessor
             End If
 
             ' From here a failure affects only this document: it is left out of sAllPaths and the
-            ' loop goes on. The checks above it abort the whole list instead.
+            ' loop goes on. The checks above it, and a PDF password that cannot be applied, abort
+            ' the whole list instead.
             Try
                 If String.IsNullOrEmpty(msTempFolder) = True Then msTempFolder = Globals.CreateATempFolder(False)
                 If NetworkSecurity.FileExists(msTempFolder & "\" & sFullDocName) = True Then
@@ -2024,7 +2025,7 @@ Public Class DocumentProcessor
     End Sub
     ''' <summary>
     ''' This does the same fetch and compare as CompareWithWorkshare, but writes the result to
-    ''' "&lt;DocumentName of document 2&gt;_Compare.DOC" in sTempFolder and returns its path instead
+    ''' "&lt;safe DocumentName of document 2&gt;_Compare.DOC" in sTempFolder and returns its path instead
     ''' of opening it. Any failure returns an empty string.
     ''' </summary>
     Public Shared Function CompareWorksharewithReturn(oDoc1 As NSDocItem, oDoc2 As NSDocItem, sTempFolder As String, m_oME As Window) As String
@@ -2200,7 +2201,7 @@ Public Class DocumentProcessor
         Return sDocNamePathResult
     End Function
     ''' <summary>
-    ''' This writes "&lt;DocumentName of document 2&gt;_Compare.RTF" through KHLitera and returns
+    ''' This writes "&lt;safe DocumentName of document 2&gt;_Compare.RTF" through KHLitera and returns
     ''' its path. It returns an empty string for any failure, a positive error code, an empty
     ''' returned path or a missing file.
     ''' </summary>
@@ -2378,7 +2379,7 @@ Public Class DocumentProcessor
 
     End Function
     ''' <summary>
-    ''' The Word comparison is saved as "&lt;DocumentName of document 2&gt;_Compare.DOC" and its
+    ''' The Word comparison is saved as "&lt;safe DocumentName of document 2&gt;_Compare.DOC" and its
     ''' path returned. If the direct compare throws, a second attempt compares plain-text copies; if
     ''' that also fails, an empty string is returned.
     ''' </summary>
