@@ -18,14 +18,16 @@ Partial Public Class CategoriseDialog
         ' A failed query is reported, and leaves the grid empty and the dialog open.
         Try
             dsStateList = DBCode.FillDataSetWithoutTransactionStayConnected("ListDocumentClasses")
-        Catch ex As Exception
-            Dim buttons As New List(Of String)
-            buttons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
-            ShowMessage(GetWindow(Me), ex.Message, String.Empty, MessageDialog.IconType.Exclamation, buttons, Nothing, 1)
-            Return
+        Catch
         End Try
 
-        If dsStateList Is Nothing Then Return
+        ' FillDataSetWithoutTransactionStayConnected returns Nothing on a failed call.
+        If dsStateList Is Nothing Then
+            Dim buttons As New List(Of String)
+            buttons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+            ShowMessage(GetWindow(Me), DBCode.msLastError, String.Empty, MessageDialog.IconType.Exclamation, buttons, Nothing, 1)
+            Return
+        End If
         If dsStateList.Tables.Count = 0 Then
             dsStateList.Dispose()
             dsStateList = Nothing
