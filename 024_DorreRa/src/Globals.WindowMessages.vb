@@ -60,7 +60,6 @@ Partial Public Class Globals
                 ' updated so you have to calculate the number of bytes used for the 
                 ' UniversalNameInfo structure)
                 If (noError = 0) Then
-                    lpBufferAllocation = lpBuffer
                     ' The buffer starts with the UNIVERSAL_NAME_INFO structure, which holds
                     ' one pointer, so the name text is read from IntPtr.Size bytes past the
                     ' start. lpBufferAllocation keeps the start address, because only that
