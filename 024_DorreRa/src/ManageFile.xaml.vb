@@ -485,8 +485,8 @@ Partial Public Class MaintainStrongRoomManageFileWindow
 #End Region
 
     ''' <summary>
-    ''' Every attachment action, paste included, is enabled only when a row is selected at mouse
-    ''' down.
+    ''' Every attachment action except paste is enabled only when a row is selected at mouse
+    ''' down; paste stays enabled so an empty list can receive items.
     ''' </summary>
     ''' <summary>
     ''' Files dragged from outside are offered as a copy, except in view mode.
