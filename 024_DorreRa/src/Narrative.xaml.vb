@@ -57,12 +57,8 @@ Partial Public Class DiaryActionWindow
                 ' With a selection, Delete trims the fragment from its end, the same way as Backspace.
                 ' Without one it removes the character after the caret, so the fragment is kept.
                 If _CurrentText <> "" And txtOtherNotes.SelectedText.Length > 0 Then
-                    If Not txtOtherNotes.SelectedText.Length > 0 Then
-                        _CurrentText = _CurrentText.Substring(0, _CurrentText.Length - 1)
-                    Else
-                        If _CurrentText.Length >= txtOtherNotes.SelectedText.Length Then
-                            _CurrentText = _CurrentText.Substring(0, _CurrentText.Length - txtOtherNotes.SelectedText.Length)
-                        End If
+                    If _CurrentText.Length >= txtOtherNotes.SelectedText.Length Then
+                        _CurrentText = _CurrentText.Substring(0, _CurrentText.Length - txtOtherNotes.SelectedText.Length)
                     End If
                 End If
             ElseIf e.Key = Key.Escape Then
