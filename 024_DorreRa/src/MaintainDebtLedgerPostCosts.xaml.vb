@@ -95,7 +95,6 @@ Public Class DebtLedgerPostCostsDialog
                 If Globals.ClaimSystemEnabled Then
                     'Load Cost Code!
                     If costsTable.Columns.Contains("CourtFeeCode") AndAlso Not IsDBNull(costsTable.Rows(0).Item("CourtFeeCode")) AndAlso Not String.IsNullOrEmpty(costsTable.Rows(0).Item("CourtFeeCode")) Then
-                        sSelectedCode = costsTable.Rows(0).Item("CourtFeeCode").Trim
                         lblSelectedCosts.Content = sSelectedCode
                         If costsTable.Columns.Contains("CourtFeeCodeDesc") AndAlso Not IsDBNull(costsTable.Rows(0).Item("CourtFeeCodeDesc")) AndAlso Not String.IsNullOrEmpty(costsTable.Rows(0).Item("CourtFeeCodeDesc")) Then
                             lblSelectedCosts.Content += " - " + costsTable.Rows(0).Item("CourtFeeCodeDesc").Trim
