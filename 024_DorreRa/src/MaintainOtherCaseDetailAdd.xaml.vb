@@ -87,7 +87,7 @@ Public Class MaintainClientOtherDetailsDialog
     Private Sub btn_Insert_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
         If Validate() Then
             Try
-                ' DialogResult is set only once the insert reports result code 1 or 2.
+                ' DialogResult is set only once the insert reports result code 1.
                 Dim param1 As New OleDbParameter("@Result", "")
                 ' OleDb binds parameters by position, not by name, so this order must match the
                 ' placeholders in the ClientOtherDetailsInsert statement.
