@@ -40,12 +40,7 @@ Public Class AzureFunctions
     ''' "container missing" stays distinct from "check failed".
     ''' </summary>
     Private Shared Function CloudBlobContainerExists(oC As CloudBlobContainer) As Boolean
-        Try
-            Return oC.Exists()
-        Catch
-            Throw
-        End Try
-        Return False
+        Return oC.Exists()
     End Function
 
     ''' <summary>
@@ -1865,25 +1860,17 @@ Public Class AzureFunctions
         Dim oFile As System.IO.FileStream
 
         If (Not ms Is Nothing) Then
-            Try
-                ' FileName needs a directory part. For a bare name GetDirectoryName gives an empty
-                ' string and CreateDirectory throws, so the sub throws without writing. An empty
-                ' DownloadFilePath in the callers' Path.Combine produces such a bare name.
-                If (System.IO.Directory.Exists(System.IO.Path.GetDirectoryName(FileName)) = False) Then
-                    System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(FileName))
-                End If
-            Catch ex As Exception
-                Throw
-            End Try
+            ' FileName needs a directory part. For a bare name GetDirectoryName gives an empty
+            ' string and CreateDirectory throws, so the sub throws without writing. An empty
+            ' DownloadFilePath in the callers' Path.Combine produces such a bare name.
+            If (System.IO.Directory.Exists(System.IO.Path.GetDirectoryName(FileName)) = False) Then
+                System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(FileName))
+            End If
 
             oFile = Nothing
-            Try
-                ' File.Create truncates an existing file, so an older local copy is replaced in
-                ' full rather than partly overwritten.
-                oFile = System.IO.File.Create(FileName)
-            Catch
-                Throw
-            End Try
+            ' File.Create truncates an existing file, so an older local copy is replaced in
+            ' full rather than partly overwritten.
+            oFile = System.IO.File.Create(FileName)
 
             If (oFile IsNot Nothing) Then
 
