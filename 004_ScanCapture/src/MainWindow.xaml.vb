@@ -65,12 +65,8 @@ Public Class MainWindow
         Dim bFitToWidth As Boolean = True
         Try
             ' An unreadable flag keeps the fit-to-width default.
-            If Boolean.TryParse(regKey.GetValue("ScanCaptureZoomFit", "True"), bFitToWidth) Then
-                ucPreviewControl.PDFFitToWidth = bFitToWidth
-            Else
-                bFitToWidth = True
-                ucPreviewControl.PDFFitToWidth = bFitToWidth
-            End If
+            If Not Boolean.TryParse(regKey.GetValue("ScanCaptureZoomFit", "True"), bFitToWidth) Then bFitToWidth = True
+            ucPreviewControl.PDFFitToWidth = bFitToWidth
         Catch ex As Exception
             bFitToWidth = True
             ucPreviewControl.PDFFitToWidth = bFitToWidth

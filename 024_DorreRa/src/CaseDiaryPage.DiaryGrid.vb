@@ -70,12 +70,8 @@ Partial Public Class CaseDiaryPage
 
         Try
             'zoom fit flag
-            If Boolean.TryParse(oReg.GetValue("CaseDiaryPageZoomFit", "True"), bFit) Then
-                pvPreview.PDFFitToWidth = bFit
-            Else
-                bFit = True
-                pvPreview.PDFFitToWidth = bFit
-            End If
+            If Not Boolean.TryParse(oReg.GetValue("CaseDiaryPageZoomFit", "True"), bFit) Then bFit = True
+            pvPreview.PDFFitToWidth = bFit
         Catch
             'Do nothing - stay zoomed to width
             bFit = True

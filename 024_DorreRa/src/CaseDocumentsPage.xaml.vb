@@ -81,12 +81,8 @@ Partial Public Class CaseDocumentsPage
 		Try
 			' A missing value reads as "True". If the stored text is not a Boolean, fit-to-width
 			' is kept.
-			If Boolean.TryParse(oVersionKey.GetValue("CaseDocumentsPageZoomFit", "True"), bPDFZoomFit) Then
-				pvPreview.PDFFitToWidth = bPDFZoomFit
-			Else
-				bPDFZoomFit = True
-				pvPreview.PDFFitToWidth = bPDFZoomFit
-			End If
+			If Not Boolean.TryParse(oVersionKey.GetValue("CaseDocumentsPageZoomFit", "True"), bPDFZoomFit) Then bPDFZoomFit = True
+			pvPreview.PDFFitToWidth = bPDFZoomFit
 		Catch
 			' In case the registry key has a silly value let's recover by setting it to automatic zoom.
 			bPDFZoomFit = True

@@ -97,12 +97,8 @@ Public Class FirmUndertakings
         oKey = RegCode.GetAppRegistryKey
         Try
             ' A stored text that is not a Boolean, like an exception, keeps fit-to-width.
-            If Boolean.TryParse(CStr(oKey.GetValue("FirmUndertakingsPageZoomFit", "True")), bGot) Then
-                Me.pvPreview.PDFFitToWidth = bGot
-            Else
-                bGot = True
-                Me.pvPreview.PDFFitToWidth = bGot
-            End If
+            If Not Boolean.TryParse(CStr(oKey.GetValue("FirmUndertakingsPageZoomFit", "True")), bGot) Then bGot = True
+            Me.pvPreview.PDFFitToWidth = bGot
         Catch
             bGot = True
             Me.pvPreview.PDFFitToWidth = bGot

@@ -53,12 +53,8 @@ Partial Public Class KnowYourClientTab
         Dim oRegKey As Microsoft.Win32.RegistryKey = RegCode.GetAppRegistryKey
         Try
             ' A stored value that is not "True" or "False" fails the parse and keeps fit-to-width.
-            If Boolean.TryParse(oRegKey.GetValue("KYCPageZoomFit", "True"), bDefaultZoomFit) Then
-                pvPreview.PDFFitToWidth = bDefaultZoomFit
-            Else
-                bDefaultZoomFit = True
-                pvPreview.PDFFitToWidth = bDefaultZoomFit
-            End If
+            If Not Boolean.TryParse(oRegKey.GetValue("KYCPageZoomFit", "True"), bDefaultZoomFit) Then bDefaultZoomFit = True
+            pvPreview.PDFFitToWidth = bDefaultZoomFit
         Catch
             bDefaultZoomFit = True
             pvPreview.PDFFitToWidth = bDefaultZoomFit

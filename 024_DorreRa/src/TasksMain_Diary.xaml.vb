@@ -27,12 +27,8 @@ Partial Public Class TasksMain
         Dim oKey As Microsoft.Win32.RegistryKey = RegCode.GetAppRegistryKey()
         Try
             ' A stored text that does not parse keeps fit-to-width.
-            If Boolean.TryParse(CStr(oKey.GetValue("TasksMainPageZoomFit", "True")), bFitToWidth) Then
-                pvPreview.PDFFitToWidth = bFitToWidth
-            Else
-                bFitToWidth = True
-                pvPreview.PDFFitToWidth = bFitToWidth
-            End If
+            If Not Boolean.TryParse(CStr(oKey.GetValue("TasksMainPageZoomFit", "True")), bFitToWidth) Then bFitToWidth = True
+            pvPreview.PDFFitToWidth = bFitToWidth
         Catch
             bFitToWidth = True
             pvPreview.PDFFitToWidth = bFitToWidth

@@ -103,12 +103,8 @@ Public Class UndertakingsPage
         Try
             ' A missing value defaults to fit-to-width. A stored value that cannot be parsed
             ' also keeps fit-to-width and skips the zoom factor below.
-            If Boolean.TryParse(oKey.GetValue("UndertakingsPageZoomFit", "True"), bPDFFitToWidth) Then
-                pvPreview.PDFFitToWidth = bPDFFitToWidth
-            Else
-                bPDFFitToWidth = True
-                pvPreview.PDFFitToWidth = bPDFFitToWidth
-            End If
+            If Not Boolean.TryParse(oKey.GetValue("UndertakingsPageZoomFit", "True"), bPDFFitToWidth) Then bPDFFitToWidth = True
+            pvPreview.PDFFitToWidth = bPDFFitToWidth
         Catch
             bPDFFitToWidth = True
             pvPreview.PDFFitToWidth = bPDFFitToWidth
