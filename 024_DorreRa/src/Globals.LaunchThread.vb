@@ -118,10 +118,7 @@ Partial Public Class Globals
                         For Each proc In System.Diagnostics.Process.GetProcessesByName("winword")
                             If proc.SessionId = iCurrentSessionID Then
                                 dictWordApps.Add(proc.Id, proc)
-                                AttachThreadInput(System.Convert.ToUInt32(GetWindowThreadProcessId(proc.MainWindowHandle, 0)), GetCurrentThreadId(), True)
-                                FWDoEvents()
-                                SetForegroundWindow(proc.MainWindowHandle)
-                                AttachThreadInput(System.Convert.ToUInt32(GetWindowThreadProcessId(proc.MainWindowHandle, 0)), GetCurrentThreadId(), False)
+                                BringWindowToFront(proc.MainWindowHandle)
                             End If
                         Next
                     Catch
@@ -178,10 +175,7 @@ Partial Public Class Globals
                                                     ' processes that started after the snapshot are
                                                     ' raised here.
                                                     If dictWordApps.ContainsKey(proc.Id) = Nothing Then
-                                                        AttachThreadInput(System.Convert.ToUInt32(GetWindowThreadProcessId(proc.MainWindowHandle, 0)), GetCurrentThreadId(), True)
-                                                        FWDoEvents()
-                                                        SetForegroundWindow(proc.MainWindowHandle)
-                                                        AttachThreadInput(System.Convert.ToUInt32(GetWindowThreadProcessId(proc.MainWindowHandle, 0)), GetCurrentThreadId(), False)
+                                                        BringWindowToFront(proc.MainWindowHandle)
                                                     End If
                                                 End If
                                             Next
@@ -493,10 +487,7 @@ Partial Public Class Globals
                         For Each proc In System.Diagnostics.Process.GetProcessesByName("winword")
                             If proc.SessionId = iCurrentSessionID Then
                                 If dictWordApps.ContainsKey(proc.Id) = Nothing Then
-                                    AttachThreadInput(System.Convert.ToUInt32(GetWindowThreadProcessId(proc.MainWindowHandle, 0)), GetCurrentThreadId(), True)
-                                    FWDoEvents()
-                                    SetForegroundWindow(proc.MainWindowHandle)
-                                    AttachThreadInput(System.Convert.ToUInt32(GetWindowThreadProcessId(proc.MainWindowHandle, 0)), GetCurrentThreadId(), False)
+                                    BringWindowToFront(proc.MainWindowHandle)
                                 End If
                             End If
                         Next
@@ -516,10 +507,7 @@ Partial Public Class Globals
                                 ' The same dictionary holds the snapshot of Excel process ids in
                                 ' this branch.
                                 dictWordApps.Add(proc.Id, proc)
-                                AttachThreadInput(System.Convert.ToUInt32(GetWindowThreadProcessId(proc.MainWindowHandle, 0)), GetCurrentThreadId(), True)
-                                FWDoEvents()
-                                SetForegroundWindow(proc.MainWindowHandle)
-                                AttachThreadInput(System.Convert.ToUInt32(GetWindowThreadProcessId(proc.MainWindowHandle, 0)), GetCurrentThreadId(), False)
+                                BringWindowToFront(proc.MainWindowHandle)
                             End If
                         Next
                     Catch
@@ -557,10 +545,7 @@ Partial Public Class Globals
                                                 If proc.SessionId = iCurrentSessionID Then
                                                     If dictWordApps.ContainsKey(proc.Id) = Nothing Then
 
-                                                        AttachThreadInput(System.Convert.ToUInt32(GetWindowThreadProcessId(proc.MainWindowHandle, 0)), GetCurrentThreadId(), True)
-                                                        FWDoEvents()
-                                                        SetForegroundWindow(proc.MainWindowHandle)
-                                                        AttachThreadInput(System.Convert.ToUInt32(GetWindowThreadProcessId(proc.MainWindowHandle, 0)), GetCurrentThreadId(), False)
+                                                        BringWindowToFront(proc.MainWindowHandle)
                                                     End If
                                                 End If
                                             Next
@@ -750,10 +735,7 @@ Partial Public Class Globals
                         For Each proc In System.Diagnostics.Process.GetProcessesByName("excel")
                             If proc.SessionId = iCurrentSessionID Then
                                 If dictWordApps.ContainsKey(proc.Id) = Nothing Then
-                                    AttachThreadInput(System.Convert.ToUInt32(GetWindowThreadProcessId(proc.MainWindowHandle, 0)), GetCurrentThreadId(), True)
-                                    FWDoEvents()
-                                    SetForegroundWindow(proc.MainWindowHandle)
-                                    AttachThreadInput(System.Convert.ToUInt32(GetWindowThreadProcessId(proc.MainWindowHandle, 0)), GetCurrentThreadId(), False)
+                                    BringWindowToFront(proc.MainWindowHandle)
                                 End If
 
                             End If
@@ -769,10 +751,7 @@ Partial Public Class Globals
                                 ' This snapshot of PowerPoint processes feeds the "started by this
                                 ' launch" check after the open.
                                 dictWordApps.Add(proc.Id, proc)
-                                AttachThreadInput(System.Convert.ToUInt32(GetWindowThreadProcessId(proc.MainWindowHandle, 0)), GetCurrentThreadId(), True)
-                                FWDoEvents()
-                                SetForegroundWindow(proc.MainWindowHandle)
-                                AttachThreadInput(System.Convert.ToUInt32(GetWindowThreadProcessId(proc.MainWindowHandle, 0)), GetCurrentThreadId(), False)
+                                BringWindowToFront(proc.MainWindowHandle)
                             End If
                         Next
                     Catch
@@ -906,10 +885,7 @@ Partial Public Class Globals
                                 ' This raises PowerPoint processes that were not running at the
                                 ' snapshot.
                                 If dictWordApps.ContainsKey(proc.Id) = Nothing Then
-                                    AttachThreadInput(System.Convert.ToUInt32(GetWindowThreadProcessId(proc.MainWindowHandle, 0)), GetCurrentThreadId(), True)
-                                    FWDoEvents()
-                                    SetForegroundWindow(proc.MainWindowHandle)
-                                    AttachThreadInput(System.Convert.ToUInt32(GetWindowThreadProcessId(proc.MainWindowHandle, 0)), GetCurrentThreadId(), False)
+                                    BringWindowToFront(proc.MainWindowHandle)
                                 End If
 
                             End If

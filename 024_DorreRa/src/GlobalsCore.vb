@@ -37,6 +37,15 @@ Partial Public Class Globals
         Dispatcher.CurrentDispatcher.Invoke(DispatcherPriority.Background, New Action(AddressOf DummySub))
     End Sub
 
+    ''' <summary>Brings a window to the front, with this thread's input attached to the window's thread meanwhile.</summary>
+    Private Shared Sub BringWindowToFront(ByVal hWnd As IntPtr)
+        Dim nWindowThread As UInteger = Convert.ToUInt32(GetWindowThreadProcessId(hWnd, 0))
+        AttachThreadInput(nWindowThread, GetCurrentThreadId(), True)
+        FWDoEvents()
+        SetForegroundWindow(hWnd)
+        AttachThreadInput(nWindowThread, GetCurrentThreadId(), False)
+    End Sub
+
     ''' <summary>Does nothing: a dispatcher call runs it to wait for the work queued before it.</summary>
     Public Shared Sub DummySub()
     End Sub
