@@ -71,7 +71,6 @@ Partial Public Class NewWizardOtherCaseUpdate
         End Set
     End Property
     Private _Cancelled As Boolean
-    Private _SaveFailed As Boolean
     ''' <summary>
     ''' Initialise Other case parameters.
     ''' </summary>
@@ -112,8 +111,7 @@ Partial Public Class NewWizardOtherCaseUpdate
     ''' When Pressing insert button store the record into the database
     ''' </summary>
     Private Sub btn_Insert_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
-        SaveOtherCaseDetails()
-        If _SaveFailed Then Exit Sub
+        If Not SaveOtherCaseDetails() Then Exit Sub
         ' Setting DialogResult is only allowed when the window was shown with ShowDialog.
         ' Otherwise WPF throws InvalidOperationException.
         DialogResult = True
@@ -122,8 +120,7 @@ Partial Public Class NewWizardOtherCaseUpdate
     ''' <summary>
     ''' Save other case details to the global variables which will be used on the other window
     ''' </summary>
-    Private Sub SaveOtherCaseDetails()
-        _SaveFailed = False
+    Private Function SaveOtherCaseDetails() As Boolean
         Try
             Dim sTextValue As String = Nothing
             Dim iNumericValue As Integer
@@ -205,15 +202,15 @@ Partial Public Class NewWizardOtherCaseUpdate
             _TextValue = sTextValue
             _NumericValue = iNumericValue
             _DateValue = sDateValue
+            Return True
 
         Catch ex As Exception
-            _SaveFailed = True
             MessageBox.Show("Error during saving other " & CaseLabel & " details", "Evlavel - Error", MessageBoxButton.OK, MessageBoxImage.Error)
             Dim el As New ErrorLog
             el.LogError(ex)
-            Exit Sub
+            Return False
         End Try
-    End Sub
+    End Function
     ''' <summary>
     ''' Load other case Details
     ''' </summary>

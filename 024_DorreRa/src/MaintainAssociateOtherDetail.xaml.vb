@@ -14,7 +14,6 @@ Public Class AssociateOtherDetailDialog : Implements IDialog
     Public Property Cancelled As Boolean Implements IDialog.Cancelled
     Dim sNameCode, sFilePrefix, sFieldName, sCaseCode As String
     Public Property ForceCreate As Boolean
-    Dim bSaved As Boolean
 
     Public Sub HandleCancel() Implements IDialog.HandleCancel
 
@@ -79,7 +78,7 @@ Public Class AssociateOtherDetailDialog : Implements IDialog
         End If
     End Sub
 
-    Private Sub SaveAssociateOtherDetails()
+    Private Function SaveAssociateOtherDetails() As Boolean
         Dim Parameter As New OleDb.OleDbParameter("@Result", 0)
         Try
             Dim sTextValue As String = Nothing
@@ -145,14 +144,15 @@ Public Class AssociateOtherDetailDialog : Implements IDialog
                                                         New OleDb.OleDbParameter("@ADDIFMISSING", If(ForceCreate, 1, 0))}
             Dim sSQL As String = ResCode.GetSQLStatement("InsertOrUpdateAssociateUDF")
             DBCode.moKHD.ExecuteNonQuery(sSQL, sSQLParams, True)
-            bSaved = True
+            Return True
         Catch ex As Exception
             Application.LogHandledError(ex)
             Dim lstButtons As New List(Of String)
             lstButtons.Add(ResCode.GetResourceString("OkButton"))
             Globals.ShowMessage(Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("Warning"), MessageDialog.IconType.Exclamation, lstButtons, Nothing, 1)
+            Return False
         End Try
-    End Sub
+    End Function
 
     Private Sub LoadData()
         Dim iLength As Integer
@@ -382,9 +382,7 @@ Public Class AssociateOtherDetailDialog : Implements IDialog
     ''' DialogResult True when the save completed.
     ''' </summary>
     Private Sub AddUDF()
-        bSaved = False
-        SaveAssociateOtherDetails()
-        If Not bSaved Then Exit Sub
+        If Not SaveAssociateOtherDetails() Then Exit Sub
         Me.DialogResult = True
         Me.Close()
     End Sub

@@ -10,7 +10,6 @@ Imports System.Globalization
 Public Class OtherCaseDialog
     Implements IDialog
     Private _Cancelled As Boolean
-    Private _SaveFailed As Boolean
     Dim _p1 As Integer
     Dim FILEPREFIX As String
     Dim FIELDNAME As String
@@ -81,8 +80,7 @@ Public Class OtherCaseDialog
 
     End Sub
     Private Sub btn_Insert_Click(sender As Object, e As RoutedEventArgs)
-        Call SaveOtherCaseDetails()
-        If _SaveFailed Then Return
+        If Not SaveOtherCaseDetails() Then Return
         Me.DialogResult = True
         Me.Close()
     End Sub
@@ -354,8 +352,7 @@ Public Class OtherCaseDialog
     ''' <summary>
     ''' Writes only into _dtvalue and the shared properties; nothing here goes to the database.
     ''' </summary>
-    Private Sub SaveOtherCaseDetails()
-        _SaveFailed = False
+    Private Function SaveOtherCaseDetails() As Boolean
         Try
             Dim nticetext As String = Nothing
             Dim sDateString As String = Nothing
@@ -447,9 +444,10 @@ Public Class OtherCaseDialog
             ' _SetValue is cleared so the next save starts blank; the Date branch depends on this
             ' when no date is picked.
             _SetValue = ""
+            Return True
         Catch ex As Exception
-            _SaveFailed = True
             Application.LogHandledError(ex)
+            Return False
         End Try
-    End Sub
+    End Function
 End Class
