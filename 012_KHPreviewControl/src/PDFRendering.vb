@@ -332,7 +332,7 @@ Public Class PDFRendering
                     If Me.msPassword = String.Empty Then
                         sPassword = String.Empty
                     Else
-                        sPassword = (" -sPDFPassword=" + Me.msPassword)
+                        sPassword = (" -sPDFPassword=" + QuoteArgumentValue(Me.msPassword))
                     End If
 
                     ' All options come before the quoted input file, because Ghostscript applies
@@ -384,6 +384,32 @@ Public Class PDFRendering
         End If
         Return sReturnLoco
 
+    End Function
+
+    ''' <summary>
+    ''' Wraps a value in quotes so it reaches the process as a single argument
+    ''' </summary>
+    ''' <param name="sValue">the value to quote</param>
+    ''' <returns>the quoted value</returns>
+    ''' <remarks></remarks>
+    Private Shared Function QuoteArgumentValue(ByVal sValue As String) As String
+        Dim oSb As New System.Text.StringBuilder()
+        Dim nSlashes As Integer = 0
+        oSb.Append(ChrW(34))
+        For Each c As Char In sValue
+            If c = "\"c Then
+                nSlashes += 1
+            ElseIf c = ChrW(34) Then
+                oSb.Append("\"c, nSlashes + 1)
+                nSlashes = 0
+            Else
+                nSlashes = 0
+            End If
+            oSb.Append(c)
+        Next
+        oSb.Append("\"c, nSlashes)
+        oSb.Append(ChrW(34))
+        Return oSb.ToString()
     End Function
 
 
