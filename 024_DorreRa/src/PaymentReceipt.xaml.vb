@@ -220,8 +220,8 @@ Public Class PaymentReceiptDialog
         Dim eButtonPressed As Integer
         Dim lsButtonLabels As List(Of String)
 
-        ' Either the matter selector or txtMatterCode is enough to pass here. The insert reads
-        ' only msCase.CurrentMatter.
+        ' Either the matter selector or txtMatterCode is enough to pass here. The insert uses
+        ' txtMatterCode when msCase.CurrentMatter is empty.
         If String.IsNullOrEmpty(msCase.CurrentMatter) And String.IsNullOrEmpty(Me.txtMatterCode.EditValue) Then
             lsButtonLabels = New List(Of String)
             lsButtonLabels.Add(KHSkin.GetResourceString("OkButton"))
@@ -343,7 +343,7 @@ Public Class PaymentReceiptDialog
             oNarrParam.Value = Me.m_oCheque.Narrative
             oValueParam.Value = txtValue.EditValue
             oFeeEarnerParam.Value = leFeeEarner.EditValue.ToString
-            oMatterParam.Value = msCase.CurrentMatter.ToString
+            oMatterParam.Value = If(String.IsNullOrEmpty(msCase.CurrentMatter), CStr(Me.txtMatterCode.EditValue), msCase.CurrentMatter.ToString)
             oCurrentUserParam.Value = CurrentUser.msCurrentHandler
 
             ' The upper bound is 7, so the array holds 8 parameters (indices 0 to 7). OleDb binds
@@ -362,6 +362,10 @@ Public Class PaymentReceiptDialog
             lReturn = DBCode.moKHD.ExecuteScalar(ResCode.GetSQLStatement("InsertPaymentDetails"), laPRParams, True)
 
         Catch oError As System.Exception
+            Application.LogHandledError(oError)
+            Dim lsErrButtonLabels As New List(Of String)
+            lsErrButtonLabels.Add(KHSkin.GetResourceString("OkButton"))
+            Globals.ShowMessage(Window.GetWindow(Me), oError.Message, ResCode.GetResourceString("CannotPostHeader"), MessageDialog.IconType.Exclamation, lsErrButtonLabels, Nothing, 1)
             ' False converts to 0, so a failed insert is treated like "stay on screen" and the
             ' dialog remains open.
             lReturn = False
@@ -449,7 +453,8 @@ Public Class PaymentReceiptDialog
                     ' the quoted Matter="..." argument. For example, AB"1 becomes Matter="AB1".
                     oAccProcess.StartInfo.Arguments = "Matter=""" & Replace(msCase.CurrentMatter, """", "") & """ action=LEDGER user=" & CurrentUser.msCurrentHandler
                     bProcessStarted = oAccProcess.Start()
-                Catch
+                Catch oStartEx As System.Exception
+                    Application.LogHandledError(oStartEx)
                 End Try
 
                 If oAccProcess IsNot Nothing Then
