@@ -289,6 +289,15 @@ OFFICW:
                         Try
                             oWordDoc = oDocuments.Open(sFile)
                         Catch
+                            Try
+                                System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocuments)
+                            Catch
+                            End Try
+                            Try
+                                System.Runtime.InteropServices.Marshal.ReleaseComObject(oWordApp)
+                            Catch
+                            End Try
+                            Return PrecedentResult.OpenFailed
                         End Try
                     End If
                     If oWordDoc IsNot Nothing Then
@@ -402,6 +411,15 @@ OFFICX:
                     Try
                         oExcelWorkbook = oExcelWorkbooks.Open(sFile)
                     Catch
+                        Try
+                            System.Runtime.InteropServices.Marshal.ReleaseComObject(oExcelWorkbooks)
+                        Catch
+                        End Try
+                        Try
+                            System.Runtime.InteropServices.Marshal.ReleaseComObject(oExcelApp)
+                        Catch
+                        End Try
+                        Return PrecedentResult.OpenFailed
                     End Try
                 End If
                 If oExcelWorkbook IsNot Nothing Then
