@@ -363,6 +363,7 @@ Public Class PreviewControl
         If Not Directory.Exists(msTempFolder) Then Directory.CreateDirectory(msTempFolder)
 
         Me.Clear()
+        mbIsPDF = False
         Dim h As Windows.Controls.WebBrowser
         Dim sFileName As String = ""
         Dim sExtension As String
@@ -394,7 +395,7 @@ Public Class PreviewControl
                             sFileName = msPreviewDoc.Substring(msPreviewDoc.LastIndexOf("/") + 1)
 
                         Else
-                            If msPreviewDoc.IndexOf("http://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
+                            If msPreviewDoc.IndexOf("https://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                                 sFileName = msPreviewDoc.Substring(msPreviewDoc.LastIndexOf("/") + 1)
 
                             Else
@@ -431,7 +432,7 @@ Public Class PreviewControl
                     sFileName = sFileName.Substring(msPreviewDoc.LastIndexOf("/") + 1)
 
                 Else
-                    If sFileName.IndexOf("http://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
+                    If sFileName.IndexOf("https://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                         sFileName = sFileName.Substring(msPreviewDoc.LastIndexOf("/") + 1)
 
                     Else
@@ -477,7 +478,7 @@ Public Class PreviewControl
                             My.Computer.Network.DownloadFile(msPreviewDoc, msTempFolder & "\" & sFileName)
 
                         Else
-                            If msPreviewDoc.IndexOf("http://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
+                            If msPreviewDoc.IndexOf("https://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                                 My.Computer.Network.DownloadFile(msPreviewDoc, msTempFolder & "\" & sFileName)
 
                             Else
@@ -554,7 +555,7 @@ JustPreview:
                         My.Computer.Network.DownloadFile(msPreviewDoc, msTempFolder & "\" & sFileName)
 
                     Else
-                        If msPreviewDoc.IndexOf("http://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
+                        If msPreviewDoc.IndexOf("https://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                             My.Computer.Network.DownloadFile(msPreviewDoc, msTempFolder & "\" & sFileName)
 
                         Else
@@ -581,7 +582,7 @@ JustPreview:
             Try
 
                 ' Web pages, chosen by extension, open straight from the URL. Without Adobe, a PDF
-                ' is handed to the PDF panel as the URL itself. Anything else uses the downloaded
+                ' is handed to the PDF panel as the downloaded copy. Anything else uses the downloaded
                 ' copy when there is one, and the URL when there is not.
                 If msPreviewDoc.IndexOf("http://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                     Select Case sExtension
@@ -593,7 +594,7 @@ JustPreview:
                             If sExtension = "PDF" And mbUseAdobe = False Then
                                 Try
                                     pdfpanel = New MoonPdfLib.MoonPdfPanel
-                                    pdfpanel.OpenFile(msPreviewDoc, Nothing)
+                                    pdfpanel.OpenFile(msTempFolder & "\" & sFileName, Nothing)
                                 Catch
                                 End Try
                                 uriDoc = New Uri("about:blank")
@@ -622,7 +623,7 @@ JustPreview:
                                 If sExtension = "PDF" And mbUseAdobe = False Then
                                     Try
                                         pdfpanel = New MoonPdfLib.MoonPdfPanel
-                                        pdfpanel.OpenFile(msPreviewDoc, Nothing)
+                                        pdfpanel.OpenFile(msTempFolder & "\" & sFileName, Nothing)
                                     Catch
                                     End Try
                                     uriDoc = New Uri("about:blank")
@@ -1194,7 +1195,12 @@ JustPreview:
                                         cvtr.OutputFormat = KHDTSearch.Converter.FormatType.HTM
                                         cvtr.TimeoutSeconds = 10
                                         cvtr.MaxSize = 500000
-                                        cvtr.Execute()
+                                        Try
+                                            cvtr.Execute()
+                                        Catch
+                                            cvtr.Dispose()
+                                            Throw
+                                        End Try
                                         If cvtr.ErrorCount > 0 Then
                                             Dim sErrors As String = cvtr.Errors
 
