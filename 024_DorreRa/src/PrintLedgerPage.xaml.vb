@@ -47,8 +47,9 @@ Public Class PrintLedgerPage
             m_oMatterSelector = Globals.oMainWindow.ctrTopBar.ctrTopBarClientCase.MatterSelector
             Try
                 If m_oMatterSelector IsNot Nothing Then
-                    ' The handler is added on every visible reload and removed whenever the page
-                    ' is hidden or disposed.
+                    ' Any handler from an earlier reload is removed first, so only one is attached.
+                    ' It is also removed whenever the page is hidden or disposed.
+                    RemoveHandler m_oMatterSelector.NewMatterSelected, AddressOf m_oMatterSelector_NewMatterSelected
                     AddHandler m_oMatterSelector.NewMatterSelected, AddressOf m_oMatterSelector_NewMatterSelected
                 End If
             Catch
@@ -65,6 +66,10 @@ Public Class PrintLedgerPage
                 Catch : End Try
             Next
 
+            ' The search text is cleared before the view is chosen, so only a pinned view brings a
+            ' search back.
+            dxgPrintLedger_Search.txtSearch.Text = ""
+            dxgPrintLedger.View.SearchString = ""
             If bLoadedBefore And dxgPrintLedger_Search.Pinned Then
                 dxgPrintLedger_Search.SetCurrentView()
             Else
@@ -93,10 +98,6 @@ Public Class PrintLedgerPage
             dxgPrintLedger.CurrentItem = Nothing
 
             bLoadedBefore = True
-            ' The search text is cleared after the load, so the view stored next has an empty
-            ' search.
-            dxgPrintLedger_Search.txtSearch.Text = ""
-            dxgPrintLedger.View.SearchString = ""
             dxgPrintLedger_Search.StoreCurrentView()
 
         Else
@@ -187,10 +188,12 @@ Public Class PrintLedgerPage
                 ds = DBCode.FillDataSetWithoutTransactionStayConnected("FetchPrintLedger", {doc.OuterXml})
                 If ds IsNot Nothing Then
                     If ds.Tables.Count > 0 Then
-                        ' When the fetch returns no rows, ItemsSource is left as it was. ResetPage
-                        ' is what clears it.
+                        ' When the fetch returns no rows, ItemsSource is cleared so no stale rows
+                        ' remain.
                         If ds.Tables(0).Rows.Count > 0 Then
                             dxgPrintLedger.ItemsSource = ds.Tables(0)
+                        Else
+                            dxgPrintLedger.ItemsSource = Nothing
                         End If
                     End If
                 End If
@@ -351,10 +354,10 @@ Public Class PrintLedgerPage
                         RTFlink.ExportToRtf(FileName)
                     Case 3
                         ' The extension is the text after the last dot and is compared
-                        ' case-sensitively. For example, "ledger.v2.xls" gives "xls", while any
+                        ' without regard to case. For example, "ledger.v2.XLS" gives "xls", while any
                         ' other ending goes to xlsx.
                         Dim sTemp() As String = FileName.Split(CChar("."))
-                        If sTemp(sTemp.Length - 1) = "xls" Then
+                        If sTemp(sTemp.Length - 1).ToLower = "xls" Then
                             PrintLedgerView.ExportToXls(FileName)
                         Else
                             PrintLedgerView.ExportToXlsx(FileName)
