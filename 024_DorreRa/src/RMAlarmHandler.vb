@@ -28,7 +28,7 @@ Public Class RMAlarmHandler
     ''' <summary>
     ''' A check is skipped while closing down, while the alarm system is inactive, or while an alarm
     ''' is being handled. That flag is set by DoPassOnAlarm or PauseMonitor and cleared only by
-    ''' ResumeMonitor. The shared connection is closed and disposed only when a check actually ran.
+    ''' ResumeMonitor. The check's own connection is closed and disposed only when a check actually ran.
     ''' </summary>
     Private Sub AlarmLoop()
 
@@ -38,19 +38,22 @@ Public Class RMAlarmHandler
         If mbAlarmSystemActive = True AndAlso
            mbAlarmBeingHandled = False Then
 
-            ProcessThreadData(DBCode.moKHD)
+            Dim omKHD As EvlavelData.KHData = Globals.GetThreadConnection()
+            If omKHD IsNot Nothing Then
+            ProcessThreadData(omKHD)
 
             'kill the RENTARA data connection
             Try
-                DBCode.moKHD.CloseConnection
+                omKHD.CloseConnection()
             Catch
             End Try
 
             'now get rid of the datbase object to release the database NOT closing or unloading it
             Try
-                DBCode.moKHD.Dispose()
+                omKHD.Dispose()
             Catch
             End Try
+            End If
 
 
         End If
@@ -74,7 +77,7 @@ Public Class RMAlarmHandler
     Private Sub PerformanceAlarm(nStatementID As Integer)
         'USE THIS FOR THREADED QUERIES
         Dim omKHD As EvlavelData.KHData = Nothing
-        ' A separate connection per thread, not the shared DBCode.moKHD used by the timer check.
+        ' A separate connection per thread, not the shared DBCode.moKHD.
         omKHD = Globals.GetThreadConnection()
 
         If omKHD IsNot Nothing Then
@@ -313,6 +316,9 @@ Public Class RMAlarmHandler
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                If mdtAlarmLoop IsNot Nothing Then
+                    mdtAlarmLoop.Stop()
+                End If
                 If moAlarmLoop IsNot Nothing Then
                     If moAlarmLoop.IsAlive Then
                         moAlarmLoop.Abort()
