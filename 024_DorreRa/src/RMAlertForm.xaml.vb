@@ -36,6 +36,7 @@ Partial Public Class RMAlertWindow
             Me.dtRedisplay = Nothing
         End If
         Me.mbClosed = True
+        Me.oMain = Nothing
 
     End Sub
 
@@ -78,6 +79,7 @@ Partial Public Class RMAlertWindow
                         ' 96 DPI is unscaled, so 120 DPI gives 1.25 and 144 gives 1.5.
                         dScaleX = g.DpiX / 96
                         dScaleY = g.DpiY / 96
+                        g.Dispose()
 
                     Catch ex As Exception
                     End Try
@@ -87,11 +89,12 @@ Partial Public Class RMAlertWindow
                 End If
 
 
-                ' WorkingArea is in device pixels and the result is divided by the screen's scale.
+                ' WorkingArea is in device pixels, so its edge is divided by the screen's scale
+                ' before the window size is subtracted.
                 ' For example, at 144 DPI the scale is 1.5, so Bottom 1040 with ActualHeight 200
-                ' gives Top (1040 - 200) / 1.5 = 560.
-                Me.Top = (oScreen.WorkingArea.Bottom - Me.ActualHeight) / dScaleY
-                Me.Left = (oScreen.WorkingArea.Right - Me.ActualWidth) / dScaleX
+                ' gives Top 1040 / 1.5 - 200 = 493.33.
+                Me.Top = oScreen.WorkingArea.Bottom / dScaleY - Me.ActualHeight
+                Me.Left = oScreen.WorkingArea.Right / dScaleX - Me.ActualWidth
 
                 bFound = True
             End If
@@ -124,6 +127,7 @@ Partial Public Class RMAlertWindow
                     Dim g As System.Drawing.Graphics = System.Drawing.Graphics.FromHdc(hDC)
                     dScaleX = g.DpiX / 96
                     dScaleY = g.DpiY / 96
+                    g.Dispose()
 
                 Catch ex As Exception
                 End Try
@@ -132,12 +136,8 @@ Partial Public Class RMAlertWindow
                 DeleteDC(hDC)
             End If
 
-            Me.Top = (oScreen.WorkingArea.Bottom - Me.ActualHeight) / dScaleY
-            Me.Left = (oScreen.WorkingArea.Right - Me.ActualWidth) / dScaleX
-
-
-            Me.Top = oScreen.WorkingArea.Bottom - Me.ActualHeight
-            Me.Left = oScreen.WorkingArea.Right - Me.ActualWidth
+            Me.Top = oScreen.WorkingArea.Bottom / dScaleY - Me.ActualHeight
+            Me.Left = oScreen.WorkingArea.Right / dScaleX - Me.ActualWidth
         End If
 
         ' The constructor sets Topmost so the pop-up first appears above other windows. It is
