@@ -174,6 +174,8 @@ Partial Public NotInheritable Class RedemptionLoader
                 End If
                 _dllGetClassObjectPtr = Win32NativeMethods.GetProcAddress(_redemptionDllHandle, "DllGetClassObject")
                 If _dllGetClassObjectPtr.Equals(IntPtr.Zero) Then
+                    Win32NativeMethods.FreeLibrary(_redemptionDllHandle)
+                    _redemptionDllHandle = IntPtr.Zero
                     Throw New Exception("Could not retrieve a pointer to the 'DllGetClassObject' function exported by the dll")
                 End If
                 _dllGetClassObject = CType(Marshal.GetDelegateForFunctionPointer(_dllGetClassObjectPtr, GetType(DllGetClassObject)), DllGetClassObject)
@@ -187,7 +189,6 @@ Partial Public NotInheritable Class RedemptionLoader
             oClassFactory.CreateInstance(Nothing, IID_IUnknown, oResult)
             ' The factory is no longer needed once the instance has been created.
             Marshal.ReleaseComObject(oClassFactoryObj)
-            Marshal.ReleaseComObject(oClassFactory)
         Finally
             ' The mutex is released even when loading or creation throws, so later callers are not
             ' blocked.
