@@ -150,9 +150,9 @@ Public Class RegisteredPostType
         oe.Attributes.SetNamedItem(oa)
 
         oa = od.CreateAttribute("DefaultChargeValue")
-        ' Two decimals in the current culture. 12.5 gives "12.50", or "12,50" where the comma
-        ' is the decimal separator.
-        oa.Value = String.Format("{0:0.00}", mdDefaultChargeValue)
+        ' Two decimals in the invariant culture. 12.5 gives "12.50" whatever the machine's
+        ' decimal separator.
+        oa.Value = String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0:0.00}", mdDefaultChargeValue)
         oe.Attributes.SetNamedItem(oa)
 
         oa = od.CreateAttribute("SetAsDefault")
@@ -219,8 +219,8 @@ Public Class RegisteredPostType
         oe.Attributes.SetNamedItem(oa)
 
         oa = od.CreateAttribute("ChargeAmount")
-        ' Same two-decimal, current-culture format as DefaultChargeValue.
-        oa.Value = String.Format("{0:0.00}", mdEnteredChargeValue)
+        ' Same two-decimal, invariant-culture format as DefaultChargeValue.
+        oa.Value = String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0:0.00}", mdEnteredChargeValue)
         oe.Attributes.SetNamedItem(oa)
 
         oa = od.CreateAttribute("EnteredBy")
