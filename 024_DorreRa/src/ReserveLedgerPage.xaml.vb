@@ -385,7 +385,12 @@ Partial Public Class ReserveLedgerPage
             bLoadedBefore = True
 
         Catch ex As Exception
-
+            If gvReserveLedger.ItemsSource Is Nothing Then
+                Dim buttons As New List(Of String)
+                buttons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+                ShowMessage(Window.GetWindow(Me), ex.Message, "Reserve Ledger", MessageDialog.IconType.Critical, buttons, Nothing, 1)
+                buttons = Nothing
+            End If
         End Try
     End Sub
     Sub SaveFile(ByVal FileType As Integer)
@@ -448,11 +453,11 @@ Partial Public Class ReserveLedgerPage
                         Dim aryFileName As String()
 
                         ' The last dot-separated part is taken as the extension, e.g.
-                        ' "claim.v2.xls" gives "xls". The comparison is case-sensitive, so
-                        ' "CLAIM.XLS" goes to the xlsx branch.
+                        ' "claim.v2.xls" gives "xls". The comparison ignores case, so
+                        ' "CLAIM.XLS" goes to the xls branch.
                         aryFileName = FileName.Split(".")
 
-                        If aryFileName(aryFileName.Length - 1) = "xls" Then
+                        If String.Equals(aryFileName(aryFileName.Length - 1), "xls", StringComparison.OrdinalIgnoreCase) Then
                             'export 2003
                             ReserveledgerView.ExportToXls(FileName)
                         Else : ReserveledgerView.ExportToXlsx(FileName)
@@ -483,7 +488,7 @@ Partial Public Class ReserveLedgerPage
     End Sub
     ''' <summary>
     ''' Finds the row whose id equals nActionID by its position in the bound DataTable, then selects
-    ''' and focuses that position. If no row matches, the selection is left untouched.
+    ''' and focuses the grid row for that position. If no row matches, the selection is left untouched.
     ''' </summary>
     Public Sub SelectReserve(nActionID As Integer)
         'Sets focus on requested ID 
@@ -508,10 +513,11 @@ Partial Public Class ReserveLedgerPage
                     gvReserveLedger.SelectedItems.Remove(gvReserveLedger.SelectedItems(0))
                 End While
 
-                gvReserveLedger.SelectItem(i)
+                Dim nHandle As Integer = gvReserveLedger.GetRowHandleByListIndex(i)
+                gvReserveLedger.SelectItem(nHandle)
                 gvReserveLedger.View.Focus()
 
-                gvReserveLedger.View.FocusedRowHandle = i
+                gvReserveLedger.View.FocusedRowHandle = nHandle
             End If
 
             oTable = Nothing
