@@ -129,7 +129,7 @@ Partial Public Class RevenueAddDebtDetailLines
                 ' only after the main save succeeded, because an exception at the save skips it.
                 If Me.txtTaxAmount.Text <> _TaxAmt.ToString Or Me.txtInterestAmount.Text <> _InterestAmt.ToString Then
                     Dim params1 As OleDbParameter() = {
-             New OleDbParameter("@CASECODE", Globals.oMainWindow.moCurrentMatter.MatterCode),
+             New OleDbParameter("@CASECODE", Me.txtMatterCode.Text.Trim()),
              New OleDbParameter("@value", Me.txtSequence.Text),
              New OleDbParameter("@principal", IIf(Me.txtTaxAmount.Text = "", 0, Me.txtTaxAmount.Text)),
              New OleDbParameter("@intrest", IIf(Me.txtInterestAmount.Text = "", 0, Me.txtInterestAmount.Text)),
@@ -174,7 +174,7 @@ Partial Public Class RevenueAddDebtDetailLines
                 EditDebt()
             End If
         Catch ex As Exception
-
+            Application.LogHandledError(ex)
         End Try
     End Sub
 
