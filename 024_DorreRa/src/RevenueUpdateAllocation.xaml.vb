@@ -69,10 +69,11 @@ Public Class DebtAllocationDialog
             }
 
             Try
-                ' A failed query is swallowed; the grid is then bound to Nothing and shows no
+                ' A failed query is logged; the grid is then bound to Nothing and shows no
                 ' rows.
                 oResult = DBCode.moKHD.FillDataSetWithoutTransaction(ResCode.GetSQLStatement("GetDebtBreakDown"), oParams, True)
-            Catch
+            Catch ex As Exception
+                Application.LogHandledError(ex)
             End Try
             If Not (oResult Is Nothing) AndAlso Not (oResult.Tables Is Nothing) AndAlso (oResult.Tables.Count > 0) Then
                 odtDebtBreakdowns = oResult.Tables(0)
@@ -94,14 +95,16 @@ Public Class DebtAllocationDialog
             ' against the row's outstanding figures. Text that is not a number makes
             ' Convert.ToDecimal throw; the error is logged and the dialog stays open.
             If _AllocateAmt < Convert.ToDecimal(txtAllocate1.Text) _
-                Or _AllocateIntrest < Convert.ToDecimal(txtAllocate2.Text) Then
+                Or _AllocateIntrest < Convert.ToDecimal(txtAllocate2.Text) _
+                Or Convert.ToDecimal(txtAllocate1.Text) < 0 _
+                Or Convert.ToDecimal(txtAllocate2.Text) < 0 Then
                 Dim lst As New List(Of String)
                 lst.Add(KHSkin.GetResourceString("OkButton"))
                 ShowMessage(Window.GetWindow(Me), "over allocation is not allowed,please unallocate and start again!!!", "revenue allocation", MessageDialog.IconType.Warning, lst, Nothing, 1)
             Else
-                ' This is a text comparison, so only the exact string "0.00" counts as nothing
+                ' This is a numeric comparison, so any form of zero counts as nothing
                 ' entered.
-                If (txtAllocate1.Text <> "0.00") Or (txtAllocate2.Text <> "0.00") Then
+                If (Convert.ToDecimal(txtAllocate1.Text) <> 0) Or (Convert.ToDecimal(txtAllocate2.Text) <> 0) Then
                     ' With no row selected nothing is written, yet the dialog still closes.
                     If gvDebtDetails.SelectedItems.Count > 0 Then
                         Dim rowView As DataRowView = DirectCast(gvDebtDetails.SelectedItems(0), DataRowView)
@@ -121,7 +124,7 @@ Public Class DebtAllocationDialog
                     End If
                     Me.Close()
                 Else
-                    ' Both fields read "0.00" here, so txtAllocate2 gets focus last and keeps it.
+                    ' Both fields are zero here; when both read "0.00", txtAllocate2 gets focus last and keeps it.
                     If txtAllocate1.Text = "0.00" Then
                         txtAllocate1.Focus()
                     End If
@@ -188,10 +191,10 @@ Public Class DebtAllocationDialog
         If (txtAllocate1.Text = String.Empty) Then
             txtAllocate1.Text = "0.00"
         End If
-        ' Subtraction happens only when the text changed since focus and is not "0.00". It reduces
+        ' Subtraction happens only when the text changed since focus, is a number and is not "0.00". It reduces
         ' the figure currently shown: 100.00 less 30 gives 70, and a later changed entry of 20
         ' gives 50.
-        If (txtAllocate1.Text <> GotFocusAllocateValue1 AndAlso txtAllocate1.Text <> "0.00") Then
+        If (txtAllocate1.Text <> GotFocusAllocateValue1 AndAlso txtAllocate1.Text <> "0.00" AndAlso IsNumeric(txtAllocate1.Text)) Then
             txtOutstanding1.Text -= txtAllocate1.Text
         End If
 
@@ -205,7 +208,7 @@ Public Class DebtAllocationDialog
         If (txtAllocate2.Text = String.Empty) Then
             txtAllocate2.Text = "0.00"
         End If
-        If (txtAllocate2.Text <> GotFocusAllocateValue2 AndAlso txtAllocate2.Text <> "0.00") Then
+        If (txtAllocate2.Text <> GotFocusAllocateValue2 AndAlso txtAllocate2.Text <> "0.00" AndAlso IsNumeric(txtAllocate2.Text)) Then
             txtOutstanding2.Text -= txtAllocate2.Text
         End If
     End Sub
