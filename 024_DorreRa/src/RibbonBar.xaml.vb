@@ -351,7 +351,7 @@ Partial Public Class RibbonBar
     End Sub
 
     ''' <summary>
-    ''' Any exception while reading the label or switching tabs is caught here and discarded, so a
+    ''' Any exception while reading the label or switching tabs is caught here and logged, so a
     ''' click never raises to the caller.
     ''' </summary>
     Private Sub ClickTab(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseButtonEventArgs)
@@ -382,6 +382,7 @@ Partial Public Class RibbonBar
                 Me.SetCurrentTab(sTabName)
             End If
         Catch ex As Exception
+            Application.LogHandledError(ex)
 
         End Try
     End Sub
