@@ -56,10 +56,11 @@ Public Class RibbonBarCase
         Try
             Dim winSearchConflict As New ConflictSearchWindow
             ' Owner keeps the non-modal window above the main window. Any error while opening it
-            ' is swallowed.
+            ' is logged.
             winSearchConflict.Owner = Window.GetWindow(Me)
             winSearchConflict.Show()
-        Catch
+        Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
     End Sub
 
@@ -91,7 +92,7 @@ Public Class RibbonBarCase
             win.ShowDialog()
 
         Catch ex As Exception
-
+            Application.LogHandledError(ex)
         End Try
     End Sub
 
@@ -131,7 +132,7 @@ Public Class RibbonBarCase
 
             winMergeMatters.ShowDialog()
         Catch ex As Exception
-
+            Application.LogHandledError(ex)
         End Try
     End Sub
 
