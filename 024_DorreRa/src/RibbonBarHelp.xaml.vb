@@ -98,7 +98,11 @@ Public Class RibbonBarHelp
                 Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("ComponentMissing"), ResCode.GetResourceString("CheckForUpdate"), MessageDialog.IconType.Exclamation, lstButtons, Nothing, 1)
 
             End If
-        Catch
+        Catch ex As Exception
+
+            Dim lstErrorButtons As New List(Of String)
+            lstErrorButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+            Globals.ShowMessage(Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("CheckForUpdate"), MessageDialog.IconType.Exclamation, lstErrorButtons, Nothing, 1)
 
             ' updateProcessRL is still Nothing if Start threw, so the inner Try absorbs the null
             ' reference.
