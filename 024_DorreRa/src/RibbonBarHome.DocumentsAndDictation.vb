@@ -239,6 +239,10 @@ Partial Public Class RibbonBarHome
 
                     End If
                 End If
+            Else
+                DocGenMissing(Me.m_oME)
+                dGenerateOrLaunchFinished = Date.Now
+                Exit Sub
             End If
 
         ElseIf bCalendar Then
@@ -451,8 +455,11 @@ Partial Public Class RibbonBarHome
                     moDocumentProcessor.DocumentOpen()
                 End If
             End If
+        Catch ex As NullReferenceException
         Catch ex As Exception
-
+            Dim oMessageButtons As New List(Of String)
+            oMessageButtons.Add(KHSkin.GetResourceString("OkButton"))
+            ShowMessage(Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("ErrorHeader"), MessageDialog.IconType.Critical, oMessageButtons, , 1)
         End Try
     End Sub
 
