@@ -219,10 +219,11 @@ Partial Public Class RibbonBarHome
                         sActionArrangementTypes = sActionValue(2)
                         sChargeArrangement = sActionValue(3)
 
-                        ' A "U" action type leaves the whole method, not just this item. Later
-                        ' items are not completed, and the per-row reload below is skipped.
+                        ' A "U" action type is skipped and left out of the reload below; later
+                        ' items are still completed.
                         If sActionTypes = "U" Then
-                            Exit Sub
+                            diaryDetails.Remove(CInt(sParamActionID))
+                            Continue For
                         End If
 
                         ' The layout is saved before this item is completed and the grid is
@@ -241,11 +242,11 @@ Partial Public Class RibbonBarHome
 
                             Select Case iDoDelete
                                 Case 1
-                                    ' This runs once for each visible row that is a statute date
-                                    ' with DStatus 0. If there is no such row, nothing is
-                                    ' completed even after Yes.
+                                    ' This completes the selected action once, when its visible row
+                                    ' is a statute date with DStatus 0. If there is no such row,
+                                    ' nothing is completed even after Yes.
                                     For iRowCaseDiary As Integer = 0 To oCaseDiaryPage.grdDiary58.VisibleRowCount - 1
-                                        If Convert.ToString(oCaseDiaryPage.grdDiary58.GetCellValue(iRowCaseDiary, "ACTIONTYPE")) = "S" And Convert.ToInt64(oCaseDiaryPage.grdDiary58.GetCellValue(iRowCaseDiary, "DStatus")) = 0 Then
+                                        If Convert.ToString(oCaseDiaryPage.grdDiary58.GetCellValue(iRowCaseDiary, "ACTIONID")) = sParamActionID AndAlso Convert.ToString(oCaseDiaryPage.grdDiary58.GetCellValue(iRowCaseDiary, "ACTIONTYPE")) = "S" And Convert.ToInt64(oCaseDiaryPage.grdDiary58.GetCellValue(iRowCaseDiary, "DStatus")) = 0 Then
                                             ' The arrangement is passed only when it differs from
                                             ' the charge arrangement; otherwise an empty string is
                                             ' sent.
@@ -254,6 +255,7 @@ Partial Public Class RibbonBarHome
                                             If Globals.DoNotReloadGrids = False Then
                                                 oCaseDiaryPage.FetchDiaryAction(CaseDiaryPage.CaseDiaryRetrievalMode.Interactive)
                                             End If
+                                            Exit For
                                         End If
                                     Next
                                 Case Else
