@@ -507,7 +507,7 @@ Partial Public Class RibbonBarHome
             End If
 
         Catch Ex As Exception
-
+            Application.LogHandledError(Ex)
         End Try
 
     End Sub
