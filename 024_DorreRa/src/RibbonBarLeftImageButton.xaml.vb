@@ -155,6 +155,7 @@ Partial Public Class RibbonImageButton
                     RaiseEvent Click(Me, New RoutedEventArgs(e.RoutedEvent, e.Source))
                 End If
             End If
+            mbMouseDownOnMe = False
         End If
     End Sub
 
@@ -169,6 +170,6 @@ Partial Public Class RibbonImageButton
     Public Event BtnVisiblityChanged(sender As Object, visibility As Visibility) Implements KHButtons.KHBtn.BtnVisiblityChanged
 
     Private Sub MyVisibleChanged(sender As Object, e As DependencyPropertyChangedEventArgs)
-        RaiseEvent BtnVisiblityChanged(sender, e.NewValue)
+        RaiseEvent BtnVisiblityChanged(sender, If(CBool(e.NewValue), Visibility.Visible, Visibility.Hidden))
     End Sub
 End Class
