@@ -56,7 +56,7 @@ Public Class RibbonBarPhoneLog
                                 m_oPanel = TryCast(oPanel, CentrePhoneLog)
                             End If
                         Next
-                        If m_oPanel.Visibility = Visibility.Visible Then
+                        If Not m_oPanel Is Nothing AndAlso m_oPanel.Visibility = Visibility.Visible Then
                             m_oPanel.EditPhonelog()
                         End If
                         ou = Nothing
