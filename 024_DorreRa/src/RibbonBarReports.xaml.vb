@@ -34,10 +34,11 @@ Public Class RibbonBarReports
     Private Sub ClickRibbonBarItem(sender As Object, e As RoutedEventArgs)
         Dim o_sender As ImageButton = TryCast(sender, ImageButton)
         ' Supervisor status or either handler-maintenance permission sets the flag passed to the
-        ' report windows. Only the constructor sets it False, so once True it stays True for this
-        ' control's life.
+        ' report windows. It is recomputed on every click for the current user.
         If ((KHSkins.KHSkin.IsSupervisor = Visibility.Visible) Or (Globals.CanChangeOtherHandlerDaybook) Or (Globals.CanMaintainOtherHandlerTimeEntries)) Then
             rIsSupervisor = True
+        Else
+            rIsSupervisor = False
         End If
         If Not o_sender Is Nothing Then
             ' Dispatch matches the XAML x:Name, so renaming a button sends it to the debug
