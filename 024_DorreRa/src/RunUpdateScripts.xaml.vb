@@ -57,6 +57,7 @@ Public Class UpdateScriptsDialog
             dcLoad.FormClosed = False
         Else
             mbFailure = True
+            If (msErrors <> "") Then msErrors &= vbCrLf & vbCrLf
             msErrors &= "0099 - Operator cancelled"
             Me.Cancelled = True
             Me.Close()
@@ -450,6 +451,7 @@ Public Class UpdateScriptsDialog
                     oProc.Start()
                 Catch
                 End Try
+                oProc.Dispose()
             End If
         End If
     End Sub
