@@ -298,11 +298,11 @@ Public Class SelectCaseAssociateEmailsWindow
 
         ' Runs while TextChanged is still detached, so setting the text here does not re-enter
         ' this handler.
-        If tbEmails.Text <> GetCorrectedText() Then
+        If vEmails.Trim(";"c) <> GetCorrectedText() Then
             tbEmails.Text = GetCorrectedText()
         End If
 
-        If String.IsNullOrEmpty(tbEmails.Text) Then
+        If String.IsNullOrEmpty(GetCorrectedText()) Then
             btnOk.IsEnabled = False
             btnCompose.IsEnabled = False
         Else
