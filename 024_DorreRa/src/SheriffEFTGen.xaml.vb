@@ -112,11 +112,12 @@ Partial Public Class SheriffEftGenWindow
         Dim sLocation As String = (oBankFileDetials.Rows(0).Item("Location"))
         If (String.IsNullOrEmpty(sBankFileName) Or String.IsNullOrEmpty(sLocation)) Then
             DisplayError()
+            Return
         End If
         Me.txtBankFileName.Text = sBankFileName
         Me.txtLocation.Text = sLocation
         'Set the next file number
-        Dim sFileNumber As String = (oBankFileDetials.Rows(0).Item("FileNumber"))
+        Dim sFileNumber As Object = (oBankFileDetials.Rows(0).Item("FileNumber"))
         If ((Not sFileNumber Is Nothing) And (Not IsDBNull(sFileNumber))) Then
             ' The next number is the stored number plus one, for example 41 becomes 42.
             Me.txtNextFileNum.Text = (Convert.ToInt32(sFileNumber) + 1).ToString
@@ -199,11 +200,14 @@ Partial Public Class SheriffEftGenWindow
         Try
             If oGridName.VisibleRowCount > 0 Then
                 Dim currentRowHandle As Integer = oGridName.View.FocusedRowHandle
-                ' Loop indices from 0 to VisibleRowCount-1 are used directly as row handles.
+                ' Loop indices from 0 to VisibleRowCount-1 are mapped to row handles; group rows are skipped.
                 For i As Integer = 0 To oGridName.VisibleRowCount - 1
-                    oGridName.SetCellValue(i, "Checked", True)
-                    totalSelectedValue += oGridName.GetCellValue(i, "Paid")
-                    totalSelectedValue += oGridName.GetCellValue(i, "Fee")
+                    Dim rowHandle As Integer = oGridName.GetRowHandleByVisibleIndex(i)
+                    If Not oGridName.IsGroupRowHandle(rowHandle) Then
+                        oGridName.SetCellValue(rowHandle, "Checked", True)
+                        totalSelectedValue += oGridName.GetCellValue(rowHandle, "Paid")
+                        totalSelectedValue += oGridName.GetCellValue(rowHandle, "Fee")
+                    End If
                 Next
             End If
             Me.teTotal.Text = totalSelectedValue
@@ -218,7 +222,10 @@ Partial Public Class SheriffEftGenWindow
         Try
             If oGridName.VisibleRowCount > 0 Then
                 For i As Integer = 0 To oGridName.VisibleRowCount - 1
-                    oGridName.SetCellValue(i, "Checked", False)
+                    Dim rowHandle As Integer = oGridName.GetRowHandleByVisibleIndex(i)
+                    If Not oGridName.IsGroupRowHandle(rowHandle) Then
+                        oGridName.SetCellValue(rowHandle, "Checked", False)
+                    End If
                 Next
             End If
             Me.teTotal.Text = totalSelectedValue
@@ -263,7 +270,8 @@ Partial Public Class SheriffEftGenWindow
         'Verify whether we have any files ticked
         Dim bTickedSomeFiles As Boolean = False
         For i As Integer = 0 To Me.gcPayments.VisibleRowCount - 1
-            If Me.gcPayments.GetCellValue(i, "Checked") = "True" Then
+            Dim rowHandle As Integer = Me.gcPayments.GetRowHandleByVisibleIndex(i)
+            If Not Me.gcPayments.IsGroupRowHandle(rowHandle) AndAlso Me.gcPayments.GetCellValue(rowHandle, "Checked") = "True" Then
                 bTickedSomeFiles = True
                 Exit For
             End If
@@ -333,8 +341,9 @@ Partial Public Class SheriffEftGenWindow
                 If Me.gcPayments.VisibleRowCount > 0 Then
                     Dim currentRowHandle As Integer = Me.gcPayments.View.FocusedRowHandle
                     For i As Integer = 0 To Me.gcPayments.VisibleRowCount - 1
-                        If Me.gcPayments.GetCellValue(i, "Checked") = "True" Then
-                            CommonMethods.SimpleXMLElement(xdDoc, xeBase, "matter", Me.gcPayments.GetCellValue(i, "Matter").ToString)
+                        Dim rowHandle As Integer = Me.gcPayments.GetRowHandleByVisibleIndex(i)
+                        If Not Me.gcPayments.IsGroupRowHandle(rowHandle) AndAlso Me.gcPayments.GetCellValue(rowHandle, "Checked") = "True" Then
+                            CommonMethods.SimpleXMLElement(xdDoc, xeBase, "matter", Me.gcPayments.GetCellValue(rowHandle, "Matter").ToString)
                         End If
                     Next
                 End If
@@ -389,6 +398,8 @@ Partial Public Class SheriffEftGenWindow
                         KHNetworkSecurity.NetworkSecurity.DeleteFileHard(Me.txtFileOutput.Text)
                     End If
                     KHNetworkSecurity.NetworkSecurity.FileWriteAllText(Me.txtFileOutput.Text, sEFTXML)
+                Else
+                    Throw New InvalidOperationException("The EFT file content was not found for file number " & Me.txtNextFileNum.Text & ".")
                 End If
 
 
@@ -416,6 +427,10 @@ Partial Public Class SheriffEftGenWindow
             End If
         Catch ex As Exception
             Application.LogHandledError(ex)
+            Dim lButtons As New List(Of String)
+            lButtons.Add(KHSkin.GetResourceString("OkButton"))
+            Globals.ShowMessage(Window.GetWindow(Me), ex.Message, Me.Title, MessageDialog.IconType.Question, lButtons, Nothing, 1)
+            lButtons = Nothing
         End Try
     End Sub
 
