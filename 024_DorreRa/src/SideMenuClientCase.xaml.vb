@@ -256,7 +256,8 @@ Partial Public Class SideMenuClientCase
                         'T8460 Add User to cmd line
                         oProcess.StartInfo.Arguments = "Matter=" & Chr(34) & Replace(Globals.oMainWindow.moCurrentMatter.MatterCode, Chr(34), "") & Chr(34) & " action=LEDGER" & " user=" & CurrentUser.msCurrentHandler
                         bIsStarted = oProcess.Start
-                    Catch
+                    Catch ex As Exception
+                        Application.LogHandledError(ex)
                     End Try
                     If Not oProcess Is Nothing Then
                         Try
@@ -603,6 +604,7 @@ Partial Public Class SideMenuClientCase
 
 
     Private Sub smKYC_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles smKYC.Click
+        moCurrentItem = smKYC
         With Globals.oMainWindow
             .MainCenterForm.GetKYC()
             .MainRibbonBar.grbHome.SetView("ClientCategory")
