@@ -520,9 +520,10 @@ Public Class SideMenuTasks
     Private Sub DateNavigator_SelectedDatesChanged_1(sender As Object, e As SelectionChangedEventArgs) Handles DateNavigator.SelectedDatesChanged
         Try
 
-            Dim CurrentDisplayDate As Date? = DateNavigator.SelectedDate()
+            Dim selectedDate As Date? = DateNavigator.SelectedDate()
             ' A cleared selection leaves the calendar view unchanged.
-            If Not CurrentDisplayDate.HasValue Then Exit Sub
+            If Not selectedDate.HasValue Then Exit Sub
+            CurrentDisplayDate = selectedDate.Value
             DateNavigator.SelectedDates.Add(CurrentDisplayDate)
 
 
