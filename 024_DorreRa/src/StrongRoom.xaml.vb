@@ -319,12 +319,15 @@ Partial Public Class MaintainStrongRoomManageFileWindow
                 InsertFileItems()
             End If
         Catch ex As System.Data.OleDb.OleDbException
-            ' Only an arithmetic overflow from code generation is reported to the user. Any other
-            ' OleDbException is neither shown nor logged.
+            ' An arithmetic overflow from code generation is reported with its own message. Any other
+            ' OleDbException is logged and its message shown to the user.
+            Dim btnList As New List(Of String)
+            btnList.Add(KHSkin.GetResourceString("OkButton"))
             If ex.Message.ToString.Contains("Arithmetic overflow error") Then
-                Dim btnList As New List(Of String)
-                btnList.Add(KHSkin.GetResourceString("OkButton"))
                 ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("ItemCodeError"), ResCode.GetResourceString("ErrorHeader"), MessageIcons.IconType.Critical, btnList, Nothing, 1)
+            Else
+                Application.LogHandledError(ex)
+                ShowMessage(Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("ErrorHeader"), MessageIcons.IconType.Critical, btnList, Nothing, 1)
             End If
         Catch ex As Exception
             Application.LogHandledError(ex)
