@@ -27,8 +27,9 @@ Partial Public Class MaintainStrongRoomManageFileWindow
 
         Catch Ex As Exception
             Application.LogHandledError(Ex)
+            blnAvailibility = False
         End Try
-        ' If the lookup throws, blnAvailibility is still True, so the code is reported as
+        ' If the lookup throws, blnAvailibility is set to False, so the code is not reported as
         ' available.
         Return blnAvailibility
     End Function
