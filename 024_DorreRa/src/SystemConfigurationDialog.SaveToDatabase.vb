@@ -34,11 +34,6 @@ Partial Public Class SystemConfigurationDialog
             ElseIf rbNamingTrackRef.IsChecked Then
                 NamingMethod = "T"
             End If
-            ' The naming method is saved and applied in memory before the main update. If a later
-            ' step throws, this value stays changed while the rest of the form is not saved. It is
-            ' also sent again as params(49).
-            DBCode.moKHD.SetSAMValue("CASE", "DocumentNamingMethod", NamingMethod)
-            Globals.msDocumentNamingMethod = NamingMethod
 
             ' With no option selected this falls back to "N". The value is saved as @INDICATOR18
             ' (params 74).
@@ -221,11 +216,15 @@ Partial Public Class SystemConfigurationDialog
             params(137) = New OleDb.OleDbParameter("@DefaultPaymentReceiptBank", IIf(IsDBNull(leReceiptDefaultBank.EditValue) Or leReceiptDefaultBank.EditValue Is Nothing, "", leReceiptDefaultBank.EditValue))
             params(138) = New OleDb.OleDbParameter("@EnablePFChequeProcess", chkEnablePFChequeProcess.IsChecked)
             params(139) = New OleDb.OleDbParameter("@DefaultChequeRequestActionAssignee", IIf(IsDBNull(CType(lkChequeReqActionAssignee, BaseEdit).EditValue) Or CType(lkChequeReqActionAssignee, BaseEdit).EditValue Is Nothing, "", CType(lkChequeReqActionAssignee, BaseEdit).EditValue))
-            ' EditValue must not be Nothing. ToString on Nothing throws here, after all other
-            ' parameters are built, and the update is skipped.
-            params(140) = New OleDb.OleDbParameter("@DestroyMatterMonthsLastActivity", CType(teDestroyLastActivityMonths, BaseEdit).EditValue.ToString)
+            ' A Nothing EditValue is sent as an empty string.
+            params(140) = New OleDb.OleDbParameter("@DestroyMatterMonthsLastActivity", Convert.ToString(CType(teDestroyLastActivityMonths, BaseEdit).EditValue))
 
             DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("SYSCONUpdateConfigurationSettings"), params, True)
+
+            ' The naming method is saved as a SAM value and applied in memory only after the main
+            ' update succeeds. It is also sent in that update as params(49).
+            DBCode.moKHD.SetSAMValue("CASE", "DocumentNamingMethod", NamingMethod)
+            Globals.msDocumentNamingMethod = NamingMethod
 
             ' XML based settings
             AddXMLSystemOption("settings", "DebtLedgerPaymentDefaultMethod", CType(cbeDebtLedgerPaymentMethod, BaseEdit).EditValue)
@@ -306,7 +305,7 @@ Partial Public Class SystemConfigurationDialog
 
         Catch ex As Exception
             ' Errors are logged and not rethrown, so the caller cannot tell the save failed.
-            ' Whatever ran before the failing step (naming method, possibly the main update)
+            ' Whatever ran before the failing step (possibly the main update and naming method)
             ' remains saved.
             Application.LogHandledError(ex)
         End Try
