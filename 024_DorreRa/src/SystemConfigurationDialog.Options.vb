@@ -228,7 +228,7 @@ Partial Public Class SystemConfigurationDialog
 
         Dim iDismissAfterMonths As Integer = 0
         ' If the text fails to parse, the value stays 0 and is treated as not set.
-        Integer.TryParse(teDestroyLastActivityMonths.EditValue.ToString(), iDismissAfterMonths)
+        Integer.TryParse(Convert.ToString(teDestroyLastActivityMonths.EditValue), iDismissAfterMonths)
         ' Destroying matters needs a month count above zero. The dialog moves to the risk
         ' management tab and selects the field so it can be corrected.
         If iDismissAfterMonths <= 0 AndAlso chkEnableDestroyMatter.IsChecked Then
@@ -269,8 +269,7 @@ Partial Public Class SystemConfigurationDialog
         If Not String.IsNullOrEmpty(txtToEmailId.Text) Then
             Try
                 ' The read-receipt header asks for the receipt to go back to the sender address.
-                Dim Msg As Net.Mail.MailMessage = New Net.Mail.MailMessage()
-                Dim Smtp As Net.Mail.SmtpClient = New Net.Mail.SmtpClient()
+                Using Msg As Net.Mail.MailMessage = New Net.Mail.MailMessage(), Smtp As Net.Mail.SmtpClient = New Net.Mail.SmtpClient()
                 Msg.From = New System.Net.Mail.MailAddress(txtEmailId.Text, "Northwind Systems")
 
                 Dim strMessage As String = "Test Message"
@@ -285,8 +284,9 @@ Partial Public Class SystemConfigurationDialog
                 Smtp.Port = CInt(txtPort.Text)
                 Smtp.EnableSsl = CBool(chkEnableSsl.IsChecked)
                 Smtp.UseDefaultCredentials = CBool(chkUserDefaultCredentials.IsChecked)
-                Smtp.Credentials = New Net.NetworkCredential(txtEmailId.Text, txtPassword.Text)
+                If Not Smtp.UseDefaultCredentials Then Smtp.Credentials = New Net.NetworkCredential(txtEmailId.Text, txtPassword.Text)
                 Smtp.Send(Msg)
+                End Using
 
                 Dim lButtons As List(Of String) = New List(Of String)
                 lButtons.Add(KHSkin.GetResourceString("OkButton"))
@@ -343,9 +343,9 @@ Partial Public Class SystemConfigurationDialog
     End Function
 
     Private Sub txtToEmailId_KeyDown(sender As Object, e As KeyEventArgs) Handles txtToEmailId.KeyDown
-        ' Once the recipient text reaches 100 characters, further key presses are marked handled
-        ' and ignored.
-        If txtToEmailId.DisplayText.Length < 100 Then
+        ' Once the recipient text reaches 100 characters, further key presses other than Backspace
+        ' and Delete are marked handled and ignored.
+        If txtToEmailId.DisplayText.Length < 100 OrElse e.Key = Key.Back OrElse e.Key = Key.Delete Then
             e.Handled = False
         Else
             e.Handled = True
@@ -438,7 +438,7 @@ Partial Public Class SystemConfigurationDialog
             oParams(0) = (New OleDbParameter("@EFTInstalled", If(Not chkEFTInstalled.IsChecked, "N", "Y")))
 
             ' Blank numeric fields are saved as zero. Non-numeric text makes the Convert call
-            ' throw, so no update runs and the catch below shows nothing.
+            ' throw, so no update runs and the catch below logs and shows the error.
             oParams(1) = (New OleDbParameter("@EFTLimit", If(txtEFTLimit.Text = String.Empty, Convert.ToDecimal("0.00"), Convert.ToDecimal(txtEFTLimit.Text))))
             oParams(2) = (New OleDbParameter("@NoOfTransaction", If(txtNoOfTransaction.Text = String.Empty, 0, Convert.ToInt32(txtNoOfTransaction.Text))))
             oParams(3) = (New OleDbParameter("@BankFileName", If(txtBankFileName.Text = String.Empty, "BANKEFT", txtBankFileName.Text)))
@@ -448,7 +448,10 @@ Partial Public Class SystemConfigurationDialog
             moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("UpdateEFTDetails2"), oParams, True)
 
         Catch ex As Exception
-
+            Application.LogHandledError(ex)
+            Dim lButtons As New List(Of String)
+            lButtons.Add(KHSkin.GetResourceString("OkButton"))
+            ShowMessage(Window.GetWindow(Me), ex.Message, GetResourceString("Settings"), MessageDialog.IconType.Critical, lButtons, Nothing, 1)
         End Try
 
 
