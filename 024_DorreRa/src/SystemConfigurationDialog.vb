@@ -37,8 +37,8 @@ Partial Public Class SystemConfigurationDialog
             ' Risk Management
             txtStatuteDateWarning.Text = moKHD.GetSAMValue("Risk Management", "StatuteWarning")
             txtUndertaking.Text = moKHD.GetSAMValue("Risk Management", "UndertakingWarning")
-            txtUndertakingActionCode.Text = moKHD.GetSAMValue("Risk Management", "StatuteActionCode")
-            txtStatuteDateActionCode.Text = moKHD.GetSAMValue("Risk Management", "UndertakingActionCode")
+            txtUndertakingActionCode.Text = moKHD.GetSAMValue("Risk Management", "UndertakingActionCode")
+            txtStatuteDateActionCode.Text = moKHD.GetSAMValue("Risk Management", "StatuteActionCode")
 
             ' Database 
             txtSqlIsolationLevel.EditValue = moKHD.GetSAMValue("database", "ISOLATION_LEVEL")
