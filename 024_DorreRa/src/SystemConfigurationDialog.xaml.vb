@@ -36,8 +36,8 @@ Partial Public Class SystemConfigurationDialog
 
             moKHD.SetSAMValue("Risk Management", "StatuteWarning", txtStatuteDateWarning.Text)
             moKHD.SetSAMValue("Risk Management", "UndertakingWarning", txtUndertaking.Text)
-            moKHD.SetSAMValue("Risk Management", "StatuteActionCode", txtUndertakingActionCode.Text)
-            moKHD.SetSAMValue("Risk Management", "UndertakingActionCode", txtStatuteDateActionCode.Text)
+            moKHD.SetSAMValue("Risk Management", "StatuteActionCode", txtStatuteDateActionCode.Text)
+            moKHD.SetSAMValue("Risk Management", "UndertakingActionCode", txtUndertakingActionCode.Text)
             moKHD.SetSAMValue("database", "ISOLATION_LEVEL", txtSqlIsolationLevel.EditValue)
             moKHD.SetSAMValue("database", "LockTimeOut", SELockTimeOut.Text)
             moKHD.SetSAMValue("TimeBarred", "TimeBarred", IIf(chkCloseMatterTimeBarred.IsChecked, "Y", "N"))
