@@ -51,7 +51,7 @@ Public Class TaskManager
     End Sub
     ''' <summary>
     ''' Any failure leaves the grid empty, because the old source is cleared first and the error is
-    ''' swallowed.
+    ''' logged and not rethrown.
     ''' </summary>
     Private Sub LoadLoggedOnUserInfo()
         Try
@@ -68,6 +68,7 @@ Public Class TaskManager
 
 
         Catch ex As Exception
+            Application.LogHandledError(ex)
             If Not oData Is Nothing Then
                 Try
                     oData.Dispose()
@@ -78,8 +79,8 @@ Public Class TaskManager
         End Try
     End Sub
     Private Sub EvlavelDiskSpace()
-        If Not String.IsNullOrEmpty(CurrentEvlavelInstallationDrive) AndAlso CurrentEvlavelInstallationDrive.Length >= 2 Then
-            If CurrentEvlavelInstallationDrive.Substring(1, 0) = ":" Then
+        If Not String.IsNullOrEmpty(CurrentEvlavelInstallationDrive) AndAlso CurrentEvlavelInstallationDrive.Length = 1 Then
+            If Char.IsLetter(CurrentEvlavelInstallationDrive(0)) Then
                 Dim oDrive As New DriveInfo(CurrentEvlavelInstallationDrive)
                 ' Converts bytes to GB, so 214748364800 / 1048576 / 1024 = 200.
                 Dim FreeSpaceAvailable As Decimal = CType(((CType(((oDrive.TotalFreeSpace.ToString) / 1048576 / 1024.0), Decimal))), Decimal)
