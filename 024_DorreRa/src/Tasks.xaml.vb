@@ -120,7 +120,7 @@ Partial Public Class TasksCalenderView
         result.StartTime = startTime
         result.EndTime = EndTime
         result.Status = status
-        result.Label = 13
+        result.Label = label
         result.UniqueID = ActionId
         result.Location = Location
         Return result
@@ -178,8 +178,8 @@ Partial Public Class TasksCalenderView
             ' Requires a selected appointment; with none, indexing throws and the error is only
             ' logged.
             stAgeLimit = Me.scTasks.SelectedAppointments(0).Location.Split("|"c)(7)
-            Dim Arrangement As String = Me.scTasks.SelectedAppointments(0).Location.Split("|"c)(12)
-            Dim ChargesArragement As String = Me.scTasks.SelectedAppointments(0).Location.Split("|"c)(13)
+            Dim Arrangement As String = Me.scTasks.SelectedAppointments(0).Location.Split("|"c)(10)
+            Dim ChargesArragement As String = Me.scTasks.SelectedAppointments(0).Location.Split("|"c)(11)
 
             Dim oAddActions As New DiaryActionWindow(status, CType(Convert.ToInt64(ActionId), Int32), StatusUpdateType.Action, 2, stAgeLimit, Arrangement, "", ChargesArragement, "", "", "", False) With {.Owner = Window.GetWindow(Me)}
 
@@ -250,7 +250,7 @@ Partial Public Class TasksCalenderView
         Dim dtActiontable As DataTable = DBCode.moKHD.FillDataTableWithoutTransaction(ResCode.GetSQLStatement("CCFetchDiaryDelegations"), Param)
         For Each odrAttachments As DataRow In dtActiontable.Rows()
             If odrAttachments("DELTYPE").ToString().Trim() = "Processed" Then
-                If odrAttachments("TEAM") Is Nothing Then
+                If IsDBNull(odrAttachments("TEAM")) Then
                     ' Positional binding applies here too; the due date and time are set to the
                     ' moment of update.
                     Dim Parametersnew() As OleDb.OleDbParameter = New OleDb.OleDbParameter() {New OleDb.OleDbParameter("@AssignNo", odrAttachments("ASSIGNNO")),
@@ -366,7 +366,9 @@ Partial Public Class TasksCalenderView
     ''' Draws the image file scaled to the printable area as a single page.
     ''' </summary>
     Private Sub GraphicPrint(sender As Object, e As PrintPageEventArgs)
-        e.Graphics.DrawImage(Bitmap.FromFile(_PrintFilePath), e.Graphics.VisibleClipBounds)
+        Using img As System.Drawing.Image = Bitmap.FromFile(_PrintFilePath)
+            e.Graphics.DrawImage(img, e.Graphics.VisibleClipBounds)
+        End Using
         e.HasMorePages = False
 
     End Sub
