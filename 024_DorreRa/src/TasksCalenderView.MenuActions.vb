@@ -35,6 +35,7 @@ Partial Public Class TasksCalenderView
                         If NetworkSecurity.FileExists(oRow("FILEPATH")) = True Then
                             Dim MyFileToPrint As System.Drawing.Printing.PrintDocument = New System.Drawing.Printing.PrintDocument
 
+                            _PrintFilePath = oRow("FILEPATH").ToString()
                             Dim dotIndex As Integer = _PrintFilePath.LastIndexOf("\")
                             Dim filename As String
                             If dotIndex > -1 Then
@@ -140,6 +141,7 @@ Partial Public Class TasksCalenderView
                 moDocumentProcessor.DocumentOpen()
             End If
         Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
     End Sub
 
@@ -307,7 +309,7 @@ Partial Public Class TasksCalenderView
             End Try
             ' If the conversation lookup fails, the invitation goes out with an empty conversation
             ' id and organiser and the default Date for creation time.
-            If oRows IsNot Nothing Then
+            If oRows IsNot Nothing AndAlso oRows.Rows.Count > 0 Then
                 sConvoID = oRows.Rows(0).Item("ConversationIndex").ToString
                 dCreationTime = oRows.Rows(0).Item("CreationTime")
                 sOrganiser = oRows.Rows(0).Item("Organiser").ToString
