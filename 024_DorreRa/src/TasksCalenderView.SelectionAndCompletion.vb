@@ -451,8 +451,8 @@ Partial Public Class TasksCalenderView
                                     For row As Integer = 0 To dtnextaction.Rows.Count - 1
                                         XMLSTRING.Append("<NextAction>")
                                         XMLSTRING.Append("<Process>Y</Process>")
-                                        XMLSTRING.Append("<Decision>" + dtnextaction.Rows(row)("Decision") + "</Decision>")
-                                        XMLSTRING.Append("<Code>" + dtnextaction.Rows(row)("NextAction") + "</Code>")
+                                        XMLSTRING.Append("<Decision>" + System.Security.SecurityElement.Escape(Convert.ToString(dtnextaction.Rows(row)("Decision"))) + "</Decision>")
+                                        XMLSTRING.Append("<Code>" + System.Security.SecurityElement.Escape(Convert.ToString(dtnextaction.Rows(row)("NextAction"))) + "</Code>")
                                         XMLSTRING.Append("<Date>" + dtnextaction.Rows(row)("On") + "</Date>")
                                         XMLSTRING.Append("</NextAction>")
                                     Next
@@ -484,7 +484,7 @@ Partial Public Class TasksCalenderView
                     ' @Arrangement is empty unless the user accepted the new arrangement.
                     oParam = {New OleDbParameter("@ActionID", actionid),
                            New OleDbParameter("@CurFee", CurrentUser.msCurrentHandler),
-                           New OleDbParameter("@CurTeam", loTeamCode.ToString()),
+                           New OleDbParameter("@CurTeam", Convert.ToString(loTeamCode)),
                            New OleDbParameter("@NextActionsXML", XMLSTRING.ToString),
                            New OleDbParameter("@TakeOwnership", 0),
                            New OleDbParameter("@HoldDate", Holddate),
