@@ -17,7 +17,7 @@ Partial Public Class TasksCalenderView
         Dim IsActive As Integer = 0
         Try
             Dim oNow As DateTime = Date.Now
-            Dim dtNow As DateTime = CDate(oNow.ToString(" HH: mm tt"))
+            Dim dtNow As DateTime = CDate(oNow.ToString("HH:mm"))
             Dim sStartTime As String = dtNow.ToShortTimeString.ToString
             Dim parameters() As OleDbParameter = {New OleDbParameter("@ACTIONID", scTasks.SelectedAppointments(0).Id),
                                                     New OleDbParameter("@ASSIGNNO", 0),
@@ -115,8 +115,9 @@ Partial Public Class TasksCalenderView
     Private Sub chkOutStandingOnly_Checked(sender As Object, e As RoutedEventArgs) Handles chkOutStandingOnly.Checked
         ' Skips reloading while the view is still being set up.
         If mbLoading Then Return
-        ' A handler must be selected in the lookup before this runs.
-        Dim sHandler As String = dxlookupHandler.EditValue.ToString
+        ' With no handler selected in the lookup, an empty handler is passed and LoadTasks
+        ' decides from the lookup's visibility.
+        Dim sHandler As String = If(dxlookupHandler.EditValue Is Nothing, "", dxlookupHandler.EditValue.ToString)
         Dim _events As New BindingList(Of CustomEvent)
         Dim _CurrentType As String = TasksMainLoadTasksSettings.TaskCurrentType
         Dim msWhereClause As String
