@@ -11,7 +11,7 @@ Partial Public Class TasksCalenderView
     Private Sub chkOutStandingOnly_Unchecked(sender As Object, e As RoutedEventArgs) Handles chkOutStandingOnly.Unchecked
         ' Skip while LoadTasks is querying, because it sets mbLoading around the database call.
         If mbLoading Then Return
-        Dim lsHandlerid As String = dxlookupHandler.EditValue.ToString
+        Dim lsHandlerid As String = If(dxlookupHandler.EditValue Is Nothing, "", dxlookupHandler.EditValue.ToString)
         Dim tempObjc As New BindingList(Of CustomEvent)
 
         Dim SelectedTaskType As String = TasksMainLoadTasksSettings.TaskCurrentType
