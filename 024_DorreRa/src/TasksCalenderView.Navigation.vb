@@ -90,7 +90,7 @@ Partial Public Class TasksCalenderView
 
             Case Else
                 strFromDate = Convert.ToDateTime(strToDate).AddDays(1)
-                strToDate = Convert.ToDateTime(strFromDate).AddMonths(1)
+                strToDate = Convert.ToDateTime(strFromDate).AddMonths(1).AddDays(-1)
         End Select
         ' The shown period is moved by changing the side-menu date navigator's selection and
         ' display date, not by setting the scheduler directly.
@@ -133,8 +133,8 @@ Partial Public Class TasksCalenderView
                 strFromDate = Convert.ToDateTime(strToDate).AddDays(-9)
 
             Case Else
-                strToDate = Convert.ToDateTime(strFromDate)
-                strFromDate = Convert.ToDateTime(strToDate).AddMonths(-1)
+                strToDate = Convert.ToDateTime(strFromDate).AddDays(-1)
+                strFromDate = Convert.ToDateTime(strToDate).AddDays(1).AddMonths(-1)
         End Select
         ParentWindow.MainSideMenu.ctrSideMenuTasks.DateNavigator.SelectedDates.Clear()
         ParentWindow.MainSideMenu.ctrSideMenuTasks.DateNavigator.SelectedDates.AddRange(strFromDate, strToDate)
