@@ -180,7 +180,7 @@ Public Class TasksInsertActionAssignmentsDialog
                             ' Column 2 of the handlers result must be "Y" and TEAMCODE non-empty
                             ' for an icon to be looked up.
                             If gridRow(2).ToString.Trim = "Y" AndAlso Not String.IsNullOrEmpty(gridRow!TEAMCODE) Then
-                                Dim teamName As String = GetResourceName(gridRow!TEAMCODE)
+                                Dim teamName As String = GetResourceName(gridRow(2).ToString.Trim)
                                 If Not String.IsNullOrEmpty(teamName) Then
                                     e.Value = Getimage(teamName)
                                 End If
