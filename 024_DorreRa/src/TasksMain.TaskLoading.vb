@@ -47,6 +47,11 @@ Partial Public Class TasksMain
 #Region "Load Tasks"
     Private WithEvents mtLoadTasks As System.Windows.Forms.Timer
 
+    Private Shared Function ToInt64OrZero(ByVal value As Object) As Long
+        If IsDBNull(value) Then Return 0
+        Return Convert.ToInt64(value)
+    End Function
+
     Public Sub LoadTasks()
         LoadTasks(Nothing)
     End Sub
@@ -166,26 +171,31 @@ Partial Public Class TasksMain
 
             Try
                 Try
-                    ' A failed query leaves oDs as Nothing. The grid then shows an empty list and
-                    ' TotalRecords stays 0.
+                    ' A failed query is logged and shown to the user, and leaves oDs as Nothing.
+                    ' The grid then shows an empty list and TotalRecords stays 0.
                     oDs = DBCode.moKHD.FillDataSetWithoutTransaction("[dbo].[ky_NETGetTaskListXML]", sQueryParameters, True)
                 Catch ex As Exception
+                    Application.LogHandledError(ex)
+                    Dim saMsgButton As New List(Of String)
+                    saMsgButton.Add(GetResourceString("OkButton"))
+                    ShowMessage(Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("Tasks"), MessageDialog.IconType.Warning, saMsgButton, Nothing, 1)
                 End Try
 
                 If oDs IsNot Nothing AndAlso oDs.Tables IsNot Nothing AndAlso oDs.Tables.Count > 0 Then
                     Try
                         With oDs.Tables(0)
                             ' Convert.ToString turns a DBNull into an empty string.
-                            ' Convert.ToInt64 and CDate throw on DBNull instead, which ends the
-                            ' loop through the outer Catch. In that case the rows read so far are
-                            ' kept and TotalRecords stays 0.
+                            ' Null integer columns read as 0, null text columns as an empty
+                            ' string, and null date columns are left unset.
+                            ' Any other conversion failure ends the loop through the outer Catch.
+                            ' In that case the rows read so far are kept and TotalRecords stays 0.
                             For Each r As DataRow In .Rows
                                 Dim ti As New TaskItem
                                 ti.CASECODE = Convert.ToString(r("CASECODE"))
-                                ti.DATE1 = Globals.GetLocalTime(Convert.ToDateTime(r("DATE1")))
+                                If Not IsDBNull(r("DATE1")) Then ti.DATE1 = Globals.GetLocalTime(Convert.ToDateTime(r("DATE1")))
                                 ' The time text comes from the same local-time conversion as
                                 ' DATE1, so both always agree.
-                                ti.Time = Format(Globals.GetLocalTime(Convert.ToDateTime(r("DATE1"))), "HH:mm")
+                                If Not IsDBNull(r("DATE1")) Then ti.Time = Format(Globals.GetLocalTime(Convert.ToDateTime(r("DATE1"))), "HH:mm")
                                 ti.ACTIONTYPE = Convert.ToString(r("ACTIONTYPE"))
                                 ti.PROCESSTYPE = Convert.ToString(r("PROCESSTYPE"))
                                 ti.FNCODE = Convert.ToString(r("FNCODE"))
@@ -194,21 +204,21 @@ Partial Public Class TasksMain
                                 ti.ClientCase = Convert.ToString(r("ClientCase"))
                                 ti.ClientName = Convert.ToString(r("ClientName"))
                                 ti.PRIORITY = Convert.ToString(r("PRIORITY"))
-                                ti.ASSIGNNO = Convert.ToInt64(r("ASSIGNNO"))
-                                ti.ACTIONID = Convert.ToInt64(r("ACTIONID"))
+                                ti.ASSIGNNO = ToInt64OrZero(r("ASSIGNNO"))
+                                ti.ACTIONID = ToInt64OrZero(r("ACTIONID"))
                                 ti.DelType = Convert.ToString(r("DelType"))
-                                ti.DDStatus = Convert.ToInt64(r("DDStatus"))
+                                ti.DDStatus = ToInt64OrZero(r("DDStatus"))
                                 ti.COMPELETEORGENERATE = Convert.ToString(r("COMPELETEORGENERATE"))
-                                ti.DELEGATIONSTATUS = Convert.ToInt64(r("DELEGATIONSTATUS"))
-                                ti.DelDate = CDate(r("DelDate"))
-                                ti.DELEGATESTATUS = Convert.ToInt64(r("DELEGATESTATUS"))
-                                ti.Duration = CStr(r("Duration"))
+                                ti.DELEGATIONSTATUS = ToInt64OrZero(r("DELEGATIONSTATUS"))
+                                If Not IsDBNull(r("DelDate")) Then ti.DelDate = CDate(r("DelDate"))
+                                ti.DELEGATESTATUS = ToInt64OrZero(r("DELEGATESTATUS"))
+                                ti.Duration = Convert.ToString(r("Duration"))
                                 ti.From = Convert.ToString(r("From"))
                                 ti.HANDLER = Convert.ToString(r("HANDLER"))
-                                ti.WORKPROCESS = Convert.ToInt64(r("WORKPROCESS"))
-                                ti.Flag = Convert.ToInt64(r("Flag"))
-                                ti.DStatus = Convert.ToInt64(r("DStatus"))
-                                ti.PROCESSSTATUS = Convert.ToInt64(r("PROCESSSTATUS"))
+                                ti.WORKPROCESS = ToInt64OrZero(r("WORKPROCESS"))
+                                ti.Flag = ToInt64OrZero(r("Flag"))
+                                ti.DStatus = ToInt64OrZero(r("DStatus"))
+                                ti.PROCESSSTATUS = ToInt64OrZero(r("PROCESSSTATUS"))
                                 ti.OWNER = Convert.ToString(r("OWNER"))
                                 ti.Action = Convert.ToString(r("Action"))
                                 ti.Synopsis = Convert.ToString(r("Synopsis"))
@@ -216,7 +226,7 @@ Partial Public Class TasksMain
                                 ti.User2 = Convert.ToString(r("User2"))
                                 ti.User3 = Convert.ToString(r("User3"))
                                 ti.YourRef = Convert.ToString(r("YourRef"))
-                                ti.DueDate = Globals.GetLocalTime(Convert.ToDateTime(r("DueDate")), True)
+                                If Not IsDBNull(r("DueDate")) Then ti.DueDate = Globals.GetLocalTime(Convert.ToDateTime(r("DueDate")), True)
                                 ti.DueTime = Convert.ToString(r("DueTime"))
                                 ti.OldRef = Convert.ToString(r("OldRef"))
                                 ti.ActionCode = Convert.ToString(r("ActionCode"))
@@ -224,21 +234,21 @@ Partial Public Class TasksMain
                                 ti.FileColour = Convert.ToString(r("FileColour"))
                                 ti.BackgroundColour = Convert.ToString(r("BackgroundColour"))
                                 ti.COMPELETEORGENERATEDD = Convert.ToString(r("COMPELETEORGENERATEDD"))
-                                ti.DRAFTBILLNO = Convert.ToInt64(r("DRAFTBILLNO"))
+                                ti.DRAFTBILLNO = ToInt64OrZero(r("DRAFTBILLNO"))
                                 ti.CaseFe = Convert.ToString(r("CaseFe"))
                                 ti.ActionTitle = Convert.ToString(r("ActionTitle"))
                                 ti.WorkFlow = Convert.ToString(r("WorkFlow"))
-                                ti.DYSTARTTIME = r("DYSTARTTIME")
-                                ti.DYENDTIME = r("DYENDTIME")
-                                ti.FeeEarner = r("Fee Earner")
-                                ti.Secretary = r("Secretary")
-                                ti.Partner = r("Partner")
-                                ti.MatterDescription = r("MatterDescription")
-                                ti.Description = r("Action")
-                                ti.CreationDate = r("CreationDate")
-                                ti.DelegatedFE = r("DelegatedFE")
-                                ti.Arrangement = r("Arrangement")
-                                ti.ChargeArrangement = r("ChargeArrangement")
+                                ti.DYSTARTTIME = ToInt64OrZero(r("DYSTARTTIME"))
+                                ti.DYENDTIME = ToInt64OrZero(r("DYENDTIME"))
+                                ti.FeeEarner = Convert.ToString(r("Fee Earner"))
+                                ti.Secretary = Convert.ToString(r("Secretary"))
+                                ti.Partner = Convert.ToString(r("Partner"))
+                                ti.MatterDescription = Convert.ToString(r("MatterDescription"))
+                                ti.Description = Convert.ToString(r("Action"))
+                                If Not IsDBNull(r("CreationDate")) Then ti.CreationDate = r("CreationDate")
+                                ti.DelegatedFE = Convert.ToString(r("DelegatedFE"))
+                                ti.Arrangement = Convert.ToString(r("Arrangement"))
+                                ti.ChargeArrangement = Convert.ToString(r("ChargeArrangement"))
                                 ' Each item keeps the search text as it stood when this load ran.
                                 ti.SearchString = Me.dxgDiary_Search.txtSearch.Text
 
