@@ -255,9 +255,9 @@ Partial Public Class TasksMain
 
                 Dim lTasksMainLoadTasksSettings As TasksMainLoadTasksSettings = Nothing
                 If Not IsTeamView Then
-                    ' If the picker is empty, ToString throws and the catch only logs. The list is
-                    ' then not reloaded, although the delegations were already written.
-                    Dim Handlers As String = dxlookupHandler.EditValue.ToString
+                    ' If the picker is empty, an empty handler is passed and SetTaskControls asks
+                    ' the user to select one.
+                    Dim Handlers As String = Convert.ToString(dxlookupHandler.EditValue)
                     'Reload the actions so that assigned diary would be removed from the view of current user
                     If Not SetTaskControls(Handlers, True, TasksMainLoadTasksSettings.TaskCurrentType, dtFromDate.DateTime, dtToDate.DateTime, "", 0, 5000) Then
                         Return
