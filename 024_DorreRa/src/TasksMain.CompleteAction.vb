@@ -246,7 +246,7 @@ Partial Public Class TasksMain
                                             ' match TaskCompleteAction's parameters.
                                             oDataS1(0) = New OleDbParameter("@ActionID", item.ACTIONID)
                                             oDataS1(1) = New OleDbParameter("@CurFee", CurrentUser.msCurrentHandler)
-                                            oDataS1(2) = New OleDbParameter("@CurTeam", recoTeam.ToString())
+                                            oDataS1(2) = New OleDbParameter("@CurTeam", Convert.ToString(recoTeam))
                                             oDataS1(3) = New OleDbParameter("@NextActionsXML", sNextActions.ToString())
                                             oDataS1(4) = New OleDbParameter("@TakeOwnership", 0)
                                             oDataS1(5) = New OleDbParameter("@HoldDate", Holddate)
@@ -307,7 +307,11 @@ Partial Public Class TasksMain
                                                         End Try
                                                     End If
                                                 End If
-                                            Catch
+                                            Catch ex As System.Exception
+                                                Application.LogHandledError(ex)
+                                                Dim options As New List(Of String)
+                                                options.Add(KHSkin.GetResourceString("OkButton"))
+                                                ShowMessage(Window.GetWindow(Me), ex.Message, GetResourceString("Tasks"), MessageDialog.IconType.Warning, options, Nothing, 1)
                                             Finally
                                                 If dsRes IsNot Nothing Then
                                                     Try
@@ -318,7 +322,8 @@ Partial Public Class TasksMain
                                             End Try
                                         End If
                                     End If
-                                Catch
+                                Catch ex As System.Exception
+                                    Application.LogHandledError(ex)
                                 Finally
                                     If Not oDataSet Is Nothing Then
                                         Try
