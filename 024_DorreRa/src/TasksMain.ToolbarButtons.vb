@@ -39,9 +39,8 @@ Partial Public Class TasksMain
                     ShowMessage(System.Windows.Window.GetWindow(Me), ResCode.GetResourceString("CompletedActionCheck"),
                                     ResCode.GetResourceString("ErrorHeader"), MessageDialog.IconType.Warning, ButtonLabels)
                     ' Leaving here stops the loop part way. Rows earlier in the selection have
-                    ' already been pushed, and the list is not reloaded because the refresh below
-                    ' is skipped.
-                    Return
+                    ' already been pushed, and the list is still reloaded by the refresh below.
+                    Exit For
                 Else
                     If dxgDiary.GetCellValue(element, "DelegatedFE") <> String.Empty Then
                         If dxgDiary.GetCellValue(element, "DelegatedFE") <> dxgDiary.GetCellValue(element, "FNCODE") Then
@@ -107,8 +106,8 @@ Partial Public Class TasksMain
                     ButtonLabels.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
                     ShowMessage(System.Windows.Window.GetWindow(Me), ResCode.GetResourceString("CompletedActionCheck"),
                                 ResCode.GetResourceString("ErrorHeader"), MessageDialog.IconType.Warning, ButtonLabels)
-                    ' Returning here skips the reload for rows already pushed in this loop.
-                    Return
+                    ' Leaving the loop here still reloads the list for rows already pushed.
+                    Exit For
                 Else
                     If dxgDiary.GetCellValue(element, "DelegatedFE") <> String.Empty Then
                         If dxgDiary.GetCellValue(element, "DelegatedFE") <> dxgDiary.GetCellValue(element, "FNCODE") Then
@@ -167,8 +166,8 @@ Partial Public Class TasksMain
                     ButtonLabels.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
                     ShowMessage(System.Windows.Window.GetWindow(Me), ResCode.GetResourceString("CompletedActionCheck"),
                                 ResCode.GetResourceString("ErrorHeader"), MessageDialog.IconType.Warning, ButtonLabels)
-                    ' Returning here skips the reload for rows already pushed in this loop.
-                    Return
+                    ' Leaving the loop here still reloads the list for rows already pushed.
+                    Exit For
                 Else
                     If dxgDiary.GetCellValue(element, "DelegatedFE") <> String.Empty Then
                         If dxgDiary.GetCellValue(element, "DelegatedFE") <> dxgDiary.GetCellValue(element, "FNCODE") Then
@@ -399,24 +398,24 @@ Partial Public Class TasksMain
                 ' logged by the Catch.
                 CurrentDiaryItemId = Convert.ToInt64(dxgDiary.GetCellValue(element, "ACTIONID"))
 
-                ' Both checks read the focused row, not element, so they give the same answer on
-                ' every pass. This message does not stop the loop, so the take-over still runs for
-                ' the row.
-                If dxgDiary.GetFocusedRowCellValue("FNCODE") = CurrentUser.msCurrentHandler Then
+                ' Both checks read the selected row itself. A row that already belongs to the
+                ' user is skipped after this message, so no take-over runs for it.
+                If dxgDiary.GetCellValue(element, "FNCODE") = CurrentUser.msCurrentHandler Then
                     Dim ButtonLabels As New List(Of String)
                     ButtonLabels.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
                     ShowMessage(System.Windows.Window.GetWindow(Me), ResCode.GetResourceString("ActionAlreadyBelongs"),
                                     ResCode.GetResourceString("CannotTakeActionHeader"), MessageDialog.IconType.Information, ButtonLabels)
+                    Continue For
                 End If
 
-                ' A completed focused row stops the loop at once. Rows taken over on earlier
-                ' passes stay taken, and the reload is skipped.
-                If dxgDiary.GetFocusedRowCellValue("DStatus") = 1 Then
+                ' A completed row stops the loop at once. Rows taken over on earlier
+                ' passes stay taken, and the list is still reloaded.
+                If dxgDiary.GetCellValue(element, "DStatus") = 1 Then
                     Dim ButtonLabels As New List(Of String)
                     ButtonLabels.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
                     ShowMessage(System.Windows.Window.GetWindow(Me), ResCode.GetResourceString("CannotTakeCompletedAction"),
                                         ResCode.GetResourceString("CannotTakeActionHeader"), MessageDialog.IconType.Information, ButtonLabels)
-                    Return
+                    Exit For
                 Else
                     ' The take-over uses each selected row's own ACTIONID, converted to text for
                     ' the stored command.
