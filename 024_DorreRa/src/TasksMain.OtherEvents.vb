@@ -104,7 +104,8 @@ Partial Public Class TasksMain
             msPreviewDoc = IManageHandler.GetIMDocument(msPreviewIMDocID, msTempFolder)
         Catch ex As Exception
             ' A failed fetch hands the preview an empty path instead of throwing, and the error is
-            ' not logged.
+            ' logged.
+            Application.LogHandledError(ex)
             msPreviewDoc = String.Empty
         End Try
 
