@@ -732,11 +732,15 @@ Partial Public Class TasksMain : Inherits UserControl : Implements ICenterForm, 
                     oParams(1) = oParamPriority
 
 
-                    ' A failure on one row is ignored so that the remaining selected rows are
-                    ' still saved.
+                    ' A failure on one row is logged and shown, and the remaining selected rows
+                    ' are still saved.
                     Try
                         DBCode.moKHD.ExecuteNonQuery("[dbo].[ky_NETTaskAddPriority]", oParams, True)
-                    Catch
+                    Catch ex As Exception
+                        Application.LogHandledError(ex)
+                        Dim ButtonLabels As New List(Of String)
+                        ButtonLabels.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+                        ShowMessage(System.Windows.Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("ErrorHeader"), MessageDialog.IconType.Warning, ButtonLabels)
                     End Try
                 End If
             Next
