@@ -80,8 +80,10 @@ Public Class TasksPostTime
             oTbl = moKHD.FillDataTableWithoutTransaction(GetSQLStatement("GetMatterDatailsForTimeDayBook"), oParam)
             ' Replaces the passed code with the code returned by the lookup. This reads the first
             ' row only.
-            lMatterCode.Content = oTbl.Rows(0)("Matter").ToString
-            lMatterDetails.Content = IIf(oTbl.Rows(0)("Name").ToString().Trim().Length > 0, oTbl.Rows(0)("Name").ToString() & Environment.NewLine, "") + oTbl.Rows(0)("MatterDecription").ToString()
+            If oTbl IsNot Nothing AndAlso oTbl.Rows.Count > 0 Then
+                lMatterCode.Content = oTbl.Rows(0)("Matter").ToString
+                lMatterDetails.Content = IIf(oTbl.Rows(0)("Name").ToString().Trim().Length > 0, oTbl.Rows(0)("Name").ToString() & Environment.NewLine, "") + oTbl.Rows(0)("MatterDecription").ToString()
+            End If
         End If
     End Sub
 
@@ -163,7 +165,7 @@ Public Class TasksPostTime
             New OleDbParameter("@FeeEarn", IIf(String.IsNullOrEmpty(lkFeeEarner.EditValue), DBNull.Value, lkFeeEarner.EditValue)),
             New OleDbParameter("@Date", oDayBookDate.DateTime.Date.ToString()),
             New OleDbParameter("@Time", Convert.ToInt32(IIf(rbtnCharge.IsChecked, 0, IIf(txtMinutes.Text.Trim.Length > 0, txtMinutes.Text.Trim, 0)))),
-            New OleDbParameter("@Rate", Convert.ToInt32(IIf(txtRate.Text.Trim.Length > 0, txtRate.Text.Trim, 0))),
+            New OleDbParameter("@Rate", Convert.ToDouble(IIf(txtRate.Text.Trim.Length > 0, txtRate.Text.Trim, 0))),
             New OleDbParameter("@Charge", Convert.ToDouble(IIf(txtCharge.Text.Trim.Length > 0, txtCharge.Text.Trim, 0))),
             New OleDbParameter("@Task", IIf(String.IsNullOrEmpty(sTask), DBNull.Value, sTask)),
             New OleDbParameter("@TimeorCharge", IIf(rbtnCharge.IsChecked, "C", "T")),
