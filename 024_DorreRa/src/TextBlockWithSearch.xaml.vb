@@ -28,9 +28,8 @@ Friend Class TextBlockWithSearch
     End Sub
 
     Protected Overridable Sub OnTBWSTextPropertyChanged(ByVal e As DependencyPropertyChangedEventArgs)
-        ' This path stores the value as given; null is turned into an empty string only by the CLR
-        ' property setter below.
-        msText = TryCast(e.NewValue, String)
+        ' This path turns null into an empty string, as the CLR property setter below does.
+        msText = If(TryCast(e.NewValue, String), String.Empty)
         SetTextAndSearch()
     End Sub
 
@@ -69,6 +68,7 @@ Friend Class TextBlockWithSearch
                     msText = value
                 End If
             Catch : End Try
+            SetValue(TBWSTextProperty, msText)
             SetTextAndSearch()
             NotifyPropertyChanged("TBWSText")
         End Set
@@ -89,6 +89,7 @@ Friend Class TextBlockWithSearch
                     msSearch = value
                 End If
             Catch : End Try
+            SetValue(TBWSSearchProperty, msSearch)
             SetTextAndSearch()
             NotifyPropertyChanged("TBWSSearch")
         End Set
