@@ -16,8 +16,8 @@ Partial Public Class TextBlockWithSearch2
 #Region "Dependency Properties"
 
     ''' <summary>
-    ''' The CLR wrappers below never call SetValue, so setting TBWSText in code updates msText and
-    ''' raises PropertyChanged but leaves the dependency property value unchanged.
+    ''' The TBWSText and TBWSSearch wrappers below call SetValue, so setting them in code updates
+    ''' the fields, raises PropertyChanged and also updates the dependency property values.
     ''' </summary>
     Public Shared ReadOnly TBWSTextProperty As DependencyProperty _
     = DependencyProperty.Register("TBWSText", GetType(String), GetType(TextBlockWithSearch2), New PropertyMetadata(String.Empty, AddressOf OnTBWSTextPropertyChanged))
@@ -84,6 +84,7 @@ Partial Public Class TextBlockWithSearch2
                 End If
             Catch
             End Try
+            Me.SetValue(TBWSTextProperty, msText)
             Me.SetTextAndSearch()
             NotifyPropertyChanged("TBWSText")
         End Set
@@ -102,6 +103,7 @@ Partial Public Class TextBlockWithSearch2
                 End If
             Catch
             End Try
+            Me.SetValue(TBWSSearchProperty, msSearch)
             Me.SetTextAndSearch()
             NotifyPropertyChanged("TBWSSearch")
         End Set
