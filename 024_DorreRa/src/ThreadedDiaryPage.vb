@@ -549,8 +549,6 @@ Public Class ThreadedDiaryPage
         Catch ex As Threading.ThreadAbortException
             'do nothing
         Catch ex As Exception
-            ' After the error is logged and reported, End terminates the whole process. The finish
-            ' step below is therefore never reached on this path.
             Application.LogDebugError(ex, System.Reflection.MethodBase.GetCurrentMethod.Name, String.Empty)
             If Application.Current IsNot Nothing AndAlso Application.Current.Dispatcher IsNot Nothing Then
                 Try
@@ -560,7 +558,6 @@ Public Class ThreadedDiaryPage
                 Catch
                 End Try
             End If
-            End
         End Try
 
         If Application.Current IsNot Nothing AndAlso Application.Current.Dispatcher IsNot Nothing Then
@@ -709,7 +706,6 @@ Public Class ThreadedDiaryPage
                 Catch
                 End Try
             End If
-            End
         End Try
 
         If Application.Current IsNot Nothing AndAlso Application.Current.Dispatcher IsNot Nothing Then
@@ -804,7 +800,7 @@ Public Class ThreadedDiaryPage
                 If Not oDT.Rows Is Nothing AndAlso oDT.Rows.Count > 0 Then
                     ' Only the first row is used. When the query fails or returns no rows, the
                     ' work type is an empty string.
-                    sWorkType = oDT.Rows(0).Item("CSWKTCODE")
+                    sWorkType = Convert.ToString(oDT.Rows(0).Item("CSWKTCODE"))
                 End If
                 Try
                     oDT.Dispose()
@@ -839,7 +835,6 @@ Public Class ThreadedDiaryPage
                 Catch
                 End Try
             End If
-            End
         End Try
 
         If Not Application.Current Is Nothing AndAlso Not Application.Current.Dispatcher Is Nothing Then
@@ -1140,7 +1135,6 @@ Public Class ThreadedDiaryPage
                 Catch
                 End Try
             End If
-            End
         End Try
 
         If Application.Current IsNot Nothing AndAlso Application.Current.Dispatcher IsNot Nothing Then
