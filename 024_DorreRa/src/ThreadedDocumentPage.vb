@@ -400,7 +400,7 @@ Public Class ThreadedDocumentPage
                 If Not System.Windows.Application.Current Is Nothing AndAlso Not System.Windows.Application.Current.Dispatcher Is Nothing Then
                     System.Windows.Application.Current.Dispatcher.Invoke(Sub() Application.ApplicationExceptionHandler(Nothing, ex), Windows.Threading.DispatcherPriority.Background)
                 End If
-                End
+                LastException = ex
             End If
 
         Finally
