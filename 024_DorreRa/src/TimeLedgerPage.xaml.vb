@@ -488,7 +488,7 @@ Public Class TimeLedgerPage
                     Dim bError As Boolean = False
 
                     If oDataset.Tables(1).Rows.Count > 0 Then
-                        If oDataset.Tables(1).Rows(0).Item("WIPHrs") IsNot Nothing And oDataset.Tables(1).Rows(0).Item("WIPHrs") IsNot Nothing Then
+                        If Not IsDBNull(oDataset.Tables(1).Rows(0).Item("WIPHrs")) And Not IsDBNull(oDataset.Tables(1).Rows(0).Item("WIPMins")) Then
                             ' The sign comes from the minutes and the hours are shown unsigned.
                             ' The minutes are padded by adding 100 and keeping the last two
                             ' digits, e.g. 2 hours and -5 minutes gives 105, shown as "-2:05".
@@ -539,6 +539,10 @@ Public Class TimeLedgerPage
 
                         lblTotalNonChargeable.Text = "0:00"
                         lblTotalNChgValue.Text = "0.00"
+
+                        lblTotalBilled.Text = "0.00"
+                        lblProfitLoss.Foreground = Brushes.Black
+                        lblProfitLoss.Text = "0.00"
                     End If
 
                     If oDataset.Tables(3).Rows.Count > 0 Then
@@ -749,11 +753,11 @@ Public Class TimeLedgerPage
                         link.ExportToRtf(sFileName)
 
                     Case 3
-                        ' The format is chosen from the text after the last dot. Anything other
-                        ' than "xls" is exported as xlsx.
+                        ' The format is chosen from the text after the last dot. "xls" in any
+                        ' letter case is exported as xls, anything else as xlsx.
                         Dim arrFileName() As String = sFileName.Split(".")
 
-                        If arrFileName(arrFileName.Length - 1) = "xls" Then
+                        If arrFileName(arrFileName.Length - 1).ToLower = "xls" Then
                             TimeLedgerView.ExportToXls(sFileName)
                         Else
                             TimeLedgerView.ExportToXlsx(sFileName)
