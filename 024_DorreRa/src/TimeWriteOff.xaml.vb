@@ -115,10 +115,9 @@ Partial Public Class TimeWriteOffWindow
                 ' come between them.
                 TimeWriteoffClass.AddTimeWriteOffTable()
                 For Each dr As DataRow In dt.Rows
-                    ' The new Id is the highest Id so far plus one. Compute returns DBNull on an
-                    ' empty table, which prints as an empty string, so the first row gets 1 and
-                    ' rows 1, 2, 3 give 4.
-                    TimeWriteoffClass.GetTimeWriteOff.Rows.Add(IIf(TimeWriteoffClass.GetTimeWriteOff.Compute("Max(Id)", String.Empty).ToString = String.Empty, 0, TimeWriteoffClass.GetTimeWriteOff.Compute("Max(Id)", "")) + 1, dr("Type").ToString, dr("FeeEarn").ToString, dr("Name").ToString, dr("WipMins").ToString, dr("WipValue").ToString)
+                    ' The new Id is the highest Id so far, compared as a number, plus one. The
+                    ' first row gets 1 and rows 1, 2, 3 give 4.
+                    TimeWriteoffClass.GetTimeWriteOff.Rows.Add(NextWriteOffId(), dr("Type").ToString, dr("FeeEarn").ToString, dr("Name").ToString, dr("WipMins").ToString, dr("WipValue").ToString)
                 Next
                 LoadWriteOffGrid()
             Else
@@ -131,10 +130,11 @@ Partial Public Class TimeWriteOffWindow
     End Sub
 
     Private Sub btnSave_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
+        Dim oPosted As New List(Of DataRow)
         Try
             If txtMatterCode.Text.Trim.Length > 0 And MatterCheck(txtMatterCode.Text.Trim) Then
                 ' Each row is posted in its own call. If one fails, the loop stops, earlier rows
-                ' are already sent, and the window stays open.
+                ' are already sent and removed from the list, and the window stays open.
                 For Each Wip As DataRow In TimeWriteoffClass.GetTimeWriteOff.Rows
                     Dim oParams(5) As OleDb.OleDbParameter
                     oParams(0) = New OleDb.OleDbParameter("@Matter", txtMatterCode.Text.Trim)
@@ -145,7 +145,9 @@ Partial Public Class TimeWriteOffWindow
                     ' The row's Type value is what is sent as @IsChargeable.
                     oParams(5) = New OleDb.OleDbParameter("@IsChargeable", Wip.Item("Type").ToString)
                     moKHD.FillDataTable(GetSQLStatement("PostWriteOff"), oParams, True)
+                    oPosted.Add(Wip)
                 Next
+                oPosted.Clear()
                 TimeWriteoffClass.GetTimeWriteOff = Nothing
                 LIWriteOff.Height = New GridLength(0)
                 LIWriteOffSave.Height = New GridLength(0)
@@ -164,12 +166,27 @@ Partial Public Class TimeWriteOffWindow
             End If
         Catch ex As Exception
             Application.LogHandledError(ex)
+            If oPosted.Count > 0 AndAlso TimeWriteoffClass.GetTimeWriteOff IsNot Nothing Then
+                For Each oRow As DataRow In oPosted
+                    oRow.Delete()
+                Next
+                TimeWriteoffClass.GetTimeWriteOff.AcceptChanges()
+                LoadWriteOffGrid()
+            End If
+            Dim oButtons As New List(Of String)
+            oButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+            ShowMessage(Window.GetWindow(Me), ex.Message, GetResourceString("TimeWriteOff"), MessageDialog.IconType.Critical, oButtons, Nothing, 1)
         End Try
     End Sub
 
     Private Sub btnCancel_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
-        ' Hide does not raise Closing, so the shared table and its lines are kept for the next
-        ' show.
+        ' Hide does not raise Closing, so the shared table is replaced with an empty one here
+        ' before the next show.
+        TimeWriteoffClass.GetTimeWriteOff = Nothing
+        TimeWriteoffClass.AddTimeWriteOffTable()
+        dxgTimeWriteOff.ItemsSource = Nothing
+        LIWriteOff.Height = New GridLength(0)
+        LIWriteOffSave.Height = New GridLength(0)
         Me.Hide()
     End Sub
 #End Region
@@ -222,6 +239,17 @@ Partial Public Class TimeWriteOffWindow
             Me.Close()
         End If
     End Sub
+
+    Friend Shared Function NextWriteOffId() As Integer
+        Dim iMax As Integer = 0
+        For Each oRow As DataRow In TimeWriteoffClass.GetTimeWriteOff.Rows
+            Dim iId As Integer
+            If oRow.RowState <> DataRowState.Deleted AndAlso Integer.TryParse(oRow("Id").ToString, iId) AndAlso iId > iMax Then
+                iMax = iId
+            End If
+        Next
+        Return iMax + 1
+    End Function
 
     Private Function MatterCheck(Matter) As Object
         Dim Result As New OleDb.OleDbParameter("@Result", 0)
