@@ -148,56 +148,62 @@ Public Class UDFParser
             'BISOGNA ESTRARRE
             ' Create a new instance of Word.
             WordApp = New Microsoft.Office.Interop.Word.Application
-            ' Open the document
-            Dim docs As Microsoft.Office.Interop.Word.Documents
-            docs = WordApp.Documents
+            Dim bOptionsChanged As Boolean = False
+            Try
+                ' Open the document
+                Dim docs As Microsoft.Office.Interop.Word.Documents
+                docs = WordApp.Documents
 
-            Dim openedDoc As Microsoft.Office.Interop.Word.Document = docs.Open(sWordFileDoc)
-            WordDoc = openedDoc
+                Dim openedDoc As Microsoft.Office.Interop.Word.Document = docs.Open(sWordFileDoc)
+                WordDoc = openedDoc
 
-            'reset ignore all during spell check
-            WordApp.ResetIgnoreAll()
-
-
-            'document is running spell and grammar while typing which annoys the user
-            'also it won't let the user to save if they have any red or blue lines under the text
-            WordDoc.SpellingChecked = False
-            WordDoc.GrammarChecked = False
-
-            bCheckGrammarAsYouType = WordApp.Options.CheckGrammarAsYouType
-            WordApp.Options.CheckGrammarAsYouType = False
-            bCheckGrammarWithSpelling = WordApp.Options.CheckGrammarWithSpelling
-            WordApp.Options.CheckGrammarWithSpelling = False
-            bContextualSpeller = WordApp.Options.ContextualSpeller
-            WordApp.Options.ContextualSpeller = False
-            bCheckSpellingAsYouType = WordApp.Options.CheckSpellingAsYouType
-            WordApp.Options.CheckSpellingAsYouType = False
-
-            ' Save the document
-            WordDoc.SaveAs(sExtractPath & "\" & sFolderName & ".docx", Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatDocumentDefault)
+                'reset ignore all during spell check
+                WordApp.ResetIgnoreAll()
 
 
-            ' Quit Word.
-            WordDoc.Close(False)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(WordDoc)
-            WordDoc = Nothing
+                'document is running spell and grammar while typing which annoys the user
+                'also it won't let the user to save if they have any red or blue lines under the text
+                WordDoc.SpellingChecked = False
+                WordDoc.GrammarChecked = False
 
-            ' These are application-level Word options, so they are put back before Quit.
-            WordApp.Options.CheckSpellingAsYouType = bCheckSpellingAsYouType
-            WordApp.Options.ContextualSpeller = bContextualSpeller
-            WordApp.Options.CheckGrammarWithSpelling = bCheckGrammarWithSpelling
-            WordApp.Options.CheckGrammarAsYouType = bCheckGrammarAsYouType
+                bCheckGrammarAsYouType = WordApp.Options.CheckGrammarAsYouType
+                WordApp.Options.CheckGrammarAsYouType = False
+                bCheckGrammarWithSpelling = WordApp.Options.CheckGrammarWithSpelling
+                WordApp.Options.CheckGrammarWithSpelling = False
+                bContextualSpeller = WordApp.Options.ContextualSpeller
+                WordApp.Options.ContextualSpeller = False
+                bCheckSpellingAsYouType = WordApp.Options.CheckSpellingAsYouType
+                WordApp.Options.CheckSpellingAsYouType = False
+                bOptionsChanged = True
 
-            WordApp.Quit(False)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(WordApp)
+                ' Save the document
+                WordDoc.SaveAs(sExtractPath & "\" & sFolderName & ".docx", Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatDocumentDefault)
+
+
+                ' Quit Word.
+                WordDoc.Close(False)
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(WordDoc)
+                WordDoc = Nothing
+            Finally
+                ' These are application-level Word options, so they are put back before Quit.
+                If bOptionsChanged Then
+                    WordApp.Options.CheckSpellingAsYouType = bCheckSpellingAsYouType
+                    WordApp.Options.ContextualSpeller = bContextualSpeller
+                    WordApp.Options.CheckGrammarWithSpelling = bCheckGrammarWithSpelling
+                    WordApp.Options.CheckGrammarAsYouType = bCheckGrammarAsYouType
+                End If
+
+                WordApp.Quit(False)
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(WordApp)
+            End Try
 
             NetworkSecurity.DirectoryCreate(sFolderPath)
 
             ' Read in a File.
-            Dim zip As ZipFile = ZipFile.Read(sExtractPath & "\" & sFolderName & ".docx")
-            ' Extract the files in the zip.
-            zip.ExtractAll(sFolderPath)
-            zip.Dispose()
+            Using zip As ZipFile = ZipFile.Read(sExtractPath & "\" & sFolderName & ".docx")
+                ' Extract the files in the zip.
+                zip.ExtractAll(sFolderPath)
+            End Using
 
             NetworkSecurity.DeleteFileHard(sExtractPath & "\" & sFolderName & ".docx")
         End If
@@ -255,10 +261,10 @@ Public Class UDFParser
 
             ' The rebuilt package is zipped and copied over sWordTarget, overwriting it. The
             ' return value is always "".
-            Dim zipArchive As New ZipFile(sExtractPath & "\" & sFolderName & ".zip")
-            zipArchive.AddDirectory(sExtractPath & "\" & sFolderName)
-            zipArchive.Save()
-            zipArchive.Dispose()
+            Using zipArchive As New ZipFile(sExtractPath & "\" & sFolderName & ".zip")
+                zipArchive.AddDirectory(sExtractPath & "\" & sFolderName)
+                zipArchive.Save()
+            End Using
             NetworkSecurity.FileCopy(sExtractPath & "\" & sFolderName & ".zip", sWordTarget, True)
         End If
         Return ""
@@ -588,7 +594,7 @@ Public Class UDFParser
             Else
                 sCode = sValue.Substring(nStartIndex + 1, nEndIndex - nStartIndex - 1)
                 If oParseItems.ContainsKey(sCode) AndAlso sCode.IndexOf(":") > -1 Then
-                    Dim nNewEndIndex As Integer = (sValue.Substring(0, nStartIndex) & oParseItems.Item(sCode).sValue).Length
+                    Dim nNewEndIndex As Integer = (sValue.Substring(0, nStartIndex) & Globals.HTMLEncode(oParseItems.Item(sCode).sValue)).Length
                     ' The value is HTML-encoded here because it lands in page text. UpdateString,
                     ' used outside the html element, does not encode.
                     sValue = sValue.Substring(0, nStartIndex) & Globals.HTMLEncode(oParseItems.Item(sCode).sValue) & sValue.Substring(nEndIndex + 1)
@@ -742,8 +748,8 @@ Public Class UDFParser
                         End Try
 
                         If Not oItem Is Nothing Then
-                            oItem.sPrompt = CStr(oRow.Item("Prompt"))
-                            oItem.sValue = CStr(oRow.Item("VALUE"))
+                            If Not IsDBNull(oRow.Item("Prompt")) Then oItem.sPrompt = CStr(oRow.Item("Prompt"))
+                            If Not IsDBNull(oRow.Item("VALUE")) Then oItem.sValue = CStr(oRow.Item("VALUE"))
                         End If
 
                     Next
