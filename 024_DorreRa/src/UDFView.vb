@@ -8,7 +8,8 @@ Public Class UDFView
         Dim oReturn As New List(Of UDFView)
         Try
             oData = DBCode.moKHD.FillDataSetWithoutTransaction(ResCode.GetSQLStatement("ListUDFViews"), True)
-        Catch
+        Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
 
         If Not oData Is Nothing Then
