@@ -11,7 +11,8 @@ Public Class UDFViewColumn
         Dim params() As Data.OleDb.OleDbParameter = {oParam}
         Try
             oData = DBCode.moKHD.FillDataSetWithoutTransaction(ResCode.GetSQLStatement("ListUDFViewColumns"), params, True)
-        Catch
+        Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
 
         If Not oData Is Nothing Then
@@ -55,7 +56,8 @@ Public Class UDFViewColumn
         Dim params() As Data.OleDb.OleDbParameter = {oParam}
         Try
             oData = DBCode.moKHD.FillDataSetWithoutTransaction(ResCode.GetSQLStatement("ListAvailableUDFViewColumns"), params, True)
-        Catch
+        Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
 
         If Not oData Is Nothing Then
