@@ -55,7 +55,7 @@ Partial Public Class PostInterestDialog
                 End If
 
                 comboPeriod.EditValue = dt.Rows(0).Item("TYPE")
-                txt_rate.Text = dt.Rows(0).Item("RATE")
+                txt_rate.Text = dt.Rows(0).Item("RATE").ToString & "%"
                 txt_amt.Text = dt.Rows(0).Item("AMOUNT")
                 txt_Description.Text = dt.Rows(0).Item("DESCRIPTION").ToString.Trim
                 txt_interest.Text = dt.Rows(0).Item("INTEREST")
@@ -127,7 +127,7 @@ Partial Public Class PostInterestDialog
 
                     ' The day count is To minus From. The same day gives 0 interest, and a From
                     ' date later than To gives a negative amount.
-                    numberofdays = DateDiff(DateInterval.Day, DateTime.Parse(CStr(DateFrom.EditValue.Value)), DateTime.Parse(CStr(DateTo.EditValue.Value)))
+                    numberofdays = DateDiff(DateInterval.Day, System.Convert.ToDateTime(DateFrom.EditValue), System.Convert.ToDateTime(DateTo.EditValue))
                     ' Interest is amount × days × daily rate / 100, rounded to 2 places with
                     ' Math.Round's default to-even rule. For example, 1000 at 12% yearly over 30
                     ' days gives 9.8630, shown as 9.86.
@@ -293,7 +293,7 @@ Partial Public Class PostInterestDialog
                     Return
                 Else
                     Dim numberofdays As Integer = 0
-                    numberofdays = DateDiff(DateInterval.Day, DateTime.Parse(CStr(DateFrom.EditValue.Value)), DateTime.Parse(CStr(DateTo.EditValue.Value)))
+                    numberofdays = DateDiff(DateInterval.Day, System.Convert.ToDateTime(DateFrom.EditValue), System.Convert.ToDateTime(DateTo.EditValue))
                     txt_interest.Text = Convert.ToString(Math.Round(Val(txt_amt.Text) * numberofdays * CDbl(Decimal.Divide(rated, 100)), 2))
                 End If
             End If
