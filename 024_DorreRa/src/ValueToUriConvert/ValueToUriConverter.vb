@@ -116,12 +116,14 @@ Public Class ValueToToolTip
                 If TooltipString.Rows.Count = 0 Then
                     Return Nothing
                 End If
-                moTooltipDescriptions = New Dictionary(Of Integer, String)
+                Dim oDescriptions As New Dictionary(Of Integer, String)
                 For Each odrCategoryItem As DataRow In TooltipString.Rows
-                    ' Both columns must be present. Add throws on a repeated ActionFlagID and CInt
-                    ' or CStr throws on DBNull; the Catch below then turns the call into Nothing.
-                    moTooltipDescriptions.Add(CInt(odrCategoryItem("ActionFlagID")), CStr(odrCategoryItem("Description")))
+                    ' Both columns must be present. A row with a null Description or a repeated
+                    ' ActionFlagID is passed over, so the later rows still get their tooltips.
+                    If IsDBNull(odrCategoryItem("Description")) OrElse oDescriptions.ContainsKey(CInt(odrCategoryItem("ActionFlagID"))) Then Continue For
+                    oDescriptions.Add(CInt(odrCategoryItem("ActionFlagID")), CStr(odrCategoryItem("Description")))
                 Next
+                moTooltipDescriptions = oDescriptions
             End If
             If value Is Nothing Then
                 Return Nothing
