@@ -60,6 +60,7 @@ Public Class WaitForProcessToExit
                 Catch ex As Exception
                 End Try
                 Close()
+                Exit Sub
             End If
         Catch
             Try
@@ -69,6 +70,7 @@ Public Class WaitForProcessToExit
                 Catch ex As Exception
                 End Try
                 Close()
+                Exit Sub
             Catch
             End Try
         End Try
