@@ -99,9 +99,9 @@ Public Class WorkFlowAddChargeCode
             Globals.ShowMessage(System.Windows.Window.GetWindow(Me), ResCode.GetResourceString("EnterArrangementCode"), ResCode.GetResourceString("CaseWorkFlowSetup", Globals.CaseLabel), MessageDialog.IconType.Warning, lstMessages, Nothing, 1)
             Exit Sub
         End If
-        ' Unlike the arrangement code, this check does not trim. A charge code of only spaces
-        ' passes and is saved as an empty string.
-        If String.IsNullOrEmpty(txtChargeCode.Text) Then
+        ' Like the arrangement code, this check trims, so a charge code of only spaces
+        ' is rejected.
+        If String.IsNullOrEmpty(txtChargeCode.Text.Trim()) Then
             Dim lstMessages As New List(Of String)
             lstMessages.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
             Globals.ShowMessage(System.Windows.Window.GetWindow(Me), ResCode.GetResourceString("EnterCode"), ResCode.GetResourceString("CaseWorkFlowSetup", Globals.CaseLabel), MessageDialog.IconType.Warning, lstMessages, Nothing, 1)
@@ -117,8 +117,9 @@ Public Class WorkFlowAddChargeCode
         ' is sent untrimmed.
         parameters(2) = New System.Data.OleDb.OleDbParameter("@DESCRIPTION", If(Not String.IsNullOrEmpty(Me.txtDescription.Text), Me.txtDescription.Text.Trim(), DBNull.Value))
         ' An empty band field is sent as DBNull. Any other text must parse as a Decimal in the
-        ' current culture, or Decimal.Parse throws and nothing is saved. This applies to all
-        ' twelve band fields.
+        ' current culture, or its parse error is shown as a warning and nothing is saved. This
+        ' applies to all twelve band fields.
+        Try
         parameters(3) = New System.Data.OleDb.OleDbParameter("@BAND1LIMIT", If(String.IsNullOrEmpty(Me.txtBand1Limit.Text), DBNull.Value, CObj(Decimal.Parse(Me.txtBand1Limit.Text))))
         parameters(4) = New System.Data.OleDb.OleDbParameter("@BAND1RATE", If(String.IsNullOrEmpty(Me.txtBand1Rate.Text), DBNull.Value, CObj(Decimal.Parse(Me.txtBand1Rate.Text))))
         parameters(5) = New System.Data.OleDb.OleDbParameter("@BAND2LIMIT", If(String.IsNullOrEmpty(Me.txtBand2Limit.Text), DBNull.Value, CObj(Decimal.Parse(Me.txtBand2Limit.Text))))
@@ -131,6 +132,12 @@ Public Class WorkFlowAddChargeCode
         parameters(12) = New System.Data.OleDb.OleDbParameter("@BAND5RATE", If(String.IsNullOrEmpty(Me.txtBand5Rate.Text), DBNull.Value, CObj(Decimal.Parse(Me.txtBand5Rate.Text))))
         parameters(13) = New System.Data.OleDb.OleDbParameter("@BAND6LIMIT", If(String.IsNullOrEmpty(Me.txtBand6Limit.Text), DBNull.Value, CObj(Decimal.Parse(Me.txtBand6Limit.Text))))
         parameters(14) = New System.Data.OleDb.OleDbParameter("@BAND6RATE", If(String.IsNullOrEmpty(Me.txtBand6Rate.Text), DBNull.Value, CObj(Decimal.Parse(Me.txtBand6Rate.Text))))
+        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
+            Dim lstMessages As New List(Of String)
+            lstMessages.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+            Globals.ShowMessage(System.Windows.Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("CaseWorkFlowSetup", Globals.CaseLabel), MessageDialog.IconType.Warning, lstMessages, Nothing, 1)
+            Exit Sub
+        End Try
         parameters(15) = New System.Data.OleDb.OleDbParameter("@StageCode", If(Not String.IsNullOrEmpty(Me.txtStageCode.Text), Me.txtStageCode.Text, DBNull.Value))
         ' The flag goes to the statement as the text "False" or "True", not as a Boolean.
         parameters(16) = New System.Data.OleDb.OleDbParameter("@Status", If(Me._Status Is "Modify", "False", "True"))
