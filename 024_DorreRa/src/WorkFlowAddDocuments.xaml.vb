@@ -168,6 +168,7 @@ Public Class WorkFlowAddDocumentsDialog
         If objFile.ShowDialog(New Win32Wrapper(Window.GetWindow(Me))) = System.Windows.Forms.DialogResult.OK Then
             Try
                 txtFilePath.Text = objFile.FileName
+                txtFilePath.Tag = String.Empty
             Catch ex As Exception
 
             End Try
@@ -349,15 +350,14 @@ Public Class WorkFlowAddDocumentsDialog
                 Try
                     NetworkSecurity.DirectoryCreate(sDocumentFolderUNC)
 
-                    SaveDocumentFile(Me)
-
                 Catch ex As Exception
                     Dim options1 As New List(Of String)
                     options1.Add(KHSkin.GetResourceString("OkButton"))
                     Dim res = Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("ErrorCreateStorageFolder", sDocumentFolder), ResCode.GetResourceString("ErrorHeader"), MessageDialog.IconType.Critical, options1, Nothing, 1)
                     Exit Sub
                 End Try
-
+                SaveDocumentFile(Me)
+                OpenDocumentAssist()
 
             Else
                 SaveDocumentFile(Me)
@@ -545,7 +545,13 @@ Public Class WorkFlowAddDocumentsDialog
         BusyOrNot.SetBusy()
         Try
             NetworkSecurity.FileCopy(sTempFilePath, sNewStoredFilePath)
-        Catch
+        Catch ex As Exception
+            Application.LogHandledError(ex)
+            Dim options1 As New List(Of String)
+            options1.Add(KHSkin.GetResourceString("OkButton"))
+            Globals.ShowMessage(Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("ErrorHeader"), MessageDialog.IconType.Critical, options1, Nothing, 1)
+            Globals.ClearFolder(sTempFolder, True)
+            Exit Sub
         End Try
 
         If NetworkSecurity.FileExists(sNewStoredFilePath) = False Then
@@ -586,7 +592,7 @@ Public Class WorkFlowAddDocumentsDialog
         Return FileName
     End Function
     ''' <summary>
-    ''' Tag is preferred. The text path, mapped to UNC, is used only when reading Tag throws.
+    ''' Tag is preferred. The text path, mapped to UNC, is used when Tag is empty or cannot be read.
     ''' DocAssist starts only when the precedent opened.
     ''' </summary>
     Private Sub OpenDocument()
@@ -595,13 +601,15 @@ Public Class WorkFlowAddDocumentsDialog
             Try
                 sPreviousDocumentNewStoredFilePath = txtFilePath.Tag
             Catch ex As Exception
+            End Try
+            If String.IsNullOrEmpty(sPreviousDocumentNewStoredFilePath) Then
                 sPreviousDocumentNewStoredFilePath = txtFilePath.Text
                 Try
                     sPreviousDocumentNewStoredFilePath = Globals.GetUNCPath(sPreviousDocumentNewStoredFilePath)
                 Catch
                 End Try
 
-            End Try
+            End If
             Dim foundtemplate = Precedent.OpenPrecedent(txtCode.Text, sPreviousDocumentNewStoredFilePath)
             If foundtemplate = Precedent.PrecedentResult.Ok Then
                 StartDocAssist()
@@ -728,6 +736,7 @@ Public Class WorkFlowAddDocumentsDialog
             BusyOrNot.SetBusy()
             Globals.ClearFolder(sTempFolder, True)
 
+            Dim bPathWasEmpty As Boolean = (txtFilePath.Text.Trim = "")
             txtFilePath.Text = sDBStoredFilePath
             txtFilePath.Tag = sUNCDocGenFolderFilePath
 
@@ -750,7 +759,7 @@ Public Class WorkFlowAddDocumentsDialog
                 bHadToSave = True
                 LoadGrid()
             Else
-                If txtFilePath.Text.Trim = "" Then
+                If bPathWasEmpty Then
                     bForceDialogResult = True
 
                     bHadToSave = True
@@ -841,6 +850,7 @@ Public Class WorkFlowAddDocumentsDialog
 
     End Sub
     Private _DocumentName As String
+    Private _bOyezRefreshing As Boolean = False
     ''' <summary>
     ''' Each visit to the form tab reloads the mappings from the database, which drops edits not yet
     ''' applied.
@@ -926,8 +936,13 @@ Public Class WorkFlowAddDocumentsDialog
             dsTemp = Nothing
         End If
         If iTemplateID <> 0 Then
-            If bHasFields = False Then
-                OyezRefreshTemplate()
+            If bHasFields = False AndAlso _bOyezRefreshing = False Then
+                _bOyezRefreshing = True
+                Try
+                    OyezRefreshTemplate()
+                Finally
+                    _bOyezRefreshing = False
+                End Try
             End If
             ProcessOyezIgnoreChange()
         End If
