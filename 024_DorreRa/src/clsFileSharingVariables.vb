@@ -147,7 +147,7 @@ Public Class FileShareRootFolder
             ' ProxyType 1 uses default credentials, so any stored server and port are ignored.
             ' Only type 2 reads ProxyServer and ProxyPort. Any other value, including null, means
             ' no proxy.
-            Select Case oRow("ProxyType")
+            Select Case If(IsDBNull(oRow("ProxyType")), 0, oRow("ProxyType"))
                 Case 1
                     oItem.ProxyType = KHFileShare.KHFileShareInterfaces.ProxyTypes.DefaultCredentials
                     oItem.ProxyServer = String.Empty
@@ -239,7 +239,7 @@ Public Class FileShareRootFolder
             oItem.ClientSecret = Encryption.Decrypt(CStr(oRow("ClientSecret")))
             oItem.SiteID = CStr(oRow("SiteID"))
             oItem.Domain = CStr(oRow("Domain"))
-            Select Case oRow("ProxyType")
+            Select Case If(IsDBNull(oRow("ProxyType")), 0, oRow("ProxyType"))
                 Case 1
                     oItem.ProxyType = KHFileShare.KHFileShareInterfaces.ProxyTypes.DefaultCredentials
                     oItem.ProxyServer = String.Empty
