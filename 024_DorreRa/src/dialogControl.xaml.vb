@@ -178,9 +178,10 @@ Public Class DialogControl
                         Catch
                         End Try
                         ' When the window opens maximised, the size used by Restore is the
-                        ' window's own declared size, not the saved size.
-                        mnNormalHeight = m_oME.Height
-                        mnNormalWidth = m_oME.Width
+                        ' window's own declared size, not the saved size, or its actual size where
+                        ' none is declared (NaN) because it sizes to its content.
+                        mnNormalHeight = If(Double.IsNaN(m_oME.Height), CInt(m_oME.ActualHeight), CInt(m_oME.Height))
+                        mnNormalWidth = If(Double.IsNaN(m_oME.Width), CInt(m_oME.ActualWidth), CInt(m_oME.Width))
                         m_oME.ResizeMode = ResizeMode.NoResize
                         For Each scrn As Screen In Screen.AllScreens
                             ' A saved point matches a screen when it lies within 5 pixels of that
@@ -366,6 +367,7 @@ HandleMinTop:
                     ' A window that exactly fills a screen's working area is treated as still
                     ' maximised. Its resize mode and buttons are left as they are.
                     If ((m_oME.Left = scrn.WorkingArea.Left) And (m_oME.Top = scrn.WorkingArea.Top) And (m_oME.Height = scrn.WorkingArea.Height) And (m_oME.Width = scrn.WorkingArea.Width)) OrElse mbProgrammaticalSizeChange Then
+                        mMyWindowState = WindowState.Maximized
                         Exit Sub
                     End If
                     ' A move away from a full-screen layout returns the window to normal with the
@@ -416,9 +418,6 @@ HandleMinTop:
                 m_oME.DragMove()
             Else
                 gbHeaderDoubleClicked = True
-                If mbCanMaximize Then
-                    ToggleMax()
-                End If
             End If
         End If
     End Sub
@@ -507,8 +506,8 @@ HandleMinTop:
             ' pixels.
             mnNormalLeft = CInt(m_oME.Left)
             mnNormalTop = CInt(m_oME.Top)
-            mnNormalHeight = CInt(m_oME.Height)
-            mnNormalWidth = CInt(m_oME.Width)
+            mnNormalHeight = CInt(m_oME.ActualHeight)
+            mnNormalWidth = CInt(m_oME.ActualWidth)
             ' Edge resizing is turned off while maximised.
             m_oME.ResizeMode = ResizeMode.NoResize
             For Each scrn In Screen.AllScreens
