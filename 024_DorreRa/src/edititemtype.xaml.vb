@@ -93,8 +93,12 @@ Public Class ItemTypeDialog
         Try
             ds = DBCode.FillDataSetWithoutTransactionStayConnected("GetItemType", New String() {TypeCode})
         Catch
+            Throw
         End Try
-        ' A failed lookup, an empty result or no matching row leaves the dialog in add mode, with
+        ' A failed lookup gives Nothing. For an existing type it is thrown to the caller, which logs
+        ' it, so the dialog does not open in add mode.
+        If ds Is Nothing AndAlso Not String.IsNullOrEmpty(TypeCode) Then Throw New ApplicationException(DBCode.msLastError)
+        ' An empty result or no matching row leaves the dialog in add mode, with
         ' an empty code box and the add title.
         If ds IsNot Nothing AndAlso ds.Tables IsNot Nothing AndAlso ds.Tables.Count > 0 _
             AndAlso ds.Tables(0).Rows IsNot Nothing AndAlso ds.Tables(0).Rows.Count > 0 Then
@@ -120,13 +124,13 @@ Public Class ItemTypeDialog
         '*********************************************************************
         '*   Desc:  This function validates the entry form
         '*********************************************************************
-        If tbCode.Text = "" Then
+        If tbCode.Text.Trim() = "" Then
             Dim lButtons As New Generic.List(Of String)
             lButtons.Add(KHSkin.GetResourceString("OkButton"))
             Globals.ShowMessage(GetWindow(Me), ResCode.GetResourceString("EnterCode"), ResCode.GetResourceString("MaintainEntryForm"), MessageDialog.IconType.Exclamation, lButtons, Nothing, 1)
 
             Return False
-        ElseIf tbDescription.Text = "" Then
+        ElseIf tbDescription.Text.Trim() = "" Then
             Dim lButtons As New Generic.List(Of String)
             lButtons.Add(KHSkin.GetResourceString("OkButton"))
             Globals.ShowMessage(GetWindow(Me), ResCode.GetResourceString("EnterDescription"), ResCode.GetResourceString("MaintainEntryForm"), MessageDialog.IconType.Exclamation, lButtons, Nothing, 1)
