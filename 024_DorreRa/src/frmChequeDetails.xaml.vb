@@ -113,9 +113,9 @@ Partial Public Class ChequeRequestDialog
         ' requests.
         leOutlayCodes.EditValue = m_oCheque.OutlayCode.Trim
 
-        ' The list also includes the current matter's fee earner, so a stored fee earner who is no
-        ' longer active can still be displayed.
-        leFeeEarner.ItemsSource = HandlerListItem.GetActiveHandlersAndCurrentHandler(True, Globals.oMainWindow.moCurrentMatter.FeeEarner)
+        ' The list also includes the stored fee earner (or the current matter's fee earner when none
+        ' is stored), so a stored fee earner who is no longer active can still be displayed.
+        leFeeEarner.ItemsSource = HandlerListItem.GetActiveHandlersAndCurrentHandler(True, If(String.IsNullOrEmpty(m_oCheque.FeeEarnerCode), Globals.oMainWindow.moCurrentMatter.FeeEarner, m_oCheque.FeeEarnerCode))
         leFeeEarner.EditValue = m_oCheque.FeeEarnerCode
 
 
@@ -184,11 +184,14 @@ Partial Public Class ChequeRequestDialog
             If Globals.oMainWindow.moCurrentMatter.Closed = False Then
                 Dim oMatterBalances As DataTable = Nothing
 
-                ' A failed balance query is swallowed, so the balance fields and text boxes keep
-                ' whatever they held before.
+                ' A failed balance query (Nothing from the call) is reported to the user. The balance
+                ' fields and text boxes keep whatever they held before.
                 Try
                     oMatterBalances = DBCode.FillDataSetWithoutTransactionStayConnected("GetMatterBalances", m_oCheque.MatterCode).Tables(0)
-                Catch
+                Catch ex As Exception
+                    Dim lButtons As New List(Of String)
+                    lButtons.Add(KHSkin.GetResourceString("OkButton"))
+                    Globals.ShowMessage(Me, DBCode.msLastError, ResCode.GetResourceString("ErrorHeader"), MessageDialog.IconType.Exclamation, lButtons, Nothing, 1)
                 End Try
 
 
