@@ -242,8 +242,8 @@ Public Class BriefGenPageHandler
 
 
     ''' <summary>
-    ''' The visibility and width properties are derived from this flag, so the setter raises a
-    ''' change for each of them as well.
+    ''' The visibility, width and indent properties are derived from this flag, so the setter
+    ''' raises a change for each of them as well.
     ''' </summary>
     Public Property ClassicGenerator As Boolean
         Get
@@ -254,6 +254,7 @@ Public Class BriefGenPageHandler
             RaisePropertyChanged("ClassicGenerator")
             RaisePropertyChanged("ClassicGeneratorVisibility")
             RaisePropertyChanged("ClassicGeneratorAllCheckboxWidth")
+            RaisePropertyChanged("ClassicGeneratorGridIndent")
             RaisePropertyChanged("AsposeGeneratorVisibility")
         End Set
     End Property
