@@ -52,7 +52,7 @@ Partial Public Class BillingGuideWindow
             xDoc.LoadXml(sData)
             If String.IsNullOrEmpty(xDoc.OuterXml) Then
                 xDoc = Nothing
-            ElseIf xDoc.ChildNodes.Count <> 1 Then
+            ElseIf xDoc.SelectNodes("*").Count <> 1 Then
                 xDoc = Nothing
             ElseIf xDoc.SelectNodes("XtraSerializer").Count <> 1 Then
                 xDoc = Nothing
