@@ -233,9 +233,20 @@ Friend Class DocumentNameDialog
 
             Me.btnOpenPrecedent.Visibility = Windows.Visibility.Collapsed
             Me.btnDockOut.Visibility = Windows.Visibility.Collapsed
-            Me.gShowPreview.Visibility = Windows.Visibility.Collapsed
+            Me.gShowPreview.Visibility = Windows.Visibility.Visible
 
             ClosePreview(Nothing, Nothing)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Every way of closing ends here, so a closed dialog no longer answers the generator's
+    ''' refocus or the docked-out preview's dock-in.
+    ''' </summary>
+    Private Sub DocumentNameDialog_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+        RemoveHandler KHNetDocumentGenerator.Refocus, AddressOf Refocus
+        If KHNetDocumentGenerator.moDockedOutPreview IsNot Nothing Then
+            RemoveHandler KHNetDocumentGenerator.moDockedOutPreview.DockInPreview, AddressOf DockinPreview
         End If
     End Sub
 
@@ -385,8 +396,8 @@ Friend Class DocumentNameDialog
         Me.gPinPreview.Visibility = Windows.Visibility.Collapsed
         Me.gUnPinPreview.Visibility = Windows.Visibility.Collapsed
 
-        Dim x As Integer = Window.GetWindow(Me).Top
-        Dim y As Integer = Window.GetWindow(Me).Left
+        Dim dTop As Double = Window.GetWindow(Me).Top
+        Dim dLeft As Double = Window.GetWindow(Me).Left
 
         Window.GetWindow(Me).MinHeight = 0
         Window.GetWindow(Me).SizeToContent = SizeToContent.Height
@@ -395,8 +406,8 @@ Friend Class DocumentNameDialog
         Me.dcLoad.Reset()
         Me.dcLoad.DoLoaded(Window.GetWindow(Me))
 
-        Window.GetWindow(Me).Top = x + 3
-        Window.GetWindow(Me).Left = y + 3
+        If Not Double.IsNaN(dTop) Then Window.GetWindow(Me).Top = CInt(dTop) + 3
+        If Not Double.IsNaN(dLeft) Then Window.GetWindow(Me).Left = CInt(dLeft) + 3
 
         RemoveHandler Me.gTopOfDialog.MouseEnter, AddressOf ClosePreview
 
