@@ -580,7 +580,7 @@ Public Class PreviewControl
                     Try
                         If Me.msPreviewDoc.IndexOf("http://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                             sFileName = Me.msPreviewDoc.Substring(Me.msPreviewDoc.LastIndexOf("/") + 1)
-                        ElseIf Me.msPreviewDoc.IndexOf("http://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
+                        ElseIf Me.msPreviewDoc.IndexOf("https://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                             sFileName = Me.msPreviewDoc.Substring(Me.msPreviewDoc.LastIndexOf("/") + 1)
                         Else
                             ' The file name is the part after the last "/" for web addresses and
@@ -612,7 +612,7 @@ Public Class PreviewControl
             Try
                 If sFileName.IndexOf("http://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                     sFileName = sFileName.Substring(Me.msPreviewDoc.LastIndexOf("/") + 1)
-                ElseIf sFileName.IndexOf("http://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
+                ElseIf sFileName.IndexOf("https://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                     sFileName = sFileName.Substring(Me.msPreviewDoc.LastIndexOf("/") + 1)
                 Else
                     sFileName = sFileName.Substring(Me.msPreviewDoc.LastIndexOf("\") + 1)
@@ -648,7 +648,7 @@ Public Class PreviewControl
                             Try
                                 If Me.msPreviewDoc.IndexOf("http://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                                     My.Computer.Network.DownloadFile(Me.msPreviewDoc, Me.msTempFolder & "\" & sFileName)
-                                ElseIf Me.msPreviewDoc.IndexOf("http://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
+                                ElseIf Me.msPreviewDoc.IndexOf("https://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                                     My.Computer.Network.DownloadFile(Me.msPreviewDoc, Me.msTempFolder & "\" & sFileName)
                                 Else
                                     NetworkSecurity.FileCopy(Me.msPreviewDoc, Me.msTempFolder & "\" & sFileName, False, False)
@@ -676,7 +676,7 @@ Public Class PreviewControl
                         Try
                             If Me.msPreviewDoc.IndexOf("http://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                                 My.Computer.Network.DownloadFile(Me.msPreviewDoc, Me.msTempFolder & "\" & sFileName)
-                            ElseIf Me.msPreviewDoc.IndexOf("http://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
+                            ElseIf Me.msPreviewDoc.IndexOf("https://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                                 My.Computer.Network.DownloadFile(Me.msPreviewDoc, Me.msTempFolder & "\" & sFileName)
                             Else
                                 NetworkSecurity.FileCopy(Me.msPreviewDoc, Me.msTempFolder & "\" & sFileName, False, False)
@@ -720,7 +720,7 @@ Public Class PreviewControl
                     If bFastFileExists = True Then
                         If Me.msPreviewDoc.IndexOf("http://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                             My.Computer.Network.DownloadFile(Me.msPreviewDoc, Me.msTempFolder & "\" & sFileName)
-                        ElseIf Me.msPreviewDoc.IndexOf("http://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
+                        ElseIf Me.msPreviewDoc.IndexOf("https://", 0, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                             My.Computer.Network.DownloadFile(Me.msPreviewDoc, Me.msTempFolder & "\" & sFileName)
                         Else
                             NetworkSecurity.FileCopy(Me.msPreviewDoc, Me.msTempFolder & "\" & sFileName, False, False)
