@@ -1317,15 +1317,16 @@ Public Class ChequeRequestWindow
                     oProc.StartInfo.UseShellExecute = False
                     oProc.StartInfo.RedirectStandardOutput = False
                     ' The working folder is the part of the path before the last backslash. A path
-                    ' with no backslash makes Substring throw, which the Catch absorbs, so nothing
-                    ' is started.
+                    ' with no backslash makes Substring throw; the Catch logs it, and nothing is
+                    ' started.
                     oProc.StartInfo.WorkingDirectory = SAM4AccFunctionsLocation.Substring(0, SAM4AccFunctionsLocation.LastIndexOf("\"))
                     ' Example: matter ABC/1 and user JB give the arguments Matter="ABC/1"
                     ' action=LEDGER user=JB. Any quote inside the matter code is escaped with a
                     ' backslash.
                     oProc.StartInfo.Arguments = "Matter=" & Chr(34) & If(msCase.CurrentMatter, "").Replace("""", "\""") & Chr(34) & " action=LEDGER user=" & msCurrentHandler
                     fSuccess = oProc.Start()
-                Catch
+                Catch ex As Exception
+                    Application.LogHandledError(ex)
                 End Try
                 If oProc IsNot Nothing Then
                     Try
