@@ -473,14 +473,15 @@ Partial Public Class ChequeRequestDialog
                         proc.StartInfo.UseShellExecute = False
                         proc.StartInfo.RedirectStandardOutput = False
                         ' The working directory is the path up to the last backslash. A path with
-                        ' no backslash makes Substring throw, and the empty Catch means nothing
+                        ' no backslash makes Substring throw; the Catch logs it, and nothing
                         ' starts.
                         proc.StartInfo.WorkingDirectory = SAM4AccFunctionsLocation.Substring(0, SAM4AccFunctionsLocation.LastIndexOf("\"))
                         ' The arguments read like: Matter="M001" action=LEDGER user=<handler
                         ' code>.
                         proc.StartInfo.Arguments = "Matter=""" & msCase.CurrentMatter & """ action=LEDGER user=" & CurrentUser.msCurrentHandler
                         bRet = proc.Start()
-                    Catch
+                    Catch ex As Exception
+                        Application.LogHandledError(ex)
                     End Try
                     If proc IsNot Nothing Then
                         Try
