@@ -575,10 +575,10 @@ Partial Public Class DestroyMatterWindow
                             pc.CreateDocument()
                             pc.ExportToRtf(sFileAndPath)
                         Case escExportFileType.EXCEL
-                            ' Only a lowercase "xls" after the last dot gives the XLS format.
+                            ' Only "xls" after the last dot, in any case, gives the XLS format.
                             ' Anything else, including a name with no dot, is written as XLSX.
                             ext = sFileAndPath.Split(".")
-                            If ext(ext.Length - 1) = "xls" Then
+                            If ext(ext.Length - 1).ToLower = "xls" Then
                                 tvTarget.ExportToXls(sFileAndPath)
                             Else
                                 tvTarget.ExportToXlsx(sFileAndPath)
