@@ -386,9 +386,9 @@ Public Class EvlavelControlProfilesDialog
                         psRTF.ExportToRtf(sName)
                     Case 3 'Excel
                         Dim sparts As String() = sName.Split(".")
-                        ' Only an exact lowercase "xls" after the last dot takes the XLS path. Any
-                        ' other ending, including "XLS" or no extension, is written as XLSX.
-                        If sparts(sparts.Length - 1) = "xls" Then
+                        ' Only "xls" after the last dot, in any case, takes the XLS path. Any
+                        ' other ending, or no extension, is written as XLSX.
+                        If sparts(sparts.Length - 1).ToLower = "xls" Then
                             Dim psXls As New PrintableControlLink(_View) With {.Landscape = True, .PaperKind = PaperKind.B4}
                             psXls.PrintingSystem.Document.AutoFitToPagesWidth = 1
                             psXls.CreateDocument()
