@@ -333,7 +333,7 @@ Public Class ACLedgerPageSAM4
                         ' Only the text after the last dot counts. "ledger.v2.xls" gives "xls" and
                         ' writes XLS. Any other ending, or no dot at all, writes XLSX.
                         stringSplit = sPath.Split(".")
-                        If stringSplit(stringSplit.Length - 1) = "xls" Then
+                        If stringSplit(stringSplit.Length - 1).ToLower = "xls" Then
                             Me.dxgACLedgerView.ExportToXls(sPath)
                         Else
                             Me.dxgACLedgerView.ExportToXlsx(sPath)
