@@ -511,11 +511,11 @@ Public Class DebtLedgerPage
                         Printlinks.CreateDocument()
                         Printlinks.ExportToRtf(Filename)
                     Case 3 'Xls
-                        ' Only the text after the last dot is checked, and the check is
-                        ' case-sensitive. "Ledger.xls" goes to XLS, while "Ledger.XLS" or
+                        ' Only the text after the last dot is checked, and the check ignores
+                        ' case. "Ledger.xls" or "Ledger.XLS" goes to XLS, while
                         ' "Ledger.xlsx" goes to XLSX.
                         Dim sa() As String = Filename.Split(".")
-                        If sa(sa.Length - 1) = "xls" Then
+                        If sa(sa.Length - 1).ToLower = "xls" Then
                             CostingTableview.ExportToXls(Filename)
                         Else
                             CostingTableview.ExportToXlsx(Filename)
