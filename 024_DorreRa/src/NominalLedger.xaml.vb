@@ -276,11 +276,11 @@ Public Class NominalLedgerDialog
                         link.ExportToRtf(sSaveFileName)
 
                     Case 3  'Excel
-                        ' The extension is the text after the last dot, and the comparison is
-                        ' case-sensitive. For example, "ledger.xls" takes the XLS path, while
-                        ' "ledger.XLS" or a name with no dot takes the XLSX path.
+                        ' The extension is the text after the last dot, and the comparison
+                        ' ignores case. For example, "ledger.xls" or "ledger.XLS" takes the XLS
+                        ' path, while a name with no dot takes the XLSX path.
                         Dim aFileName() As String = sSaveFileName.Split(".")
-                        If aFileName(aFileName.Length - 1) = "xls" Then
+                        If aFileName(aFileName.Length - 1).ToLower = "xls" Then
                             gvNominalView.ExportToXls(sSaveFileName)
                         Else
 
