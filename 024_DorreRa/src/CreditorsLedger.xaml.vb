@@ -268,11 +268,11 @@ Public Class CreditorsLedgerWindow
                         compositeLink.CreateDocument()
                         compositeLink.ExportToRtf(strFileName)
                     Case 3
-                        ' Only the text after the last dot is compared, and the test is
-                        ' case-sensitive. Only a lowercase "xls" takes the XLS path; every other
-                        ' name is written as XLSX.
+                        ' Only the text after the last dot is compared, and the test ignores
+                        ' case. Only "xls" takes the XLS path; every other name is written as
+                        ' XLSX.
                         Dim sFileType As String() = strFileName.Split(".")
-                        If sFileType(sFileType.Length - 1) = "xls" Then
+                        If sFileType(sFileType.Length - 1).ToLower = "xls" Then
                             gvCreditorsView.ExportToXls(strFileName)
                         Else
                             Dim oTableView = TryCast(gvCreditors.View, TableView)
