@@ -381,8 +381,8 @@ Public Class MyDayBookPage
 
     End Sub
     ''' <summary>
-    ''' Selects the first entry whose StopwatchStatus is 0. The DataTable index is used as the grid
-    ''' row handle, so it matches only while grid order follows table order.
+    ''' Selects the first entry whose StopwatchStatus is 0, through the grid row handle for its
+    ''' DataTable index.
     ''' </summary>
     Private Sub SelectMyDayBook()
         Dim dt As DataTable = TryCast(dxgMyDayBook.ItemsSource, DataTable)
@@ -403,9 +403,10 @@ Public Class MyDayBookPage
             While dxgMyDayBook.SelectedItems.Count > 0
                 dxgMyDayBook.SelectedItems.Remove(dxgMyDayBook.SelectedItems(0))
             End While
-            dxgMyDayBook.SelectItem(i)
+            Dim nHandle As Integer = dxgMyDayBook.GetRowHandleByListIndex(i)
+            dxgMyDayBook.SelectItem(nHandle)
             If oMainWindow.IsActive Then dxgMyDayBook.View.Focus()
-            dxgMyDayBook.View.FocusedRowHandle = i
+            dxgMyDayBook.View.FocusedRowHandle = nHandle
         End If
         dt = Nothing
         i = Nothing
