@@ -350,7 +350,7 @@ Public Class DocManagerBriefTocDialog
         For Each iRecordId In oDocs
             For i = 0 To moBriefDocuments.Count - 1
                 If moBriefDocuments(i).recordid = iRecordId Then
-                    gSectionDocuments.SelectItem(i)
+                    gSectionDocuments.SelectItem(gSectionDocuments.GetRowHandleByListIndex(i))
                 End If
             Next
         Next
