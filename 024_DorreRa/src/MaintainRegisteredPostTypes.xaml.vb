@@ -169,7 +169,7 @@ Partial Public Class MaintainRegisteredPostTypesWindow
                 ' list that ReloadGrid has just rebuilt.
                 If oLst(i).id = oSel.id Then
                     Me.gRPT.UnselectAll()
-                    Me.gRPT.SelectItem(i)
+                    Me.gRPT.SelectItem(Me.gRPT.GetRowHandleByListIndex(i))
                     Me.gRPT.CurrentItem = oLst(i)
                     Exit For
                 End If
