@@ -213,7 +213,7 @@ Public Class RibbonBarMaintenance
 
 
     ''' <summary>
-    ''' Any exception while creating or showing the import dialog is swallowed, so the ribbon stays
+    ''' Any exception while creating or showing the import dialog is logged, so the ribbon stays
     ''' usable. The dialog is then disposed if it was constructed, and errors from Dispose are
     ''' swallowed too.
     ''' </summary>
@@ -226,7 +226,7 @@ Public Class RibbonBarMaintenance
             m_oCaseDimport.Owner = System.Windows.Window.GetWindow(Me)
             m_oCaseDimport.ShowDialog()
         Catch ex As Exception
-
+            Application.LogHandledError(ex)
         End Try
 
 
