@@ -29,6 +29,7 @@ Public Class RMAlarmMenuWindow
             dtRedisplay = Nothing
         End If
         mbClosed = True
+        oMain = Nothing
     End Sub
 
     Private Sub RMAlarmMenu_ContentRendered(sender As Object, e As EventArgs) Handles Me.ContentRendered
@@ -61,15 +62,17 @@ Public Class RMAlarmMenuWindow
                         ' Ratio of the screen DPI to the 96 DPI baseline, e.g. 120 DPI gives 1.25.
                         xscale = screenGraphics.DpiX / 96
                         yscale = screenGraphics.DpiY / 96
+                        screenGraphics.Dispose()
                     Catch ex As Exception
                     End Try
                     ' Releases the DC even when reading the DPI threw.
                     DeleteDC(hdesktopdc)
                 End If
-                ' Divides by the DPI scale to turn pixels into WPF units. At 144 DPI (scale 1.5),
-                ' Bottom 1080 and ActualHeight 100 give a Top of (1080 - 100) / 1.5 = 653.3.
-                Me.Top = ((Screen.WorkingArea.Bottom - Me.ActualHeight) / yscale)
-                Me.Left = ((Screen.WorkingArea.Right - Me.ActualWidth) / xscale)
+                ' Divides the pixel edge by the DPI scale to get WPF units, then subtracts the size.
+                ' At 144 DPI (scale 1.5), Bottom 1080 and ActualHeight 100 give a Top of
+                ' 1080 / 1.5 - 100 = 620.
+                Me.Top = Screen.WorkingArea.Bottom / yscale - Me.ActualHeight
+                Me.Left = Screen.WorkingArea.Right / xscale - Me.ActualWidth
                 bFound = True
             End If
         Next
@@ -97,12 +100,13 @@ Public Class RMAlarmMenuWindow
                                 System.Drawing.Graphics.FromHdc(hdesktopdc)
                         xscale = screenGraphics.DpiX / 96
                         yscale = screenGraphics.DpiY / 96
+                        screenGraphics.Dispose()
                     Catch ex As Exception
                     End Try
                     DeleteDC(hdesktopdc)
                 End If
-                Me.Top = ((.WorkingArea.Bottom - Me.ActualHeight) / yscale)
-                Me.Left = ((.WorkingArea.Right - Me.ActualWidth) / xscale)
+                Me.Top = .WorkingArea.Bottom / yscale - Me.ActualHeight
+                Me.Left = .WorkingArea.Right / xscale - Me.ActualWidth
             End With
         End If
 
