@@ -163,6 +163,7 @@ Public Class FormHandler
                         ' becomes a width of 1920.
                         oScreenXDpi = gfx.DpiX / 96
                         oScreenYDpi = gfx.DpiY / 96
+                        gfx.Dispose()
                     Catch ex As Exception
 
                     End Try
@@ -210,6 +211,7 @@ Public Class FormHandler
                     Dim gfx As System.Drawing.Graphics = System.Drawing.Graphics.FromHdc(nScreenHandle)
                     oScreenXDpi = gfx.DpiX / 96
                     oScreenYDpi = gfx.DpiY / 96
+                    gfx.Dispose()
                 Catch ex As Exception
 
                 End Try
@@ -562,6 +564,7 @@ Public Class FormHandler
                                 Dim gfx As System.Drawing.Graphics = System.Drawing.Graphics.FromHdc(nScreenHandle)
                                 oScreenXDpi = gfx.DpiX / 96
                                 oScreenYDpi = gfx.DpiY / 96
+                                gfx.Dispose()
                             Catch ex As Exception
 
                             End Try
@@ -602,6 +605,7 @@ Public Class FormHandler
                             Dim gfx As System.Drawing.Graphics = System.Drawing.Graphics.FromHdc(nScreenHandle)
                             oScreenXDpi = gfx.DpiX / 96
                             oScreenYDpi = gfx.DpiY / 96
+                            gfx.Dispose()
                         Catch ex As Exception
 
                         End Try
