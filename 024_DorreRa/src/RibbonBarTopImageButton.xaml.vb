@@ -159,6 +159,7 @@ Public Class ImageButton
             If Not mbIsDisabled Then
                 RaiseEvent Click(Me, New System.Windows.RoutedEventArgs(e.RoutedEvent, e.Source))
             End If
+            mbMouseDownOnMe = False
         End If
     End Sub
 
@@ -180,7 +181,7 @@ Public Class ImageButton
     ''' </summary>
     Private Sub MyVisibleChanged(sender As Object, e As System.Windows.DependencyPropertyChangedEventArgs)
         If Not Globals.ClosingDown Then
-            RaiseEvent BtnVisiblityChanged(sender, CType(CByte(e.NewValue), System.Windows.Visibility))
+            RaiseEvent BtnVisiblityChanged(sender, If(CBool(e.NewValue), System.Windows.Visibility.Visible, System.Windows.Visibility.Hidden))
         End If
     End Sub
 
