@@ -195,7 +195,7 @@ Partial Public Class DiaryAttachmentWindow
 
     ''' <summary>
     ''' Asks StrongRoomFileItemCodeAvailability whether the typed item code is free (a result of 1 means it is taken,
-    ''' which is shown in lblError). A failed check is logged and counts as free.
+    ''' which is shown in lblError). A failed check is logged and counts as taken.
     ''' </summary>
     Private Function CheckItemCodeAvailbility() As Boolean
         Dim paramResult As New OleDbParameter("@Result", String.Empty) With {.Direction = ParameterDirection.Output, .Size = 1}
@@ -209,6 +209,7 @@ Partial Public Class DiaryAttachmentWindow
             lblError.Text = String.Empty
         Catch ex As Exception
             Application.LogHandledError(ex)
+            Return False
         End Try
         Return True
     End Function
