@@ -387,7 +387,6 @@ Partial Public Class TasksMain
     Private Sub dtPlayDication_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles dtPlayDication.Tick
         ' Called outside the Try, so an error here is not caught by this handler.
         KillMyTimers(True)
-        ' The Catch below is empty, so any failure in this handler ends it without a log entry.
         Try
             Dim oParamArray(0) As System.Data.OleDb.OleDbParameter
             oParamArray(0) = New System.Data.OleDb.OleDbParameter("@Actionid", dxgDiary.GetFocusedRowCellValue("ACTIONID"))
@@ -408,8 +407,8 @@ Partial Public Class TasksMain
                     oNSDoc.FilePath = CStr(oDt.Rows(iCount)("Filepath"))
                     oNSDoc.Type = CStr(oDt.Rows(iCount)("TYPE"))
                     oNSDoc.DocumentName = CStr(oDt.Rows(iCount)("DocumentName"))
-                    ' A DBNull TrackReference makes CInt throw, which abandons the whole list
-                    ' silently.
+                    ' A DBNull TrackReference makes CInt throw, which abandons the whole list;
+                    ' the error is logged.
                     oNSDoc.TrackReference = CInt(oDt.Rows(iCount)("TrackReference"))
                     alDocs.Add(oNSDoc)
                 Else
@@ -431,7 +430,7 @@ Partial Public Class TasksMain
                 moDocumentProcessor.DocumentOpen()
             End If
         Catch ex As Exception
-
+            Application.LogHandledError(ex)
         End Try
     End Sub
 #End Region
