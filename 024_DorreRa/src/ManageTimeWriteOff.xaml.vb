@@ -180,11 +180,11 @@ Public Class ManageTimeWriteOffDialog
 
                 If iMasterID = 0 Then
 
-                    ' New Id is Max(Id) + 1, or 1 when the table is empty because Compute then
-                    ' gives DBNull. For example, Ids 1, 2 and 5 give 6. Rows.Add is positional, so
-                    ' the values must follow the table's column order: Id, Type, FeeEarn, Name,
-                    ' WipMins, WipValue.
-                    TimeWriteoffClass.GetTimeWriteOff.Rows.Add(IIf(TimeWriteoffClass.GetTimeWriteOff.Compute("Max(Id)", String.Empty).ToString = String.Empty, 0, TimeWriteoffClass.GetTimeWriteOff.Compute("Max(Id)", "")) + 1, IIf(chkIsChargeable.IsChecked = True, "C", "N"),
+                    ' New Id is the highest Id, compared as a number, plus one, or 1 when the
+                    ' table is empty. For example, Ids 1, 2 and 5 give 6, and Ids 1 to 10 give 11.
+                    ' Rows.Add is positional, so the values must follow the table's column order:
+                    ' Id, Type, FeeEarn, Name, WipMins, WipValue.
+                    TimeWriteoffClass.GetTimeWriteOff.Rows.Add(TimeWriteOffWindow.NextWriteOffId(), IIf(chkIsChargeable.IsChecked = True, "C", "N"),
                                                                lkFeeEarner.EditValue.ToString.Trim, lkFeeEarner.DisplayText.Trim, txtMinutes.Text.Trim, txtBalance.Text.Trim)
                 Else
 
