@@ -282,6 +282,7 @@ Public Class UndertakingsPage
             End If
             bLoadedBefore = True
         Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
     End Sub
 
@@ -375,7 +376,9 @@ Public Class UndertakingsPage
             oButtonsAsListDischarge.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
             Dim nResult As Integer = Globals.ShowMessage(Window.GetWindow(Me), GetResourceString("DischargeCannotDeletedMsg"), GetResourceString("Undertakings"), MessageDialog.IconType.Warning, oButtonsAsListDischarge, Nothing, 1)
             If nResult = 0 Or nResult = 2 Then
-                m_oME.Close()
+                If m_oME IsNot Nothing Then
+                    m_oME.Close()
+                End If
             End If
 
         Else
@@ -403,7 +406,9 @@ Public Class UndertakingsPage
                             oButtonsAsList1.Add(KHSkins.KHSkin.GetResourceString("CancelButton"))
                             Dim nResultUndertaking As Integer = Globals.ShowMessage(Window.GetWindow(Me), GetResourceString("UndertakingCannotDelete"), GetResourceString("Undertakings"), MessageDialog.IconType.Warning, oButtonsAsList1, Nothing, 1)
                             If nResultUndertaking = 0 Then
-                                m_oME.Close()
+                                If m_oME IsNot Nothing Then
+                                    m_oME.Close()
+                                End If
                             End If
                         Else
 
@@ -447,6 +452,7 @@ Public Class UndertakingsPage
         Dim oDataView As DataView
 
         oDataView = TryCast(gvUndertakings.ItemsSource, DataView)
+        If oDataView Is Nothing Then Exit Sub
         oDataTable = oDataView.Table
 
         If oDataTable Is Nothing Then Exit Sub
@@ -530,13 +536,12 @@ Public Class UndertakingsPage
                         dxgLink.CreateDocument()
                         dxgLink.ExportToRtf(foldername)
                     Case 3
-                        ' The extension is the text after the last dot. Only an exact lower-case
-                        ' "xls" uses the XLS writer, so "Report.XLS" or a name with no dot is
-                        ' written as XLSX.
+                        ' The extension is the text after the last dot. An "xls" extension in any
+                        ' case uses the XLS writer, and a name with no dot is written as XLSX.
                         Dim parts As String() = foldername.Split(New Char() {"."c})
                         Dim part As String
                         part = parts(parts.Length - 1)
-                        If part = "xls" Then
+                        If String.Equals(part, "xls", StringComparison.OrdinalIgnoreCase) Then
                             dxgTaskView.ExportToXls(foldername)
                         Else
                             dxgTaskView.ExportToXlsx(foldername)
@@ -624,8 +629,8 @@ Public Class UndertakingsPage
                             mdtRefocusTimer.Dispose()
                         End If
                         mdtRefocusTimer = New System.Windows.Forms.Timer
-                        ' The timer ticks every 500 ms until the grid view has focus.
-                        ' mdtRefocusTimer_Tick stops it.
+                        ' The timer ticks every 500 ms until the grid view has focus or 20 ticks
+                        ' have passed. mdtRefocusTimer_Tick stops it.
                         mdtRefocusTimer.Interval = 500
                         mdtRefocusTimer.Enabled = True
                         mdtRefocusTimer.Start()
@@ -1202,9 +1207,10 @@ Public Class UndertakingsPage
 
     Private Sub mdtRefocusTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles mdtRefocusTimer.Tick
         If mdtRefocusTimer Is Nothing Then Exit Sub
-        ' The timer stops only once the grid view is focused. With more than one row selected it
-        ' keeps ticking without moving focus.
-        If gvUndertakings.View.IsFocused Then
+        ' The timer stops once the grid view is focused or the tick count runs out. With more
+        ' than one row selected it ticks without moving focus.
+        mnRefocusCounter -= 1
+        If gvUndertakings.View.IsFocused OrElse mnRefocusCounter <= 0 Then
             mdtRefocusTimer.Enabled = False
             mdtRefocusTimer.Stop()
             Exit Sub
