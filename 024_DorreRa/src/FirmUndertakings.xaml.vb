@@ -1341,7 +1341,8 @@ Public Class FirmUndertakings
     ''' </summary>
     Private Sub mdtRefocusTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles mdtRefocusTimer.Tick
         If Me.mdtRefocusTimer IsNot Nothing Then
-            If Me.gUndertaking.View.IsFocused Then
+            Me.mnRefocusCounter -= 1
+            If Me.gUndertaking.View.IsFocused OrElse Me.mnRefocusCounter <= 0 Then
                 Me.mdtRefocusTimer.Enabled = False
                 Me.mdtRefocusTimer.Stop()
             Else
