@@ -286,7 +286,8 @@ Partial Public Class CaseDiaryPage
 
         If Not mdtRefocusTimer Is Nothing Then
 
-            If grdDiary58.View.IsFocused Then
+            mnRefocusCounter -= 1
+            If grdDiary58.View.IsFocused OrElse mnRefocusCounter <= 0 Then
                 mdtRefocusTimer.Enabled = False
                 mdtRefocusTimer.Stop()
                 Exit Sub
