@@ -96,8 +96,8 @@ Partial Public Class TasksMain
                 End If
 
 
-                ' The refocus timer ticks every 500 ms until the grid view reports focus.
-                ' mnRefocusCounter is set here, but the tick handler never reads it.
+                ' The refocus timer ticks every 500 ms until the grid view reports focus, at
+                ' most mnRefocusCounter times.
                 If pvPreview.IsEnabled = False Then
                     mnRefocusCounter = 20
                     If mdtRefocusTimer IsNot Nothing Then mdtRefocusTimer.Dispose()
@@ -175,16 +175,17 @@ Partial Public Class TasksMain
 
         If mdtRefocusTimer IsNot Nothing Then
 
-            ' Focus has returned to the grid, so the timer stops. It is left assigned and is
-            ' replaced on the next PDF preview.
-            If dxgDiary.View.IsFocused = True Then
+            ' Focus has returned to the grid, or the ticks have run out, so the timer stops. It
+            ' is left assigned and is replaced on the next PDF preview.
+            mnRefocusCounter -= 1
+            If dxgDiary.View.IsFocused = True OrElse mnRefocusCounter <= 0 Then
                 mdtRefocusTimer.Enabled = False
                 mdtRefocusTimer.Stop()
                 Exit Sub
             End If
 
             ' Focus is moved back only when exactly one row is selected. With zero or several rows
-            ' selected, the timer keeps ticking without stopping.
+            ' selected, the timer ticks until its count runs out.
             If dxgDiary.SelectedItems.Count = 1 Then
                 dxgDiary.View.Focus()
                 dxgDiary.View.FocusedRowHandle = dxgDiary.GetSelectedRowHandles(0)
