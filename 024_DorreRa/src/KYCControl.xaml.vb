@@ -204,12 +204,18 @@ Partial Public Class KnowYourClientTab
     End Sub
 
     ''' <summary>
-    ''' Acts only on the grid of the selected tab. It stops itself once that grid's view has focus.
-    ''' Until then, each tick refocuses the view only when exactly one row is selected, and sets the
+    ''' Acts only on the grid of the selected tab. It stops itself once that grid's view has focus,
+    ''' or after mnRefocusCounter ticks. Until then, each tick refocuses the view only when exactly one row is selected, and sets the
     ''' focused row to that selected row so focus does not land on another row. If neither tab is
-    ''' selected, the tick does nothing and the timer keeps running.
+    ''' selected, the tick does nothing but count.
     ''' </summary>
     Private Sub mdtRefocusTimer_Tick(sender As Object, e As EventArgs) Handles mdtRefocusTimer.Tick
+        mnRefocusCounter -= 1
+        If mnRefocusCounter <= 0 AndAlso Me.mdtRefocusTimer IsNot Nothing Then
+            Me.mdtRefocusTimer.Enabled = False
+            Me.mdtRefocusTimer.Stop()
+            Return
+        End If
         If Me.tbClientRecord.IsSelected = True Then
             If Me.mdtRefocusTimer IsNot Nothing Then
                 If Me.gcActivityGrid.View.IsFocused = True Then
