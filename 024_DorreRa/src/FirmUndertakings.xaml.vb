@@ -962,9 +962,12 @@ Public Class FirmUndertakings
                                 Dim nvResult As Integer
                                 nvResult = Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("UndertakingCannotDelete"), ResCode.GetResourceString("Undertakings"), MessageDialog.IconType.Warning, ovButtons1, Nothing, 1)
 
-                                ' The warning offers a single button. A return of 0 closes m_oME.
+                                ' The warning offers a single button. A return of 0 closes m_oME,
+                                ' which this page never assigns.
                                 If nvResult = 0 Then
-                                    m_oME.Close()
+                                    If m_oME IsNot Nothing Then
+                                        m_oME.Close()
+                                    End If
                                 End If
 
                             Else
