@@ -118,9 +118,9 @@ Public Class FormHandler
 
             ' Saved Height and Width are ignored here. SaveWindowState writes the filled
             ' working-area size while maximised, so the restore size comes from the window's
-            ' declared size instead.
-            mnNormalHeight = CInt(m_oME.Height)
-            mnNormalWidth = CInt(m_oME.Width)
+            ' declared size instead, or its actual size when it sizes to its content (NaN).
+            mnNormalHeight = If(Double.IsNaN(m_oME.Height), CInt(m_oME.ActualHeight), CInt(m_oME.Height))
+            mnNormalWidth = If(Double.IsNaN(m_oME.Width), CInt(m_oME.ActualWidth), CInt(m_oME.Width))
             m_oME.ResizeMode = Windows.ResizeMode.NoResize
             '-----------------------------------------------------
             'See if window should be popped out on screen
@@ -389,8 +389,8 @@ Public Class FormHandler
                     ' Stores the current geometry first so a later restore returns here.
                     mnNormalLeft = CInt(m_oME.Left)
                     mnNormalTop = CInt(m_oME.Top)
-                    mnNormalHeight = CInt(m_oME.Height)
-                    mnNormalWidth = CInt(m_oME.Width)
+                    mnNormalHeight = CInt(m_oME.ActualHeight)
+                    mnNormalWidth = CInt(m_oME.ActualWidth)
                     m_oME.ResizeMode = System.Windows.ResizeMode.NoResize
 
                     For Each oScreen As System.Windows.Forms.Screen In System.Windows.Forms.Screen.AllScreens
