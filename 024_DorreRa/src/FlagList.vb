@@ -53,6 +53,9 @@ Public Class FlagList
                         If Not odsFlags.Tables(0).Rows Is Nothing Then
                             If odsFlags.Tables(0).Rows.Count > 0 Then
                                 For Each oRow As DataRow In odsFlags.Tables(0).Rows
+                                    ' A row with a null Description or a repeated ActionFlagID is
+                                    ' passed over, so the other flags still load.
+                                    If IsDBNull(oRow("Description")) OrElse oFlags.ContainsKey(CInt(oRow("ActionFlagID"))) Then Continue For
                                     Dim oFlag As New FlagListItem
                                     oFlag.Flag = CInt(oRow("ActionFlagID"))
                                     oFlag.Description = CStr(oRow("Description"))
@@ -95,8 +98,6 @@ Public Class FlagList
                                             Catch
                                             End Try
                                             oFlag.FlagImage = oImage
-                                            ' ActionFlagID must be unique: a duplicate throws
-                                            ' here, and nothing is cached.
                                             oFlags.Add(oFlag.Flag, oFlag)
                                         End If
                                     End If
