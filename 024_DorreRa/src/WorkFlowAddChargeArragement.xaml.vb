@@ -121,12 +121,13 @@ Partial Public Class WorkFlowAddChargeArragement
         SQLParam(2) = New OleDb.OleDbParameter("@TIMECHARGE", If(RaCharge.IsChecked.GetValueOrDefault = True, "C", "T"))
         ' When no completion action is chosen, DBNull is saved rather than an empty string.
         SQLParam(3) = New OleDb.OleDbParameter("@ACTION", If(String.IsNullOrEmpty(lkCompletion.EditValue), DBNull.Value, lkCompletion.EditValue))
-        ' An empty limit saves 0. Text that is not a decimal throws here.
+        ' An empty limit saves 0. Text that is not a decimal shows its parse error as a warning
+        ' and nothing is saved.
+        Try
         SQLParam(4) = New OleDb.OleDbParameter("@BAND1LIMIT", If(String.IsNullOrEmpty(txtBand1Limit.Text), 0, Decimal.Parse(txtBand1Limit.Text)))
         ' Rates are typed as percentages and stored multiplied by 100, so "2.5" is saved as 250.
         ' LoadData divides by 100 on the way back, so the two must change together. An empty box
-        ' saves 0, and text that is not a decimal makes Decimal.Parse throw before anything is
-        ' written.
+        ' saves 0, and text that is not a decimal is reported before anything is written.
         SQLParam(5) = New OleDb.OleDbParameter("@BAND1RATE", If(String.IsNullOrEmpty(txtBand1Rate.Text), 0, (Decimal.Parse(txtBand1Rate.Text)) * 100))
         SQLParam(6) = New OleDb.OleDbParameter("@BAND2LIMIT", If(String.IsNullOrEmpty(txtBand2Limit.Text), 0, Decimal.Parse(txtBand2Limit.Text)))
         SQLParam(7) = New OleDb.OleDbParameter("@BAND2RATE", If(String.IsNullOrEmpty(txtBand2Rate.Text), 0, (Decimal.Parse(txtBand2Rate.Text)) * 100))
@@ -136,6 +137,12 @@ Partial Public Class WorkFlowAddChargeArragement
         SQLParam(11) = New OleDb.OleDbParameter("@BAND4RATE", If(String.IsNullOrEmpty(txtBand4Rate.Text), 0, (Decimal.Parse(txtBand4Rate.Text)) * 100))
         SQLParam(12) = New OleDb.OleDbParameter("@BAND5LIMIT", If(String.IsNullOrEmpty(txtBand5Limit.Text), 0, Decimal.Parse(txtBand5Limit.Text)))
         SQLParam(13) = New OleDb.OleDbParameter("@BAND5RATE", If(String.IsNullOrEmpty(txtBand5Rate.Text), 0, (Decimal.Parse(txtBand5Rate.Text)) * 100))
+        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
+            Dim miButtons As New List(Of String)
+            miButtons.Add(KHSkin.GetResourceString("OkButton"))
+            Globals.ShowMessage(Window.GetWindow(Me), ex.Message, ResCode.GetResourceString("CaseWorkFlowSetup", Globals.CaseLabel), MessageDialog.IconType.Warning, miButtons, Nothing, 1)
+            Exit Sub
+        End Try
 
         SQLParam(14) = New OleDb.OleDbParameter("@Status", If(_Status Is "Modify", "False", "True"))
 
