@@ -321,7 +321,7 @@ Partial Public Class TasksMain
             Dim existFlag As Integer = 0
             Try
                 Dim ActionTime As Date = System.DateTime.Now
-                Dim TimeString As String = ActionTime.ToString(" HH: mm tt")
+                Dim TimeString As String = ActionTime.ToString("HH:mm")
                 Dim DBActionTime As Date = CDate(TimeString)
                 Dim DBActionTimeString As String = DBActionTime.ToShortTimeString().ToString()
                 Dim Params(2) As System.Data.OleDb.OleDbParameter
