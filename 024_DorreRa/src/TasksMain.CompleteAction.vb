@@ -199,8 +199,8 @@ Partial Public Class TasksMain
                                                             For i As Integer = 0 To aPro.Rows.Count - 1 Step 1
                                                                 sNextActions.Append("<NextAction>")
                                                                 sNextActions.Append("<Process>Y</Process>")
-                                                                sNextActions.Append("<Decision>" + aPro.Rows(i)("Decision") + "</Decision>")
-                                                                sNextActions.Append("<Code>" + aPro.Rows(i)("NextAction") + "</Code>")
+                                                                sNextActions.Append("<Decision>" + System.Security.SecurityElement.Escape(Convert.ToString(aPro.Rows(i)("Decision"))) + "</Decision>")
+                                                                sNextActions.Append("<Code>" + System.Security.SecurityElement.Escape(Convert.ToString(aPro.Rows(i)("NextAction"))) + "</Code>")
                                                                 sNextActions.Append("<Date>" + aPro.Rows(i)("On") + "</Date>")
                                                                 sNextActions.Append("</NextAction>")
                                                             Next
