@@ -74,7 +74,7 @@ Public Class RMAlarmMaintenanceDialog
         End If
         ' The ALL entry carries an empty code, so only supervisors can submit it; anyone else gets
         ' a silent return and the dialog stays open.
-        If Not KHSkin.IsSupervisor AndAlso String.IsNullOrEmpty(handlerCode) Then
+        If KHSkin.IsSupervisor <> Visibility.Visible AndAlso String.IsNullOrEmpty(handlerCode) Then
             Return
         End If
         ' Delete all is passed as 0 days.
