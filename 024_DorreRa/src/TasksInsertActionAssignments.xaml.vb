@@ -318,9 +318,10 @@ Public Class TasksInsertActionAssignmentsDialog
             Do While gvSelectResource.SelectedItems.Count > 0
                 gvSelectResource.SelectedItems.Remove(gvSelectResource.SelectedItems(0))
             Loop
-            gvSelectResource.SelectItem(i)
+            Dim nRowHandle As Integer = gvSelectResource.GetRowHandleByListIndex(i)
+            gvSelectResource.SelectItem(nRowHandle)
             gvSelectResource.View.Focus()
-            gvSelectResource.View.FocusedRowHandle = i
+            gvSelectResource.View.FocusedRowHandle = nRowHandle
         End If
 
     End Sub
