@@ -275,8 +275,8 @@ Partial Public Class CaseDiaryPage
 
 
     ''' <summary>
-    ''' This keeps trying on every tick until the grid view has focus, then stops itself. It only
-    ''' moves focus when exactly one row is selected.
+    ''' This keeps trying on every tick until the grid view has focus or mnRefocusCounter runs out,
+    ''' then stops itself. It only moves focus when exactly one row is selected.
     ''' </summary>
     Private Sub mdtRefocusTimer_Tick(sender As Object, e As EventArgs) Handles mdtRefocusTimer.Tick
 
