@@ -325,8 +325,8 @@ Public Class FirmUndertakings
             End If
 
             ' For a PDF the preview is disabled while PreviewFile runs. Afterwards a 500 ms timer
-            ' keeps pulling focus back to the grid until the grid view holds it, and the preview
-            ' is re-enabled.
+            ' keeps pulling focus back to the grid until the grid view holds it or 20 ticks pass,
+            ' and the preview is re-enabled.
             If Me.dtPreviewAttachment.Rows(0)("TYPE").ToString.Trim.ToUpper = "PDF" Then
                 Me.pvPreview.IsEnabled = False
             End If
@@ -1339,8 +1339,9 @@ Public Class FirmUndertakings
     End Sub
 
     ''' <summary>
-    ''' Runs every 500 ms after a PDF preview. It stops once the grid view has focus. Until then it
-    ''' refocuses the selected row, but only when exactly one row is selected.
+    ''' Runs every 500 ms after a PDF preview. It stops once the grid view has focus or after
+    ''' mnRefocusCounter ticks. Until then it refocuses the selected row, but only when exactly
+    ''' one row is selected.
     ''' </summary>
     Private Sub mdtRefocusTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles mdtRefocusTimer.Tick
         If Me.mdtRefocusTimer IsNot Nothing Then
