@@ -183,8 +183,8 @@ Public Class FormHandler
             End Try
             ' These reads are not inside Try, so a stored value CInt cannot convert propagates out
             ' of the constructor.
-            Me.mnNormalHeight = CInt(oRegKey.GetValue(m_oME.Name & "Height", m_oME.Height.ToString))
-            Me.mnNormalWidth = CInt(oRegKey.GetValue(m_oME.Name & "Width", m_oME.Width.ToString))
+            Me.mnNormalHeight = CInt(oRegKey.GetValue(m_oME.Name & "Height", If(Double.IsNaN(m_oME.Height), m_oME.ActualHeight, m_oME.Height).ToString))
+            Me.mnNormalWidth = CInt(oRegKey.GetValue(m_oME.Name & "Width", If(Double.IsNaN(m_oME.Width), m_oME.ActualWidth, m_oME.Width).ToString))
 
             '-----------------------------------------------------
             'See if window should be popped out on screen
