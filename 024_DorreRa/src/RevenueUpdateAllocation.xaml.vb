@@ -191,10 +191,11 @@ Public Class DebtAllocationDialog
         If (txtAllocate1.Text = String.Empty) Then
             txtAllocate1.Text = "0.00"
         End If
-        ' Subtraction happens only when the text changed since focus, is a number and is not "0.00". It reduces
+        ' Subtraction happens only when the text changed since focus, is a number and is not "0.00",
+        ' and the outstanding figure is a number. It reduces
         ' the figure currently shown: 100.00 less 30 gives 70, and a later changed entry of 20
         ' gives 50.
-        If (txtAllocate1.Text <> GotFocusAllocateValue1 AndAlso txtAllocate1.Text <> "0.00" AndAlso IsNumeric(txtAllocate1.Text)) Then
+        If (txtAllocate1.Text <> GotFocusAllocateValue1 AndAlso txtAllocate1.Text <> "0.00" AndAlso IsNumeric(txtAllocate1.Text) AndAlso IsNumeric(txtOutstanding1.Text)) Then
             txtOutstanding1.Text -= txtAllocate1.Text
         End If
 
@@ -208,7 +209,7 @@ Public Class DebtAllocationDialog
         If (txtAllocate2.Text = String.Empty) Then
             txtAllocate2.Text = "0.00"
         End If
-        If (txtAllocate2.Text <> GotFocusAllocateValue2 AndAlso txtAllocate2.Text <> "0.00" AndAlso IsNumeric(txtAllocate2.Text)) Then
+        If (txtAllocate2.Text <> GotFocusAllocateValue2 AndAlso txtAllocate2.Text <> "0.00" AndAlso IsNumeric(txtAllocate2.Text) AndAlso IsNumeric(txtOutstanding2.Text)) Then
             txtOutstanding2.Text -= txtAllocate2.Text
         End If
     End Sub
