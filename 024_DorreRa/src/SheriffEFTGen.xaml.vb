@@ -399,7 +399,7 @@ Partial Public Class SheriffEftGenWindow
                     End If
                     KHNetworkSecurity.NetworkSecurity.FileWriteAllText(Me.txtFileOutput.Text, sEFTXML)
                 Else
-                    Throw New InvalidOperationException("The EFT file content was not found for file number " & Me.txtNextFileNum.Text & ".")
+                    Throw New InvalidOperationException(ResCode.GetResourceString("FileCannotCreate"))
                 End If
 
 
