@@ -108,8 +108,8 @@ Partial Public Class SheriffEftGenWindow
             DisplayError()
             Return
         End If
-        Dim sBankFileName As String = (oBankFileDetials.Rows(0).Item("BankFileName"))
-        Dim sLocation As String = (oBankFileDetials.Rows(0).Item("Location"))
+        Dim sBankFileName As String = (oBankFileDetials.Rows(0).Item("BankFileName").ToString)
+        Dim sLocation As String = (oBankFileDetials.Rows(0).Item("Location").ToString)
         If (String.IsNullOrEmpty(sBankFileName) Or String.IsNullOrEmpty(sLocation)) Then
             DisplayError()
             Return
