@@ -263,7 +263,7 @@ Partial Public Class TasksMain
                         Return
                     End If
                 Else
-                    Dim TeamId As String = dxlookupTeam.EditValue.ToString
+                    Dim TeamId As String = Convert.ToString(dxlookupTeam.EditValue)
                     If SetTaskControls(, False, TasksMainLoadTasksSettings.TaskCurrentType, dtFromDate.DateTime, dtToDate.DateTime, TeamId, 0, 5000) = False Then
                         Return
                     End If
