@@ -64,7 +64,7 @@ Partial Public Class TasksMain
                                     ButtonLabels.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
                                     ShowMessage(System.Windows.Window.GetWindow(Me), ResCode.GetResourceString("CantSetDueDateError"),
                                                     ResCode.GetResourceString("ErrorHeader"), MessageDialog.IconType.Warning, ButtonLabels)
-                                    Return
+                                    Exit For
                                 Else
                                     DelegatedFE7or14or30(7, element)
                                 End If
@@ -125,7 +125,7 @@ Partial Public Class TasksMain
                                     ButtonLabels.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
                                     ShowMessage(System.Windows.Window.GetWindow(Me), ResCode.GetResourceString("CantSetDueDateError"),
                                                     ResCode.GetResourceString("ErrorHeader"), MessageDialog.IconType.Warning, ButtonLabels)
-                                    Return
+                                    Exit For
                                 Else
                                     DelegatedFE7or14or30(14, element)
                                 End If
@@ -185,7 +185,7 @@ Partial Public Class TasksMain
                                     ButtonLabels.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
                                     ShowMessage(System.Windows.Window.GetWindow(Me), ResCode.GetResourceString("CantSetDueDateError"),
                                                     ResCode.GetResourceString("ErrorHeader"), MessageDialog.IconType.Warning, ButtonLabels)
-                                    Return
+                                    Exit For
                                 Else
                                     DelegatedFE7or14or30(30, element)
                                 End If
