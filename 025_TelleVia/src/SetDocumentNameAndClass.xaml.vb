@@ -248,6 +248,10 @@ Friend Class DocumentNameDialog
         If KHNetDocumentGenerator.moDockedOutPreview IsNot Nothing Then
             RemoveHandler KHNetDocumentGenerator.moDockedOutPreview.DockInPreview, AddressOf DockinPreview
         End If
+        If Me.dtReFocus IsNot Nothing Then
+            Me.dtReFocus.Stop()
+            Me.dtReFocus = Nothing
+        End If
     End Sub
 
     Private Sub Refocus()
