@@ -118,9 +118,9 @@ Public Class FormHandler
 
             ' Saved Height and Width are ignored here. SaveWindowState writes the filled
             ' working-area size while maximised, so the restore size comes from the window's
-            ' declared size instead.
-            mnNormalHeight = CInt(m_oME.Height)
-            mnNormalWidth = CInt(m_oME.Width)
+            ' declared size instead, or its actual size when it sizes to its content (NaN).
+            mnNormalHeight = If(Double.IsNaN(m_oME.Height), CInt(m_oME.ActualHeight), CInt(m_oME.Height))
+            mnNormalWidth = If(Double.IsNaN(m_oME.Width), CInt(m_oME.ActualWidth), CInt(m_oME.Width))
             m_oME.ResizeMode = Windows.ResizeMode.NoResize
             '-----------------------------------------------------
             'See if window should be popped out on screen
@@ -183,8 +183,8 @@ Public Class FormHandler
             End Try
             ' These reads are not inside Try, so a stored value CInt cannot convert propagates out
             ' of the constructor.
-            Me.mnNormalHeight = CInt(oRegKey.GetValue(m_oME.Name & "Height", m_oME.Height.ToString))
-            Me.mnNormalWidth = CInt(oRegKey.GetValue(m_oME.Name & "Width", m_oME.Width.ToString))
+            Me.mnNormalHeight = CInt(oRegKey.GetValue(m_oME.Name & "Height", If(Double.IsNaN(m_oME.Height), m_oME.ActualHeight, m_oME.Height).ToString))
+            Me.mnNormalWidth = CInt(oRegKey.GetValue(m_oME.Name & "Width", If(Double.IsNaN(m_oME.Width), m_oME.ActualWidth, m_oME.Width).ToString))
 
             '-----------------------------------------------------
             'See if window should be popped out on screen
@@ -389,8 +389,8 @@ Public Class FormHandler
                     ' Stores the current geometry first so a later restore returns here.
                     mnNormalLeft = CInt(m_oME.Left)
                     mnNormalTop = CInt(m_oME.Top)
-                    mnNormalHeight = CInt(m_oME.Height)
-                    mnNormalWidth = CInt(m_oME.Width)
+                    mnNormalHeight = CInt(m_oME.ActualHeight)
+                    mnNormalWidth = CInt(m_oME.ActualWidth)
                     m_oME.ResizeMode = System.Windows.ResizeMode.NoResize
 
                     For Each oScreen As System.Windows.Forms.Screen In System.Windows.Forms.Screen.AllScreens

@@ -275,8 +275,8 @@ Partial Public Class CaseDiaryPage
 
 
     ''' <summary>
-    ''' This keeps trying on every tick until the grid view has focus, then stops itself. It only
-    ''' moves focus when exactly one row is selected.
+    ''' This keeps trying on every tick until the grid view has focus or mnRefocusCounter runs out,
+    ''' then stops itself. It only moves focus when exactly one row is selected.
     ''' </summary>
     Private Sub mdtRefocusTimer_Tick(sender As Object, e As EventArgs) Handles mdtRefocusTimer.Tick
 
@@ -286,7 +286,8 @@ Partial Public Class CaseDiaryPage
 
         If Not mdtRefocusTimer Is Nothing Then
 
-            If grdDiary58.View.IsFocused Then
+            mnRefocusCounter -= 1
+            If grdDiary58.View.IsFocused OrElse mnRefocusCounter <= 0 Then
                 mdtRefocusTimer.Enabled = False
                 mdtRefocusTimer.Stop()
                 Exit Sub

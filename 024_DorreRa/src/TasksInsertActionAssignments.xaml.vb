@@ -180,7 +180,7 @@ Public Class TasksInsertActionAssignmentsDialog
                             ' Column 2 of the handlers result must be "Y" and TEAMCODE non-empty
                             ' for an icon to be looked up.
                             If gridRow(2).ToString.Trim = "Y" AndAlso Not String.IsNullOrEmpty(gridRow!TEAMCODE) Then
-                                Dim teamName As String = GetResourceName(gridRow!TEAMCODE)
+                                Dim teamName As String = GetResourceName(gridRow(2).ToString.Trim)
                                 If Not String.IsNullOrEmpty(teamName) Then
                                     e.Value = Getimage(teamName)
                                 End If
@@ -318,9 +318,10 @@ Public Class TasksInsertActionAssignmentsDialog
             Do While gvSelectResource.SelectedItems.Count > 0
                 gvSelectResource.SelectedItems.Remove(gvSelectResource.SelectedItems(0))
             Loop
-            gvSelectResource.SelectItem(i)
+            Dim nRowHandle As Integer = gvSelectResource.GetRowHandleByListIndex(i)
+            gvSelectResource.SelectItem(nRowHandle)
             gvSelectResource.View.Focus()
-            gvSelectResource.View.FocusedRowHandle = i
+            gvSelectResource.View.FocusedRowHandle = nRowHandle
         End If
 
     End Sub

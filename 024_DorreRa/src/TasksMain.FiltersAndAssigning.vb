@@ -255,15 +255,15 @@ Partial Public Class TasksMain
 
                 Dim lTasksMainLoadTasksSettings As TasksMainLoadTasksSettings = Nothing
                 If Not IsTeamView Then
-                    ' If the picker is empty, ToString throws and the catch only logs. The list is
-                    ' then not reloaded, although the delegations were already written.
-                    Dim Handlers As String = dxlookupHandler.EditValue.ToString
+                    ' If the picker is empty, an empty handler is passed and SetTaskControls asks
+                    ' the user to select one.
+                    Dim Handlers As String = Convert.ToString(dxlookupHandler.EditValue)
                     'Reload the actions so that assigned diary would be removed from the view of current user
                     If Not SetTaskControls(Handlers, True, TasksMainLoadTasksSettings.TaskCurrentType, dtFromDate.DateTime, dtToDate.DateTime, "", 0, 5000) Then
                         Return
                     End If
                 Else
-                    Dim TeamId As String = dxlookupTeam.EditValue.ToString
+                    Dim TeamId As String = Convert.ToString(dxlookupTeam.EditValue)
                     If SetTaskControls(, False, TasksMainLoadTasksSettings.TaskCurrentType, dtFromDate.DateTime, dtToDate.DateTime, TeamId, 0, 5000) = False Then
                         Return
                     End If
@@ -321,7 +321,7 @@ Partial Public Class TasksMain
             Dim existFlag As Integer = 0
             Try
                 Dim ActionTime As Date = System.DateTime.Now
-                Dim TimeString As String = ActionTime.ToString(" HH: mm tt")
+                Dim TimeString As String = ActionTime.ToString("HH:mm")
                 Dim DBActionTime As Date = CDate(TimeString)
                 Dim DBActionTimeString As String = DBActionTime.ToShortTimeString().ToString()
                 Dim Params(2) As System.Data.OleDb.OleDbParameter
