@@ -556,12 +556,7 @@ Public Class AddPhoneLogWindow
 
                 Dim addToDictionary As MenuItem = New MenuItem()
                 addToDictionary.Header = "Add to Dictionary"
-                Dim errorStart As Integer = selectionStart
-                Dim errorLength As Integer = txtMessage.GetSpellingErrorLength(txtMessage.CaretIndex)
-                AddHandler addToDictionary.Click, Sub(s As Object, a As RoutedEventArgs)
-                                                      txtMessage.SelectionStart = errorStart
-                                                      txtMessage.SelectionLength = errorLength
-                                                  End Sub
+                Globals.SelectSpellingErrorOnClick(addToDictionary, txtMessage, selectionStart)
                 addToDictionary.Command = EditingCommands.IgnoreSpellingError
                 addToDictionary.CommandTarget = txtMessage
                 AddHandler addToDictionary.Click, New RoutedEventHandler(AddressOf AddToDict_Click)

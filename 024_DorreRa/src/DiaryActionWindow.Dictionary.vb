@@ -271,12 +271,7 @@ Partial Public Class DiaryActionWindow
                 ' Selecting the misspelled span when the item is clicked makes
                 ' txtOtherNotes.SelectedText hold exactly that word, which AddToDictionary2 then
                 ' writes to the lexicon.
-                Dim errorStart As Integer = selectionStart
-                Dim errorLength As Integer = txtOtherNotes.GetSpellingErrorLength(txtOtherNotes.CaretIndex)
-                AddHandler mi.Click, Sub(s As Object, a As RoutedEventArgs)
-                                         txtOtherNotes.SelectionStart = errorStart
-                                         txtOtherNotes.SelectionLength = errorLength
-                                     End Sub
+                Globals.SelectSpellingErrorOnClick(mi, txtOtherNotes, selectionStart)
 
                 ' The item carries both the Ignore command and a Click handler. Both run, so the
                 ' word stops being flagged at once and is also saved for later sessions.

@@ -6,4 +6,16 @@ Partial Public Class Globals
     ''' </summary>
     Public Shared CustomDictionaryChanged As Boolean
 
+    ''' <summary>
+    ''' Selects the spelling error that starts at nErrorStart when the menu item is clicked, so an
+    ''' add-to-dictionary click that runs after it finds exactly that word in SelectedText.
+    ''' </summary>
+    Public Shared Sub SelectSpellingErrorOnClick(ByVal oItem As System.Windows.Controls.MenuItem, ByVal oBox As System.Windows.Controls.TextBox, ByVal nErrorStart As Integer)
+        Dim nErrorLength As Integer = oBox.GetSpellingErrorLength(oBox.CaretIndex)
+        AddHandler oItem.Click, Sub(s As Object, a As System.Windows.RoutedEventArgs)
+                                    oBox.SelectionStart = nErrorStart
+                                    oBox.SelectionLength = nErrorLength
+                                End Sub
+    End Sub
+
 End Class

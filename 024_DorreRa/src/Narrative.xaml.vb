@@ -362,12 +362,7 @@ Partial Public Class DiaryActionWindow
                 menuItem.Header = "Add to Dictionary"
                 ' The misspelled word is selected when the add-to-dictionary item is clicked, before
                 ' the add-to-dictionary click runs.
-                Dim errorStart As Integer = selectionStart
-                Dim errorLength As Integer = txtnotes.GetSpellingErrorLength(txtnotes.CaretIndex)
-                AddHandler menuItem.Click, Sub(s As Object, a As RoutedEventArgs)
-                                               txtnotes.SelectionStart = errorStart
-                                               txtnotes.SelectionLength = errorLength
-                                           End Sub
+                Globals.SelectSpellingErrorOnClick(menuItem, txtnotes, selectionStart)
                 ' The same click also ignores the error in this box through the spelling command.
                 menuItem.Command = EditingCommands.IgnoreSpellingError
                 menuItem.CommandTarget = txtnotes
@@ -479,12 +474,7 @@ Partial Public Class DiaryActionWindow
                 i += 1
                 menuItem = New MenuItem()
                 menuItem.Header = "Add to Dictionary"
-                Dim errorStart As Integer = selectionStart
-                Dim errorLength As Integer = txtSubject.GetSpellingErrorLength(txtSubject.CaretIndex)
-                AddHandler menuItem.Click, Sub(s As Object, a As RoutedEventArgs)
-                                               txtSubject.SelectionStart = errorStart
-                                               txtSubject.SelectionLength = errorLength
-                                           End Sub
+                Globals.SelectSpellingErrorOnClick(menuItem, txtSubject, selectionStart)
                 menuItem.Command = EditingCommands.IgnoreSpellingError
                 menuItem.CommandTarget = txtSubject
                 AddHandler menuItem.Click, AddressOf Me.AddToDict_Click1
