@@ -83,7 +83,7 @@ Public Class AddPhoneLogWindow
         End While
 
         Me.Owner.Focus()
-        KillMyTimers(CBool(True))
+        KillMyTimers(True)
         ' Clearing _IsClose stops txtCase_LostFocus from opening the matter search while the
         ' window is closing.
         _IsClose = False
