@@ -239,11 +239,11 @@ Public Class CaseDiaryItem
 
     Public Property Time As String
         Get
-            Return Convert.ToString(msTime)
+            Return msTime
         End Get
         Set(value As String)
-            If msTime <> Convert.ToString(value) Then
-                msTime = Convert.ToString(value)
+            If msTime <> value Then
+                msTime = value
                 RaisePropertyChanged("Time")
             End If
         End Set
