@@ -115,7 +115,7 @@ Partial Public Class ACLedgerPage
                 ' Ribbon and bar buttons change only when this page shows the main window's
                 ' current matter, compared trimmed and case-insensitive, and ChangeRibbonBar is
                 ' True. A closed matter hides the comment, reserve and time recording controls.
-                If msCurrentMatterCode.ToString.Trim.ToLower = Globals.oMainWindow.moCurrentMatter.MatterCode.ToString.Trim.ToLower And ChangeRibbonBar = True Then
+                If msCurrentMatterCode.Trim.ToLower = Globals.oMainWindow.moCurrentMatter.MatterCode.Trim.ToLower And ChangeRibbonBar = True Then
 
                     If Globals.oMainWindow.moCurrentMatter.Closed = True Then
                         Globals.oMainWindow.MainRibbonBar.grbHome.bdrTimeRecording.Visibility = Windows.Visibility.Collapsed
@@ -174,7 +174,7 @@ Partial Public Class ACLedgerPage
 
                 LoadTasks(msCurrentMatterCode)
 
-                If msCurrentMatterCode.ToString.Trim.ToLower = Globals.oMainWindow.moCurrentMatter.MatterCode.ToString.Trim.ToLower Then
+                If msCurrentMatterCode.Trim.ToLower = Globals.oMainWindow.moCurrentMatter.MatterCode.Trim.ToLower Then
 
                     If Globals.oMainWindow.moCurrentMatter.Closed = True Then
                         Globals.oMainWindow.MainRibbonBar.grbHome.bdrTimeRecording.Visibility = Windows.Visibility.Collapsed
