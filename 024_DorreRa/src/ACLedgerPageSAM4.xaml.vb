@@ -113,7 +113,7 @@ Public Class ACLedgerPageSAM4
                 ' Ribbon and toolbar buttons change only when this page shows the main window's
                 ' current matter (trimmed, case-insensitive) and ChangeRibbonBar is set. A closed
                 ' matter hides time recording, add comment, set reserve and both comment buttons.
-                If msCurrentMatterCode.ToString.Trim.ToLower = Globals.oMainWindow.moCurrentMatter.MatterCode.ToString.Trim.ToLower And ChangeRibbonBar = True Then
+                If msCurrentMatterCode.Trim.ToLower = Globals.oMainWindow.moCurrentMatter.MatterCode.Trim.ToLower And ChangeRibbonBar = True Then
                     If Globals.oMainWindow.moCurrentMatter.Closed Then
                         Globals.oMainWindow.MainRibbonBar.grbHome.bdrTimeRecording.Visibility = Windows.Visibility.Hidden
                         Globals.oMainWindow.MainRibbonBar.grbHome.dpACLedger_AddComment.Visibility = Windows.Visibility.Hidden
@@ -171,7 +171,7 @@ Public Class ACLedgerPageSAM4
             LoadTasks(msCurrentMatterCode)
 
             ' Unlike ReloadPage, this check does not consult ChangeRibbonBar.
-            If msCurrentMatterCode.ToString.Trim.ToLower = Globals.oMainWindow.moCurrentMatter.MatterCode.ToString.Trim.ToLower Then
+            If msCurrentMatterCode.Trim.ToLower = Globals.oMainWindow.moCurrentMatter.MatterCode.Trim.ToLower Then
                 If Globals.oMainWindow.moCurrentMatter.Closed Then
                     Globals.oMainWindow.MainRibbonBar.grbHome.bdrTimeRecording.Visibility = Windows.Visibility.Hidden
                     Globals.oMainWindow.MainRibbonBar.grbHome.dpACLedger_AddComment.Visibility = Windows.Visibility.Hidden
@@ -341,7 +341,7 @@ Public Class ACLedgerPageSAM4
                 End Select
 
 
-                Dim np As String = sPath.ToString.Trim
+                Dim np As String = sPath.Trim
                 ' Opens the exported file with its default application, and only if the export
                 ' actually produced it.
                 If FileExists(np) Then System.Diagnostics.Process.Start(sPath)
@@ -651,10 +651,10 @@ Public Class ACLedgerPageSAM4
                     ' row's Reference, opening a single bill.
                     If iBillingGuideOption = 1 Then
                         SetConfigurationSetting("LastSelectedBillingGuideOption", "1")
-                        oStartInfo = New System.Diagnostics.ProcessStartInfo(sBillingGuideProgram, "/MatterCode=" & sMatter.ToString)
+                        oStartInfo = New System.Diagnostics.ProcessStartInfo(sBillingGuideProgram, "/MatterCode=" & sMatter)
                     Else
                         SetConfigurationSetting("LastSelectedBillingGuideOption", "2")
-                        oStartInfo = New System.Diagnostics.ProcessStartInfo(sBillingGuideProgram, "/MatterCode=" & sMatter.ToString & " /billno=" & sReference.ToString)
+                        oStartInfo = New System.Diagnostics.ProcessStartInfo(sBillingGuideProgram, "/MatterCode=" & sMatter & " /billno=" & sReference)
                     End If
                     oStartInfo.WindowStyle = ProcessWindowStyle.Normal
                     Dim oProcess As System.Diagnostics.Process = Nothing
