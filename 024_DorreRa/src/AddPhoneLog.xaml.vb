@@ -865,7 +865,7 @@ Public Class AddPhoneLogWindow
 
             Dim Params(0) As OleDbParameter
             Dim dtCaller As DataTable
-            Params(0) = New OleDb.OleDbParameter("@CurrentHandler", CurrentUser.msCurrentHandler.ToString.Trim)
+            Params(0) = New OleDb.OleDbParameter("@CurrentHandler", CurrentUser.msCurrentHandler.Trim)
 
             dtCaller = moKHD.FillDataTableWithoutTransaction(GetSQLStatement("MaintainGetHandlersDetails"), Params)
             If dtCaller Is Nothing Then
