@@ -1049,7 +1049,7 @@ Partial Public Class CaseAssociatesDialog
             SelectAssociateType(AssociasteType, String.Empty)
             NewAssociateTypeSelection()
 
-            SelectProfessionals(sNameCode.ToString.Trim)
+            SelectProfessionals(sNameCode.Trim)
         End If
     End Sub
 
