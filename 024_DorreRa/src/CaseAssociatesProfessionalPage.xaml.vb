@@ -588,7 +588,7 @@ Public Class CaseAssociatesProfessionalPage
                         ' reload the professionals, then refocus the edited row.
                         SelectAssociateType(sAssociateType.Trim, String.Empty)
                         NewAssociateTypeSelection()
-                        SelectProfessionals(onameCodee.ToString.Trim)
+                        SelectProfessionals(onameCodee.Trim)
                         onameCodee = Nothing
                     End If
                     oAssociateCode = Nothing
