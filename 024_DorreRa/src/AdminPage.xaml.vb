@@ -188,7 +188,7 @@ Public Class AdminPage
 
         If Me.gUsers.GetSelectedRowHandles().Count() Then
             ' The action uses the grid's current item, not each selected row.
-            oRow = CType(CType(Me.gUsers.CurrentItem, DataRowView).Row, DataRow)
+            oRow = CType(Me.gUsers.CurrentItem, DataRowView).Row
             ' ADM gets a fixed reset value rather than the box text; the box is hidden for ADM in
             ' the menu.
             If oRow.Item("HandlerCode") = "ADM" Then
@@ -234,7 +234,7 @@ Public Class AdminPage
         Dim oChkBox As CheckBox = TryCast(sender, CheckBox)
         If Not oChkBox Is Nothing Then
             If Me.gUsers.GetSelectedRowHandles().Count() Then
-                oRow = CType(CType(Me.gUsers.CurrentItem, DataRowView).Row, DataRow)
+                oRow = CType(Me.gUsers.CurrentItem, DataRowView).Row
                 ' A supervisor's group box cannot be unticked: it is re-ticked, a message is shown
                 ' and nothing is written.
                 If oRow.Item("Supervisor") = "Yes" Then
@@ -303,7 +303,7 @@ Public Class AdminPage
 
             oRow = Nothing
             If Me.gUsers.GetSelectedRowHandles().Count() Then
-                oRow = CType(CType(Me.gUsers.CurrentItem, DataRowView).Row, DataRow)
+                oRow = CType(Me.gUsers.CurrentItem, DataRowView).Row
                 ' ADM cannot be deactivated or demoted, so those items are hidden; the handlers
                 ' check for ADM as well.
                 If oRow.Item("HandlerCode") = "ADM" Then
@@ -407,7 +407,7 @@ Public Class AdminPage
         Dim oRow As DataRow = Nothing
         gUsers_Context.IsOpen = False
         If Me.gUsers.GetSelectedRowHandles().Count() Then
-            oRow = CType(CType(Me.gUsers.CurrentItem, DataRowView).Row, DataRow)
+            oRow = CType(Me.gUsers.CurrentItem, DataRowView).Row
             If Not oRow.Item("HandlerCode") = "ADM" Then
                 Dim sActive As String
                 If oRow.Item("Active") = "Yes" Then
@@ -433,7 +433,7 @@ Public Class AdminPage
         Dim oRow As DataRow = Nothing
         gUsers_Context.IsOpen = False
         If Me.gUsers.GetSelectedRowHandles().Count() Then
-            oRow = CType(CType(Me.gUsers.CurrentItem, DataRowView).Row, DataRow)
+            oRow = CType(Me.gUsers.CurrentItem, DataRowView).Row
             If Not oRow.Item("HandlerCode") = "ADM" Then
                 Dim sSupervisor As String
                 If oRow.Item("Supervisor") = "Yes" Then
@@ -470,7 +470,7 @@ Public Class AdminPage
     Private Sub popResetHandlerPassword_MouseUp(sender As Object, e As MouseButtonEventArgs) Handles popResetHandlerPassword.MouseUp
         If Me.gUsers.GetSelectedRowHandles().Count() Then
             ' The double negative means this acts only on the ADM row.
-            If Not CType(CType(Me.gUsers.CurrentItem, DataRowView).Row, DataRow).Item("HandlerCode") <> "ADM" Then
+            If Not CType(Me.gUsers.CurrentItem, DataRowView).Row.Item("HandlerCode") <> "ADM" Then
                 Dim oResponses As New List(Of String)
                 oResponses.Add(GetResourceString("AdminLogonResetHeader"))
                 oResponses.Add(KHSkins.KHSkin.GetResourceString("CancelButton"))
@@ -513,7 +513,7 @@ Public Class AdminPage
             If oChkBox Is Nothing Then Return
             If Me.gUsers.GetSelectedRowHandles().Count() = 0 Then Return
 
-            oRepRow = CType(CType(Me.gUsers.CurrentItem, DataRowView).Row, DataRow)
+            oRepRow = CType(Me.gUsers.CurrentItem, DataRowView).Row
             If oRepRow Is Nothing Then Return
 
             Dim oRepPriv = CType(oChkBox.DataContext, ReportPrivileges)
