@@ -39,7 +39,7 @@ Partial Public Class CaseDiaryPage
             mdtDoCasePlanDragDrop = Nothing
         End If
 
-        ' CP20-29: Always reset the TemWorkCode and its Description at the beginning.
+        ' Always reset the TemWorkCode and its Description at the beginning.
         TemplateWorkCode = ""
         TemplateWorkCodeDescription = ""
 
