@@ -79,13 +79,9 @@ Public Class DiaryItem
                 ' Only actions with STATUS 1 can become read-only after moving, and then only when
                 ' the MakeFileReadonlyWhenComplete setting is on.
                 Dim bMakeReadonlyAfterMoving As Boolean = False
-                'UPD003
                 If oDT.Rows(0)("STATUS") = 1 Then
-                    'C003
                     bMakeReadonlyAfterMoving = CommonMethods.GetSystemSettingsBool("MakeFileReadonlyWhenComplete", False)
-                    'C003 ends
                 End If
-                'UPD003 ends
                 If Globals.UseAzureBlobStorage = True Then
                     If NetworkSecurity.DirectoryExists(Globals.EvlavelTempFolderPath) = False Then
                         NetworkSecurity.DirectoryCreate(Globals.EvlavelTempFolderPath)
@@ -540,13 +536,11 @@ Public Class DiaryItem
                     End If
                 End If
             End If
-            'UPD260913
             Try
                 ds.Dispose()
             Catch
             End Try
             ds = Nothing
-            'UPD260913 ends
         End If
         Dim po0 As New OleDb.OleDbParameter("ActionID", OleDb.OleDbType.Integer)
         po0.Value = nActionID
