@@ -194,7 +194,7 @@ Public Class DocManagerImportFromCSV
                 ' When the single-action box is unchecked, actionID is reset so every row gets its
                 ' own action. When it is checked, the ActionID returned by the previous row is
                 ' sent again, and later rows join that action.
-                If chkImportInSingleAction.IsChecked = CBool(0) Then
+                If chkImportInSingleAction.IsChecked = False Then
                     actionID = 0
                 End If
                 ' A missing date falls back to today's short date, which gives a time of 00:00:00.
@@ -386,7 +386,7 @@ Public Class DocManagerImportFromCSV
 
                 ' Same rule as the CSV path. Checked reuses the ActionID from the previous row;
                 ' unchecked starts a new action per row.
-                If chkImportInSingleAction.IsChecked = CBool(0) Then
+                If chkImportInSingleAction.IsChecked = False Then
                     actionID = 0
                 End If
                 Dim actiontime As String = Convert.ToDateTime(actiondate).ToString("yyyyMMdd HH:mm:ss")
