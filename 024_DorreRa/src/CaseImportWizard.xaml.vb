@@ -1408,7 +1408,7 @@ Public Class CaseImportWizard
 
 
                 Try
-                    If FieldType.ToString.ToLower.IndexOf("numeric") = 0 Then
+                    If FieldType.ToLower.IndexOf("numeric") = 0 Then
                         Try
                             Dim dResult As Decimal
                             Dim NumString As String = CelValue.Replace("""", "")
@@ -1426,12 +1426,12 @@ Public Class CaseImportWizard
                             End If
 
                         End Try
-                    ElseIf FieldType.ToString.ToLower.IndexOf("date") = 0 Then
+                    ElseIf FieldType.ToLower.IndexOf("date") = 0 Then
                         Dim dtResult As DateTime
                         dtResult = DateTime.Parse(CelValue)
                     Else
                         Dim CharResult As String
-                        CharResult = Convert.ToString(CelValue)
+                        CharResult = CelValue
                     End If
                 Catch ex As Exception
                     ShowConvertionError(ExcelColumn, FieldType)
@@ -1442,7 +1442,7 @@ Public Class CaseImportWizard
                 Try
                     Dim StrLength As Int32 = 0
 
-                    If FieldType.ToString.ToLower.IndexOf("text") = 0 Then
+                    If FieldType.ToLower.IndexOf("text") = 0 Then
                         StrLength = CelValue.Length
                         If CelValue.Length > Fieldlength Then
                             dxgSourcePreview.SelectItem(i)
@@ -1451,7 +1451,7 @@ Public Class CaseImportWizard
                             Dim MessageButtons6 As New List(Of String)
                             MessageButtons6 = New List(Of String)(New String() {hs.KHSkin.GetResourceString("OkButton")})
                             ShowMessage(Window.GetWindow(Me),
-                                        ResCode.GetResourceString("TruncatedError", ExcelColumn, cmbFields.EditValue, Fieldlength.ToString),
+                                        ResCode.GetResourceString("TruncatedError", ExcelColumn, cmbFields.EditValue, Fieldlength),
                                         ResCode.GetResourceString("Warning"),
                                         hs.IconType.Warning,
                                         MessageButtons6,
@@ -1603,7 +1603,7 @@ Getout:
 
 
                     Try
-                        If FieldType.ToString.ToLower.IndexOf("numeric") = 0 Then
+                        If FieldType.ToLower.IndexOf("numeric") = 0 Then
                             Try
                                 Dim dResult As Decimal
                                 Dim NumString As String = CelValue.Replace("""", "")
@@ -1618,12 +1618,12 @@ Getout:
                                 End If
 
                             End Try
-                        ElseIf FieldType.ToString.ToLower.IndexOf("date") = 0 Then
+                        ElseIf FieldType.ToLower.IndexOf("date") = 0 Then
                             Dim dtResult As DateTime
                             dtResult = DateTime.Parse(CelValue)
                         Else
                             Dim CharResult As String
-                            CharResult = Convert.ToString(CelValue)
+                            CharResult = CelValue
                         End If
                     Catch ex As Exception
                         ResultFlag = False
@@ -1634,7 +1634,7 @@ Getout:
                     Try
                         Dim StrLength As Int32 = 0
 
-                        If FieldType.ToString.ToLower.IndexOf("text") = 0 Then
+                        If FieldType.ToLower.IndexOf("text") = 0 Then
                             StrLength = CelValue.Length
                             If CelValue.Length > Fieldlength Then
                                 Me.dxgSourcePreview.SelectItem(i)
@@ -1643,7 +1643,7 @@ Getout:
                                 Dim MessageButtons6 As New List(Of String)
                                 MessageButtons6 = New List(Of String)(New String() {hs.KHSkin.GetResourceString("OkButton")})
                                 ShowMessage(Window.GetWindow(Me),
-                                            ResCode.GetResourceString("TruncatedError", ExcelColumn, FieldName, Fieldlength.ToString),
+                                            ResCode.GetResourceString("TruncatedError", ExcelColumn, FieldName, Fieldlength),
                                             ResCode.GetResourceString("Warning"),
                                             hs.IconType.Warning,
                                             MessageButtons6,
