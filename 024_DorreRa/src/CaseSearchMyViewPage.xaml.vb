@@ -1349,7 +1349,7 @@ Public Class CaseSearchMyViewPage
 
                         sSQL &= ResCode.GetSQLStatement("SelectFromUDFView")
 
-                        sSQL &= " '" & CurrentUser.msCurrentHandler.ToString.Replace("'", "''") & "'"
+                        sSQL &= " '" & CurrentUser.msCurrentHandler.Replace("'", "''") & "'"
                         sSQL &= ", " & CurrentUser.mnCurrentHandlerCheck.ToString
                         sSQL &= ", '" & CType(cmView.SelectedItem, UDFView).Name.Replace("'", "''") & "'"
                         sSQL &= ", 0"
@@ -1370,7 +1370,7 @@ Public Class CaseSearchMyViewPage
                             sSQL &= ", 0"
                         End If
 
-                        sSQL &= ", '" & tbSearch.Text.ToString.Trim.Replace("'", "''") & "'"
+                        sSQL &= ", '" & tbSearch.Text.Trim.Replace("'", "''") & "'"
 
 
                         oAtt.Value = sSQL
