@@ -1260,8 +1260,8 @@ Public Class ChequeRequestWindow
                                     "mailto:" & CurrentUser.msCurrentHandlerEmail, _
                                     m_oCheque.ID.ToString, _
                                     HTMLEncode(msCase.CurrentMatter.ToString), _
-                                    HTMLEncode(Me.tbClientName.Text.ToString.Trim), _
-                                    HTMLEncode(Me.tbMatterDescription.Text.ToString.Trim))
+                                    HTMLEncode(Me.tbClientName.Text.Trim), _
+                                    HTMLEncode(Me.tbMatterDescription.Text.Trim))
                 ' The body is sent as HTML, so user-supplied values are encoded above and line
                 ' breaks become <br>.
                 sBody = sBody.Replace(vbCrLf, "<br>")
@@ -1283,7 +1283,7 @@ Public Class ChequeRequestWindow
                     ' Answer 1 is Yes. A plain-text copy, headed with recipient and subject lines,
                     ' goes to the clipboard to be pasted into an email by hand.
                     If iRet = 1 Then 'Copy text to clipboard
-                        sBody = GetResourceString("ChequeReqReleaseBodyCopy", CurrentUser.msCurrentHandlerName, CurrentUser.msCurrentHandlerEmail, m_oCheque.ID.ToString, msCase.CurrentMatter.ToString, Me.tbClientName.Text.ToString.Trim, Me.tbMatterDescription.Text.ToString.Trim)
+                        sBody = GetResourceString("ChequeReqReleaseBodyCopy", CurrentUser.msCurrentHandlerName, CurrentUser.msCurrentHandlerEmail, m_oCheque.ID.ToString, msCase.CurrentMatter.ToString, Me.tbClientName.Text.Trim, Me.tbMatterDescription.Text.Trim)
                         sBody = "Send To: " & msChequeApprover & vbNewLine & "Subject: " & sSubject & vbNewLine & vbNewLine & sBody
                         System.Windows.Clipboard.Clear()
                         System.Windows.Clipboard.SetText(sBody)
