@@ -400,7 +400,7 @@ Partial Public Class ChequeRequestDialog
             If chkNotifyRelease.IsChecked = True Then
                 Dim bSent As Boolean
                 sSubject = ResCode.GetResourceString("ChequeReqReleaseSubject", m_oCheque.ID.ToString, m_oCheque.MatterCode.ToString.Trim, m_oCheque.Notes.ToString.Trim)
-                sBodyHTML = ResCode.GetResourceString("ChequeReqReleaseBody", HTMLEncode(CurrentUser.msCurrentHandlerName), "mailto:" & CurrentUser.msCurrentHandlerEmail, m_oCheque.ID.ToString, HTMLEncode(msCase.CurrentMatter.ToString), HTMLEncode(tbClientName.Text.ToString.Trim), HTMLEncode(tbMatterDescription.Text.ToString.Trim))
+                sBodyHTML = ResCode.GetResourceString("ChequeReqReleaseBody", HTMLEncode(CurrentUser.msCurrentHandlerName), "mailto:" & CurrentUser.msCurrentHandlerEmail, m_oCheque.ID.ToString, HTMLEncode(msCase.CurrentMatter.ToString), HTMLEncode(tbClientName.Text.Trim), HTMLEncode(tbMatterDescription.Text.Trim))
                 ' The e-mail body values are HTML-encoded and line breaks become <br>. The
                 ' clipboard copy below uses the raw values as plain text.
                 sBodyHTML = sBodyHTML.Replace(vbCrLf, "<br>")
@@ -418,7 +418,7 @@ Partial Public Class ChequeRequestDialog
                     ' the recipient and subject in front, ready to paste into an e-mail.
                     If iRet = 1 Then
                         'No
-                        sBodyHTML = ResCode.GetResourceString("ChequeReqReleaseBodyCopy", CurrentUser.msCurrentHandlerName, CurrentUser.msCurrentHandlerEmail, m_oCheque.ID.ToString, msCase.CurrentMatter.ToString, tbClientName.Text.ToString.Trim, tbMatterDescription.Text.ToString.Trim)
+                        sBodyHTML = ResCode.GetResourceString("ChequeReqReleaseBodyCopy", CurrentUser.msCurrentHandlerName, CurrentUser.msCurrentHandlerEmail, m_oCheque.ID.ToString, msCase.CurrentMatter.ToString, tbClientName.Text.Trim, tbMatterDescription.Text.Trim)
                         sBodyHTML = "Send To: " & msChequeApprover & vbCrLf & "Subject: " & sSubject & vbCrLf & vbCrLf & sBodyHTML
                         Clipboard.Clear()
                         Clipboard.SetText(sBodyHTML)
