@@ -95,7 +95,7 @@ Public Class ConflictSearchWindow
 
                         ' A new term is refused while any box in this row is blank, so a row holds
                         ' at most one empty box, the newest.
-                        If DirectCast(oChild, TextBox).Text.ToString.Trim = String.Empty Then Exit Sub
+                        If DirectCast(oChild, TextBox).Text.Trim = String.Empty Then Exit Sub
 
                     End If
 
@@ -184,7 +184,7 @@ Public Class ConflictSearchWindow
 
                         ' The same rule applies across every row: no new OR row while any box
                         ' anywhere is blank.
-                        If DirectCast(oGrandChild, TextBox).Text.ToString.Trim = String.Empty Then Exit Sub
+                        If DirectCast(oGrandChild, TextBox).Text.Trim = String.Empty Then Exit Sub
 
                     End If
 
@@ -342,7 +342,7 @@ Public Class ConflictSearchWindow
 
                         ' Blank boxes are skipped and the trimmed text is stored, so and-items
                         ' count only non-empty terms.
-                        If oHeaderBox.Text.ToString.Trim <> String.Empty Then
+                        If oHeaderBox.Text.Trim <> String.Empty Then
 
                             iActualCols += 1
 
@@ -356,7 +356,7 @@ Public Class ConflictSearchWindow
                             oElmtAnd.Attributes.SetNamedItem(attr)
 
                             'add the inner text
-                            oElmtAnd.InnerText = oHeaderBox.Text.ToString.Trim
+                            oElmtAnd.InnerText = oHeaderBox.Text.Trim
                         End If
                     End If
 
