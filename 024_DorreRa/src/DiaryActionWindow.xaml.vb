@@ -146,7 +146,7 @@ Partial Public Class DiaryActionWindow
                 If Not CACommon.dtCaseAttchment Is Nothing Then
 
                     For Each row In CACommon.dtCaseAttchment.Rows
-                        nextTrackReferenceNo = CACommon.SaveAttachment(row, txtCase.Text.ToString.Trim, actionid, Window.GetWindow(Me))
+                        nextTrackReferenceNo = CACommon.SaveAttachment(row, txtCase.Text.Trim, actionid, Window.GetWindow(Me))
                         ' A track reference above zero means the copy was saved. Only then is the
                         ' original removed on Cut, so a failed save keeps the source.
                         If nextTrackReferenceNo > 0 Then
@@ -364,10 +364,10 @@ Partial Public Class DiaryActionWindow
                         Else
                             ' The track reference is passed with the path so that the existence
                             ' check can resolve the stored document.
-                            If NetworkSecurity.FileExists(strtrackref, 0, sPath.ToString.Trim) Then
+                            If NetworkSecurity.FileExists(strtrackref, 0, sPath.Trim) Then
 
                                 Dim lstAttachments As New List(Of NSDocItem)
-                                Dim sAttachmentpath As String = sPath.ToString.Trim
+                                Dim sAttachmentpath As String = sPath.Trim
 
                                 Dim oDoc As New NSDocItem()
                                 oDoc.IMDocID = CStr(gvDiaryAttachment.GetCellValue(hintControl.RowHandle, "IMDocID"))
