@@ -285,7 +285,7 @@ Public Class CreditorsLedgerWindow
                 End Select
                 ' Opens the exported file in the application associated with its extension, if the
                 ' file exists.
-                If NetworkSecurity.FileExists(strFileName.ToString.Trim) Then Process.Start(strFileName)
+                If NetworkSecurity.FileExists(strFileName.Trim) Then Process.Start(strFileName)
                 gvCreditorsView.AllowBestFit = False
             End If
         Catch
