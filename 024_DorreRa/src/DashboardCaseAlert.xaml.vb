@@ -203,7 +203,7 @@ Partial Public Class CaseAlertDialog
             tr.ExportToPdf(msFilePath)
             Dim sFilename() As String = msFilePath.Split("\")
             ' The PDF is opened with its default viewer only when the export produced a file.
-            If FileExists(msFilePath.ToString.Trim) Then
+            If FileExists(msFilePath.Trim) Then
                 Process.Start(msFilePath)
             End If
             CaseGridView.AllowBestFit = False
