@@ -330,7 +330,7 @@ Public Class DebtLedgerPage
     Public Sub LoadCostingLedgerDetails(Optional ByVal mattercode As String = "")
         Try
             Dim oParam(0) As OleDbParameter
-            oParam(0) = New OleDbParameter("@mattercode", mattercode.ToString.Trim)
+            oParam(0) = New OleDbParameter("@mattercode", mattercode.Trim)
             Dim oDataset As DataSet
 
             oDataset = DBCode.moKHD.FillDataSetWithoutTransaction(ResCode.GetSQLStatement("DebtGetDebtDetails"), oParam, True)
@@ -399,7 +399,7 @@ Public Class DebtLedgerPage
 
             ' Reached only if the header load did not throw. Any error above leaves the previous
             ' grid on screen.
-            LoadGrid(mattercode.ToString.Trim)
+            LoadGrid(mattercode.Trim)
 
         Catch ex As Exception
             Application.LogHandledError(ex)
@@ -414,7 +414,7 @@ Public Class DebtLedgerPage
     Private Sub LoadGrid(Optional ByVal mattercode As String = "")
         Try
             Dim oParam(0) As OleDbParameter
-            oParam(0) = New OleDbParameter("@mattercode", mattercode.ToString.Trim)
+            oParam(0) = New OleDbParameter("@mattercode", mattercode.Trim)
             ' The old source is cleared first so the grid drops the previous case's rows before
             ' the new table is bound.
             CostingLedgerGrid.ItemsSource = Nothing
@@ -527,7 +527,7 @@ Public Class DebtLedgerPage
                 Dim sString = Filename.Split("\\")
                 ' The file is opened with its associated application only if it exists after the
                 ' export.
-                If KHNetworkSecurity.NetworkSecurity.FileExists(Filename.ToString.Trim) Then
+                If KHNetworkSecurity.NetworkSecurity.FileExists(Filename.Trim) Then
                     System.Diagnostics.Process.Start(Filename)
                 End If
                 CostingTableview.AllowBestFit = False
