@@ -205,7 +205,7 @@ Partial Public Class DiaryAttachmentWindow
 
                         ' The file must exist before it is handed to the document processor.
                         ' Otherwise a not-found message is shown.
-                        If KHNetworkSecurity.NetworkSecurity.FileExists(TrackReference, 0, sName.ToString.Trim) Then
+                        If KHNetworkSecurity.NetworkSecurity.FileExists(TrackReference, 0, sName.Trim) Then
 
 
                             'If document is not found then do not let it open
