@@ -67,11 +67,11 @@ Public Class FileShareRootFolder
             Dim sCollabFolder As String = String.Empty
 
             If ServerCollabMatter IsNot Nothing AndAlso Not String.IsNullOrEmpty(ServerCollabMatter) Then
-                sCollabMatter = ServerCollabMatter.ToString.Trim
+                sCollabMatter = ServerCollabMatter.Trim
             End If
 
             If ServerCollabFolder IsNot Nothing AndAlso Not String.IsNullOrEmpty(ServerCollabFolder) Then
-                sCollabFolder = ServerCollabFolder.ToString.Trim
+                sCollabFolder = ServerCollabFolder.Trim
             End If
 
             Dim sCollabMatterCode As String = String.Empty
