@@ -637,9 +637,7 @@ Public Class ChequeListItem
         Try
             ' The copy is shallow, which the field types make independent. Any failure returns
             ' Nothing instead of throwing, so callers of Clone must check for it.
-            Dim oTeam As ChequeListItem = TryCast(Me.MemberwiseClone(), ChequeListItem)
-
-            Return oTeam
+            Return TryCast(Me.MemberwiseClone(), ChequeListItem)
 
         Catch
         End Try
