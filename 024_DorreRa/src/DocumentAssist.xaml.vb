@@ -63,7 +63,7 @@ Public Class DocumentAssistWindow
         Try
             ' The focused FIELDNAME is captured before the editor opens, because LoadTree replaces
             ' the grid's data and the focus would otherwise be lost.
-            Dim ID As Object = DocumentAssistGrid.GetCellValue(CInt(DocumentAssistGridView.FocusedRowHandle.ToString().Trim()), "FIELDNAME")
+            Dim ID As Object = DocumentAssistGrid.GetCellValue(DocumentAssistGridView.FocusedRowHandle, "FIELDNAME")
             Dim documentassist As New AddDocumentAssistDialog("True", "", "", "")
             documentassist.Owner = Window.GetWindow(Me)
             If documentassist.ShowDialog() = True Then
@@ -83,7 +83,7 @@ Public Class DocumentAssistWindow
 
     Private Sub bAddTask_ItemClick(ByVal sender As Object, ByVal e As DevExpress.Xpf.Bars.ItemClickEventArgs) Handles bAddTask.ItemClick
         Try
-            Dim ID As Object = DocumentAssistGrid.GetCellValue(CInt(DocumentAssistGridView.FocusedRowHandle.ToString().Trim()), "FIELDNAME")
+            Dim ID As Object = DocumentAssistGrid.GetCellValue(DocumentAssistGridView.FocusedRowHandle, "FIELDNAME")
             Dim documentassist As New AddDocumentAssistDialog("True", "", "", "")
             documentassist.Owner = Window.GetWindow(Me)
             If documentassist.ShowDialog() = True Then
@@ -102,7 +102,7 @@ Public Class DocumentAssistWindow
 
     Private Sub bModifyTask_ItemClick(ByVal sender As Object, ByVal e As DevExpress.Xpf.Bars.ItemClickEventArgs) Handles bModifyTask.ItemClick
         Try
-            Dim ID As Object = DocumentAssistGrid.GetCellValue(CInt(DocumentAssistGridView.FocusedRowHandle.ToString().Trim()), "FIELDNAME")
+            Dim ID As Object = DocumentAssistGrid.GetCellValue(DocumentAssistGridView.FocusedRowHandle, "FIELDNAME")
             If Not String.IsNullOrEmpty(CStr(ID)) Then
                 ' ItemArray(3) holds the prefix (for example "CAN:" or "LCN:") and ItemArray(4)
                 ' the field name. These are positional, so they depend on the column order
@@ -125,7 +125,7 @@ Public Class DocumentAssistWindow
 
     Private Sub barModify_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles barModify.Click
         Try
-            Dim ID As Object = DocumentAssistGrid.GetCellValue(CInt(DocumentAssistGridView.FocusedRowHandle.ToString().Trim()), "FIELDNAME")
+            Dim ID As Object = DocumentAssistGrid.GetCellValue(DocumentAssistGridView.FocusedRowHandle, "FIELDNAME")
             If Not String.IsNullOrEmpty(CStr(ID)) Then
                 Dim documentassist As New AddDocumentAssistDialog("False", "", CStr(CType(DocumentAssistGridView.FocusedNode.Content, DataRowView).Row.ItemArray(3)), CStr(CType(DocumentAssistGridView.FocusedNode.Content, DataRowView).Row.ItemArray(4)))
                 documentassist.Owner = Window.GetWindow(Me)
