@@ -222,7 +222,7 @@ Partial Public Class ChequeRequestDialog
             Dim dblAmount As Double = mdClientCurBal
             Dim dblAdjusted As Double = dblAmount + m_oCheque.Value
             Dim sValue As String
-            sValue = CStr(Format(dblAdjusted, "N2"))
+            sValue = Format(dblAdjusted, "N2")
             If dblAdjusted < 0 Then
                 sValue = "(" & sValue.Replace("-", "") & ")"
                 txtClientCurAdjusted.Foreground = Brushes.Red
