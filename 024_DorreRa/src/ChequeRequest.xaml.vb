@@ -1255,7 +1255,7 @@ Public Class ChequeRequestWindow
             ' no prompt was needed.
             DBCode.ExecuteNonQueryStayConnected("ReleaseChequeRequest_v2", iRet.ToString, CurrentUser.msCurrentHandler, CStr(IIf(sFeeEarner Is Nothing Or String.IsNullOrEmpty(sFeeEarner), "", sFeeEarner)))
             If chkNotifyRelease.IsChecked Then
-                sSubject = GetResourceString("ChequeReqReleaseSubject", m_oCheque.ID.ToString, m_oCheque.MatterCode.ToString.Trim, m_oCheque.Notes.ToString.Trim)
+                sSubject = GetResourceString("ChequeReqReleaseSubject", m_oCheque.ID.ToString, m_oCheque.MatterCode.Trim, m_oCheque.Notes.Trim)
                 sBody = GetResourceString("ChequeReqReleaseBody", HTMLEncode(CurrentUser.msCurrentHandlerName), _
                                     "mailto:" & CurrentUser.msCurrentHandlerEmail, _
                                     m_oCheque.ID.ToString, _
