@@ -399,7 +399,7 @@ Partial Public Class ChequeRequestDialog
             ' alike, and the user is offered a manual copy.
             If chkNotifyRelease.IsChecked = True Then
                 Dim bSent As Boolean
-                sSubject = ResCode.GetResourceString("ChequeReqReleaseSubject", m_oCheque.ID.ToString, m_oCheque.MatterCode.ToString.Trim, m_oCheque.Notes.ToString.Trim)
+                sSubject = ResCode.GetResourceString("ChequeReqReleaseSubject", m_oCheque.ID.ToString, m_oCheque.MatterCode.Trim, m_oCheque.Notes.Trim)
                 sBodyHTML = ResCode.GetResourceString("ChequeReqReleaseBody", HTMLEncode(CurrentUser.msCurrentHandlerName), "mailto:" & CurrentUser.msCurrentHandlerEmail, m_oCheque.ID.ToString, HTMLEncode(msCase.CurrentMatter.ToString), HTMLEncode(tbClientName.Text.Trim), HTMLEncode(tbMatterDescription.Text.Trim))
                 ' The e-mail body values are HTML-encoded and line breaks become <br>. The
                 ' clipboard copy below uses the raw values as plain text.
