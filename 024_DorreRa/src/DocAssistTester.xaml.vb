@@ -115,10 +115,10 @@ Partial Public Class DocAssistTesterWindow
 			Catch
 			End Try
 			If otask IsNot Nothing Then
-				Me.tbMatterCode.Text = otask.CASECODE.ToString.Trim
-				Me.tbMatterDescription.Text = otask.MatterDescription.ToString.Trim
+				Me.tbMatterCode.Text = otask.CASECODE.Trim
+				Me.tbMatterDescription.Text = otask.MatterDescription.Trim
 				Me.tbActionID.Text = otask.ACTIONID.ToString.Trim
-				Me.tbAction.Text = otask.Synopsis.ToString.Trim
+				Me.tbAction.Text = otask.Synopsis.Trim
 			End If
 		End If
 		' Runs after the task block, so a selected diary action replaces the task's action ID and
@@ -132,7 +132,7 @@ Partial Public Class DocAssistTesterWindow
 				End Try
 				If odiaryitem IsNot Nothing Then
 					Me.tbActionID.Text = odiaryitem.ACTIONID.ToString.Trim
-					Me.tbAction.Text = odiaryitem.Synopsis.ToString.Trim
+					Me.tbAction.Text = odiaryitem.Synopsis.Trim
 				End If
 			End If
 
