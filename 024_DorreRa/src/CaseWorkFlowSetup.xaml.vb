@@ -243,7 +243,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog, Doc
                     Exit Sub
                 End If
                 Dim oInfo As New System.IO.FileInfo(OpenFile.FileName)
-                If oInfo.Extension.ToString.ToLower <> ".zip" Then
+                If oInfo.Extension.ToLower <> ".zip" Then
                     Dim customButtons As New List(Of String)
                     customButtons.Add(KHSkin.GetResourceString("OkButton"))
                     ShowMessage(Me, "Please Choose appropriate file", GetResourceString("CaseActionFlow", Globals.CaseLabel), MessageDialog.IconType.Warning, customButtons, Nothing, 1)
@@ -508,7 +508,7 @@ Public Class CaseWorkflowSetupDialog : Inherits Window : Implements IDialog, Doc
                     Dim oInfo As New System.IO.FileInfo(OpenFile.FileName)
                     ' A name without a .zip extension gets one appended. Example: plan.bak is
                     ' saved as plan.bak.zip.
-                    If oInfo.Extension.ToString.ToLower <> ".zip" Then
+                    If oInfo.Extension.ToLower <> ".zip" Then
                         zip.Save(OpenFile.FileName + ".zip")
                     Else
                         zip.Save(OpenFile.FileName)
