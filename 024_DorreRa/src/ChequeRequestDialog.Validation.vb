@@ -196,13 +196,13 @@ Partial Public Class ChequeRequestDialog
                         oMsgButtons.Add(KHSkin.GetResourceString("OkButton"))
                         ' The final argument joins cheque ID, matter, bank and the value formatted
                         ' to two decimals, separated by semicolons.
-                        iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedOverdraft3", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Exclamation, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2").ToString)
+                        iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedOverdraft3", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Exclamation, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2"))
                         Me.txtValue.Focus()
                         Return ValidationResult.StayOnScreen
                     ElseIf Me.mdClientDepBal + Me.mdUnpostedClientDepBal + Me.mdOutstandingClientCheques + Me.txtValue.EditValue > 0.00 Then
                         oMsgButtons = New List(Of String)
                         oMsgButtons.Add(KHSkin.GetResourceString("OkButton"))
-                        iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedOverdraft4", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Exclamation, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2").ToString)
+                        iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedOverdraft4", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Exclamation, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2"))
                         Me.txtValue.Focus()
                         Return ValidationResult.StayOnScreen
                     End If
@@ -214,7 +214,7 @@ Partial Public Class ChequeRequestDialog
                         oMsgButtons = New List(Of String)
                         oMsgButtons.Add(ResCode.GetResourceString("ChequeValidationFailedOverdraftEnter"))
                         oMsgButtons.Add(ResCode.GetResourceString("ChequeValidationFailedOverdraftOverdraw"))
-                        iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedOverdraft", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Question, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2").ToString)
+                        iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedOverdraft", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Question, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2"))
                         If iResult = 1 Then
                             Me.txtValue.Focus()
                             Return ValidationResult.StayOnScreen
@@ -225,7 +225,7 @@ Partial Public Class ChequeRequestDialog
                         oMsgButtons = New List(Of String)
                         oMsgButtons.Add(ResCode.GetResourceString("ChequeValidationFailedOverdraftEnter"))
                         oMsgButtons.Add(ResCode.GetResourceString("ChequeValidationFailedOverdraftOverdraw"))
-                        iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedOverdraft2", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Question, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2").ToString)
+                        iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedOverdraft2", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Question, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2"))
                         If iResult = 1 Then
                             Me.txtValue.Focus()
                             Return ValidationResult.StayOnScreen
@@ -240,13 +240,13 @@ Partial Public Class ChequeRequestDialog
                         'Overdraws bal
                         oMsgButtons = New List(Of String)
                         oMsgButtons.Add(KHSkin.GetResourceString("OkButton"))
-                        iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedOverdraft3", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Question, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2").ToString)
+                        iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedOverdraft3", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Question, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2"))
                         Me.txtValue.Focus()
                         Return ValidationResult.StayOnScreen
                     ElseIf Me.mdClientCurBal + Me.mdUnpostedClientCurBal + Me.mdOutstandingClientCheques + Me.txtValue.EditValue > 0.00 Then
                         oMsgButtons = New List(Of String)
                         oMsgButtons.Add(KHSkin.GetResourceString("OkButton"))
-                        iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedOverdraft4", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Question, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2").ToString)
+                        iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedOverdraft4", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Question, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2"))
                         Me.txtValue.Focus()
                         Return ValidationResult.StayOnScreen
                     End If
@@ -256,7 +256,7 @@ Partial Public Class ChequeRequestDialog
                         oMsgButtons = New List(Of String)
                         oMsgButtons.Add(ResCode.GetResourceString("ChequeValidationFailedOverdraftEnter"))
                         oMsgButtons.Add(ResCode.GetResourceString("ChequeValidationFailedOverdraftOverdraw"))
-                        iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedOverdraft", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Question, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2").ToString)
+                        iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedOverdraft", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Question, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2"))
                         If iResult = 1 Then
                             Me.txtValue.Focus()
                             Return ValidationResult.StayOnScreen
@@ -267,7 +267,7 @@ Partial Public Class ChequeRequestDialog
                         oMsgButtons = New List(Of String)
                         oMsgButtons.Add(ResCode.GetResourceString("ChequeValidationFailedOverdraftEnter"))
                         oMsgButtons.Add(ResCode.GetResourceString("ChequeValidationFailedOverdraftOverdraw"))
-                        iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedOverdraft2", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Question, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2").ToString)
+                        iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedOverdraft2", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Question, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2"))
                         If iResult = 1 Then
                             Me.txtValue.Focus()
                             Return ValidationResult.StayOnScreen
@@ -285,13 +285,13 @@ Partial Public Class ChequeRequestDialog
                     'Goes negative bal
                     oMsgButtons = New List(Of String)
                     oMsgButtons.Add(KHSkin.GetResourceString("OkButton"))
-                    iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedCredit3", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Exclamation, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2").ToString)
+                    iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedCredit3", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Exclamation, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2"))
                     Me.txtValue.Focus()
                     Return ValidationResult.StayOnScreen
                 ElseIf Me.mdOutlayBal + Me.mdUnpostedOutlayBal + Me.mdOutstandingClientCheques + Me.txtValue.EditValue < 0.00 Then
                     oMsgButtons = New List(Of String)
                     oMsgButtons.Add(KHSkin.GetResourceString("OkButton"))
-                    iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedCredit4", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Exclamation, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2").ToString)
+                    iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedCredit4", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Exclamation, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2"))
                     Me.txtValue.Focus()
                     Return ValidationResult.StayOnScreen
                 End If
@@ -301,7 +301,7 @@ Partial Public Class ChequeRequestDialog
                     oMsgButtons = New List(Of String)
                     oMsgButtons.Add(ResCode.GetResourceString("ChequeValidationFailedOverdraftEnter"))
                     oMsgButtons.Add(ResCode.GetResourceString("ChequeValidationFailedOverdraftOverdraw"))
-                    iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedCredit", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Question, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2").ToString)
+                    iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedCredit", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Question, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2"))
                     If iResult = 1 Then
                         Me.txtValue.Focus()
                         Return ValidationResult.StayOnScreen
@@ -313,7 +313,7 @@ Partial Public Class ChequeRequestDialog
                     oMsgButtons = New List(Of String)
                     oMsgButtons.Add(ResCode.GetResourceString("ChequeValidationFailedOverdraftEnter"))
                     oMsgButtons.Add(ResCode.GetResourceString("ChequeValidationFailedOverdraftOverdraw"))
-                    iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedCredit2", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Question, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2").ToString)
+                    iResult = Globals.ShowDesktopMessage(Window.GetWindow(Me), ResCode.GetResourceString("ChequeValidationFailedCredit2", {Globals.ClientLabel}), ResCode.GetResourceString("ChequeValidationFailedHeader"), MessageDialog.IconType.Question, oMsgButtons, Nothing, 1, Me.m_oCheque.ID.ToString + ";" + Me.msCase.CurrentMatter + ";" + Me.leBanks.Text + ";" + Format(Me.txtValue.EditValue, "N2"))
                     If iResult = 1 Then
                         Me.txtValue.Focus()
                         Return ValidationResult.StayOnScreen
