@@ -1906,7 +1906,7 @@ Public Class ChequeRequestWindow
                                                    GetResourceString("ChequeValidationFailedOverdraft", Globals.ClientLabel), _
                                                    GetResourceString("ChequeValidationFailedHeader"), _
                                                    MessageDialog.IconType.Question, _
-                                                   sButtons, Nothing, 1, m_oCheque.ID.ToString & ";" & msCase.CurrentMatter & ";" & leBanks.EditValue & ";" & Format(txtValue.EditValue, "N2").ToString)
+                                                   sButtons, Nothing, 1, m_oCheque.ID.ToString & ";" & msCase.CurrentMatter & ";" & leBanks.EditValue & ";" & Format(txtValue.EditValue, "N2"))
             If iResp = 1 Then
                 txtValue.Focus()
                 Return ValidationResult.StayOnScreen
