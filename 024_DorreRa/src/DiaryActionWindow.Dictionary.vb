@@ -398,7 +398,7 @@ Partial Public Class DiaryActionWindow
 
     Private Sub PComplete_Checked(sender As System.Object, e As System.Windows.RoutedEventArgs)
         UnCheckedComplete = PComplete.IsChecked.Value
-        ClickState = 1
+        ClickState = ClickStateEnum.DoubleClick
 
         If PComplete.IsChecked.GetValueOrDefault Then
             _Completed = "C"
@@ -430,7 +430,7 @@ Partial Public Class DiaryActionWindow
             ' While ClickState is 1, which PComplete_Checked sets, a click registers nothing. It
             ' waits at Background priority for queued dispatcher work and then clears the flag, so
             ' registering happens only on a later click.
-            If ClickState = 0 Then
+            If ClickState = ClickStateEnum.SingleClick Then
                 For Each dr In dtAttchment.Rows
                     ' Registration runs once for every attachment row whose reference matches the
                     ' focused row. A reference that appears twice is registered twice, and one
@@ -444,7 +444,7 @@ Partial Public Class DiaryActionWindow
                     System.Windows.Application.Current.Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Background, New Action(Function() 7))
                 End If
             End If
-            ClickState = 0
+            ClickState = ClickStateEnum.SingleClick
         Catch ex As Exception
             Application.LogHandledError(ex)
         End Try
