@@ -99,14 +99,12 @@ Partial Public Class Globals
             Dim Vers As String
             Dim v As Decimal
 
-            'WO4074
             If msAdobeProtectedMode = "0" Then
                 Return False
             ElseIf msAdobeProtectedMode = "1" Then
                 Return True
             Else
 
-                'WO977
                 oAdobeKey = Nothing
                 oDCKey = Nothing
 
@@ -364,7 +362,7 @@ Partial Public Class Globals
         'if we've got something back then continue
         If Not String.IsNullOrEmpty(sFilename) AndAlso NetworkSecurity.FileExists(nTrackReference, 0, sFilename) Then
 
-            'WO4611 - do not strip out line breaks and extra spaces as this is too onorous.
+            'do not strip out line breaks and extra spaces as this is too onorous.
 
             'If we are using azure blob storage, the file will initially be encrypted and in the temp directory
             'we first have to decrypt and retrieve the file
@@ -408,7 +406,6 @@ Partial Public Class Globals
         End If
     End Sub
 
-    'WO4350
     Public Shared Function InsertDiaryAttachment(ByVal nActionID As Integer, _
                                                  ByVal nNextTrackReferenceNo As Integer, _
                                                  ByVal sCaseCode As String, _
@@ -543,7 +540,7 @@ Partial Public Class Globals
         oXmlAttrib.Value = sSource
         oXmlRoot.Attributes.SetNamedItem(oXmlAttrib)
 
-        'WO4611 added document text 20200211
+        'added document text 20200211
         Try
             Dim sDocText As String = String.Empty
             ' moved to calling function to allow for azure retrieval and not just in lodge email
