@@ -237,7 +237,7 @@ Public Class EvlavelControlAccessDialog
 
         Dim fileNameOnly = fileName.Split("\"c)
         ' Opens the file with its associated application only if the export actually wrote it.
-        If FileExists(fileName.ToString.Trim) Then
+        If FileExists(fileName.Trim) Then
           System.Diagnostics.Process.Start(fileName)
         End If
 
