@@ -404,7 +404,7 @@ Public Class EvlavelControlProfilesDialog
                 End Select
                 ' The file is opened with its associated application only if it exists after the
                 ' export.
-                If KHNetworkSecurity.NetworkSecurity.FileExists(sName.ToString.Trim) Then
+                If KHNetworkSecurity.NetworkSecurity.FileExists(sName.Trim) Then
                     System.Diagnostics.Process.Start(sName)
                 End If
                 _View.AllowBestFit = False
