@@ -293,11 +293,11 @@ Partial Public Class Globals
             Dim sName As String = GetConfigurationSetting("DocFolderDefaultRootName")
             ' A missing, empty or whitespace-only name falls back to "Documents". The returned
             ' name is always trimmed.
-            If String.IsNullOrEmpty(sName.ToString().Trim()) Then
+            If String.IsNullOrEmpty(sName.Trim()) Then
                 sName = "Documents"
             End If
 
-            Return sName.ToString().Trim
+            Return sName.Trim
         End Get
         Set(value As String)
             ' The same fallback applies on write, so the stored value is never blank. For example,
