@@ -483,7 +483,7 @@ Partial Public Class Globals
             Try
                 For Each sTempPath In NetworkSecurity.DirectoryGetDirectories(sRoamingPath)
                     Try
-                        ClearFolder(sTempPath.ToString, True)
+                        ClearFolder(sTempPath, True)
                     Catch
                     End Try
                 Next
@@ -495,7 +495,7 @@ Partial Public Class Globals
             Try
                 For Each sTempPath In NetworkSecurity.DirectoryGetDirectories(sPath)
                     Try
-                        ClearFolder(sTempPath.ToString, True)
+                        ClearFolder(sTempPath, True)
                     Catch
                     End Try
                 Next
