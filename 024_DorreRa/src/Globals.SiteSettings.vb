@@ -153,7 +153,7 @@ Partial Public Class Globals
                     End Try
                     'some sites are using the Alternate location rather than the normal one
                     If Not String.IsNullOrEmpty(msSMTPServer) Then
-                        msSMTPServer = msSMTPServer.ToString.Trim
+                        msSMTPServer = msSMTPServer.Trim
                         KHCommonControls.SharedProc.SetConfigurationSetting("EmailSettings", msSMTPServer)
                     End If
                 End If
@@ -163,7 +163,7 @@ Partial Public Class Globals
             If String.IsNullOrEmpty(msSMTPServer) Then
                 msSMTPServer = String.Empty
             End If
-            msSMTPServer = msSMTPServer.ToString.Trim
+            msSMTPServer = msSMTPServer.Trim
             Return msSMTPServer
         End Get
         Set(value As String)
