@@ -375,7 +375,7 @@ Partial Public Class KnowYourClientTab
         If gvOtherCaseDetails.SelectedItems.Count <> 0 Then
             Dim sFIELDNAME As String = gvOtherCaseDetails.SelectedItems(0).Item("FIELDNAME").ToString
             PageLoadData()
-            SelectOtherCaseDetails(sFIELDNAME.ToString.Trim)
+            SelectOtherCaseDetails(sFIELDNAME.Trim)
             sFIELDNAME = Nothing
         Else
             PageLoadData()
