@@ -114,7 +114,7 @@ Partial Public Class KnowYourClientTab
 
             Dim s As String = CType(gvOtherCaseDetails.SelectedItems(0), DataRowView)("FIELDNAME").ToString
             PageLoadData()
-            Me.SelectOtherCaseDetails(s.ToString.Trim)
+            Me.SelectOtherCaseDetails(s.Trim)
             s = Nothing
         Else
             PageLoadData()
@@ -130,7 +130,7 @@ Partial Public Class KnowYourClientTab
 
             Dim s As String = CType(gvOtherCaseDetails.SelectedItems(0), DataRowView)("FIELDNAME").ToString
             PageLoadData()
-            Me.SelectOtherCaseDetails(s.ToString.Trim)
+            Me.SelectOtherCaseDetails(s.Trim)
             s = Nothing
         Else
             PageLoadData()
@@ -158,7 +158,7 @@ Partial Public Class KnowYourClientTab
             Dim s As String = CStr(gvOtherCaseDetails.GetCellValue(dxgTaskView.FocusedRowHandle, "FIELDNAME"))
             PageLoadData()
             If s IsNot Nothing Then
-                Me.SelectOtherCaseDetails(s.ToString.Trim)
+                Me.SelectOtherCaseDetails(s.Trim)
             End If
 
         End If
@@ -414,7 +414,7 @@ Partial Public Class KnowYourClientTab
 
             Dim s As String = CType(gvOtherCaseDetails.SelectedItems(0), DataRowView)("FIELDNAME").ToString
             PageLoadData()
-            Me.SelectOtherCaseDetails(s.ToString.Trim)
+            Me.SelectOtherCaseDetails(s.Trim)
             s = Nothing
         Else
             PageLoadData()
