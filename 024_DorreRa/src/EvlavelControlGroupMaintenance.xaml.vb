@@ -42,7 +42,7 @@ Public Class EvlavelControlGroupDialog2
 
     Sub HandleAccepted() Implements IDialog.HandleAccepted
         ' A new group with a blank name is ignored and the dialog stays open.
-        If Item IsNot Nothing OrElse tbGroupName.Text.ToString.Trim <> "" Then
+        If Item IsNot Nothing OrElse tbGroupName.Text.Trim <> "" Then
             If Item Is Nothing Then
                 Item = New EvlavelControlGroupItem
                 Item.id = 0
