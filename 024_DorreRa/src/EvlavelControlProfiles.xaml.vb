@@ -144,7 +144,7 @@ Public Class EvlavelControlProfilesDialog
             End If
         End If
         ' A blank or whitespace-only name is never sent to the database.
-        If tbProfileName.Text.ToString.Trim <> "" Then
+        If tbProfileName.Text.Trim <> "" Then
             Dim iRet As Integer = DBCode.ExecuteNonQueryStayConnected("InsertKHCtlProfile", {tbProfileName.Text.Trim})
             ' Reloads only when the insert reports affected rows. The combo refresh and clearing
             ' of the text box below run regardless.
