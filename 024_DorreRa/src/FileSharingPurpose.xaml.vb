@@ -385,28 +385,28 @@ Public Class FileSharingPurposeWindow : Inherits Window : Implements IDialog
     Private Sub OkClicked(oWindow As Window)
         Dim olRoots As List(Of String) = Nothing
 
-        If String.IsNullOrEmpty(tbMatterName.Text.ToString.Trim) Then
+        If String.IsNullOrEmpty(tbMatterName.Text.Trim) Then
             olRoots = New List(Of String)
             olRoots.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
             ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("FileSharingNoAddNoMatter"), ResCode.GetResourceString("FileSharingNoAddHeader"), MessageDialog.IconType.Exclamation, olRoots, Nothing, 1)
             Exit Sub
         End If
 
-        If String.IsNullOrEmpty(tbFolderName.Text.ToString.Trim) Then
+        If String.IsNullOrEmpty(tbFolderName.Text.Trim) Then
             olRoots = New List(Of String)
             olRoots.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
             ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("FileSharingNoAddNoFolder"), ResCode.GetResourceString("FileSharingNoAddHeader"), MessageDialog.IconType.Exclamation, olRoots, Nothing, 1)
             Exit Sub
         End If
 
-        If String.IsNullOrEmpty(tbServer.Text.ToString.Trim) Then
+        If String.IsNullOrEmpty(tbServer.Text.Trim) Then
             olRoots = New List(Of String)
             olRoots.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
             ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("FileSharingNoAddNoServer"), ResCode.GetResourceString("FileSharingNoAddHeader"), MessageDialog.IconType.Exclamation, olRoots, Nothing, 1)
             Exit Sub
         End If
 
-        If String.IsNullOrEmpty(tbServerName.Text.ToString.Trim) Then
+        If String.IsNullOrEmpty(tbServerName.Text.Trim) Then
             olRoots = New List(Of String)
             olRoots.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
             ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("FileSharingNoAddNoServerName"), ResCode.GetResourceString("FileSharingNoAddHeader"), MessageDialog.IconType.Exclamation, olRoots, Nothing, 1)
@@ -424,7 +424,7 @@ Public Class FileSharingPurposeWindow : Inherits Window : Implements IDialog
 
         ' An existing server name is accepted only when a live, unexpired connection for it
         ' already exists. The window then closes as accepted and nothing is saved.
-        If DBCode.ExecuteScalarStayConnected("FileSharingServerExists", tbServerName.Text.ToString.Trim) Then
+        If DBCode.ExecuteScalarStayConnected("FileSharingServerExists", tbServerName.Text.Trim) Then
             Try : oHandler = KHFileShare.FileShareHandler.FileShares(tbServerName.Text) : Catch : End Try
             If Not oHandler Is Nothing Then
                 If Not oHandler.FileShareConnection Is Nothing Then
