@@ -265,13 +265,13 @@ ReattachHandlers:
     ''' failure shows a message, sets mbFouled and disposes of the temporary share with Kill.
     ''' </summary>
     Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs) Handles btnOK.Click
-        If String.IsNullOrEmpty(Me.tbServer.Text.ToString.Trim) Then
+        If String.IsNullOrEmpty(Me.tbServer.Text.Trim) Then
             Dim zCollButtons As New List(Of String)
             zCollButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
             Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("FileSharingNoAddNoServer"), ResCode.GetResourceString("FileSharingNoAddHeader"), MessageDialog.IconType.Exclamation, zCollButtons, Nothing, 1)
             mbFouled = True
             Exit Sub
-        ElseIf String.IsNullOrEmpty(Me.tbServerName.Text.ToString.Trim) Then
+        ElseIf String.IsNullOrEmpty(Me.tbServerName.Text.Trim) Then
             Dim zCollButtons As New List(Of String)
             zCollButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
             Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("FileSharingNoAddNoServerName"), ResCode.GetResourceString("FileSharingNoAddHeader"), MessageDialog.IconType.Exclamation, zCollButtons, Nothing, 1)
@@ -287,7 +287,7 @@ ReattachHandlers:
         Else
             If mbNewShare Then
                 ' For a new share, any existing server with this trimmed name blocks the add.
-                If DBCode.ExecuteScalarStayConnected("FileSharingServerExists", Me.tbServerName.Text.ToString.Trim) <> 0 Then
+                If DBCode.ExecuteScalarStayConnected("FileSharingServerExists", Me.tbServerName.Text.Trim) <> 0 Then
                     'server name already exists
                     Dim zCollButtons As New List(Of String)
                     zCollButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
@@ -298,8 +298,8 @@ ReattachHandlers:
             Else
                 ' For an edit, a name match is allowed only when the name is unchanged from the
                 ' selected server's stored name.
-                If DBCode.ExecuteScalarStayConnected("FileSharingServerExists", Me.tbServerName.Text.ToString.Trim) <> 0 Then
-                    If Not Me.tbServerName.Text.ToString.Trim = TryCast(cmServerItems.SelectedItem, FileShareRootFolder).ServerName Then
+                If DBCode.ExecuteScalarStayConnected("FileSharingServerExists", Me.tbServerName.Text.Trim) <> 0 Then
+                    If Not Me.tbServerName.Text.Trim = TryCast(cmServerItems.SelectedItem, FileShareRootFolder).ServerName Then
                         'server name already exists
                         Dim zCollButtons As New List(Of String)
                         zCollButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
