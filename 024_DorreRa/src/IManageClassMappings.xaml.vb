@@ -189,12 +189,12 @@ Partial Public Class ClassMappingsWindow
 	Private Sub btnUpdate_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnUpdate.Click
 		' Class and folder must contain non-blank text, otherwise the click does nothing.
 		If Not String.IsNullOrEmpty(Me.tbIManageClass.Text) AndAlso
-				Not String.IsNullOrEmpty(Me.tbIManageClass.Text.ToString.Trim) AndAlso
+				Not String.IsNullOrEmpty(Me.tbIManageClass.Text.Trim) AndAlso
 				Not String.IsNullOrEmpty(Me.tbIManageFolder.Text) AndAlso
-				Not String.IsNullOrEmpty(Me.tbIManageFolder.Text.ToString.Trim) Then
+				Not String.IsNullOrEmpty(Me.tbIManageFolder.Text.Trim) Then
 			Dim iManageSubClass As String = String.Empty
 			' A subclass that is only whitespace is saved as an empty string.
-			If Not String.IsNullOrEmpty(Me.tbIManageSubClass.Text.ToString.Trim) Then
+			If Not String.IsNullOrEmpty(Me.tbIManageSubClass.Text.Trim) Then
 				iManageSubClass = Me.tbIManageSubClass.Text
 			End If
 			DBCode.ExecuteNonQueryStayConnected("UpdateIManageClassReference", {Me.tbEvlavelClass.Text, Me.tbIManageClass.Text, Me.tbIManageFolder.Text, iManageSubClass})
