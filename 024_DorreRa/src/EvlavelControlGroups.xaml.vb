@@ -369,7 +369,7 @@ Public Class EvlavelControlGroupItem
         If Me.GroupName Is Nothing Then
             Me.GroupName = ""
         End If
-        Dim lsGroupName As String = CStr(Me.GroupName).ToString()
+        Dim lsGroupName As String = Me.GroupName
         Dim liLock As Integer
         If Me.EvlavelLock Then
             liLock = 1
