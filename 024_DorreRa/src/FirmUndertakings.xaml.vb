@@ -703,8 +703,8 @@ Public Class FirmUndertakings
             ' width, less the 8-pixel splitter margin, is moved to gPreview, and the column goes
             ' back to Auto so it follows gPreview again. For example, a column dragged to 458
             ' leaves gPreview at 450.
-            Me.gPreview.Width = Me.gMainContainer.ColumnDefinitions(1).ActualWidth - 8
-            Me.gMainContainer.ColumnDefinitions(1).Width = GridLength.Auto
+            Me.gPreview.Width = Me.gMainContainer.ColumnDefinitions(mnPreviewColumn).ActualWidth - 8
+            Me.gMainContainer.ColumnDefinitions(mnPreviewColumn).Width = GridLength.Auto
         Catch ex As Exception
 
         End Try
@@ -714,11 +714,11 @@ Public Class FirmUndertakings
         Try
             ' Keeps the preview at least 300 wide. Below that the drag is cancelled, the width
             ' snaps to 300 and the column returns to Auto.
-            If Me.gMainContainer.ColumnDefinitions(1).ActualWidth - 8 < 300 Then
+            If Me.gMainContainer.ColumnDefinitions(mnPreviewColumn).ActualWidth - 8 < 300 Then
                 Me.gsPreviewSplitter.CancelDrag()
                 Globals.FWDoEvents()
                 Me.gPreview.Width = 300
-                Me.gMainContainer.ColumnDefinitions(1).Width = GridLength.Auto
+                Me.gMainContainer.ColumnDefinitions(mnPreviewColumn).Width = GridLength.Auto
             End If
         Catch ex As Exception
 
