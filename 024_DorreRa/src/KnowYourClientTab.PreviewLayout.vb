@@ -368,8 +368,8 @@ Partial Public Class KnowYourClientTab
             ' The preview is sized to its column less 8, e.g. a 420-wide column gives 412. The
             ' column is then set back to Auto so it follows the preview's width rather than the
             ' pixel width the splitter set.
-            gPreview.Width = (gMainContainer.ColumnDefinitions.Item(1).ActualWidth - 8)
-            gMainContainer.ColumnDefinitions.Item(1).Width = Windows.GridLength.Auto
+            gPreview.Width = (gMainContainer.ColumnDefinitions.Item(mnPreviewColumn).ActualWidth - 8)
+            gMainContainer.ColumnDefinitions.Item(mnPreviewColumn).Width = Windows.GridLength.Auto
 
         Catch ex As Exception
 
@@ -382,11 +382,11 @@ Partial Public Class KnowYourClientTab
         Try
             ' Below 300 the drag is cancelled and the preview is reset to the 300 minimum, e.g. a
             ' column of 305 gives 297 and stops the drag.
-            If (gMainContainer.ColumnDefinitions.Item(1).ActualWidth - 8) < 300 Then
+            If (gMainContainer.ColumnDefinitions.Item(mnPreviewColumn).ActualWidth - 8) < 300 Then
                 gsPreviewSplitter.CancelDrag()
                 Globals.FWDoEvents()
                 gPreview.Width = 300
-                gMainContainer.ColumnDefinitions.Item(1).Width = Windows.GridLength.Auto
+                gMainContainer.ColumnDefinitions.Item(mnPreviewColumn).Width = Windows.GridLength.Auto
             End If
         Catch ex As Exception
 
