@@ -49,14 +49,14 @@ Public Class EvlavelControlProfileItem
     Public Function SetBooleanMember(ByVal sName As String, ByVal value As Boolean) As Boolean
         If moIncludes.ContainsKey(sName) Then
             Try
-                moIncludes(sName) = CBool(value)
+                moIncludes(sName) = value
             Catch
                 moIncludes(sName) = False
             End Try
             Return True
         End If
         Try
-            moIncludes.Add(sName, CBool(value))
+            moIncludes.Add(sName, value)
         Catch
             moIncludes.Add(sName, False)
         End Try
