@@ -302,10 +302,10 @@ Partial Public Class Globals
         Set(value As String)
             ' The same fallback applies on write, so the stored value is never blank. For example,
             ' "  Files " is saved as "Files".
-            If String.IsNullOrEmpty(value.ToString().Trim()) Then
+            If String.IsNullOrEmpty(value.Trim()) Then
                 value = "Documents"
             End If
-            SetConfigurationSetting("DocFolderDefaultRootName", value.ToString().Trim)
+            SetConfigurationSetting("DocFolderDefaultRootName", value.Trim)
         End Set
     End Property
 
