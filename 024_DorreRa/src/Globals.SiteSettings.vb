@@ -167,9 +167,9 @@ Partial Public Class Globals
             Return msSMTPServer
         End Get
         Set(value As String)
-            ' The value must not be Nothing, because .ToString on it would throw before anything
+            ' The value must not be Nothing, because .Trim on it would throw before anything
             ' is stored.
-            value = value.ToString.Trim
+            value = value.Trim
             msSMTPServer = value
             ' Both stores are written so whichever one the getter reads first returns the same
             ' server. A failure writing the INI file is ignored.
