@@ -285,7 +285,7 @@ Partial Public Class Globals
     End Function
     Public Shared Function CKName() As String
         ' The result has the form "DOMAIN-MACHINE".
-        Return System.Environment.UserDomainName.ToString & "-" & Environment.MachineName.ToString
+        Return System.Environment.UserDomainName & "-" & Environment.MachineName
     End Function
 
     ''' <summary>
