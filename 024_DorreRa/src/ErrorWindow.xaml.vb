@@ -231,7 +231,7 @@ Public Class ErrorReportWindow
             Me.Subject = ""
         End If
         If Not String.IsNullOrEmpty(Me.Subject) Then
-            Me.Subject = Me.Subject.ToString.Trim & ": "
+            Me.Subject = Me.Subject.Trim & ": "
         End If
         Me.Subject &= Me.tbSummary.Text.Trim
 
