@@ -820,13 +820,13 @@ Public Class FirmUndertakings
                 doBlobDoc.FilePath = ofd.FileName
                 ' The type is the extension without its dot. A file with no extension throws at
                 ' Substring(1) and gets the capture error from the catch.
-                doBlobDoc.Type = Path.GetExtension(ofd.FileName).ToString.Substring(1)
+                doBlobDoc.Type = Path.GetExtension(ofd.FileName).Substring(1)
                 doBlobDoc.IMDocID = ""
                 doBlobDoc.DocumentName = Path.GetFileNameWithoutExtension(ofd.FileName)
 
                 'Insert the Entry in the ky50columns table
 
-                Dim sFileExt As String = Path.GetExtension(ofd.FileName).ToString.Substring(1)
+                Dim sFileExt As String = Path.GetExtension(ofd.FileName).Substring(1)
 
                 Dim oRes As String
                 'This function will get the actual location where the file will be saved
@@ -842,8 +842,8 @@ Public Class FirmUndertakings
                     Exit Sub
                 Else
                     'Get the Extension From File First
-                    If String.IsNullOrEmpty(Path.GetExtension(ofd.FileName).ToString) = False Then
-                        oRes = oRes & Path.GetExtension(ofd.FileName).ToString
+                    If String.IsNullOrEmpty(Path.GetExtension(ofd.FileName)) = False Then
+                        oRes = oRes & Path.GetExtension(ofd.FileName)
                     End If
                     Dim sUseWorkFlow As String = "N"
 
