@@ -321,7 +321,7 @@ Partial Public Class Globals
             ' Returns the first three characters after the dot, in upper case. For example,
             ' "a.docx" gives "DOC" and "a.pdf" gives "PDF". With a shorter extension, such as
             ' ".md", or no extension, Substring throws and "" is returned.
-            Return Path.GetExtension(sPath).ToString.Substring(1, 3).ToUpper
+            Return Path.GetExtension(sPath).Substring(1, 3).ToUpper
 
         Catch : End Try
         Return ""
