@@ -101,7 +101,7 @@ Partial Public Class KnowYourClientTab
                 Dim sType As String
                 ' The type is the extension without its dot, so ".pdf" gives "pdf". A file with no
                 ' extension gives an empty type.
-                sType = IO.Path.GetExtension(oOpenFile.FileName).ToString
+                sType = IO.Path.GetExtension(oOpenFile.FileName)
                 If sType.Length > 0 Then
                     sType = sType.Substring(1)
                 End If
@@ -116,8 +116,8 @@ Partial Public Class KnowYourClientTab
                 End If
                 ' The storage path comes back without an extension, so the original file's
                 ' extension is appended here.
-                If Not String.IsNullOrEmpty(IO.Path.GetExtension(oOpenFile.FileName).ToString) Then
-                    sPath = sPath & IO.Path.GetExtension(oOpenFile.FileName).ToString
+                If Not String.IsNullOrEmpty(IO.Path.GetExtension(oOpenFile.FileName)) Then
+                    sPath = sPath & IO.Path.GetExtension(oOpenFile.FileName)
                 End If
 
                 Dim sLawSociety As String = "GEN"
