@@ -211,7 +211,7 @@ Partial Public Class MyContactPage
                     gvMatter.ItemsSource = dt
 
 
-                    'M4523 Rename "Case Code" to "Matter Code" or NewField1, 2 and 3 labels
+                    'Rename "Case Code" to "Matter Code" or NewField1, 2 and 3 labels
                     For Each goCol As DevExpress.Xpf.Grid.GridColumn In gvMatter.Columns
                         Try
                             If goCol IsNot Nothing AndAlso Not String.IsNullOrEmpty(goCol.HeaderCaption) Then
