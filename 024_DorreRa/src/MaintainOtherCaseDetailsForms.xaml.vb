@@ -885,14 +885,14 @@ Public Class MaintainOtherCaseDetailsFormsWindow
                             ' Target 1 puts the row first when it is dropped on empty space near
                             ' the top (Y up to 20). 999999 matches no OrderID, so the loop inserts
                             ' nothing and the row is added after the loop, at the end.
-                            Dim iSombreroTarget As Integer = 1
-                            Dim iSombreroSource As Integer = drSource("OrderID")
+                            Dim iTargetOrderID As Integer = 1
+                            Dim iSourceOrderID As Integer = drSource("OrderID")
                             If drDropped Is Nothing Then
                                 If ptDroppedOn.Y > 20 Then
-                                    iSombreroTarget = 999999
+                                    iTargetOrderID = 999999
                                 End If
                             Else
-                                iSombreroTarget = drDropped("OrderID")
+                                iTargetOrderID = drDropped("OrderID")
                             End If
 
                             Dim dt As DataTable = Nothing
@@ -925,7 +925,7 @@ Public Class MaintainOtherCaseDetailsFormsWindow
                             Dim iNewOrderId As Integer = 0
                             Dim iSelectItem As Integer = -1
                             ' Rebuilds the rows into dtNew. The dragged row goes just before the
-                            ' row whose OrderID equals iSombreroTarget, its old place is skipped,
+                            ' row whose OrderID equals iTargetOrderID, its old place is skipped,
                             ' and everything is numbered 1..n. Example: OrderIDs 1,2,3,4, drag 4
                             ' onto 2: the old rows come out as 1,4,2,3 with OrderIDs 1,2,3,4.
                             Do While iRowIter < iCount
@@ -936,7 +936,7 @@ Public Class MaintainOtherCaseDetailsFormsWindow
                                 End If
                                 ' When the target is the dragged row itself, it is written here
                                 ' and then skipped below, so its position does not change.
-                                If CInt(dr("OrderID")) = iSombreroTarget Then
+                                If CInt(dr("OrderID")) = iTargetOrderID Then
                                     Dim drTarget As DataRow = dtNew.Rows.Add
                                     ' iSelectItem is the zero-based position of the moved row,
                                     ' used to reselect it once ItemsSource is replaced.
@@ -952,7 +952,7 @@ Public Class MaintainOtherCaseDetailsFormsWindow
                                 End If
                                 ' Rows are matched by OrderID value, not by position. OrderIDs in
                                 ' the grid must stay unique, or the wrong row would be skipped.
-                                If dr("OrderID") <> iSombreroSource Then
+                                If dr("OrderID") <> iSourceOrderID Then
                                     Dim drNew As DataRow = dtNew.Rows.Add
                                     iNewOrderId = iNewOrderId + 1
                                     drNew("OrderID") = iNewOrderId
