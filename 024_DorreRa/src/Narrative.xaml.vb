@@ -146,13 +146,13 @@ Partial Public Class DiaryActionWindow
     End Sub
     Private Sub gvIntellisense_MouseDoubleClick(sender As Object, e As MouseButtonEventArgs) Handles gvIntellisense.MouseDoubleClick
         Try
-            Dim viamsel As ListBoxEdit = TryCast(sender, ListBoxEdit)
-            If viamsel Is Nothing Then
+            Dim oListBox As ListBoxEdit = TryCast(sender, ListBoxEdit)
+            If oListBox Is Nothing Then
                 Return
             End If
             ' The hit test finds what lies under the mouse, so a double-click on empty space or
             ' the scroll bar inserts nothing.
-            Dim dpoSource As DependencyObject = TryCast(viamsel.InputHitTest(e.GetPosition(viamsel)), DependencyObject)
+            Dim dpoSource As DependencyObject = TryCast(oListBox.InputHitTest(e.GetPosition(oListBox)), DependencyObject)
             If dpoSource Is Nothing Then
                 Return
             End If
