@@ -57,12 +57,12 @@ Public Class DocumentParagraphDialog : Implements IDialog
             ' Whitespace-only input counts as empty. The dialog stays open and focus returns to
             ' the field so it can be corrected.
             If txt_Category.Text.Trim() = "" Then
-                Dim usage2 As List(Of String)
+                Dim oButtons As List(Of String)
 
-                usage2 = New List(Of String)
-                usage2.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+                oButtons = New List(Of String)
+                oButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
 
-                Globals.ShowMessage(Me, "Please enter the category.", "Document paragraph", MessageDialog.IconType.Warning, usage2, Nothing, 1)
+                Globals.ShowMessage(Me, "Please enter the category.", "Document paragraph", MessageDialog.IconType.Warning, oButtons, Nothing, 1)
 
 
                 txt_Category.Focus()
@@ -71,12 +71,12 @@ Public Class DocumentParagraphDialog : Implements IDialog
             End If
 
             If txt_TextValue.Text.Trim() = "" Then
-                Dim usage2 As List(Of String)
+                Dim oButtons As List(Of String)
 
-                usage2 = New List(Of String)
-                usage2.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
+                oButtons = New List(Of String)
+                oButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
 
-                Globals.ShowMessage(Me, "Please enter the paragraph text.", "Document paragraph", MessageDialog.IconType.Warning, usage2, Nothing, 1)
+                Globals.ShowMessage(Me, "Please enter the paragraph text.", "Document paragraph", MessageDialog.IconType.Warning, oButtons, Nothing, 1)
 
                 txt_TextValue.Focus()
 
