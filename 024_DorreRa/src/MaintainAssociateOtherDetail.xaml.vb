@@ -263,20 +263,20 @@ Public Class AssociateOtherDetailDialog : Implements IDialog
                                 Catch
 
                                 End Try
-                                Dim dtDateByIndonesian As DateTime = Nothing
+                                Dim dtParsedDate As DateTime = Nothing
                                 If Not String.IsNullOrEmpty(sResult) Then
                                     ' A colon means the stored value carries a time, so the longer
                                     ' format is tried. With a Nothing provider, month names follow
                                     ' the current culture.
                                     If sResult.IndexOf(":") < 0 Then
                                         Try
-                                            dtDateByIndonesian = DateTime.ParseExact(sResult, "dd MMM yyyy", Nothing)
+                                            dtParsedDate = DateTime.ParseExact(sResult, "dd MMM yyyy", Nothing)
                                         Catch
 
                                         End Try
                                     Else
                                         Try
-                                            dtDateByIndonesian = DateTime.ParseExact(sResult, "dd MMM yyyy HH:mm:ss", Nothing)
+                                            dtParsedDate = DateTime.ParseExact(sResult, "dd MMM yyyy HH:mm:ss", Nothing)
                                         Catch
 
                                         End Try
@@ -286,17 +286,17 @@ Public Class AssociateOtherDetailDialog : Implements IDialog
                                 ' A DateTime of Nothing is DateTime.MinValue and serves as the
                                 ' not-parsed marker. A value that neither exact format matched
                                 ' gets a culture-dependent DateTime.Parse.
-                                If dtDateByIndonesian = Nothing Then
+                                If dtParsedDate = Nothing Then
                                     Try
-                                        dtDateByIndonesian = DateTime.Parse(sResult)
+                                        dtParsedDate = DateTime.Parse(sResult)
                                     Catch
 
                                     End Try
                                 End If
 
-                                If dtDateByIndonesian <> Nothing Then
-                                    dteValue.DateDisplay.Text = dtDateByIndonesian.ToString("dd MMM yyyy")
-                                    dteValue.EditValue = dtDateByIndonesian
+                                If dtParsedDate <> Nothing Then
+                                    dteValue.DateDisplay.Text = dtParsedDate.ToString("dd MMM yyyy")
+                                    dteValue.EditValue = dtParsedDate
                                 Else
                                     dteValue.DateDisplay.Text = Nothing
                                 End If
