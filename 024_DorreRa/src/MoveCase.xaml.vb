@@ -177,7 +177,7 @@ Partial Public Class MoveCaseWizard
         p2 = New OleDbParameter("@Error", oError)
         Try
             ReDim aParams(2)
-            aParams(0) = New OleDbParameter("@ClientCodePrefix", CType(txtMoveCaseClientCode.Text, String))
+            aParams(0) = New OleDbParameter("@ClientCodePrefix", txtMoveCaseClientCode.Text)
             aParams(1) = p1
             aParams(2) = p2
             ' Output string parameters need a size to receive a value: 8 characters for the code
@@ -217,7 +217,7 @@ Partial Public Class MoveCaseWizard
         Dim oResult As String = ""
         Try
             ReDim aParams(0)
-            aParams(0) = New OleDbParameter("@CLIENTCODE", CType(txtClientCode.Text, String))
+            aParams(0) = New OleDbParameter("@CLIENTCODE", txtClientCode.Text)
             oResult = Convert.ToString(DBCode.moKHD.ExecuteScalar(ResCode.GetSQLStatement("CheckClientCodeSize"), aParams, True))
 
             If oResult.Trim.Length = 0 Then
