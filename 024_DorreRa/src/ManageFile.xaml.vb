@@ -258,7 +258,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
             End If
             If moKHDS.Tables.Count > 0 Then
                 If (moKHDS.Tables(1).Rows.Count > 0) Then
-                    txtClientName.Text = CStr(moKHDS.Tables(1).Rows(0).Item("Name").ToString).Trim
+                    txtClientName.Text = moKHDS.Tables(1).Rows(0).Item("Name").ToString.Trim
                 End If
             End If
             ' The description always resets because the matter list has just changed under it.
