@@ -335,7 +335,7 @@ Public Class MyDayBookPage
                 ' 1.
                 Dim sProgress As String = iProgress * 60
                 Dim sProgressAsTime As String = "0"
-                If dsMyDayBook IsNot Nothing AndAlso dsMyDayBook.Tables.Count > 2 AndAlso dsMyDayBook.Tables(2).Rows.Count > 0 Then sProgressAsTime = CStr(dsMyDayBook.Tables(2).Rows(0)("DayBookValue").ToString)
+                If dsMyDayBook IsNot Nothing AndAlso dsMyDayBook.Tables.Count > 2 AndAlso dsMyDayBook.Tables(2).Rows.Count > 0 Then sProgressAsTime = dsMyDayBook.Tables(2).Rows(0)("DayBookValue").ToString
                 Dim iProgressAsPercent As Integer = 0
                 If sProgress <> 0 Then
                     iProgressAsPercent = (CDbl(sProgressAsTime) / sProgress) * 100
