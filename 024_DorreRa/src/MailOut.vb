@@ -692,7 +692,7 @@ Public Class MailOut
                         Exit For
                     End If
                     If dCreationTime.ToString("yyyyMMddHHmmss") = CDate(oAppt.CreationTime).ToString("yyyyMMddHHmmss") Then
-                        If oAppt.Organizer.ToString.ToLower = sOrganiser.ToString.ToLower Then
+                        If oAppt.Organizer.ToString.ToLower = sOrganiser.ToLower Then
                             Exit For
                         End If
                     End If
