@@ -42,7 +42,7 @@ Public Class AssociateOtherDetailDialog : Implements IDialog
         sFilePrefix = FilePrefix
         sFieldName = FieldName
         sCaseCode = CaseCode
-        Me.txtblkFieldName.Text = FieldName.ToString.Trim
+        Me.txtblkFieldName.Text = FieldName.Trim
 
     End Sub
 
