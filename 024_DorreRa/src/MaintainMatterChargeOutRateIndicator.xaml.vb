@@ -270,7 +270,7 @@ Partial Public Class MaintainMatterChargeOutRateIndicatorWindow : Inherits Syste
         Dim event_log As String = ""
         ' Rates are compared as decimals, so "150.00" against "150" is not logged as a change.
         If Convert.ToDecimal(_chargeoutRateIndRate) <> Convert.ToDecimal(If(txtRate.Text.Trim = ".", "0", txtRate.Text.Trim)) Then
-            event_log = "Updated Matter Charge Out Rate Level from ( " + _chargeoutRateIndRate.ToString + " ) to (" + txtRate.Text.Trim.ToString + " )"
+            event_log = "Updated Matter Charge Out Rate Level from ( " + _chargeoutRateIndRate.ToString + " ) to (" + txtRate.Text.Trim + " )"
         End If
         If event_log <> "" Then
             Dim Params = {New OleDbParameter("@User", CurrentUser.msCurrentHandler),
