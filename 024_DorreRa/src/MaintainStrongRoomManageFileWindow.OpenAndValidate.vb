@@ -101,7 +101,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
                                 myProcess.StartInfo.RedirectStandardOutput = False
                                 ' The path is trimmed and wrapped in quotes so spaces survive as
                                 ' one argument, e.g. C:\Dict\a b.wav becomes "C:\Dict\a b.wav" /p.
-                                myProcess.StartInfo.Arguments = """" & filePath.ToString.Trim & """ /p"
+                                myProcess.StartInfo.Arguments = """" & filePath.Trim & """ /p"
                                 myProcess.Start()
                                 ' Disposing only releases this handle; the player started through
                                 ' the shell keeps running.
@@ -150,7 +150,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
                 Else
                     ' Trimmed because stored paths may carry trailing spaces that would make the
                     ' existence check fail.
-                    If FileExists(filePath.ToString.Trim) Then
+                    If FileExists(filePath.Trim) Then
                         'Open File
                         Dim documentsList As New List(Of DocItem)
                         Dim FileData As New DocItem
