@@ -489,8 +489,8 @@ Partial Public Class MoveCaseWizard
             sOriginalSelectClientMessage = lblSelectClient.Text.ToString()
 
             ' "**" in the XAML text stands for the current matter code.
-            lblWelcomeText.Content = sOriginalWelcomeMessage.ToString().Replace("**", Globals.oMainWindow.moCurrentMatter.MatterCode)
-            lblSelectClient.Text = sOriginalSelectClientMessage.ToString().Replace("**", Globals.oMainWindow.moCurrentMatter.MatterCode)
+            lblWelcomeText.Content = sOriginalWelcomeMessage.Replace("**", Globals.oMainWindow.moCurrentMatter.MatterCode)
+            lblSelectClient.Text = sOriginalSelectClientMessage.Replace("**", Globals.oMainWindow.moCurrentMatter.MatterCode)
 
         Catch ex As Exception
             Application.LogHandledError(ex)
