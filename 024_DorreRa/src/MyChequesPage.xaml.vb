@@ -574,7 +574,7 @@ Public Class MyChequesPage
 
                 Dim filepath = sFileName.Split("\")
                 ' Opens the exported file with its associated program once it exists.
-                If KHNetworkSecurity.NetworkSecurity.FileExists(sFileName.ToString.Trim) Then
+                If KHNetworkSecurity.NetworkSecurity.FileExists(sFileName.Trim) Then
                     Process.Start(sFileName)
                 End If
                 gChequesTableView.AllowBestFit = False
