@@ -120,28 +120,28 @@ Partial Public Class MyOverviewLink
                 ' A negative balance is shown in brackets, with every "-" removed from the text.
                 ' For example, "-1250.00" becomes "(1250.00)" before FormatFinancial.
                 Dim sValueOSInvoice As String = Convert.ToString(oKpi.Tables(4).Rows(0).Item("OS Invoice"))
-                If sValueOSInvoice.ToString.Contains("-") Then
-                    sValueOSInvoice = sValueOSInvoice.ToString.Replace("-", "")
+                If sValueOSInvoice.Contains("-") Then
+                    sValueOSInvoice = sValueOSInvoice.Replace("-", "")
                     sValueOSInvoice = "(" & sValueOSInvoice & ")"
                 End If
                 Dim sValueOSFees As String = Convert.ToString(oKpi.Tables(4).Rows(0).Item("OS Fees"))
-                If sValueOSFees.ToString.Contains("-") Then
-                    sValueOSFees = sValueOSFees.ToString.Replace("-", "")
+                If sValueOSFees.Contains("-") Then
+                    sValueOSFees = sValueOSFees.Replace("-", "")
                     sValueOSFees = "(" & sValueOSFees & ")"
                 End If
                 Dim sValueWIP As String = Convert.ToString(oKpi.Tables(4).Rows(0).Item("Current WIP"))
-                If sValueWIP.ToString.Contains("-") Then
-                    sValueWIP = sValueWIP.ToString.Replace("-", "")
+                If sValueWIP.Contains("-") Then
+                    sValueWIP = sValueWIP.Replace("-", "")
                     sValueWIP = "(" & sValueWIP & ")"
                 End If
                 Dim sValueLookup As String = Convert.ToString(oKpi.Tables(4).Rows(0).Item("Current lookup value"))
-                If sValueLookup.ToString.Contains("-") Then
-                    sValueLookup = sValueLookup.ToString.Replace("-", "")
+                If sValueLookup.Contains("-") Then
+                    sValueLookup = sValueLookup.Replace("-", "")
                     sValueLookup = "(" & sValueLookup & ")"
                 End If
                 Dim sOutlayBalanceVal As String = Convert.ToString(oKpi.Tables(4).Rows(0).Item("Outlay Balance"))
-                If sOutlayBalanceVal.ToString.Contains("-") Then
-                    sOutlayBalanceVal = sOutlayBalanceVal.ToString.Replace("-", "")
+                If sOutlayBalanceVal.Contains("-") Then
+                    sOutlayBalanceVal = sOutlayBalanceVal.Replace("-", "")
                     sOutlayBalanceVal = "(" & sOutlayBalanceVal & ")"
                 End If
                 tbOsinvoicevalue.Text = Globals.FormatFinancial(sValueOSInvoice)
