@@ -607,8 +607,8 @@ Partial Public Class NewTimerPopup
                     ' CaseTime is expected as "hh:mm". Both parts are converted with CInt, so any
                     ' other shape raises and is logged by the outer Catch, leaving the header
                     ' unchanged.
-                    Dim laMyTime() As String = lsMyNonChargeTime.ToString.Split(":")
-                    Dim laMyChargeTime() As String = lsMyChargeTime.ToString.Split(":")
+                    Dim laMyTime() As String = lsMyNonChargeTime.Split(":")
+                    Dim laMyChargeTime() As String = lsMyChargeTime.Split(":")
 
                     Dim iCurrentMinutes As Int32 = CInt(laMyTime(1))
                     Dim iCurrentHours As Int32 = CInt(laMyTime(0))
