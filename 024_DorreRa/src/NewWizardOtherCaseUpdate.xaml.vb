@@ -44,7 +44,7 @@ Public Class OtherCaseDialog
         ClientName = _Name
         Description = _description
         ' txtblkFieldName is hidden but holds the current field name that stepping looks up.
-        txtblkFieldName.Text = _FIELDNAME.ToString.Trim
+        txtblkFieldName.Text = _FIELDNAME.Trim
         Textvalue1 = _value
         ' This keeps the caller's table reference, so saves change the caller's rows directly.
         _dtvalue = dtvalue
@@ -150,7 +150,7 @@ Public Class OtherCaseDialog
             If _dtvalue.Rows.Count > INDEX Then
                 FIELDNAME = _dtvalue.Rows(INDEX).Item("FIELDNAME").ToString.Trim
                 txtblkFieldName.Text = _dtvalue.Rows(INDEX).Item("FIELDNAME").ToString.Trim
-                gpDetails.Header = FIELDNAME.ToString.Trim
+                gpDetails.Header = FIELDNAME.Trim
                 ' Textvalue1 must be set before LoadOtherCase, which copies it into the chosen
                 ' editor.
                 Textvalue1 = _dtvalue.Rows(INDEX).Item("Value").ToString.Trim
@@ -172,7 +172,7 @@ Public Class OtherCaseDialog
             If INDEX >= 0 Then
                 FIELDNAME = _dtvalue.Rows(INDEX).Item("FIELDNAME").ToString.Trim
                 txtblkFieldName.Text = _dtvalue.Rows(INDEX).Item("FIELDNAME").ToString.Trim
-                gpDetails.Header = FIELDNAME.ToString.Trim
+                gpDetails.Header = FIELDNAME.Trim
                 Textvalue1 = _dtvalue.Rows(INDEX).Item("Value").ToString.Trim
                 Call LoadOtherCase()
             End If
