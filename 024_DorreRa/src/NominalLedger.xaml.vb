@@ -294,7 +294,7 @@ Public Class NominalLedgerDialog
                 Dim aPath() As String = sSaveFileName.Split("\")
 
                 ' The saved file is opened in its associated program only if it exists on disk.
-                If KHNetworkSecurity.NetworkSecurity.FileExists(sSaveFileName.ToString.Trim) Then
+                If KHNetworkSecurity.NetworkSecurity.FileExists(sSaveFileName.Trim) Then
                     Process.Start(sSaveFileName)
                 End If
 
