@@ -83,7 +83,7 @@ Public Class LedgerJournalDialog
                                     row("LineTotal").ToString,
                                     row("NARR").ToString,
                                     row("VATVAL").ToString,
-                                    lBranch.Text.ToString.Trim)
+                                    lBranch.Text.Trim)
             ' Setting the owner keeps the modal detail dialog above this window.
             editWin.Owner = Window.GetWindow(Me)
             editWin.ShowDialog()
