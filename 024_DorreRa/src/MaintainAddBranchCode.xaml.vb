@@ -154,9 +154,9 @@ Partial Public Class BranchCodeDialog
         ' placeholders in MaintainInsertBranch.
         Dim params(13) As OleDb.OleDbParameter
         params(0) = New OleDb.OleDbParameter("@Code", txtCode.Text)
-        params(1) = New OleDb.OleDbParameter("@desc", txtDescription.Text.ToString().Trim())
-        params(2) = New OleDb.OleDbParameter("@Address1", txtAddress1.Text.ToString().Trim())
-        params(3) = New OleDb.OleDbParameter("@Address2", txtAddress2.Text.ToString().Trim())
+        params(1) = New OleDb.OleDbParameter("@desc", txtDescription.Text.Trim())
+        params(2) = New OleDb.OleDbParameter("@Address1", txtAddress1.Text.Trim())
+        params(3) = New OleDb.OleDbParameter("@Address2", txtAddress2.Text.Trim())
         params(4) = New OleDb.OleDbParameter("@Address3", txtAddress3.Text)
         params(5) = New OleDb.OleDbParameter("@Address4", txtAddress4.Text)
         params(6) = New OleDb.OleDbParameter("@Postal", txtPostal.Text)
