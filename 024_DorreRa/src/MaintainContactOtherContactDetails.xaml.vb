@@ -337,68 +337,68 @@ Public Class MaintainContactOtherContactWindow
         attr = objDoc.CreateAttribute("clinits")
         ' Text values are trimmed and sent even when empty, so clearing a field writes an empty
         ' value.
-        attr.Value = Me.txtInitial.Text.ToString.Trim
+        attr.Value = Me.txtInitial.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("cltitle")
-        attr.Value = Me.txtTitle.Text.ToString.Trim
+        attr.Value = Me.txtTitle.Text.Trim
 
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("clnamecon")
-        attr.Value = Me.txtFullname.Text.ToString.Trim
+        attr.Value = Me.txtFullname.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("firstname")
-        attr.Value = Me.txtFirstName.Text.ToString.Trim
+        attr.Value = Me.txtFirstName.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("surname")
-        attr.Value = Me.txtSurname.Text.ToString.Trim
+        attr.Value = Me.txtSurname.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("clsalute")
-        attr.Value = Me.txtSalutation.Text.ToString.Trim
+        attr.Value = Me.txtSalutation.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("address")
-        attr.Value = Me.txtAddress.Text.ToString.Trim
+        attr.Value = Me.txtAddress.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("county")
-        attr.Value = Me.txtCounty.Text.ToString.Trim
+        attr.Value = Me.txtCounty.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("postalcode")
-        attr.Value = Me.txtPostalCode.Text.ToString.Trim
+        attr.Value = Me.txtPostalCode.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("ppsno")
-        attr.Value = Me.txtPPSNo.Text.ToString.Trim
+        attr.Value = Me.txtPPSNo.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("homephone")
-        attr.Value = Me.txtHomePHoneNumber.Text.ToString.Trim
+        attr.Value = Me.txtHomePHoneNumber.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("workphone")
-        attr.Value = Me.txtWorkPhone.Text.ToString.Trim
+        attr.Value = Me.txtWorkPhone.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("faxnumber")
-        attr.Value = Me.txtFaxNumber.Text.ToString.Trim
+        attr.Value = Me.txtFaxNumber.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("mobile")
-        attr.Value = Me.txtMobile.Text.ToString.Trim
+        attr.Value = Me.txtMobile.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("emailaddress")
-        attr.Value = Me.txtEmailId.Text.ToString.Trim
+        attr.Value = Me.txtEmailId.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("occupation")
-        attr.Value = Me.txtOccupation.Text.ToString.Trim
+        attr.Value = Me.txtOccupation.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         ' Dates are sent as yyyyMMdd, so 5 March 1980 becomes "19800305". If the value cannot
@@ -446,36 +446,36 @@ Public Class MaintainContactOtherContactWindow
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("bankname")
-        attr.Value = Me.txtBankName.Text.ToString.Trim
+        attr.Value = Me.txtBankName.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("bankaddress")
-        attr.Value = Me.txtBankAddress.Text.ToString.Trim
+        attr.Value = Me.txtBankAddress.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("banksortcode")
-        attr.Value = Me.txtBankSortCode.Text.ToString.Trim
+        attr.Value = Me.txtBankSortCode.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
 
         attr = objDoc.CreateAttribute("bankaccno")
-        attr.Value = Me.txtBankAccNo.Text.ToString.Trim
+        attr.Value = Me.txtBankAccNo.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("iban")
-        attr.Value = Me.txtIBan.Text.ToString.Trim
+        attr.Value = Me.txtIBan.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("bic")
-        attr.Value = Me.txtBic.Text.ToString.Trim
+        attr.Value = Me.txtBic.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("eftemailaddress")
-        attr.Value = Me.txtEFTEmailAddress.Text.ToString.Trim
+        attr.Value = Me.txtEFTEmailAddress.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         attr = objDoc.CreateAttribute("dxref")
-        attr.Value = Me.txtDXRef.Text.ToString.Trim
+        attr.Value = Me.txtDXRef.Text.Trim
         elemRoot.Attributes.SetNamedItem(attr)
 
         ' Must match the letters read back in the edit constructor. If no button is checked,
