@@ -169,7 +169,7 @@ Partial Public Class MaintainCustomViewsDialog
             moIncludedColumns = New Generic.List(Of UDFViewColumn)
             moExcludedColumns = New Generic.List(Of UDFViewColumn)
             lvVColumns.ItemsSource = moIncludedColumns
-            SearchExcludedColumns(tbSearchAvailable.Text.ToString.Trim)
+            SearchExcludedColumns(tbSearchAvailable.Text.Trim)
             Return
         End If
 
@@ -179,7 +179,7 @@ Partial Public Class MaintainCustomViewsDialog
             moIncludedColumns = New Generic.List(Of UDFViewColumn)
             moExcludedColumns = New Generic.List(Of UDFViewColumn)
             lvVColumns.ItemsSource = moIncludedColumns
-            SearchExcludedColumns(tbSearchAvailable.Text.ToString.Trim)
+            SearchExcludedColumns(tbSearchAvailable.Text.Trim)
             Return
         End If
 
@@ -204,7 +204,7 @@ Partial Public Class MaintainCustomViewsDialog
         moExcludedColumns = UDFViewColumn.ListAvailableUDFViewColumns(oView.Name)
 
         lvVColumns.ItemsSource = moIncludedColumns
-        SearchExcludedColumns(tbSearchAvailable.Text.ToString.Trim)
+        SearchExcludedColumns(tbSearchAvailable.Text.Trim)
     End Sub
 
     Private Sub gAddNewView_MouseLeftButtonUp(ByVal sender As Object, ByVal e As MouseButtonEventArgs) Handles gAddNewView.MouseLeftButtonUp
@@ -228,7 +228,7 @@ Partial Public Class MaintainCustomViewsDialog
         ' An empty name asks for the available columns for a view that is not yet saved.
         moExcludedColumns = UDFViewColumn.ListAvailableUDFViewColumns(String.Empty)
         lvVColumns.ItemsSource = moIncludedColumns
-        SearchExcludedColumns(tbSearchAvailable.Text.ToString.Trim)
+        SearchExcludedColumns(tbSearchAvailable.Text.Trim)
     End Sub
 
     Private Sub btnCancelView_Click(sender As Object, e As RoutedEventArgs) Handles btnCancelView.Click
@@ -238,11 +238,11 @@ Partial Public Class MaintainCustomViewsDialog
         moIncludedColumns = New Generic.List(Of UDFViewColumn)
         moExcludedColumns = New Generic.List(Of UDFViewColumn)
         lvVColumns.ItemsSource = moIncludedColumns
-        SearchExcludedColumns(tbSearchAvailable.Text.ToString.Trim)
+        SearchExcludedColumns(tbSearchAvailable.Text.Trim)
     End Sub
 
     Private Sub tbSearchAvailable_TextChanged(sender As Object, e As TextChangedEventArgs) Handles tbSearchAvailable.TextChanged
-        SearchExcludedColumns(tbSearchAvailable.Text.ToString.Trim)
+        SearchExcludedColumns(tbSearchAvailable.Text.Trim)
     End Sub
 
     Private Sub gInclude_MouseLeftButtonUp(ByVal sender As Object, ByVal e As MouseButtonEventArgs) Handles gInclude.MouseLeftButtonUp
@@ -275,7 +275,7 @@ Partial Public Class MaintainCustomViewsDialog
         ' cleared first. List(Of T) raises no change notifications.
         lvVColumns.ItemsSource = Nothing
         lvVColumns.ItemsSource = moIncludedColumns
-        SearchExcludedColumns(tbSearchAvailable.Text.ToString.Trim)
+        SearchExcludedColumns(tbSearchAvailable.Text.Trim)
     End Sub
 
     Private Sub gExclude_MouseLeftButtonUp(ByVal sender As Object, ByVal e As MouseButtonEventArgs) Handles gExclude.MouseLeftButtonUp
@@ -339,7 +339,7 @@ Partial Public Class MaintainCustomViewsDialog
             moIncludedColumns.Remove(oTmpColumn)
         Next
         lvVColumns.ItemsSource = moIncludedColumns
-        SearchExcludedColumns(tbSearchAvailable.Text.ToString.Trim)
+        SearchExcludedColumns(tbSearchAvailable.Text.Trim)
 
     End Sub
 
@@ -395,7 +395,7 @@ Partial Public Class MaintainCustomViewsDialog
         RunViewQuery(False)
         mbViewUpdated = True
 
-        Dim sName = txtName.Text.ToString.Trim
+        Dim sName = txtName.Text.Trim
 
         ' Reloads the list and reselects the view by name. That fires SelectionChanged, so the
         ' columns are reread from the stored view and a newly saved view switches to update mode.
