@@ -92,7 +92,7 @@ Public Class CustomViewColumnDialog
 #Region "btnOk_Click"
     Private Sub btnOk_Click(sender As Object, e As RoutedEventArgs) Handles btnOk.Click
         'Run the query
-        If String.IsNullOrEmpty(txtAlias.Text.ToString.Trim) OrElse String.IsNullOrEmpty(txtSQLSTATEMENT.Text.ToString.Trim) Then
+        If String.IsNullOrEmpty(txtAlias.Text.Trim) OrElse String.IsNullOrEmpty(txtSQLSTATEMENT.Text.Trim) Then
             Exit Sub
         Else
             Dim oData As DataSet = Nothing
@@ -125,10 +125,10 @@ Public Class CustomViewColumnDialog
                 Exit Sub
             End If
 
-            MyUDFViewColumn.FieldAlias = txtAlias.Text.ToString.Trim
-            MyUDFViewColumn.FieldName = txtAlias.Text.ToString.Trim
-            MyUDFViewColumn.Prompt = txtSQLSTATEMENT.Text.ToString.Trim
-            MyUDFViewColumn.SQLSTATEMENT = txtSQLSTATEMENT.Text.ToString.Trim
+            MyUDFViewColumn.FieldAlias = txtAlias.Text.Trim
+            MyUDFViewColumn.FieldName = txtAlias.Text.Trim
+            MyUDFViewColumn.Prompt = txtSQLSTATEMENT.Text.Trim
+            MyUDFViewColumn.SQLSTATEMENT = txtSQLSTATEMENT.Text.Trim
 
             Me.HandleAccepted()
         End If
@@ -156,19 +156,19 @@ Public Class CustomViewColumnDialog
         oDoc.AppendChild(oUDFsNode)
 
         Dim oUDFNode As System.Xml.XmlElement = oDoc.CreateElement("FieldName")
-        oUDFNode.InnerText = "BSP:" & txtAlias.Text.ToString.Trim
-        If Not String.IsNullOrEmpty(txtAlias.Text.ToString.Trim) Then
+        oUDFNode.InnerText = "BSP:" & txtAlias.Text.Trim
+        If Not String.IsNullOrEmpty(txtAlias.Text.Trim) Then
             oUDFsNode.AppendChild(oUDFNode)
         End If
 
         Dim oAtt As System.Xml.XmlAttribute
 
         oAtt = oDoc.CreateAttribute("alias")
-        oAtt.Value = txtAlias.Text.ToString.Trim
+        oAtt.Value = txtAlias.Text.Trim
         oUDFNode.Attributes.SetNamedItem(oAtt)
 
         oAtt = oDoc.CreateAttribute("sqlstatement")
-        oAtt.Value = txtSQLSTATEMENT.Text.ToString.Trim
+        oAtt.Value = txtSQLSTATEMENT.Text.Trim
         oUDFNode.Attributes.SetNamedItem(oAtt)
 
         Dim param1 As New System.Data.OleDb.OleDbParameter("XML", System.Data.OleDb.OleDbType.VarChar, -1)
