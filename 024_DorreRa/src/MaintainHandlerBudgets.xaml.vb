@@ -55,11 +55,11 @@ Public Class MaintainHandlerBudgetsDialog
 
             ' Only handler and year are checked here; the amount fields rely on the conversions
             ' below.
-            If txt_handler.Text Is Nothing Or txt_handler.Text.ToString().Trim = "" Then
+            If txt_handler.Text Is Nothing Or txt_handler.Text.Trim = "" Then
                 Dim asButtons = New List(Of String)() From {KHSkins.KHSkin.GetResourceString("OkButton")}
                 ShowMessage(GetWindow(Me), ResCode.GetResourceString("EnterCode"), ResCode.GetResourceString("MaintainHandler"), MessageDialog.IconType.Exclamation, asButtons, Nothing, 1)
                 Exit Sub
-            ElseIf txt_year.Text Is Nothing Or txt_year.Text.ToString().Trim = "" Then
+            ElseIf txt_year.Text Is Nothing Or txt_year.Text.Trim = "" Then
                 Dim asButtons = New List(Of String)() From {KHSkins.KHSkin.GetResourceString("OkButton")}
                 ShowMessage(GetWindow(Me), ResCode.GetResourceString("Enteryear"), ResCode.GetResourceString("MaintainHandler"), MessageDialog.IconType.Exclamation, asButtons, Nothing, 1)
                 Exit Sub
