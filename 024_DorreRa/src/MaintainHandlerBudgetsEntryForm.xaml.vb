@@ -60,7 +60,7 @@ Public Class BudgetEntryWindow
 
     Private Sub btn_insert_Click(sender As Object, e As RoutedEventArgs) Handles btn_insert.Click
         Try
-            If txt_handler.Text Is Nothing Or txt_handler.Text.ToString.Trim = "" Then
+            If txt_handler.Text Is Nothing Or txt_handler.Text.Trim = "" Then
                 Dim li As New List(Of String)
                 li.Add(KHSkin.GetResourceString("OkButton"))
                 ShowMessage(GetWindow(Me), ResCode.GetResourceString("EnterCode"), ResCode.GetResourceString("MaintainHandler"), MessageDialog.IconType.Exclamation, li, Nothing, 1)
@@ -71,12 +71,12 @@ Public Class BudgetEntryWindow
                 ' Blank year or month is sent as 0. Text that is not a number, or that overflows
                 ' Int16, throws here; the catch below logs it and the dialog stays open with no
                 ' message.
-                params(2) = New OleDbParameter("@year", System.Convert.ToInt16(If(txt_year.Text.ToString.Trim = "", 0, txt_year.Text)))
-                params(3) = New OleDbParameter("@month", System.Convert.ToInt16(If(txt_month.Text.ToString.Trim = "", 0, txt_month.Text)))
+                params(2) = New OleDbParameter("@year", System.Convert.ToInt16(If(txt_year.Text.Trim = "", 0, txt_year.Text)))
+                params(3) = New OleDbParameter("@month", System.Convert.ToInt16(If(txt_month.Text.Trim = "", 0, txt_month.Text)))
                 ' Blank budget fields are sent as 0.
-                params(4) = New OleDbParameter("@feebudget", System.Convert.ToDecimal(If(txt_fee.Text.ToString.Trim = "", 0.0, txt_fee.Text)))
-                params(5) = New OleDbParameter("@ChargableTimeBudget", System.Convert.ToDecimal(If(txt_chargeabletime.Text.ToString.Trim = "", 0.0, txt_chargeabletime.Text)))
-                params(6) = New OleDbParameter("@NonChargableTimeBudget", System.Convert.ToDecimal(If(txt_nonchargabletime.Text.ToString.Trim = "", 0.0, txt_nonchargabletime.Text)))
+                params(4) = New OleDbParameter("@feebudget", System.Convert.ToDecimal(If(txt_fee.Text.Trim = "", 0.0, txt_fee.Text)))
+                params(5) = New OleDbParameter("@ChargableTimeBudget", System.Convert.ToDecimal(If(txt_chargeabletime.Text.Trim = "", 0.0, txt_chargeabletime.Text)))
+                params(6) = New OleDbParameter("@NonChargableTimeBudget", System.Convert.ToDecimal(If(txt_nonchargabletime.Text.Trim = "", 0.0, txt_nonchargabletime.Text)))
 
                 Dim result = moKHD.ExecuteScalar(ResCode.GetSQLStatement("MaintainSpInsertHandlerBudget"), params, True)
                 ' The procedure returns the text "True" on success; any other value is shown to
