@@ -195,7 +195,7 @@ Public Class MaintainSdltParameterForm
             If String.IsNullOrEmpty(txtSequence.Text) Then
                 txtValue.Text = lkSDLT.DisplayText.Trim
             Else
-                txtValue.Text = lkSDLT.DisplayText.Trim & "#" & txtSequence.Text.ToString.PadLeft(2, "0")
+                txtValue.Text = lkSDLT.DisplayText.Trim & "#" & txtSequence.Text.PadLeft(2, "0")
             End If
         Else
             If String.IsNullOrEmpty(txtSequence.Text) Then
@@ -204,7 +204,7 @@ Public Class MaintainSdltParameterForm
                     txtValue.Text = lkSDLT.DisplayText.Trim + "." + lkContactTypes.EditValue
                 End If
             Else
-                txtValue.Text = lkSDLT.DisplayText.Trim + "." + lkContactTypes.EditValue + "#" + txtSequence.Text.ToString.PadLeft(2, "0")
+                txtValue.Text = lkSDLT.DisplayText.Trim + "." + lkContactTypes.EditValue + "#" + txtSequence.Text.PadLeft(2, "0")
             End If
         End If
         ' A value built from a document-assist code is never plain text, so the Text flag is
