@@ -111,11 +111,11 @@ Partial Public Class MaintainSystemFileDocumentsDialog
             If txtField.Text <> "" Then
                 Dim paramStatus As New OleDb.OleDbParameter("@Result", 0)
                 Dim arParams(5) As OleDb.OleDbParameter
-                arParams(0) = New OleDb.OleDbParameter("@Field", txtField.Text.ToString.Trim)
-                arParams(1) = New OleDb.OleDbParameter("@Document", txtDocument.Text.ToString.Trim)
+                arParams(0) = New OleDb.OleDbParameter("@Field", txtField.Text.Trim)
+                arParams(1) = New OleDb.OleDbParameter("@Document", txtDocument.Text.Trim)
                 ' When the shared OldDoc value is blank, the new document is also sent as the old
                 ' one, so both parameters carry the same code.
-                arParams(2) = New OleDb.OleDbParameter("@OldDocument", If(Not AddDocumentAssistDialog.OldDoc.ToString.Trim = String.Empty, AddDocumentAssistDialog.OldDoc.ToString.Trim, txtDocument.Text.ToString.Trim))
+                arParams(2) = New OleDb.OleDbParameter("@OldDocument", If(Not AddDocumentAssistDialog.OldDoc.ToString.Trim = String.Empty, AddDocumentAssistDialog.OldDoc.ToString.Trim, txtDocument.Text.Trim))
                 ' A null IsChecked state counts as unchecked and is sent as "N".
                 arParams(3) = New OleDb.OleDbParameter("@Optional", If(chkOptional.IsChecked, "Y", "N"))
                 ' Only the exact text "True" in _status is sent as "True"; every other value is
