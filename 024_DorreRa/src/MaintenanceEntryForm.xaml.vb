@@ -901,7 +901,7 @@ Public Class MaintenanceEntryWindow
                     ShowMessage(Window.GetWindow(Me), GetResourceString("SelectTaxHead"), GetResourceString("MaintainEntryForm"), MessageDialog.IconType.Exclamation, buttons1, Nothing, 1)
                     Exit Sub
                 End If
-                If (TryCast(Me.FindName("txt_code"), TextEdit).Text.ToString.Trim = "") Then
+                If (TryCast(Me.FindName("txt_code"), TextEdit).Text.Trim = "") Then
                     Dim buttons1 As New List(Of String)
                     buttons1.Add(KHSkin.GetResourceString("OkButton"))
                     ShowMessage(Window.GetWindow(Me), GetResourceString("EnterChargeType"), GetResourceString("MaintainEntryForm"), MessageDialog.IconType.Exclamation, buttons1, Nothing, 1)
@@ -911,7 +911,7 @@ Public Class MaintenanceEntryWindow
 
             ' This check also covers the hidden-code types, which pass because their code field
             ' was set to "0".
-            If (TryCast(Me.FindName("txt_code"), TextEdit).Text.ToString.Trim = "") Then
+            If (TryCast(Me.FindName("txt_code"), TextEdit).Text.Trim = "") Then
                 If mastertype = "Billing" Then
                     Dim buttons1 As New List(Of String)
                     buttons1.Add(KHSkin.GetResourceString("OkButton"))
@@ -943,7 +943,7 @@ Public Class MaintenanceEntryWindow
             ' A description is required except for types whose visible field is the code itself,
             ' or where it is optional. FeeEarners gets its own "name" prompt because its
             ' description field is labelled Name.
-            If (TryCast(Me.FindName("txt_desc"), TextEdit).Text.ToString.Trim = "") And (mastertype <> "Undertaking") And (mastertype <> "UDFCategory") And (mastertype <> "Occupation") And (mastertype <> "Client Group") And (mastertype <> "Contact Type") Then
+            If (TryCast(Me.FindName("txt_desc"), TextEdit).Text.Trim = "") And (mastertype <> "Undertaking") And (mastertype <> "UDFCategory") And (mastertype <> "Occupation") And (mastertype <> "Client Group") And (mastertype <> "Contact Type") Then
                 If mastertype = "PrintLedgerCosts" Then
                     Dim buttons1 As New List(Of String)
                     buttons1.Add(KHSkin.GetResourceString("OkButton"))
@@ -984,7 +984,7 @@ Public Class MaintenanceEntryWindow
                 Else
                     ' On edit the duplicate check only runs when the code text has changed. Both
                     ' sides are trimmed, so padding alone does not trigger a check.
-                    If mastercode.Trim <> TryCast(Me.FindName("txt_code"), TextEdit).Text.ToString.Trim Then
+                    If mastercode.Trim <> TryCast(Me.FindName("txt_code"), TextEdit).Text.Trim Then
                         ooparam = {New OleDbParameter("@code", TryCast(Me.FindName("txt_code"), TextEdit).Text), New OleDbParameter("@taxhead", TryCast(Me.FindName("txt_taxhead"), ComboBoxEdit).EditValue)}
                         If CStr(moKHD.ExecuteScalar(GetSQLStatement("MaintainCheckChargeType"), ooparam, True)) = "True" Then
                             Dim buttons1 As New List(Of String)
@@ -1064,8 +1064,8 @@ Public Class MaintenanceEntryWindow
                             Exit Sub
                         End If
                     Else
-                        If mastercode.Trim <> TryCast(Me.FindName("txt_code"), TextEdit).Text.ToString.Trim Then
-                            ooparam = {New OleDbParameter("@mastertype", mastertype), New OleDbParameter("@code", TryCast(Me.FindName("txt_code"), TextEdit).Text.ToString.Trim)}
+                        If mastercode.Trim <> TryCast(Me.FindName("txt_code"), TextEdit).Text.Trim Then
+                            ooparam = {New OleDbParameter("@mastertype", mastertype), New OleDbParameter("@code", TryCast(Me.FindName("txt_code"), TextEdit).Text.Trim)}
                             If CStr(moKHD.ExecuteScalar(GetSQLStatement("MaintainCheckMaster"), ooparam, True)) = "True" Then
                                 Dim buttons1 As New List(Of String)
                                 buttons1.Add(KHSkin.GetResourceString("OkButton"))
