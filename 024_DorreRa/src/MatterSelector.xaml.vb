@@ -761,7 +761,7 @@ Partial Public Class MatterSelector
             For ctr = 0 To oFinalList.Count - 1
                 ' A case-insensitive exact match commits the text as typed and skips the popup,
                 ' raising the event even if the matter is unchanged.
-                If oFinalList(ctr).Matter.ToString.ToLower = txtCaseCode.Text.ToString.ToLower Then
+                If oFinalList(ctr).Matter.ToString.ToLower = txtCaseCode.Text.ToLower Then
                     msCurrentMatter = txtCaseCode.Text
                     msCurrentContactCode = oFinalList(ctr).ClientCode
                     moContact = Nothing
