@@ -415,7 +415,7 @@ Partial Public Class DiaryActionWindow
                     'The subject and attahcment has changed. Now we have to check if its the first attachment then.
                     Dim params(3) As OleDb.OleDbParameter
                     params(0) = New OleDb.OleDbParameter("@ActionID", actionid)
-                    params(1) = New OleDb.OleDbParameter("@Text", txtSubject.Text.ToString.Trim())
+                    params(1) = New OleDb.OleDbParameter("@Text", txtSubject.Text.Trim())
                     params(2) = New OleDb.OleDbParameter("@From", "Case Diary")
                     params(3) = New OleDb.OleDbParameter("@Handler", CurrentUser.msCurrentHandler)
 
@@ -425,7 +425,7 @@ Partial Public Class DiaryActionWindow
                     ' the attachment alone. Any other value, a null result included, asks the
                     ' user.
                     If Result = 1 Then
-                        If Not String.IsNullOrEmpty(txtSubject.Text.ToString.Trim()) Then
+                        If Not String.IsNullOrEmpty(txtSubject.Text.Trim()) Then
                             If bFileExists Then
                                 Try
                                     ' A file whose attributes cannot be reset to Normal is
@@ -455,9 +455,9 @@ Partial Public Class DiaryActionWindow
                                 Return False
                             Else
                                 'Option 2: the subject and attachment have changed in the first attachment.
-                                If gvDiaryAttachment.GetCellValue(0, "DOCUMENT") IsNot Nothing AndAlso gvDiaryAttachment.GetCellValue(0, "DOCUMENT").ToString.Trim <> txtSubject.Text.ToString.Trim Then
+                                If gvDiaryAttachment.GetCellValue(0, "DOCUMENT") IsNot Nothing AndAlso gvDiaryAttachment.GetCellValue(0, "DOCUMENT").ToString.Trim <> txtSubject.Text.Trim Then
 
-                                    If RenameDocument(nTrackReference, txtSubject.Text.ToString.Trim) = False Then
+                                    If RenameDocument(nTrackReference, txtSubject.Text.Trim) = False Then
                                         Dim options2 As New List(Of String)
                                         options2.Add(KHSkin.GetResourceString("OkButton"))
                                         ShowMessage(GetWindow(Me), ResCode.GetResourceString("FileSharingUnableToMod"), ResCode.GetResourceString("CannotProceed"), MessageDialog.IconType.Exclamation, options2, Nothing, 1)
@@ -467,7 +467,7 @@ Partial Public Class DiaryActionWindow
                                 End If
                                 Dim params2(4) As OleDb.OleDbParameter
                                 params2(0) = New OleDb.OleDbParameter("@ActionID", actionid)
-                                params2(1) = New OleDb.OleDbParameter("@Text", txtSubject.Text.ToString.Trim())
+                                params2(1) = New OleDb.OleDbParameter("@Text", txtSubject.Text.Trim())
                                 params2(2) = New OleDb.OleDbParameter("@From", "Case Diary")
                                 params2(3) = New OleDb.OleDbParameter("@settings", "Y")
                                 params2(4) = New OleDb.OleDbParameter("@Handler", CurrentUser.msCurrentHandler)
@@ -481,7 +481,7 @@ Partial Public Class DiaryActionWindow
                         End If
                     ElseIf Not Result = 2 Then
                         bSettingsON = False
-                        If Not txtSubject.Text.ToString.Trim = "" Then
+                        If Not txtSubject.Text.Trim = "" Then
 
                             sOptions = New List(Of String)
                             sOptions.Add(gsYes)
@@ -521,9 +521,9 @@ Partial Public Class DiaryActionWindow
                                     ShowMessage(GetWindow(Me), ResCode.GetResourceString("FileOpen", New String() {sFileName}), ResCode.GetResourceString("Tasks"), MessageDialog.IconType.Exclamation, options2, Nothing, 1)
                                     Return False
                                 Else
-                                    If gvDiaryAttachment.GetCellValue(0, "DOCUMENT") IsNot Nothing AndAlso gvDiaryAttachment.GetCellValue(0, "DOCUMENT").ToString.Trim <> txtSubject.Text.ToString.Trim Then
+                                    If gvDiaryAttachment.GetCellValue(0, "DOCUMENT") IsNot Nothing AndAlso gvDiaryAttachment.GetCellValue(0, "DOCUMENT").ToString.Trim <> txtSubject.Text.Trim Then
 
-                                        If RenameDocument(nTrackReference, txtSubject.Text.ToString.Trim) = False Then
+                                        If RenameDocument(nTrackReference, txtSubject.Text.Trim) = False Then
                                             Dim options2 As New List(Of String)
                                             options2.Add(KHSkin.GetResourceString("OkButton"))
                                             ShowMessage(GetWindow(Me), ResCode.GetResourceString("FileSharingUnableToMod"), ResCode.GetResourceString("CannotProceed"), MessageDialog.IconType.Exclamation, options2, Nothing, 1)
@@ -533,7 +533,7 @@ Partial Public Class DiaryActionWindow
                                     End If
                                     Dim params2(4) As OleDb.OleDbParameter
                                     params2(0) = New OleDb.OleDbParameter("@ActionID", actionid)
-                                    params2(1) = New OleDb.OleDbParameter("@Text", txtSubject.Text.ToString.Trim())
+                                    params2(1) = New OleDb.OleDbParameter("@Text", txtSubject.Text.Trim())
                                     params2(2) = New OleDb.OleDbParameter("@From", "Case Diary")
                                     params2(3) = New OleDb.OleDbParameter("@settings", bsettingsONY)
                                     params2(4) = New OleDb.OleDbParameter("@Handler", CurrentUser.msCurrentHandler)
@@ -551,7 +551,7 @@ Partial Public Class DiaryActionWindow
                                     bsettingsONN = "N"
                                     Dim params2(4) As OleDb.OleDbParameter
                                     params2(0) = New OleDb.OleDbParameter("@ActionID", actionid)
-                                    params2(1) = New OleDb.OleDbParameter("@Text", txtSubject.Text.ToString.Trim())
+                                    params2(1) = New OleDb.OleDbParameter("@Text", txtSubject.Text.Trim())
                                     params2(2) = New OleDb.OleDbParameter("@From", "Case Diary")
                                     params2(3) = New OleDb.OleDbParameter("@settings", bsettingsONN)
                                     params2(4) = New OleDb.OleDbParameter("@Handler", CurrentUser.msCurrentHandler)
