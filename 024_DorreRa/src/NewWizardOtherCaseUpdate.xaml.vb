@@ -139,7 +139,7 @@ Public Class OtherCaseDialog
             ' Field names are matched through a DataTable.Select expression, so single quotes are
             ' doubled here. If no row matches, First() throws and the Catch below leaves the
             ' dialog on the current field.
-            Dim oValue As DataRow() = _dtvalue.Select("FIELDNAME = '" & txtblkFieldName.Text.ToString.Trim.Replace("'", "''") & "'")
+            Dim oValue As DataRow() = _dtvalue.Select("FIELDNAME = '" & txtblkFieldName.Text.Trim.Replace("'", "''") & "'")
             ' This is the position of the next row. If the current field is row 3, the next is row
             ' 4. On the last row the count check fails and nothing changes.
             Dim INDEX As Integer = _dtvalue.Rows.IndexOf(oValue.First()) + 1
@@ -165,7 +165,7 @@ Public Class OtherCaseDialog
             Call SaveOtherCaseDetails()
             RaiseEvent ShowPreviousDocument()
             _p1 = 1
-            Dim oValue As DataRow() = _dtvalue.Select("FIELDNAME = '" & txtblkFieldName.Text.ToString.Trim.Replace("'", "''") & "'")
+            Dim oValue As DataRow() = _dtvalue.Select("FIELDNAME = '" & txtblkFieldName.Text.Trim.Replace("'", "''") & "'")
             ' On the first row this gives -1, so the check below leaves the dialog where it is.
             Dim INDEX As Integer = _dtvalue.Rows.IndexOf(oValue.First()) - 1
             FILEPREFIX = "UDF:"
