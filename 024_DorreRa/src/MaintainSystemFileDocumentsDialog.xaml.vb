@@ -115,7 +115,7 @@ Partial Public Class MaintainSystemFileDocumentsDialog
                 arParams(1) = New OleDb.OleDbParameter("@Document", txtDocument.Text.Trim)
                 ' When the shared OldDoc value is blank, the new document is also sent as the old
                 ' one, so both parameters carry the same code.
-                arParams(2) = New OleDb.OleDbParameter("@OldDocument", If(Not AddDocumentAssistDialog.OldDoc.ToString.Trim = String.Empty, AddDocumentAssistDialog.OldDoc.ToString.Trim, txtDocument.Text.Trim))
+                arParams(2) = New OleDb.OleDbParameter("@OldDocument", If(Not AddDocumentAssistDialog.OldDoc.Trim = String.Empty, AddDocumentAssistDialog.OldDoc.Trim, txtDocument.Text.Trim))
                 ' A null IsChecked state counts as unchecked and is sent as "N".
                 arParams(3) = New OleDb.OleDbParameter("@Optional", If(chkOptional.IsChecked, "Y", "N"))
                 ' Only the exact text "True" in _status is sent as "True"; every other value is
