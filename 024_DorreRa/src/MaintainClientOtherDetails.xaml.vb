@@ -672,14 +672,14 @@ Public Class MaintainClientOtherDetailsWindow : Implements IDialog
                     If Globals.IsTryingToDragOrDropOnDataRow(e) Then
                         If sender Is gvOtherCaseDetails Then
                             tbMessage.Text = "Drag to the grid on the right to insert UDF field"
-                            Dim sourceDataRow As DataRow = DirectCast(DirectCast(gvOtherCaseDetails.SelectedItem, System.Data.DataRowView).Row, System.Data.DataRow)
+                            Dim sourceDataRow As DataRow = DirectCast(gvOtherCaseDetails.SelectedItem, System.Data.DataRowView).Row
                             ' DoDragDrop blocks until the drop finishes, which is why the hint is
                             ' cleared on the next line.
                             DragDrop.DoDragDrop(gvOtherCaseDetails, sourceDataRow, DragDropEffects.All)
                             tbMessage.Text = String.Empty
                         Else
                             tbMessage.Text = "Drag within this grid to reorder UDF field. Drop will place dragged item before target."
-                            Dim sourceDataRow As DataRow = DirectCast(DirectCast(dxgFormGrid.SelectedItem, System.Data.DataRowView).Row, System.Data.DataRow)
+                            Dim sourceDataRow As DataRow = DirectCast(dxgFormGrid.SelectedItem, System.Data.DataRowView).Row
                             DragDrop.DoDragDrop(dxgFormGrid, sourceDataRow, DragDropEffects.All)
                             tbMessage.Text = String.Empty
                         End If
