@@ -781,7 +781,7 @@ Public Class MaintainOtherCaseDetailsFormsWindow
                 If Not e.OriginalSource Is Nothing AndAlso IsTryingToDragOrDropOnDataRow(e) Then
                     If sender Is gvOtherCaseDetails Then
                         tbMessage.Text = "Drag to the grid on the right to insert UDF field"
-                        Dim row As DataRow = CType(CType(gvOtherCaseDetails.SelectedItem, DataRowView).Row, DataRow)
+                        Dim row As DataRow = CType(gvOtherCaseDetails.SelectedItem, DataRowView).Row
                         ' DoDragDrop blocks until the drop ends, so the hint is cleared only
                         ' afterwards. Passing a DataRow registers it under the format
                         ' "System.Data.DataRow", which Dragging and dxgFormGrid_Drop test for.
@@ -790,7 +790,7 @@ Public Class MaintainOtherCaseDetailsFormsWindow
                         Return
                     Else
                         tbMessage.Text = "Drag within this grid to reorder UDF field. Drop will place dragged item before target."
-                        Dim row As DataRow = CType(CType(dxgFormGrid.SelectedItem, DataRowView).Row, DataRow)
+                        Dim row As DataRow = CType(dxgFormGrid.SelectedItem, DataRowView).Row
                         System.Windows.DragDrop.DoDragDrop(Me.dxgFormGrid, row, DragDropEffects.All)
                         tbMessage.Text = String.Empty
                         Return
