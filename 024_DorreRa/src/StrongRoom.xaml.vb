@@ -86,13 +86,13 @@ Partial Public Class MaintainStrongRoomManageFileWindow
                         ' The date is shown only when its current-culture short-date text differs
                         ' from the literal in the condition. The value goes through that text
                         ' before CDate, so the editor gets a date without a time part.
-                        If (CStr((dateTimeEntry.ToString(System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern))) <> "01 Jan 1900") Then
+                        If (dateTimeEntry.ToString(System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern) <> "01 Jan 1900") Then
                             txtEntryDate.EditValue = CDate(DateTime.ParseExact(ds.Tables(0).Rows(0).Item("ENTRYDATE").ToString(), "yyyyMMdd", Nothing).ToString(System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern))
                         End If
                     End If
                     If Not (String.IsNullOrEmpty(ds.Tables(0).Rows(0).Item("DESTROYDATE").ToString.Trim())) Then
                         Dim d = DateTime.ParseExact(ds.Tables(0).Rows(0).Item("DESTROYDATE").ToString(), "yyyyMMdd", Nothing)
-                        If (CStr(d.ToString(System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern)) <> "01 Jan 1900") Then
+                        If (d.ToString(System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern) <> "01 Jan 1900") Then
                             Dim dedit = DateTime.ParseExact(ds.Tables(0).Rows(0).Item("DESTROYDATE").ToString(), "yyyyMMdd", Nothing)
                             txtDestroyDate.EditValue = CDate(dedit.ToString(System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern))
                         End If
@@ -133,7 +133,7 @@ Partial Public Class MaintainStrongRoomManageFileWindow
                     txtCloseFileNo.Text = ds.Tables(0).Rows(0).Item("CLOSEDFILENO").ToString.Trim()
                     If Not String.IsNullOrEmpty(ds.Tables(0).Rows(0).Item("CLOSEDDATE").ToString.Trim()) Then
                         Dim datetimecloss As DateTime = DateTime.ParseExact(ds.Tables(0).Rows(0).Item("CLOSEDDATE").ToString(), "yyyyMMdd", Nothing)
-                        If (CStr(datetimecloss.ToString(System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern)) <> "01 Jan 1900") Then
+                        If (datetimecloss.ToString(System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern) <> "01 Jan 1900") Then
                             Dim dateClosed = DateTime.ParseExact(ds.Tables(0).Rows(0).Item("CLOSEDDATE").ToString(), "yyyyMMdd", Nothing)
                             txtCloseDate.EditValue = CDate(dateClosed.ToString(System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern))
                         End If
