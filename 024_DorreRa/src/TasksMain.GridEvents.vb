@@ -23,21 +23,21 @@ Partial Public Class TasksMain
 			End If
 			' Selecting a row also tags it through SelectRow, but deselecting never clears the
 			' tag.
-			For Each i In CType(dxgDiary, DataControlBase).GetSelectedRowHandles()
+			For Each i In dxgDiary.GetSelectedRowHandles()
 
 				dxgDiary.SetCellValue(i, "SelectRow", True)
-				resvalue = resvalue + "**" + CType(dxgDiary, DataControlBase).GetCellValue(i, "ACTIONID").ToString()
+				resvalue = resvalue + "**" + dxgDiary.GetCellValue(i, "ACTIONID").ToString()
 			Next
 
 			' With nothing selected, every toolbar button keeps its state from the last
 			' selection.
-			If CType(dxgDiary, DataControlBase).GetSelectedRowHandles.Count = 0 Then
+			If dxgDiary.GetSelectedRowHandles.Count = 0 Then
 				Return
 			End If
 
 			' Multi-selection disables only the single-task actions; bAlarmCase, bAssignAction
 			' and the push buttons keep their current state.
-			If CType(dxgDiary, DataControlBase).SelectedItems.Count > 1 Then
+			If dxgDiary.SelectedItems.Count > 1 Then
 				bAddTask.IsEnabled = False
 				bModifyTask.IsEnabled = False
 				bDeleteTask.IsEnabled = False
@@ -66,7 +66,7 @@ Partial Public Class TasksMain
 				End If
 				If AllowToDelete = "True" Then
 					'Check only current userid action
-					Dim FeeEarner As String = Convert.ToString(CType(dxgDiary, DataControlBase).GetCellValue(dxgDiary.View.FocusedRowHandle, "FNCODE")).ToString.Trim
+					Dim FeeEarner As String = Convert.ToString(dxgDiary.GetCellValue(dxgDiary.View.FocusedRowHandle, "FNCODE")).ToString.Trim
 					If FeeEarner = CurrentUser.msCurrentHandler Then
 						bDeleteTask.IsEnabled = True
 					Else
@@ -232,11 +232,11 @@ Partial Public Class TasksMain
 			Dim lId As Integer = 0
 			' The action ID is placed on the main window before the matter is switched. It is
 			' read from the focused row, which may differ from SelectedItem.
-			Globals.oMainWindow.moCurrentAction.ActionID = CType(CType(dxgDiary, DataControlBase).GetCellValue(dxgDiary.View.FocusedRowHandle, "ACTIONID"), String)
-			lId = CType(CType(dxgDiary, DataControlBase).GetCellValue(dxgDiary.View.FocusedRowHandle, "ACTIONID"), Integer)
+			Globals.oMainWindow.moCurrentAction.ActionID = CType(dxgDiary.GetCellValue(dxgDiary.View.FocusedRowHandle, "ACTIONID"), String)
+			lId = CType(dxgDiary.GetCellValue(dxgDiary.View.FocusedRowHandle, "ACTIONID"), Integer)
 			'Need to set the active form to the Case management screen - forcing the matter if necessary
 
-			Globals.SetCurrentMatterAndFormFields(CType(CType(dxgDiary, DataControlBase).GetCellValue(dxgDiary.View.FocusedRowHandle, "CASECODE"), String))
+			Globals.SetCurrentMatterAndFormFields(CType(dxgDiary.GetCellValue(dxgDiary.View.FocusedRowHandle, "CASECODE"), String))
 			Globals.oMainWindow.MainBottomMenu.SetActive("ClientCaseMain")
 
 			'Need to get the page into focus (so data loaded!)
