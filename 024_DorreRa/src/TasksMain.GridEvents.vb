@@ -66,7 +66,7 @@ Partial Public Class TasksMain
 				End If
 				If AllowToDelete = "True" Then
 					'Check only current userid action
-					Dim FeeEarner As String = Convert.ToString(dxgDiary.GetCellValue(dxgDiary.View.FocusedRowHandle, "FNCODE")).ToString.Trim
+					Dim FeeEarner As String = Convert.ToString(dxgDiary.GetCellValue(dxgDiary.View.FocusedRowHandle, "FNCODE")).Trim
 					If FeeEarner = CurrentUser.msCurrentHandler Then
 						bDeleteTask.IsEnabled = True
 					Else
