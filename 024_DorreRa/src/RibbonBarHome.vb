@@ -205,7 +205,7 @@ Partial Public Class RibbonBarHome
                         If sActionIDs = "" Then
                             sActionIDs = oCaseDiaryPage.grdDiary58.GetCellValue(iRowHandle, "ACTIONID").ToString() + "*" + oCaseDiaryPage.grdDiary58.GetCellValue(iRowHandle, "ACTIONTYPE").ToString() + "*" + oCaseDiaryPage.grdDiary58.GetCellValue(iRowHandle, "Arrangement").ToString() + "*" + oCaseDiaryPage.grdDiary58.GetCellValue(iRowHandle, "ChargeArrangement").ToString()
                         Else
-                            sActionIDs = sActionIDs.ToString() + "," + oCaseDiaryPage.grdDiary58.GetCellValue(iRowHandle, "ACTIONID").ToString() + "*" + oCaseDiaryPage.grdDiary58.GetCellValue(iRowHandle, "ACTIONTYPE").ToString() + "*" + oCaseDiaryPage.grdDiary58.GetCellValue(iRowHandle, "Arrangement").ToString() + "*" + oCaseDiaryPage.grdDiary58.GetCellValue(iRowHandle, "ChargeArrangement").ToString()
+                            sActionIDs = sActionIDs + "," + oCaseDiaryPage.grdDiary58.GetCellValue(iRowHandle, "ACTIONID").ToString() + "*" + oCaseDiaryPage.grdDiary58.GetCellValue(iRowHandle, "ACTIONTYPE").ToString() + "*" + oCaseDiaryPage.grdDiary58.GetCellValue(iRowHandle, "Arrangement").ToString() + "*" + oCaseDiaryPage.grdDiary58.GetCellValue(iRowHandle, "ChargeArrangement").ToString()
                         End If
                     Next
                     For Each value As String In sActionIDs.Split(","c)
