@@ -111,7 +111,7 @@ Partial Public Class TasksMain
                 Dim patharray As String()
                 patharray = sPath.Split("\")
                 ' The saved file is opened only if it exists after the export.
-                If (NetworkSecurity.FileExists(sPath.ToString().Trim())) Then
+                If (NetworkSecurity.FileExists(sPath.Trim())) Then
                     System.Diagnostics.Process.Start(sPath)
                 End If
 
@@ -184,7 +184,7 @@ Partial Public Class TasksMain
                 If sPath <> Nothing Then
                     ' A null TRACKREFERENCE makes CInt throw. The Catch below logs it, and nothing
                     ' is opened for that call.
-                    If NetworkSecurity.FileExists(CInt(dtRow("TRACKREFERENCE")), 0, sPath.ToString().Trim()) Then
+                    If NetworkSecurity.FileExists(CInt(dtRow("TRACKREFERENCE")), 0, sPath.Trim()) Then
                         Dim nsdocitem As New NSDocItem
                         nsdocitem.IMDocID = (dtRow("IMDocID"))
                         nsdocitem.FilePath = dtRow("LFILEPATH").ToString.Trim()
@@ -240,7 +240,7 @@ Partial Public Class TasksMain
                 If Convert.ToInt64(dtRow("TRACKREFERENCE")) > PreviousTrackNo Or dtRow("TYPE") = "WAV" Then
                     Dim sPath As String = dtRow("LFILEPATH").ToString.Trim
                     If sPath <> Nothing Then
-                        If NetworkSecurity.FileExists(sPath.ToString().Trim()) Then
+                        If NetworkSecurity.FileExists(sPath.Trim()) Then
                             If dtRow("TYPE") = "WAV" Then
                                 ' Dictations are queued only when CheckDictation returns False for
                                 ' the path.
