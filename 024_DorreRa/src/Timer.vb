@@ -606,8 +606,8 @@ Public Class Timer
                     End If
 
 
-                    Dim aCurrentTime() As String = sPreviousTime.ToString.Split(CType(":", Char))
-                    Dim aFirstTime() As String = sFirstTime.ToString.Split(CType(":", Char))
+                    Dim aCurrentTime() As String = sPreviousTime.Split(CType(":", Char))
+                    Dim aFirstTime() As String = sFirstTime.Split(CType(":", Char))
                     Dim iCurrentSeconds As Integer = CInt(aCurrentTime(1))
                     Dim iCurrentMinutes As Integer = CInt(aCurrentTime(0))
                     Dim iFirstSeconds As Integer = CInt(aFirstTime(1))
