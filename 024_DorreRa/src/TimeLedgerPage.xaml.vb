@@ -628,7 +628,7 @@ Public Class TimeLedgerPage
         sOKButton.Add(KHSkin.GetResourceString("NoButton"))
         Dim iMsgBoxResult As Integer = Globals.ShowMessage(System.Windows.Window.GetWindow(Me),
                                                                     IIf(iStatus = 1, ResCode.GetResourceString("MarkAsBilled",
-                                                                    {dxgTimeLedger.GetSelectedRowHandles.Count.ToString, sAmount.ToString}),
+                                                                    {dxgTimeLedger.GetSelectedRowHandles.Count.ToString, sAmount}),
                                                                     ResCode.GetResourceString("MarkAsUnBilled",
                                                                     {dxgTimeLedger.GetSelectedRowHandles.Count.ToString})),
                                                                     ResCode.GetResourceString("TimeLedger"),
@@ -767,7 +767,7 @@ Public Class TimeLedgerPage
                 Dim arrDirectory() As String = sFileName.Split("\")
 
                 ' The exported file is opened with its associated program only if it exists.
-                If FileExists(sFileName.ToString.Trim) = True Then
+                If FileExists(sFileName.Trim) = True Then
                     System.Diagnostics.Process.Start(sFileName)
                 End If
 
