@@ -74,7 +74,7 @@ Partial Public Class SystemConfigurationDialog
             End If
             ' Only the displayed text is trimmed; a value copied from SAM above is stored as read,
             ' untrimmed.
-            txtInvoiceApproverEmail.Text = NotifyValue.ToString.Trim
+            txtInvoiceApproverEmail.Text = NotifyValue.Trim
 
             ' Reset before each key so a failed read cannot leave the previous key's value in
             ' place.
@@ -96,7 +96,7 @@ Partial Public Class SystemConfigurationDialog
             ' or "Yes", becomes "N" and is written back to the configuration setting, so the next
             ' load finds a valid value. For example, a stored "Yes" shows unchecked and is saved
             ' as "N".
-            NotifyValue = NotifyValue.ToString.Trim
+            NotifyValue = NotifyValue.Trim
             If NotifyValue <> "N" And
                NotifyValue <> "Y" Then
                 NotifyValue = "N"
@@ -118,7 +118,7 @@ Partial Public Class SystemConfigurationDialog
                 Catch ex As Exception
                 End Try
             End If
-            NotifyValue = NotifyValue.ToString.Trim
+            NotifyValue = NotifyValue.Trim
             If NotifyValue <> "N" And
                NotifyValue <> "Y" Then
                 NotifyValue = "N"
@@ -142,7 +142,7 @@ Partial Public Class SystemConfigurationDialog
                 Catch ex As Exception
                 End Try
             End If
-            txtChequeApproverEmail.Text = NotifyValue.ToString.Trim
+            txtChequeApproverEmail.Text = NotifyValue.Trim
 
             NotifyValue = String.Empty
             Try
@@ -158,7 +158,7 @@ Partial Public Class SystemConfigurationDialog
                 Catch ex As Exception
                 End Try
             End If
-            NotifyValue = NotifyValue.ToString.Trim
+            NotifyValue = NotifyValue.Trim
             If NotifyValue <> "N" And
                NotifyValue <> "Y" Then
                 NotifyValue = "N"
@@ -180,7 +180,7 @@ Partial Public Class SystemConfigurationDialog
                 Catch ex As Exception
                 End Try
             End If
-            NotifyValue = NotifyValue.ToString.Trim
+            NotifyValue = NotifyValue.Trim
             If NotifyValue <> "N" And
                NotifyValue <> "Y" Then
                 NotifyValue = "N"
