@@ -206,7 +206,7 @@ Partial Public Class TasksCalenderView
             For Each odrAttachments As DataRow In dtActiontable.Rows
                 Dim path As String = odrAttachments("LFILEPATH").ToString().Trim()
                 If Not path = Nothing Then
-                    If KHNetworkSecurity.NetworkSecurity.FileExists(path.ToString().Trim()) Then
+                    If KHNetworkSecurity.NetworkSecurity.FileExists(path.Trim()) Then
                         Dim oIMDoc As New NSDocItem
                         oIMDoc.IMDocID = CType(odrAttachments("IMDocID"), String)
                         oIMDoc.FilePath = odrAttachments("LFILEPATH").ToString().Trim()
@@ -289,7 +289,7 @@ Partial Public Class TasksCalenderView
                     ' Comparing a String to Nothing in VB treats Nothing as "", so blank paths are
                     ' skipped with no message.
                     If Not path = Nothing Then
-                        If KHNetworkSecurity.NetworkSecurity.FileExists(path.ToString().Trim()) Then
+                        If KHNetworkSecurity.NetworkSecurity.FileExists(path.Trim()) Then
                             If odrAttachments("TYPE") = "WAV" Then
                                 If (CheckDictation(path) = False) Then
                                     Dim oIMDoc As New NSDocItem
