@@ -365,7 +365,7 @@ Public Class PrintLedgerPage
                 End Select
 
                 ' The exported file is opened with its associated application only when it exists.
-                If NetworkSecurity.FileExists(FileName.ToString.Trim) Then
+                If NetworkSecurity.FileExists(FileName.Trim) Then
                     Process.Start(FileName)
                 End If
 
