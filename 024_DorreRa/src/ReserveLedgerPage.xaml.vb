@@ -466,7 +466,7 @@ Partial Public Class ReserveLedgerPage
                 End Select
 
                 'Check if the file that was created exists then open it
-                If KHNetworkSecurity.NetworkSecurity.FileExists(FileName.ToString.Trim) Then
+                If KHNetworkSecurity.NetworkSecurity.FileExists(FileName.Trim) Then
                     ' The exported file is opened with whatever application is associated with its
                     ' extension.
                     System.Diagnostics.Process.Start(FileName)
