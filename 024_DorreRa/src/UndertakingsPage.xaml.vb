@@ -554,7 +554,7 @@ Public Class UndertakingsPage
 
                 ' The exported file is opened with its associated program only if it actually
                 ' exists.
-                If NetworkSecurity.FileExists(foldername.ToString.Trim) Then
+                If NetworkSecurity.FileExists(foldername.Trim) Then
                     System.Diagnostics.Process.Start(foldername)
                 End If
             End If
