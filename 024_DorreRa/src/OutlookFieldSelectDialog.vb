@@ -134,14 +134,14 @@ Public Class OutlookFieldSelectDialog : Implements IDisposable, IDialog
     ''' the trimmed name is non-empty and exactly one row is selected.
     ''' </summary>
     Private Sub ProcessSelectedRow()
-        If txtOutlookName.Text.ToString.Trim <> "" AndAlso gSelectOutlookFields.SelectedItems.Count = 1 Then
+        If txtOutlookName.Text.Trim <> "" AndAlso gSelectOutlookFields.SelectedItems.Count = 1 Then
             ' A selected item that is not an OutlookFields leaves SelectedOutlookFields Nothing,
             ' and the dialog stays open.
             SelectedOutlookFields = TryCast(gSelectOutlookFields.SelectedItems(0), OutlookFields)
             If SelectedOutlookFields IsNot Nothing Then
                 ' The trimmed name is written onto the grid's own item object, so the caller gets
                 ' the chosen field carrying the typed name.
-                SelectedOutlookFields.OutlookName = txtOutlookName.Text.ToString.Trim
+                SelectedOutlookFields.OutlookName = txtOutlookName.Text.Trim
                 Cancelled = False
                 Me.Close()
             End If
