@@ -20,7 +20,7 @@ Public Class SelectCaseAssociateEmailsWindow
     End Sub
     Public Property Cancelled As Boolean = True Implements IDialog.Cancelled
     Public Overloads Sub HandleAccepted() Implements IDialog.HandleAccepted
-        Dim vEmails As String = tbEmails.Text.ToString.Trim
+        Dim vEmails As String = tbEmails.Text.Trim
         Do While vEmails.IndexOf("  ") > -1
             vEmails = vEmails.Replace("  ", " ")
         Loop
@@ -85,8 +85,8 @@ Public Class SelectCaseAssociateEmailsWindow
             iSepIx = iNextIx
         Loop
 
-        Subject = tbSubject.Text.ToString.Trim
-        Body = tbBody.Text.ToString.Trim
+        Subject = tbSubject.Text.Trim
+        Body = tbBody.Text.Trim
 
         Cancelled = (SelectedEmails Is Nothing)
 
@@ -153,7 +153,7 @@ Public Class SelectCaseAssociateEmailsWindow
     End Sub
 
     Private Function GetCorrectedText()
-        Dim vEmails As String = tbEmails.Text.ToString.Trim
+        Dim vEmails As String = tbEmails.Text.Trim
         ' Collapse runs of spaces first so the later patterns only have to match single spaces
         ' around ';'. Spaces inside an entry, away from a ';', stay.
         Do While vEmails.IndexOf("  ") > -1
@@ -245,7 +245,7 @@ Public Class SelectCaseAssociateEmailsWindow
         ' address was deleted become unselected.
         gAssociates.UnselectAll()
 
-        Dim vEmails As String = tbEmails.Text.ToString.Trim
+        Dim vEmails As String = tbEmails.Text.Trim
         Do While vEmails.IndexOf("  ") > -1
             vEmails = vEmails.Replace("  ", " ")
         Loop
@@ -315,7 +315,7 @@ Public Class SelectCaseAssociateEmailsWindow
 
     Private Sub btnOk_Click(sender As Object, e As RoutedEventArgs) Handles btnOk.Click, btnCompose.Click
         ' With an empty subject or body the click does nothing and the dialog stays open.
-        If tbSubject.Text.ToString.Trim <> String.Empty AndAlso tbBody.Text.ToString.Trim <> String.Empty Then
+        If tbSubject.Text.Trim <> String.Empty AndAlso tbBody.Text.Trim <> String.Empty Then
             ' Both buttons share this handler; the sender decides whether to send directly or
             ' compose in the mail program.
             If sender Is btnOk Then
