@@ -198,31 +198,31 @@ Partial Public Class SystemConfigurationDialog
             End If
         End If
 
-        If String.IsNullOrEmpty(tbClientLabel.Text.ToString().Trim()) Then
+        If String.IsNullOrEmpty(tbClientLabel.Text.Trim()) Then
             Return False
         End If
-        If String.IsNullOrEmpty(tbContactLabel.Text.ToString().Trim()) Then
+        If String.IsNullOrEmpty(tbContactLabel.Text.Trim()) Then
             Return False
         End If
-        If String.IsNullOrEmpty(tbCaseLabel.Text.ToString().Trim()) Then
+        If String.IsNullOrEmpty(tbCaseLabel.Text.Trim()) Then
             Return False
         End If
-        If String.IsNullOrEmpty(tbMatterLabel.Text.ToString().Trim()) Then
+        If String.IsNullOrEmpty(tbMatterLabel.Text.Trim()) Then
             Return False
         End If
-        If String.IsNullOrEmpty(tbCaseMatterLabel.Text.ToString().Trim()) Then
+        If String.IsNullOrEmpty(tbCaseMatterLabel.Text.Trim()) Then
             Return False
         End If
-        If String.IsNullOrEmpty(tbFeeEarnerLabel.Text.ToString().Trim()) Then
+        If String.IsNullOrEmpty(tbFeeEarnerLabel.Text.Trim()) Then
             Return False
         End If
-        If String.IsNullOrEmpty(tbPartnerLabel.Text.ToString().Trim()) Then
+        If String.IsNullOrEmpty(tbPartnerLabel.Text.Trim()) Then
             Return False
         End If
-        If String.IsNullOrEmpty(tbAssociateLabel.Text.ToString().Trim()) Then
+        If String.IsNullOrEmpty(tbAssociateLabel.Text.Trim()) Then
             Return False
         End If
-        If String.IsNullOrEmpty(tbBranchLabel.Text.ToString().Trim()) Then
+        If String.IsNullOrEmpty(tbBranchLabel.Text.Trim()) Then
             Return False
         End If
 
