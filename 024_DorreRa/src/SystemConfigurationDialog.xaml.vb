@@ -51,7 +51,7 @@ Partial Public Class SystemConfigurationDialog
             SharedProc.SetConfigurationSetting("NotifyApprovedChq", IIf(chkNotifyApprovedCheque.IsChecked, "Y", "N"))
 
             ' Stores the trimmed text, so "  smtp1  " is saved as "smtp1".
-            SMTPServer = txtMailServer.Text.ToString.Trim
+            SMTPServer = txtMailServer.Text.Trim
             ' Stored codes are 1 for check, 2 for the 0000 matter option and 0 for no check. If no
             ' button is checked, the existing value is left as it was.
             If rbMoneyLaunderingCheck.IsChecked = True Then
