@@ -281,7 +281,7 @@ Partial Public Class DiaryActionWindow
         oDoc.TrackReference = lTrackReference
         oDoc.FilePath = sCurrentFilePath
         oDoc.Type = Globals.Get3CharFileType(oDoc.FilePath)
-        oDoc.DocumentName = txtSubject.Text.ToString.Trim
+        oDoc.DocumentName = txtSubject.Text.Trim
         sDocument2 = oDoc.DocumentName
 
         Dim sReName As String = ""
