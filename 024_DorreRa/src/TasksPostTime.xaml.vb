@@ -326,7 +326,7 @@ Public Class TasksPostTime
     Private Sub txtRate_KeyDown(sender As Object, e As Input.KeyEventArgs)
         Try
             If rbtnTime.IsChecked Then
-                txtCharge.Text = Math.Round(IIf(txtDisplayHours.Text.Trim.Length > 0, txtDisplayHours.Text.ToString.Trim, 0) * (IIf(txtRate.Text.Trim.Length > 0, txtRate.Text.Trim, 0)), 2)
+                txtCharge.Text = Math.Round(IIf(txtDisplayHours.Text.Trim.Length > 0, txtDisplayHours.Text.Trim, 0) * (IIf(txtRate.Text.Trim.Length > 0, txtRate.Text.Trim, 0)), 2)
             Else
                 txtCharge.Text = txtRate.Text.Trim
             End If
@@ -490,7 +490,7 @@ Public Class TasksPostTime
             txtRate.Text = moKHD.ExecuteScalar(GetSQLStatement("GETHandlerRate"), oParam, True).ToString.Trim
 
             If rbtnTime.IsChecked Then
-                txtCharge.Text = Math.Round(IIf(txtDisplayHours.Text.ToString.Trim.Length > 0, txtDisplayHours.Text.ToString.Trim, 0) * (IIf(txtRate.Text.Trim.Length > 0, txtRate.Text.Trim, 0)), 2)
+                txtCharge.Text = Math.Round(IIf(txtDisplayHours.Text.Trim.Length > 0, txtDisplayHours.Text.Trim, 0) * (IIf(txtRate.Text.Trim.Length > 0, txtRate.Text.Trim, 0)), 2)
             Else
                 txtCharge.Text = txtRate.Text.Trim
             End If
