@@ -104,7 +104,7 @@ Partial Public Class PostInterestDialog
     Private Sub txt_amt_LostFocus(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles txt_amt.LostFocus
         Try
             ' The amount itself is not reformatted. Only empty text is replaced with 0.00.
-            If txt_amt.Text.ToString.Trim.Length = 0 Then
+            If txt_amt.Text.Trim.Length = 0 Then
                 txt_amt.Text = "0.00"
             Else
                 If Not (comboPeriod.EditValue = "" Or txt_rate.Text = "" Or DateFrom.EditValue Is Nothing Or DateTo.EditValue Is Nothing Or txt_amt.Text = "") Then
