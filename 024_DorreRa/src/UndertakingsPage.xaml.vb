@@ -1149,10 +1149,10 @@ Public Class UndertakingsPage
         Try
             ' The column width includes the 8-pixel margin beside the pane. A column of 412 gives
             ' a preview width of 404.
-            gPreview.Width = gMainContainer.ColumnDefinitions(1).ActualWidth - 8
+            gPreview.Width = gMainContainer.ColumnDefinitions(mnPreviewColumn).ActualWidth - 8
             ' The column goes back to Auto so it follows gPreview.Width instead of the width the
             ' splitter fixed.
-            gMainContainer.ColumnDefinitions(1).Width = GridLength.Auto
+            gMainContainer.ColumnDefinitions(mnPreviewColumn).Width = GridLength.Auto
         Catch ex As Exception
 
         End Try
@@ -1163,11 +1163,11 @@ Public Class UndertakingsPage
             ' 300 is the smallest pane width. It matches the default in LoadLayout and the floor
             ' StoreCasediaryLayout saves, so a drag below it is cancelled and the width reset to
             ' 300.
-            If gMainContainer.ColumnDefinitions(1).ActualWidth - 8 < 300 Then
+            If gMainContainer.ColumnDefinitions(mnPreviewColumn).ActualWidth - 8 < 300 Then
                 gsPreviewSplitter.CancelDrag()
                 FWDoEvents()
                 gPreview.Width = 300
-                gMainContainer.ColumnDefinitions(1).Width = GridLength.Auto
+                gMainContainer.ColumnDefinitions(mnPreviewColumn).Width = GridLength.Auto
             End If
         Catch ex As Exception
 
