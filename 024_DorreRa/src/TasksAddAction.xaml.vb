@@ -24,7 +24,7 @@ Partial Public Class DiaryActionWindow
     Dim _exit As Boolean = True
     Dim _txtDocubleClick As String = String.Empty
     Dim UnCheckedComplete As Boolean = True
-    Dim _DelegatedFE As String = String.Empty           'TkID:802
+    Dim _DelegatedFE As String = String.Empty
     Dim _FNCode As String = String.Empty
     Dim _FromPage As String = String.Empty
     Dim _Completed As String = String.Empty
@@ -43,7 +43,6 @@ Partial Public Class DiaryActionWindow
     End Property
 
     'Diary/Wip
-    'TkID:802
     Public Sub HandleCancel() Implements IDialog.HandleCancel
         ' Cancelling a new action goes through CancelAction; for an existing action, results are
         ' only set when FromWhat is 0.
@@ -111,7 +110,7 @@ Partial Public Class DiaryActionWindow
         End If
 
         StatusUpdate = StatusUpdate1
-        ActionStatus = actionstatus1                                'TkID:802
+        ActionStatus = actionstatus1
         ' An ADD always starts from action id 0, whatever id the caller passed.
         If actionstatus1 = "ADD" Then
             category = "A"
@@ -163,8 +162,7 @@ Partial Public Class DiaryActionWindow
         If ShowAttachment Then tasktab.SelectedIndex = 2
 
     End Sub
-    'TkID:802
-    'Task 15304: close dictionary loading if the user close the dialog and before hide the taskTimeRecorder
+    'close dictionary loading if the user close the dialog and before hide the taskTimeRecorder
     Public Sub KillMyTimers(ByVal bClearPreview As Boolean) Implements IDialog.KillMyTimers
         If Not moDocumentProcessor Is Nothing Then moDocumentProcessor.KillMyTimers(True)
     End Sub 'KillMyTimers
@@ -238,7 +236,6 @@ Partial Public Class DiaryActionWindow
     End Sub
 
     Private Sub dtWindowLoaded_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles dtWindowLoaded.Tick
-        'TkID:802
         If Not Me.dtWindowLoaded Is Nothing Then
             Me.dtWindowLoaded.Stop()
             Me.dtWindowLoaded = Nothing
@@ -261,7 +258,7 @@ Partial Public Class DiaryActionWindow
     ''' row with FILEPATH, TRACKREFERENCE, DATEENTERED and DOCCLASS set, or ToString throws.
     ''' </summary>
     Public Sub RenameDocumentName()
-        Dim sCurrentFilePath As String = ""             ' TK 14739,15067,16073 changed Strings to variables
+        Dim sCurrentFilePath As String = ""
         Dim sFileName As String = ""
         Dim lTrackReference As Integer = 0
         Dim sDocument2 As String = ""
@@ -302,7 +299,7 @@ Partial Public Class DiaryActionWindow
         Else
             ' The subject is made path-safe before use, so a subject of Letter with reference 1234
             ' gives Letter_1234.docx.
-            sDocument2 = Globals.MakeFilePathEvenSafer(sDocument2)      'TkID:808
+            sDocument2 = Globals.MakeFilePathEvenSafer(sDocument2)
             sReName = sCurrentFolderPath.Replace(sNewFileName.Substring(0, sNewFileName.LastIndexOf(".")), sDocument2 & "_" & lTrackReference.ToString)
             sDocument3 = sReName.Substring(sReName.LastIndexOf("\") + 1)
         End If
