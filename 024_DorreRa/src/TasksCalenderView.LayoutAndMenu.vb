@@ -422,7 +422,6 @@ Partial Public Class TasksCalenderView
     ''' </summary>
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
-    ''' <remarks>Bug #24320 - Calendar doesn't change view when send user is changed in filter</remarks>
     Private Sub dxlookupHandler_SelectedIndexChanged(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles dxlookupHandler.SelectedIndexChanged
         ' A change of handler reloads the calendar at once, so the view follows the selected user.
         LoadCalanderView()
