@@ -462,13 +462,13 @@ Public Class SideMenuTasks
             End If
         End If
 
-        Dim oTasksMain As TasksCalenderView = Nothing
+        Dim oCalendarView As TasksCalenderView = Nothing
         For Each objChild In oMainWindow.MainCenterForm.gCenterPage.Children
-            If oTasksMain Is Nothing Then oTasksMain = TryCast(objChild, TasksCalenderView)
+            If oCalendarView Is Nothing Then oCalendarView = TryCast(objChild, TasksCalenderView)
         Next
 
         ' With no calendar view on the page, one is built and the page is searched again.
-        If oTasksMain Is Nothing Then
+        If oCalendarView Is Nothing Then
             With oMainWindow
                 .MainCenterForm.GetTasksCalendarView()
                 .MainRibbonBar.grbHome.SetView("Tasks")
@@ -478,7 +478,7 @@ Public Class SideMenuTasks
             End With
 
             For Each objChild In oMainWindow.MainCenterForm.gCenterPage.Children
-                If oTasksMain Is Nothing Then oTasksMain = TryCast(objChild, TasksCalenderView)
+                If oCalendarView Is Nothing Then oCalendarView = TryCast(objChild, TasksCalenderView)
             Next
         End If
 
@@ -491,7 +491,7 @@ Public Class SideMenuTasks
 
         ' A hidden calendar view is rebuilt and the method returns without loading. The next click
         ' loads it.
-        If oTasksMain.Visibility <> Windows.Visibility.Visible Then
+        If oCalendarView.Visibility <> Windows.Visibility.Visible Then
 
             With oMainWindow
                 .MainCenterForm.GetTasksCalendarView()
@@ -503,7 +503,7 @@ Public Class SideMenuTasks
             Exit Sub
         End If
 
-        oTasksMain.LoadCalender(CurrentDisplayDate, CurrentDisplayDate.AddMonths(1))
+        oCalendarView.LoadCalender(CurrentDisplayDate, CurrentDisplayDate.AddMonths(1))
 
         Dim start As TimeInterval
         start = New TimeInterval()
@@ -513,7 +513,7 @@ Public Class SideMenuTasks
         ' CurrentDisplayDate.
         start.Start = CurrentDisplayDate
         start.End = CurrentDisplayDate
-        oTasksMain.scTasks.LimitInterval = start
+        oCalendarView.scTasks.LimitInterval = start
     End Sub
 
 
@@ -527,22 +527,22 @@ Public Class SideMenuTasks
             DateNavigator.SelectedDates.Add(CurrentDisplayDate)
 
 
-            Dim oTasksMain As TasksCalenderView = Nothing
+            Dim oCalendarView As TasksCalenderView = Nothing
             For Each objChild In oMainWindow.MainCenterForm.gCenterPage.Children
-                If oTasksMain Is Nothing Then oTasksMain = TryCast(objChild, TasksCalenderView)
+                If oCalendarView Is Nothing Then oCalendarView = TryCast(objChild, TasksCalenderView)
             Next
 
 
             ' Unlike a display-month change, picking a date also moves the visible start of the
             ' scheduler.
-            If oTasksMain IsNot Nothing Then
+            If oCalendarView IsNot Nothing Then
                 Dim start As TimeInterval
                 start = New TimeInterval()
 
                 start.Start = CurrentDisplayDate
                 start.End = CurrentDisplayDate
-                oTasksMain.scTasks.LimitInterval = start
-                oTasksMain.scTasks.Start = CurrentDisplayDate
+                oCalendarView.scTasks.LimitInterval = start
+                oCalendarView.scTasks.Start = CurrentDisplayDate
             End If
 
 
@@ -576,21 +576,21 @@ Public Class SideMenuTasks
                 End If
             End If
 
-            Dim oTasksMain As TasksCalenderView = Nothing
+            Dim oCalendarView As TasksCalenderView = Nothing
             For Each objChild In oMainWindow.MainCenterForm.gCenterPage.Children
-                If oTasksMain Is Nothing Then oTasksMain = TryCast(objChild, TasksCalenderView)
+                If oCalendarView Is Nothing Then oCalendarView = TryCast(objChild, TasksCalenderView)
             Next
 
 
             ' Only the limit interval moves here. The loaded range follows CurrentDisplayDate on
             ' the next LoadCalenderViewTaskList call.
-            If oTasksMain IsNot Nothing Then
+            If oCalendarView IsNot Nothing Then
                 Dim start As TimeInterval
                 start = New TimeInterval()
 
                 start.Start = CurrentDisplayDate
                 start.End = CurrentDisplayDate
-                oTasksMain.scTasks.LimitInterval = start
+                oCalendarView.scTasks.LimitInterval = start
             End If
 
 
