@@ -343,7 +343,7 @@ Public Class PaymentReceiptDialog
             oNarrParam.Value = Me.m_oCheque.Narrative
             oValueParam.Value = txtValue.EditValue
             oFeeEarnerParam.Value = leFeeEarner.EditValue.ToString
-            oMatterParam.Value = If(String.IsNullOrEmpty(msCase.CurrentMatter), CStr(Me.txtMatterCode.EditValue), msCase.CurrentMatter.ToString)
+            oMatterParam.Value = If(String.IsNullOrEmpty(msCase.CurrentMatter), CStr(Me.txtMatterCode.EditValue), msCase.CurrentMatter)
             oCurrentUserParam.Value = CurrentUser.msCurrentHandler
 
             ' The upper bound is 7, so the array holds 8 parameters (indices 0 to 7). OleDb binds
