@@ -359,8 +359,7 @@ Partial Public Class TasksMain
     ''' Excel.
     ''' </summary>
     Private Sub bExportPDF_ItemClick(sender As Object, e As ItemClickEventArgs) Handles bExportPDF.ItemClick
-        Dim bIsItaP7List As Int32 = 0
-        SaveFile(bIsItaP7List)
+        SaveFile(0)
     End Sub
 
     Private Sub bExportExcel_ItemClick(sender As Object, e As ItemClickEventArgs) Handles bExportExcel.ItemClick
