@@ -323,7 +323,7 @@ Partial Public Class TasksMain
                 Dim ActionTime As Date = System.DateTime.Now
                 Dim TimeString As String = ActionTime.ToString("HH:mm")
                 Dim DBActionTime As Date = CDate(TimeString)
-                Dim DBActionTimeString As String = DBActionTime.ToShortTimeString().ToString()
+                Dim DBActionTimeString As String = DBActionTime.ToShortTimeString()
                 Dim Params(2) As System.Data.OleDb.OleDbParameter
                 ' OleDb binds parameters by position, so this order must match the placeholders in
                 ' the statement. The names do not drive binding.
