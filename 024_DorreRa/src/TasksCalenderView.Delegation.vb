@@ -18,7 +18,7 @@ Partial Public Class TasksCalenderView
         Try
             Dim oNow As DateTime = Date.Now
             Dim dtNow As DateTime = CDate(oNow.ToString("HH:mm"))
-            Dim sStartTime As String = dtNow.ToShortTimeString.ToString
+            Dim sStartTime As String = dtNow.ToShortTimeString
             Dim parameters() As OleDbParameter = {New OleDbParameter("@ACTIONID", scTasks.SelectedAppointments(0).Id),
                                                     New OleDbParameter("@ASSIGNNO", 0),
                                                     New OleDbParameter("@STATUS", 2)}
