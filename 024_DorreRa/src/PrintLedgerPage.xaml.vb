@@ -803,8 +803,7 @@ Public Class PrintLedgerPage
     End Sub
 
     Private Sub bExportPDF_ItemClick(sender As Object, e As Bars.ItemClickEventArgs) Handles bExportPDF.ItemClick
-        Dim i As Integer = 0
-        SaveFile(i)
+        SaveFile(0)
     End Sub
 
     Private Sub bExportExcel_ItemClick(sender As Object, e As Bars.ItemClickEventArgs) Handles bExportExcel.ItemClick
