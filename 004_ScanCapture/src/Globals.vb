@@ -618,7 +618,7 @@ Public Class Globals
             Try
                 For Each sFolderName In KHNetworkSecurity.NetworkSecurity.DirectoryGetDirectories(sRoaming)
                     Try
-                        KHNetworkSecurity.NetworkSecurity.DirectoryDelete(sFolderName.ToString, True)
+                        KHNetworkSecurity.NetworkSecurity.DirectoryDelete(sFolderName, True)
                     Catch
                     End Try
                 Next
@@ -630,7 +630,7 @@ Public Class Globals
             Try
                 For Each sFolderName In KHNetworkSecurity.NetworkSecurity.DirectoryGetDirectories(sRoot)
                     Try
-                        KHNetworkSecurity.NetworkSecurity.DirectoryDelete(sFolderName.ToString, True)
+                        KHNetworkSecurity.NetworkSecurity.DirectoryDelete(sFolderName, True)
                     Catch
                     End Try
                 Next
