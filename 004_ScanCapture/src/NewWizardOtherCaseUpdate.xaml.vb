@@ -52,7 +52,7 @@ Partial Public Class NewWizardOtherCaseUpdate
         FIELDNAME = _FIELDNAME
         ClientName = _Name
         Description = _description
-        txtblkFieldName.Text = _FIELDNAME.ToString.Trim
+        txtblkFieldName.Text = _FIELDNAME.Trim
         ' Textvalue1 must be set before LoadOtherCase, which reads it to fill whichever editor the
         ' field definition selects.
         Textvalue1 = _value
