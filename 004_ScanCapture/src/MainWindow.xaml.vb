@@ -600,7 +600,7 @@ Public Class MainWindow
                         _rowhandle = Nothing
                         Exit Sub
                     Else
-                        ChangeDocumentName(selectedrow.FileName.ToString, selectedrow.FullName, selectedrow.FileType)
+                        ChangeDocumentName(selectedrow.FileName, selectedrow.FullName, selectedrow.FileType)
                         _rowhandle = Nothing
                     End If
                 End If
@@ -917,7 +917,7 @@ Public Class MainWindow
                                 _rowhandle = Nothing
                                 Exit Sub
                             Else
-                                ChangeDocumentName(selectedrow.FileName.ToString, selectedrow.FullName, selectedrow.FileType)
+                                ChangeDocumentName(selectedrow.FileName, selectedrow.FullName, selectedrow.FileType)
                                 _rowhandle = Nothing
                             End If
                         End If
