@@ -923,7 +923,7 @@ Public Class ucSaveDetails
             xChild.Attributes.SetNamedItem(xAttr)
 
             xAttr = xDoc.CreateAttribute("Value")
-            xAttr.Value = lblActionDesc.Text.ToString().Trim()
+            xAttr.Value = lblActionDesc.Text.Trim()
             xChild.Attributes.SetNamedItem(xAttr)
 
             xChild = xDoc.CreateElement("Setting")
