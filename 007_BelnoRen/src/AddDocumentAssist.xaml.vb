@@ -121,7 +121,7 @@ Partial Public Class AddDocumentAssistDialog
                     New OleDb.OleDbParameter("@REQUIRED", IIf(chkRequired.IsChecked.Value = True, "Y", "N")), New OleDb.OleDbParameter("@VALIDATION", m_Validation), New OleDb.OleDbParameter("@LOW", spinlow.Value),
                     New OleDb.OleDbParameter("@HIGH", spinHigh.Value), New OleDb.OleDbParameter("@HEIGHT", If(chkAlwaysPrompt.IsChecked = True, "1", "0")), New OleDb.OleDbParameter("@COMMON", IIf(chkcommon.IsChecked.Value = True, "1", "0")),
                     New OleDb.OleDbParameter("@UDFCategory", If(cmbCategory.EditValue Is Nothing, "", cmbCategory.EditValue)), New OleDb.OleDbParameter("@Status", _Status),
-                    New OleDb.OleDbParameter("@Formula", txtFormula.Text.ToString.Trim), New OleDb.OleDbParameter("@Lock", If(chkLock.IsChecked = True, 1, 0)), New OleDb.OleDbParameter("@SQLStatement", txtSqlStatement.Text),
+                    New OleDb.OleDbParameter("@Formula", txtFormula.Text.Trim), New OleDb.OleDbParameter("@Lock", If(chkLock.IsChecked = True, 1, 0)), New OleDb.OleDbParameter("@SQLStatement", txtSqlStatement.Text),
                     New OleDb.OleDbParameter("@Top", If(chkTop.IsChecked = True, 1, 0)), New OleDb.OleDbParameter("@Left", If(chkLeft.IsChecked = True, 1, 0))}
                 Dim oKHData As KHData = New KHData()
                 ' The statement's scalar result is "True" on success. Any other value is shown to
@@ -138,7 +138,7 @@ Partial Public Class AddDocumentAssistDialog
                     ' LCN: field runs the matching Create...StatementFunctions procedure. Any rows
                     ' it returns are listed in InvalidSQLStatement. Other prefixes skip this step.
                     If cmbFilePrefix.EditValue = "UDF:" Then
-                        If Not txtSqlStatement.Text.ToString.Trim = "" Then
+                        If Not txtSqlStatement.Text.Trim = "" Then
 
                             Dim oDS As DataSet = Nothing
                             ' A failing procedure call leaves oDS as Nothing, so no rows are
@@ -166,7 +166,7 @@ Partial Public Class AddDocumentAssistDialog
                             End If
                         End If
                     ElseIf cmbFilePrefix.EditValue = "MAT:" Then
-                        If Not txtSqlStatement.Text.ToString.Trim = "" Then
+                        If Not txtSqlStatement.Text.Trim = "" Then
 
                             Dim oDS As DataSet = Nothing
                             Try
@@ -191,7 +191,7 @@ Partial Public Class AddDocumentAssistDialog
                             End If
                         End If
                     ElseIf cmbFilePrefix.EditValue = "CAN:" Then
-                        If Not txtSqlStatement.Text.ToString.Trim = "" Then
+                        If Not txtSqlStatement.Text.Trim = "" Then
 
                             Dim oDS As DataSet = Nothing
                             Try
@@ -216,7 +216,7 @@ Partial Public Class AddDocumentAssistDialog
                             End If
                         End If
                     ElseIf cmbFilePrefix.EditValue = "LCN:" Then
-                        If Not txtSqlStatement.Text.ToString.Trim = "" Then
+                        If Not txtSqlStatement.Text.Trim = "" Then
                             Dim oDS As DataSet = Nothing
                             Try
                                 oDS = DBCode.FillDataSetStayConnected("CreateUDFLCNStatementFunctions", {"1"})
@@ -487,7 +487,7 @@ Partial Public Class AddDocumentAssistDialog
 
 
     Private Sub dpAddContact_MouseUp_1(sender As Object, e As MouseButtonEventArgs)
-        If txtName.Text.ToString.Trim = "" Then
+        If txtName.Text.Trim = "" Then
             Dim oButtons = New List(Of String)()
             oButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
             Globals.ShowMessage(Windows.Window.GetWindow(Me), ResCode.GetResourceString("FieldName"), ResCode.GetResourceString("DocumentAssists"), MessageDialogHelper.IconType.Warning, oButtons, Nothing, 1)
