@@ -1503,7 +1503,7 @@ Partial Public Class CaseImportWizard
 
         Dim oOLEParameters() As OleDb.OleDbParameter = _
                 {
-                     New OleDb.OleDbParameter("@ClientCode", CType(gClientCode, String)),
+                     New OleDb.OleDbParameter("@ClientCode", gClientCode),
                         New OleDb.OleDbParameter("@MatterCode", MatterCode),
                         New OleDb.OleDbParameter("@TableName", TableName),
                         New OleDb.OleDbParameter("@ColumnName", ColumnName),
@@ -1561,7 +1561,7 @@ Partial Public Class CaseImportWizard
         Dim oBatOutFECode As New OleDb.OleDbParameter("@ResultFECode", "")
         Dim oOLEParameters() As OleDb.OleDbParameter = _
             {
-                            New OleDb.OleDbParameter("@ClientCode", CType(gClientCode, String)),
+                            New OleDb.OleDbParameter("@ClientCode", gClientCode),
                             New OleDb.OleDbParameter("@MatterDescription", MatterDescription),
                             New OleDb.OleDbParameter("@FeeEarner", If(FeeEarner Is Nothing, String.Empty, FeeEarner)),
                             New OleDb.OleDbParameter("@Partner", If(Partner Is Nothing, String.Empty, Partner)),
