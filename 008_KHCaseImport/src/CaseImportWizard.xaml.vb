@@ -1950,7 +1950,7 @@ Partial Public Class CaseImportWizard
             If sColumnValue.Trim.Length <> 0 Then
                 'Format the Value into numeric with two decimal places if numeric
                 Try
-                    If sDataType.ToString.ToLower.IndexOf("numeric") = 0 Then
+                    If sDataType.ToLower.IndexOf("numeric") = 0 Then
                         Try
                             Decimal.Parse(sColumnValue.Replace("""", ""), NumberStyles.Currency)
                         Catch ex As Exception
@@ -1966,7 +1966,7 @@ Partial Public Class CaseImportWizard
                             End If
 
                         End Try
-                    ElseIf sDataType.ToString.ToLower.IndexOf("date") = 0 Then
+                    ElseIf sDataType.ToLower.IndexOf("date") = 0 Then
                         DateTime.Parse(sColumnValue)
                     Else
                         Convert.ToString(sColumnValue)
@@ -1978,7 +1978,7 @@ Partial Public Class CaseImportWizard
                 End Try
 
                 Try
-                    If sDataType.ToString.ToLower.IndexOf("text") = 0 AndAlso sColumnValue.Length > sDataLength Then
+                    If sDataType.ToLower.IndexOf("text") = 0 AndAlso sColumnValue.Length > sDataLength Then
                         dxgSourcePreview.SelectItem(icount)
                         dxgSourcePreview.View.Focus()
                         dxgSourcePreview.View.FocusedRowHandle = icount
@@ -1986,7 +1986,7 @@ Partial Public Class CaseImportWizard
                         listButtons = New List(Of String)
                         listButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
 
-                        Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("TruncatedError", sColumnName, cmbFields.EditValue, sDataLength.ToString), ResCode.GetResourceString("Warning"), IconType.Warning, listButtons, Nothing, 1)
+                        Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("TruncatedError", sColumnName, cmbFields.EditValue, sDataLength), ResCode.GetResourceString("Warning"), IconType.Warning, listButtons, Nothing, 1)
                         Exit For
                     End If
                 Catch ex As Exception
@@ -2156,7 +2156,7 @@ Partial Public Class CaseImportWizard
                 If sColumnValue.Trim.Length <> 0 Then
                     'Format the Value into numeric with two decimal places if numeric
                     Try
-                        If sDataType.ToString.ToLower.IndexOf("numeric") = 0 Then
+                        If sDataType.ToLower.IndexOf("numeric") = 0 Then
                             Try
                                 Decimal.Parse(sColumnValue.Replace("""", ""), NumberStyles.Currency)
                             Catch ex As Exception
@@ -2168,7 +2168,7 @@ Partial Public Class CaseImportWizard
                                     ErrorColumn = sColumnName
                                 End If
                             End Try
-                        ElseIf sDataType.ToString.ToLower.IndexOf("date") = 0 Then
+                        ElseIf sDataType.ToLower.IndexOf("date") = 0 Then
                             DateTime.Parse(sColumnValue)
                         Else
                             Convert.ToString(sColumnValue)
@@ -2180,7 +2180,7 @@ Partial Public Class CaseImportWizard
                     End Try
 
                     Try
-                        If sDataType.ToString.ToLower.IndexOf("text") = 0 AndAlso sColumnValue.Length > sDataLength Then
+                        If sDataType.ToLower.IndexOf("text") = 0 AndAlso sColumnValue.Length > sDataLength Then
                             dxgSourcePreview.SelectItem(icount)
                             dxgSourcePreview.View.Focus()
 
@@ -2190,7 +2190,7 @@ Partial Public Class CaseImportWizard
                             listButtons = New List(Of String)
                             listButtons.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
 
-                            Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("TruncatedError", sColumnName, sfields, sDataLength.ToString), ResCode.GetResourceString("Warning"), IconType.Warning, listButtons, Nothing, 1)
+                            Globals.ShowMessage(Window.GetWindow(Me), ResCode.GetResourceString("TruncatedError", sColumnName, sfields, sDataLength), ResCode.GetResourceString("Warning"), IconType.Warning, listButtons, Nothing, 1)
                             Exit For
                         End If
                     Catch ex As Exception
