@@ -588,7 +588,7 @@ Partial Public Class DestroyMatterWindow
                     Dim sPath As String() = sFileAndPath.Split("\")
                     ' The saved file is opened with its associated program only if it is
                     ' found.
-                    If KHNetworkSecurity.NetworkSecurity.FileExists(sFileAndPath.ToString.Trim) Then
+                    If KHNetworkSecurity.NetworkSecurity.FileExists(sFileAndPath.Trim) Then
                         System.Diagnostics.Process.Start(sFileAndPath)
                     End If
 
