@@ -88,7 +88,7 @@ Public Class Globals
             Try
                 For Each sFolder In System.IO.Directory.GetDirectories(sTest)
                     Try
-                        System.IO.Directory.Delete(sFolder.ToString, True) ' recursively
+                        System.IO.Directory.Delete(sFolder, True) ' recursively
                     Catch ex As Exception
 
                     End Try
@@ -102,7 +102,7 @@ Public Class Globals
             Try
                 For Each sFolder In System.IO.Directory.GetDirectories(sBase)
                     Try
-                        System.IO.Directory.Delete(sFolder.ToString, True) ' recursively
+                        System.IO.Directory.Delete(sFolder, True) ' recursively
                     Catch ex As Exception
 
                     End Try
