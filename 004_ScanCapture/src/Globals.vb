@@ -479,7 +479,7 @@ Public Class Globals
     End Function
 
     Public Shared Function CKName() As String
-        Return Environment.UserDomainName.ToString + "-" + Environment.MachineName.ToString()
+        Return Environment.UserDomainName + "-" + Environment.MachineName
     End Function
 
     ''' <summary>
