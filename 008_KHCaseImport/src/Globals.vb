@@ -338,7 +338,7 @@ Public Class Globals
 
     Public Shared Function CKName() As String
         ' Worked example: domain "CORP" and machine "PC01" give "CORP-PC01".
-        Dim sRes As String = System.Environment.UserDomainName.ToString() & "-" & System.Environment.MachineName.ToString
+        Dim sRes As String = System.Environment.UserDomainName & "-" & System.Environment.MachineName
 
         Return sRes
     End Function
