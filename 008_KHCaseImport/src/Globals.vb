@@ -338,9 +338,7 @@ Public Class Globals
 
     Public Shared Function CKName() As String
         ' Worked example: domain "CORP" and machine "PC01" give "CORP-PC01".
-        Dim sRes As String = System.Environment.UserDomainName & "-" & System.Environment.MachineName
-
-        Return sRes
+        Return System.Environment.UserDomainName & "-" & System.Environment.MachineName
     End Function
 
     Public Shared ReadOnly Property EvlavelProgramLocation() As String
