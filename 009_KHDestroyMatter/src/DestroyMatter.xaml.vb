@@ -530,7 +530,7 @@ Partial Public Class DestroyMatterWindow
     ''' <summary>
     ''' FileType picks both the dialog filter and the export method.
     ''' </summary>
-    Public Sub SaveFile(ByRef tvTarget As TableView, Optional FileType As Integer = 3) 'Excel (3) is the default
+    Public Sub SaveFile(ByRef tvTarget As TableView, Optional FileType As Integer = escExportFileType.EXCEL) 'Excel (3) is the default
 
         If tvTarget IsNot Nothing Then
 
