@@ -1092,7 +1092,7 @@ Public Class MainWindow
         Try
             Dim wshShell As New IWshRuntimeLibrary.WshShellClass()
 
-            Dim shortcut As IWshRuntimeLibrary.IWshShortcut = CType(wshShell.CreateShortcut(Environment.GetFolderPath(Environment.SpecialFolder.SendTo).ToString + "\Evlavel - Capture documents.lnk"), IWshRuntimeLibrary.IWshShortcut)
+            Dim shortcut As IWshRuntimeLibrary.IWshShortcut = CType(wshShell.CreateShortcut(Environment.GetFolderPath(Environment.SpecialFolder.SendTo) + "\Evlavel - Capture documents.lnk"), IWshRuntimeLibrary.IWshShortcut)
             shortcut.TargetPath = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) + "//ScanCaptureApp.exe"
 
             Dim strIconLocation As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) + "//ScanCaptureApp.exe"
