@@ -1101,14 +1101,14 @@ Class Application
                     sSentDateTime = ""
                     ' Only documents with type MIME and class E-MAIL (compared upper-cased) get
                     ' e-mail fields. All others get empty EmailFrom and EmailTo and no EmailSent.
-                    If oDoc.TypeId.ToString.ToUpper = "MIME" Then
-                        If oDoc.ClassId.ToString.ToUpper = "E-MAIL" Then
+                    If oDoc.TypeId.ToUpper = "MIME" Then
+                        If oDoc.ClassId.ToUpper = "E-MAIL" Then
                             sFromAddress = oDoc.Custom13.ToString
                             ' Custom14 and Custom15 are joined with "; ", so "x" and "y" give "x;
                             ' y". If either is empty, the other is used alone.
                             Try
                                 If oDoc.Custom14.ToString <> "" Then
-                                    sToAddress = oDoc.Custom14.ToString
+                                    sToAddress = oDoc.Custom14
                                 Else
                                     sToAddress = ""
                                 End If
@@ -1160,7 +1160,7 @@ Class Application
                 oAttr = oListDocument.CreateAttribute("ClassId")
                 ' ClassId is written upper-cased while TypeId is written as returned, so consumers
                 ' comparing TypeId must allow for case.
-                oAttr.Value = oDoc.ClassId.ToString.ToUpper
+                oAttr.Value = oDoc.ClassId.ToUpper
                 oElement.Attributes.Append(oAttr)
 
                 oAttr = oListDocument.CreateAttribute("TypeId")
