@@ -1484,7 +1484,7 @@ Public Class Globals
                     oWordApp = New Word.Application
                     Dim nVersion As Integer = 0
                     Try
-                        Dim sVersionNumb As String = oWordApp.Version.ToString.Trim
+                        Dim sVersionNumb As String = oWordApp.Version.Trim
                         ' The major version is the part before the first dot, so "16.0" gives 16.
                         ' If it cannot be read it stays 0, and the conversion is refused.
                         nVersion = CInt(sVersionNumb.Substring(0, sVersionNumb.IndexOf(".")))
@@ -1541,7 +1541,7 @@ Public Class Globals
                     oWordApp = New Word.Application
                     Dim nVersion As Integer = 0
                     Try
-                        Dim sVersionNumb As String = oWordApp.Version.ToString.Trim
+                        Dim sVersionNumb As String = oWordApp.Version.Trim
                         ' Reads the major version the same way as in the MSG branch.
                         nVersion = CInt(sVersionNumb.Substring(0, sVersionNumb.IndexOf(".")))
                     Catch ex As Exception
@@ -1595,7 +1595,7 @@ Public Class Globals
                     System.Windows.Forms.Application.DoEvents()
                     Dim nVersion As Integer = 0
                     Try
-                        Dim sVersionNumb As String = appPP.Version.ToString.Trim
+                        Dim sVersionNumb As String = appPP.Version.Trim
                         nVersion = CInt(sVersionNumb.Substring(0, sVersionNumb.IndexOf(".")))
                     Catch ex As Exception
                     End Try
