@@ -1839,14 +1839,14 @@ Public Class Pose
             nPage = 0
 
             'Fix rotatation issues for landscape pages
-            Dim bPageEndeavour As Boolean = False
+            Dim bPageIssue As Boolean = False
             While nPage < nDocPages
                 nPage += 1
                 oPage = Nothing
                 oPage = oDoc.Pages(nPage)
-                If oPage.Rotate <> Aspose.Pdf.Rotation.None Then bPageEndeavour = True
+                If oPage.Rotate <> Aspose.Pdf.Rotation.None Then bPageIssue = True
             End While
-            If bPageEndeavour Then
+            If bPageIssue Then
                 oDoc.Save(sPDF & ".docx", Aspose.Pdf.SaveFormat.DocX)
                 Try
                     oDoc.Dispose()
