@@ -626,7 +626,7 @@ Public Class MainWindow
             sqlCommand.Connection = dbConnection
             sqlCommand.CommandTimeout = 3600
 
-            Dim logConnectionString As String = dbConnection.ConnectionString.ToString
+            Dim logConnectionString As String = dbConnection.ConnectionString
             If Not String.IsNullOrEmpty(ApplicationDBPassword) Then
                 logConnectionString = logConnectionString.Replace(ApplicationDBPassword, "*****")
             End If
@@ -788,7 +788,7 @@ Public Class MainWindow
                         Dim dirss() As String = Directory.GetDirectories(My.Application.Info.DirectoryPath)
                         For Each subDir In dirss
                             zip1.AddDirectory(subDir, System.IO.Path.GetFileName(subDir))
-                            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateCurrentProgress("Compressing...", subDir.ToString)))
+                            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateCurrentProgress("Compressing...", subDir)))
                         Next
                         zip1.CompressionLevel = Ionic.Zlib.CompressionLevel.BestSpeed
                         zip1.Save(System.IO.Path.Combine(CurrentInstallationPath, String.Format("Evlavel V{0}.zip", ApplicationVersion)))
@@ -821,10 +821,10 @@ Public Class MainWindow
             Dim dirName As String = String.Empty
             Dim prevDirName As String = String.Empty
 
-            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() txtApplicationPath.Text = My.Application.Info.DirectoryPath.ToString))
+            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() txtApplicationPath.Text = My.Application.Info.DirectoryPath))
 
             For Each Dir As String In dirs
-                Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateCurrentProgress("Copying...", Dir.ToString)))
+                Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateCurrentProgress("Copying...", Dir)))
                 Try
                     Dim pathParts() = Dir.Split(CChar("\"))
                     fname = (pathParts(pathParts.Count - 1))
@@ -844,13 +844,13 @@ Public Class MainWindow
                     Dim d1 As New DirectoryInfo(g)
                     d1.Attributes = d1.Attributes And Not FileAttributes.ReadOnly
                 Catch ex As Exception
-                    MessageBox.Show("Directories " & ex.Message.ToString)
+                    MessageBox.Show("Directories " & ex.Message)
                 End Try
             Next
 
             For Each item In dirss
 
-                Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateCurrentProgress("Copying...", item.ToString)))
+                Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateCurrentProgress("Copying...", item)))
                 Try
                     Dim pathParts() = item.Split(CChar("\"))
                     dirName = pathParts(pathParts.Count - 1)
@@ -862,7 +862,7 @@ Public Class MainWindow
                     End If
 
                 Catch ex As Exception
-                    MessageBox.Show("Directories" & ex.Message.ToString)
+                    MessageBox.Show("Directories" & ex.Message)
                 End Try
             Next
 
@@ -980,7 +980,7 @@ Public Class MainWindow
             End If
 
         Catch ex1 As Exception
-            MessageBox.Show(ex1.Message.ToString)
+            MessageBox.Show(ex1.Message)
         End Try
     End Sub
 
@@ -997,11 +997,11 @@ Public Class MainWindow
                 Directory.CreateDirectory(String.Format("{0}:\ErrorLog\", CurrentEvlavelInstallationDrive))
             End If
             System.IO.File.WriteAllText(strPath, String.Format("Start Error Log for today{0}Error Message in  Occured at-- {1:dd-MMM-yyyy H:mm:ss}{0}", Environment.NewLine, DateTime.Now))
-            System.IO.File.AppendAllText(strPath, Scripts.ToString)
+            System.IO.File.AppendAllText(strPath, Scripts)
             System.IO.File.AppendAllText(strPath, Environment.NewLine & Environment.NewLine & Environment.NewLine)
 
         Catch ex1 As Exception
-            MessageBox.Show(ex1.Message.ToString)
+            MessageBox.Show(ex1.Message)
         End Try
     End Sub
 End Class
