@@ -949,7 +949,7 @@ Module MainModule
 					Exit Sub
 				End If
 			Catch ex As Exception
-				sMessage = "Connection Failure: " & ex.ToString & ": " & ex.Message.ToString
+				sMessage = "Connection Failure: " & ex.ToString & ": " & ex.Message
 				NetworkSecurity.FileWriteAllText(gsLog, sMessage)
 
 				If oDR IsNot Nothing Then
