@@ -55,7 +55,7 @@ Public Class ErrorLog
                 sw.WriteLine()
                 sw.WriteLine("This is the current Error Message : ")
                 sw.WriteLine("--------------------------------------------")
-                sw.Write(objEx.Message.ToString())
+                sw.Write(objEx.Message)
                 sw.WriteLine()
                 sw.WriteLine()
                 sw.WriteLine("This is the current Source Error Log : ")
