@@ -34,7 +34,7 @@ Public Class ImportData
                     Exit Sub
                 Else
                     selectedfile = New FileInfo(fd.FileName)
-                    If selectedfile.Extension.ToString.ToLower <> ".zip" Then
+                    If selectedfile.Extension.ToLower <> ".zip" Then
                         MsgBox("Please Choose appropriate file")
                         ImportGrid.ShowLoadingPanel = False
                         Exit Sub
