@@ -3611,7 +3611,7 @@ FoundAUD:
                 For nCount = 0 To asDirs.Count - 1
                     sDir = asDirs(nCount)
                     Try
-                        ClearFolder(sDir.ToString, True)
+                        ClearFolder(sDir, True)
                     Catch
                         'do nothing
                     End Try
@@ -3629,7 +3629,7 @@ FoundAUD:
                 For nCount = 0 To asDirs.Count - 1
                     sDir = asDirs(nCount)
                     Try
-                        ClearFolder(sDir.ToString, True)
+                        ClearFolder(sDir, True)
                     Catch
                         'do nothing
                     End Try
