@@ -4087,7 +4087,7 @@ FoundAUD:
                 mnIsSupervisor = 1
                 ' -1 in a Long has every bit set, so a supervisor passes any bitwise privilege
                 ' test.
-                mnPrivileges = -1
+                mnPrivileges = MaxPrivileges
             Else
                 mnIsSupervisor = 2
                 mnPrivileges = nBitWise
