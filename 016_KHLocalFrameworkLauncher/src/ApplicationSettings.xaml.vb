@@ -412,7 +412,7 @@ Public Class ApplicationSettings
             If d.Name = sPath Then iDriveType = d.DriveType : Exit For
         Next
 
-        If iDriveType = 4 Then
+        If iDriveType = IO.DriveType.Network Then
             ' DriveType 4 is IO.DriveType.Network. Only mapped network drives are resolved, and
             ' the device name passed is the two-character drive, such as "K:".
             iRc = WNetGetConnection(sFilePath.Substring(0, 2), sBuff, sBuff.Length)
