@@ -330,7 +330,7 @@ Friend Class DocumentNameDialog
 
         Me.gPreview.Visibility = Windows.Visibility.Visible
         If oAuth IsNot Nothing Then
-            Me.btnOpenPrecedent.Visibility = CType(oAuth, HandlerAuthorisations).ShowOpenPrecedents
+            Me.btnOpenPrecedent.Visibility = oAuth.ShowOpenPrecedents
         Else
             Me.btnOpenPrecedent.Visibility = Windows.Visibility.Visible
         End If
@@ -440,7 +440,7 @@ Friend Class DocumentNameDialog
         oAuth = KHNetDocumentGenerator.MyAuthorisations
 
         If oAuth IsNot Nothing Then
-            Me.btnOpenPrecedent.Visibility = CType(oAuth, HandlerAuthorisations).ShowOpenPrecedents
+            Me.btnOpenPrecedent.Visibility = oAuth.ShowOpenPrecedents
         Else
             Me.btnOpenPrecedent.Visibility = Windows.Visibility.Visible
         End If
