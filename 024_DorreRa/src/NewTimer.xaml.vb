@@ -163,7 +163,7 @@ Partial Public Class DiaryActionWindow
             End Try
         ElseIf System.Windows.Application.Current IsNot Nothing AndAlso System.Windows.Application.Current.Dispatcher IsNot Nothing Then
             System.Windows.Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, New Action(Sub()
-                                                                                                             Dim produceValue As New ValueProducer(Of Integer)(Function() 7)
+                                                                                                             Dim produceValue As New Func(Of Integer)(Function() 7)
                                                                                                              produceValue.Invoke()
                                                                                                          End Sub))
         End If
@@ -209,7 +209,7 @@ Partial Public Class DiaryActionWindow
                 FullScreen.ShowDialog()
             ElseIf System.Windows.Application.Current IsNot Nothing AndAlso System.Windows.Application.Current.Dispatcher IsNot Nothing Then
                 System.Windows.Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, New Action(Sub()
-                                                                                                                 Dim produceValue As New ValueProducer(Of Integer)(Function() 7)
+                                                                                                                 Dim produceValue As New Func(Of Integer)(Function() 7)
                                                                                                                  produceValue.Invoke()
                                                                                                              End Sub))
             End If
@@ -343,7 +343,7 @@ Partial Public Class DiaryActionWindow
                 Next
             ElseIf System.Windows.Application.Current IsNot Nothing AndAlso System.Windows.Application.Current.Dispatcher IsNot Nothing Then
                 System.Windows.Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, New Action(Sub()
-                                                                                                                 Dim produceValue As New ValueProducer(Of Integer)(Function() 7)
+                                                                                                                 Dim produceValue As New Func(Of Integer)(Function() 7)
                                                                                                                  produceValue.Invoke()
                                                                                                              End Sub))
             End If
