@@ -445,8 +445,8 @@ Public Class MainWindow
             'Evlavel installation path drive
             Dim DriveItem As New IO.DriveInfo(CurrentEvlavelInstallationDrive)
             If CDec(DriveItem.TotalFreeSpace.ToString / 1048576 / 1024) < 2 Then
-                Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("1", "Failed (View Error Log)")))
-                Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() pgUpdateStatus.Foreground = Brushes.Red))
+                Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("1", "Failed (View Error Log)")))
+                Me.Dispatcher.BeginInvoke(New Action(Sub() pgUpdateStatus.Foreground = Brushes.Red))
                 blnResult = False
             Else
                 CurrentSQLInstallationDrive = GetSQLInstallationPath.Substring(0, 1)
@@ -455,27 +455,27 @@ Public Class MainWindow
                     If CurrentEvlavelInstallationDrive <> CurrentSQLInstallationDrive Then
                         DriveItem = New IO.DriveInfo(CurrentSQLInstallationDrive)
                         If CDec(DriveItem.TotalFreeSpace.ToString / 1048576 / 1024) < 2 Then
-                            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("1", "Failed (Min 2GB Free Space required)")))
-                            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() pgUpdateStatus.Foreground = Brushes.Red))
+                            Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("1", "Failed (Min 2GB Free Space required)")))
+                            Me.Dispatcher.BeginInvoke(New Action(Sub() pgUpdateStatus.Foreground = Brushes.Red))
                             blnResult = False
                         Else
-                            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("1", "Success")))
+                            Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("1", "Success")))
                             blnResult = True
                         End If
                     Else
-                        Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("1", "Success")))
+                        Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("1", "Success")))
                         blnResult = True
                     End If
                 Else
-                    Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("1", "Failed (Min 2GB Free Space required for SQL)")))
-                    Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() pgUpdateStatus.Foreground = Brushes.Red))
+                    Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("1", "Failed (Min 2GB Free Space required for SQL)")))
+                    Me.Dispatcher.BeginInvoke(New Action(Sub() pgUpdateStatus.Foreground = Brushes.Red))
                     Return False
                 End If
 
             End If
         Catch ex As Exception
-            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("1", "Failed (View Error Log)")))
-            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() pgUpdateStatus.Foreground = Brushes.Red))
+            Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("1", "Failed (View Error Log)")))
+            Me.Dispatcher.BeginInvoke(New Action(Sub() pgUpdateStatus.Foreground = Brushes.Red))
             WriteErrorLog(ex)
             Return False
         End Try
@@ -547,12 +547,12 @@ Public Class MainWindow
             Else
                 My.Computer.Network.DownloadFile(ftpServerIP.Replace("version.xml", LatestFileName), strpath, ftpUserId, ftpPassword, False, 10000, True)
             End If
-            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("2", "Success")))
+            Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("2", "Success")))
             blnResult = True
         Catch ex As Exception
             WriteErrorLog(ex)
-            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("2", "Failed (View Error Log)")))
-            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() pgUpdateStatus.Foreground = Brushes.Red))
+            Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("2", "Failed (View Error Log)")))
+            Me.Dispatcher.BeginInvoke(New Action(Sub() pgUpdateStatus.Foreground = Brushes.Red))
             blnResult = False
         End Try
         Return blnResult
@@ -589,15 +589,15 @@ Public Class MainWindow
                 For Each currentEntry In zip1
                     currentEntry.Extract(FilePath, ExtractExistingFileAction.OverwriteSilently)
                     Dim entryName As String = currentEntry.FileName
-                    Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateCurrentProgress("Extracting ->", entryName)))
+                    Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateCurrentProgress("Extracting ->", entryName)))
                 Next
             End Using
-            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("3", "Success")))
+            Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("3", "Success")))
             blnResult = True
         Catch ex As Exception
             WriteErrorLog(ex)
-            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("3", "Failed (View Error Log)")))
-            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() pgUpdateStatus.Foreground = Brushes.Red))
+            Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("3", "Failed (View Error Log)")))
+            Me.Dispatcher.BeginInvoke(New Action(Sub() pgUpdateStatus.Foreground = Brushes.Red))
             blnResult = False
         End Try
         Return blnResult
@@ -616,7 +616,7 @@ Public Class MainWindow
         Dim dbConnection As OleDbConnection = Nothing
         Try
             If _TotalDBSize > 9000 Then
-                Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("4", "Warning")))
+                Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("4", "Warning")))
                 Return blnResult
             End If
             dbConnection = New OleDbConnection("Provider=SQLOLEDB;" & sqlConnectionString)
@@ -640,13 +640,13 @@ Public Class MainWindow
 
             sqlCommand.ExecuteNonQuery()
             BackupPath = sqlCommand.Parameters(1).Value
-            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("4", "Success")))
+            Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("4", "Success")))
             blnResult = True
             dbConnection.Close()
         Catch ex As Exception
             WriteErrorLog(ex)
-            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("4", "Failed (View Error Log)")))
-            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() pgUpdateStatus.Foreground = Brushes.Red))
+            Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("4", "Failed (View Error Log)")))
+            Me.Dispatcher.BeginInvoke(New Action(Sub() pgUpdateStatus.Foreground = Brushes.Red))
             blnResult = False
         Finally
             If dbConnection IsNot Nothing Then dbConnection.Dispose()
@@ -738,8 +738,8 @@ Public Class MainWindow
                         Catch ex As Exception
                             WriteErrorLog(ex)
                             proc.Dispose()
-                            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("5", "Failed (View Error Log)")))
-                            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() pgUpdateStatus.Foreground = Brushes.Red))
+                            Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("5", "Failed (View Error Log)")))
+                            Me.Dispatcher.BeginInvoke(New Action(Sub() pgUpdateStatus.Foreground = Brushes.Red))
                             blnResult = False
                             Exit For
                         End Try
@@ -748,15 +748,15 @@ Public Class MainWindow
                         Dim TextOfErrorLog As String = ScriptOutputText
                         If TextOfErrorLog.Length > 0 Then
                             If TextOfErrorLog.Contains("Msg") Then
-                                Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("5", "Failed (View Error Log)")))
-                                Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() pgUpdateStatus.Foreground = Brushes.Red))
+                                Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("5", "Failed (View Error Log)")))
+                                Me.Dispatcher.BeginInvoke(New Action(Sub() pgUpdateStatus.Foreground = Brushes.Red))
                                 blnResult = False
                             Else
-                                Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("5", "Success")))
+                                Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("5", "Success")))
                                 blnResult = True
                             End If
                         Else
-                            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("5", "Success")))
+                            Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("5", "Success")))
                             blnResult = True
                         End If
                     End If
@@ -764,8 +764,8 @@ Public Class MainWindow
             End If
         Catch ex As Exception
             WriteErrorLog(ex)
-            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("5", "Failed (View Error Log)")))
-            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() pgUpdateStatus.Foreground = Brushes.Red))
+            Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("5", "Failed (View Error Log)")))
+            Me.Dispatcher.BeginInvoke(New Action(Sub() pgUpdateStatus.Foreground = Brushes.Red))
             blnResult = False
         End Try
 
@@ -788,7 +788,7 @@ Public Class MainWindow
                         Dim dirss() As String = Directory.GetDirectories(My.Application.Info.DirectoryPath)
                         For Each subDir In dirss
                             zip1.AddDirectory(subDir, System.IO.Path.GetFileName(subDir))
-                            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateCurrentProgress("Compressing...", subDir)))
+                            Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateCurrentProgress("Compressing...", subDir)))
                         Next
                         zip1.CompressionLevel = Ionic.Zlib.CompressionLevel.BestSpeed
                         zip1.Save(System.IO.Path.Combine(CurrentInstallationPath, String.Format("Evlavel V{0}.zip", ApplicationVersion)))
@@ -796,14 +796,14 @@ Public Class MainWindow
                     blnResult = True
                 Catch ex As Exception
                     WriteErrorLog(ex)
-                    Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("6", "Failed (View Error Log)")))
+                    Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("6", "Failed (View Error Log)")))
                     blnResult = False
                 End Try
             End If
 
         Catch ex As Exception
             WriteErrorLog(ex)
-            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("6", "Failed (View Error Log)")))
+            Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("6", "Failed (View Error Log)")))
             blnResult = False
         End Try
 
@@ -821,10 +821,10 @@ Public Class MainWindow
             Dim dirName As String = String.Empty
             Dim prevDirName As String = String.Empty
 
-            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() txtApplicationPath.Text = My.Application.Info.DirectoryPath))
+            Me.Dispatcher.BeginInvoke(New Action(Sub() txtApplicationPath.Text = My.Application.Info.DirectoryPath))
 
             For Each Dir As String In dirs
-                Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateCurrentProgress("Copying...", Dir)))
+                Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateCurrentProgress("Copying...", Dir)))
                 Try
                     Dim pathParts() = Dir.Split(CChar("\"))
                     fname = (pathParts(pathParts.Count - 1))
@@ -850,7 +850,7 @@ Public Class MainWindow
 
             For Each item In dirss
 
-                Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateCurrentProgress("Copying...", item)))
+                Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateCurrentProgress("Copying...", item)))
                 Try
                     Dim pathParts() = item.Split(CChar("\"))
                     dirName = pathParts(pathParts.Count - 1)
@@ -869,7 +869,7 @@ Public Class MainWindow
             blnResult = True
         Catch ex As Exception
             WriteErrorLog(ex)
-            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("6", "Failed (View Error Log)")))
+            Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("6", "Failed (View Error Log)")))
             blnResult = False
         End Try
         Return blnResult
@@ -881,56 +881,56 @@ Public Class MainWindow
     ''' <remarks></remarks>
     Private Sub UpdateProcess()
         'Progress bar
-        Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() btnUpdate.Visibility = Windows.Visibility.Collapsed))
-        Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() pgUpdateStatus.Visibility = Windows.Visibility.Visible))
+        Me.Dispatcher.BeginInvoke(New Action(Sub() btnUpdate.Visibility = Windows.Visibility.Collapsed))
+        Me.Dispatcher.BeginInvoke(New Action(Sub() pgUpdateStatus.Visibility = Windows.Visibility.Visible))
 
         'Check for free disk space
         If CheckForDiskFreeSpace() Then
             'Fresh datasource for grid control
-            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
+            Me.Dispatcher.BeginInvoke(New Action(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
             ReportCurrentStatus(10)
 
             ' Download the ZIP file
             If DownloadUpdateFile() Then
                 ReportCurrentStatus(30)
-                Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
+                Me.Dispatcher.BeginInvoke(New Action(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
                 If ExtractDownloadedFile() Then
                     ReportCurrentStatus(50)
-                    Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
+                    Me.Dispatcher.BeginInvoke(New Action(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
                     'database backup
                     If BackupDatabase() Then
                         ReportCurrentStatus(75)
-                        Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
+                        Me.Dispatcher.BeginInvoke(New Action(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
                         If ExecuteScripts() Then
                             ReportCurrentStatus(90)
                             'Copy new files
-                            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
+                            Me.Dispatcher.BeginInvoke(New Action(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
                             KillProcess()
                             ReportCurrentStatus(95)
-                            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
+                            Me.Dispatcher.BeginInvoke(New Action(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
                             If CopyNewFiles() Then
                                 ReportCurrentStatus(100)
-                                Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() UpdateInstallationProcess("6", "Success")))
+                                Me.Dispatcher.BeginInvoke(New Action(Sub() UpdateInstallationProcess("6", "Success")))
                                 System.Threading.Thread.Sleep(100)
-                                Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() pgUpdateStatus.Visibility = Windows.Visibility.Collapsed))
-                                Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() fvUpdateWizard.SelectedIndex = 2))
+                                Me.Dispatcher.BeginInvoke(New Action(Sub() pgUpdateStatus.Visibility = Windows.Visibility.Collapsed))
+                                Me.Dispatcher.BeginInvoke(New Action(Sub() fvUpdateWizard.SelectedIndex = 2))
                             Else
-                                Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
+                                Me.Dispatcher.BeginInvoke(New Action(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
                             End If
                         Else
-                            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
+                            Me.Dispatcher.BeginInvoke(New Action(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
                         End If
                     Else
-                        Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
+                        Me.Dispatcher.BeginInvoke(New Action(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
                     End If
                 Else
-                    Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
+                    Me.Dispatcher.BeginInvoke(New Action(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
                 End If
             Else
-                Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
+                Me.Dispatcher.BeginInvoke(New Action(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
             End If
         Else
-            Me.Dispatcher.BeginInvoke(New ActionCallback(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
+            Me.Dispatcher.BeginInvoke(New Action(Sub() dxgUpdateStatus.ItemsSource = dtCurrentStatus))
         End If
 
     End Sub
