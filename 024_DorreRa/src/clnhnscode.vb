@@ -37,7 +37,7 @@ Partial Public Class Globals
         ' The caller's cursor is kept in oCurs and restored in Finally, so every early Return also
         ' resets it.
         Mouse.OverrideCursor = Cursors.Wait
-        'JALVOLIX-2423 - Convert PDF to Word
+        'Convert PDF to Word
         Try
             'Determine Path of 64Bit executable
             Try
@@ -261,7 +261,7 @@ Partial Public Class Globals
 
     Public Shared ReadOnly Property S32BitPath As String
         Get
-            'JALVOLIX-2423 - Convert PDF to Word
+            'Convert PDF to Word
             If String.IsNullOrEmpty(ms32BitPath) = False Then Return ms32BitPath
 
             Dim sPath As String = String.Empty
