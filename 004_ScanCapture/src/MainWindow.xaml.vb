@@ -600,7 +600,7 @@ Public Class MainWindow
                         _rowhandle = Nothing
                         Exit Sub
                     Else
-                        ChangeDocumentName(selectedrow.FileName.ToString, selectedrow.FullName, selectedrow.FileType)
+                        ChangeDocumentName(selectedrow.FileName, selectedrow.FullName, selectedrow.FileType)
                         _rowhandle = Nothing
                     End If
                 End If
@@ -917,7 +917,7 @@ Public Class MainWindow
                                 _rowhandle = Nothing
                                 Exit Sub
                             Else
-                                ChangeDocumentName(selectedrow.FileName.ToString, selectedrow.FullName, selectedrow.FileType)
+                                ChangeDocumentName(selectedrow.FileName, selectedrow.FullName, selectedrow.FileType)
                                 _rowhandle = Nothing
                             End If
                         End If
@@ -1092,7 +1092,7 @@ Public Class MainWindow
         Try
             Dim wshShell As New IWshRuntimeLibrary.WshShellClass()
 
-            Dim shortcut As IWshRuntimeLibrary.IWshShortcut = CType(wshShell.CreateShortcut(Environment.GetFolderPath(Environment.SpecialFolder.SendTo).ToString + "\Evlavel - Capture documents.lnk"), IWshRuntimeLibrary.IWshShortcut)
+            Dim shortcut As IWshRuntimeLibrary.IWshShortcut = CType(wshShell.CreateShortcut(Environment.GetFolderPath(Environment.SpecialFolder.SendTo) + "\Evlavel - Capture documents.lnk"), IWshRuntimeLibrary.IWshShortcut)
             shortcut.TargetPath = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) + "//ScanCaptureApp.exe"
 
             Dim strIconLocation As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) + "//ScanCaptureApp.exe"

@@ -530,7 +530,7 @@ Partial Public Class DestroyMatterWindow
     ''' <summary>
     ''' FileType picks both the dialog filter and the export method.
     ''' </summary>
-    Public Sub SaveFile(ByRef tvTarget As TableView, Optional FileType As Integer = 3) 'Excel (3) is the default
+    Public Sub SaveFile(ByRef tvTarget As TableView, Optional FileType As Integer = escExportFileType.EXCEL) 'Excel (3) is the default
 
         If tvTarget IsNot Nothing Then
 
@@ -588,7 +588,7 @@ Partial Public Class DestroyMatterWindow
                     Dim sPath As String() = sFileAndPath.Split("\")
                     ' The saved file is opened with its associated program only if it is
                     ' found.
-                    If KHNetworkSecurity.NetworkSecurity.FileExists(sFileAndPath.ToString.Trim) Then
+                    If KHNetworkSecurity.NetworkSecurity.FileExists(sFileAndPath.Trim) Then
                         System.Diagnostics.Process.Start(sFileAndPath)
                     End If
 

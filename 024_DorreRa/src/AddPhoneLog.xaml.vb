@@ -83,7 +83,7 @@ Public Class AddPhoneLogWindow
         End While
 
         Me.Owner.Focus()
-        KillMyTimers(CBool(True))
+        KillMyTimers(True)
         ' Clearing _IsClose stops txtCase_LostFocus from opening the matter search while the
         ' window is closing.
         _IsClose = False
@@ -865,7 +865,7 @@ Public Class AddPhoneLogWindow
 
             Dim Params(0) As OleDbParameter
             Dim dtCaller As DataTable
-            Params(0) = New OleDb.OleDbParameter("@CurrentHandler", CurrentUser.msCurrentHandler.ToString.Trim)
+            Params(0) = New OleDb.OleDbParameter("@CurrentHandler", CurrentUser.msCurrentHandler.Trim)
 
             dtCaller = moKHD.FillDataTableWithoutTransaction(GetSQLStatement("MaintainGetHandlersDetails"), Params)
             If dtCaller Is Nothing Then

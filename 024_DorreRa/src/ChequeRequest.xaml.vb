@@ -1255,13 +1255,13 @@ Public Class ChequeRequestWindow
             ' no prompt was needed.
             DBCode.ExecuteNonQueryStayConnected("ReleaseChequeRequest_v2", iRet.ToString, CurrentUser.msCurrentHandler, CStr(IIf(sFeeEarner Is Nothing Or String.IsNullOrEmpty(sFeeEarner), "", sFeeEarner)))
             If chkNotifyRelease.IsChecked Then
-                sSubject = GetResourceString("ChequeReqReleaseSubject", m_oCheque.ID.ToString, m_oCheque.MatterCode.ToString.Trim, m_oCheque.Notes.ToString.Trim)
+                sSubject = GetResourceString("ChequeReqReleaseSubject", m_oCheque.ID.ToString, m_oCheque.MatterCode.Trim, m_oCheque.Notes.Trim)
                 sBody = GetResourceString("ChequeReqReleaseBody", HTMLEncode(CurrentUser.msCurrentHandlerName), _
                                     "mailto:" & CurrentUser.msCurrentHandlerEmail, _
                                     m_oCheque.ID.ToString, _
                                     HTMLEncode(msCase.CurrentMatter.ToString), _
-                                    HTMLEncode(Me.tbClientName.Text.ToString.Trim), _
-                                    HTMLEncode(Me.tbMatterDescription.Text.ToString.Trim))
+                                    HTMLEncode(Me.tbClientName.Text.Trim), _
+                                    HTMLEncode(Me.tbMatterDescription.Text.Trim))
                 ' The body is sent as HTML, so user-supplied values are encoded above and line
                 ' breaks become <br>.
                 sBody = sBody.Replace(vbCrLf, "<br>")
@@ -1283,7 +1283,7 @@ Public Class ChequeRequestWindow
                     ' Answer 1 is Yes. A plain-text copy, headed with recipient and subject lines,
                     ' goes to the clipboard to be pasted into an email by hand.
                     If iRet = 1 Then 'Copy text to clipboard
-                        sBody = GetResourceString("ChequeReqReleaseBodyCopy", CurrentUser.msCurrentHandlerName, CurrentUser.msCurrentHandlerEmail, m_oCheque.ID.ToString, msCase.CurrentMatter.ToString, Me.tbClientName.Text.ToString.Trim, Me.tbMatterDescription.Text.ToString.Trim)
+                        sBody = GetResourceString("ChequeReqReleaseBodyCopy", CurrentUser.msCurrentHandlerName, CurrentUser.msCurrentHandlerEmail, m_oCheque.ID.ToString, msCase.CurrentMatter.ToString, Me.tbClientName.Text.Trim, Me.tbMatterDescription.Text.Trim)
                         sBody = "Send To: " & msChequeApprover & vbNewLine & "Subject: " & sSubject & vbNewLine & vbNewLine & sBody
                         System.Windows.Clipboard.Clear()
                         System.Windows.Clipboard.SetText(sBody)
@@ -1906,7 +1906,7 @@ Public Class ChequeRequestWindow
                                                    GetResourceString("ChequeValidationFailedOverdraft", Globals.ClientLabel), _
                                                    GetResourceString("ChequeValidationFailedHeader"), _
                                                    MessageDialog.IconType.Question, _
-                                                   sButtons, Nothing, 1, m_oCheque.ID.ToString & ";" & msCase.CurrentMatter & ";" & leBanks.EditValue & ";" & Format(txtValue.EditValue, "N2").ToString)
+                                                   sButtons, Nothing, 1, m_oCheque.ID.ToString & ";" & msCase.CurrentMatter & ";" & leBanks.EditValue & ";" & Format(txtValue.EditValue, "N2"))
             If iResp = 1 Then
                 txtValue.Focus()
                 Return ValidationResult.StayOnScreen

@@ -703,8 +703,8 @@ Public Class FirmUndertakings
             ' width, less the 8-pixel splitter margin, is moved to gPreview, and the column goes
             ' back to Auto so it follows gPreview again. For example, a column dragged to 458
             ' leaves gPreview at 450.
-            Me.gPreview.Width = Me.gMainContainer.ColumnDefinitions(1).ActualWidth - 8
-            Me.gMainContainer.ColumnDefinitions(1).Width = GridLength.Auto
+            Me.gPreview.Width = Me.gMainContainer.ColumnDefinitions(mnPreviewColumn).ActualWidth - 8
+            Me.gMainContainer.ColumnDefinitions(mnPreviewColumn).Width = GridLength.Auto
         Catch ex As Exception
 
         End Try
@@ -714,11 +714,11 @@ Public Class FirmUndertakings
         Try
             ' Keeps the preview at least 300 wide. Below that the drag is cancelled, the width
             ' snaps to 300 and the column returns to Auto.
-            If Me.gMainContainer.ColumnDefinitions(1).ActualWidth - 8 < 300 Then
+            If Me.gMainContainer.ColumnDefinitions(mnPreviewColumn).ActualWidth - 8 < 300 Then
                 Me.gsPreviewSplitter.CancelDrag()
                 Globals.FWDoEvents()
                 Me.gPreview.Width = 300
-                Me.gMainContainer.ColumnDefinitions(1).Width = GridLength.Auto
+                Me.gMainContainer.ColumnDefinitions(mnPreviewColumn).Width = GridLength.Auto
             End If
         Catch ex As Exception
 
@@ -820,13 +820,13 @@ Public Class FirmUndertakings
                 doBlobDoc.FilePath = ofd.FileName
                 ' The type is the extension without its dot. A file with no extension throws at
                 ' Substring(1) and gets the capture error from the catch.
-                doBlobDoc.Type = Path.GetExtension(ofd.FileName).ToString.Substring(1)
+                doBlobDoc.Type = Path.GetExtension(ofd.FileName).Substring(1)
                 doBlobDoc.IMDocID = ""
                 doBlobDoc.DocumentName = Path.GetFileNameWithoutExtension(ofd.FileName)
 
                 'Insert the Entry in the ky50columns table
 
-                Dim sFileExt As String = Path.GetExtension(ofd.FileName).ToString.Substring(1)
+                Dim sFileExt As String = Path.GetExtension(ofd.FileName).Substring(1)
 
                 Dim oRes As String
                 'This function will get the actual location where the file will be saved
@@ -842,8 +842,8 @@ Public Class FirmUndertakings
                     Exit Sub
                 Else
                     'Get the Extension From File First
-                    If String.IsNullOrEmpty(Path.GetExtension(ofd.FileName).ToString) = False Then
-                        oRes = oRes & Path.GetExtension(ofd.FileName).ToString
+                    If String.IsNullOrEmpty(Path.GetExtension(ofd.FileName)) = False Then
+                        oRes = oRes & Path.GetExtension(ofd.FileName)
                     End If
                     Dim sUseWorkFlow As String = "N"
 

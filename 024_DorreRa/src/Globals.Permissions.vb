@@ -293,19 +293,19 @@ Partial Public Class Globals
             Dim sName As String = GetConfigurationSetting("DocFolderDefaultRootName")
             ' A missing, empty or whitespace-only name falls back to "Documents". The returned
             ' name is always trimmed.
-            If String.IsNullOrEmpty(sName.ToString().Trim()) Then
+            If String.IsNullOrEmpty(sName.Trim()) Then
                 sName = "Documents"
             End If
 
-            Return sName.ToString().Trim
+            Return sName.Trim
         End Get
         Set(value As String)
             ' The same fallback applies on write, so the stored value is never blank. For example,
             ' "  Files " is saved as "Files".
-            If String.IsNullOrEmpty(value.ToString().Trim()) Then
+            If String.IsNullOrEmpty(value.Trim()) Then
                 value = "Documents"
             End If
-            SetConfigurationSetting("DocFolderDefaultRootName", value.ToString().Trim)
+            SetConfigurationSetting("DocFolderDefaultRootName", value.Trim)
         End Set
     End Property
 

@@ -285,7 +285,7 @@ Partial Public Class Globals
     End Function
     Public Shared Function CKName() As String
         ' The result has the form "DOMAIN-MACHINE".
-        Return System.Environment.UserDomainName.ToString & "-" & Environment.MachineName.ToString
+        Return System.Environment.UserDomainName & "-" & Environment.MachineName
     End Function
 
     ''' <summary>
@@ -483,7 +483,7 @@ Partial Public Class Globals
             Try
                 For Each sTempPath In NetworkSecurity.DirectoryGetDirectories(sRoamingPath)
                     Try
-                        ClearFolder(sTempPath.ToString, True)
+                        ClearFolder(sTempPath, True)
                     Catch
                     End Try
                 Next
@@ -495,7 +495,7 @@ Partial Public Class Globals
             Try
                 For Each sTempPath In NetworkSecurity.DirectoryGetDirectories(sPath)
                     Try
-                        ClearFolder(sTempPath.ToString, True)
+                        ClearFolder(sTempPath, True)
                     Catch
                     End Try
                 Next

@@ -153,7 +153,7 @@ Partial Public Class Globals
                     End Try
                     'some sites are using the Alternate location rather than the normal one
                     If Not String.IsNullOrEmpty(msSMTPServer) Then
-                        msSMTPServer = msSMTPServer.ToString.Trim
+                        msSMTPServer = msSMTPServer.Trim
                         KHCommonControls.SharedProc.SetConfigurationSetting("EmailSettings", msSMTPServer)
                     End If
                 End If
@@ -163,13 +163,13 @@ Partial Public Class Globals
             If String.IsNullOrEmpty(msSMTPServer) Then
                 msSMTPServer = String.Empty
             End If
-            msSMTPServer = msSMTPServer.ToString.Trim
+            msSMTPServer = msSMTPServer.Trim
             Return msSMTPServer
         End Get
         Set(value As String)
-            ' The value must not be Nothing, because .ToString on it would throw before anything
+            ' The value must not be Nothing, because .Trim on it would throw before anything
             ' is stored.
-            value = value.ToString.Trim
+            value = value.Trim
             msSMTPServer = value
             ' Both stores are written so whichever one the getter reads first returns the same
             ' server. A failure writing the INI file is ignored.

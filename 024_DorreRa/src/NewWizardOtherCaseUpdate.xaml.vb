@@ -44,7 +44,7 @@ Public Class OtherCaseDialog
         ClientName = _Name
         Description = _description
         ' txtblkFieldName is hidden but holds the current field name that stepping looks up.
-        txtblkFieldName.Text = _FIELDNAME.ToString.Trim
+        txtblkFieldName.Text = _FIELDNAME.Trim
         Textvalue1 = _value
         ' This keeps the caller's table reference, so saves change the caller's rows directly.
         _dtvalue = dtvalue
@@ -139,7 +139,7 @@ Public Class OtherCaseDialog
             ' Field names are matched through a DataTable.Select expression, so single quotes are
             ' doubled here. If no row matches, First() throws and the Catch below leaves the
             ' dialog on the current field.
-            Dim oValue As DataRow() = _dtvalue.Select("FIELDNAME = '" & txtblkFieldName.Text.ToString.Trim.Replace("'", "''") & "'")
+            Dim oValue As DataRow() = _dtvalue.Select("FIELDNAME = '" & txtblkFieldName.Text.Trim.Replace("'", "''") & "'")
             ' This is the position of the next row. If the current field is row 3, the next is row
             ' 4. On the last row the count check fails and nothing changes.
             Dim INDEX As Integer = _dtvalue.Rows.IndexOf(oValue.First()) + 1
@@ -150,7 +150,7 @@ Public Class OtherCaseDialog
             If _dtvalue.Rows.Count > INDEX Then
                 FIELDNAME = _dtvalue.Rows(INDEX).Item("FIELDNAME").ToString.Trim
                 txtblkFieldName.Text = _dtvalue.Rows(INDEX).Item("FIELDNAME").ToString.Trim
-                gpDetails.Header = FIELDNAME.ToString.Trim
+                gpDetails.Header = FIELDNAME.Trim
                 ' Textvalue1 must be set before LoadOtherCase, which copies it into the chosen
                 ' editor.
                 Textvalue1 = _dtvalue.Rows(INDEX).Item("Value").ToString.Trim
@@ -165,14 +165,14 @@ Public Class OtherCaseDialog
             Call SaveOtherCaseDetails()
             RaiseEvent ShowPreviousDocument()
             _p1 = 1
-            Dim oValue As DataRow() = _dtvalue.Select("FIELDNAME = '" & txtblkFieldName.Text.ToString.Trim.Replace("'", "''") & "'")
+            Dim oValue As DataRow() = _dtvalue.Select("FIELDNAME = '" & txtblkFieldName.Text.Trim.Replace("'", "''") & "'")
             ' On the first row this gives -1, so the check below leaves the dialog where it is.
             Dim INDEX As Integer = _dtvalue.Rows.IndexOf(oValue.First()) - 1
             FILEPREFIX = "UDF:"
             If INDEX >= 0 Then
                 FIELDNAME = _dtvalue.Rows(INDEX).Item("FIELDNAME").ToString.Trim
                 txtblkFieldName.Text = _dtvalue.Rows(INDEX).Item("FIELDNAME").ToString.Trim
-                gpDetails.Header = FIELDNAME.ToString.Trim
+                gpDetails.Header = FIELDNAME.Trim
                 Textvalue1 = _dtvalue.Rows(INDEX).Item("Value").ToString.Trim
                 Call LoadOtherCase()
             End If

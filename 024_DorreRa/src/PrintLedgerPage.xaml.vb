@@ -365,7 +365,7 @@ Public Class PrintLedgerPage
                 End Select
 
                 ' The exported file is opened with its associated application only when it exists.
-                If NetworkSecurity.FileExists(FileName.ToString.Trim) Then
+                If NetworkSecurity.FileExists(FileName.Trim) Then
                     Process.Start(FileName)
                 End If
 
@@ -803,8 +803,7 @@ Public Class PrintLedgerPage
     End Sub
 
     Private Sub bExportPDF_ItemClick(sender As Object, e As Bars.ItemClickEventArgs) Handles bExportPDF.ItemClick
-        Dim i As Integer = 0
-        SaveFile(i)
+        SaveFile(0)
     End Sub
 
     Private Sub bExportExcel_ItemClick(sender As Object, e As Bars.ItemClickEventArgs) Handles bExportExcel.ItemClick

@@ -3611,7 +3611,7 @@ FoundAUD:
                 For nCount = 0 To asDirs.Count - 1
                     sDir = asDirs(nCount)
                     Try
-                        ClearFolder(sDir.ToString, True)
+                        ClearFolder(sDir, True)
                     Catch
                         'do nothing
                     End Try
@@ -3629,7 +3629,7 @@ FoundAUD:
                 For nCount = 0 To asDirs.Count - 1
                     sDir = asDirs(nCount)
                     Try
-                        ClearFolder(sDir.ToString, True)
+                        ClearFolder(sDir, True)
                     Catch
                         'do nothing
                     End Try
@@ -4087,7 +4087,7 @@ FoundAUD:
                 mnIsSupervisor = 1
                 ' -1 in a Long has every bit set, so a supervisor passes any bitwise privilege
                 ' test.
-                mnPrivileges = -1
+                mnPrivileges = MaxPrivileges
             Else
                 mnIsSupervisor = 2
                 mnPrivileges = nBitWise
