@@ -1003,7 +1003,7 @@ Public Class Application
                         "Server=" & sEvlavelServer & ";" & _
                         "Database=master;" & _
                         "Uid=evlavel;" & _
-                        "Pwd=<password>;"
+                        "Pwd=" & MySettings.Default.MasterPassword & ";"
             sProvider = "SQLNCLI12"
             Exit Sub
         End If
@@ -1019,7 +1019,7 @@ Public Class Application
                         "Server=" & sEvlavelServer & ";" & _
                         "Database=master;" & _
                         "Uid=evlavel;" & _
-                        "Pwd=<password>;"
+                        "Pwd=" & MySettings.Default.MasterPassword & ";"
             sProvider = "SQLNCLI11"
             Exit Sub
         End If
@@ -1035,7 +1035,7 @@ Public Class Application
                         "Server=" & sEvlavelServer & ";" & _
                         "Database=master;" & _
                         "Uid=evlavel;" & _
-                        "Pwd=<password>;"
+                        "Pwd=" & MySettings.Default.MasterPassword & ";"
             sProvider = "SQLNCLI10"
             Exit Sub
         End If
@@ -1052,7 +1052,7 @@ Public Class Application
                         "Server=" & sEvlavelServer & ";" & _
                         "Database=master;" & _
                         "Uid=evlavel;" & _
-                        "Pwd=<password>;"
+                        "Pwd=" & MySettings.Default.MasterPassword & ";"
             sProvider = "SQLNCLI"
             Exit Sub
         End If
@@ -1068,7 +1068,7 @@ Public Class Application
                         "Server=" & sEvlavelServer & ";" & _
                         "Database=master;" & _
                         "Uid=evlavel;" & _
-                        "Pwd=<password>;"
+                        "Pwd=" & MySettings.Default.MasterPassword & ";"
             sProvider = "SQLNCLI"
             Exit Sub
         End If
@@ -1086,7 +1086,7 @@ Public Class Application
                         "Data Source=" & sEvlavelServer & ";" & _
                         "Initial Catalog=master;" & _
                         "User Id=evlavel;" & _
-                        "Password=<password>;"
+                        "Password=" & MySettings.Default.MasterPassword & ";"
             sProvider = "SQLOLEDB"
         End If
     End Sub

@@ -41,4 +41,13 @@ Partial Friend NotInheritable Class MySettings
             Return defaultInstance
         End Get
     End Property
+
+    <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+     Global.System.Configuration.DefaultSettingValueAttribute("<password>")> _
+    Public ReadOnly Property MasterPassword() As String
+        Get
+            Return CType(Me("MasterPassword"), String)
+        End Get
+    End Property
 End Class
