@@ -68,7 +68,7 @@ Public Class MainWindow
         ApplicationServer = "sqlserver.example"
         ApplicationDatabase = "evlavel"
         ApplicationDBUserName = "appuser"
-        ApplicationDBPassword = "<db-password>"
+        ApplicationDBPassword = System.Configuration.ConfigurationManager.AppSettings("DBPassword")
         CurrentInstallationPath = "D:\old version1"
         CurrentEvlavelInstallationDrive = CurrentInstallationPath.Substring(0, 1)
 
