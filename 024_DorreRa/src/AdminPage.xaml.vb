@@ -189,10 +189,10 @@ Public Class AdminPage
         If Me.gUsers.GetSelectedRowHandles().Count() Then
             ' The action uses the grid's current item, not each selected row.
             oRow = CType(Me.gUsers.CurrentItem, DataRowView).Row
-            ' ADM gets a fixed reset value rather than the box text; the box is hidden for ADM in
-            ' the menu.
+            ' ADM gets the reset value of the AdminResetPassword setting rather than the box text;
+            ' the box is hidden for ADM in the menu.
             If oRow.Item("HandlerCode") = "ADM" Then
-                sPword = HashString("<ADMIN_RESET_PASSWORD>", oRow.Item("HandlerCode"))
+                sPword = HashString(My.Settings.AdminResetPassword, oRow.Item("HandlerCode"))
             Else
                 sPword = HashString(popResetHandlerPasswordPB.Password, oRow.Item("HandlerCode"))
             End If

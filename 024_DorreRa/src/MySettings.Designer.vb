@@ -67,5 +67,14 @@ Partial Public NotInheritable Class MySettings
             Me("UpgradeRequired") = value
         End Set
     End Property
+    
+    <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Configuration.DefaultSettingValueAttribute("<ADMIN_RESET_PASSWORD>")>  _
+    Public ReadOnly Property AdminResetPassword() As String
+        Get
+            Return CType(Me("AdminResetPassword"),String)
+        End Get
+    End Property
 End Class
 End Namespace
