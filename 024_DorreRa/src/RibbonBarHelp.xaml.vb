@@ -75,8 +75,7 @@ Public Class RibbonBarHelp
 
         Dim UpdateCurrentPath As String = KeyhouseDeployedPath(Globals.EvlavelProgramLocation)
 
-        ' Currently space making the transition from the EXE does not work
-        ' We need to replace all spaces with a ? in order to pass along the correct path
+        ' Spaces in the path travel as ?, which ObroVio turns back into spaces
         UpdateCurrentPath = UpdateCurrentPath.Replace(" ", "?")
 
         Dim updateProcessRL As Process = Nothing
@@ -85,10 +84,15 @@ Public Class RibbonBarHelp
 
             If KHNetworkSecurity.NetworkSecurity.FileExists(Globals.EvlavelProgramLocation + "ObroVio.exe") = True Then
 
-                ' Arguments form one comma-separated string in a fixed order. A comma inside any
-                ' value shifts every field after it. Decrypted values travel in plain text on the
-                ' command line.
-                updateProcessRL = System.Diagnostics.Process.Start(Globals.EvlavelProgramLocation + "ObroVio.exe", CurrentVersionString + "," + UpdateServerString + "," + UpdateDatabaseString + "," + UpdateInstanceString + "," + TDFString + "," + UpdateCurrentPath)
+                ' The values form one comma-separated string in a fixed order, handed over on
+                ' ObroVio's standard input so that the decrypted values stay off the command line.
+                ' A comma inside any value shifts every field after it.
+                Dim oStartInfo As New System.Diagnostics.ProcessStartInfo(Globals.EvlavelProgramLocation + "ObroVio.exe")
+                oStartInfo.UseShellExecute = False
+                oStartInfo.RedirectStandardInput = True
+                updateProcessRL = System.Diagnostics.Process.Start(oStartInfo)
+                updateProcessRL.StandardInput.WriteLine(CurrentVersionString + "," + UpdateServerString + "," + UpdateDatabaseString + "," + UpdateInstanceString + "," + TDFString + "," + UpdateCurrentPath)
+                updateProcessRL.StandardInput.Close()
 
             Else
 
