@@ -358,9 +358,9 @@ Public Class DynamicParameter
     End Sub
     Private Sub oCReportResult_ResultReturned() Handles oCReportResult.ResultReturned
         ' Reopens the criteria dialog only once this one has closed, and only for interactive
-        ' runs; exports never reopen it. The new instance is always given True for IsSupervisor.
+        ' runs; exports never reopen it. The new instance keeps the current supervisor flag.
         If DynamicPageOpen = 0 And String.IsNullOrEmpty(sExport) Then
-            Dim DynamicParameter As New DynamicParameter(_ReportID, _Name, _filepath, _ParamTable, _ParameterValue, _AutoRun, _FromPage, True)
+            Dim DynamicParameter As New DynamicParameter(_ReportID, _Name, _filepath, _ParamTable, _ParameterValue, _AutoRun, _FromPage, Globals.IsSupervisor)
             DynamicParameter.ShowDialog()
         End If
     End Sub

@@ -265,9 +265,8 @@ Partial Public Class report_tree
         Try
 
             If TreeListControl1.VisibleRowCount = 0 Then Exit Sub
-            ' Run always passes True as the supervisor flag, while a double-click passes
-            ' Globals.IsSupervisor.
-            Dim dp As DynamicParameter = New DynamicParameter(TreeListView1.FocusedRowData.Row("rid"), Nothing, Nothing, Nothing, "", "", "Report", True)
+            ' Run passes Globals.IsSupervisor as the supervisor flag, as a double-click does.
+            Dim dp As DynamicParameter = New DynamicParameter(TreeListView1.FocusedRowData.Row("rid"), Nothing, Nothing, Nothing, "", "", "Report", Globals.IsSupervisor)
             If TreeListView1.FocusedRowData.Row("rid") <> 0 Then
                 dp.Owner = Window.GetWindow(Me)
                 dp.ShowDialog()
