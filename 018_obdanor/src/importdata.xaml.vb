@@ -295,6 +295,14 @@ Public Class ImportData
             Dim selectstatus As String = ""
             For i As Integer = 0 To ImportGrid.VisibleRowCount - 1
                 Try
+                    'The grid leaves out skipped reports and may be sorted, so its row is found in the report table by name.
+                    Dim reportrow As Integer = -1
+                    For r As Integer = 0 To importdataset.Tables("Report").Rows.Count - 1
+                        If importdataset.Tables("Report").Rows(r).Item(1).ToString() = Convert.ToString(ImportGrid.GetCellValue(i, "Name")) Then
+                            reportrow = r
+                            Exit For
+                        End If
+                    Next
                     Select Case CType(ImportGrid.GetCellValue(i, "Report Type"), Object).ToString.Trim
                         Case "System Report"
                             selectstatus = "S"
@@ -309,12 +317,12 @@ Public Class ImportData
                         Dim reportid As Object
                         Dim createddate As String = ""
                         Try
-                            createddate = importdataset.Tables("Report").Rows(i).Item("CreatedDate").ToString()
+                            createddate = importdataset.Tables("Report").Rows(reportrow).Item("CreatedDate").ToString()
                         Catch ex As Exception
                             createddate = ""
                         End Try
 
-                        param = {New OleDb.OleDbParameter("@reportname", ImportGrid.GetCellValue(i, "Name")), New OleDb.OleDbParameter("@reportfilename", IIf(selectstatus = "S", IIf(Path.GetDirectoryName(CStr(ImportGrid.GetCellValue(i, "Filename"))) = "", CType(ImportGrid.GetCellValue(i, "Filename"), Object), Path.GetFileName(CStr(ImportGrid.GetCellValue(i, "Filename")))), CType(ImportGrid.GetCellValue(i, "Filename"), Object))), New OleDb.OleDbParameter("@reporttype", selectstatus), New OleDb.OleDbParameter("@ReportGroup", CType(ImportGrid.GetCellValue(i, "Group"), Object)), New OleDb.OleDbParameter("@Notes", IIf(importdataset.Tables("Report").Rows(i).Item(5) = Nothing, "", importdataset.Tables("Report").Rows(i).Item(5))), New OleDb.OleDbParameter("@Synopsis", importdataset.Tables("Report").Rows(i).Item(6).ToString.Trim), New OleDb.OleDbParameter("@CreateDate", IIf(importdataset.Tables("Report").Rows(i).Item("CreatedDate").ToString() = "", DBNull.Value, importdataset.Tables("Report").Rows(i).Item("CreatedDate")))}
+                        param = {New OleDb.OleDbParameter("@reportname", ImportGrid.GetCellValue(i, "Name")), New OleDb.OleDbParameter("@reportfilename", IIf(selectstatus = "S", IIf(Path.GetDirectoryName(CStr(ImportGrid.GetCellValue(i, "Filename"))) = "", CType(ImportGrid.GetCellValue(i, "Filename"), Object), Path.GetFileName(CStr(ImportGrid.GetCellValue(i, "Filename")))), CType(ImportGrid.GetCellValue(i, "Filename"), Object))), New OleDb.OleDbParameter("@reporttype", selectstatus), New OleDb.OleDbParameter("@ReportGroup", CType(ImportGrid.GetCellValue(i, "Group"), Object)), New OleDb.OleDbParameter("@Notes", IIf(importdataset.Tables("Report").Rows(reportrow).Item(5) = Nothing, "", importdataset.Tables("Report").Rows(reportrow).Item(5))), New OleDb.OleDbParameter("@Synopsis", importdataset.Tables("Report").Rows(reportrow).Item(6).ToString.Trim), New OleDb.OleDbParameter("@CreateDate", IIf(importdataset.Tables("Report").Rows(reportrow).Item("CreatedDate").ToString() = "", DBNull.Value, importdataset.Tables("Report").Rows(reportrow).Item("CreatedDate")))}
                         reportid = obj.ExecuteScalar("SpOverwriteImportData", param, True)
                         param = {New OleDb.OleDbParameter("@reportname", SqlDbType.Decimal) With {.Value = Convert.ToDecimal(reportid.ToString())}}
                         obj.ExecuteNonQuery("BelneFenReportDeleteReportParameter", param, True)
@@ -364,18 +372,18 @@ Public Class ImportData
                         Else
                             targetpath = obj.EvlavelExePath() & "\ReportsCR\"
                         End If
-                        Dim reportpath = IIf(Path.GetDirectoryName(CStr(ImportGrid.GetCellValue(i, "Filename"))) = "", targetpath + importdataset.Tables("Report").Rows(i).Item(2), importdataset.Tables("Report").Rows(i).Item(2)).ToString()
-                        If importdataset.Tables("Report").Rows(i).Item(4).ToString.Trim = "S" Then
-                            Dim report As String = importdataset.Tables("Report").Rows(i).Item(2)
+                        Dim reportpath = IIf(Path.GetDirectoryName(CStr(ImportGrid.GetCellValue(i, "Filename"))) = "", targetpath + importdataset.Tables("Report").Rows(reportrow).Item(2), importdataset.Tables("Report").Rows(reportrow).Item(2)).ToString()
+                        If importdataset.Tables("Report").Rows(reportrow).Item(4).ToString.Trim = "S" Then
+                            Dim report As String = importdataset.Tables("Report").Rows(reportrow).Item(2)
                             Try
                                 If Path.GetDirectoryName(report) <> "" Then
-                                    System.IO.File.Copy(targetdir + "\files\" + Path.GetFileName(importdataset.Tables("Report").Rows(i).Item(2)), targetpath + Path.GetFileName(importdataset.Tables("Report").Rows(i).Item(2)), True)
+                                    System.IO.File.Copy(targetdir + "\files\" + Path.GetFileName(importdataset.Tables("Report").Rows(reportrow).Item(2)), targetpath + Path.GetFileName(importdataset.Tables("Report").Rows(reportrow).Item(2)), True)
                                 Else
-                                    System.IO.File.Copy(targetdir + "\files\" + importdataset.Tables("Report").Rows(i).Item(2), targetpath + importdataset.Tables("Report").Rows(i).Item(2), True)
+                                    System.IO.File.Copy(targetdir + "\files\" + importdataset.Tables("Report").Rows(reportrow).Item(2), targetpath + importdataset.Tables("Report").Rows(reportrow).Item(2), True)
                                 End If
 
                             Catch ex As Exception
-                                MsgBox("Unable to overwrite the Report" & vbCrLf & vbCrLf & "Please ensure that the following is a valid network location" & vbCrLf & "and that you have the necessary permissions to overwrite it:" & vbCrLf & "'" + targetpath + importdataset.Tables("Report").Rows(i).Item(2) + "'", 16, "Cannot Overwrite Report")
+                                MsgBox("Unable to overwrite the Report" & vbCrLf & vbCrLf & "Please ensure that the following is a valid network location" & vbCrLf & "and that you have the necessary permissions to overwrite it:" & vbCrLf & "'" + targetpath + importdataset.Tables("Report").Rows(reportrow).Item(2) + "'", 16, "Cannot Overwrite Report")
                                 Exit Sub
                             End Try
 
