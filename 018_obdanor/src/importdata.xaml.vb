@@ -269,6 +269,8 @@ Public Class ImportData
                     End If
 
                 Catch ex As Exception
+                    'A report that failed keeps its row, so the next report does not write over it.
+                    importrowcount = Import_dataset.Tables(0).Rows.Count
                     Dim err As New ErrorLog
                     err.LogError(ex)
                 End Try
