@@ -1082,6 +1082,7 @@ Partial Public Class CaseAssociatesDialog
         If eMatterExists = MatterStatus.MatterDoesNotExist Then
             DialogResult = True
             Me.Close()
+            Exit Sub
         End If
         If gvAssociateParties.GetSelectedRowHandles.Count = 0 Then Return
         ' Only the focused row is linked, even when several rows are selected. The selection count
@@ -1137,6 +1138,7 @@ Partial Public Class CaseAssociatesDialog
         If eMatterExists = MatterStatus.MatterDoesNotExist Then
             DialogResult = True
             Me.Close()
+            Exit Sub
         End If
         Me.MultiAddStatus = 0
         If gvAssociateParties.GetSelectedRowHandles.Count = 0 Then Exit Sub
