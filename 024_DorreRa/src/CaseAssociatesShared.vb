@@ -3,7 +3,7 @@ Imports System.Data.OleDb
 Public Class CaseAssociatesShared
 
     ''' <summary>
-    ''' This is the shared default row limit for LoadAddProfessionalGrid and GetFullDataset.
+    ''' This is the shared default row limit for LoadAddProfessionalGrid.
     ''' Changing it affects every caller.
     ''' </summary>
     Public Shared mnMaxGrid As Integer = 200
@@ -133,7 +133,7 @@ Public Class CaseAssociatesShared
             ' check for it.
             If Not IsNothing(lstAssociateTypes.GetFocusedRowCellValue("CODE")) Then
                 sAssociateCode = lstAssociateTypes.GetFocusedRowCellValue("CODE").ToString.Trim
-                Return Associates.LoadAssociateParties(sOrderBy, sAscDesc, sAssociateCode, gParties_Search.txtSearch.Text, sRetired, String.Empty, mnMaxGrid)
+                Return Associates.LoadAssociateParties(sOrderBy, sAscDesc, sAssociateCode, gParties_Search.txtSearch.Text, sRetired, String.Empty, 999999)
             Else
                 Return Nothing
             End If
