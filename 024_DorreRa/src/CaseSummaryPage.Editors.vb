@@ -47,6 +47,7 @@ Partial Public Class CaseSummaryPage
             gWorkInProgress.RowDefinitions.RemoveAt(1)
         End While
 
+        RowToSearch = 0
         While (RowToSearch < gActivity.Children.Count)
             If gActivity.Children(RowToSearch).GetValue(Grid.RowProperty) > 0 Then
                 gActivity.Children.RemoveAt(RowToSearch)
@@ -59,6 +60,7 @@ Partial Public Class CaseSummaryPage
             gActivity.RowDefinitions.RemoveAt(1)
         End While
 
+        RowToSearch = 0
         While (RowToSearch < gCourtDates.Children.Count)
             If gCourtDates.Children(RowToSearch).GetValue(Grid.RowProperty) > 0 Then
                 gCourtDates.Children.RemoveAt(RowToSearch)
@@ -71,6 +73,7 @@ Partial Public Class CaseSummaryPage
             gCourtDates.RowDefinitions.RemoveAt(1)
         End While
 
+        RowToSearch = 0
         While (RowToSearch < gOSDates.Children.Count)
             If gOSDates.Children(RowToSearch).GetValue(Grid.RowProperty) > 0 Then
                 gOSDates.Children.RemoveAt(RowToSearch)
@@ -83,6 +86,7 @@ Partial Public Class CaseSummaryPage
             gOSDates.RowDefinitions.RemoveAt(1)
         End While
 
+        RowToSearch = 0
         While (RowToSearch < gUndertakings.Children.Count)
             If gUndertakings.Children(RowToSearch).GetValue(Grid.RowProperty) > 0 Then
                 gUndertakings.Children.RemoveAt(RowToSearch)
