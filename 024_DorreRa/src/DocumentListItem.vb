@@ -490,6 +490,7 @@ Public Class DocumentListItem
             End If
         Catch
             bGotError = True
+            Return New List(Of DocumentListItem)
         Finally
             If bGotError Then
                 If oResults IsNot Nothing Then
