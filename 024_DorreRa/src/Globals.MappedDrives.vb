@@ -280,11 +280,12 @@ Partial Public Class Globals
         Dim nForce As Integer = 1
         ' nForce = 1 drops the current mapping even if files are open on it, so the letter is free
         ' for the correct UNC.
-        Networking.WNetCancelConnection2(nr.lpLocalName, nOptions, nForce)
-        ' Waits in 5-second steps, with no upper limit, until the old letter no longer resolves as
-        ' a folder. This runs inside Dispatcher.Invoke, so the UI thread is held for the whole
-        ' wait.
-        Do Until KHNetworkSecurity.NetworkSecurity.DirectoryExists(nr.lpLocalName) = False
+        Dim nCancel As Integer = Networking.WNetCancelConnection2(nr.lpLocalName, nOptions, nForce)
+        ' Once the cancel has succeeded, waits in 5-second steps until the old letter no longer
+        ' resolves as a folder. A failed cancel removes nothing, so there is nothing to wait for;
+        ' a mapping that then fails is reported below. This runs inside Dispatcher.Invoke, so the
+        ' UI thread is held for the whole wait.
+        Do Until nCancel <> 0 OrElse KHNetworkSecurity.NetworkSecurity.DirectoryExists(nr.lpLocalName) = False
             System.Threading.Thread.Sleep(5000)
         Loop
         MsgBox("Please confirm that the original " & nr.lpLocalName & " drive has now been removed. Click OK when ready",
