@@ -269,10 +269,11 @@ Partial Public Class TasksMain
                     End If
                 End If
                 lTasksMainLoadTasksSettings = SetTasksMainLoadTasksSettings()
-                ' These are grid row handles captured before the reload, not action ids, and they
-                ' are applied to the freshly loaded settings.
+                ' These are grid row handles captured before the reload. The grid still holds the
+                ' old rows here, so each is turned into its action id; after the reload the first
+                ' of them is selected if it is still listed, else the first row.
                 For Each i In SelectedIDs  'ReSetting the focused row to the selected rows after assignment
-                    lTasksMainLoadTasksSettings.SelectDiaryRow(i)
+                    lTasksMainLoadTasksSettings.SelectDiaryItem(dxgDiary.GetCellValue(i, "ACTIONID"))
                 Next
                 LoadTasks(lTasksMainLoadTasksSettings)
             End If
