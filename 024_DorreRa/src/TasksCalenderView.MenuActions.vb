@@ -206,12 +206,16 @@ Partial Public Class TasksCalenderView
                     If oApp Is Nothing Then
 
                         Try
-                            ' Outlook.exe is started, and the same three lookups repeat until one
-                            ' returns an object. The method returns without creating a task only
-                            ' if Process.Start throws, because every lookup error inside the loop
-                            ' is swallowed.
+                            ' Outlook.exe is started, and the same three lookups repeat every half
+                            ' second until one returns an object or 30 seconds have passed. The
+                            ' method returns without creating a task if Process.Start throws or no
+                            ' object is found in that time, because every lookup error inside the
+                            ' loop is swallowed.
                             Process.Start("OUTLOOK.EXE")
-                            While (oApp Is Nothing)
+                            Dim nWait As Integer = 60
+                            While (oApp Is Nothing AndAlso nWait > 0)
+                                System.Threading.Thread.Sleep(500)
+                                nWait -= 1
                                 Try
                                     oApp = Runtime.InteropServices.Marshal.GetActiveObject("Outlook.Application")
                                 Catch

@@ -219,9 +219,12 @@ Partial Public Class TasksMain
                 If oApp Is Nothing Then
                     Try
                         System.Diagnostics.Process.Start("OUTLOOK.EXE")
-                        ' Polls with no delay or limit and returns only once one of the three
-                        ' calls yields an instance while Outlook starts.
-                        Do Until oApp IsNot Nothing
+                        ' Polls every half second while Outlook starts, until one of the three
+                        ' calls yields an instance or 30 seconds have passed.
+                        Dim nWait As Integer = 60
+                        Do Until oApp IsNot Nothing OrElse nWait = 0
+                            System.Threading.Thread.Sleep(500)
+                            nWait -= 1
                             Try
                                 oApp = System.Runtime.InteropServices.Marshal.GetActiveObject("Outlook.Application")
                             Catch oExc As Exception
