@@ -198,6 +198,8 @@ Partial Public Class CaseActionWindow
         If RaCasePartnercompletion.IsChecked = True Then Return "P"
         If RaClientFeecompletion.IsChecked = True Then Return "F"
         If RaAnyPartner.IsChecked = True Then Return "A"
+        If RaCaseSecretarycompletion.IsChecked = True Then Return "S"
+        If RaClientDelegatecompletion.IsChecked = True Then Return "D"
         If RaOthercompletion.IsChecked = True Then Return "O"
         Return String.Empty
     End Function

@@ -187,9 +187,9 @@ Partial Public Class CaseActionWindow
                 Case "O"
                     RaOthercompletion.IsChecked = True
                 Case "S"
-                    RaCaseSecretary.IsChecked = True
+                    RaCaseSecretarycompletion.IsChecked = True
                 Case "D"
-                    RaClientDelegate.IsChecked = True
+                    RaClientDelegatecompletion.IsChecked = True
             End Select
 
             Select Case dtAction.Rows(0).Item("AssignTeamActionTo").ToString.Trim
