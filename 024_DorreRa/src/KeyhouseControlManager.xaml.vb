@@ -96,9 +96,9 @@ Public Class KeyhouseControlManagerDialog
     ''' </summary>
     Private Sub gKHControlsView_CellValueChanging(sender As Object, e As CellValueChangedEventArgs) Handles gKHControlsView.CellValueChanging
         If mbOverridingValues = False Then
+            ' Commits the editor value to the row so the delayed save sees it.
+            gKHControlsView.PostEditor()
             If mdtRowChanged Is Nothing Then
-                ' Commits the editor value to the row so the delayed save sees it.
-                gKHControlsView.PostEditor()
                 mnChangedRowHandle = e.RowHandle
                 mdtRowChanged = New Forms.Timer()
                 mdtRowChanged.Interval = 200
