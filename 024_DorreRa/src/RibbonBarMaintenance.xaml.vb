@@ -334,7 +334,7 @@ Public Class RibbonBarMaintenance
     Dim m_oGrid As Grid
 
 
-    Private Sub dpPractice_MouseMove(sender As Object, e As MouseEventArgs) Handles dpPractice_Types.MouseLeave, gGeneralTypesAndStatusesPopup.MouseLeave
+    Private Sub dpPractice_MouseMove(sender As Object, e As MouseEventArgs) Handles dpPractice_Types.MouseMove
         mbHaveBeenOverPopupUndertakings = False
     End Sub
     Private Sub dpPractice_Types_MouseMove(sender As Object, e As MouseEventArgs) Handles dpPractice_Types.MouseLeave, gGeneralTypesAndStatusesPopup.MouseLeave
