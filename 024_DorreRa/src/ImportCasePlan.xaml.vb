@@ -586,7 +586,7 @@ Public Class ImportCasePlanDialog
                        New OleDbParameter("@DependentActionCode", dtrow(j).ItemArray(1)), _
                        New OleDbParameter("@TimeFrame", dtrow(j).ItemArray(5)), _
                        New OleDbParameter("@TimeFramAmount", dtrow(j).ItemArray(3)), _
-                       New OleDbParameter("@Status", dtrow(j).ItemArray(2))}
+                       New OleDbParameter("@Status", dtrow(j)("STATUS"))}
 
                 moKHD.ExecuteScalar(GetSQLStatement("DependentActionInsert"), params, True)
 
