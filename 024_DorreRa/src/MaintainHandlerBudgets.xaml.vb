@@ -93,9 +93,11 @@ Public Class MaintainHandlerBudgetsDialog
             DialogResult = True
             Me.Close()
         Catch ex As Exception
-            ' Any failure is only logged and the dialog stays open, so the loop stops at the
-            ' failing month.
+            ' Any failure is logged and shown, and the dialog stays open, so the loop stops at
+            ' the failing month; the months inserted before it stay saved.
             Application.LogHandledError(ex)
+            Dim asButtons = New List(Of String)() From {KHSkins.KHSkin.GetResourceString("OkButton")}
+            ShowMessage(GetWindow(Me), ex.Message, ResCode.GetResourceString("MaintainHandler"), MessageDialog.IconType.Exclamation, asButtons, Nothing, 1)
         End Try
     End Sub
 
