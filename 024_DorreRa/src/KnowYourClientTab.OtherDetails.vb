@@ -257,7 +257,7 @@ Partial Public Class KnowYourClientTab
 
                 ' A radio button captioned "Yes" is stored as Yes/No. Any other radio button is
                 ' stored as True/False.
-                If DirectCast(DirectCast(DirectCast(DynamicLayout.Children(rowindex), LayoutGroup).Children(1), LayoutItem).Content, RadioButton).Content.ToString = "Yes" Then
+                If DirectCast(DirectCast(DirectCast(DynamicLayout.Children(rowindex), LayoutGroup).Children(1), LayoutItem).Content, RadioButton).Content.ToString.Trim = "Yes" Then
                     If DirectCast(DirectCast(DirectCast(DynamicLayout.Children(rowindex), LayoutGroup).Children(1), LayoutItem).Content, RadioButton).IsChecked Then
                         strText = "Yes"
                     Else
