@@ -392,7 +392,7 @@ Public Class AddPhoneLogWindow
 
             Me.Close()
         Catch ex As Exception
-
+            Application.ApplicationExceptionHandler(Me, ex)
         End Try
 
     End Sub
@@ -1264,7 +1264,7 @@ Public Class AddPhoneLogWindow
             ' by the caller at this point.
             Dim _Button As New List(Of String)
             _Button.Add(KHSkins.KHSkin.GetResourceString("OkButton"))
-            ShowMessage(Window.GetWindow(Me), GetResourceString("EmailWarning", CStr(lkFeeEarner.SelectedItem(2))), "Sending Failed", MessageDialog.IconType.Warning, _Button, Nothing, 1)
+            ShowMessage(Window.GetWindow(Me), GetResourceString("EmailWarning", CStr(If(lkFeeEarner.SelectedItem Is Nothing, txtFeeEarner.Text, lkFeeEarner.SelectedItem(2)))), "Sending Failed", MessageDialog.IconType.Warning, _Button, Nothing, 1)
             Exit Sub
         End If
 
