@@ -82,8 +82,9 @@ Partial Public Class DiaryActionWindow
                 If Not String.IsNullOrEmpty(_documentName) AndAlso msDocumentNamingMethod <> "T" AndAlso _documentName.LastIndexOf("_") > -1 Then
                     _doc.DocumentName = _documentName.Substring(0, _documentName.LastIndexOf("_"))
                 End If
-                ' Errors while saving are logged and reported, and the file is then not opened.
-                _doc.SaveAsEvlavelDocument(txtCase.Text, MakeFileReadonlyWhenComplete)
+                ' Errors while saving, and a save that returns 0, are logged and reported, and the
+                ' file is then not opened.
+                If _doc.SaveAsEvlavelDocument(txtCase.Text, MakeFileReadonlyWhenComplete) = 0 Then Throw New IOException(GetResourceString("ErrorCaptureDocument"))
             Catch ex As Exception
                 Application.LogHandledError(ex)
                 Dim lstButtons3 As New List(Of String)
