@@ -412,10 +412,11 @@ Partial Public Class DiaryAttachmentWindow
         Dim colParams() As OleDbParameter = {paramAlert, paramDate, paramDueDate, paramSentDate, paramMatter, paramAction, paramHandler, paramTeam, paramText, _
             paramAttachments, paramEmailAddress, paramAddressTo, paramCCTo, paramBCCTo, paramIsEmail, paramSubject, paramLocation, paramDuration, paramAlreadyUTC}
         Try
-            ' Any failure here is swallowed: ds stays Nothing, nNewID stays 0 and _ActionID is
-            ' left unchanged.
+            ' Any failure here is logged: ds stays Nothing, nNewID stays 0 and _ActionID is left
+            ' unchanged.
             ds = DBCode.moKHD.FillDataSet(GetSQLStatement("CreateTemplatedDiaryStep"), colParams, True)
-        Catch
+        Catch ex As Exception
+            Application.LogHandledError(ex)
         End Try
 
         Dim nNewID As Integer = 0
