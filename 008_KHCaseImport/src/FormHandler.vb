@@ -122,6 +122,8 @@ Public Class FormHandler
             mnNormalHeight = If(Double.IsNaN(m_oME.Height), CInt(m_oME.ActualHeight), CInt(m_oME.Height))
             mnNormalWidth = If(Double.IsNaN(m_oME.Width), CInt(m_oME.ActualWidth), CInt(m_oME.Width))
             m_oME.ResizeMode = Windows.ResizeMode.NoResize
+            ' WorkingArea is in device pixels; Left, Top, Width and Height are in 1/96 inch units.
+            Dim oDpi As Windows.DpiScale = Windows.Media.VisualTreeHelper.GetDpi(m_oME)
             '-----------------------------------------------------
             'See if window should be popped out on screen
             'If the top left corder is on an existing monitor
@@ -133,10 +135,10 @@ Public Class FormHandler
                     Me.mnNormalTop >= oScreen.WorkingArea.Top - 5 And _
                     Me.mnNormalTop < oScreen.WorkingArea.Top + oScreen.WorkingArea.Height - 5 Then
                     Me.mbProgrammaticalSizeChange = True
-                    m_oME.Left = oScreen.WorkingArea.Left
-                    m_oME.Width = oScreen.WorkingArea.Right - oScreen.WorkingArea.Left
-                    m_oME.Top = oScreen.WorkingArea.Top
-                    m_oME.Height = oScreen.WorkingArea.Bottom - oScreen.WorkingArea.Top
+                    m_oME.Left = oScreen.WorkingArea.Left / oDpi.DpiScaleX
+                    m_oME.Width = (oScreen.WorkingArea.Right - oScreen.WorkingArea.Left) / oDpi.DpiScaleX
+                    m_oME.Top = oScreen.WorkingArea.Top / oDpi.DpiScaleY
+                    m_oME.Height = (oScreen.WorkingArea.Bottom - oScreen.WorkingArea.Top) / oDpi.DpiScaleY
                     ' Caps height to this monitor's working area so the window cannot grow over
                     ' the taskbar.
                     m_oME.MaxHeight = oScreen.WorkingArea.Bottom - oScreen.WorkingArea.Top
@@ -154,10 +156,10 @@ Public Class FormHandler
             Me.mbProgrammaticalSizeChange = True
             ' My.Computer.Screen is the primary screen. It is used when the saved corner lies on
             ' no current monitor.
-            m_oME.Left = My.Computer.Screen.WorkingArea.Left
-            m_oME.Width = My.Computer.Screen.WorkingArea.Right - My.Computer.Screen.WorkingArea.Left
-            m_oME.Top = My.Computer.Screen.WorkingArea.Top
-            m_oME.Height = My.Computer.Screen.WorkingArea.Bottom - My.Computer.Screen.WorkingArea.Top
+            m_oME.Left = My.Computer.Screen.WorkingArea.Left / oDpi.DpiScaleX
+            m_oME.Width = (My.Computer.Screen.WorkingArea.Right - My.Computer.Screen.WorkingArea.Left) / oDpi.DpiScaleX
+            m_oME.Top = My.Computer.Screen.WorkingArea.Top / oDpi.DpiScaleY
+            m_oME.Height = (My.Computer.Screen.WorkingArea.Bottom - My.Computer.Screen.WorkingArea.Top) / oDpi.DpiScaleY
             m_oME.MaxHeight = My.Computer.Screen.WorkingArea.Bottom - My.Computer.Screen.WorkingArea.Top
             Me.mMyWindowState = Windows.WindowState.Maximized
             SizeButtonImg.Source = KHSkins.KHSkin.bgRstButtonImage
@@ -392,6 +394,7 @@ Public Class FormHandler
                     mnNormalHeight = CInt(m_oME.ActualHeight)
                     mnNormalWidth = CInt(m_oME.ActualWidth)
                     m_oME.ResizeMode = System.Windows.ResizeMode.NoResize
+                    Dim oDpi As Windows.DpiScale = Windows.Media.VisualTreeHelper.GetDpi(m_oME)
 
                     For Each oScreen As System.Windows.Forms.Screen In System.Windows.Forms.Screen.AllScreens
                         ' These bounds are inclusive on the right and bottom, unlike the
@@ -402,10 +405,10 @@ Public Class FormHandler
                             m_oME.Top >= oScreen.WorkingArea.Top - 5 And _
                             m_oME.Top <= oScreen.WorkingArea.Top + oScreen.WorkingArea.Height - 5 Then
                             mbProgrammaticalSizeChange = True
-                            m_oME.Left = oScreen.WorkingArea.Left
-                            m_oME.Width = oScreen.WorkingArea.Right - oScreen.WorkingArea.Left
-                            m_oME.Top = oScreen.WorkingArea.Top
-                            m_oME.Height = oScreen.WorkingArea.Bottom - oScreen.WorkingArea.Top
+                            m_oME.Left = oScreen.WorkingArea.Left / oDpi.DpiScaleX
+                            m_oME.Width = (oScreen.WorkingArea.Right - oScreen.WorkingArea.Left) / oDpi.DpiScaleX
+                            m_oME.Top = oScreen.WorkingArea.Top / oDpi.DpiScaleY
+                            m_oME.Height = (oScreen.WorkingArea.Bottom - oScreen.WorkingArea.Top) / oDpi.DpiScaleY
                             Me.mMyWindowState = Windows.WindowState.Maximized
                             SizeButtonImg.Source = KHSkins.KHSkin.bgRstButtonImage
                             mbProgrammaticalSizeChange = False
@@ -417,10 +420,10 @@ Public Class FormHandler
                     Next
 
                     mbProgrammaticalSizeChange = True
-                    m_oME.Left = My.Computer.Screen.WorkingArea.Left
-                    m_oME.Width = My.Computer.Screen.WorkingArea.Right - My.Computer.Screen.WorkingArea.Left
-                    m_oME.Top = My.Computer.Screen.WorkingArea.Top
-                    m_oME.Height = My.Computer.Screen.WorkingArea.Bottom - My.Computer.Screen.WorkingArea.Top
+                    m_oME.Left = My.Computer.Screen.WorkingArea.Left / oDpi.DpiScaleX
+                    m_oME.Width = (My.Computer.Screen.WorkingArea.Right - My.Computer.Screen.WorkingArea.Left) / oDpi.DpiScaleX
+                    m_oME.Top = My.Computer.Screen.WorkingArea.Top / oDpi.DpiScaleY
+                    m_oME.Height = (My.Computer.Screen.WorkingArea.Bottom - My.Computer.Screen.WorkingArea.Top) / oDpi.DpiScaleY
                     Me.mMyWindowState = Windows.WindowState.Maximized
                     SizeButtonImg.Source = KHSkins.KHSkin.bgRstButtonImage
                     mbProgrammaticalSizeChange = False
@@ -522,13 +525,14 @@ Public Class FormHandler
                 ' monitor picks up its working-area height.
                 m_oME.MaxHeight = oScreen.WorkingArea.Bottom - oScreen.WorkingArea.Top
 
+                Dim oDpi As Windows.DpiScale = Windows.Media.VisualTreeHelper.GetDpi(m_oME)
                 ' VB's And binds tighter than Or, so this reads as (window exactly fills the
                 ' working area) Or (a programmatic change is in progress). The first case keeps the
                 ' window marked maximised and the second leaves the state alone.
-                If m_oME.Left = oScreen.WorkingArea.Left And _
-                    m_oME.Top = oScreen.WorkingArea.Top And _
-                    m_oME.Height = oScreen.WorkingArea.Height And _
-                    m_oME.Width = oScreen.WorkingArea.Width _
+                If m_oME.Left = oScreen.WorkingArea.Left / oDpi.DpiScaleX And _
+                    m_oME.Top = oScreen.WorkingArea.Top / oDpi.DpiScaleY And _
+                    m_oME.Height = oScreen.WorkingArea.Height / oDpi.DpiScaleY And _
+                    m_oME.Width = oScreen.WorkingArea.Width / oDpi.DpiScaleX _
                 Or Me.mbProgrammaticalSizeChange Then
                     'Keep the maximized state in the case of maximized screen
                     'Do nothing for programmical size change (maximized screen)
