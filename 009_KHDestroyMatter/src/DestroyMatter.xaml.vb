@@ -482,6 +482,7 @@ Partial Public Class DestroyMatterWindow
             ' sent.
             If User <> String.Empty And sCriteria <> String.Empty Then
                 Dim ds As DataSet = DBCode.FillDataSetWithoutTransactionStayConnected("ScheduleDestroyMatters", User, sCriteria, SbXmlDoc.OuterXml)
+                If ds Is Nothing Then Throw New InvalidOperationException(DBCode.moKHD.KHError)
 
             End If
 
