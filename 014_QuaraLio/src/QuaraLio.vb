@@ -696,7 +696,11 @@ Public Class QuaraLio
 
             ' Process.Start returns Nothing when no new process is started. moSyncProcess then
             ' stays Nothing and the next tick tries again.
-            moSyncProcess = Process.Start(sPath)
+            Try
+                moSyncProcess = Process.Start(sPath)
+            Catch ex As Exception
+                WriteEventLogEntry("Failed to start " & sPath & ": " & vbCrLf & vbCrLf & ex.ToString & vbCrLf & ex.Message, EventLogEntryType.Error)
+            End Try
 
             'finally, set timer
             'don't set the timer to run again until the previous process run is complete

@@ -111,6 +111,20 @@ Public Class QuaraLioTests
     End Sub
 
     <Fact>
+    Public Sub Tick_KeepsTheNextTick_WhenTheSyncProgramIsMissing()
+        Dim sSync As String = IO.Path.Combine(IO.Path.GetDirectoryName(New Uri(GetType(Global.QuaraLio.QuaraLio).Assembly.CodeBase).LocalPath), "FENDAREXSync.exe")
+        IO.File.Move(sSync, sSync & ".away")
+        Try
+            Tick()
+        Finally
+            IO.File.Move(sSync & ".away", sSync)
+        End Try
+
+        Assert.Null(Member("moSyncProcess"))
+        AssertNextTickInTenMinutes()
+    End Sub
+
+    <Fact>
     Public Sub Tick_SeedsDebugModeOff_AndTurnsItOnWhenTheRegistrySaysTrue()
         moRunning = StartSleep(60)
         SetMember("moSyncProcess", moRunning)
