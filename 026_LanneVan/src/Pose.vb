@@ -1139,6 +1139,7 @@ Public Class Pose
 					oOptions.MailMessageSaveType = Aspose.Email.MailMessageSaveType.HtmlFormat
 					oStream = New MemoryStream
 					oMail.Save(oStream, oOptions)
+					oStream.Position = 0
 					oLoadOptions = New Aspose.Words.LoadOptions
 					oLoadOptions.LoadFormat = Aspose.Words.LoadFormat.Html
 					oDocument = New Aspose.Words.Document(oStream, oLoadOptions)
