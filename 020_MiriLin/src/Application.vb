@@ -14,6 +14,7 @@ Friend Class Application
 		Dim lsResponse As String = String.Empty
 		Dim lsRequestedFile As String = String.Empty
 		Dim lsDataFile As String = String.Empty
+		Dim lsError As String = String.Empty
 
 		Try
 			lsResponse = System.IO.Path.Combine(AsposeTemp, "PTWResponse.xml")
@@ -76,8 +77,8 @@ Friend Class Application
 				System.IO.File.Delete(lsDataFile)
 			End If
 
-		Catch
-			Return
+		Catch ex As Exception
+			lsError = ex.Message
 		End Try
 
 		Dim lsWordVersion As String = String.Empty
@@ -91,7 +92,7 @@ Friend Class Application
 			loPDF.Save(lsDataFile, Aspose.Pdf.SaveFormat.DocX)
 
 		Catch ex As Exception
-			Return
+			lsError = ex.Message
 		Finally
 			If loPDF IsNot Nothing Then
 				Try
@@ -140,13 +141,16 @@ Friend Class Application
 
 		loResponseAttribute = loResponse.CreateAttribute("response")
 		Try
-			If System.IO.File.Exists(lsDataFile) = True Then
+			If String.IsNullOrEmpty(lsError) AndAlso System.IO.File.Exists(lsDataFile) = True Then
 				loResponseAttribute.Value = "ok"
 				loResponseElement.Attributes.SetNamedItem(loResponseAttribute)
 				loResponseAttribute = loResponse.CreateAttribute("data")
 				loResponseAttribute.Value = lsDataFile
 			Else
 				loResponseAttribute.Value = "conversionfailed"
+				loResponseElement.Attributes.SetNamedItem(loResponseAttribute)
+				loResponseAttribute = loResponse.CreateAttribute("data")
+				loResponseAttribute.Value = lsError
 			End If
 		Catch ex As Exception
 			loResponseAttribute.Value = "conversionfailed"
