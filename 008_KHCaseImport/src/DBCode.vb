@@ -163,6 +163,8 @@ Friend Class DBCode
 			End If
 
 		Catch ex As Exception
+			mnLastErrorCode = System.Runtime.InteropServices.Marshal.GetHRForException(ex)
+			msLastError = ex.Message
 			FillDataSetStayConnected = Nothing
 		End Try
 
@@ -208,6 +210,8 @@ Friend Class DBCode
 			End If
 
 		Catch ex As Exception
+			mnLastErrorCode = System.Runtime.InteropServices.Marshal.GetHRForException(ex)
+			msLastError = ex.Message
 			FillDataSetWithoutTransactionStayConnected = Nothing
 		End Try
 
@@ -219,7 +223,7 @@ Friend Class DBCode
 
 	''' <summary>
 	''' Passes False as the last argument to KHData. Returns 0 when not connected or on error, which
-	''' cannot be told apart from zero rows affected.
+	''' cannot be told apart from zero rows affected; an error also sets mnLastErrorCode and msLastError.
 	''' </summary>
 	Public Shared Function ExecuteNonQuery(sSQLID As String _
 		, ParamArray sValues As String()) As Integer
@@ -254,6 +258,8 @@ Friend Class DBCode
 			End If
 
 		Catch ex As Exception
+			mnLastErrorCode = System.Runtime.InteropServices.Marshal.GetHRForException(ex)
+			msLastError = ex.Message
 			ExecuteNonQuery = 0
 		End Try
 
@@ -297,6 +303,8 @@ Friend Class DBCode
 			End If
 
 		Catch ex As Exception
+			mnLastErrorCode = System.Runtime.InteropServices.Marshal.GetHRForException(ex)
+			msLastError = ex.Message
 			ExecuteNonQueryStayConnected = 0
 		End Try
 
@@ -340,6 +348,8 @@ Friend Class DBCode
 			End If
 
 		Catch ex As Exception
+			mnLastErrorCode = System.Runtime.InteropServices.Marshal.GetHRForException(ex)
+			msLastError = ex.Message
 			ExecuteScalar = 0
 		End Try
 
@@ -380,6 +390,8 @@ Friend Class DBCode
 			End If
 
 		Catch ex As Exception
+			mnLastErrorCode = System.Runtime.InteropServices.Marshal.GetHRForException(ex)
+			msLastError = ex.Message
 			ExecuteScalarStayConnected = 0
 		End Try
 
