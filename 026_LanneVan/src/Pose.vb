@@ -122,6 +122,7 @@ Public Class Pose
                 Catch
                 End Try
                 oRasterImage.Save(oMS, oJpegOptions)
+                oMS.Position = 0
             Catch ex As Exception
                 If oMS IsNot Nothing Then
                     Try
@@ -191,15 +192,6 @@ Public Class Pose
 
                 If oMS IsNot Nothing Then
                     oEngine.Image = Aspose.OCR.ImageStream.FromStream(oMS, Aspose.OCR.ImageStreamFormat.Jpg)
-                    Try
-                        oMS.Close()
-                    Catch
-                    End Try
-                    Try
-                        oMS.Dispose()
-                    Catch
-                    End Try
-                    oMS = Nothing
                 Else
                     oEngine.Image = Aspose.OCR.ImageStream.FromFile(sImageFile)
                 End If
