@@ -1768,8 +1768,8 @@ Public Class Pose
                 If Integer.TryParse(sTokenLength, nTokenLength) Then
                     If sDocumentName.Length > nTokenLength Then
                         sDocumentName = sDocumentName.Substring(0, nTokenLength - 3) & "..."
-                        sOriginal = sOriginal.Replace("%ShortDocName" & sTokenLength & "%", sDocumentName)
                     End If
+                    sOriginal = sOriginal.Replace("%ShortDocName" & sTokenLength & "%", sDocumentName)
                 End If
             End If
 		End If
@@ -1786,8 +1786,8 @@ Public Class Pose
                 If Integer.TryParse(sTokenLength, nTokenLength) Then
                     If sSectionName.Length > nTokenLength Then
                         sSectionName = sSectionName.Substring(0, nTokenLength - 3) & "..."
-                        sOriginal = sOriginal.Replace("%ShortSectionName" & sTokenLength & "%", sSectionName)
                     End If
+                    sOriginal = sOriginal.Replace("%ShortSectionName" & sTokenLength & "%", sSectionName)
                 End If
             End If
         End If
