@@ -36,6 +36,11 @@ Public Class KeyhouseControlManagerDialog
     ''' </summary>
     Private mnChangedRowHandle As Integer = -1
     ''' <summary>
+    ''' The row that was edited, taken when the edit happens, so the save does not depend on
+    ''' which row is selected when the tick fires.
+    ''' </summary>
+    Private moChangedRow As EvlavelControlItem
+    ''' <summary>
     ''' A WinForms timer raises Tick on the thread that created it, so the tick handler can work
     ''' with the grid directly.
     ''' </summary>
@@ -100,6 +105,7 @@ Public Class KeyhouseControlManagerDialog
             gKHControlsView.PostEditor()
             If mdtRowChanged Is Nothing Then
                 mnChangedRowHandle = e.RowHandle
+                moChangedRow = TryCast(gKHControls.GetRow(e.RowHandle), EvlavelControlItem)
                 mdtRowChanged = New Forms.Timer()
                 mdtRowChanged.Interval = 200
                 mdtRowChanged.Start()
@@ -130,9 +136,9 @@ Public Class KeyhouseControlManagerDialog
             If nChangedRowHandle >= 0 Then
                 Dim oChangedRow As EvlavelControlItem = Nothing
                 Try
-                    ' The row comes from the current selection. The stored handle only shows
-                    ' that an edit happened and which row to refresh.
-                    oChangedRow = TryCast(gKHControls.SelectedItem, EvlavelControlItem)
+                    ' The row is the one taken when the edit happened; the stored handle shows
+                    ' which row to refresh.
+                    oChangedRow = moChangedRow
                 Catch
                 End Try
 
