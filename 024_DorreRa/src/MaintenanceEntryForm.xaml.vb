@@ -789,7 +789,7 @@ Public Class MaintenanceEntryWindow
                 Case "Standard Narratives"
                     codeLength = 6
                 Case "Branch Code"
-                    codeLength = 0
+                    codeLength = 3
                 Case "Tax Head"
                     codeLength = 2
                 Case "Salutation"
@@ -1461,7 +1461,7 @@ Public Class MaintenanceEntryWindow
                 Case "Standard Narratives"
                     codeLength = 6
                 Case "Branch Code"
-                    codeLength = 0
+                    codeLength = 3
                 Case "Tax Head"
                     codeLength = 2
                 Case "Salutation"
