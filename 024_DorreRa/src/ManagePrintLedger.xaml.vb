@@ -273,8 +273,10 @@ Partial Public Class ManagePrintLedgerWindow
                 cost = 0
             End If
 
-            'times the number of pages
-            cost = cost * Convert.ToInt32(txtNumPages.Text)
+            'times the number of pages; a cleared or non-whole count counts as none
+            Dim nPages As Integer = 0
+            Integer.TryParse(txtNumPages.Text, nPages)
+            cost = cost * nPages
             txtCost.Text = Convert.ToString(cost)
         End If
     End Sub
