@@ -193,7 +193,7 @@ Public Class AddPhoneLogWindow
 
                 ' Delegation must come after InsertDiary, because the delegation XML carries the
                 ' actionid returned by the insert.
-                InsertDiary()
+                If Not InsertDiary() Then Return
                 InsertDiaryDelegation()
 
                 Dim moDoc As CentrePhoneLog = Nothing, o As Object = Nothing
@@ -253,7 +253,7 @@ Public Class AddPhoneLogWindow
 
             Else
                 ' Edits only modify the existing diary row; no delegation record is written.
-                InsertDiary()
+                If Not InsertDiary() Then Return
                 Dim moDoc As CentrePhoneLog = Nothing, o As Object = Nothing
 
                 For Each o In Globals.oMainWindow.MainCenterForm.gCenterPage.Children
@@ -381,11 +381,11 @@ Public Class AddPhoneLogWindow
                 ' The diary is saved before the mail is sent, so a failed send still leaves the
                 ' entry stored.
                 If ActionStatus = "ADD" Or ActionStatus = "ADDCASE" Then
-                    InsertDiary()
+                    If Not InsertDiary() Then Exit Sub
                     InsertDiaryDelegation()
                     SendMail(str)
                 Else
-                    InsertDiary()
+                    If Not InsertDiary() Then Exit Sub
                     SendMail(str)
                 End If
             End If
@@ -988,7 +988,7 @@ Public Class AddPhoneLogWindow
         End Try
     End Sub
 
-    Public Sub InsertDiary()
+    Public Function InsertDiary() As Boolean
         Try
 
             Dim PrioirityStatus As String = ""
@@ -1103,11 +1103,12 @@ Public Class AddPhoneLogWindow
             ' For an add, this is the new diary ID. InsertDiaryDelegation and SelectPhoneItem both
             ' read actionid afterwards, so InsertDiary must run first.
             actionid = ResultPar.Value
-
+            Return True
         Catch ex As Exception
-            Application.LogHandledError(ex)
+            Application.ApplicationExceptionHandler(Me, ex)
+            Return False
         End Try
-    End Sub
+    End Function
 
     Private Sub LoadCasePopup()
         Dim o As KHWPFMatSearch.MatterListEntry = Nothing
