@@ -321,8 +321,8 @@ Partial Public Class DiaryActionWindow
         paramResult.Direction = ParameterDirection.Output
         paramResult.Size = 255
 
-        ' The database is updated before the file on disk, and errors in the rename below are
-        ' swallowed, so the record can name a file that was never renamed.
+        ' The database is updated before the file on disk; a rename that fails below is shown, but
+        ' the record keeps the new name of a file that was never renamed.
         DBCode.moKHD.ExecuteNonQuery(ResCode.GetSQLStatement("UpdateDocManagerDoc"), oParams, True)
 
         Try
@@ -362,7 +362,8 @@ Partial Public Class DiaryActionWindow
                     End If
                 End If
             End If
-        Catch
+        Catch ex As Exception
+            DorreRa.Application.ApplicationExceptionHandler(Me, ex)
         End Try
 
         ' Runs on every path except the path-limit exit, including when the file was not found or
