@@ -777,7 +777,7 @@ Partial Public Class CaseAssociatesDialog
         End If
     End Sub
 
-    Private Sub CaseAssociatesAddProfessional_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown, Me.KeyDown, Me.KeyDown, Me.KeyDown
+    Private Sub CaseAssociatesAddProfessional_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
         If e.Key = Input.Key.Escape Then
             ' Escape closes the dialog as cancelled, with DialogResult False.
             Cancelled = True
