@@ -889,6 +889,11 @@ Public Class ThreadedDiaryPage
     End Sub
 #End Region
 #Region "Diary Pages"
+    Private Shared Function ToInt64OrZero(ByVal value As Object) As Long
+        If IsDBNull(value) Then Return 0
+        Return Convert.ToInt64(value)
+    End Function
+
     ''' <summary>
     ''' Builds a Criteria XML document from the current filters and sort and runs
     ''' FetchDiaryByMatterCode with it. Returns Nothing if building the criteria or the query fails.
@@ -1022,16 +1027,15 @@ Public Class ThreadedDiaryPage
         End Try
         If Not oDT Is Nothing Then
             If Not oDT.Rows Is Nothing AndAlso oDT.Rows.Count > 0 Then
-                ' The Convert.ToInt64, CType, CDate and CStr reads throw on a DBNull value, and
-                ' this loop is not guarded. The exception reaches the caller; FetchActions then
-                ' delivers Nothing. The Convert.ToString reads return an empty string instead.
+                ' Null number columns read as 0, null text columns as an empty string, and null
+                ' date columns are left unset.
                 For Each row As Data.DataRow In oDT.Rows
                     Dim oCaseDiaryItem As New CaseDiaryItem
                     oCaseDiaryItem.CASECODE = Convert.ToString(row("CASECODE"))
                     ' DATE is converted to local time. Time is that value as 24-hour "HH:mm", for
                     ' example 14:05.
-                    oCaseDiaryItem.DATE1 = Globals.GetLocalTime(CDate(row("DATE")))
-                    oCaseDiaryItem.Time = Format(Globals.GetLocalTime(CDate(row("DATE"))), "HH:mm")
+                    If Not IsDBNull(row("DATE")) Then oCaseDiaryItem.DATE1 = Globals.GetLocalTime(CDate(row("DATE")))
+                    If Not IsDBNull(row("DATE")) Then oCaseDiaryItem.Time = Format(Globals.GetLocalTime(CDate(row("DATE"))), "HH:mm")
                     oCaseDiaryItem.ACTIONTYPE = Convert.ToString(row("ACTIONTYPE"))
                     oCaseDiaryItem.PROCESSTYPE = Convert.ToString(row("PROCESSTYPE"))
                     oCaseDiaryItem.FNCODE = Convert.ToString(row("FNCODE"))
@@ -1039,36 +1043,36 @@ Public Class ThreadedDiaryPage
                     oCaseDiaryItem.TEAMCODE = Convert.ToString(row("TEAMCODE"))
                     oCaseDiaryItem.TEXT1 = Convert.ToString(row("TEXT1"))
                     oCaseDiaryItem.HIGHLIGHTED = Convert.ToString(row("HIGHLIGHTED"))
-                    oCaseDiaryItem.ORGINALACTIONID = Convert.ToInt64(row("ORGINALACTIONID"))
+                    oCaseDiaryItem.ORGINALACTIONID = ToInt64OrZero(row("ORGINALACTIONID"))
                     oCaseDiaryItem.PRIORITY = Convert.ToString(row("PRIORITY"))
                     oCaseDiaryItem.SUBJECT = Convert.ToString(row("SUBJECT"))
                     oCaseDiaryItem.ACTIONCODE = Convert.ToString(row("ACTIONCODE"))
-                    oCaseDiaryItem.ACTIONID = CType(row("ACTIONID"), Integer)
+                    oCaseDiaryItem.ACTIONID = ToInt64OrZero(row("ACTIONID"))
                     oCaseDiaryItem.ATTACHMENTS = Convert.ToString(row("ATTACHMENTS"))
-                    oCaseDiaryItem.BILLABLE = Convert.ToInt64(row("BILLABLE"))
+                    oCaseDiaryItem.BILLABLE = ToInt64OrZero(row("BILLABLE"))
                     oCaseDiaryItem.COMPELETEORGENERATE = Convert.ToString(row("COMPELETEORGENERATE"))
-                    oCaseDiaryItem.DELEGATIONSTATUS = Convert.ToInt64(row("DELEGATIONSTATUS"))
-                    oCaseDiaryItem.CHEQUEREQNO = Convert.ToInt64(row("CHEQUEREQNO"))
-                    oCaseDiaryItem.DRAFTBILLNO = Convert.ToInt64(row("DRAFTBILLNO"))
-                    oCaseDiaryItem.DYSTARTTIME = Convert.ToInt64(row("DYSTARTTIME"))
-                    oCaseDiaryItem.DYENDTIME = Convert.ToInt64(row("DYENDTIME"))
+                    oCaseDiaryItem.DELEGATIONSTATUS = ToInt64OrZero(row("DELEGATIONSTATUS"))
+                    oCaseDiaryItem.CHEQUEREQNO = ToInt64OrZero(row("CHEQUEREQNO"))
+                    oCaseDiaryItem.DRAFTBILLNO = ToInt64OrZero(row("DRAFTBILLNO"))
+                    oCaseDiaryItem.DYSTARTTIME = ToInt64OrZero(row("DYSTARTTIME"))
+                    oCaseDiaryItem.DYENDTIME = ToInt64OrZero(row("DYENDTIME"))
                     oCaseDiaryItem.EMAIL = Convert.ToString(row("EMAIL"))
                     oCaseDiaryItem.EMAILADDRESS = Convert.ToString(row("EMAILADDRESS"))
                     oCaseDiaryItem.ADDRESSTO = Convert.ToString(row("ADDRESSTO"))
                     oCaseDiaryItem.Synopsis = Convert.ToString(row("Synopsis"))
-                    oCaseDiaryItem.WORKPROCESS = Convert.ToInt64(row("WORKPROCESS"))
-                    oCaseDiaryItem.Flag = Convert.ToInt64(row("Flag"))
-                    oCaseDiaryItem.DStatus = Convert.ToInt64(row("DStatus"))
-                    oCaseDiaryItem.PROCESSSTATUS = Convert.ToInt64(row("PROCESSSTATUS"))
+                    oCaseDiaryItem.WORKPROCESS = ToInt64OrZero(row("WORKPROCESS"))
+                    oCaseDiaryItem.Flag = ToInt64OrZero(row("Flag"))
+                    oCaseDiaryItem.DStatus = ToInt64OrZero(row("DStatus"))
+                    oCaseDiaryItem.PROCESSSTATUS = ToInt64OrZero(row("PROCESSSTATUS"))
                     oCaseDiaryItem.COMPELETEORGENERATEDD = Convert.ToString(row("COMPELETEORGENERATEDD"))
                     oCaseDiaryItem.ActionTitle = Convert.ToString(row("ActionTitle"))
                     oCaseDiaryItem.WorkFlow = Convert.ToString(row("WorkFlow"))
                     oCaseDiaryItem.NeedsAttention = Convert.ToString(row("Needs Attention"))
-                    oCaseDiaryItem.CreationDate = CDate(row("CreationDate")) ' returned as is
-                    oCaseDiaryItem.DUEDATE = Globals.GetLocalTime(CDate(row("DUEDATE")), True)
-                    oCaseDiaryItem.DelegatedFE = CStr(row("DelegatedFE"))
-                    oCaseDiaryItem.Arrangement = CStr(row("Arrangement"))
-                    oCaseDiaryItem.ChargeArrangement = CStr(row("ChargeArrangement"))
+                    If Not IsDBNull(row("CreationDate")) Then oCaseDiaryItem.CreationDate = CDate(row("CreationDate")) ' returned as is
+                    If Not IsDBNull(row("DUEDATE")) Then oCaseDiaryItem.DUEDATE = Globals.GetLocalTime(CDate(row("DUEDATE")), True)
+                    oCaseDiaryItem.DelegatedFE = Convert.ToString(row("DelegatedFE"))
+                    oCaseDiaryItem.Arrangement = Convert.ToString(row("Arrangement"))
+                    oCaseDiaryItem.ChargeArrangement = Convert.ToString(row("ChargeArrangement"))
                     oDiaryItems.Add(oCaseDiaryItem)
                 Next
             End If
