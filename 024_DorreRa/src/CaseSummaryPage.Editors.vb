@@ -532,7 +532,7 @@ Partial Public Class CaseSummaryPage
                     End If
 
                     Try
-                        oFocused = VisualTreeHelper.GetParent(oFocused)
+                        oFocused = If(TypeOf oFocused Is Visual, VisualTreeHelper.GetParent(oFocused), LogicalTreeHelper.GetParent(oFocused))
                     Catch ex As Exception
                     End Try
                 End While
