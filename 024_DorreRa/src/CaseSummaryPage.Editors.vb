@@ -284,13 +284,17 @@ Partial Public Class CaseSummaryPage
             mdblEstFee = 0
         ElseIf txtEstFee.Text.Length > 0 Then
             ' Text containing a space is read from the first space to the end, which drops any
-            ' prefix: "Fee 250.50" becomes " 250.50" and then 250.50. CDec throws on text that is
-            ' not a number.
-            If txtEstFee.Text.IndexOf(" ") <> -1 Then
-                mdblEstFee = CDec(txtEstFee.Text.Substring(txtEstFee.Text.IndexOf(" "), txtEstFee.Text.Length - txtEstFee.Text.IndexOf(" ")))
-            Else
-                mdblEstFee = CDec(txtEstFee.Text.Trim)
-            End If
+            ' prefix: "Fee 250.50" becomes " 250.50" and then 250.50. Text that is not a number is
+            ' left as typed.
+            Try
+                If txtEstFee.Text.IndexOf(" ") <> -1 Then
+                    mdblEstFee = CDec(txtEstFee.Text.Substring(txtEstFee.Text.IndexOf(" "), txtEstFee.Text.Length - txtEstFee.Text.IndexOf(" ")))
+                Else
+                    mdblEstFee = CDec(txtEstFee.Text.Trim)
+                End If
+            Catch ex As Exception
+                Exit Sub
+            End Try
         End If
 
         ' Rewrites the box with the parsed number, so SaveEstimateFee later reparses plain numeric
