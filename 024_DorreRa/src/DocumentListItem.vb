@@ -1352,7 +1352,7 @@ Public Class DocumentListItem
                 Catch
                     oDiaryRS = Nothing
                 End Try
-                If oDiaryRS.Rows.Count = 0 Then
+                If oDiaryRS IsNot Nothing AndAlso oDiaryRS.Rows.Count = 0 Then
                     oDiaryRS.Dispose()
                     oDiaryRS = Nothing
                 End If
@@ -1431,7 +1431,7 @@ Public Class DocumentListItem
                             Catch
                                 oDiaryRS = Nothing
                             End Try
-                            If oDiaryRS.Rows.Count = 0 Then
+                            If oDiaryRS IsNot Nothing AndAlso oDiaryRS.Rows.Count = 0 Then
                                 oDiaryRS.Dispose()
                                 oDiaryRS = Nothing
                             End If
@@ -1593,7 +1593,7 @@ Public Class DocumentListItem
                 Catch
                     oDiaryRS = Nothing
                 End Try
-                If oDiaryRS.Rows.Count = 0 Then
+                If oDiaryRS IsNot Nothing AndAlso oDiaryRS.Rows.Count = 0 Then
                     oDiaryRS.Dispose()
                     oDiaryRS = Nothing
                 End If
@@ -1655,7 +1655,7 @@ Public Class DocumentListItem
                             Catch
                                 oDiaryRS = Nothing
                             End Try
-                            If oDiaryRS.Rows.Count = 0 Then
+                            If oDiaryRS IsNot Nothing AndAlso oDiaryRS.Rows.Count = 0 Then
                                 oDiaryRS.Dispose()
                                 oDiaryRS = Nothing
                             End If
@@ -2017,7 +2017,7 @@ Public Class DocumentListItem
                 Catch
                     oCopyRS = Nothing
                 End Try
-                If oCopyRS.Rows.Count = 0 Then
+                If oCopyRS IsNot Nothing AndAlso oCopyRS.Rows.Count = 0 Then
                     oCopyRS.Dispose()
                     oCopyRS = Nothing
                 End If
