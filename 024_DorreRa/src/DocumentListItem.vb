@@ -1487,7 +1487,7 @@ Public Class DocumentListItem
             Catch
                 oRS = Nothing
             End Try
-            If oRS.Rows.Count = 0 Then
+            If oRS IsNot Nothing AndAlso oRS.Rows.Count = 0 Then
                 oRS.Dispose()
                 oRS = Nothing
             End If
@@ -1512,7 +1512,7 @@ Public Class DocumentListItem
             ' copied step is carried forward. If no row comes back it stays zero and nothing is
             ' attached.
             nSelectedActionID = 0
-            If oRS.Rows.Count = 0 Then
+            If oRS IsNot Nothing AndAlso oRS.Rows.Count = 0 Then
                 oRS.Dispose()
                 oRS = Nothing
             End If
@@ -1700,7 +1700,7 @@ Public Class DocumentListItem
             Catch
                 oRS = Nothing
             End Try
-            If oRS.Rows.Count = 0 Then
+            If oRS IsNot Nothing AndAlso oRS.Rows.Count = 0 Then
                 oRS.Dispose()
                 oRS = Nothing
             End If
@@ -1722,7 +1722,7 @@ Public Class DocumentListItem
                 nSelectedActionID = 0
             End Try
             nSelectedActionID = 0
-            If oRS.Rows.Count = 0 Then
+            If oRS IsNot Nothing AndAlso oRS.Rows.Count = 0 Then
                 oRS.Dispose()
                 oRS = Nothing
             End If
@@ -2172,7 +2172,7 @@ Public Class DocumentListItem
                 Catch
                     oResults = Nothing
                 End Try
-                If oResults.Rows.Count = 0 Then
+                If oResults IsNot Nothing AndAlso oResults.Rows.Count = 0 Then
                     oResults.Dispose()
                     oResults = Nothing
                 End If
