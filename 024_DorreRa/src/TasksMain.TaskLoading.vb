@@ -47,7 +47,7 @@ Partial Public Class TasksMain
 #Region "Load Tasks"
     Private WithEvents mtLoadTasks As System.Windows.Forms.Timer
 
-    Private Shared Function ToInt64OrZero(ByVal value As Object) As Long
+    Friend Shared Function ToInt64OrZero(ByVal value As Object) As Long
         If IsDBNull(value) Then Return 0
         Return Convert.ToInt64(value)
     End Function

@@ -889,11 +889,6 @@ Public Class ThreadedDiaryPage
     End Sub
 #End Region
 #Region "Diary Pages"
-    Private Shared Function ToInt64OrZero(ByVal value As Object) As Long
-        If IsDBNull(value) Then Return 0
-        Return Convert.ToInt64(value)
-    End Function
-
     ''' <summary>
     ''' Builds a Criteria XML document from the current filters and sort and runs
     ''' FetchDiaryByMatterCode with it. Returns Nothing if building the criteria or the query fails.
@@ -1043,27 +1038,27 @@ Public Class ThreadedDiaryPage
                     oCaseDiaryItem.TEAMCODE = Convert.ToString(row("TEAMCODE"))
                     oCaseDiaryItem.TEXT1 = Convert.ToString(row("TEXT1"))
                     oCaseDiaryItem.HIGHLIGHTED = Convert.ToString(row("HIGHLIGHTED"))
-                    oCaseDiaryItem.ORGINALACTIONID = ToInt64OrZero(row("ORGINALACTIONID"))
+                    oCaseDiaryItem.ORGINALACTIONID = TasksMain.ToInt64OrZero(row("ORGINALACTIONID"))
                     oCaseDiaryItem.PRIORITY = Convert.ToString(row("PRIORITY"))
                     oCaseDiaryItem.SUBJECT = Convert.ToString(row("SUBJECT"))
                     oCaseDiaryItem.ACTIONCODE = Convert.ToString(row("ACTIONCODE"))
-                    oCaseDiaryItem.ACTIONID = ToInt64OrZero(row("ACTIONID"))
+                    oCaseDiaryItem.ACTIONID = TasksMain.ToInt64OrZero(row("ACTIONID"))
                     oCaseDiaryItem.ATTACHMENTS = Convert.ToString(row("ATTACHMENTS"))
-                    oCaseDiaryItem.BILLABLE = ToInt64OrZero(row("BILLABLE"))
+                    oCaseDiaryItem.BILLABLE = TasksMain.ToInt64OrZero(row("BILLABLE"))
                     oCaseDiaryItem.COMPELETEORGENERATE = Convert.ToString(row("COMPELETEORGENERATE"))
-                    oCaseDiaryItem.DELEGATIONSTATUS = ToInt64OrZero(row("DELEGATIONSTATUS"))
-                    oCaseDiaryItem.CHEQUEREQNO = ToInt64OrZero(row("CHEQUEREQNO"))
-                    oCaseDiaryItem.DRAFTBILLNO = ToInt64OrZero(row("DRAFTBILLNO"))
-                    oCaseDiaryItem.DYSTARTTIME = ToInt64OrZero(row("DYSTARTTIME"))
-                    oCaseDiaryItem.DYENDTIME = ToInt64OrZero(row("DYENDTIME"))
+                    oCaseDiaryItem.DELEGATIONSTATUS = TasksMain.ToInt64OrZero(row("DELEGATIONSTATUS"))
+                    oCaseDiaryItem.CHEQUEREQNO = TasksMain.ToInt64OrZero(row("CHEQUEREQNO"))
+                    oCaseDiaryItem.DRAFTBILLNO = TasksMain.ToInt64OrZero(row("DRAFTBILLNO"))
+                    oCaseDiaryItem.DYSTARTTIME = TasksMain.ToInt64OrZero(row("DYSTARTTIME"))
+                    oCaseDiaryItem.DYENDTIME = TasksMain.ToInt64OrZero(row("DYENDTIME"))
                     oCaseDiaryItem.EMAIL = Convert.ToString(row("EMAIL"))
                     oCaseDiaryItem.EMAILADDRESS = Convert.ToString(row("EMAILADDRESS"))
                     oCaseDiaryItem.ADDRESSTO = Convert.ToString(row("ADDRESSTO"))
                     oCaseDiaryItem.Synopsis = Convert.ToString(row("Synopsis"))
-                    oCaseDiaryItem.WORKPROCESS = ToInt64OrZero(row("WORKPROCESS"))
-                    oCaseDiaryItem.Flag = ToInt64OrZero(row("Flag"))
-                    oCaseDiaryItem.DStatus = ToInt64OrZero(row("DStatus"))
-                    oCaseDiaryItem.PROCESSSTATUS = ToInt64OrZero(row("PROCESSSTATUS"))
+                    oCaseDiaryItem.WORKPROCESS = TasksMain.ToInt64OrZero(row("WORKPROCESS"))
+                    oCaseDiaryItem.Flag = TasksMain.ToInt64OrZero(row("Flag"))
+                    oCaseDiaryItem.DStatus = TasksMain.ToInt64OrZero(row("DStatus"))
+                    oCaseDiaryItem.PROCESSSTATUS = TasksMain.ToInt64OrZero(row("PROCESSSTATUS"))
                     oCaseDiaryItem.COMPELETEORGENERATEDD = Convert.ToString(row("COMPELETEORGENERATEDD"))
                     oCaseDiaryItem.ActionTitle = Convert.ToString(row("ActionTitle"))
                     oCaseDiaryItem.WorkFlow = Convert.ToString(row("WorkFlow"))
