@@ -283,7 +283,7 @@ Partial Public Class CaseDocumentsBriefPage : Inherits UserControl : Implements 
 
             oBSI = Nothing
 
-            If gSectionDocuments.SelectedItems IsNot Nothing AndAlso gSectionDocuments.SelectedItems.Count = 1 Then
+            If gSectionDocuments.SelectedItems IsNot Nothing AndAlso gSectionDocuments.SelectedItems.Count >= 1 Then
                 ' A finalised brief cannot be changed, so this check comes before any dialog
                 ' or database work.
                 If oBrief.Finalised = 1 Then
@@ -324,6 +324,8 @@ Partial Public Class CaseDocumentsBriefPage : Inherits UserControl : Implements 
                                 Dim bIManageDoc As Boolean = False
                                 '' Now go through each of the selected docs and reclassify them
                                 For Each oD As BriefDocInfo In gSectionDocuments.SelectedItems
+                                    ' Documents in a brief section keep their class.
+                                    If oD.SectionID <> 0 Then Continue For
                                     '' Check if the document is iManage
                                     If oD.IMDocID.ToString() = "" Then
                                         ' The in-memory class changes only when the database
