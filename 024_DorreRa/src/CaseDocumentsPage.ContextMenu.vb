@@ -182,6 +182,9 @@ Partial Public Class CaseDocumentsPage
             End If
             Exit Sub
         End If
+        ' With no list in the grid (still loading, or emptied by a search with no result) there is
+        ' nothing to mark.
+        If mlist_DocList Is Nothing Then Exit Sub
 
         Dim nTR As Integer
         For Each objectItem As DocumentListItem In mlist_DocList
