@@ -294,21 +294,19 @@ Partial Public Class CaseDocumentsPage
             If grdDocuments58.VisibleRowCount = 0 Then Exit Sub
             Dim index As Integer = 0
             Dim bFound As Boolean = False
+            Dim nHandle As Integer = 0
 
 
             For index = 0 To (grdDocuments58.VisibleRowCount - 1)
                 Dim oDocument As DocumentListItem
 
-                ' ItemsSource must be a List(Of DocumentListItem). Any other type throws, and the
-                ' empty Catch swallows it.
-                Dim mlist As List(Of DocumentListItem) = CType(grdDocuments58.ItemsSource, List(Of DocumentListItem))
-
-                ' The on-screen position is mapped to a row handle, and that handle is then used
-                ' directly as the index into the source list.
-                oDocument = mlist.Item(grdDocuments58.GetRowHandleByVisibleIndex(index))
+                ' The on-screen position is mapped to a row handle, and the document is read
+                ' through that handle. A group row holds no document.
+                nHandle = grdDocuments58.GetRowHandleByVisibleIndex(index)
+                oDocument = TryCast(grdDocuments58.GetRow(nHandle), DocumentListItem)
 
 
-                If oDocument.ActionID = nActionID Then
+                If oDocument IsNot Nothing AndAlso oDocument.ActionID = nActionID Then
                     bFound = True
                     Exit For
                 End If
@@ -319,10 +317,10 @@ Partial Public Class CaseDocumentsPage
             Else
 
                 grdDocuments58.UnselectAll()
-                grdDocuments58.SelectItem(index)
+                grdDocuments58.SelectItem(nHandle)
 
                 grdDocuments58.View.Focus()
-                grdDocuments58.View.FocusedRowHandle = index
+                grdDocuments58.View.FocusedRowHandle = nHandle
             End If
         Catch ex As Exception
 
