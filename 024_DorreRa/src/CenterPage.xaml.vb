@@ -1852,13 +1852,18 @@ Public Class CenterPage
 
         If ctr IsNot Nothing Then
             ctr.Visibility = Visibility.Visible
+            ' A reused page takes this call's search before ReloadPage reads it; the earlier
+            ' handler and list are cleared, as ReloadPage reads them first.
+            ctr.SearchString = sSearchString
+            ctr.DBH = Nothing
+            ctr.oResultsFromSearch = Nothing
+            ctr.oResults = oResults
+            ctr.MaxResultsExceeded = bMaxResultsExceeded
+            ctr.MaxResults = nMaxResults
             ctr.ReloadPage()
             Return ctr
         End If
 
-        ' The search arguments are applied only when the page is first created. An existing
-        ' DocumentSearchResultsPage is shown and reloaded with the results it already holds, and
-        ' oResults, sSearchString and the limits passed in this call are not used.
         Try
             ctr = New DocumentSearchResultsPage()
             ctr.Name = "DocumentSearchResults"
@@ -1937,12 +1942,18 @@ Public Class CenterPage
 
         If ctr IsNot Nothing Then
             ctr.Visibility = Visibility.Visible
+            ' As in the other overloads, a reused page takes this call's search and the trimmed
+            ' list before ReloadPage reads them.
+            ctr.SearchString = sSearchString
+            ctr.DBH = Nothing
+            ctr.oResults = Nothing
+            ctr.oResultsFromSearch = oResults
+            ctr.MaxResultsExceeded = bMaxResultsExceeded
+            ctr.MaxResults = nMaxResults
             ctr.ReloadPage()
             Return ctr
         End If
 
-        ' As in the other overloads, a reused page keeps its earlier results. The trimmed list is
-        ' only handed over to a newly created page.
         Try
             ctr = New DocumentSearchResultsPage()
             ctr.Name = "DocumentSearchResults"
@@ -2012,6 +2023,11 @@ Public Class CenterPage
 
         If ctr IsNot Nothing Then
             ctr.Visibility = Visibility.Visible
+            ' A reused page takes this call's handler and limits before ReloadPage reads them.
+            ctr.SearchString = oDBH.SearchString
+            ctr.DBH = oDBH
+            ctr.MaxResultsExceeded = oDBH.bMaxResultsExceeded
+            ctr.MaxResults = oDBH.nMaxResults
             ctr.ReloadPage()
             Return ctr
         End If
@@ -2019,8 +2035,7 @@ Public Class CenterPage
         Try
             ctr = New DocumentSearchResultsPage()
             ctr.Name = "DocumentSearchResults"
-            ' oDBH is read only here, inside the Try, so an oDBH of Nothing returns Nothing. A
-            ' reused page keeps the handler and limits it was created with.
+            ' On a new page oDBH is read inside the Try, so an oDBH of Nothing returns Nothing.
             ctr.SearchString = oDBH.SearchString
             ctr.DBH = oDBH
             ctr.MaxResultsExceeded = oDBH.bMaxResultsExceeded
