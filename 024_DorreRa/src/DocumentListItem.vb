@@ -1352,7 +1352,7 @@ Public Class DocumentListItem
                 Catch
                     oDiaryRS = Nothing
                 End Try
-                If oDiaryRS.Rows.Count = 0 Then
+                If oDiaryRS IsNot Nothing AndAlso oDiaryRS.Rows.Count = 0 Then
                     oDiaryRS.Dispose()
                     oDiaryRS = Nothing
                 End If
@@ -1431,7 +1431,7 @@ Public Class DocumentListItem
                             Catch
                                 oDiaryRS = Nothing
                             End Try
-                            If oDiaryRS.Rows.Count = 0 Then
+                            If oDiaryRS IsNot Nothing AndAlso oDiaryRS.Rows.Count = 0 Then
                                 oDiaryRS.Dispose()
                                 oDiaryRS = Nothing
                             End If
@@ -1487,7 +1487,7 @@ Public Class DocumentListItem
             Catch
                 oRS = Nothing
             End Try
-            If oRS.Rows.Count = 0 Then
+            If oRS IsNot Nothing AndAlso oRS.Rows.Count = 0 Then
                 oRS.Dispose()
                 oRS = Nothing
             End If
@@ -1512,7 +1512,7 @@ Public Class DocumentListItem
             ' copied step is carried forward. If no row comes back it stays zero and nothing is
             ' attached.
             nSelectedActionID = 0
-            If oRS.Rows.Count = 0 Then
+            If oRS IsNot Nothing AndAlso oRS.Rows.Count = 0 Then
                 oRS.Dispose()
                 oRS = Nothing
             End If
@@ -1593,7 +1593,7 @@ Public Class DocumentListItem
                 Catch
                     oDiaryRS = Nothing
                 End Try
-                If oDiaryRS.Rows.Count = 0 Then
+                If oDiaryRS IsNot Nothing AndAlso oDiaryRS.Rows.Count = 0 Then
                     oDiaryRS.Dispose()
                     oDiaryRS = Nothing
                 End If
@@ -1655,7 +1655,7 @@ Public Class DocumentListItem
                             Catch
                                 oDiaryRS = Nothing
                             End Try
-                            If oDiaryRS.Rows.Count = 0 Then
+                            If oDiaryRS IsNot Nothing AndAlso oDiaryRS.Rows.Count = 0 Then
                                 oDiaryRS.Dispose()
                                 oDiaryRS = Nothing
                             End If
@@ -1700,7 +1700,7 @@ Public Class DocumentListItem
             Catch
                 oRS = Nothing
             End Try
-            If oRS.Rows.Count = 0 Then
+            If oRS IsNot Nothing AndAlso oRS.Rows.Count = 0 Then
                 oRS.Dispose()
                 oRS = Nothing
             End If
@@ -1722,7 +1722,7 @@ Public Class DocumentListItem
                 nSelectedActionID = 0
             End Try
             nSelectedActionID = 0
-            If oRS.Rows.Count = 0 Then
+            If oRS IsNot Nothing AndAlso oRS.Rows.Count = 0 Then
                 oRS.Dispose()
                 oRS = Nothing
             End If
@@ -2017,7 +2017,7 @@ Public Class DocumentListItem
                 Catch
                     oCopyRS = Nothing
                 End Try
-                If oCopyRS.Rows.Count = 0 Then
+                If oCopyRS IsNot Nothing AndAlso oCopyRS.Rows.Count = 0 Then
                     oCopyRS.Dispose()
                     oCopyRS = Nothing
                 End If
@@ -2172,7 +2172,7 @@ Public Class DocumentListItem
                 Catch
                     oResults = Nothing
                 End Try
-                If oResults.Rows.Count = 0 Then
+                If oResults IsNot Nothing AndAlso oResults.Rows.Count = 0 Then
                     oResults.Dispose()
                     oResults = Nothing
                 End If

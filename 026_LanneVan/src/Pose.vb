@@ -122,6 +122,7 @@ Public Class Pose
                 Catch
                 End Try
                 oRasterImage.Save(oMS, oJpegOptions)
+                oMS.Position = 0
             Catch ex As Exception
                 If oMS IsNot Nothing Then
                     Try
@@ -191,15 +192,6 @@ Public Class Pose
 
                 If oMS IsNot Nothing Then
                     oEngine.Image = Aspose.OCR.ImageStream.FromStream(oMS, Aspose.OCR.ImageStreamFormat.Jpg)
-                    Try
-                        oMS.Close()
-                    Catch
-                    End Try
-                    Try
-                        oMS.Dispose()
-                    Catch
-                    End Try
-                    oMS = Nothing
                 Else
                     oEngine.Image = Aspose.OCR.ImageStream.FromFile(sImageFile)
                 End If
@@ -1776,8 +1768,8 @@ Public Class Pose
                 If Integer.TryParse(sTokenLength, nTokenLength) Then
                     If sDocumentName.Length > nTokenLength Then
                         sDocumentName = sDocumentName.Substring(0, nTokenLength - 3) & "..."
-                        sOriginal = sOriginal.Replace("%ShortDocName" & sTokenLength & "%", sDocumentName)
                     End If
+                    sOriginal = sOriginal.Replace("%ShortDocName" & sTokenLength & "%", sDocumentName)
                 End If
             End If
 		End If
@@ -1794,8 +1786,8 @@ Public Class Pose
                 If Integer.TryParse(sTokenLength, nTokenLength) Then
                     If sSectionName.Length > nTokenLength Then
                         sSectionName = sSectionName.Substring(0, nTokenLength - 3) & "..."
-                        sOriginal = sOriginal.Replace("%ShortSectionName" & sTokenLength & "%", sSectionName)
                     End If
+                    sOriginal = sOriginal.Replace("%ShortSectionName" & sTokenLength & "%", sSectionName)
                 End If
             End If
         End If
