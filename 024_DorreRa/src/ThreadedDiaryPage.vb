@@ -1029,8 +1029,10 @@ Public Class ThreadedDiaryPage
                     oCaseDiaryItem.CASECODE = Convert.ToString(row("CASECODE"))
                     ' DATE is converted to local time. Time is that value as 24-hour "HH:mm", for
                     ' example 14:05.
-                    If Not IsDBNull(row("DATE")) Then oCaseDiaryItem.DATE1 = Globals.GetLocalTime(CDate(row("DATE")))
-                    If Not IsDBNull(row("DATE")) Then oCaseDiaryItem.Time = Format(Globals.GetLocalTime(CDate(row("DATE"))), "HH:mm")
+                    If Not IsDBNull(row("DATE")) Then
+                        oCaseDiaryItem.DATE1 = Globals.GetLocalTime(CDate(row("DATE")))
+                        oCaseDiaryItem.Time = Format(Globals.GetLocalTime(CDate(row("DATE"))), "HH:mm")
+                    End If
                     oCaseDiaryItem.ACTIONTYPE = Convert.ToString(row("ACTIONTYPE"))
                     oCaseDiaryItem.PROCESSTYPE = Convert.ToString(row("PROCESSTYPE"))
                     oCaseDiaryItem.FNCODE = Convert.ToString(row("FNCODE"))
