@@ -296,7 +296,7 @@ Public Class DynamicParameter
                     'loop all on the UI
                     For Each rds As DataRow In ds.Tables(0).Rows
                         If rds(0).ToString = r(2).ToString Then
-                            If String.IsNullOrEmpty(rds(1)) Then
+                            If String.IsNullOrEmpty(rds(1).ToString) Then
                                 ' Only the first empty required entry is reported, and checking
                                 ' stops there; no report runs.
                                 MessageBox.Show("Please " & Convert.ToString(r(1)))
