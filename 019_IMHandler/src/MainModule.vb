@@ -978,6 +978,8 @@ Module MainModule
 				Exit Sub
 			End Try
 			sMessage = ""
+			' IMSUBCLASS is optional in the result set; the schema lists one row per result column.
+			Dim bHasSubClass As Boolean = oDR.GetSchemaTable().Select("ColumnName = 'IMSUBCLASS'").Length > 0
 
 			Do While oDR.Read
 
@@ -990,9 +992,8 @@ Module MainModule
 				gsClass = oDR.Item("DOCCLASS").ToString
 				gsIMClass = oDR.Item("IMCLASS").ToString
 				gsIMDestination = oDR.Item("IMLOCATION").ToString
-				' IMSUBCLASS is optional in the result set.
-				If oDR.GetSchemaTable().Columns.Contains("IMSUBCLASS") Then
-					gsIMSubClass = CStr(oDR.Item("IMSUBCLASS"))
+				If bHasSubClass Then
+					gsIMSubClass = oDR.Item("IMSUBCLASS").ToString
 				End If
 
 				bFileExists = False
