@@ -1527,6 +1527,11 @@ Public Class Globals
                     End If
                 Catch ex As Exception
                     Try
+                        If oOutlookApp IsNot Nothing Then oOutlookApp.Quit()
+                        oOutlookApp = Nothing
+                    Catch
+                    End Try
+                    Try
                         If oWordApp IsNot Nothing Then oWordApp.Quit(0)
                         oWordApp = Nothing
                     Catch
