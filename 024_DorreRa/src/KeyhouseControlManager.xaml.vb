@@ -238,12 +238,18 @@ Public Class KeyhouseControlManagerDialog
             sbOutput.Append(vbCrLf)
 
             Try
-                ' If the load fails, the file is still written, containing only the DELETE
-                ' header.
                 oDS = DBCode.FillDataSetStayConnected("GenerateKHCtlForms")
             Catch
 
             End Try
+            ' FillDataSetStayConnected returns Nothing on a failed call. The failure is reported
+            ' and nothing is written, as a script holding only the DELETE would empty the table.
+            If oDS Is Nothing Then
+                Dim lsaMessages As New List(Of String)
+                lsaMessages.Add(KHSkin.GetResourceString("OkButton"))
+                ShowMessage(Nothing, DBCode.msLastError, String.Empty, MessageDialog.IconType.Exclamation, lsaMessages, Nothing, 1)
+                Return
+            End If
             If oDS IsNot Nothing Then
                 If oDS.Tables IsNot Nothing AndAlso oDS.Tables.Count > 0 AndAlso oDS.Tables(0).Rows IsNot Nothing AndAlso oDS.Tables(0).Rows.Count > 0 Then
                     For i As Integer = 0 To oDS.Tables(0).Rows.Count - 1
@@ -288,6 +294,12 @@ Public Class KeyhouseControlManagerDialog
             Catch
 
             End Try
+            If oDS Is Nothing Then
+                Dim lsaMessages As New List(Of String)
+                lsaMessages.Add(KHSkin.GetResourceString("OkButton"))
+                ShowMessage(Nothing, DBCode.msLastError, String.Empty, MessageDialog.IconType.Exclamation, lsaMessages, Nothing, 1)
+                Return
+            End If
             If oDS IsNot Nothing Then
                 If oDS.Tables IsNot Nothing AndAlso oDS.Tables.Count > 0 AndAlso oDS.Tables(0).Rows IsNot Nothing AndAlso oDS.Tables(0).Rows.Count > 0 Then
                     For i As Integer = 0 To oDS.Tables(0).Rows.Count - 1
