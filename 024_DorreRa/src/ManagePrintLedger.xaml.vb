@@ -52,7 +52,7 @@ Partial Public Class ManagePrintLedgerWindow
     End Sub
 
     Private Sub btnSave_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
-        SaveData()
+        If Not SaveData() Then Return
 
         Me.DialogResult = True
         Me.Close()
@@ -191,7 +191,7 @@ Partial Public Class ManagePrintLedgerWindow
         End Try
     End Sub
 
-    Public Sub SaveData()
+    Public Function SaveData() As Boolean
         Try
             SetBusy()
             Dim xdDoc As New System.Xml.XmlDocument
@@ -213,11 +213,14 @@ Partial Public Class ManagePrintLedgerWindow
             Call SimpleXMLElement(xdDoc, xeRoot, "record", RecordID.ToString)
             xdDoc.AppendChild(xeRoot)
 
-            FillDataSetWithoutTransactionStayConnected("PrintLedgerFunctions", xdDoc.OuterXml)
+            ' FillDataSetWithoutTransactionStayConnected returns Nothing on a failed call.
+            If FillDataSetWithoutTransactionStayConnected("PrintLedgerFunctions", xdDoc.OuterXml) Is Nothing Then Throw New ApplicationException(DBCode.msLastError)
+            Return True
         Catch ex As Exception
-            Call Application.LogHandledError(ex)
+            Call Application.ApplicationExceptionHandler(Me, ex)
         End Try
-    End Sub
+        Return False
+    End Function
 
     Private finishedLoading As Boolean = False
     Private Sub DetailsChanged(sender As Object, e As System.Windows.RoutedEventArgs) Handles txtPageSize.EditValueChanged, txtNumPages.EditValueChanged, chkIsColour.Checked, chkIsColour.Unchecked
