@@ -219,7 +219,7 @@ Public Class Timer
             TimerStartDate = DateTime.Now.AddMinutes(-iMinutes)
 
         Catch ex As Exception
-
+            Application.ApplicationExceptionHandler(Nothing, ex)
         End Try
 
     End Sub
