@@ -356,7 +356,7 @@ Partial Public Class TasksMain
                     End If
                 End If
             Catch ex As Exception
-                Application.LogHandledError(ex)
+                Application.ApplicationExceptionHandler(Me, ex)
             End Try
         Next
 
@@ -367,7 +367,7 @@ Partial Public Class TasksMain
     ''' <summary>
     ''' Sends one delegation as a single del element to XMLDiaryDelegation. The target handler and
     ''' team come from the dialog's shared fields, so the dialog must have been confirmed first.
-    ''' Failures are shown or logged, never thrown.
+    ''' Failures are shown, never thrown.
     ''' </summary>
     Public Sub DiaryInsertDelegation(ByVal diaryowner As String, ByVal DelType As String, Optional diarystatus As Integer = 0, Optional DELEGATESTATUS As Integer = 0, Optional Handler1 As String = "", Optional category As String = "", Optional actionid1 As Integer = 0, Optional CaseCode As String = "")
 
@@ -447,7 +447,7 @@ Partial Public Class TasksMain
                 ShowMessage(Window.GetWindow(Me), Result & " ( " & CaseCode & " )", ResCode.GetResourceString("DelegateError"), MessageDialog.IconType.Question, errorList, Nothing, 1)
             End If
         Catch ex As Exception
-            Application.LogHandledError(ex)
+            Application.ApplicationExceptionHandler(Me, ex)
         End Try
     End Sub
 
