@@ -11,7 +11,7 @@ Partial Public Class TasksCalenderView
 
     ''' <summary>
     ''' Requires at least one selected appointment. With none, indexing SelectedAppointments throws,
-    ''' and the exception is only logged.
+    ''' and the exception is logged and shown.
     ''' </summary>
     Public Sub InsertResources()
         Dim IsActive As Integer = 0
@@ -46,7 +46,7 @@ Partial Public Class TasksCalenderView
                 End If
             End If
         Catch ex As Exception
-            Application.LogHandledError(ex)
+            Application.ApplicationExceptionHandler(Me, ex)
         End Try
     End Sub
     Public Sub DiaryInsertDelegation(diaryowner As String, DelType As String,
@@ -55,8 +55,7 @@ Partial Public Class TasksCalenderView
                                          Optional ByVal Handler1 As String = "",
                                          Optional ByVal category As String = "",
                                          Optional ByVal actionid1 As Integer = 0, Optional ByVal CaseCode As String = "")
-        ' Failures are logged and not rethrown, so the caller gets no signal that the insert
-        ' failed.
+        ' Failures are logged and shown, not rethrown.
         Try
             Dim sCurHandler As String = ""
             Dim sCurTeam As String = ""
@@ -96,7 +95,7 @@ Partial Public Class TasksCalenderView
                 Globals.ShowMessage(Window.GetWindow(Me), StrRes & " " & DelType & " ( " & CaseCode & " )", ResCode.GetResourceString("DeleteError"), MessageDialog.IconType.Question, ButtonsContent, Nothing, 1)
             End If
         Catch ex As Exception
-            Application.LogHandledError(ex)
+            Application.ApplicationExceptionHandler(Me, ex)
         End Try
     End Sub
     ''' <summary>
