@@ -461,13 +461,16 @@ Partial Public Class KnowYourClientTab
                 End If
 
 
-                DiaryItem.DeleteAction(_ActionID)
+                Dim sResult As String = DiaryItem.DeleteAction(_ActionID)
+                If sResult <> "True" Then
+                    ShowMessage(Window.GetWindow(Me), sResult, ResCode.GetResourceString("DeleteError"), MessageDialog.IconType.Critical, New List(Of String) From {KHSkin.GetResourceString("OkButton")}, Nothing, 1)
+                End If
             End If
 
 
 
         Catch ex As Exception
-            Application.LogHandledError(ex)
+            Application.ApplicationExceptionHandler(Me, ex)
         End Try
     End Sub
 
