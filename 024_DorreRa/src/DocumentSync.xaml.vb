@@ -206,7 +206,7 @@ Public Class DocumentSync
         Try
             BusyOrNot.SetBusy()
             ' 100 / Count is a Double, so 3 rows give 33. With no rows it is Infinity, the
-            ' conversion throws, and nothing is synced; the error is only logged.
+            ' conversion throws, and nothing is synced; the error is shown and the dialog closes.
             Dim ProcessPercentage As Integer = CType(100 / (oDT.Rows.Count), Integer)
             For Each row As Object In oDT.Rows
                 Dim sVersion As Integer = row.Item("NewVersion")
@@ -335,7 +335,11 @@ Public Class DocumentSync
             DialogResult = True
             Close()
         Catch ex As Exception
-            Application.LogHandledError(ex)
+            ' A row that fails stops the sync; the rows after it are left as they were.
+            Application.ApplicationExceptionHandler(Me, ex)
+            id = 0
+            DialogResult = False
+            Close()
         End Try
     End Sub
 
