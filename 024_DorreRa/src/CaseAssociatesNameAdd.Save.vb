@@ -274,8 +274,8 @@ Partial Public Class CaseAssociatesNameAdd
                     eleStart.AppendChild(ele)
                 End If
 
-                ' With no type selected, ToString throws. The outer Catch only logs it, and the
-                ' XML is never sent.
+                ' With no type selected, ToString throws into the outer Catch, and the XML is
+                ' never sent.
                 ele = dom.CreateElement("Type")
                 ele.InnerText = cmbType.EditValue.ToString.Trim
                 eleStart.AppendChild(ele)
@@ -618,9 +618,9 @@ Partial Public Class CaseAssociatesNameAdd
                 Me.Close()
             End If
         Catch ex As System.Exception
-            ' Errors are only logged: no message is shown and the window stays open. Calls that
-            ' already ran are not undone here.
-            Application.LogHandledError(ex)
+            ' Errors are logged and shown, and the window stays open. Calls that already ran are
+            ' not undone here.
+            Application.ApplicationExceptionHandler(Me, ex)
         End Try
     End Sub
 
