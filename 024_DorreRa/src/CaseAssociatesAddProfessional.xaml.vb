@@ -63,7 +63,7 @@ Partial Public Class CaseAssociatesDialog
 
     ''' <summary>
     ''' Each selected row becomes a CaseContactItem. Columns missing from the table leave the field
-    ''' unset, while a DBNull in a present column makes CStr throw.
+    ''' at its default, and a DBNull in a present column gives an empty string.
     ''' </summary>
     Public ReadOnly Property SelectedAssociates() As List(Of CaseContactItem)
         Get
@@ -76,20 +76,20 @@ Partial Public Class CaseAssociatesDialog
             For Each oRowView As DataRowView In gvAssociateParties.SelectedItems
                 Dim dr As DataRow = oRowView.Row
                 Dim oItem As New CaseContactItem
-                If dr.Table.Columns.Contains("NAMECODE") Then oItem.NameCode = CStr(dr("NAMECODE"))
-                If dr.Table.Columns.Contains("TYPECODE") Then oItem.ConType = CStr(dr("TYPECODE"))
-                If dr.Table.Columns.Contains("TYPE") Then oItem.TypeDescription = CStr(dr("TYPE"))
-                If dr.Table.Columns.Contains("NAMECOMP") Then oItem.NameOrCompany = CStr(dr("NAMECOMP"))
-                If dr.Table.Columns.Contains("NAME") Then oItem.Name = CStr(dr("NAME"))
-                If dr.Table.Columns.Contains("SALUTATION") Then oItem.Salutation = CStr(dr("SALUTATION"))
-                If dr.Table.Columns.Contains("TITLE") Then oItem.Title = CStr(dr("TITLE"))
-                If dr.Table.Columns.Contains("COMPANY") Then oItem.Company = CStr(dr("COMPANY"))
-                If dr.Table.Columns.Contains("ADDRESS") Then oItem.Address = CStr(dr("ADDRESS"))
-                If dr.Table.Columns.Contains("PHONENO") Then oItem.PhoneNo = CStr(dr("PHONENO"))
-                If dr.Table.Columns.Contains("FAXNO") Then oItem.FaxNo = CStr(dr("FAXNO"))
-                If dr.Table.Columns.Contains("HOME") Then oItem.HomeNo = CStr(dr("HOME"))
-                If dr.Table.Columns.Contains("MOBILENO") Then oItem.MobileNo = CStr(dr("MOBILENO"))
-                If dr.Table.Columns.Contains("EMAIL") Then oItem.EMail = CStr(dr("EMAIL"))
+                If dr.Table.Columns.Contains("NAMECODE") Then oItem.NameCode = Convert.ToString(dr("NAMECODE"))
+                If dr.Table.Columns.Contains("TYPECODE") Then oItem.ConType = Convert.ToString(dr("TYPECODE"))
+                If dr.Table.Columns.Contains("TYPE") Then oItem.TypeDescription = Convert.ToString(dr("TYPE"))
+                If dr.Table.Columns.Contains("NAMECOMP") Then oItem.NameOrCompany = Convert.ToString(dr("NAMECOMP"))
+                If dr.Table.Columns.Contains("NAME") Then oItem.Name = Convert.ToString(dr("NAME"))
+                If dr.Table.Columns.Contains("SALUTATION") Then oItem.Salutation = Convert.ToString(dr("SALUTATION"))
+                If dr.Table.Columns.Contains("TITLE") Then oItem.Title = Convert.ToString(dr("TITLE"))
+                If dr.Table.Columns.Contains("COMPANY") Then oItem.Company = Convert.ToString(dr("COMPANY"))
+                If dr.Table.Columns.Contains("ADDRESS") Then oItem.Address = Convert.ToString(dr("ADDRESS"))
+                If dr.Table.Columns.Contains("PHONENO") Then oItem.PhoneNo = Convert.ToString(dr("PHONENO"))
+                If dr.Table.Columns.Contains("FAXNO") Then oItem.FaxNo = Convert.ToString(dr("FAXNO"))
+                If dr.Table.Columns.Contains("HOME") Then oItem.HomeNo = Convert.ToString(dr("HOME"))
+                If dr.Table.Columns.Contains("MOBILENO") Then oItem.MobileNo = Convert.ToString(dr("MOBILENO"))
+                If dr.Table.Columns.Contains("EMAIL") Then oItem.EMail = Convert.ToString(dr("EMAIL"))
                 oSelected.Add(oItem)
             Next
             Return oSelected
