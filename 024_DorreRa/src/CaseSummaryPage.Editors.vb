@@ -309,9 +309,9 @@ Partial Public Class CaseSummaryPage
     End Sub
 
     Private Sub btnSaveEstimateFee_MouseDown(sender As Object, e As MouseButtonEventArgs)
-        ' SaveEstimateFee logs its own errors, so the panel closes and the page reloads even if
-        ' the update failed.
-        SaveEstimateFee()
+        ' SaveEstimateFee shows its own errors; after a failure the panel stays open so the fee
+        ' can be corrected or cancelled.
+        If Not SaveEstimateFee() Then Exit Sub
         spEditStimateFee.Visibility = Visibility.Collapsed
         btnSaveEstimateFee.Visibility = Visibility.Collapsed
         btnCancelEstimateFee.Visibility = Visibility.Collapsed
@@ -327,24 +327,23 @@ Partial Public Class CaseSummaryPage
     End Sub
 
     Private OldExpBillD As String = ""
-    Private Sub SaveEstimateFee()
+    Private Function SaveEstimateFee() As Boolean
         Dim mdblEstFee As Decimal = Nothing
-        If txtEstFee.Text = "" Then
-            mdblEstFee = 0
-        ElseIf txtEstFee.Text = "0" Then
-            mdblEstFee = 0
-        ElseIf txtEstFee.Text.Length > 0 Then
-            ' Must parse the same way as txtEstFee_KeyDown. This parse sits outside the Try, so a
-            ' CDec failure is not logged here.
-            If txtEstFee.Text.IndexOf(" ") <> -1 Then
-                mdblEstFee = CDec(txtEstFee.Text.Substring(txtEstFee.Text.IndexOf(" "), txtEstFee.Text.Length - txtEstFee.Text.IndexOf(" ")))
-            Else
-                mdblEstFee = CDec(txtEstFee.Text.Trim)
-            End If
-        End If
-
-
         Try
+            If txtEstFee.Text = "" Then
+                mdblEstFee = 0
+            ElseIf txtEstFee.Text = "0" Then
+                mdblEstFee = 0
+            ElseIf txtEstFee.Text.Length > 0 Then
+                ' Must parse the same way as txtEstFee_KeyDown. Text that is not a number fails
+                ' here and is reported by the Catch below.
+                If txtEstFee.Text.IndexOf(" ") <> -1 Then
+                    mdblEstFee = CDec(txtEstFee.Text.Substring(txtEstFee.Text.IndexOf(" "), txtEstFee.Text.Length - txtEstFee.Text.IndexOf(" ")))
+                Else
+                    mdblEstFee = CDec(txtEstFee.Text.Trim)
+                End If
+            End If
+
             Dim params() As OleDbParameter = {
                     New OleDbParameter("@CaseCode", oMainWindow.moCurrentMatter.MatterCode),
                     New OleDbParameter("@EstimateFee", mdblEstFee),
@@ -352,11 +351,13 @@ Partial Public Class CaseSummaryPage
             }
 
             moKHD.ExecuteNonQuery(GetSQLStatement("CaseSummaryUpdateEstimateFee"), params, True)
+            Return True
         Catch ex As Exception
-            Application.LogHandledError(ex)
+            Application.ApplicationExceptionHandler(Me, ex)
+            Return False
         End Try
 
-    End Sub
+    End Function
 
     Private Sub txtExpBillD_LostFocus_1(sender As Object, e As RoutedEventArgs)
         ' Empty text leaves the save panel's visibility unchanged. Other text shows the panel only
