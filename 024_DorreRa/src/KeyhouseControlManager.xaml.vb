@@ -245,9 +245,7 @@ Public Class KeyhouseControlManagerDialog
             ' FillDataSetStayConnected returns Nothing on a failed call. The failure is reported
             ' and nothing is written, as a script holding only the DELETE would empty the table.
             If oDS Is Nothing Then
-                Dim lsaMessages As New List(Of String)
-                lsaMessages.Add(KHSkin.GetResourceString("OkButton"))
-                ShowMessage(Nothing, DBCode.msLastError, String.Empty, MessageDialog.IconType.Exclamation, lsaMessages, Nothing, 1)
+                ShowMessage(Nothing, DBCode.msLastError, String.Empty, MessageDialog.IconType.Exclamation, New List(Of String) From {KHSkin.GetResourceString("OkButton")}, Nothing, 1)
                 Return
             End If
             If oDS IsNot Nothing Then
@@ -295,9 +293,7 @@ Public Class KeyhouseControlManagerDialog
 
             End Try
             If oDS Is Nothing Then
-                Dim lsaMessages As New List(Of String)
-                lsaMessages.Add(KHSkin.GetResourceString("OkButton"))
-                ShowMessage(Nothing, DBCode.msLastError, String.Empty, MessageDialog.IconType.Exclamation, lsaMessages, Nothing, 1)
+                ShowMessage(Nothing, DBCode.msLastError, String.Empty, MessageDialog.IconType.Exclamation, New List(Of String) From {KHSkin.GetResourceString("OkButton")}, Nothing, 1)
                 Return
             End If
             If oDS IsNot Nothing Then
