@@ -242,12 +242,6 @@ Public Class KeyhouseControlManagerDialog
             Catch
 
             End Try
-            ' FillDataSetStayConnected returns Nothing on a failed call. The failure is reported
-            ' and nothing is written, as a script holding only the DELETE would empty the table.
-            If oDS Is Nothing Then
-                ShowMessage(Nothing, DBCode.msLastError, String.Empty, MessageDialog.IconType.Exclamation, New List(Of String) From {KHSkin.GetResourceString("OkButton")}, Nothing, 1)
-                Return
-            End If
             If oDS IsNot Nothing Then
                 If oDS.Tables IsNot Nothing AndAlso oDS.Tables.Count > 0 AndAlso oDS.Tables(0).Rows IsNot Nothing AndAlso oDS.Tables(0).Rows.Count > 0 Then
                     For i As Integer = 0 To oDS.Tables(0).Rows.Count - 1
@@ -260,6 +254,11 @@ Public Class KeyhouseControlManagerDialog
 
                 End Try
 
+            Else
+                ' FillDataSetStayConnected returns Nothing on a failed call. The failure is reported
+                ' and nothing is written, as a script holding only the DELETE would empty the table.
+                ShowMessage(Nothing, DBCode.msLastError, String.Empty, MessageDialog.IconType.Exclamation, New List(Of String) From {KHSkin.GetResourceString("OkButton")}, Nothing, 1)
+                Return
             End If
             oDS = Nothing
             NetworkSecurity.FileWriteAllText(Path.Combine(sFolder, "KHCTLForms.sql"), sbOutput.ToString(), Encoding.UTF8)
@@ -292,10 +291,6 @@ Public Class KeyhouseControlManagerDialog
             Catch
 
             End Try
-            If oDS Is Nothing Then
-                ShowMessage(Nothing, DBCode.msLastError, String.Empty, MessageDialog.IconType.Exclamation, New List(Of String) From {KHSkin.GetResourceString("OkButton")}, Nothing, 1)
-                Return
-            End If
             If oDS IsNot Nothing Then
                 If oDS.Tables IsNot Nothing AndAlso oDS.Tables.Count > 0 AndAlso oDS.Tables(0).Rows IsNot Nothing AndAlso oDS.Tables(0).Rows.Count > 0 Then
                     For i As Integer = 0 To oDS.Tables(0).Rows.Count - 1
@@ -308,6 +303,9 @@ Public Class KeyhouseControlManagerDialog
 
                 End Try
 
+            Else
+                ShowMessage(Nothing, DBCode.msLastError, String.Empty, MessageDialog.IconType.Exclamation, New List(Of String) From {KHSkin.GetResourceString("OkButton")}, Nothing, 1)
+                Return
             End If
             oDS = Nothing
             sbOutput.Append(vbCrLf)
